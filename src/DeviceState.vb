@@ -1,0 +1,183 @@
+''' <summary>
+''' Seven counters saved as one semicolon-joined string. Serialize and the restoring constructor
+''' must use the same order.
+''' </summary>
+Public Class DeviceState
+    Private LP As Counter
+    Private MP As Counter
+    Private 増強 As Counter
+    Private 魔化 As Counter
+    Private 血統点数 As Counter
+    Private 血統 As Counter
+    Private 魔人レベル As Counter
+
+    ''' <summary>
+    ''' Only five counters are reachable here, because 血統点数 and 魔人レベル have no channel.
+    ''' </summary>
+    Public Enum Channel
+        Channel1 = 1
+        Channel2 = 2
+        Channel3 = 3
+        Channel4 = 4
+        Channel5 = 5
+    End Enum
+    ''' <summary>
+    ''' Channel3 reads 魔化 and Channel4 reads 増強, the reverse of declaration order but matching the
+    ''' saved order. Unknown tags return 0.
+    ''' </summary>
+    Public Function ReadValue(タグ As Channel) As Integer
+        Dim 結果値 As Integer
+
+        Select Case タグ
+            Case Channel.Channel1
+                結果値 = LP.プロパティ_数値
+            Case Channel.Channel2
+                結果値 = MP.プロパティ_数値
+            Case Channel.Channel3
+                結果値 = 魔化.プロパティ_数値
+            Case Channel.Channel4
+                結果値 = 増強.プロパティ_数値
+            Case Channel.Channel5
+                結果値 = 血統.プロパティ_数値
+            Case Else
+                結果値 = 0
+        End Select
+
+        Return 結果値
+    End Function
+
+    Public Property Value1() As Integer
+        Get
+            Return LP.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            LP.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value2() As Integer
+        Get
+            Return MP.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            MP.プロパティ_数値 = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' Reads True only for exactly 1. Any other stored value, such as 2 from a saved string, reads
+    ''' False.
+    ''' </summary>
+    Public Property Flag() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 魔化.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                魔化.プロパティ_数値 = 1
+            Else
+                魔化.プロパティ_数値 = 0
+            End If
+        End Set
+    End Property
+    Public Property Value4() As Integer
+        Get
+            Return 増強.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            増強.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value5() As Integer
+        Get
+            Return 血統点数.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            血統点数.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value6() As Integer
+        Get
+            Return 血統.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            血統.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value7() As Integer
+        Get
+            Return 魔人レベル.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            魔人レベル.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Sub Increase5(加算値 As Integer)
+        血統点数.メソッド_数値加算(加算値)
+    End Sub
+    Public Sub Decrease5(減算値 As Integer)
+        血統点数.メソッド_数値減算(減算値)
+    End Sub
+
+    Public Sub Increment6()
+        血統.メソッド_数値加算(1)
+    End Sub
+    Private Sub 初期設定(ByRef 引数 As String)
+        LP = New Counter(引数, 0, "")
+        MP = New Counter(引数, 0, "")
+        増強 = New Counter(引数, 0, "")
+        魔化 = New Counter(引数, 0, "")
+        血統点数 = New Counter(引数, 0, "")
+        血統 = New Counter(引数, 0, "")
+        魔人レベル = New Counter(引数, 0, "")
+    End Sub
+    Public Sub New(ByRef 引数 As String)
+        初期設定(引数)
+    End Sub
+
+    ''' <summary>
+    ''' The order is LP, MP, 魔化, 増強, 血統点数, 血統, 魔人レベル. With LP 5, MP 3, the flag set and the rest 0,
+    ''' the result is "5;3;1;0;0;0;0".
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim 結合データ(6) As String
+
+        結合データ(0) = LP.プロパティ_数値
+        結合データ(1) = MP.プロパティ_数値
+        結合データ(2) = 魔化.プロパティ_数値
+        結合データ(3) = 増強.プロパティ_数値
+        結合データ(4) = 血統点数.プロパティ_数値
+        結合データ(5) = 血統.プロパティ_数値
+        結合データ(6) = 魔人レベル.プロパティ_数値
+
+        Dim 結果値 As String = Join(結合データ, ";"c)
+        Return 結果値
+    End Function
+    ''' <summary>
+    ''' The counters are created with "ID" plus the first saved entry, then overwritten. Six entries
+    ''' are enough, fewer throw, and non-numeric entries fail CInt.
+    ''' </summary>
+    Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
+        Dim 保存データ As String = 内容
+        Dim 分解済みデータ() As String = 保存データ.Split(";"c)
+
+        初期設定("ID" + 分解済みデータ(0))
+
+        LP.プロパティ_数値 = CInt(分解済みデータ(0))
+        MP.プロパティ_数値 = CInt(分解済みデータ(1))
+        魔化.プロパティ_数値 = CInt(分解済みデータ(2))
+        増強.プロパティ_数値 = CInt(分解済みデータ(3))
+        血統点数.プロパティ_数値 = CInt(分解済みデータ(4))
+        血統.プロパティ_数値 = CInt(分解済みデータ(5))
+        ' The seventh entry loads only when there are exactly seven. With six, or with more than
+        ' seven, 魔人レベル keeps the value from 初期設定.
+        If UBound(分解済みデータ) = 6 Then
+            魔人レベル.プロパティ_数値 = CInt(分解済みデータ(6))
+        End If
+    End Sub
+
+End Class

@@ -1,0 +1,698 @@
+Public Class GameState
+
+    Private moneyCounter As Counter
+    Private turnCounter As Counter
+    Private playTypeCounter As Counter
+    Private currentIslandNameText As String
+
+    Private currentIslandCounter As Counter
+    Private seedCounter As Counter
+    Private playClock As PlayTimer
+    Private lastSaveTime As Date
+    Private endingFlagCounter As Counter
+
+    Private extraCounter1 As Counter
+    Private extraCounter2 As Counter
+
+    Private quests As New Collection
+
+    Private Sub ResetState()
+        quests.Clear()
+
+        lastSaveTime = Now
+    End Sub
+    ''' <summary>クエスト情報を格納します</summary>
+    Public Function BuildReport() As ArrayList
+        Dim rows As New ArrayList
+
+        For Each quest As QuestEntry In quests
+            With quest
+                Dim reportRow As New Row(5)
+
+
+                Dim kind As QuestKind = quest.gto
+
+                Dim tmp As Integer
+
+                Select Case kind
+                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.bxh(quest.gts)
+                    Case QuestKind.Subjugation : tmp = GameData.Progress.bxh(quest.gts)
+                    Case QuestKind.GuildSubjugation : tmp = GameData.Master.dks(quest.gts)
+                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.dkt(quest.gts)
+                    Case QuestKind.GuildExploration : tmp = GameData.Master.dkk(quest.gts)
+                    Case QuestKind.Exploration : tmp = GameData.Progress.bxj(quest.gts)
+                End Select
+
+                Select Case kind
+
+                    '討伐
+                    Case QuestKind.MonsterHunt
+                        Dim record As RecordLine = GameData.Index.cdg(quest.gtp)
+                        reportRow.wb(0, record.Label & "の討伐")
+                        Exit Select
+                    Case QuestKind.Subjugation
+                        Dim record As ElevenFieldRecord = GameData.Index.cdf(quest.gtp)
+                        reportRow.wb(0, record.Title & "の討伐")
+                        Exit Select
+                        '依頼
+                    Case QuestKind.GuildSubjugation
+                        Dim record As RecordLine = GameData.Index.cdg(GameData.Master.dkx(quest.gts))
+                        reportRow.wb(0, record.Label & "の討伐")
+                        Exit Select
+                    Case QuestKind.GuildMonsterHunt
+                        Dim record As ElevenFieldRecord = GameData.Index.cdf(GameData.Master.dky(quest.gts))
+                        reportRow.wb(0, record.Title & "の討伐")
+                        Exit Select
+                        '救助
+                    Case QuestKind.Exploration, QuestKind.GuildExploration
+                        Dim record As ShipRecord = GameData.Index.cdc(tmp)
+                        reportRow.wb(0, record.Name & "の探索")
+                        Exit Select
+
+                End Select
+
+                Select Case kind
+
+                    '討伐目的地表示
+                    Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
+
+                        'ギルドの名前を表示
+                        reportRow.wb(1, GameData.Master.dmj(tmp) & "ギルド")
+
+                        '目的地がギルドだけの場合表示したいので
+                        reportRow.wb(4, GameData.Master.dmj(tmp))
+
+                        '大まかな場所を表示
+
+                    Case QuestKind.Exploration, QuestKind.Subjugation, QuestKind.MonsterHunt
+
+
+                        reportRow.wb(1, GameData.Progress.bwe(quest.gts))
+                        '目的地を省略している場合の処理
+                        If quest.gts = 100 Then
+                            reportRow.wb(4, "")
+
+                            'ギルドを表示
+                        Else
+
+                            Dim stats As StatBlock = GameData.Progress.bxs(quest.gts)
+                            reportRow.wb(4, GameData.Master.dmj(stats.Slot13))
+                        End If
+
+                    Case QuestKind.GuildExploration
+                        reportRow.wb(1, GameData.Master.dmj(GameData.Master.dkl(quest.gts)) & "ギルド")
+                        reportRow.wb(4, GameData.Master.dmj(GameData.Master.dkl(quest.gts)))
+
+                End Select
+                '期日
+                reportRow.wb(2, quest.gtq & "日")
+                '期限
+                If quest.gtr = 0 Then
+                    reportRow.wb(3, "")
+                Else
+                    reportRow.wb(3, quest.gtr & "日")
+                End If
+                reportRow.wb(5, quest.gtn)
+                rows.Add(reportRow)
+            End With
+        Next
+
+        Return rows
+    End Function
+    Public Function DescribeEntry(ByVal entryId As Integer) As String
+        Dim description As String = ""
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtn = entryId Then
+
+                    Dim kind As QuestKind = .gto
+
+                    '領域名
+                    Dim targetId As Integer = 0
+                    Dim areaId As Integer = 0
+                    Dim record As ShipRecord
+
+
+                    If kind = QuestKind.Exploration Then
+                        '施設のID
+                        targetId = GameData.Progress.bxj(.gts)
+                        record = GameData.Index.cdc(targetId)
+                        areaId = GameData.Progress.bxk(.gts)
+                    ElseIf kind = QuestKind.GuildExploration Then
+                        '動物のID
+                        targetId = GameData.Master.dkk(.gts)
+                        record = GameData.Index.cdc(targetId)
+                        'エリアのID
+                        areaId = GameData.Master.dmg(targetId)
+                    End If
+                    If targetId <= 0 Then Exit For
+                    Dim cave As CaveDefinition = GameData.Index.cdb(areaId)
+
+                    Dim place As String = ""
+                    'エリアの場所
+                    place = GameData.Master.dmj(cave.gkt) & "の" & cave.gks
+
+                    If .gtr = 0 Then
+                        If GameData.Player.cji(targetId) Then
+                            place = Calc.ua(place, "　(残)")
+                        Else
+                            place = Calc.ua(place, "　(追加)")
+                        End If
+                    End If
+                    description = place
+                    Exit For
+                End If
+            End With
+        Next
+        Return description
+    End Function
+
+    Public Sub AdvanceTurns(ByVal turns As Integer)
+
+        turnCounter.vk(turns)
+        seedCounter.vn(Calc.ts(1, 100))
+        For i As Integer = 1 To turns
+
+            '各ギルドのターン
+            GameData.Master.dmx()
+        Next
+    End Sub
+
+    Public Sub AddMoney(ByVal amount As Integer)
+        If amount > 0 Then
+            GameData.Books.sw("お金")
+            moneyCounter.vk(amount)
+        End If
+    End Sub
+    Public Sub SubtractMoney(ByVal amount As Integer)
+        If amount > 0 Then
+            GameData.Books.sw("お金")
+            moneyCounter.vl(amount)
+        End If
+    End Sub
+    Public ReadOnly Property Money As Integer
+        Get
+            Dim result As Integer = moneyCounter.vm
+            Return result
+        End Get
+    End Property
+    Public ReadOnly Property Turn As Integer
+        Get
+            Dim result As Integer = turnCounter.vm
+            Return result
+        End Get
+    End Property
+    Public ReadOnly Property PlayType As Integer
+        Get
+            Dim result As Integer = playTypeCounter.vm
+            Return result
+        End Get
+    End Property
+    Public ReadOnly Property CurrentIslandName As String
+        Get
+            Dim result As String = currentIslandNameText
+            Return result
+        End Get
+    End Property
+
+    Public Property CurrentIsland As Integer
+        Get
+            Dim result As Integer = currentIslandCounter.vm
+            Return result
+        End Get
+        Set(ByVal value As Integer)
+
+            currentIslandCounter.vn(value)
+        End Set
+    End Property
+    Public Property Seed As Integer
+        Get
+            Dim result As Integer = seedCounter.vm
+            Return result
+        End Get
+        Set(ByVal value As Integer)
+
+            seedCounter.vn(value)
+        End Set
+    End Property
+
+    ''' <summary>ゲームクリアフラグ</summary>
+    Public Property EndingFlag As Boolean
+        Get
+            If endingFlagCounter.vm = 1 Then
+                Return True
+            Else
+                Return False
+            End If
+        End Get
+        Set(ByVal value As Boolean)
+
+            If value = True Then
+                endingFlagCounter.vn(1)
+            Else
+                endingFlagCounter.vn(0)
+            End If
+        End Set
+    End Property
+
+    ''' <summary>指定したエリアで進行中のクエストがあればTrueを返します</summary>
+    Public Function ContainsTownTarget(ByVal areaToFind As Integer) As Boolean
+        Dim found As Boolean = False
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtr = 0 Then
+
+                    Dim kind As QuestKind = .gto
+
+                    '領域名
+                    Dim targetId As Integer = 0
+                    Dim areaId As Integer = 0
+
+
+                    If kind = QuestKind.Exploration Then
+                        '施設のID
+                        areaId = GameData.Progress.bxk(.gts)
+                    ElseIf kind = QuestKind.GuildExploration Then
+                        '動物のID
+                        targetId = GameData.Master.dkk(.gts)
+                        'エリアのID
+                        areaId = GameData.Master.dmg(targetId)
+                    End If
+                    If areaId = areaToFind Then
+                        found = True
+                        Exit For
+                    End If
+                End If
+            End With
+        Next
+        Return found
+    End Function
+
+    ''' <summary>指定したエリアの討伐or救助クエストのIDを返します > 無ければ0を返します</summary>
+    Public Function GetTargetValue(ByVal areaToFind As Integer) As Integer
+        Dim result As Integer = 0
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtr = 0 Then
+
+                    Dim kind As QuestKind = .gto
+
+                    '領域名
+                    Dim targetId As Integer = 0
+                    Dim areaId As Integer = 0
+
+
+                    If kind = QuestKind.Exploration Then
+                        '施設のID
+                        areaId = GameData.Progress.bxk(.gts)
+                    ElseIf kind = QuestKind.GuildExploration Then
+                        '動物のID
+                        targetId = GameData.Master.dkk(.gts)
+                        'エリアのID
+                        areaId = GameData.Master.dmg(targetId)
+                    End If
+                    If areaId = areaToFind Then
+                        If kind = QuestKind.Exploration Then
+                            result = GameData.Progress.bxj(.gts)
+                            Exit For
+                        ElseIf kind = QuestKind.GuildExploration Then
+                            result = GameData.Master.dkk(.gts)
+                            Exit For
+                        End If
+                        Exit For
+                    End If
+                End If
+            End With
+        Next
+        Return result
+    End Function
+
+
+    Public Function GetEntryKind(ByVal entryId As Integer) As QuestKind
+        Dim result As QuestKind = Nothing
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtn = entryId Then
+                    result = .gto
+                    Exit For
+                End If
+            End With
+        Next
+        Return result
+    End Function
+
+    Public Function GetEntryTarget(ByVal entryId As Integer) As Integer
+        Dim result As Integer
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtn = entryId Then
+                    result = .gts
+                    Exit For
+                End If
+            End With
+        Next
+        Return result
+    End Function
+
+    Public Function GetEntryLocation(ByVal entryId As Integer) As Integer
+        Dim location As Integer = 0
+        Try
+            Dim quest As QuestEntry = quests("ID" & entryId)
+            With quest
+                Dim kind As QuestKind = .gto
+
+                Select Case kind
+                    Case QuestKind.MonsterHunt
+                        location = .gtp
+                    Case QuestKind.Subjugation
+                        location = .gtp
+                    Case QuestKind.GuildSubjugation
+                        location = GameData.Master.dkx(.gts)
+
+                    Case QuestKind.GuildMonsterHunt
+                        location = GameData.Master.dky(.gts)
+                End Select
+
+            End With
+            '存在しないIDはnothingだからエラーになる
+        Catch ex As Exception
+        End Try
+        Return location
+    End Function
+
+
+    Public Function BuildGuildReport(ByVal guildId As Integer) As ArrayList
+        Dim result As New ArrayList
+
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtr = 0 Then
+                    Dim kind As QuestKind = .gto
+                    Dim ownerGuild As Integer
+                    Select Case kind
+                        Case QuestKind.MonsterHunt
+                            ownerGuild = GameData.Progress.bxh(.gts)
+                        Case QuestKind.Subjugation
+                            ownerGuild = GameData.Progress.bxh(.gts)
+                        Case QuestKind.GuildSubjugation
+                            ownerGuild = GameData.Master.dks(.gts)
+                        Case QuestKind.GuildMonsterHunt
+                            ownerGuild = GameData.Master.dkt(.gts)
+                    End Select
+                    If ownerGuild = guildId Then
+                        Dim reportRow As New Row(3)
+                        reportRow.wb(0, 0)
+                        Select Case kind
+                            Case QuestKind.MonsterHunt
+                                Dim record As RecordLine = GameData.Index.cdg(.gtp)
+                                reportRow.wb(1, record.Label & "の討伐")
+                                Exit Select
+                            Case QuestKind.Subjugation
+                                Dim record As ElevenFieldRecord = GameData.Index.cdf(.gtp)
+                                reportRow.wb(1, record.Title & "の討伐")
+                                Exit Select
+
+                            Case QuestKind.GuildSubjugation
+                                Dim record As RecordLine = GameData.Index.cdg(GameData.Master.dkx(.gts))
+                                reportRow.wb(1, record.Label & "の討伐")
+                                Exit Select
+                            Case QuestKind.GuildMonsterHunt
+                                Dim record As ElevenFieldRecord = GameData.Index.cdf(GameData.Master.dky(.gts))
+                                reportRow.wb(1, record.Title & "の討伐")
+                                Exit Select
+                        End Select
+
+                        Select Case kind
+                            '目的地がギルドの場合ギルドの情報を渡す
+                            Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
+
+
+                                reportRow.wb(2, GameData.Master.dmj(guildId) & "ギルド")
+
+                                reportRow.wb(3, .gtn)
+
+                                result.Add(reportRow)
+
+                            Case QuestKind.Subjugation, QuestKind.MonsterHunt
+
+                                reportRow.wb(2, GameData.Progress.bwe(.gts))
+
+                                reportRow.wb(3, .gtn)
+
+                                result.Add(reportRow)
+
+                        End Select
+
+                    End If
+
+                End If
+            End With
+        Next
+
+        Return result
+    End Function
+
+    Public Function IsTargetOpen(ByVal targetId As Integer) As Boolean
+        Dim found As Boolean = False
+        For Each quest As QuestEntry In quests
+            With quest
+                Select Case .gto
+                    Case QuestKind.Exploration, QuestKind.Subjugation, QuestKind.MonsterHunt
+                        If .gts = targetId Then
+                            found = True
+                            Exit For
+                        End If
+
+                End Select
+
+            End With
+        Next
+        Return found
+    End Function
+
+    ''' <summary>指定した情報が進行中のクエストにあればTrueを返します</summary>
+    Public Function HasPendingEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer) As Boolean
+        Dim found As Boolean = False
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId AndAlso .gtr = 0 Then
+                    found = True
+                    Exit For
+                End If
+
+            End With
+        Next
+        Return found
+    End Function
+
+    Public Function HasActiveEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer) As Boolean
+        Dim found As Boolean = False
+        For Each quest As QuestEntry In quests
+            With quest
+
+                If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId Then
+                    If .gtr > 0 Then
+                        found = True
+                        Exit For
+                    Else
+                        Exit For
+                    End If
+                End If
+
+            End With
+        Next
+        Return found
+    End Function
+
+
+    Public Sub AddEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer)
+        Dim newEntry As QuestEntry = New QuestEntry("ID" & quests.Count + 1)
+
+        With newEntry
+
+            .gtn = quests.Count + 1
+            .gto = kind
+            .gts = targetId
+            .gtp = locationId
+            .gtq = turnCounter.vm
+        End With
+
+        quests.Add(newEntry, "ID" & newEntry.gtn)
+    End Sub
+
+    ''' <summary>iD指定</summary>
+    Public Sub CompleteEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer)
+        For Each quest As QuestEntry In quests
+            With quest
+
+                If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId Then
+                    .gtr = turnCounter.vm
+                    Exit For
+                End If
+            End With
+        Next
+
+
+    End Sub
+
+    ''' <summary>クエストのIDの形で指定</summary>
+    Public Sub CompleteEntry(ByVal entryId As Integer)
+        For Each quest As QuestEntry In quests
+            With quest
+                If .gtn = entryId Then
+                    .gtr = turnCounter.vm
+                    Exit For
+                End If
+            End With
+        Next
+
+    End Sub
+
+    Public Sub StartNewGame(ByVal islandName As String, ByVal playMode As Integer, ByVal option1 As Integer, ByVal option2 As Integer)
+        ResetState()
+        currentIslandNameText = islandName
+        moneyCounter.vn(3000)
+        turnCounter.vn(1)
+        playTypeCounter.vn(playMode)
+        currentIslandCounter.vn(17)
+        seedCounter.vn(Calc.ts(1, 100))
+        playClock.yq()
+        endingFlagCounter.vn(0)
+        extraCounter1.vn(option1)
+        extraCounter2.vn(option2)
+    End Sub
+
+    ''' <summary>終了されてないクエスト,を出来た順に終わらせるべし</summary>
+    Public Sub CompleteGuildEntries()
+        For Each quest As QuestEntry In quests
+            With quest
+                Dim kind As QuestKind = .gto
+                Dim targetId As Integer
+
+                '領域名
+
+                Select Case kind
+                    Case QuestKind.GuildExploration
+                        targetId = GameData.Master.dkk(.gts)
+                End Select
+                '動物救助,指名手配
+                Select Case kind
+                    Case QuestKind.GuildExploration
+                        Dim record As ShipRecord = GameData.Index.cdc(targetId)
+
+                        '前の部屋のキーが表示されている場合救助は終了している
+                        If record.Id = 342 Then
+                            '救助が終了している場合
+                            .gtr = turnCounter.vm
+                            Continue For
+
+                        End If
+
+                End Select
+
+            End With
+        Next
+    End Sub
+    Public Sub LoadState(ByVal data As String)
+        Dim parts() As String = data.Split("/")
+
+        ResetState()
+
+        moneyCounter.vn(CInt(parts(0)))
+        turnCounter.vn(CInt(parts(1)))
+        playTypeCounter.vn(CInt(parts(2)))
+        currentIslandNameText = parts(3)
+        currentIslandCounter.vn(CInt(parts(4)))
+        seedCounter.vn(CInt(parts(5)))
+        playClock.yr(parts(6))
+        endingFlagCounter.vn(CInt(parts(7)))
+
+        If parts.Length >= 9 Then
+
+            Dim entries() As String = parts(8).Split(":")
+            For i As Integer = 0 To entries.Length - 1
+                If entries(i) = "" Then Continue For
+                Dim handle As String = ""
+                Dim loadedEntry As QuestEntry = New QuestEntry(handle, entries(i))
+
+                quests.Add(loadedEntry, "ID" & loadedEntry.gtn)
+            Next
+
+
+        End If
+        '修正でふえた
+        '旧バージョンの場合はこれは実行されない
+        If parts.Length > 9 Then
+            extraCounter1.vn(CInt(parts(9)))
+            extraCounter2.vn(CInt(parts(10)))
+        End If
+    End Sub
+    Public Function BuildStatusLine() As String
+        Dim fields(9) As String
+
+        Dim executingAssembly As System.Reflection.Assembly
+        executingAssembly = System.Reflection.Assembly.GetExecutingAssembly()
+        '「aaa.exe」が生成されたバージョンを表示する
+        Dim assemblyVersion As System.Version = executingAssembly.GetName().Version
+
+        fields(0) = currentIslandNameText
+        fields(1) = playTypeCounter.vm
+        fields(2) = turnCounter.vm
+        fields(3) = moneyCounter.vm
+        fields(4) = currentIslandCounter.vm
+        fields(5) = GameData.Progress.bxu
+        fields(6) = GameData.Player.ciz
+        fields(7) = Now.ToString("yyyy/MM/dd HH:mm:ss")
+        fields(8) = playClock.ys(DateDiff(DateInterval.Second, lastSaveTime, Now))
+
+        fields(9) = assemblyVersion.Major & "." & assemblyVersion.Minor
+
+        Dim result As String = String.Join("\", fields)
+        lastSaveTime = Now
+        Return result
+    End Function
+    ''' <summary>クエストを文字列で返します</summary>
+    Public Function Serialize() As String
+        Dim fields(10) As String
+        fields(0) = moneyCounter.vm
+        fields(1) = turnCounter.vm
+        fields(2) = playTypeCounter.vm
+        fields(3) = currentIslandNameText
+        fields(4) = currentIslandCounter.vm
+        fields(5) = seedCounter.vm
+        fields(6) = playClock.yp
+        fields(7) = endingFlagCounter.vm
+        For Each quest As QuestEntry In quests
+            fields(8) = fields(8) & quest.eyi & ":"
+        Next
+        fields(8) = Calc.tz(fields(8))
+
+        fields(9) = extraCounter1.vm
+        fields(10) = extraCounter2.vm
+        Dim result As String = Join(fields, "/")
+        Return result
+    End Function
+    Sub New()
+        moneyCounter = New Counter("王国見聞録", 0, "money")
+        turnCounter = New Counter("王国見聞録", 0, "Turn")
+        playTypeCounter = New Counter("王国見聞録", 0, "PlayType")
+        currentIslandCounter = New Counter("王国見聞録", 0, "CurrentIsland")
+        seedCounter = New Counter("王国見聞録", 0, "Seed")
+        moneyCounter.fsl = 99999999
+        playClock = New PlayTimer()
+        endingFlagCounter = New Counter("王国見聞録", 0, "EndingFLG")
+        extraCounter1 = New Counter("王国見聞録", 0, "")
+        extraCounter2 = New Counter("王国見聞録", 0, "")
+    End Sub
+
+    Public Enum QuestKind As Integer
+        None = 0
+        Idle = 1
+        Exploration = 2
+        Subjugation = 3
+        MonsterHunt = 4
+        GuildExploration = 5
+        GuildSubjugation = 6
+        GuildMonsterHunt = 7
+    End Enum
+End Class

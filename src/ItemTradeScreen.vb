@@ -1,0 +1,634 @@
+Public Class ItemTradeScreen
+
+    Public Event Completed As DoneHandler
+
+    Private WithEvents Disp As PictureBox  '表示するピクチャーボックス
+
+    'コントロール
+    Private WithEvents cList As ItemListBox    'アイテムリスト
+    Private WithEvents cCMD As ActionButton    'コマンドリスト
+    Private WithEvents cAllCheck As ActionButton    'すべてにチェック
+    Private WithEvents cReverse As ActionButton    'チェックを反転
+
+    'オプション
+    Private openOption As Integer
+
+    Private items As Collection   'アイテム
+    Private traits As Collection   '性格
+
+    Private mode As String       'モード
+    '"識別","売却","修理"
+
+    Private tally As Counter
+
+    Private identifyRate As Double       '識別コスト
+    Private brokenSellRate As Double       '売却コスト
+    Private brokenRepairRate As Double       '修理コスト
+    Private cursedSellRate As Double       '売却コスト
+    Private cursedRepairRate As Double       '修理コスト
+
+    Private backSourceRect As Rectangle
+    Private infoRect As Rectangle
+
+
+    Private Function BuildAcquireList() As ArrayList
+        Dim list As New ArrayList
+
+        For Each item As Combatant In items
+            With item
+                Dim row As New Row(5)
+                Dim ship As ShipRecord = GameData.Index.cdc(.Health)
+                row.wb(0, 0)
+                row.wb(1, ship.Name)
+                row.wb(2, GameData.Player.GetCategoryName(ship.Speed))
+                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Speed, EquipmentManager.StatKind.装備)
+                row.wb(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.装備, bonus))
+                row.wb(4, GetTraitText(.Serial))
+                row.wb(5, .Serial)
+                list.Add(row)
+            End With
+        Next
+
+        Return list
+    End Function
+    Private Function BuildRepairList() As ArrayList
+        Dim list As New ArrayList
+
+        For Each item As Combatant In items
+            With item
+                If .IsBroken = True OrElse .IsCursed = True Then
+                    Dim row As New Row(7)
+                    Dim ship As ShipRecord = GameData.Index.cdc(.Health)
+                    row.wb(0, 0)
+                    row.wb(1, ship.Name)
+                    row.wb(2, GameData.Player.GetCategoryName(ship.Speed))
+                    If .IsBroken = True Then
+                        row.wb(3, ship.Cargo * brokenSellRate)
+                        row.wb(4, ship.Cargo * brokenRepairRate)
+                    Else
+                        row.wb(3, ship.Cargo * cursedSellRate)
+                        row.wb(4, ship.Cargo * cursedRepairRate)
+                    End If
+                    row.wb(5, .GetStatusText)
+                    If .IsPoisoned = True Then
+                        row.wb(6, GetTraitText(.Serial))
+                    Else
+                        row.wb(6, "")
+                    End If
+                    row.wb(7, .Serial)
+                    list.Add(row)
+                End If
+            End With
+        Next
+
+        Return list
+    End Function
+    Private Function BuildIdentifyList() As ArrayList
+        Dim list As New ArrayList
+
+        For Each item As Combatant In items
+            With item
+                Select Case .Kind
+                    Case TimeSlot.SlotCategory.装備品, TimeSlot.SlotCategory.汎用品, TimeSlot.SlotCategory.未識別武器, TimeSlot.SlotCategory.補助
+                        If .IsPoisoned = False Then
+                            Dim row As New Row(5)
+                            row.wb(0, 0)
+                            Dim ship As ShipRecord = GameData.Index.cdc(.Health)
+                            row.wb(1, ship.Name)
+                            row.wb(2, GameData.Player.GetCategoryName(ship.Speed))
+                            row.wb(3, ship.Cargo)
+                            row.wb(4, ship.Cargo * identifyRate)
+                            row.wb(5, .Serial)
+                            list.Add(row)
+                        End If
+
+                End Select
+            End With
+        Next
+
+        Return list
+    End Function
+    Private Function RemoveUniqueItems() As Integer
+        Dim removed As Integer = 0
+
+        For Each item As Combatant In items
+            With item
+                If .Kind = TimeSlot.SlotCategory.固有Lv1 Then
+                    If .IsCursed = False Then
+                        If .IsBroken = False Then
+                            removed = removed + 1
+                            items.Remove("ID" & .Serial)
+                        End If
+                    End If
+
+                End If
+            End With
+        Next
+
+        Return removed
+    End Function
+    Private Function RemoveSummons() As Integer
+        Dim experience As Integer = 0   '召喚経験値
+
+        For Each item As Combatant In items
+            With item
+                If .Kind = TimeSlot.SlotCategory.召喚獣 Then
+                    Dim ship As ShipRecord = GameData.Index.cdc(.Health)
+                    If .IsCursed = True Then
+                        experience += ship.Cargo * 0.75
+                    ElseIf .IsBroken = True Then
+                        experience += ship.Cargo * 0.5
+                    Else
+                        experience += ship.Cargo
+                    End If
+                    '削除
+                    items.Remove("ID" & .Serial)
+                End If
+            End With
+        Next
+
+        Return experience
+    End Function
+
+
+    Public Sub Open(ByVal optionValue As Integer, ByVal itemCollection As Collection, ByVal traitCollection As Collection)
+        openOption = optionValue
+        items = itemCollection
+        traits = traitCollection
+
+        '識別モードの売却モードの両方売るものがない場合は何も行わない
+
+        Dim showScreen As Boolean = True    '表示するか否か
+        Dim repairList As ArrayList = BuildRepairList()
+        If repairList.Count > 0 Then
+            dij_SetRepair()
+            cList.adv(GameData.Table.yk("修理アイテム"), repairList)
+        Else
+            Dim identifyList As ArrayList = BuildIdentifyList() '識別一覧
+            If identifyList.Count > 0 Then
+                '識別モード
+                mode = "識別"
+                cCMD.fxm = "鑑定する"
+                cList.adv(GameData.Table.yk("識別アイテム"), identifyList)
+            Else
+                '売却モード
+                mode = "売却"
+                cCMD.fxm = "入手する"
+                Dim acquireList As ArrayList = BuildAcquireList() '売却一覧
+                If acquireList.Count > 0 Then
+                    cList.adv(GameData.Table.yk("入手アイテム"), acquireList)
+                Else
+                    showScreen = False
+                End If
+            End If
+        End If
+
+        If showScreen = True Then
+            '一覧がある場合前面に
+
+            '背景を書き込んで表示
+            GameData.DrawVoyageReport(Disp)
+            Using g As Graphics = Graphics.FromImage(Disp.Image)
+                g.DrawImage(GameData.Images.rj("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
+                Disp.Refresh()
+            End Using
+
+            With Disp
+                .BringToFront()
+                .Enabled = True
+            End With
+
+            '残りのコスト等
+            DrawSummary()
+        Else
+            '何も売却するものなし
+            RaiseEvent Completed()
+        End If
+    End Sub
+
+    Private Sub dij_SetRepair()
+        mode = "修理"
+        cCMD.fxm = "修理する"
+    End Sub
+
+    Private Sub cCMD_Click() Handles cCMD.fxy
+        '決定された
+
+        '処理のコスト/リソース/処理したID
+        Dim cost As Integer = 0  '処理コスト
+        Dim resource As Integer = 0  'リソース
+        Dim showScreen As Boolean = True    '表示するか否か
+        Dim processed As Integer = 0 '処理数
+        For i As Integer = 0 To cList.fuh
+            '処理
+            Try
+                'データ
+                Dim id As Integer = cList.aeh(i, "ID")
+                Dim item As Combatant = items("ID" & id)
+                Dim ship As ShipRecord = GameData.Index.cdc(item.Health)
+
+                If cList.aei(i) = True Then
+                    '選択まま
+
+                    Select Case mode
+                        Case "識別"
+                            cost += ship.Cargo * identifyRate
+                            item.ApplyPoison()
+                        Case "売却"
+                            'リソースを得る
+                            Dim entry As Integer = GameData.Player.AddItemEntry(item.Health)
+                            For Each trait As CounterTrio In traits
+                                With trait
+                                    If .Second = item.Serial Then
+                                        GameData.Player.AddAffix(entry, .Third)
+                                    End If
+                                End With
+                            Next
+                        Case "修理"
+                            If item.IsBroken = True Then
+                                cost += ship.Cargo * brokenRepairRate
+                                item.ClearBroken()
+                            Else
+                                cost += ship.Cargo * cursedRepairRate
+                                item.ClearCursed()
+                            End If
+                    End Select
+                Else
+                    '必要リソースと持ちリソース
+                    Select Case mode
+                        Case "識別"
+                            resource += ship.Cargo
+                        Case "売却"
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.装備)
+                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.装備, bonus)
+                        Case "修理"
+                            If item.IsBroken = True Then
+                                resource += ship.Cargo * brokenSellRate
+                            Else
+                                resource += ship.Cargo * cursedSellRate
+                            End If
+                    End Select
+                    items.Remove("ID" & item.Serial)
+                End If
+            Catch ex As Exception
+            End Try
+        Next
+
+        GameData.Text.dnp(resource)
+        GameData.Text.dnq(cost)
+        GameData.DrawVoyageReport(Disp)
+
+        '再表示
+        Select Case mode
+            Case "識別"
+                mode = "売却"
+                cCMD.fxm = "入手する"
+                Dim acquireList As ArrayList = BuildAcquireList()
+                If acquireList.Count > 0 Then
+                    cList.adv(GameData.Table.yk("入手アイテム"), acquireList)
+                Else
+                    showScreen = False
+                End If
+            Case "売却"
+                showScreen = False
+            Case "修理"
+                Dim identifyList As ArrayList = BuildIdentifyList() '識別一覧
+                If identifyList.Count > 0 Then
+                    mode = "識別"
+                    cCMD.fxm = "鑑定する"
+                    cList.adv(GameData.Table.yk("識別アイテム"), identifyList)
+                Else
+                    mode = "売却"
+                    cCMD.fxm = "入手する"
+                    Dim acquireList As ArrayList = BuildAcquireList() '売却一覧
+                    If acquireList.Count > 0 Then
+                        cList.adv(GameData.Table.yk("入手アイテム"), acquireList)
+                    Else
+                        showScreen = False
+                    End If
+                End If
+        End Select
+
+        If showScreen = False Then
+            Disp.Enabled = False
+            RaiseEvent Completed()
+        Else
+            'コストの再表示
+            DrawSummary()
+        End If
+    End Sub
+
+    Private Sub DrawSummary()
+        'お金の変換 次の動きを考慮しないのであくまで目安
+
+        '処理のコスト/リソース/処理したID
+        Dim cost As Integer = 0  '処理コスト
+        Dim resource As Integer = 0  'リソース
+        Dim showScreen As Boolean = True    '表示するか否か
+        Dim processed As Integer = 0   '処理数
+        Dim sellCount As Integer = 0
+        For i As Integer = 0 To cList.fuh
+            '処理
+            Try
+                'データ
+                Dim id As Integer = cList.aeh(i, "ID")
+                Dim item As Combatant = items("ID" & id)
+                Dim ship As ShipRecord = GameData.Index.cdc(item.Health)
+
+                If cList.aei(i) = True Then
+                    '選択まま
+
+                    Select Case mode
+                        Case "識別"
+                            cost += ship.Cargo * identifyRate
+                        Case "売却"
+                            sellCount += 1
+                        Case "修理"
+                            If item.IsBroken = True Then
+                                cost += ship.Cargo * brokenRepairRate
+                            Else
+                                cost += ship.Cargo * cursedRepairRate
+                            End If
+                    End Select
+                Else
+                    '必要リソースと持ちリソース
+                    Select Case mode
+                        Case "識別"
+                            resource += ship.Cargo
+                        Case "売却"
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.装備)
+                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.装備, bonus)
+                        Case "修理"
+                            If item.IsBroken = True Then
+                                resource += ship.Cargo * brokenSellRate
+                            Else
+                                resource += ship.Cargo * cursedSellRate
+                            End If
+                    End Select
+                End If
+            Catch ex As Exception
+            End Try
+        Next
+
+        '描画
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+            Dim drawFont As New Font("MS UI Gothic", 12)
+
+
+            g.DrawImage(GameData.Images.rj("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
+
+            Calc.uj(g, infoRect.Location, infoRect.Size, Color.Black, 50)
+            Dim labelWidth As Integer = 100
+            Calc.ut(g, "売却金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 0, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Select Case mode
+                Case "識別"
+                    Calc.ut(g, "鑑定金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+                Case "売却"
+                    Calc.ut(g, "所持数", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+                Case "修理"
+                    Calc.ut(g, "修理金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            End Select
+            Calc.ut(g, "所持金", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 40, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+
+            Calc.ut(g, resource, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 0, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            If mode = "売却" Then
+                If sellCount + GameData.Player.GetEntryCount > GameData.Player.MaxEntryCount Then
+                    Calc.ut(g, (sellCount + GameData.Player.GetEntryCount) & "/" & GameData.Player.MaxEntryCount, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                Else
+                    Calc.ut(g, (sellCount + GameData.Player.GetEntryCount) & "/" & GameData.Player.MaxEntryCount, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                End If
+            Else
+                Calc.ut(g, cost, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            End If
+            Calc.ut(g, GameData.Text.gkx, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 40, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Disp.Refresh()
+        End Using
+
+        '実行可能かどうか
+        cCMD.fxs = GameData.Text.gkx + resource >= cost
+    End Sub
+
+    Private Sub cList_Changed(ByVal index As Integer, ByVal state As Integer) Handles cList.ful
+        Static busy As Boolean
+        If busy Then
+            Exit Sub
+        End If
+        busy = True
+        DrawSummary()
+        busy = False
+        Application.DoEvents()
+    End Sub
+
+
+    Private Function GetTraitBonus(ByVal serial As Integer, ByVal category As Integer, ByVal kind As EquipmentManager.StatKind) As Integer
+        Dim bonus As Integer = 0
+
+        For Each trait As CounterTrio In traits
+            With trait
+                If .Second = serial Then
+                    Select Case category
+                        Case 1, 2, 3, 4, 5, 6, 7, 8
+                            '武器
+                            If kind = EquipmentManager.StatKind.利き腕 Then
+                                If .Third = 1 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 5 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.生物 Then
+                                If .Third = 2 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 4 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.装備 Then
+                                If .Third = 3 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 6 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.飛翔 Then
+                                If .Third = 7 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 8 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.脚 Then
+                                bonus = bonus + 1
+                            End If
+                        Case 9, 10, 11, 13, 14
+                            '盾
+                            If kind = EquipmentManager.StatKind.利き腕 Then
+                                If .Third = 1 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 2 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.生物 Then
+                                If .Third = 3 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 4 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.装備 Then
+                                If .Third = 5 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 6 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.脚 Then
+                                bonus = bonus + 1
+                            End If
+                        Case 12
+                            '指輪
+                            If kind = EquipmentManager.StatKind.利き腕 Then
+                                If .Third = 5 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 6 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.生物 Then
+                                If .Third = 1 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 2 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.装備 Then
+                                If .Third = 3 Then
+                                    bonus = bonus + 1
+                                ElseIf .Third = 4 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.脚 Then
+                                bonus = bonus + 1
+                            End If
+
+                    End Select
+                End If
+            End With
+        Next
+
+        If kind <> EquipmentManager.StatKind.脚 Then
+            If bonus < -4 Then
+                bonus = -4
+            ElseIf bonus > 4 Then
+                bonus = 4
+            End If
+        End If
+
+        Return bonus
+    End Function
+    Private Function GetTraitText(ByVal serial As Integer) As String
+        Dim result As String = ""
+
+        Dim item As Combatant = items("ID" & serial)
+        Select Case item.Kind
+            Case TimeSlot.SlotCategory.固有Lv2
+            Case TimeSlot.SlotCategory.固有Lv1
+            Case TimeSlot.SlotCategory.装備品, TimeSlot.SlotCategory.汎用品, TimeSlot.SlotCategory.未識別武器, TimeSlot.SlotCategory.補助
+                '性格
+                Dim ship As ShipRecord = GameData.Index.cdc(item.Health)
+                For Each trait As CounterTrio In traits
+                    With trait
+                        If .Second = serial Then
+                            result = result & "[" & GetTraitName(ship.Speed, .Third) & "]"
+                        End If
+                    End With
+                Next
+        End Select
+
+        Return result
+    End Function
+
+    Private Function GetTraitName(ByVal category As Integer, ByVal trait As Integer) As String
+        Dim name As String = ""
+
+        Select Case category
+            Case 1, 2, 3, 4, 5, 6, 7, 8
+                '武器
+                Select Case trait
+                    Case 1
+                        name = "鋭"
+                    Case 2
+                        name = "重"
+                    Case 3
+                        name = "美"
+                    Case 4
+                        name = "軽"
+                    Case 5
+                        name = "鈍"
+                    Case 6
+                        name = "汚"
+                    Case 7
+                        name = "上"
+                    Case 8
+                        name = "低"
+                    Case 9
+                        name = "安"
+                    Case Else
+                End Select
+            Case 9, 10, 11, 13, 14
+                '盾
+                Select Case trait
+                    Case 1
+                        name = "頑"
+                    Case 2
+                        name = "脆"
+                    Case 3
+                        name = "重"
+                    Case 4
+                        name = "軽"
+                    Case 5
+                        name = "美"
+                    Case 6
+                        name = "汚"
+                    Case 7
+                        name = "火"
+                    Case 8
+                        name = "水"
+                    Case 9
+                        name = "風"
+                    Case 10
+                        name = "土"
+                    Case Else
+                End Select
+            Case 12
+                Select Case trait
+                    Case 1
+                        name = "重"
+                    Case 2
+                        name = "軽"
+                    Case 3
+                        name = "美"
+                    Case 4
+                        name = "汚"
+                    Case 5
+                        name = "大"
+                    Case 6
+                        name = "小"
+                End Select
+        End Select
+
+        Return name
+    End Function
+
+
+    Private Sub cAllCheck_Click() Handles cAllCheck.fxy
+        '全てにチェック
+        For i As Integer = 0 To cList.fuh
+            cList.aej(i, True)
+        Next
+        DrawSummary()
+    End Sub
+
+
+    Private Sub cReverse_Click() Handles cReverse.fxy
+        '反転にチェック
+        For i As Integer = 0 To cList.fuh
+            cList.aej(i, Not cList.aei(i))
+        Next
+        DrawSummary()
+    End Sub
+
+    Public Delegate Sub DoneHandler()
+End Class

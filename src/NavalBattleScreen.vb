@@ -1,0 +1,2395 @@
+Public Class NavalBattleScreen
+    '海戦制御用のクラスです
+    Public Delegate Sub BattleEndedHandler(ReturnFLG As Integer, ResultFLG As Boolean)
+    Public Event BattleEnded As BattleEndedHandler
+
+    Private WithEvents Disp As PictureBox
+    Private myPersonnel As PlayerStats
+    Private mySeaship As ProfileRecord
+    Private myEnemyShip As EnemyFleet
+    Private myEnemySeatype As ProfileRecord
+    Private myPersonFont1 As Font = New Font("MS UI Gothic", 14)
+    Private myPersonFont2 As Font = New Font("MS UI Gothic", 12)
+    Private myInfoFont1 As Font = New Font("MS UI Gothic", 16, FontStyle.Bold)
+    Private Const EnemyX As Integer = 800
+    Private Const PlayerX As Integer = 280
+    Private Const BaseY As Integer = 500
+    Private myEnemy As EnemyShip
+    Private myEnemyBase As RecordLine
+    Private myPart(3) As ActionButton
+    Private myShipArc As ArcPath
+    Private myEnemyArc As ArcPath
+    Private myMonsterArc As ArcPath
+    Private myTacticUses(4) As Counter
+    Private myBaitUses(1) As Counter
+    Private myIntel(2) As Counter
+    Private myFleeCount As Counter
+    Private myFleetAction As Counter
+    Private myMonsterAction As Counter
+    Private WithEvents cMSG As Overlays.ConfirmDialog
+    Private myWaiting As Boolean = False
+    Private myReturnFLG As Integer
+    Private myIsWar As Boolean
+
+    Private Enum Tactic
+        Flee = 1
+        Taunt
+        PowerStrike
+        Truce
+        ShortRest
+        Smokescreen
+        FalseSurrender
+        FalseBombardment
+        Decoy
+        FalseBait
+        ScatterBait
+        Intimidate
+    End Enum
+
+    Private Structure ArcPath
+        Dim Position As Point
+        Dim PreviousPosition As Point
+        Dim Angle As Double
+        Dim OriginX As Integer
+        Dim OriginY As Integer
+        Dim IsMovingForward As Boolean
+        Dim IsReversed As Boolean
+        Dim Progress As Integer
+        Dim Range As Integer
+        Dim ArcHeight As Integer
+        Dim [Step] As Integer
+    End Structure
+
+    Private Function GetTacticName(e As Tactic) As String
+        Dim name As String = ""
+        Select Case e
+            Case Tactic.Flee : name = "逃走"
+            Case Tactic.Taunt : name = "挑発"
+            Case Tactic.PowerStrike : name = "強撃"
+            Case Tactic.Truce : name = "停戦交渉"
+            Case Tactic.ShortRest : name = "束の間の休憩"
+            Case Tactic.Smokescreen : name = "煙幕"
+            Case Tactic.FalseSurrender : name = "偽りの白旗"
+            Case Tactic.FalseBombardment : name = "偽りの砲撃"
+            Case Tactic.Decoy : name = "おとり作戦"
+            Case Tactic.FalseBait : name = "疑似餌"
+            Case Tactic.ScatterBait : name = "撒き餌"
+            Case Tactic.Intimidate : name = "威嚇"
+            Case Else : name = ""
+        End Select
+        Return name
+    End Function
+
+    Private Sub GetTacticDescription(e As Tactic, ByRef success As String, ByRef failure As String)
+        Select Case e
+            Case Tactic.Flee
+                success = "戦闘から離脱する"
+                failure = "自分たちは旋回、敵は白兵"
+            Case Tactic.Taunt
+                success = "自分たちは旋回、敵は砲撃"
+                failure = "自分たちは旋回、敵は白兵"
+            Case Tactic.PowerStrike
+                success = "両者白兵"
+                failure = "自分たちは白兵、敵は砲撃"
+            Case Tactic.Truce
+                success = "お金を払って戦闘から離脱"
+                failure = "お金を奪われる"
+            Case Tactic.ShortRest
+                success = "船員の怪我が回復する"
+                failure = "失敗しない"
+            Case Tactic.Smokescreen
+                success = "戦闘から必ず離脱する"
+                failure = "失敗しない"
+            Case Tactic.FalseSurrender
+                success = "自分たちは砲撃、敵は白兵"
+                failure = "失敗しない"
+            Case Tactic.FalseBombardment
+                success = "自分たちは白兵、敵は旋回"
+                failure = "失敗しない"
+            Case Tactic.Decoy
+                success = "自分たちは旋回、敵は砲撃"
+                failure = "失敗しない"
+            Case Tactic.FalseBait
+                success = "自分たちは砲撃、敵は突撃"
+                failure = "自分たちは砲撃、敵は潜る"
+            Case Tactic.ScatterBait
+                success = "戦闘から離脱する"
+                failure = "自分たちは旋回、敵は突撃"
+            Case Tactic.Intimidate
+                success = "自分たちは白兵、敵は潜る"
+                failure = "自分たちは白兵、敵は突撃"
+        End Select
+    End Sub
+
+    Private Function GetTacticList() As ArrayList
+        Dim item As Row
+        Dim list As ArrayList = New ArrayList
+        item = New Row(6)
+        With item
+            .wb(0, CStr(0)) : .wb(1, GetTacticName(Tactic.Flee)) : .wb(2, "") : .wb(3, CStr(GetSuccessRate(Tactic.Flee))) : .wb(4, "") : .wb(5, "") : .wb(6, CStr(1))
+        End With
+        list.Add(item)
+
+        Dim rate As Integer
+        Dim limit As String
+        limit = ""
+        rate = 0
+        Dim desc(1) As String
+        If myIsWar = True Then
+            Dim i As Integer
+            Dim Flag As Boolean
+            For i = Tactic.Taunt To Tactic.Decoy
+                Flag = False
+                Select Case i
+                    Case Tactic.Taunt, Tactic.PowerStrike, Tactic.Truce
+                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                            If i = Tactic.PowerStrike Then
+                                If myPersonnel.Stat7 > 0 Then Flag = True
+                            ElseIf i = Tactic.Truce Then
+                                If GameData.Text.gkx > 0 Then Flag = True
+                            Else
+                                Flag = True
+                            End If
+                            rate = GetSuccessRate(CType(i, Tactic))
+                            limit = "無制限"
+                        End If
+                    Case Tactic.ShortRest
+                        If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_K) <> "なし" Then
+                            If myTacticUses(i - 5).vm = 1 Then
+                                If myPersonnel.Stat8 > 0 Then
+                                    Flag = True
+                                    limit = "1"
+                                    rate = 100
+                                End If
+                            End If
+                        End If
+                    Case Tactic.Smokescreen, Tactic.FalseSurrender, Tactic.FalseBombardment, Tactic.Decoy
+                        If myPersonnel.Flag5 Then
+                            If myTacticUses(i - 5).vm = 1 Then
+                                If i = Tactic.FalseSurrender Then
+                                    If myPersonnel.Stat12 > 0 Then
+                                        Flag = True
+                                    End If
+                                ElseIf i = Tactic.FalseBombardment Then
+                                    If myPersonnel.Stat7 > 0 Then
+                                        Flag = True
+                                    End If
+                                Else
+                                    Flag = True
+                                End If
+                                limit = "1"
+                                rate = 100
+                            End If
+                        End If
+                End Select
+                If Flag = True Then
+                    Call GetTacticDescription(CType(i, Tactic), desc(0), desc(1))
+                    item = New Row(6)
+                    With item
+                        .wb(0, CStr(0)) : .wb(1, GetTacticName(CType(i, Tactic))) : .wb(2, limit) : .wb(3, CStr(rate)) : .wb(4, desc(0)) : .wb(5, desc(1)) : .wb(6, CStr(i))
+                    End With
+                    list.Add(item)
+                End If
+            Next i
+        Else
+            If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_K) <> "なし" Then
+                If myTacticUses(0).vm = 1 Then
+                    If myPersonnel.Stat8 > 0 Then
+                        limit = "1"
+                        rate = 100
+                        Call GetTacticDescription(Tactic.ShortRest, desc(0), desc(1))
+                        item = New Row(6)
+                        With item
+                            .wb(0, CStr(0)) : .wb(1, GetTacticName(Tactic.ShortRest)) : .wb(2, limit) : .wb(3, CStr(rate)) : .wb(4, desc(0)) : .wb(5, desc(1)) : .wb(6, CStr(Tactic.ShortRest))
+                        End With
+                        list.Add(item)
+                    End If
+                End If
+            End If
+            Dim i As Integer
+            Dim Flag As Boolean
+            For i = Tactic.FalseBait To Tactic.Intimidate
+                Flag = False
+                Select Case i
+                    Case Tactic.FalseBait
+                        If myPersonnel.Flag5 AndAlso myBaitUses(i - 10).vm > 0 Then
+                            If i = Tactic.FalseBait AndAlso myPersonnel.Stat12 > 0 Then
+                                Flag = True
+                            End If
+                            rate = GetSuccessRate(CType(i, Tactic))
+                            limit = CStr(myBaitUses(i - 10).vm)
+                        End If
+                    Case Tactic.ScatterBait
+                        If myPersonnel.Flag1 AndAlso myBaitUses(i - 10).vm > 0 Then
+                            Flag = True
+                            rate = GetSuccessRate(CType(i, Tactic))
+                            limit = CStr(myBaitUses(i - 10).vm)
+                        End If
+                    Case Tactic.Intimidate
+                        If myPersonnel.Flag5 AndAlso myPersonnel.Stat7 > 0 Then
+                            Flag = True
+                        End If
+                        rate = GetSuccessRate(CType(i, Tactic))
+                        limit = "無制限"
+                End Select
+                If Flag = True Then
+                    Call GetTacticDescription(CType(i, Tactic), desc(0), desc(1))
+                    item = New Row(6)
+                    With item
+                        .wb(0, CStr(0)) : .wb(1, GetTacticName(CType(i, Tactic))) : .wb(2, limit) : .wb(3, CStr(rate)) : .wb(4, desc(0)) : .wb(5, desc(1)) : .wb(6, CStr(i))
+                    End With
+                    list.Add(item)
+                End If
+            Next i
+        End If
+        Return list
+    End Function
+
+    Private Function GetTruceCost() As Integer
+        Dim retv As Integer
+        retv = 5000 * Calc.ts(CInt(myEnemySeatype.Value2 ^ 2), CInt(myEnemySeatype.Value2 ^ 3)) + myEnemyShip.gud * 1000 + myEnemyShip.gtz * 100
+        Return retv
+    End Function
+
+    Private Function GetSuccessRate(e As Tactic) As Integer
+        Dim retv As Integer = 100
+        Dim cf As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) \ 5
+        Select Case e
+            Case Tactic.Flee
+                retv = 20
+                If myIsWar = True Then
+                    Select Case myEnemySeatype.Value2
+                        Case 1
+                            Select Case cf
+                                Case Is <= 20 : retv = retv + 5
+                                Case Is <= 50 : retv = retv + 10
+                                Case Is <= 100 : retv = retv + 20
+                                Case Is <= 200 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                        Case 2
+                            Select Case cf
+                                Case Is <= 50 : retv = retv + 5
+                                Case Is <= 100 : retv = retv + 10
+                                Case Is <= 200 : retv = retv + 20
+                                Case Is <= 350 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                        Case 3
+                            Select Case cf
+                                Case Is <= 100 : retv = retv + 5
+                                Case Is <= 200 : retv = retv + 10
+                                Case Is <= 350 : retv = retv + 20
+                                Case Is <= 600 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                    End Select
+                Else
+                    Select Case myEnemy.gup
+                        Case 1
+                            Select Case cf
+                                Case Is <= 10 : retv = retv + 5
+                                Case Is <= 30 : retv = retv + 10
+                                Case Is <= 75 : retv = retv + 20
+                                Case Is <= 125 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                        Case 2
+                            Select Case cf
+                                Case Is <= 20 : retv = retv + 5
+                                Case Is <= 50 : retv = retv + 10
+                                Case Is <= 100 : retv = retv + 20
+                                Case Is <= 200 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                        Case 3
+                            Select Case cf
+                                Case Is <= 50 : retv = retv + 5
+                                Case Is <= 100 : retv = retv + 10
+                                Case Is <= 200 : retv = retv + 20
+                                Case Is <= 350 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                        Case 4
+                            Select Case cf
+                                Case Is <= 100 : retv = retv + 5
+                                Case Is <= 200 : retv = retv + 10
+                                Case Is <= 350 : retv = retv + 20
+                                Case Is <= 600 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                        Case 5
+                            Select Case cf
+                                Case Is <= 150 : retv = retv + 5
+                                Case Is <= 250 : retv = retv + 10
+                                Case Is <= 450 : retv = retv + 20
+                                Case Is <= 750 : retv = retv + 30
+                                Case Else : retv = retv + 45
+                            End Select
+                    End Select
+                    If myEnemyBase.Low > myEnemy.gul Then
+                        Dim ratio As Double
+                        ratio = myEnemy.gul / myEnemyBase.Low
+                        If ratio <= 0.5 Then
+                            retv = retv + 30
+                        ElseIf ratio <= 0.7 Then
+                            retv = retv + 20
+                        ElseIf ratio <= 0.85 Then
+                            retv = retv + 10
+                        Else
+                            retv = retv + 5
+                        End If
+                    End If
+                End If
+            Case Tactic.Taunt
+                retv = 40
+                Select Case myEnemySeatype.Value2
+                    Case 1
+                        Select Case cf
+                            Case Is <= 35 : retv = retv + 5
+                            Case Is <= 70 : retv = retv + 10
+                            Case Is <= 125 : retv = retv + 20
+                            Case Is <= 250 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 2
+                        Select Case cf
+                            Case Is <= 70 : retv = retv + 5
+                            Case Is <= 125 : retv = retv + 10
+                            Case Is <= 250 : retv = retv + 20
+                            Case Is <= 400 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 3
+                        Select Case cf
+                            Case Is <= 125 : retv = retv + 5
+                            Case Is <= 250 : retv = retv + 10
+                            Case Is <= 400 : retv = retv + 20
+                            Case Is <= 700 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                End Select
+            Case Tactic.PowerStrike
+                retv = 30
+                Select Case myEnemySeatype.Value2
+                    Case 1
+                        Select Case cf
+                            Case Is <= 30 : retv = retv + 5
+                            Case Is <= 65 : retv = retv + 10
+                            Case Is <= 115 : retv = retv + 20
+                            Case Is <= 220 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 2
+                        Select Case cf
+                            Case Is <= 65 : retv = retv + 5
+                            Case Is <= 115 : retv = retv + 10
+                            Case Is <= 220 : retv = retv + 20
+                            Case Is <= 375 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 3
+                        Select Case cf
+                            Case Is <= 115 : retv = retv + 5
+                            Case Is <= 220 : retv = retv + 10
+                            Case Is <= 375 : retv = retv + 20
+                            Case Is <= 650 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                End Select
+            Case Tactic.Truce
+                retv = 50
+                Select Case myEnemySeatype.Value2
+                    Case 1
+                        Select Case cf
+                            Case Is <= 25 : retv = retv + 5
+                            Case Is <= 55 : retv = retv + 10
+                            Case Is <= 110 : retv = retv + 20
+                            Case Is <= 210 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 2
+                        Select Case cf
+                            Case Is <= 55 : retv = retv + 5
+                            Case Is <= 110 : retv = retv + 10
+                            Case Is <= 210 : retv = retv + 20
+                            Case Is <= 360 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 3
+                        Select Case cf
+                            Case Is <= 110 : retv = retv + 5
+                            Case Is <= 210 : retv = retv + 10
+                            Case Is <= 360 : retv = retv + 20
+                            Case Is <= 625 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                End Select
+            Case Tactic.ShortRest
+                retv = 100
+            Case Tactic.Smokescreen
+                retv = 100
+            Case Tactic.FalseSurrender
+                retv = 100
+            Case Tactic.FalseBombardment
+                retv = 100
+            Case Tactic.Decoy
+                retv = 100
+            Case Tactic.FalseBait
+                retv = 65
+                Select Case myEnemy.gup
+                    Case 1
+                        Select Case cf
+                            Case Is <= 10 : retv = retv + 5
+                            Case Is <= 30 : retv = retv + 10
+                            Case Is <= 75 : retv = retv + 20
+                            Case Is <= 125 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 2
+                        Select Case cf
+                            Case Is <= 20 : retv = retv + 5
+                            Case Is <= 50 : retv = retv + 10
+                            Case Is <= 100 : retv = retv + 20
+                            Case Is <= 200 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 3
+                        Select Case cf
+                            Case Is <= 50 : retv = retv + 5
+                            Case Is <= 100 : retv = retv + 10
+                            Case Is <= 200 : retv = retv + 20
+                            Case Is <= 350 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 4
+                        Select Case cf
+                            Case Is <= 100 : retv = retv + 5
+                            Case Is <= 200 : retv = retv + 10
+                            Case Is <= 350 : retv = retv + 20
+                            Case Is <= 600 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 5
+                        Select Case cf
+                            Case Is <= 150 : retv = retv + 5
+                            Case Is <= 250 : retv = retv + 10
+                            Case Is <= 450 : retv = retv + 20
+                            Case Is <= 750 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                End Select
+            Case Tactic.ScatterBait
+                retv = 40
+                Select Case myEnemy.gup
+                    Case 1
+                        Select Case cf
+                            Case Is <= 10 : retv = retv + 5
+                            Case Is <= 30 : retv = retv + 10
+                            Case Is <= 75 : retv = retv + 20
+                            Case Is <= 125 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 2
+                        Select Case cf
+                            Case Is <= 20 : retv = retv + 5
+                            Case Is <= 50 : retv = retv + 10
+                            Case Is <= 100 : retv = retv + 20
+                            Case Is <= 200 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 3
+                        Select Case cf
+                            Case Is <= 50 : retv = retv + 5
+                            Case Is <= 100 : retv = retv + 10
+                            Case Is <= 200 : retv = retv + 20
+                            Case Is <= 350 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 4
+                        Select Case cf
+                            Case Is <= 100 : retv = retv + 5
+                            Case Is <= 200 : retv = retv + 10
+                            Case Is <= 350 : retv = retv + 20
+                            Case Is <= 600 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 5
+                        Select Case cf
+                            Case Is <= 150 : retv = retv + 5
+                            Case Is <= 250 : retv = retv + 10
+                            Case Is <= 450 : retv = retv + 20
+                            Case Is <= 750 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                End Select
+                If myEnemyBase.Low > myEnemy.gul Then
+                    Dim ratio As Double
+                    ratio = myEnemy.gul / myEnemyBase.Low
+                    If ratio <= 0.5 Then
+                        retv = retv + 30
+                    ElseIf ratio <= 0.7 Then
+                        retv = retv + 20
+                    ElseIf ratio <= 0.85 Then
+                        retv = retv + 10
+                    Else
+                        retv = retv + 5
+                    End If
+                End If
+            Case Tactic.Intimidate
+                retv = 50
+                Select Case myEnemy.gup
+                    Case 1
+                        Select Case cf
+                            Case Is <= 10 : retv = retv + 5
+                            Case Is <= 30 : retv = retv + 10
+                            Case Is <= 75 : retv = retv + 20
+                            Case Is <= 125 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 2
+                        Select Case cf
+                            Case Is <= 20 : retv = retv + 5
+                            Case Is <= 50 : retv = retv + 10
+                            Case Is <= 100 : retv = retv + 20
+                            Case Is <= 200 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 3
+                        Select Case cf
+                            Case Is <= 50 : retv = retv + 5
+                            Case Is <= 100 : retv = retv + 10
+                            Case Is <= 200 : retv = retv + 20
+                            Case Is <= 350 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 4
+                        Select Case cf
+                            Case Is <= 100 : retv = retv + 5
+                            Case Is <= 200 : retv = retv + 10
+                            Case Is <= 350 : retv = retv + 20
+                            Case Is <= 600 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                    Case 5
+                        Select Case cf
+                            Case Is <= 150 : retv = retv + 5
+                            Case Is <= 250 : retv = retv + 10
+                            Case Is <= 450 : retv = retv + 20
+                            Case Is <= 750 : retv = retv + 30
+                            Case Else : retv = retv + 45
+                        End Select
+                End Select
+        End Select
+        If retv > 100 Then retv = 100
+        Return retv
+    End Function
+
+    Private Function GetShipDirection(e As Double) As String
+        Dim degree As Double = e * 180 / Math.PI
+        Select Case degree
+            Case 10 To 170 : Return "東"
+            Case -170 To -10 : Return "西"
+            Case -10 To 10 : Return "北"
+            Case Else : Return "南"
+        End Select
+    End Function
+    Private Function GetEnemyDirection(e As Double) As String
+        Dim degree As Double = e * 180 / Math.PI
+        Select Case degree
+            Case 10 To 170 : Return "西"
+            Case -170 To -10 : Return "東"
+            Case -10 To 10 : Return "北"
+            Case Else : Return "南"
+        End Select
+    End Function
+
+    Private Sub SetupShipTurn()
+        Dim shipSize As Size
+        shipSize = GameData.Images.rl(mySeaship.Text & "東")
+        myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
+        myShipArc.Progress = 40 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 180 : myShipArc.ArcHeight = 80
+        myShipArc.OriginX = PlayerX - myShipArc.Progress
+        myShipArc.OriginY = BaseY - myShipArc.ArcHeight - shipSize.Height \ 2
+        myShipArc.Step = 10
+    End Sub
+    Private Sub SetupEnemyTurn()
+        Dim shipSize As Size
+        shipSize = GameData.Images.rl(myEnemySeatype.Text & "東")
+        myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
+        myEnemyArc.Progress = -40 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 180 : myEnemyArc.ArcHeight = 80
+        myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
+        myEnemyArc.OriginY = BaseY - myEnemyArc.ArcHeight - shipSize.Height \ 2
+        myEnemyArc.Step = 10
+    End Sub
+    Private Sub SetupShipBoarding()
+        Dim shipSize As Size
+        shipSize = GameData.Images.rl(mySeaship.Text & "東")
+        myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
+        myShipArc.Progress = -120 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 300 : myShipArc.ArcHeight = 40
+        myShipArc.OriginX = PlayerX - myShipArc.Progress
+        myShipArc.OriginY = BaseY - myShipArc.ArcHeight - shipSize.Height \ 2
+        myShipArc.Step = 30
+    End Sub
+    Private Sub SetupEnemyBoarding()
+        Dim shipSize As Size
+        shipSize = GameData.Images.rl(myEnemySeatype.Text & "東")
+        myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
+        myEnemyArc.Progress = 120 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 300 : myEnemyArc.ArcHeight = 40
+        myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
+        myEnemyArc.OriginY = BaseY - myEnemyArc.ArcHeight - shipSize.Height \ 2
+        myEnemyArc.Step = 30
+    End Sub
+    Private Sub SetupShipGunnery()
+        Dim shipSize As Size
+        shipSize = GameData.Images.rl(mySeaship.Text & "東")
+        myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
+        myShipArc.Progress = 0 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 60 : myShipArc.ArcHeight = 100
+        myShipArc.OriginX = PlayerX - myShipArc.Progress
+        myShipArc.OriginY = BaseY - myShipArc.ArcHeight - shipSize.Height \ 2
+        myShipArc.Step = 10
+    End Sub
+    Private Sub SetupEnemyGunnery()
+        Dim shipSize As Size
+        shipSize = GameData.Images.rl(myEnemySeatype.Text & "東")
+        myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
+        myEnemyArc.Progress = 0 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 60 : myEnemyArc.ArcHeight = 100
+        myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
+        myEnemyArc.OriginY = BaseY - myEnemyArc.ArcHeight - shipSize.Height \ 2
+        myEnemyArc.Step = 10
+    End Sub
+    Private Sub SetupMonsterCharge()
+        Dim monsterSize As Size
+        monsterSize = GameData.Images.rl(myEnemy.guo)
+        myMonsterArc.Step = 30 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
+        myMonsterArc.Range = 360 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
+    End Sub
+    Private Sub SetupMonsterDive()
+        Dim monsterSize As Size
+        monsterSize = GameData.Images.rl(myEnemy.guo)
+        myMonsterArc.Step = 0 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
+        myMonsterArc.Range = 0 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
+    End Sub
+
+    Private Function GetShipGunDamage() As Integer
+        Dim retv As Integer
+        Dim Damage As Integer
+        Dim arms As Integer
+        Damage = 0
+        arms = 0
+        Dim repi As Integer
+        Dim sr As Territory
+        sr = GameData.Index.ccw(myPersonnel.Stat2)
+        Damage = Calc.ts(sr.Level \ 2, sr.Level)
+        If Damage = 0 Then Damage = 1
+        If myPersonnel.Stat11 > myPersonnel.Stat12 Then
+            arms = myPersonnel.Stat12
+        Else
+            arms = myPersonnel.Stat11
+        End If
+        repi = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_E)
+        Dim rst As Integer = myEnemySeatype.Value7 * mySeaship.Value14
+
+        Dim i As Integer
+        For i = 1 To arms
+            If Calc.ts(repi \ 5, repi) >= Calc.ts(rst \ 5, CInt(rst * 1.5)) Then
+                If myPersonnel.Flag4 = True Then
+                    Damage = Damage + Calc.ts(2, CInt(Fix(sr.Level * 1.5)))
+                Else
+                    Damage = Damage + Calc.ts(1, sr.Level)
+                End If
+            End If
+        Next i
+        retv = Damage
+        Return retv
+    End Function
+    Private Function GetEnemyGunDamage() As Integer
+        Dim retv As Integer
+        Dim Damage As Integer
+        Dim arms As Integer
+        Damage = 0
+        arms = 0
+        Dim repi As Integer
+        Dim sr As Territory
+        sr = GameData.Index.ccw(myEnemyShip.gtx)
+        Damage = Calc.ts(sr.Level \ 2, sr.Level)
+        If Damage = 0 Then Damage = 1
+
+        If myEnemyShip.gua < myEnemyShip.gty Then
+            arms = myEnemyShip.gua
+        Else
+            arms = myEnemyShip.gty
+        End If
+        repi = myEnemyShip.gub
+        Dim rst As Integer = mySeaship.Value7 * myEnemySeatype.Value14
+
+        Dim i As Integer
+        For i = 1 To arms
+            If Calc.ts(repi \ 5, repi) >= Calc.ts(rst \ 5, CInt(rst * 1.5)) Then
+                Damage = Damage + Calc.ts(1, sr.Level)
+            End If
+        Next i
+        retv = Damage
+        Return retv
+    End Function
+    Private Function GetEnemyCrewLoss() As Integer
+        Dim retv As Integer
+        Dim Damage As Integer
+        Damage = 0
+        Dim repi As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) / myEnemyShip.guc
+        If repi > 3 Then
+            repi = 3
+        ElseIf repi < 0.3 Then
+            repi = 0.3
+        End If
+
+        Damage = 0
+        Dim i As Integer
+        For i = 1 To myPersonnel.Stat7
+            If Calc.ts(1, 100) <= 10 * repi Then
+                Damage = Damage + 1
+            End If
+        Next i
+        If Damage = 0 Then
+            Damage = 1
+        ElseIf Damage > myEnemyShip.gtz Then
+            Damage = myEnemyShip.gtz
+        End If
+        retv = Damage
+        Return retv
+    End Function
+    Private Function GetShipCrewLoss() As Integer
+        Dim retv As Integer
+        Dim Damage As Integer
+        Damage = 0
+
+        Dim repi As Double = myEnemyShip.guc / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H)
+        If repi > 3 Then
+            repi = 3
+        ElseIf repi < 0.3 Then
+            repi = 0.3
+        End If
+
+        Damage = 0
+        Dim i As Integer
+        For i = 1 To myEnemyShip.gtz
+            If Calc.ts(1, 100) <= 10 * repi Then
+                Damage = Damage + 1
+            End If
+        Next i
+        If Damage = 0 Then
+            Damage = 1
+        ElseIf Damage > myPersonnel.Stat7 Then
+            Damage = myPersonnel.Stat7
+        End If
+        retv = Damage
+        Return retv
+    End Function
+
+    Private Sub PlayFleetRound(myAction As Integer, enemyAction As Integer)
+        Dim amount As Integer
+        Dim msg As String = ""
+        Select Case myAction
+            Case 0
+                SetupShipBoarding()
+            Case 1
+                SetupShipGunnery()
+            Case 2
+                SetupShipTurn()
+        End Select
+        Dim shipFrames As Integer = myShipArc.Range * 4 \ myShipArc.Step
+        If myAction = 1 Then shipFrames = shipFrames + 7
+
+        Select Case enemyAction
+            Case 0
+                SetupEnemyBoarding()
+            Case 1
+                SetupEnemyGunnery()
+            Case 2
+                SetupEnemyTurn()
+        End Select
+        Dim enemyFrames As Integer = myEnemyArc.Range * 4 \ myEnemyArc.Step
+        If enemyAction = 1 Then enemyFrames = enemyFrames + 7
+
+        Dim frames As Integer = 0
+        If enemyFrames >= shipFrames Then
+            frames = enemyFrames
+        ElseIf shipFrames > enemyFrames Then
+            frames = shipFrames
+        End If
+
+        Select Case myAction
+            Case 0
+                Select Case enemyAction
+                    Case 0
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) >= myEnemyShip.guc Then
+                            amount = GetEnemyCrewLoss()
+                            myEnemyShip.gtz = myEnemyShip.gtz - amount
+                            msg = myEnemyShip.guj & "の" & CStr(amount) & "人が怪我しました"
+                            If myEnemyShip.gtz > 0 Then
+                                amount = GetShipCrewLoss()
+                                myPersonnel.Stat7 = myPersonnel.Stat7 - amount
+                                myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                                msg = msg & vbCrLf & myPersonnel.Label & "の" & CStr(amount) & "人が怪我しました"
+                            End If
+                        Else
+                            amount = GetShipCrewLoss()
+                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount
+                            myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                            msg = myPersonnel.Label & "の" & CStr(amount) & "人が怪我しました"
+                            If myPersonnel.Stat7 > 0 Then
+                                amount = GetEnemyCrewLoss()
+                                myEnemyShip.gtz = myEnemyShip.gtz - amount
+                                msg = msg & vbCrLf & myEnemyShip.guj & "の" & CStr(amount) & "人が怪我しました"
+                            End If
+                        End If
+                    Case 1
+                        If myEnemyShip.gua > 0 Then
+                            amount = GetEnemyGunDamage()
+                            myPersonnel.Stat10 = myPersonnel.Stat10 - amount
+                            msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                        Else
+                            msg = myEnemyShip.guj & "は砲弾がない"
+                        End If
+                    Case 2
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 10 * mySeaship.Value7))
+                        Dim f1 As Boolean = False
+                        Select Case myEnemySeatype.Value2
+                            Case 1
+                                If Calc.ts(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.ts(2, 4) Then f1 = True
+                            Case 2
+                                If Calc.ts(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.ts(3, 7) Then f1 = True
+                            Case 3
+                                If Calc.ts(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.ts(5, 12) Then f1 = True
+                        End Select
+                        If f1 = False Then
+                            amount = GetEnemyCrewLoss()
+                            myEnemyShip.gtz = myEnemyShip.gtz - amount
+                            msg = myEnemyShip.guj & "の船員" & CStr(amount) & "人が怪我しました"
+                        Else
+                            msg = myPersonnel.Label & "の攻撃は避けられた"
+                        End If
+                End Select
+
+            Case 1
+                Select Case enemyAction
+                    Case 0
+                        amount = GetShipGunDamage()
+                        myEnemyShip.gud = myEnemyShip.gud - amount
+                        msg = myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
+                    Case 1
+                        Dim sr As Territory
+                        sr = GameData.Index.ccw(myPersonnel.Stat2)
+                        If sr.Level >= myEnemyShip.gue Then
+                            amount = GetShipGunDamage()
+                            myEnemyShip.gud = myEnemyShip.gud - amount
+                            msg = myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
+                            If myEnemyShip.gud > 0 AndAlso myEnemyShip.gua > 0 Then
+                                amount = GetEnemyGunDamage()
+                                myPersonnel.Stat10 = myPersonnel.Stat10 - amount
+                                msg = msg & vbCrLf & myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                            ElseIf myEnemyShip.gua <= 0 AndAlso myEnemyShip.gud > 0 Then
+                                msg = msg & vbCrLf & myEnemyShip.guj & "は砲弾がない"
+                            End If
+                        Else
+                            If myEnemyShip.gua > 0 Then
+                                amount = GetEnemyGunDamage()
+                                myPersonnel.Stat10 = myPersonnel.Stat10 - amount
+                                msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                            Else
+                                msg = myEnemyShip.guj & "は砲弾がない"
+                            End If
+                            If myPersonnel.Stat7 > 0 AndAlso myPersonnel.Stat10 > 0 Then
+                                amount = GetShipGunDamage()
+                                myEnemyShip.gud = myEnemyShip.gud - amount
+                                msg = msg & vbCrLf & myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
+                            End If
+                        End If
+                    Case 2
+                        msg = myEnemyShip.guj & "に当たらなかった"
+                End Select
+
+            Case 2
+                Select Case enemyAction
+                    Case 0
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 15 * mySeaship.Value7))
+                        Dim f1 As Boolean = False
+                        Select Case myEnemySeatype.Value2
+                            Case 1
+                                If Calc.ts(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.ts(2, 10) Then f1 = True
+                            Case 2
+                                If Calc.ts(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.ts(10, 25) Then f1 = True
+                            Case 3
+                                If Calc.ts(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.ts(15, 40) Then f1 = True
+                        End Select
+
+                        If f1 = False Then
+                            amount = GetShipCrewLoss()
+                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount
+                            myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                            msg = myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我した"
+                        Else
+                            msg = myPersonnel.Label & "は攻撃を避けた"
+                        End If
+                    Case 1
+                        msg = myPersonnel.Label & "は避けた"
+                    Case 2
+                        msg = "お互いに旋回した"
+                End Select
+        End Select
+
+        Dim over As Boolean = False
+        Using g = Graphics.FromImage(Disp.Image)
+            Dim i As Integer
+            For i = 1 To frames
+                g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+                Select Case myAction
+                    Case 0
+                        DrawShipArc(g, i)
+                        If i = myShipArc.Range \ myShipArc.Step AndAlso enemyAction <> 1 Then
+                            GameData.Books.sw("白兵") '//白兵音
+                        End If
+                        If i >= myShipArc.Range * 2 \ myShipArc.Step Then over = True
+                    Case 1
+                        If i <= myShipArc.Range \ myShipArc.Step Then
+                            DrawShipArc(g, i)
+                        ElseIf enemyAction = 1 AndAlso i < myShipArc.Range \ myShipArc.Step + 7 Then
+                            If i = myShipArc.Range \ myShipArc.Step + 1 Then
+                                GameData.Books.sw("発射") '//発射音
+                            End If
+                            DrawShipArc(g, i, False)
+                            Dim shotA As Point
+                            shotA.X = myShipArc.OriginX + myShipArc.Position.X + (i - myShipArc.Range \ myShipArc.Step + 1) * 55
+                            shotA.Y = myShipArc.OriginY + myShipArc.Position.Y
+                            g.DrawImage(GameData.Images.rj("砲弾1"), shotA.X, shotA.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                        ElseIf i < myShipArc.Range \ myShipArc.Step + 5 Then
+                            If i = myShipArc.Range \ myShipArc.Step + 1 Then
+                                GameData.Books.sw("発射") '//発射音
+                            End If
+                            DrawShipArc(g, i, False)
+                            Dim shotC As Point
+                            shotC.X = myShipArc.OriginX + myShipArc.Position.X + (i - myShipArc.Range \ myShipArc.Step + 1) * 40
+                            shotC.Y = myShipArc.OriginY + myShipArc.Position.Y + (i - myShipArc.Range \ myShipArc.Step + 1) * 15
+                            g.DrawImage(GameData.Images.rj("砲弾1"), shotC.X, shotC.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                        Else
+                            over = True
+                            DrawShipArc(g, i)
+                        End If
+                    Case 2
+                        DrawShipArc(g, i)
+                        If i >= myShipArc.Range * 2 \ myShipArc.Step Then over = True
+                End Select
+                Select Case enemyAction
+                    Case 0
+                        DrawEnemyArc(g, i)
+                        If myAction = 2 AndAlso i = myEnemyArc.Range \ myEnemyArc.Step Then
+                            GameData.Books.sw("白兵") '//白兵音
+                        End If
+                    Case 1
+                        If i <= myEnemyArc.Range \ myEnemyArc.Step Then
+                            DrawEnemyArc(g, i)
+                        ElseIf myAction = 1 AndAlso i < myEnemyArc.Range \ myEnemyArc.Step + 7 Then
+                            If i = myEnemyArc.Range \ myEnemyArc.Step + 1 Then
+                                GameData.Books.sw("発射") '//発射音
+                            End If
+                            DrawEnemyArc(g, i, False)
+                            Dim shotB As Point
+                            shotB.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 55
+                            shotB.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y
+                            If myEnemyShip.gua > 0 Then
+                                g.DrawImage(GameData.Images.rj("砲弾1"), shotB.X, shotB.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                            End If
+                        ElseIf i < myEnemyArc.Range \ myEnemyArc.Step + 5 Then
+                            If i = myEnemyArc.Range \ myEnemyArc.Step + 1 Then
+                                GameData.Books.sw("発射") '//発射音
+                            End If
+                            DrawEnemyArc(g, i, False)
+                            Dim shotD As Point
+                            shotD.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 40
+                            shotD.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y + (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 15
+                            If myEnemyShip.gua > 0 Then
+                                g.DrawImage(GameData.Images.rj("砲弾1"), shotD.X, shotD.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                            End If
+                        Else
+                            DrawEnemyArc(g, i)
+                        End If
+                    Case 2
+                        DrawEnemyArc(g, i)
+                End Select
+                If over Then DrawMessage(g, msg)
+
+                Disp.Refresh()
+                System.Threading.Thread.Sleep(50)
+                Application.DoEvents()
+            Next i
+
+            If myAction = 1 Then
+                myPersonnel.Stat12 = myPersonnel.Stat12 - myPersonnel.Stat11
+                If myPersonnel.Stat12 <= 0 Then myPart(1).fxs = False
+            End If
+
+            If myPersonnel.Stat7 = 0 Then
+                myPart(0).fxs = False
+            End If
+
+            If enemyAction = 1 Then
+                myEnemyShip.gua = myEnemyShip.gua - myEnemyShip.gty
+            End If
+            g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+            DrawShip(g)
+            DrawEnemyShip(g)
+            DrawShipInfo(g)
+            DrawEnemyShipInfo(g)
+            Disp.Refresh()
+            System.Threading.Thread.Sleep(30)
+            Application.DoEvents()
+        End Using
+    End Sub
+
+    Private Sub DrawEnemyArc(ByRef e As Graphics, frame As Integer, Optional advance As Boolean = True)
+        Dim height As Integer
+        height = CInt(Fix(myEnemyArc.ArcHeight * Math.Sqrt(Math.Pow(myEnemyArc.Range, 2) - Math.Pow(myEnemyArc.Progress, 2)) / myEnemyArc.Range))
+        myEnemyArc.Position.X = myEnemyArc.Progress : myEnemyArc.Position.Y = height
+        If height = 0 Then myEnemyArc.IsReversed = Not myEnemyArc.IsReversed
+        If myEnemyArc.IsReversed = True Then myEnemyArc.Position.Y = -myEnemyArc.Position.Y
+        myEnemyArc.Angle = Math.Atan2(myEnemyArc.Position.Y, myEnemyArc.Position.X)
+
+        Dim p As String = myEnemySeatype.Text & GetEnemyDirection(myEnemyArc.Angle)
+        Dim imageSize As Size
+        imageSize = GameData.Images.rl(p)
+        If myEnemyArc.PreviousPosition.X = myEnemyArc.Position.X AndAlso myEnemyArc.PreviousPosition.Y = myEnemyArc.Position.Y Then
+            e.DrawImage(GameData.Images.rj(p), myEnemyArc.OriginX + myEnemyArc.PreviousPosition.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+            Exit Sub
+        End If
+        e.DrawImage(GameData.Images.rj(p), myEnemyArc.OriginX + myEnemyArc.Position.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        If myEnemyArc.PreviousPosition.X = 0 AndAlso myEnemyArc.PreviousPosition.Y = 0 Then myEnemyArc.PreviousPosition = myEnemyArc.Position
+
+        If advance = True Then
+            If myEnemyArc.IsMovingForward = False Then
+                myEnemyArc.Progress = myEnemyArc.Progress + myEnemyArc.Step
+                If myEnemyArc.Progress >= myEnemyArc.Range Then myEnemyArc.IsMovingForward = True
+            Else
+                myEnemyArc.Progress = myEnemyArc.Progress - myEnemyArc.Step
+                If myEnemyArc.Progress <= -myEnemyArc.Range Then myEnemyArc.IsMovingForward = False
+            End If
+        End If
+    End Sub
+
+    Private Sub PlayMonsterRound(myAction As Integer, enemyAction As Integer)
+        Dim monsterFrames As Integer
+        Dim bonusStep As Integer
+        Dim crew As Integer
+        Dim amount As Integer
+        Dim cz As Double
+        Dim frames As Integer
+        Dim msg As String = ""
+        Dim i As Integer
+        Select Case myAction
+            Case 0
+                SetupShipBoarding()
+            Case 1
+                SetupShipGunnery()
+            Case 2
+                SetupShipTurn()
+        End Select
+        Dim shipFrames As Integer = myShipArc.Range * 4 \ myShipArc.Step
+        If myAction = 1 Then shipFrames = shipFrames + 7
+        Select Case enemyAction
+            Case 0
+                SetupMonsterDive()
+                monsterFrames = 25
+            Case 1
+                SetupMonsterCharge()
+                monsterFrames = myMonsterArc.Range \ (myMonsterArc.Step * 2) + 15
+        End Select
+
+        frames = 0
+        If monsterFrames >= shipFrames Then
+            frames = monsterFrames
+        ElseIf shipFrames > monsterFrames Then
+            frames = shipFrames
+        End If
+
+        cz = (myEnemy.gum * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H)
+        If cz > 3 Then
+            cz = 3
+        ElseIf cz < 0.3 Then
+            cz = 0.3
+        End If
+        bonusStep = 5
+
+        Select Case myAction
+            Case 0
+                Select Case enemyAction
+                    Case 1
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) >= myEnemy.gum * 2 Then
+                            amount = 0
+                            For i = 1 To myPersonnel.Stat7
+                                If Calc.ts(1, 100) + (3 - cz) * bonusStep >= Calc.ts(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                    amount = amount + 1
+                                    If Calc.ts(1, 100) <= (3 - cz) * 10 Then
+                                        amount = amount + 1
+                                    End If
+                                End If
+                            Next i
+                            If amount = 0 Then amount = 1
+                            myEnemy.gul = myEnemy.gul - amount
+                            msg = myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+
+                            If myEnemy.gul > 0 Then
+                                '反撃
+                                amount = 1 + myEnemy.gum \ 6
+                                Dim i2 As Integer
+                                For i2 = 1 To 2 + myEnemy.gum \ 8
+                                    If Calc.ts(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                        amount = amount + 1
+                                    End If
+                                Next i2
+                                myPersonnel.Stat10 = myPersonnel.Stat10 - amount
+                                msg = msg & vbCrLf & myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+
+                                crew = myPersonnel.Stat7
+                                amount = 1
+                                For i = 1 To crew
+                                    If Calc.ts(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                        amount = amount + 1
+                                    End If
+                                Next i
+                                If myPersonnel.Stat7 < amount Then amount = myPersonnel.Stat7
+                                myPersonnel.Stat7 = myPersonnel.Stat7 - amount : myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                                If amount > 0 Then
+                                    msg = msg & vbCrLf & myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我をしました"
+                                End If
+                            End If
+                        Else
+                            amount = 1 + myEnemy.gum \ 6
+                            Dim i2 As Integer
+                            For i2 = 1 To 2 + myEnemy.gum \ 8
+                                If Calc.ts(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    amount = amount + 1
+                                End If
+                            Next i2
+                            myPersonnel.Stat10 = myPersonnel.Stat10 - amount
+                            msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+
+                            crew = myPersonnel.Stat7
+                            amount = 1
+                            For i = 1 To crew
+                                If Calc.ts(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    amount = amount + 1
+                                End If
+                            Next i
+                            If myPersonnel.Stat7 < amount Then amount = myPersonnel.Stat7
+                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount : myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                            If amount > 0 Then
+                                msg = msg & vbCrLf & myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我をしました"
+                            End If
+
+                            If myPersonnel.Stat10 > 0 AndAlso myPersonnel.Stat7 > 0 Then
+                                amount = 0
+                                For i = 1 To myPersonnel.Stat7
+                                    If Calc.ts(1, 100) + (3 - cz) * bonusStep >= Calc.ts(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                        amount = amount + 1
+                                        If Calc.ts(1, 100) <= (3 - cz) * 10 Then
+                                            amount = amount + 1
+                                        End If
+                                    End If
+                                Next i
+                                If amount = 0 Then amount = 1
+                                myEnemy.gul = myEnemy.gul - amount
+                                msg = msg & vbCrLf & myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                            End If
+                        End If
+                    Case 0
+                        Dim Hit As Boolean = False
+                        If Calc.ts(1, 100) Mod 4 = 0 Then Hit = True
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 5 * mySeaship.Value7))
+                        If Hit = True Then
+                            If Calc.ts(mod1 \ 3, mod1) >= Calc.ts(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
+                                Hit = False
+                            End If
+                        End If
+
+                        If Hit = False Then
+                            amount = 0
+                            For i = 1 To myPersonnel.Stat7
+                                If Calc.ts(5, 100) + (3 - cz) * bonusStep >= Calc.ts(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                    amount = amount + 1
+                                    If Calc.ts(1, 100) <= (3 - cz) * 10 Then
+                                        amount = amount + 1
+                                    End If
+                                End If
+                            Next i
+                            If amount = 0 Then amount = 1
+                            myEnemy.gul = myEnemy.gul - amount
+                            msg = myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                        Else
+                            msg = myEnemy.guo & "に避けられた"
+                        End If
+                End Select
+
+            Case 1
+                Select Case enemyAction
+                    Case 1
+                        Dim sr As Territory
+                        sr = GameData.Index.ccw(myPersonnel.Stat2)
+                        amount = Calc.ts(sr.Level \ 2, sr.Level)
+                        If amount = 0 Then amount = 1
+                        Dim shots As Integer
+                        If myPersonnel.Stat11 > myPersonnel.Stat12 Then
+                            shots = myPersonnel.Stat12
+                        Else
+                            shots = myPersonnel.Stat11
+                        End If
+                        Dim i2 As Integer
+                        For i2 = 1 To shots
+                            Dim skill As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_E)
+                            If Calc.ts(skill \ 3, skill) >= Calc.ts(myEnemy.guk * 2, myEnemy.guk * 12) Then
+                                If myPersonnel.Flag4 = True Then
+                                    amount = amount + Calc.ts(2, CInt(Fix(sr.Level * 1.5)))
+                                Else
+                                    amount = amount + Calc.ts(1, sr.Level)
+                                End If
+                            End If
+                        Next i2
+                        myEnemy.gul = myEnemy.gul - amount
+                        msg = myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                    Case 0
+                        msg = myEnemy.guo & "に砲弾は当たらなかった"
+                End Select
+
+            Case 2
+                Select Case enemyAction
+                    Case 1
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 5 * mySeaship.Value7))
+                        Dim Hit As Boolean = False
+                        If Calc.ts(1, 100) Mod 4 = 0 Then Hit = True
+                        If Hit = True Then
+                            If Calc.ts(mod1 \ 3, mod1) >= Calc.ts(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
+                                Hit = False
+                            End If
+                        End If
+                        If Hit = False Then
+                            amount = 1 + myEnemy.gum \ 6
+                            Dim i2 As Integer
+                            For i2 = 1 To 2 + myEnemy.gum \ 8
+                                If Calc.ts(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    amount = amount + 1
+                                End If
+                            Next i2
+                            myPersonnel.Stat10 = myPersonnel.Stat10 - amount
+                            msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                            crew = myPersonnel.Stat7
+                            amount = 1
+                            For i = 1 To crew
+                                If Calc.ts(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    amount = amount + 1
+                                End If
+                            Next i
+                            If myPersonnel.Stat7 < amount Then amount = myPersonnel.Stat7
+                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount : myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+
+                            If amount > 0 Then
+                                msg = msg & vbCrLf & myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我をしました"
+                            End If
+                        Else
+                            msg = myEnemy.guo & "の突進を避けました"
+                        End If
+                    Case 0
+                        msg = "お互いに警戒しています"
+                End Select
+        End Select
+
+        Dim over As Boolean = False
+        Using g = Graphics.FromImage(Disp.Image)
+            Dim frame As Integer
+            For frame = 1 To frames
+                g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+                Select Case myAction
+                    Case 0
+                        DrawShipArc(g, frame)
+                        If frame = myShipArc.Range \ myShipArc.Step Then
+                            GameData.Books.sw("白兵") '//白兵音
+                        End If
+                        If frame >= myShipArc.Range * 2 \ myShipArc.Step Then over = True
+                    Case 1
+                        If frame <= myShipArc.Range \ myShipArc.Step Then
+                            DrawShipArc(g, frame)
+                        ElseIf enemyAction = 0 AndAlso frame < myShipArc.Range \ myShipArc.Step + 7 Then
+                            If frame = myShipArc.Range \ myShipArc.Step + 1 Then
+                                GameData.Books.sw("発射") '//発射音
+                            End If
+                            DrawShipArc(g, frame, False)
+                            Dim shotA As Point
+                            shotA.X = myShipArc.OriginX + myShipArc.Position.X + (frame - myShipArc.Range \ myShipArc.Step + 1) * 55
+                            shotA.Y = myShipArc.OriginY + myShipArc.Position.Y + (frame - myShipArc.Range \ myShipArc.Step + 1) * 25
+                            g.DrawImage(GameData.Images.rj("砲弾1"), shotA.X, shotA.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                        ElseIf frame < myShipArc.Range \ myShipArc.Step + 5 Then
+                            If frame = myShipArc.Range \ myShipArc.Step + 1 Then
+                                GameData.Books.sw("発射") '//発射音
+                            End If
+                            DrawShipArc(g, frame, False)
+                            Dim shotC As Point
+                            shotC.X = myShipArc.OriginX + myShipArc.Position.X + (frame - myShipArc.Range \ myShipArc.Step + 1) * 40
+                            shotC.Y = myShipArc.OriginY + myShipArc.Position.Y + (frame - myShipArc.Range \ myShipArc.Step + 1) * 15
+                            g.DrawImage(GameData.Images.rj("砲弾1"), shotC.X, shotC.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                        Else
+                            over = True
+                            DrawShipArc(g, frame)
+                        End If
+                    Case 2
+                        DrawShipArc(g, frame)
+                        If frame >= myShipArc.Range * 2 \ myShipArc.Step Then over = True
+                End Select
+
+                Select Case enemyAction
+                    Case 0
+                        If frame <= 7 Then
+                            DrawMonster(g)
+                        ElseIf frame <= 10 Then
+                            DrawMonsterDive(g, frame - 7)
+                        ElseIf frame > 22 AndAlso myEnemy.gul > 0 Then
+                            DrawMonsterSurface(g, frame - 23)
+                        End If
+                    Case 1
+                        If frame <= myMonsterArc.Range \ myMonsterArc.Step Then
+                            DrawMonsterCharge(g, frame)
+                        ElseIf frame <= myMonsterArc.Range \ myMonsterArc.Step + 5 Then
+                            DrawMonsterDive(g, frame - myMonsterArc.Range \ myMonsterArc.Step)
+                        ElseIf frame > (myMonsterArc.Range \ myMonsterArc.Step) * 2 + 5 AndAlso myEnemy.gul > 0 Then
+                            DrawMonsterSurface(g, frame - ((myMonsterArc.Range \ myMonsterArc.Step) * 2 + 2))
+                        End If
+                        If myAction = 2 AndAlso frame = myMonsterArc.Range \ myMonsterArc.Step Then
+                            GameData.Books.sw("hit79") '//hit79
+                        End If
+                End Select
+                If over = True Then DrawMessage(g, msg)
+                Disp.Refresh()
+
+                System.Threading.Thread.Sleep(50)
+                Application.DoEvents()
+            Next frame
+            If myAction = 1 Then
+                myPersonnel.Stat12 = myPersonnel.Stat12 - myPersonnel.Stat11
+                If myPersonnel.Stat12 <= 0 Then
+                    myPart(1).fxs = False
+                End If
+            End If
+            If myPersonnel.Stat7 = 0 Then
+                myPart(0).fxs = False
+            End If
+            g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+            DrawShip(g)
+            If myEnemy.gul > 0 Then
+                DrawMonster(g)
+            End If
+            DrawShipInfo(g)
+            DrawMonsterInfo(g)
+            Disp.Refresh()
+            System.Threading.Thread.Sleep(30)
+            Application.DoEvents()
+        End Using
+    End Sub
+
+    Private Sub DrawMonsterCharge(ByRef e As Graphics, frame As Integer)
+        myMonsterArc.Position.X = myMonsterArc.Progress
+        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        e.DrawImage(GameData.Images.rj(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        myMonsterArc.Progress = myMonsterArc.Progress - myMonsterArc.Step
+        If myMonsterArc.Progress = myMonsterArc.Range Then
+            myMonsterArc.IsMovingForward = True
+        End If
+    End Sub
+    Private Sub DrawMonsterSurface(ByRef e As Graphics, frame As Integer)
+        myMonsterArc.Position.X = 0
+        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        If frame <= 5 Then
+            Dim rowHeight As Integer = sr.Height \ 5
+            If sr.Height Mod 5 <> 0 Then
+                rowHeight = rowHeight + 1
+            End If
+            Dim shown As Integer = rowHeight * frame
+            e.DrawImage(GameData.Images.rj(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + sr.Height - shown, New Rectangle(0, 0, sr.Width, shown), GraphicsUnit.Pixel)
+        Else
+            DrawMonster(e)
+        End If
+    End Sub
+    Private Sub DrawMonsterDive(ByRef e As Graphics, frame As Integer)
+        myMonsterArc.Position.X = myMonsterArc.Progress
+        Dim rowHeight As Integer
+        Dim hidden As Integer
+        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        rowHeight = sr.Height \ 5
+        If sr.Height Mod 5 <> 0 Then
+            rowHeight = rowHeight + 1
+        End If
+        hidden = rowHeight * frame
+        e.DrawImage(GameData.Images.rj(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + hidden, New Rectangle(0, 0, sr.Width, sr.Height - hidden), GraphicsUnit.Pixel)
+        If frame = 5 Then
+            myMonsterArc.IsReversed = True
+        End If
+    End Sub
+
+    Private Sub DrawShipArc(ByRef e As Graphics, frame As Integer, Optional advance As Boolean = True)
+        Dim height As Integer
+        height = CInt(Fix(myShipArc.ArcHeight * Math.Sqrt(Math.Pow(myShipArc.Range, 2) - Math.Pow(myShipArc.Progress, 2)) / myShipArc.Range))
+        myShipArc.Position.X = myShipArc.Progress : myShipArc.Position.Y = height
+        If height = 0 Then myShipArc.IsReversed = Not myShipArc.IsReversed
+        If myShipArc.IsReversed = True Then myShipArc.Position.Y = -myShipArc.Position.Y
+        myShipArc.Angle = Math.Atan2(myShipArc.Position.Y, myShipArc.Position.X)
+
+        Dim p As String = mySeaship.Text & GetShipDirection(myShipArc.Angle)
+        Dim imageSize As Size
+        imageSize = GameData.Images.rl(p)
+        If myShipArc.PreviousPosition.X = myShipArc.Position.X AndAlso myShipArc.PreviousPosition.Y = myShipArc.Position.Y Then
+            e.DrawImage(GameData.Images.rj(p), myShipArc.OriginX + myShipArc.PreviousPosition.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+            Exit Sub
+        End If
+        e.DrawImage(GameData.Images.rj(p), myShipArc.OriginX + myShipArc.Position.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        If myShipArc.PreviousPosition.X = 0 AndAlso myShipArc.PreviousPosition.Y = 0 Then myShipArc.PreviousPosition = myShipArc.Position
+
+        If advance = True Then
+            If myShipArc.IsMovingForward = False Then
+                myShipArc.Progress = myShipArc.Progress + myShipArc.Step
+                If myShipArc.Progress >= myShipArc.Range Then myShipArc.IsMovingForward = True
+            Else
+                myShipArc.Progress = myShipArc.Progress - myShipArc.Step
+                If myShipArc.Progress <= -myShipArc.Range Then myShipArc.IsMovingForward = False
+            End If
+        End If
+    End Sub
+
+    Private Sub DrawBackground(ByRef e As Graphics)
+        e.DrawImage(GameData.Images.rj("海背景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
+    End Sub
+
+    Private Sub DrawShipInfo(ByRef e As Graphics)
+        Dim left As Integer = 310
+        Dim top As Integer = 40
+        Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
+        e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        Dim weapon As Territory
+        e.DrawImage(GameData.Images.rj("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
+        Calc.ut(e, myPersonnel.Label, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        If myPersonnel.Stat2 > 0 Then
+            weapon = GameData.Index.ccw(myPersonnel.Stat2)
+            Calc.ut(e, weapon.Name & " " & CStr(myPersonnel.Stat11) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        Else
+            Calc.ut(e, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        End If
+        Calc.ut(e, myPersonnel.Stat10, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.ut(e, CStr(mySeaship.Value7), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.ut(e, myPersonnel.Stat12, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.ut(e, myPersonnel.Stat7, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.ut(e, myPersonnel.Stat8, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+    End Sub
+
+    Private Sub DrawShip(ByRef e As Graphics)
+        Dim area As Rectangle = New Rectangle(230, 400, 100, 100)
+        Dim p As String = mySeaship.Text & "東"
+        Dim imageSize As Size = GameData.Images.rl(p)
+        e.DrawImage(GameData.Images.rj("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.rj(p), PlayerX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+    End Sub
+    Private Sub DrawEnemyShip(ByRef e As Graphics)
+        Dim area As Rectangle = New Rectangle(750, 400, 100, 100)
+        Dim p As String = myEnemySeatype.Text & "西"
+        Dim imageSize As Size = GameData.Images.rl(p)
+        e.DrawImage(GameData.Images.rj("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.rj(p), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+    End Sub
+    Private Sub DrawMonster(ByRef e As Graphics)
+        Dim area As Rectangle = New Rectangle(700, 300, 200, 200)
+        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        e.DrawImage(GameData.Images.rj("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.rj(myEnemy.guo), EnemyX - sr.Width \ 2, BaseY - sr.Height, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+    End Sub
+
+    Private Sub DrawEnemyShipInfo(ByRef e As Graphics)
+        Dim left As Integer = 620
+        Dim top As Integer = 40
+        Dim weapon As Territory
+        Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
+        e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.rj("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
+        Calc.ut(e, myEnemyShip.guj, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+
+        weapon = GameData.Index.ccw(myEnemyShip.gtx)
+        Calc.ut(e, weapon.Name & " " & CStr(myEnemyShip.gty) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+
+        If myIntel(0).vm = 1 Then
+            Calc.ut(e, myEnemyShip.gud, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Else
+            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        End If
+        Calc.ut(e, myEnemyShip.guf, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+
+        If myIntel(1).vm = 1 Then
+            Calc.ut(e, myEnemyShip.gua, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Else
+            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        End If
+
+        If myIntel(2).vm = 1 Then
+            Calc.ut(e, myEnemyShip.gtz, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.ut(e, CStr(myEnemyShip.gui), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Else
+            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        End If
+    End Sub
+
+    Private Sub DrawMonsterInfo(ByRef e As Graphics)
+        Dim left As Integer = 620
+        Dim top As Integer = 40
+        Dim panel As Rectangle = New Rectangle(left, top, 250, 140)
+        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.rj(myEnemy.guo), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        If myIntel(0).vm = 1 Then
+            Dim bar As Bitmap = New Bitmap(100, 10)
+            Using barGraphics = Graphics.FromImage(bar)
+                Dim brush As System.Drawing.Drawing2D.LinearGradientBrush = New System.Drawing.Drawing2D.LinearGradientBrush(barGraphics.VisibleClipBounds, Color.Red, Color.Aqua, System.Drawing.Drawing2D.LinearGradientMode.Horizontal)
+                barGraphics.FillRectangle(brush, barGraphics.VisibleClipBounds)
+                brush.Dispose()
+            End Using
+            Dim barWidth As Integer = CInt(Fix(myEnemy.gul / myEnemyBase.Low * bar.Width))
+            If barWidth = 0 AndAlso myEnemy.gul > 0 Then
+                barWidth = 1
+            ElseIf barWidth > bar.Width Then
+                barWidth = bar.Width
+            End If
+            e.DrawImage(bar, left, top + panel.Height - bar.Height, New Rectangle(0, 0, barWidth, bar.Height), GraphicsUnit.Pixel)
+            Calc.up(e, New Point(left, top + panel.Height - bar.Height), New Point(left + barWidth - 1, top + panel.Height - 1), 1, Color.Gold)
+            bar.Dispose()
+        End If
+        If myIntel(1).vm = 1 Then
+            Calc.ut(e, myEnemy.gul, myInfoFont1, New RectangleF(left, top + panel.Height - 30, sr.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        End If
+    End Sub
+
+    Private Sub DrawMessage(ByRef e As Graphics, TextData As String, Optional slp As Integer = 0)
+        Calc.ut(e, TextData, myInfoFont1, New RectangleF(260, 200, 600, 80), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        Disp.Refresh()
+        Application.DoEvents()
+        If slp > 0 Then System.Threading.Thread.Sleep(slp)
+    End Sub
+
+    Public Sub StartFleetBattle(ByRef player As PlayerStats, enemyId As Integer, returnFLG As Integer)
+        Dim record As ElevenFieldRecord
+        Dim weapon As Territory
+        Dim order() As Integer
+        Dim rank As Integer
+        Dim i As Integer
+        For i = 0 To myPart.Length - 1
+            myPart(i).aog()
+            myPart(i).fxs = True
+        Next i
+        myFleeCount.vn(0)
+        GameData.Books.sw("海戦")
+        myIsWar = True
+        myPersonnel = player
+        For i = 0 To myTacticUses.Length - 1
+            myTacticUses(i).vn(1)
+        Next i
+        For i = 0 To myIntel.Length - 1
+            myIntel(i).vn(0)
+        Next i
+        If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
+            myPart(1).fxs = False
+        End If
+        If myPersonnel.Stat7 = 0 Then
+            myPart(0).fxs = False
+        End If
+        myReturnFLG = returnFLG
+        record = GameData.Index.cdf(enemyId)
+        myEnemyShip = Nothing
+        myEnemyShip = New EnemyFleet("ID" & CStr(enemyId), record.Title)
+        myEnemySeatype = GameData.Index.ccu(record.Column4)
+        weapon = GameData.Index.ccw(record.Column5)
+        With myEnemyShip
+            .gtx = record.Column5
+            .gty = record.Column6
+            .gub = record.Column9
+            .guc = record.Column10
+            .gua = record.Column8 * myEnemySeatype.Value13
+            .gtz = record.Column7 * myEnemySeatype.Value11
+            .gud = myEnemySeatype.Value4
+            .gue = weapon.Level
+            .guf = myEnemySeatype.Value7
+            .gtw = enemyId
+            .gug = record.Column3
+            .guh = record.Column4
+        End With
+        rank = 0
+        Select Case myEnemySeatype.Value2
+            Case 1
+                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C)
+                    Case Is >= 200 : rank = 3
+                    Case Is >= 100 : rank = 2
+                    Case Is >= 50 : rank = 1
+                End Select
+            Case 2
+                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C)
+                    Case Is >= 400 : rank = 3
+                    Case Is >= 200 : rank = 2
+                    Case Is >= 100 : rank = 1
+                End Select
+            Case 3
+                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C)
+                    Case Is >= 600 : rank = 3
+                    Case Is >= 300 : rank = 2
+                    Case Is >= 150 : rank = 1
+                End Select
+        End Select
+        order = Calc.tw(Calc.tu(0, 2), 0)
+        For i = 0 To rank - 1
+            myIntel(order(i)).vn(1)
+        Next i
+        mySeaship = GameData.Index.ccu(myPersonnel.Stat1)
+        Using g = Graphics.FromImage(Disp.Image)
+            DrawBackground(g)
+            DrawShipInfo(g)
+            DrawEnemyShipInfo(g)
+            DrawShip(g)
+            DrawEnemyShip(g)
+        End Using
+        With Disp
+            .BringToFront()
+            .Enabled = True
+        End With
+    End Sub
+
+    Public Sub StartSingleBattle(ByRef player As PlayerStats, enemyId As Integer, returnFLG As Integer)
+        Dim threshold As Integer
+        Dim i As Integer
+        For i = 0 To myPart.Length - 1
+            myPart(i).aog()
+            myPart(i).fxs = True
+        Next i
+        myFleeCount.vn(0)
+        GameData.Books.sw("海戦")
+        myIsWar = False
+        myBaitUses(0).vn(5)
+        myBaitUses(1).vn(3)
+        myTacticUses(0).vn(1)
+        myPersonnel = player
+        If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
+            myPart(1).fxs = False
+        End If
+        If myPersonnel.Stat7 = 0 Then
+            myPart(0).fxs = False
+        End If
+        myReturnFLG = returnFLG
+        myPersonnel = player
+        mySeaship = GameData.Index.ccu(myPersonnel.Stat1)
+        myEnemyBase = GameData.Index.cdg(enemyId)
+        myEnemy = Nothing
+        myEnemy = New EnemyShip(myEnemyBase.Label)
+        With myEnemy
+            .guk = enemyId
+            .gum = myEnemyBase.High
+            .gun = myEnemyBase.Min
+            .gul = myEnemyBase.Low
+            .guo = myEnemyBase.Label
+            .gup = myEnemyBase.Step
+        End With
+        For i = 0 To myIntel.Length - 1
+            myIntel(i).vn(0)
+        Next i
+        threshold = CInt(myEnemyBase.Index * Calc.ts(7, 10) + myEnemyBase.Index ^ 2 \ Calc.ts(4, 7))
+        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= threshold Then
+            myIntel(0).vn(1)
+        End If
+        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= threshold * 1.25 Then
+            myIntel(1).vn(1)
+        End If
+        Using g = Graphics.FromImage(Disp.Image)
+            DrawBackground(g)
+            DrawShipInfo(g)
+            DrawShip(g)
+            DrawMonster(g)
+            DrawMonsterInfo(g)
+        End Using
+        With Disp
+            .BringToFront()
+            .Enabled = True
+        End With
+    End Sub
+
+    Public Sub New(ByRef owner As Form)
+        '初期化処理
+        Disp = New PictureBox
+        '背景のビットマップ
+        Dim Back As Bitmap
+        Back = New Bitmap(owner.Width, owner.Height)
+        Back.SetResolution(96.012F, 96.012F)
+        Using MG = Graphics.FromImage(Back)
+            MG.DrawImage(GameData.Images.rj("海背景"), 0, 0, New Rectangle(0, 0, Back.Width, Back.Height), GraphicsUnit.Pixel)
+        End Using
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = Back
+            .Enabled = False
+            .Visible = True
+        End With
+        owner.Controls.Add(Disp)
+
+        Dim captions() As String = New String() {"白兵", "砲撃", "旋回", "計略"}
+        Dim i As Integer
+        For i = 0 To myPart.Length - 1
+            myPart(i) = New ActionButton(New Point(25, 25 + i * 40), New Size(150, 25))
+            With myPart(i)
+                .fxo = 14
+                .aof(Disp.Image)
+                .fxm = captions(i)
+                .fxd = i
+                .Visible = True
+                AddHandler .fyb, AddressOf myButtonClick
+            End With
+            Disp.Controls.Add(myPart(i))
+        Next i
+        For i = 0 To myTacticUses.Length - 1
+            myTacticUses(i) = New Counter("王国見聞録", 0, "")
+        Next i
+        For i = 0 To myBaitUses.Length - 1
+            myBaitUses(i) = New Counter("王国見聞録", 0, "")
+        Next i
+        For i = 0 To myIntel.Length - 1
+            myIntel(i) = New Counter("王国見聞録", 0, "")
+        Next i
+        myFleeCount = New Counter("王国見聞録", 0, "")
+        myFleetAction = New Counter("王国見聞録", 0, "")
+        myMonsterAction = New Counter("王国見聞録", 0, "")
+    End Sub
+
+    Private Sub ChooseFleetAction()
+        If myEnemyShip.gua > 0 Then
+            myFleetAction.vn(Calc.ts(0, 2))
+        ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+            myFleetAction.vn(0)
+        Else
+            myFleetAction.vn(2)
+        End If
+    End Sub
+
+    Private Sub ChooseMonsterAction()
+        myMonsterAction.vn(Calc.ts(0, 1))
+    End Sub
+
+    Private Sub myButtonClick(ByVal e As Integer)
+        Dim healed As Integer
+        Dim isEscaped As Boolean = False
+        Dim msg As String
+        Dim myAction As Integer = e
+        msg = ""
+        Disp.Enabled = False
+        Dim selected As Tactic
+        Dim enemyAction As Integer
+        Dim i As Integer
+        If myIsWar Then
+            enemyAction = CInt(myFleetAction.vm)
+            Select Case e
+                Case 3
+                    Dim ret As String = ShowSelect("どの計略を使いますか?", GetTacticList(), "計略", "ID", False, True)
+                    If ret = "" Then Exit Sub
+                    selected = CType(CInt(ret), Tactic)
+                    Select Case selected
+                        Case Tactic.Flee
+                            If GetSuccessRate(selected) >= Calc.ts(1, 100) OrElse myFleeCount.vm >= 4 OrElse myFleetAction.vm = 2 Then
+                                isEscaped = True
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 2
+                                enemyAction = 0
+                                msg = GetTacticName(selected) & "に失敗した"
+                                myFleeCount.vk(1)
+                            End If
+                        Case Tactic.Taunt
+                            If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                myAction = 2
+                                enemyAction = 1
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 2
+                                enemyAction = 0
+                                msg = GetTacticName(selected) & "に失敗した"
+                            End If
+                        Case Tactic.PowerStrike
+                            If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                myAction = 0
+                                enemyAction = 0
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 0
+                                enemyAction = 1
+                                msg = GetTacticName(selected) & "に失敗した"
+                            End If
+                        Case Tactic.Truce
+                            Dim cost As Integer
+                            cost = GetTruceCost()
+                            If cost <= GameData.Text.gkx Then
+                                If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                    isEscaped = True
+                                    msg = CStr(cost) & "エニス払って停戦した"
+                                Else
+                                    cost = CInt(cost / Calc.ts(3, 10))
+                                    msg = "停戦交渉に失敗した" & vbCrLf & CStr(cost) & "エニスを奪われた"
+                                End If
+                                GameData.Text.dnq(cost)
+                            Else
+                                If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                    isEscaped = True
+                                    msg = CStr(GameData.Text.gkx) & "エニス払って停戦した"
+                                Else
+                                    msg = "停戦交渉に失敗した" & vbCrLf & "相手の要求" & CStr(cost) & "エニスに届かなかった"
+                                    cost = CInt(cost / Calc.ts(3, 10))
+                                    msg = msg & vbCrLf & CStr(cost) & "エニス奪われた"
+                                End If
+                                GameData.Text.dnq(GameData.Text.gkx)
+                            End If
+                            If isEscaped = False Then
+                                Using g = Graphics.FromImage(Disp.Image)
+                                    DrawBackground(g)
+                                    DrawShipInfo(g)
+                                    DrawEnemyShipInfo(g)
+                                    DrawShip(g)
+                                    DrawEnemyShip(g)
+                                    DrawMessage(g, msg, 1000)
+                                    Disp.Refresh()
+                                End Using
+                                ChooseFleetAction()
+                                If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                                    Dim isSure As Boolean = False
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                        isSure = True
+                                    ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                                        isSure = True
+                                    End If
+                                    If isSure = False Then
+                                        Select Case myFleetAction.vm
+                                            Case 0
+                                                If myEnemyShip.gua > 0 Then
+                                                    If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                    Else
+                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                    End If
+                                                Else
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                End If
+                                            Case 1
+                                                If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                Else
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                End If
+                                            Case 2
+                                                If myEnemyShip.gua > 0 Then
+                                                    If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                    Else
+                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                    End If
+                                                Else
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                End If
+                                        End Select
+                                    Else
+                                        Select Case myFleetAction.vm
+                                            Case 0
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                            Case 1
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                            Case 2
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                        End Select
+                                    End If
+                                Else
+                                    msg = ""
+                                End If
+                                If msg <> "" Then
+                                    Using g = Graphics.FromImage(Disp.Image)
+                                        DrawBackground(g)
+                                        DrawShipInfo(g)
+                                        DrawEnemyShipInfo(g)
+                                        DrawShip(g)
+                                        DrawEnemyShip(g)
+                                        DrawMessage(g, msg)
+                                    End Using
+                                End If
+                                Disp.Enabled = True
+                                Exit Sub
+                            End If
+                        Case Tactic.ShortRest
+                            For i = 1 To myPersonnel.Stat8
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.ts(1, 100) Then
+                                    healed = healed + 1
+                                End If
+                            Next i
+                            If healed = 0 Then healed = 1
+                            If healed > myPersonnel.Stat8 Then healed = myPersonnel.Stat8
+                            myPersonnel.Stat7 = myPersonnel.Stat7 + healed
+                            myPersonnel.Stat8 = myPersonnel.Stat8 - healed
+                            myTacticUses(0).vn(0)
+                            msg = CStr(healed) & "人の船員の怪我が回復した"
+                            If myPersonnel.Stat7 = 0 Then
+                                myPart(0).fxs = False
+                            Else
+                                myPart(0).fxs = True
+                            End If
+                            Using g = Graphics.FromImage(Disp.Image)
+                                DrawBackground(g)
+                                DrawShipInfo(g)
+                                DrawEnemyShipInfo(g)
+                                DrawShip(g)
+                                DrawEnemyShip(g)
+                                DrawMessage(g, msg, 1000)
+                                Disp.Refresh()
+                            End Using
+                            ChooseFleetAction()
+                            If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                                Dim isSure As Boolean = False
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                    isSure = True
+                                ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                                    isSure = True
+                                End If
+                                If isSure = False Then
+                                    Select Case myFleetAction.vm
+                                        Case 0
+                                            If myEnemyShip.gua > 0 Then
+                                                If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                Else
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                End If
+                                            Else
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                            End If
+                                        Case 1
+                                            If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                            Else
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                            End If
+                                        Case 2
+                                            If myEnemyShip.gua > 0 Then
+                                                If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                Else
+                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                End If
+                                            Else
+                                                msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                            End If
+                                    End Select
+                                Else
+                                    Select Case myFleetAction.vm
+                                        Case 0
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                        Case 1
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                        Case 2
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                    End Select
+                                End If
+                            Else
+                                msg = ""
+                            End If
+                            If msg <> "" Then
+                                Using g = Graphics.FromImage(Disp.Image)
+                                    DrawBackground(g)
+                                    DrawShipInfo(g)
+                                    DrawEnemyShipInfo(g)
+                                    DrawShip(g)
+                                    DrawEnemyShip(g)
+                                    DrawMessage(g, msg)
+                                End Using
+                            End If
+                            Disp.Enabled = True
+                            Exit Sub
+                        Case Tactic.Smokescreen
+                            isEscaped = True
+                            msg = GetTacticName(selected) & "に成功した"
+                        Case Tactic.FalseSurrender
+                            myAction = 1
+                            enemyAction = 0
+                            myTacticUses(2).vn(0)
+                            msg = GetTacticName(selected) & "に成功した"
+                        Case Tactic.FalseBombardment
+                            myAction = 0
+                            enemyAction = 2
+                            myTacticUses(3).vn(0)
+                            msg = GetTacticName(selected) & "に成功した"
+                        Case Tactic.Decoy
+                            myAction = 2
+                            enemyAction = 1
+                            myTacticUses(4).vn(0)
+                            msg = GetTacticName(selected) & "に成功した"
+                    End Select
+            End Select
+
+            If isEscaped = False Then
+                For i = 0 To myPart.Length - 1
+                    myPart(i).Visible = False
+                Next i
+                If msg <> "" Then
+                    Using g = Graphics.FromImage(Disp.Image)
+                        DrawBackground(g)
+                        DrawShipInfo(g)
+                        DrawEnemyShipInfo(g)
+                        DrawShip(g)
+                        DrawEnemyShip(g)
+                        DrawMessage(g, msg, 1000)
+                        Disp.Refresh()
+                    End Using
+                End If
+                PlayFleetRound(myAction, enemyAction)
+                For i = 0 To myPart.Length - 1
+                    myPart(i).Visible = True
+                Next i
+                If myPersonnel.Stat10 <= 0 OrElse myPersonnel.Stat7 = 0 Then
+                    myPersonnel.Stat10 = 0
+                    ShowMessage(myEnemyShip.guj & "に敗北した", False)
+                    RaiseEvent BattleEnded(myReturnFLG, False)
+                ElseIf myEnemyShip.gud <= 0 OrElse myEnemyShip.gtz = 0 Then
+                    If myEnemyShip.gtz = 0 Then
+                        Dim seatype As ProfileRecord = GameData.Index.ccu(myEnemyShip.guh)
+                        Dim reward As Integer = seatype.Value3 \ 2
+                        Dim weapon As Territory = GameData.Index.ccw(myEnemyShip.gtx)
+                        reward = reward + weapon.Multiplier * myEnemyShip.gty
+                        GameData.Text.dnp(reward)
+                        ShowMessage(myEnemyShip.guj & "に勝利した" & vbCrLf & "海賊船を売って" & CStr(reward) & "エニスを入手", False)
+                    Else
+                        ShowMessage(myEnemyShip.guj & "に勝利した", False)
+                    End If
+                    RaiseEvent BattleEnded(myReturnFLG, True)
+                Else
+                    ChooseFleetAction()
+                    If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                        Dim isSure As Boolean = False
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                            isSure = True
+                        ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                            isSure = True
+                        End If
+                        If isSure = False Then
+                            Select Case myFleetAction.vm
+                                Case 0
+                                    If myEnemyShip.gua > 0 Then
+                                        If Calc.ts(1, 100) Mod 2 = 0 Then
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                        Else
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                        End If
+                                    Else
+                                        msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                    End If
+                                Case 1
+                                    If Calc.ts(1, 100) Mod 2 = 0 Then
+                                        msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                    Else
+                                        msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                    End If
+                                Case 2
+                                    If myEnemyShip.gua > 0 Then
+                                        If Calc.ts(1, 100) Mod 2 = 0 Then
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                        Else
+                                            msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                        End If
+                                    Else
+                                        msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                    End If
+                            End Select
+                        Else
+                            Select Case myFleetAction.vm
+                                Case 0
+                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                Case 1
+                                    msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                Case 2
+                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                            End Select
+                        End If
+                    Else
+                        msg = ""
+                    End If
+                    If msg <> "" Then
+                        Using g = Graphics.FromImage(Disp.Image)
+                            DrawMessage(g, msg)
+                        End Using
+                    End If
+                    Disp.Enabled = True
+                End If
+            Else
+                Using g = Graphics.FromImage(Disp.Image)
+                    DrawBackground(g)
+                    DrawShipInfo(g)
+                    DrawEnemyShipInfo(g)
+                    DrawShip(g)
+                    DrawEnemyShip(g)
+                    DrawMessage(g, msg, 1000)
+                End Using
+                ShowMessage("", False)
+                RaiseEvent BattleEnded(myReturnFLG, False)
+            End If
+        Else
+            enemyAction = CInt(myMonsterAction.vm)
+            Select Case e
+                Case 3
+                    Dim ret As String = ShowSelect("どの計略を使いますか?", GetTacticList(), "計略", "ID", False, True)
+                    If ret = "" Then Exit Sub
+                    selected = CType(CInt(ret), Tactic)
+                    Select Case selected
+                        Case Tactic.Flee
+                            If GetSuccessRate(selected) >= Calc.ts(1, 100) OrElse myFleeCount.vm >= 4 OrElse myMonsterAction.vm = 0 Then
+                                isEscaped = True
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 2
+                                enemyAction = 1
+                                msg = GetTacticName(selected) & "に失敗した"
+                                myFleeCount.vk(1)
+                            End If
+                        Case Tactic.Intimidate
+                            myAction = 0
+                            enemyAction = 0
+                            msg = GetTacticName(selected) & "に成功した"
+                        Case Tactic.FalseBait
+                            If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                myAction = 1
+                                enemyAction = 1
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 1
+                                enemyAction = 0
+                                msg = GetTacticName(selected) & "に失敗した"
+                            End If
+                            myBaitUses(0).vl(1)
+                        Case Tactic.ScatterBait
+                            If GetSuccessRate(selected) >= Calc.ts(1, 100) OrElse myFleeCount.vm >= 4 Then
+                                isEscaped = True
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 2
+                                enemyAction = 1
+                                msg = GetTacticName(selected) & "に失敗した"
+                                myFleeCount.vk(1)
+                            End If
+                            myBaitUses(1).vl(1)
+                        Case Tactic.ShortRest
+                            For i = 1 To myPersonnel.Stat8
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.ts(1, 100) Then
+                                    healed = healed + 1
+                                End If
+                            Next i
+                            If healed = 0 Then healed = 1
+                            If healed > myPersonnel.Stat8 Then healed = myPersonnel.Stat8
+                            myPersonnel.Stat7 = myPersonnel.Stat7 + healed
+                            myPersonnel.Stat8 = myPersonnel.Stat8 - healed
+                            myTacticUses(0).vn(0)
+                            msg = CStr(healed) & "人の船員の怪我が回復した"
+                            If myPersonnel.Stat7 = 0 Then
+                                myPart(0).fxs = False
+                            Else
+                                myPart(0).fxs = True
+                            End If
+                            Using g = Graphics.FromImage(Disp.Image)
+                                DrawBackground(g)
+                                DrawShipInfo(g)
+                                DrawShip(g)
+                                DrawMonster(g)
+                                DrawMonsterInfo(g)
+                                DrawMessage(g, msg, 1000)
+                                Disp.Refresh()
+                            End Using
+                            ChooseMonsterAction()
+                            If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                                Dim isSure As Boolean = False
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                                    isSure = True
+                                ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                                    isSure = True
+                                End If
+                                If isSure = False Then
+                                    Select Case myMonsterAction.vm
+                                        Case 1
+                                            msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                        Case 0
+                                            msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                                    End Select
+                                Else
+                                    Select Case myMonsterAction.vm
+                                        Case 0
+                                            msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                        Case 1
+                                            msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                                    End Select
+                                End If
+                            Else
+                                msg = ""
+                            End If
+                            If msg <> "" Then
+                                Using g = Graphics.FromImage(Disp.Image)
+                                    DrawBackground(g)
+                                    DrawShipInfo(g)
+                                    DrawShip(g)
+                                    DrawMonster(g)
+                                    DrawMonsterInfo(g)
+                                    DrawMessage(g, msg)
+                                End Using
+                            End If
+                            Disp.Enabled = True
+                            Exit Sub
+                    End Select
+            End Select
+
+            If isEscaped = False Then
+                For i = 0 To myPart.Length - 1
+                    myPart(i).Visible = False
+                Next i
+                If msg <> "" Then
+                    Using g = Graphics.FromImage(Disp.Image)
+                        DrawBackground(g)
+                        DrawShipInfo(g)
+                        DrawShip(g)
+                        DrawMonster(g)
+                        DrawMonsterInfo(g)
+                        DrawMessage(g, msg, 1000)
+                    End Using
+                End If
+                PlayMonsterRound(myAction, enemyAction)
+                For i = 0 To myPart.Length - 1
+                    myPart(i).Visible = True
+                Next i
+                If myReturnFLG = 1 Then
+                    If myPersonnel.Stat10 <= 0 OrElse myPersonnel.Stat7 <= 0 Then
+                        ShowMessage(myEnemy.guo & "に敗北した", False)
+                        RaiseEvent BattleEnded(myReturnFLG, False)
+                        Exit Sub
+                    End If
+                End If
+                If myReturnFLG = 2 AndAlso myPersonnel.Stat10 <= 0 Then
+                    ShowMessage(myEnemy.guo & "に敗北した", False)
+                    RaiseEvent BattleEnded(myReturnFLG, False)
+                ElseIf myEnemy.gul <= 0 Then
+                    ShowMessage(myEnemy.guo & "に勝利した", False)
+                    RaiseEvent BattleEnded(myReturnFLG, True)
+                Else
+                    ChooseMonsterAction()
+                    If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                        Dim isSure As Boolean = False
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                            isSure = True
+                        ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                            isSure = True
+                        End If
+                        If isSure = False Then
+                            Select Case myMonsterAction.vm
+                                Case 1
+                                    msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                Case 0
+                                    msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                            End Select
+                        Else
+                            Select Case myMonsterAction.vm
+                                Case 0
+                                    msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                Case 1
+                                    msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                            End Select
+                        End If
+                    Else
+                        msg = ""
+                    End If
+                    If msg <> "" Then
+                        Using g = Graphics.FromImage(Disp.Image)
+                            DrawMessage(g, msg)
+                        End Using
+                    End If
+                    Disp.Enabled = True
+                End If
+            Else
+                Using g = Graphics.FromImage(Disp.Image)
+                    DrawBackground(g)
+                    DrawShipInfo(g)
+                    DrawShip(g)
+                    DrawMonster(g)
+                    DrawMonsterInfo(g)
+                    DrawMessage(g, msg, 1000)
+                End Using
+                ShowMessage("", False)
+                RaiseEvent BattleEnded(myReturnFLG, False)
+            End If
+        End If
+    End Sub
+
+    Private Function ShowMessage(text As String, Optional asQuestion As Boolean = False) As Boolean
+        Disp.Enabled = False
+        Dim back As Bitmap
+        Dim pos As Point
+        Dim dialogSize As Size = New Size(640, 320)
+        pos = New Point((Disp.Width - dialogSize.Width) \ 2, (Disp.Height - dialogSize.Height) \ 2)
+        Dim result As Boolean
+        back = Overlays.yt(Disp)
+        Calc.ui(back, pos, dialogSize, Color.Black, 50)
+        Calc.uq(back, pos, dialogSize, Color.Gold, 1)
+        myWaiting = True
+        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
+        cMSG.aac(text, False, False, 10)
+        Application.DoEvents()
+        Do
+            System.Threading.Thread.Sleep(100)
+            Application.DoEvents()
+        Loop While myWaiting
+        Application.DoEvents()
+        result = cMSG.zz()
+        Disp.BringToFront()
+        cMSG.aab()
+        cMSG = Nothing
+        back.Dispose()
+        Disp.Enabled = True
+        Return result
+    End Function
+
+    Private Function ShowSelect(text As String, items As ArrayList, header As String, keyName As String, Optional option1 As Boolean = False, Optional option2 As Boolean = True) As String
+        Disp.Enabled = False
+        Dim back As Bitmap
+        Dim pos As Point
+        Dim dialogSize As Size = New Size(800, 450)
+        pos = New Point((Disp.Width - dialogSize.Width) \ 2, (Disp.Height - dialogSize.Height) \ 2)
+        Dim ret As String
+        back = Overlays.yt(Disp)
+        Calc.ui(back, pos, dialogSize, Color.Black, 50)
+        Calc.uq(back, pos, dialogSize, Color.Gold, 1)
+        myWaiting = True
+        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
+        cMSG.aac(text, items, header, keyName, option1, option2, 16)
+        Application.DoEvents()
+        Do
+            System.Threading.Thread.Sleep(100)
+            Application.DoEvents()
+        Loop While myWaiting
+        If cMSG.zz() Then
+            ret = cMSG.aaa()
+        Else
+            ret = ""
+        End If
+        cMSG.aab()
+        cMSG = Nothing
+        Disp.Enabled = True
+        back.Dispose()
+        Disp.BringToFront()
+        Return ret
+    End Function
+
+    Private Sub Disp_Click(sender As Object, e As EventArgs) Handles Disp.Click
+    End Sub
+
+    Private Sub cMSG_Closed() Handles cMSG.ftg
+        myWaiting = False
+    End Sub
+End Class

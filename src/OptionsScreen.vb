@@ -1,0 +1,303 @@
+''' <summary>
+''' Screen for sound volume and autosave settings. BackPressed tells the owner to return to the
+''' port.
+''' </summary>
+Public Class OptionsScreen
+
+    Private WithEvents Disp As PictureBox
+
+    Private WithEvents cPort As ActionButton  '戻る
+    Private WithEvents cBGM As ValueSlider
+    Private WithEvents cSE As ValueSlider
+
+    Private WithEvents cPlay As ActionButton
+
+    Private WithEvents cAutoSave1 As CellControl
+    Private WithEvents cAutoSave2 As CellControl
+
+    Private lblBGM As Label
+    Private lblSE As Label
+
+    Public Event BackPressed As BackHandler
+
+    ''' <summary>
+    ''' Reads the same keys the handlers below write, so a renamed key must change in both places.
+    ''' </summary>
+    Public Sub LoadSettings()
+
+        With GameData.Sound
+
+            cBGM.nValue = CInt(!bgm)
+            cSE.nValue = CInt(!se)
+
+            If CBool(!autosave1) Then
+                cAutoSave1.nBack = True
+            Else
+                cAutoSave1.nBack = False
+            End If
+
+            If CBool(!autosave2) Then
+                cAutoSave2.nBack = True
+            Else
+                cAutoSave2.nBack = False
+            End If
+
+        End With
+
+        ' Disp is created disabled, so this screen takes input only after this call.
+        With Disp
+            .BringToFront()
+            .Enabled = True
+        End With
+
+    End Sub
+
+    Private Sub Draw()
+
+
+        Dim fnt As New Font("MS UI Gothic", 14.0!)
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+            Call Calc.drawText(g, cBGM.nValue, fnt, New RectangleF(300, 80, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Call Calc.drawText(g, cSE.nValue, fnt, New RectangleF(300, 150, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+        End Using
+
+        fnt.Dispose()
+
+        Disp.Refresh()
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Every control paints itself into Disp's one background image, so the background is drawn
+    ''' first and each control after it.
+    ''' </summary>
+    Public Sub New(ByRef pBase As Form)
+
+        Disp = New PictureBox
+
+        Dim xBitmap As New Bitmap(pBase.Width, pBase.Height)
+
+
+        Using g As Graphics = Graphics.FromImage(xBitmap)
+
+            g.DrawImage(GameData.Images.gBitmap("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
+        End Using
+
+
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(pBase.Width, pBase.Height)
+            .Image = xBitmap
+            .Enabled = False
+            .Visible = True
+        End With
+
+        pBase.Controls.Add((Disp))
+
+
+        '港に戻る
+        cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
+
+        With cPort
+            .fSpc = 14
+
+            With Disp
+
+                ' The image is read, passed and assigned back so Disp shows what the call drew.
+                Dim img As Image = .Image
+                cPort.subTriming(img)
+                .Image = img
+
+            End With
+
+            .fString = "港に戻る"
+
+        End With
+
+        Disp.Controls.Add(cPort)
+
+        cBGM = New ValueSlider(New Point(50, 80), New Size(250, 20))
+
+        With cBGM
+
+            .fPer = True
+
+            With Disp
+
+                Dim bmp As Bitmap = GameData.Images.gBitmap("スクロール")
+                cBGM.subSelect(bmp)
+                Dim img As Image = .Image
+                cBGM.subScroll(img)
+                .Image = img
+            End With
+
+        End With
+
+        Disp.Controls.Add(cBGM)
+
+
+        cSE = New ValueSlider(New Point(50, 150), New Size(250, 20))
+
+        With cSE
+            .fPer = True
+
+            With Disp
+
+                Dim bmp As Bitmap = GameData.Images.gBitmap("スクロール")
+                cSE.subSelect(bmp)
+                Dim img As Image = .Image
+                cSE.subScroll(img)
+                .Image = img
+            End With
+
+        End With
+
+        Disp.Controls.Add(cSE)
+
+        ' Sits on the SE row, to the right of its value.
+        cPlay = New ActionButton(New Point(350, 150), New Size(25, 25))
+        With cPlay
+            .fSpc = 14
+            .fString = "♪"
+
+            With Disp
+
+                Dim img As Image = .Image
+                cPlay.subTriming(img)
+                .Image = img
+            End With
+
+        End With
+
+        Disp.Controls.Add(cPlay)
+
+
+        cAutoSave1 = New CellControl(New Point(50, 220), New Size(200, 25), CellControl.CheckBoxStyle.Check, 0)
+        With cAutoSave1
+            .fSpc = 14
+
+            With Disp
+                Dim img As Image = .Image
+                cAutoSave1.subCheck(img, GameData.Images.gBitmap("check"), "島に到着したとき(討伐含む)", False, True)
+
+                .Image = img
+
+
+            End With
+
+        End With
+        Disp.Controls.Add(cAutoSave1)
+
+        cAutoSave2 = New CellControl(New Point(50, 250), New Size(200, 25), CellControl.CheckBoxStyle.Check, 0)
+        With cAutoSave2
+            .fSpc = 14
+
+            With Disp
+                Dim img As Image = .Image
+                cAutoSave2.subCheck(img, GameData.Images.gBitmap("check"), "洞窟から脱出したとき", False, True)
+
+                .Image = img
+            End With
+
+        End With
+
+        Disp.Controls.Add(cAutoSave2)
+
+        'BGMSE
+
+        lblBGM = New Label
+        With lblBGM
+            ' Placed just right of the slider, at 50 + 250 = 300, in the same rectangle Draw uses
+            ' for the value text.
+            .Location = New Point(300, 80)
+            .Size = New Size(50, 20)
+            .Font = New Font("MS UI Gothic", 14)
+            .TextAlign = ContentAlignment.TopCenter
+            .BackColor = Color.Transparent
+            .ForeColor = Color.White
+            ' Shows 0 until the slider raises Changing.
+            .Text = "0"
+            .Visible = True
+        End With
+        Disp.Controls.Add(lblBGM)
+
+        lblSE = New Label
+        With lblSE
+            .Location = New Point(300, 150)
+            .Size = New Size(50, 20)
+            .Font = New Font("MS UI Gothic", 14)
+            .TextAlign = ContentAlignment.TopCenter
+            .BackColor = Color.Transparent
+            .ForeColor = Color.White
+            .Text = "0"
+            .Visible = True
+        End With
+        Disp.Controls.Add(lblSE)
+
+
+        ' Captions go into the background once, each 30 pixels above its control.
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+            Dim fnt As New Font("MS UI Gothic", 14.0!)
+            Call Calc.drawText(g, "BGM", fnt, New RectangleF(50, 50, 100, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Call Calc.drawText(g, "SE", fnt, New RectangleF(50, 120, 100, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Call Calc.drawText(g, "オートセーブ", fnt, New RectangleF(50, 190, 200, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            fnt.Dispose()
+        End Using
+
+        Disp.Refresh()
+
+    End Sub
+
+    ''' <summary>
+    ''' Disabled before raising BackPressed so this screen takes no more input after leaving.
+    ''' </summary>
+    Private Sub コマンド_Clicked() Handles cPort.Clicked
+        Disp.Enabled = False
+
+        RaiseEvent BackPressed()
+
+    End Sub
+
+
+    '音量調節
+
+    Private Sub スクロール_Changing_BGM(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cBGM.Changing
+        ' Saves the setting and sets the live volume together, so the change takes effect without
+        ' leaving the screen.
+        lblBGM.Text = p1
+
+        GameData.Sound("bgm") = p1
+        GameData.Books.VolumeBGM = p1
+
+
+    End Sub
+    Private Sub スクロール_Changing_SE(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cSE.Changing
+        lblSE.Text = p1
+
+        GameData.Sound("se") = p1
+        GameData.Books.VolumeSE = p1
+
+
+    End Sub
+
+
+    Private Sub ラジオボタン_Clicked_AutoSave1(ByVal sender As Object, ByVal e As EventArgs) Handles cAutoSave1.Clicked
+        ' Stored under the key that LoadSettings reads back.
+        GameData.Sound("autosave1") = cAutoSave1.nBack
+
+    End Sub
+    Private Sub ラジオボタン_Clicked_AutoSave2(ByVal sender As Object, ByVal e As EventArgs) Handles cAutoSave2.Clicked
+        GameData.Sound("autosave2") = cAutoSave2.nBack
+
+    End Sub
+
+
+    Private Sub 閲覧() Handles cPlay.Clicked
+        GameData.Books.sWarning("お金")
+
+    End Sub
+
+    Public Delegate Sub BackHandler()
+
+End Class

@@ -1,0 +1,496 @@
+Partial Public Class SeaMapPanel
+
+    Public Event Dismissed As DismissedHandler
+    Public Event IslandChosen As IslandChosenHandler
+    Public Event MonsterEncountered As MonsterEncounteredHandler
+    Public Event PirateEncountered As PirateEncounteredHandler
+    Public Event AutoSaveRequested As AutoSaveHandler
+    Public Event DialogClosed As DialogClosedHandler
+
+    Private WithEvents Disp As PictureBox
+    Private WithEvents cPort As ActionButton
+    Private WithEvents cMap As PictureBox
+    Private MapMemory As Bitmap
+    Private WithEvents cList As ItemListBox
+    Private WithEvents cCMD As ActionButton
+    Private WithEvents cCancel As ActionButton
+
+    Private SelectID As Integer
+    Private Port() As ActionButton
+
+    Private Phase As MapMode
+
+    Private MeetingID As Integer
+    Private ShowItemList As Boolean
+    Private ShowAllIsland As Boolean
+    Private SelectRect As Rectangle
+
+    Public Sub SetSailing(ByVal flgAutoSave As Boolean)
+        Dim data As PlayerStats
+
+        ShowAllIsland = flgAutoSave
+
+        data = GameData.CurrentVoyage.GetPlayer()
+        If ShowAllIsland Then
+            ' MeetingID still holds the request chosen in cCMD_Pressed. SailingView zeroes it, so
+            ' this must run before SailingView.
+            GameData.Text.CompleteEntry(MeetingID)
+            data.Stat8 = 0
+            GameData.CurrentVoyage.UpdatePlayer(data)
+            GameData.CurrentVoyage.ResetRoute()
+        ElseIf data.Stat10 = 0 Then
+            GameData.CurrentVoyage.LoadSailingMap()
+            GameData.CurrentVoyage.GetMovedTime()
+        Else
+            data.Stat8 = 0
+            GameData.CurrentVoyage.UpdatePlayer(data)
+            GameData.CurrentVoyage.ResetRoute()
+        End If
+        ' The turn advances before the limit checks, so the turn just reached is the one tested.
+        GameData.Text.AdvanceTurns(1)
+
+        ' Autosave runs only while still inside the turn limit, and before the trial-end branch
+        ' below can show its dialog.
+        If CBool(GameData.Sound("autosave1")) AndAlso data.Stat1 > 0 Then
+            If GameData.Save.GetTurnLimit() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
+                RaiseEvent AutoSaveRequested()
+            End If
+        End If
+
+        ' Both turn limits must be equal and the turn must be within them, or the trial is over.
+        If GameData.Save.GetTurnLimit() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
+            Disp.Enabled = True
+            GameData.Books.PlayIslandBGM("島")
+            Call SailingView(True)
+
+            Call SetShowCMDList()
+
+            GameData.DrawVoyageReport(Disp)
+            Disp.BringToFront()
+        Else
+            GameData.DrawVoyageReport(Disp)
+            Disp.BringToFront()
+            ' The dialog is modal; DialogClosed is raised only after it has been closed and
+            ' disposed.
+            Dim carrier As New TrialEndForm
+            carrier.ShowDialog()
+            carrier.Dispose()
+            RaiseEvent DialogClosed()
+        End If
+    End Sub
+    Private Sub SetShowCMDList()
+        Dim data As PlayerStats
+        data = GameData.CurrentVoyage.GetPlayer()
+        ' With no current island (Stat1 = 0), both port commands are disabled.
+        If data.Stat1 = 0 Then
+            Port(0).Active = False
+            Port(1).Active = False
+            Exit Sub
+        End If
+        Dim island As ProfileRecord
+        island = GameData.Index.GetFromIslandID(data.Stat1)
+        ' Both commands need Stat7 of at least the island's Value5. Port(0) also needs Money of at
+        ' least SumJoinedPower, and Port(1) needs at least one guild request.
+        If data.Stat7 < island.Value5 Then
+            Port(0).Active = False
+            Port(1).Active = False
+        Else
+            If GameData.Progress.SumJoinedPower() > GameData.Text.Money Then
+                Port(0).Active = False
+            Else
+                Port(0).Active = True
+            End If
+            Dim SosikiPos As Collections.ArrayList
+            SosikiPos = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
+            If SosikiPos.Count > 0 Then
+                Port(1).Active = True
+            Else
+                Port(1).Active = False
+            End If
+        End If
+    End Sub
+    Private Sub SailingView(ByVal flg As Boolean)
+        Dim i As Integer
+
+        For i = 0 To Port.Length - 1
+            Port(i).Visible = flg
+        Next
+        cList.Visible = False
+        cMap.Visible = False
+        cCMD.Visible = False
+        cCancel.Visible = False
+
+        ' Repaints the map from the 出航 region at 310,160 and overlays 海図, which erases any route
+        ' line drawn earlier.
+        Using g As Graphics = Graphics.FromImage(cMap.Image)
+            With g
+                .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
+                .DrawImage(GameData.Images.GetGraphicFromClass("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
+            End With
+        End Using
+        cMap.Refresh()
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+            With g
+                .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 310, 470, New Rectangle(310, 470, 800, 120), GraphicsUnit.Pixel)
+                .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
+            End With
+        End Using
+        Disp.Refresh()
+
+        ' Leaving or re-entering the sailing view drops any picked request.
+        MeetingID = 0
+    End Sub
+    Public Sub ShowMap()
+        Call SailingView(True)
+        Call SetShowCMDList()
+
+        GameData.DrawVoyageReport(Disp)
+        With Disp
+            .BringToFront()
+            .Enabled = True
+        End With
+    End Sub
+    Private Sub cPort_Pressed() Handles cPort.Pressed
+        ' Disp is disabled before the event so further clicks are ignored while the handler runs.
+        Disp.Enabled = False
+        RaiseEvent Dismissed()
+    End Sub
+
+    ''' <summary>
+    ''' Phase is only 0 or 1. Any other value hides everything and draws nothing more.
+    ''' </summary>
+    Private Sub ShowCommand(ByVal mode As Integer)
+        Phase = CType(mode, MapMode)
+        Call SailingView(False)
+
+        Dim SosikiPos As Collections.ArrayList
+        Select Case Phase
+            Case MapMode.Island
+                '出航
+                Using g As Graphics = Graphics.FromImage(Disp.Image)
+                    g.DrawImage(GameData.Images.GetGraphicFromClass("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
+
+                    SosikiPos = GameData.CurrentVoyage.GetCargoList(True)
+                    If SosikiPos.Count > 0 Then
+                        Dim i As Integer
+                        Dim fnt As Font
+                        Dim card As Row
+                        Dim ItemType As ItemRecord2
+
+                        i = 0
+                        fnt = New Font("MS UI Gothic", 14)
+                        For Each card In SosikiPos
+                            With card
+                                ItemType = GameData.Index.GetFromItemID(CInt(.ItemID(0)))
+                                ' Cargo is laid out in columns of five. Item i goes to column i \
+                                ' 5 and row i Mod 5, so i = 7 sits at x 920, y 260.
+                                g.DrawImage(GameData.Images.GetGraphicFromClass(ItemType.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                                Calc.DrawText(g, .ItemID(1), fnt, New RectangleF(870 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, 50, 50), Color.White, StringAlignment.Near, StringAlignment.Far, False)
+                            End With
+                            i += 1
+                        Next
+                        fnt.Dispose()
+                    End If
+                End Using
+
+                cMap.Visible = True
+                cMap.BringToFront()
+
+                cCancel.Visible = True
+
+            Case MapMode.Request
+                Dim v As Collections.ArrayList
+                v = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
+                ' With no requests, every control stays hidden, cCancel included.
+                If v.Count > 0 Then
+                    cList.SetList(GameData.Table.GetMessageBoxFromID("討伐依頼"), v)
+                    cList.Visible = True
+
+                    cCMD.Visible = True
+                    cCMD.Active = False
+
+                    cCancel.Visible = True
+                End If
+        End Select
+    End Sub
+
+    Private Sub cMap_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cMap.Click
+        If SelectID > 0 Then
+            ' Picking the island the player is already on does nothing.
+            If SelectID <> GameData.Text.CurrentIsland Then
+                Disp.Enabled = False
+                RaiseEvent IslandChosen(SelectID)
+            End If
+        End If
+    End Sub
+    Private Sub cMap_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles cMap.MouseEnter
+        cMap.Focus()
+    End Sub
+    Private Sub cMap_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles cMap.MouseLeave
+        SelectID = 0
+    End Sub
+
+    Private Sub cMap_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cMap.MouseMove
+        Dim p As Color
+        p = MapMemory.GetPixel(e.X, e.Y)
+
+        Dim Area As Collection
+        Area = GameData.Index.GetPortList()
+
+        Dim key As String
+        ' The island is found by pixel colour. MapMemory's colour at the cursor, as six hex
+        ' digits, must equal a port's Note.
+        key = String.Format("{0:X2}{1:X2}{2:X2}", p.R, p.G, p.B)
+
+        Dim flg As Boolean
+        flg = False
+        Dim Tmp As ExtendedRecord
+        For Each Tmp In Area
+            With Tmp
+                If .Note = key Then
+                    ' Re-hovering the selected island or hovering the current one leaves flg
+                    ' False, so the route already drawn is not redrawn.
+                    If SelectID = .Id OrElse .Id = GameData.Text.CurrentIsland Then Exit For
+
+                    SelectID = .Id
+                    flg = True
+                    Exit For
+                End If
+            End With
+        Next
+        If flg Then
+            Dim ii_h As Integer
+            Dim ii_w As Integer
+            ii_h = SelectID
+            ii_w = GameData.Text.CurrentIsland
+            ' Link records match only as Metric1 = smaller id and Metric2 = larger id. The pair is
+            ' sorted so the route is found in either direction.
+            If ii_h > ii_w Then
+                ii_h = GameData.Text.CurrentIsland
+                ii_w = SelectID
+            End If
+
+            Dim List As Collection
+            List = GameData.Index.GetLinkIsland()
+            Dim p1 As Point
+            p1 = New Point(-1, -1)
+            Dim p2 As Point
+            p2 = New Point(0, 0)
+            Dim JyoreiNum As Integer
+            JyoreiNum = 0
+            Dim NowLoc As Point
+            Dim Obj As MetricSet
+            Using g As Graphics = Graphics.FromImage(cMap.Image)
+                With g
+                    .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
+                    .DrawImage(GameData.Images.GetGraphicFromClass("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
+
+                    For Each Obj In List
+                        With Obj
+                            If .Metric1 = ii_h AndAlso .Metric2 = ii_w Then
+                                ' p1.X = -1 marks that no waypoint has been read yet. The first
+                                ' matching link only sets the start point. Each later one adds the
+                                ' full-scale segment length and draws it at one tenth scale. For
+                                ' example, (1000,500) to (1300,900) adds 500 and draws
+                                ' (100,50)-(130,90). Links must be listed in route order.
+                                If p1.X >= 0 Then
+                                    ' JyoreiNum is an Integer, so the running total is rounded
+                                    ' after each segment is added.
+                                    JyoreiNum += Math.Sqrt((Math.Pow(Math.Abs(NowLoc.X - (.Metric4)), 2)) + (Math.Pow(Math.Abs(NowLoc.Y - (.Metric5)), 2)))
+
+                                    NowLoc.X = .Metric4
+                                    NowLoc.Y = .Metric5
+                                    p2.X = .Metric4 \ 10
+                                    p2.Y = .Metric5 \ 10
+
+                                    g.DrawLine(Pens.Red, p1, p2)
+
+                                    p1 = p2
+                                Else
+                                    p1.X = .Metric4 \ 10
+                                    p1.Y = .Metric5 \ 10
+
+                                    NowLoc.X = .Metric4
+                                    NowLoc.Y = .Metric5
+                                End If
+                            End If
+                        End With
+                    Next
+                End With
+            End Using
+
+
+            Using g As Graphics = Graphics.FromImage(Disp.Image)
+                Dim fnt As Font
+                fnt = New Font("MS UI Gothic", 14)
+
+                Dim DH As PlayerStats
+                DH = GameData.CurrentVoyage.GetPlayer()
+
+                '速度計算
+                Dim PorokSoku As Integer
+                Dim iSoku As ProfileRecord
+                ' Speed and crew factors come from the current island (Stat1), not the hovered
+                ' one.
+                iSoku = GameData.Index.GetFromIslandID(DH.Stat1)
+                ' The tests run from the highest tier down, so their order matters. With bonus B
+                ' and threshold V = Value14: B >= 4V gives x1.25, B >= 3V gives x1.1, B < V gives
+                ' x0.75, B < 2V gives x0.9, and otherwise x1. The result is rounded into an
+                ' Integer: Value8 10 gives 12.5, which rounds to 12.
+                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                    PorokSoku = iSoku.Value8 * 1.25
+                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                    PorokSoku = iSoku.Value8 * 1.1
+                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                    PorokSoku = iSoku.Value8 * 0.75
+                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                    PorokSoku = iSoku.Value8 * 0.9
+                Else
+                    PorokSoku = iSoku.Value8
+                End If
+                Dim BaseTick As Integer
+
+                Dim Kion As Integer
+                ' These are the same tiers as speed, but for sailors. They give 15, 12, 5, 8 or 10
+                ' as the divisor factor.
+                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                    Kion = 15
+                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                    Kion = 12
+                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                    Kion = 5
+                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                    Kion = 8
+                Else
+                    Kion = 10
+                End If
+                ' Days at sea are the distance divided by the crew factor times speed, plus one,
+                ' so even a zero-length route takes 1 day. Integer division truncates: 250 \ (10 *
+                ' 5) + 1 = 6. PorokSoku must not be 0, or this throws DivideByZeroException.
+                BaseTick = JyoreiNum \ (Kion * PorokSoku) + 1
+
+                Dim Syokuryo As Integer
+                Dim DayNum As Integer
+                Dim tmh As ExtendedRecord
+
+                DayNum = DH.Stat7
+                ' Food is days at sea times a per-day ration that grows with Stat7. For Stat7 = 25
+                ' and 6 days: 25 \ 20 gives (1+1)*6 = 12 with Flag1 set and a cook bonus of at
+                ' least 25. It gives (2+1)*6 = 18 with Flag1 and a smaller bonus, and (2+1)*6 = 18
+                ' without Flag1.
+                If DH.Flag1 Then
+                    If DayNum <= GameData.Progress.GetRoleBonus(ShipRole.Cook) Then
+                        Syokuryo = (DayNum \ 20 + 1) * BaseTick
+                    Else
+                        Syokuryo = (DayNum \ 12 + 1) * BaseTick
+                    End If
+                Else
+                    Syokuryo = (DayNum \ 10 + 1) * BaseTick
+                End If
+
+                tmh = GameData.Index.GetPortFromID(SelectID)
+                Dim IP2 As StatBlock2
+                IP2 = GameData.Master.GetStatsFromID(SelectID)
+
+                Calc.DrawText(g, tmh.Name & " 友好度 = " & IP2.Stamina & " 距離 = " & JyoreiNum, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, "予想航海日数 = " & BaseTick & " 必要食料 = " & Syokuryo & "(" & (DH.Stat3 * iSoku.Value10) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+
+                g.DrawImage(GameData.Images.GetGraphicFromClass("島技術"), SelectRect.Left, SelectRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
+                Calc.DrawText(g, IP2.Defense, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.Speed, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.Range, fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.Morale, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.Health, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, CStr(GameData.Master.GetRateText(IP2.Luck)), fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+
+                Dim item As Row
+                Dim ItemType As ItemRecord2
+                Dim i As Integer
+                Dim TmpS As Collections.ArrayList
+                TmpS = GameData.Master.GetItemsFromID(SelectID)
+
+                i = 0
+                For Each item In TmpS
+                    ItemType = GameData.Index.GetFromItemID(CInt(item.ItemID(0)))
+                    ' Goods go in a single row 60 pixels apart with no wrapping.
+                    g.DrawImage(GameData.Images.GetGraphicFromClass(ItemType.Name), 310 + i * 60, 520, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+
+                    Calc.DrawText(g, item.ItemID(1), fnt, New RectangleF(310 + i * 60, 570, 48, 18), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+                    i += 1
+                Next
+                Disp.Refresh()
+                fnt.Dispose()
+            End Using
+            cMap.Refresh()
+        ElseIf Not flg AndAlso key = "000000" Then
+            Using g As Graphics = Graphics.FromImage(cMap.Image)
+                g.DrawImage(GameData.Images.GetGraphicFromClass("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetGraphicFromClass("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
+            End Using
+            Using g As Graphics = Graphics.FromImage(Disp.Image)
+                g.DrawImage(GameData.Images.GetGraphicFromClass("出航"), 310, 470, New Rectangle(310, 470, 800, 120), GraphicsUnit.Pixel)
+            End Using
+            Disp.Refresh()
+
+            SelectID = 0
+
+            cMap.Refresh()
+        End If
+    End Sub
+
+    Private Sub cCMD_Pressed() Handles cCMD.Pressed
+        If Phase = MapMode.Request Then
+            Disp.Enabled = False
+            Dim HitID As GameState.QuestKind
+            Dim Dispose As Boolean
+
+            ' MeetingID is set by cList_GridChanged. cCMD is only active when a row with an ID was
+            ' selected.
+            HitID = GameData.Text.GetEntryKind(MeetingID)
+            Dispose = True
+            ShowAllIsland = False
+            GameData.CurrentVoyage.ResetRoute()
+
+            Select Case HitID
+                Case GameState.QuestKind.MonsterHunt
+                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryLocation(MeetingID))
+                Case GameState.QuestKind.PirateHunt
+                    RaiseEvent PirateEncountered(GameData.Text.GetEntryLocation(MeetingID))
+                Case GameState.QuestKind.MonsterSurvey
+                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryLocation(MeetingID))
+                Case GameState.QuestKind.PirateEscort
+                    RaiseEvent PirateEncountered(GameData.Text.GetEntryLocation(MeetingID))
+            End Select
+            If Dispose Then Exit Sub
+            GameData.Text.CompleteEntry(MeetingID)
+            Call SailingView(True)
+            Call SetShowCMDList()
+            GameData.DrawVoyageReport(Disp)
+            Disp.BringToFront()
+            Disp.Enabled = True
+        End If
+    End Sub
+
+    Private Sub cList_GridChanged(ByVal row As Integer, ByVal column As Integer) Handles cList.GridChanged
+        ' Without a selected row, MeetingID is cleared and the command stays inactive.
+        If cList.SelectedItemExists(row) Then
+            cCMD.Active = True
+            MeetingID = CInt(cList.SelectedItem(row, "ID"))
+        Else
+            cCMD.Active = False
+            MeetingID = 0
+        End If
+    End Sub
+
+    Public Delegate Sub DismissedHandler()
+    Public Delegate Sub IslandChosenHandler(ByVal IslandID As Integer)
+    Public Delegate Sub MonsterEncounteredHandler(ByVal MonsterID As Integer)
+    Public Delegate Sub AutoSaveHandler()
+    Public Delegate Sub DialogClosedHandler()
+    Public Delegate Sub PirateEncounteredHandler(ByVal PirateID As Integer)
+
+    Private Enum MapMode As Integer
+        Island = 0
+        Request = 1
+    End Enum
+End Class

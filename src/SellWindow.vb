@@ -1,0 +1,147 @@
+Partial Public Class SellWindow
+    Public Delegate Sub SaleCompletedHandler()
+
+    Public Event Completed As SaleCompletedHandler
+
+    Private WithEvents Disp As PictureBox
+
+    'ポート
+    Private WithEvents cPort As ActionButton
+    'アイテムリスト
+    Private WithEvents cList As ItemListBox
+    '売却
+    Private WithEvents cSell As ActionButton
+
+    Private 売却マス矩形 As Rectangle
+    Private 選択表示矩形 As Rectangle
+
+    Private Sub 売却物更新()
+        Dim list As ArrayList = GameData.Player.cjk()
+        If list.Count > 0 Then
+            cList.adv(GameData.Table.yk("買い取り屋"), GameData.Player.cjk())
+        Else
+            cList.Visible = False
+        End If
+
+        Dim f As New Font("MS UI Gothic", 14)
+        Using cg As Graphics = Graphics.FromImage(Disp.Image)
+
+            cg.DrawImage(GameData.Images.rj("買い取り屋"), 340, 530, New Rectangle(20, 530, 600, 20), GraphicsUnit.Pixel)
+
+            If list.Count = 0 Then
+                Calc.ut(cg, "所持アイテムがありません(装備しているものは売却できません)", f, New RectangleF(340, 530, 600, 40), Color.Yellow, StringAlignment.Near, StringAlignment.Near, False)
+            Else
+                Calc.ut(cg, "売却可能アイテム" & list.Count & "個(装備しているものは売却できません)", f, New RectangleF(340, 530, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            End If
+
+        End Using
+        f.Dispose()
+
+        Disp.Refresh()
+
+    End Sub
+
+    Private Sub 売却対象描画(ByVal ID As Integer)
+
+        Using cg As Graphics = Graphics.FromImage(Disp.Image)
+            ' The background is drawn 320 px right of its own coordinates, so an area is cleared
+            ' by copying its source rectangle to 320 + Left; an ID of 0 or less only clears the
+            ' cell.
+            cg.DrawImage(GameData.Images.rj("買い取り屋"), 320 + 売却マス矩形.Left, 0 + 売却マス矩形.Top, New Rectangle(売却マス矩形.Left, 売却マス矩形.Top, 売却マス矩形.Width, 売却マス矩形.Height), GraphicsUnit.Pixel)
+            If ID > 0 Then
+                Dim f As New Font("MS UI Gothic", 14)
+                Dim got As ArrayList = GameData.Player.cit(ID)
+                If got.Count > 0 Then
+                    Dim cnt As Integer = 0
+                    For Each item As Row In got
+                        ' Each content row is 40 px tall with a 27x40 icon and text 30 px to its
+                        ' right; the third row (cnt = 2) starts at Top + 80.
+                        cg.DrawImage(GameData.Images.rj("錬金" & item.wa(1)),
+                                     320 + 売却マス矩形.Left, 0 + 売却マス矩形.Top + cnt * 40, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
+                        Calc.ut(cg, GameData.Player.cir(item.wa(1)), f, New RectangleF(320 + 売却マス矩形.Left + 30, 0 + 売却マス矩形.Top + 40 * cnt, 売却マス矩形.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                        cnt += 1
+                    Next
+                End If
+                f.Dispose()
+            End If
+        End Using
+        Disp.Refresh()
+    End Sub
+
+
+
+    Public Sub Show()
+        売却物更新()
+        GameData.DrawVoyageReport(Disp)
+        Disp.BringToFront()
+        Disp.Enabled = True
+    End Sub
+
+    Private Sub 売却ポートクリック() Handles cPort.fxy
+        cSell.fxs = False
+        ' The window is disabled before Completed is raised, so the handler finds it inactive.
+        Disp.Enabled = False
+        RaiseEvent Completed()
+    End Sub
+
+
+    Private Sub アイテムクリック(ByVal num As Integer, ByVal where As Integer) Handles cList.fum
+        Dim ID As Integer
+        ID = CInt(cList.aeh(num, "ID"))
+        売却対象描画(ID)
+
+    End Sub
+
+    Private Sub アイテム毎確認値段の更新(ByVal num As Integer, ByVal where As Integer) Handles cList.ful
+
+        Dim amount As Integer = 0 '売却収入
+        Dim itemcount As Integer = 0 '売却数
+        Dim hasselect As Boolean = False
+        ' The count and price are rebuilt from every checked row on each change, so they always
+        ' match the current checks.
+        For i As Integer = 0 To cList.fuh
+            If cList.aei(i) Then ' 売却する場合
+                If hasselect = False Then
+                    hasselect = True
+                End If
+                amount += CInt(cList.aeh(i, "値段"))
+                itemcount += 1
+            End If
+        Next
+        cSell.fxs = hasselect
+
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+
+            Dim f As New Font("MS UI Gothic", 14)
+            ' Disp.Image keeps earlier drawing, so the old total is erased before the new one is
+            ' written.
+            g.DrawImage(GameData.Images.rj("買い取り屋"), 320 + 選択表示矩形.Left, 0 + 選択表示矩形.Top, 選択表示矩形, GraphicsUnit.Pixel)
+            Calc.ut(g, itemcount & "個売却 合計売却金額" & amount & "エニス", f, New RectangleF(320 + 選択表示矩形.Left, 0 + 選択表示矩形.Top, 選択表示矩形.Width, 選択表示矩形.Height), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            f.Dispose()
+        End Using
+        Disp.Refresh()
+
+    End Sub
+
+    Private Sub 売却確定クリック() Handles cSell.fxy
+        Dim amount As Integer
+        For i As Integer = 0 To cList.fuh
+            If cList.aei(i) = True Then ' 売却する場合
+                ' The sale total comes from what cjj returns for each item, not from the "値段"
+                ' column summed in the preview.
+                amount += GameData.Player.cjj(CInt(cList.aeh(i, "ID")))
+            End If
+        Next
+        GameData.Text.dnp(amount)
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+            g.DrawImage(GameData.Images.rj("買い取り屋"), 320 + 選択表示矩形.Left, 0 + 選択表示矩形.Top, 選択表示矩形, GraphicsUnit.Pixel)
+        End Using
+        Disp.Refresh()
+
+        cSell.fxs = False
+        cSell.aog()
+        売却物更新()
+        GameData.DrawVoyageReport(Disp)
+    End Sub
+
+End Class

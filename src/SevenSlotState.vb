@@ -1,0 +1,171 @@
+Partial Public Class SevenSlotState
+    ''' <summary>
+    ''' Seven counters saved as a semicolon-joined string in declaration order. Serialize and the
+    ''' restoring constructor must agree.
+    ''' </summary>
+    Private 条件 As Counter
+    Private 条件変数1 As Counter
+    Private 条件否定フラグ As Counter
+    Private 条件変数2 As Counter
+    Private 成功確率 As Counter
+    Private 失敗回数増加 As Counter
+    Private 成功 As Counter
+    ''' <summary>
+    ''' Eight ports cover seven counters; ReadValue shows which ports are mapped.
+    ''' </summary>
+    Public Enum Port
+        Port1 = 1
+        Port2 = 2
+        Port3 = 3
+        Port4 = 4
+        Port5 = 5
+        Port6 = 6
+        Port7 = 7
+        Port8 = 8
+    End Enum
+
+
+    Public Property Value1() As Integer
+        Get
+            Return 条件.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            条件.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value2() As Integer
+        Get
+            Return 条件変数1.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            条件変数1.プロパティ_数値 = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' True only for exactly 1. The setter stores 1 or 0.
+    ''' </summary>
+    Public Property Flag3() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 条件否定フラグ.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                条件否定フラグ.プロパティ_数値 = 1
+            Else
+                条件否定フラグ.プロパティ_数値 = 0
+            End If
+
+        End Set
+    End Property
+    Public Property Value4() As Integer
+        Get
+            Return 条件変数2.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            条件変数2.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value5() As Integer
+        Get
+            Return 成功確率.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            成功確率.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value6() As Integer
+        Get
+            Return 失敗回数増加.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            失敗回数増加.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Flag7() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 成功.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                成功.プロパティ_数値 = 1
+            Else
+                成功.プロパティ_数値 = 0
+            End If
+        End Set
+    End Property
+
+
+    ''' <summary>
+    ''' Port4 and Port5 fall to Case Else and return 0, while Port6 to Port8 read the fourth to
+    ''' sixth counters. 成功 has no port and is reached only through Flag7.
+    ''' </summary>
+    Public Function ReadValue(タグ As Port) As Integer
+        Dim 結果値 As Integer = 0
+        Select Case タグ
+            Case Port.Port1
+                結果値 = 条件.プロパティ_数値
+            Case Port.Port2
+                結果値 = 条件変数1.プロパティ_数値
+            Case Port.Port3
+                結果値 = 条件否定フラグ.プロパティ_数値
+            Case Port.Port6
+                結果値 = 条件変数2.プロパティ_数値
+            Case Port.Port7
+                結果値 = 成功確率.プロパティ_数値
+            Case Port.Port8
+                結果値 = 失敗回数増加.プロパティ_数値
+            Case Else
+                結果値 = 0
+        End Select
+        Return 結果値
+    End Function
+
+    Public Sub New(ByRef 引数 As String)
+        初期設定(引数)
+    End Sub
+    ''' <summary>
+    ''' 条件 2, 条件変数1 5, negation off, the next three 0 and success set give "2;5;0;0;0;0;1".
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim 結合データ(6) As String
+        結合データ(0) = 条件.プロパティ_数値
+        結合データ(1) = 条件変数1.プロパティ_数値
+        結合データ(2) = 条件否定フラグ.プロパティ_数値
+        結合データ(3) = 条件変数2.プロパティ_数値
+        結合データ(4) = 成功確率.プロパティ_数値
+        結合データ(5) = 失敗回数増加.プロパティ_数値
+        結合データ(6) = 成功.プロパティ_数値
+        Dim 結果値 As String = Join(結合データ, ";"c)
+        Return 結果値
+    End Function
+    ''' <summary>
+    ''' Needs seven numeric entries; fewer throw and extra ones are ignored. The counters are
+    ''' created with "ID" plus the first entry before being overwritten.
+    ''' </summary>
+    Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
+        Dim 保存データ As String = 内容
+        Dim 分解済みデータ() As String = 保存データ.Split(";"c)
+
+        初期設定("ID" + 分解済みデータ(0))
+        条件.プロパティ_数値 = CInt(分解済みデータ(0))
+        条件変数1.プロパティ_数値 = CInt(分解済みデータ(1))
+        条件否定フラグ.プロパティ_数値 = CInt(分解済みデータ(2))
+        条件変数2.プロパティ_数値 = CInt(分解済みデータ(3))
+        成功確率.プロパティ_数値 = CInt(分解済みデータ(4))
+        失敗回数増加.プロパティ_数値 = CInt(分解済みデータ(5))
+        成功.プロパティ_数値 = CInt(分解済みデータ(6))
+
+    End Sub
+End Class

@@ -1,0 +1,514 @@
+Partial Public Class ShipyardPanel
+    'キャンセル
+    Public Event Closed As ClosedHandler
+
+    'ウィンドウ
+    Private WithEvents Disp As PictureBox
+    '閉じるボタン
+    Private WithEvents cPort As ActionButton
+    '作成工事
+    Private WithEvents cList As ItemListBox
+    '大砲の一覧
+    Private WithEvents cSubList As ItemListBox
+    '作成ボタン
+    Private WithEvents cCMD As ActionButton
+    '個数
+    Private WithEvents csNum As ValueSlider
+    Private countButton As ActionButton
+    Private costButton As ActionButton
+    '船の情報
+    Private ship As PlayerStats
+    '選択した工事のID
+    Private selectedWork As Integer
+    '選択した大砲のID
+    Private selectedCannon As Integer
+    '設置する施設の費用
+    Private roomCosts() As Integer
+    '増設する施設の名前
+    Private extensionNames() As String
+    '設置する施設の名前
+    Private roomNames() As String
+    '船のステータスの表示場所
+
+    Private statusArea As Rectangle
+    Private WithEvents txtShipName As TextBox
+
+    Private messageArea As Rectangle
+    Private spareArea As Rectangle
+
+
+    '船のステータスの表示
+    Private Sub DrawStatus(ByVal workId As Integer)
+        Using g As Graphics = Graphics.FromImage(Disp.Image)
+            g.DrawImage(GameData.Images.GetImage("ドック"), 320 + statusArea.Left, 0 + statusArea.Top, statusArea, GraphicsUnit.Pixel)
+            Calc.FillShade(g, New Point(320 + statusArea.Left, 0 + statusArea.Top), New Size(statusArea.Width, statusArea.Height), Color.Black, 50)
+            Dim textFont As New Font("MS UI Gothic", 14)
+            Dim shipType As ProfileRecord
+
+            shipType = GameData.Index.GetShipType(ship.Stat1)   'デフォルトの船の情報
+            Dim iconSize As Size = GameData.Images.GetSize(shipType.Text & "東")
+            g.DrawImage(GameData.Images.GetImage("ドック"), 980, 200, New Rectangle(660, 200, 100, 100), GraphicsUnit.Pixel)
+            Dim iconArea As New Rectangle(270, 450, 100, 100)
+            g.DrawImage(GameData.Images.GetImage("ドック"), 320 + iconArea.Left, 0 + iconArea.Top, iconArea, GraphicsUnit.Pixel)
+            Calc.FillShade(g, New Point(320 + iconArea.Left, 0 + iconArea.Top), New Size(iconArea.Width, iconArea.Height), Color.Black, 50)
+            g.DrawImage(GameData.Images.GetImage(shipType.Text & "東"), _
+                          320 + iconArea.Left + (iconArea.Width - iconSize.Width) \ 2, _
+                          0 + iconArea.Top + (iconArea.Height - iconSize.Height) \ 2, _
+                          New Rectangle(0, 0, iconSize.Width, iconSize.Height), GraphicsUnit.Pixel)
+            Dim labels() As String = New String() {"耐久", "大砲", "船員数", "食料数", "貨物数", "砲弾数"}
+            Dim values() As String = New String(labels.Length - 1) {}
+            values(0) = ship.Stat10 & "/" & shipType.Value4
+            If ship.Stat2 > 0 Then
+                values(1) = GameData.CurrentVoyage.GetCannonName(ship.Stat2) & " " & ship.Stat11 & "門"
+            Else
+                values(1) = "大砲なし"
+            End If
+            values(2) = shipType.Value11 & " * " & ship.Stat4 & " = " & ship.Stat4 * shipType.Value11
+            values(3) = shipType.Value10 & " * " & ship.Stat3 & " = " & ship.Stat3 * shipType.Value10
+            values(4) = shipType.Value12 & " * " & ship.Stat5 & " = " & ship.Stat5 * shipType.Value12
+            values(5) = shipType.Value13 & " * " & ship.Stat6 & " = " & ship.Stat6 * shipType.Value13
+            Dim i As Integer
+            For i = 0 To labels.Length - 1
+                Calc.DrawText(g, labels(i), textFont, New RectangleF(320 + statusArea.Left, 0 + statusArea.Top + 25 * i, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, values(i), textFont, New RectangleF(320 + statusArea.Left + 70, 0 + statusArea.Top + 25 * i, 150, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Next
+            Dim hasRoom() As Boolean = New Boolean(5) {}
+            With ship
+                If .Flag1 Then
+                    hasRoom(0) = True
+                End If
+                'とりあえず増設防衛室
+                If .Flag3 Then
+                    hasRoom(1) = True
+                End If
+                'とりあえず増設作業室
+                If .Flag2 Then
+                    hasRoom(2) = True
+                End If
+                If .Flag4 Then
+                    hasRoom(3) = True
+                End If
+                If .Flag5 Then
+                    hasRoom(4) = True
+                End If
+                If .Flag6 Then
+                    hasRoom(5) = True
+                End If
+            End With
+            Calc.DrawText(g, "特殊室", textFont, New RectangleF(320 + statusArea.Left + 300, 0 + statusArea.Top + 0, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            For i = 0 To 5
+                If hasRoom(i) = True Then
+                    Calc.DrawText(g, roomNames(i), textFont, New RectangleF(320 + statusArea.Left + 300, 0 + statusArea.Top + 25 * (i + 1), 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                End If
+            Next
+            textFont.Dispose()
+        End Using
+        Disp.Refresh()
+    End Sub
+    Private Sub BuildWorkList()
+        '1の工事　2,3,4,5の拡張
+        Dim rows As New ArrayList
+
+        Dim current As PlayerStats
+        current = GameData.CurrentVoyage.GetShip()
+        If current.Stat1 > 0 Then
+            Dim shipType As ProfileRecord
+            shipType = GameData.Index.GetShipType(current.Stat1)
+            Dim i As Integer
+            Dim used As Integer = 0
+            Dim canRemove(3) As Boolean
+            Dim hasRoom(5) As Boolean
+
+            Dim stats As PlayerStats = current
+
+            Dim item As Row
+            item = New Row(3)
+            item.SetValue(0, 0)
+            item.SetValue(1, "")
+            item.SetValue(2, "")
+            item.SetValue(3, 25)
+            rows.Add(item)
+            used += stats.Stat4
+
+            For i = 1 To 5
+                If shipType.Value5 <= shipType.Value11 * i Then
+                    If (i) < stats.Stat4 Then
+                        canRemove(0) = True
+                    End If
+                    Exit For
+                End If
+            Next
+
+            used += stats.Stat3
+            If stats.Stat3 > 1 Then
+                canRemove(1) = True
+            End If
+
+            used += stats.Stat5
+            If stats.Stat5 > 0 AndAlso shipType.Value12 * current.Stat5 - GameData.CurrentVoyage.GetCargoUsed() >= shipType.Value12 Then
+                canRemove(2) = True
+            End If
+
+            used += stats.Stat6
+            If stats.Stat6 > 0 Then
+                canRemove(3) = True
+            End If
+
+            If stats.Flag1 = True Then
+                used += 1
+                hasRoom(0) = True
+            End If
+            If stats.Flag2 = True Then
+                used += 1
+                hasRoom(1) = True
+            End If
+            If stats.Flag3 = True Then
+                used += 1
+                hasRoom(2) = True
+            End If
+            If stats.Flag4 = True Then
+                used += 1
+                hasRoom(3) = True
+            End If
+            If stats.Flag5 = True Then
+                used += 1
+                hasRoom(4) = True
+            End If
+            If stats.Flag6 = True Then
+                used += 1
+                hasRoom(5) = True
+            End If
+            If stats.Stat10 < shipType.Value4 Then
+                Select Case shipType.Value2
+                    Case 1
+                        item = New Row(3)
+                        item.SetValue(0, 0)
+                        item.SetValue(1, "")
+                        item.SetValue(2, (shipType.Value4 - stats.Stat10) * 100)
+                        item.SetValue(3, 1)
+                        rows.Add(item)
+                    Case 2
+                        item = New Row(3)
+                        item.SetValue(0, 0)
+                        item.SetValue(1, "")
+                        item.SetValue(2, (shipType.Value4 - stats.Stat10) * 250)
+                        item.SetValue(3, 1)
+                        rows.Add(item)
+                    Case 3
+                        item = New Row(3)
+                        item.SetValue(0, 0)
+                        item.SetValue(1, "")
+                        item.SetValue(2, (shipType.Value4 - stats.Stat10) * 500)
+                        item.SetValue(3, 1)
+                        rows.Add(item)
+                End Select
+            End If
+
+            If shipType.Value9 > used Then
+                For i = 0 To 3
+                    item = New Row(3)
+                    item.SetValue(0, 0)
+                    item.SetValue(1, extensionNames(i) & "の増設")
+                    item.SetValue(2, 500)
+                    item.SetValue(3, i + 2)
+                    rows.Add(item)
+                Next
+                For i = 0 To 5
+                    If hasRoom(i) = False Then
+                        item = New Row(3)
+                        item.SetValue(0, 0)
+                        item.SetValue(1, roomNames(i) & "の設置")
+                        item.SetValue(2, roomCosts(i))
+                        item.SetValue(3, i + 6)
+                        rows.Add(item)
+                    End If
+                Next
+            End If
+            For i = 0 To 3
+                If canRemove(i) = True Then
+                    item = New Row(3)
+                    item.SetValue(0, 0)
+                    item.SetValue(1, extensionNames(i) & "の解体")
+                    item.SetValue(2, 500)
+                    item.SetValue(3, i + 12)
+                    rows.Add(item)
+                End If
+            Next
+            For i = 0 To 5
+                If hasRoom(i) = True Then
+                    item = New Row(3)
+                    item.SetValue(0, 0)
+                    item.SetValue(1, roomNames(i) & "の解体")
+                    item.SetValue(2, 500)
+                    item.SetValue(3, i + 16)
+                    rows.Add(item)
+                End If
+            Next
+            If stats.Stat2 = 0 Then
+                item = New Row(3)
+                item.SetValue(0, 0)
+                item.SetValue(1, "")
+                item.SetValue(2, "")
+                item.SetValue(3, 22)
+                rows.Add(item)
+            Else
+                Dim cannon As Territory = GameData.Index.GetCannon(stats.Stat2)
+                If stats.Stat11 < shipType.Value6 Then
+                    item = New Row(3)
+                    item.SetValue(0, 0)
+                    item.SetValue(1, "")
+                    item.SetValue(2, cannon.Multiplier)
+                    item.SetValue(3, 23)
+                    rows.Add(item)
+                End If
+                If stats.Stat11 > 0 Then
+                    item = New Row(3)
+                    item.SetValue(0, 0)
+                    item.SetValue(1, "")
+                    item.SetValue(2, cannon.Multiplier)
+                    item.SetValue(3, 24)
+                    rows.Add(item)
+                End If
+            End If
+            cList.SetItems(GameData.Table.GetColumns("ドック"), rows)
+            cList.Visible = True
+
+
+            cSubList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetCannonList())
+            cSubList.Visible = False
+
+        Else
+            cList.Visible = False
+
+            Dim messageFont As New Font("MS UI Gothic", 14)
+            Using g As Graphics = Graphics.FromImage(Disp.Image)
+
+                g.DrawImage(GameData.Images.GetImage("ドック"), 320 + statusArea.Left, 0 + statusArea.Top, statusArea, GraphicsUnit.Pixel)
+                Calc.FillShade(g, messageArea.Location, messageArea.Size, Color.Black, 50)
+                Calc.DrawText(g, "ここは船を持っている人が来るところだよ！", messageFont, CType(messageArea, RectangleF), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            End Using
+            Disp.Refresh()
+            messageFont.Dispose()
+        End If
+
+    End Sub
+
+    Public Sub Open()
+        BuildWorkList()
+
+        '船の情報を取得　→　ステータス　＆　建設手段の表示
+        ship = GameData.CurrentVoyage.GetShip()
+        If ship.Stat1 > 0 Then
+            'ステータスを表示
+            DrawStatus(0)
+        End If
+
+        GameData.DrawVoyageReport(Disp)
+        cCMD.Active = False
+        With Disp
+            .BringToFront()
+            .Enabled = True
+        End With
+    End Sub
+
+
+    'キャンセルボタン
+    Private Sub cPort_Pressed() Handles cPort.Pressed
+
+        cSubList.Visible = False
+        csNum.Visible = False
+        countButton.Visible = False
+        costButton.Visible = False
+        If cList.Visible = False Then
+            Using g As Graphics = Graphics.FromImage(Disp.Image)
+                g.DrawImage(GameData.Images.GetImage("ドック"), messageArea.Left, messageArea.Top, New Rectangle(messageArea.Left - 320, messageArea.Top - 0, messageArea.Width, messageArea.Height), GraphicsUnit.Pixel)
+            End Using
+            Disp.Refresh()
+        End If
+
+        Disp.Enabled = False
+        RaiseEvent Closed()
+    End Sub
+    Private Sub cList_ItemSelected() Handles cList.ItemSelected
+        '選択した番号から　ステータスへの変更
+        DrawStatus(selectedWork)
+    End Sub
+    Private Sub cList_ItemActivated(ByVal index As Integer, ByVal button As Integer) Handles cList.ItemActivated
+        Dim workId As Integer
+        workId = CInt(cList.GetValue(index, "ID"))
+        DrawStatus(workId)
+    End Sub
+    '作成工事選択
+    Private Sub cList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cList.GridChanged
+        If cList.IsChecked(index) = True Then
+
+            '1の工事　2,3,4,5の拡張　6,7,8,9,10,11の設置
+            selectedWork = CInt(cList.GetValue(index, "ID"))
+            'ステータスの変更
+            csNum.Visible = False
+            cSubList.Visible = False
+            countButton.Visible = False
+            costButton.Visible = False
+            txtShipName.Visible = False
+
+            Dim cost As Integer = 0
+            'とりあえず0
+            Dim shipType As ProfileRecord = GameData.Index.GetShipType(ship.Stat1)
+            Select Case selectedWork
+                Case 1
+                    'IDが１のもの
+                    '改修ドック
+                    Dim current As PlayerStats = GameData.CurrentVoyage.GetShip()
+                    With current
+                        '工事に基づく費用を保管
+                        Select Case shipType.Value2
+                            Case 1
+                                cost = (shipType.Value4 - .Stat10) * 100
+                            Case 2
+                                cost = (shipType.Value4 - .Stat10) * 250
+                            Case 3
+                                cost = (shipType.Value4 - .Stat10) * 500
+                        End Select
+                    End With
+                Case 2, 3, 4, 5
+                    'IDが２～5のもの
+                    '増設ドック
+                    cost = 500
+                Case 6, 7, 8, 9, 10, 11
+                    'IDが6～11のもの
+                    '設置
+                    cost = roomCosts(selectedWork - 6)
+                Case 12, 13, 14, 15
+                    '増設ドックの解体
+                    cost = 500
+                Case 16, 17, 18, 19, 20, 21
+                    '設置ドックの解体
+                    cost = 500
+                Case 22
+                    '大砲の設置
+                    csNum.MaxCount = shipType.Value6
+                    If cSubList.SelectedRow >= 0 Then
+                        cSubList.SetChecked(cSubList.SelectedRow, False)
+                    End If
+
+                    cSubList.Visible = True
+                    countButton.Visible = False
+                    costButton.Visible = False
+                Case 23
+                    '大砲の増設
+                    csNum.MaxCount = shipType.Value6 - ship.Stat11
+                    csNum.Visible = True
+                    countButton.Visible = True
+                    costButton.Visible = True
+                Case 24
+                    '大砲の解体
+                    csNum.MaxCount = ship.Stat11
+                    csNum.Visible = True
+                    countButton.Visible = True
+                    costButton.Visible = True
+                Case 25
+                    '改称
+                    txtShipName.Visible = True
+                    txtShipName.Text = ""
+            End Select
+            If selectedWork <> 25 Then
+                If cost > 0 AndAlso cost <= GameData.Text.Money Then
+                    cCMD.Active = True
+                Else
+                    cCMD.Active = False
+                End If
+            Else
+                cCMD.Active = False
+            End If
+        Else
+            selectedWork = 0
+            csNum.Visible = False
+            cSubList.Visible = False
+            countButton.Visible = False
+            cCMD.Active = False
+
+            costButton.Visible = False
+            txtShipName.Visible = False
+        End If
+    End Sub
+
+    Private Sub csNum_ValueChanged(ByRef value As Integer, ByRef result As Boolean) Handles csNum.ValueChanged
+
+    End Sub
+    '個数の増減
+    Private Sub csNum_NumberChanged(ByVal index As Integer, ByVal count As Integer) Handles csNum.NumberChanged
+        UpdateCost(count)
+    End Sub
+
+    'あと個数の制限
+    Private Sub UpdateCost(ByVal count As Integer)
+        countButton.Caption = CStr(count)
+        Dim cannonId As Integer = 0
+        Dim cost As Integer = 0
+        Dim checkMoney As New Boolean      '費用の制限
+        checkMoney = True
+        Select Case selectedWork
+            Case 22
+                '大砲の設置
+                If cSubList.SelectedRow >= 0 Then
+                    cannonId = CInt(cSubList.GetValue(cSubList.SelectedRow, "ID"))
+                    Dim cannon As Territory = GameData.Index.GetCannon(cannonId)
+                    cost = cannon.Multiplier * count
+                End If
+            Case 23
+                '大砲の増設
+                Dim cannon As Territory = GameData.Index.GetCannon(ship.Stat2)
+                cost = cannon.Multiplier * count
+                cannonId = ship.Stat2
+            Case 24
+                '大砲の解体
+                Dim cannon As Territory = GameData.Index.GetCannon(ship.Stat2)
+                cannonId = ship.Stat2
+                cost = cannon.Multiplier * count
+                checkMoney = False
+        End Select
+        If count > 0 AndAlso cannonId > 0 Then
+            If checkMoney = False OrElse cost <= GameData.Text.Money Then
+                cCMD.Active = True
+                costButton.Caption = CStr(cost)
+                Exit Sub
+            End If
+        End If
+        cCMD.Active = False
+        costButton.Caption = CStr(cost)
+
+    End Sub
+    '大砲を選択
+    Private Sub cSubList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cSubList.GridChanged
+        If cSubList.IsChecked(index) = True Then
+            csNum.Visible = True
+            countButton.Visible = True
+            costButton.Visible = True
+            selectedCannon = CInt(cSubList.GetValue(index, "ID"))
+            UpdateCost(csNum.Count)
+        Else
+            csNum.Visible = False
+            countButton.Visible = False
+            costButton.Visible = False
+            selectedCannon = 0
+        End If
+    End Sub
+    Private Sub txtShipName_KeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs) Handles txtShipName.KeyPress
+        Select Case e.KeyChar
+            Case "."c, ":"c, ";"c, ","c, "/"c, "\"c
+                e.Handled = True
+        End Select
+
+        If Me.txtShipName.Text <> "" AndAlso txtShipName.Text.Length <= 8 Then
+            cCMD.Active = True
+            If GameData.Text.Money < 100 Then
+                cCMD.Active = False
+            End If
+        Else
+            cCMD.Active = False
+        End If
+
+    End Sub
+
+    Public Delegate Sub ClosedHandler()
+End Class

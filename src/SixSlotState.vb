@@ -1,0 +1,161 @@
+''' <summary>
+''' Six counters saved as a semicolon-joined string. The last two are exposed as Boolean flags
+''' rather than integer properties.
+''' </summary>
+Public Class SixSlotState
+    Private 判定条件 As Counter
+    Private ステータス As Counter
+    Private 判定条件2 As Counter
+    Private 判定条件4 As Counter
+    Private 成功確率 As Counter
+    Private 失敗回数増加 As Counter
+    Public Enum Lane
+        Lane1 = 1
+        Lane2 = 2
+        Lane3 = 3
+        Lane4 = 4
+        Lane5 = 5
+    End Enum
+
+    ''' <summary>
+    ''' Lane5 returns 成功確率 raw, so it can exceed 1 after a restore while Flag5 reads False. 失敗回数増加
+    ''' has no lane. Unknown tags return 0.
+    ''' </summary>
+    Public Function ReadValue(タグ As Lane) As Integer
+        Dim 結果値 As Integer
+
+        Select Case タグ
+            Case Lane.Lane1
+                結果値 = 判定条件.プロパティ_数値
+            Case Lane.Lane2
+                結果値 = ステータス.プロパティ_数値
+            Case Lane.Lane3
+                結果値 = 判定条件2.プロパティ_数値
+            Case Lane.Lane4
+                結果値 = 判定条件4.プロパティ_数値
+            Case Lane.Lane5
+                結果値 = 成功確率.プロパティ_数値
+            Case Else
+                結果値 = 0
+        End Select
+
+        Return 結果値
+    End Function
+
+    Public Property Value1() As Integer
+        Get
+            Return 判定条件.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            判定条件.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value2() As Integer
+        Get
+            Return ステータス.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            ステータス.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value3() As Integer
+        Get
+            Return 判定条件2.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            判定条件2.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value4() As Integer
+        Get
+            Return 判定条件4.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            判定条件4.プロパティ_数値 = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' True only for exactly 1. The setter stores 1 or 0.
+    ''' </summary>
+    Public Property Flag6() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 失敗回数増加.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                失敗回数増加.プロパティ_数値 = 1
+            Else
+                失敗回数増加.プロパティ_数値 = 0
+
+            End If
+        End Set
+    End Property
+    ''' <summary>
+    ''' The same 1-or-0 rule applies to 成功確率, which ReadValue also returns as a number.
+    ''' </summary>
+    Public Property Flag5() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 成功確率.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                成功確率.プロパティ_数値 = 1
+            Else
+                成功確率.プロパティ_数値 = 0
+            End If
+        End Set
+    End Property
+    Private Sub 初期設定(ByRef 引数 As String)
+        判定条件 = New Counter(引数, 0, "")
+        ステータス = New Counter(引数, 0, "")
+        判定条件2 = New Counter(引数, 0, "")
+        判定条件4 = New Counter(引数, 0, "")
+        成功確率 = New Counter(引数, 0, "")
+        失敗回数増加 = New Counter(引数, 0, "")
+    End Sub
+    Public Sub New(ByRef 引数 As String)
+        初期設定(引数)
+    End Sub
+    ''' <summary>
+    ''' Values 1, 3, 0 and 7 with Flag5 set and Flag6 clear give "1;3;0;7;1;0".
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim 結合データ(5) As String
+        結合データ(0) = 判定条件.プロパティ_数値
+        結合データ(1) = ステータス.プロパティ_数値
+        結合データ(2) = 判定条件2.プロパティ_数値
+        結合データ(3) = 判定条件4.プロパティ_数値
+        結合データ(4) = 成功確率.プロパティ_数値
+        結合データ(5) = 失敗回数増加.プロパティ_数値
+        Dim 結果値 As String = Join(結合データ, ";"c)
+        Return 結果値
+    End Function
+    ''' <summary>
+    ''' The counters are created with "ID" plus the fourth entry, not the first. Needs six numeric
+    ''' entries, and extra ones are ignored.
+    ''' </summary>
+    Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
+        Dim 保存データ As String = 内容
+        Dim 分解済みデータ() As String = 保存データ.Split(";"c)
+
+        初期設定("ID" + 分解済みデータ(3))
+        判定条件.プロパティ_数値 = CInt(分解済みデータ(0))
+        ステータス.プロパティ_数値 = CInt(分解済みデータ(1))
+        判定条件2.プロパティ_数値 = CInt(分解済みデータ(2))
+        判定条件4.プロパティ_数値 = CInt(分解済みデータ(3))
+        成功確率.プロパティ_数値 = CInt(分解済みデータ(4))
+        失敗回数増加.プロパティ_数値 = CInt(分解済みデータ(5))
+    End Sub
+End Class

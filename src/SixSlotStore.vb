@@ -1,0 +1,152 @@
+Partial Public Class SixSlotStore
+    ''' <summary>
+    ''' Six counters saved as a semicolon-joined string in declaration order.
+    ''' </summary>
+    Private 判定条件 As Counter
+    Private 判定条件2 As Counter
+    Private 判定条件3 As Counter
+    Private 判定条件4 As Counter
+    Private 成功確率 As Counter
+    Private 失敗回数増加 As Counter
+    Public Enum Bank
+        Bank1 = 1
+        Bank2 = 2
+        Bank3 = 3
+        Bank4 = 4
+        Bank5 = 5
+    End Enum
+
+    ''' <summary>
+    ''' Bank4 returns 判定条件4 raw, the same counter Flag4 reads. 失敗回数増加 has no bank. Unknown tags
+    ''' return 0.
+    ''' </summary>
+    Public Function ReadValue(タグ As Bank) As Integer
+        Dim 結果値 As Integer
+
+        Select Case タグ
+            Case Bank.Bank1
+                結果値 = 判定条件.プロパティ_数値
+            Case Bank.Bank2
+                結果値 = 判定条件2.プロパティ_数値
+            Case Bank.Bank3
+                結果値 = 判定条件3.プロパティ_数値
+            Case Bank.Bank4
+                結果値 = 判定条件4.プロパティ_数値
+            Case Bank.Bank5
+                結果値 = 成功確率.プロパティ_数値
+            Case Else
+                結果値 = 0
+        End Select
+
+        Return 結果値
+    End Function
+
+    Public Property Value1() As Integer
+        Get
+            Return 判定条件.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            判定条件.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value2() As Integer
+        Get
+            Return 判定条件2.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            判定条件2.プロパティ_数値 = value
+        End Set
+    End Property
+    Public Property Value3() As Integer
+        Get
+            Return 判定条件3.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            判定条件3.プロパティ_数値 = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' True only for exactly 1. A restored 2 reads False here although ReadValue(Bank4) returns 2.
+    ''' </summary>
+    Public Property Flag4() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 判定条件4.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                判定条件4.プロパティ_数値 = 1
+            Else
+                判定条件4.プロパティ_数値 = 0
+            End If
+        End Set
+    End Property
+    Public Property Value5() As Integer
+        Get
+            Return 成功確率.プロパティ_数値
+        End Get
+        Set(ByVal value As Integer)
+            成功確率.プロパティ_数値 = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The same 1-or-0 rule applies to 失敗回数増加.
+    ''' </summary>
+    Public Property Flag6() As Boolean
+        Get
+            Dim 結果値 As Boolean
+            If 失敗回数増加.プロパティ_数値 = 1 Then
+                結果値 = True
+            Else
+                結果値 = False
+            End If
+            Return 結果値
+        End Get
+        Set(ByVal value As Boolean)
+            If value = True Then
+                失敗回数増加.プロパティ_数値 = 1
+            Else
+                失敗回数増加.プロパティ_数値 = 0
+
+            End If
+        End Set
+    End Property
+    Public Sub New(ByRef 引数 As String)
+        初期設定(引数)
+    End Sub
+    ''' <summary>
+    ''' Values 2, 0 and 5, Flag4 set, 30 and Flag6 clear give "2;0;5;1;30;0".
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim 結合データ(5) As String
+        結合データ(0) = 判定条件.プロパティ_数値
+        結合データ(1) = 判定条件2.プロパティ_数値
+        結合データ(2) = 判定条件3.プロパティ_数値
+        結合データ(3) = 判定条件4.プロパティ_数値
+        結合データ(4) = 成功確率.プロパティ_数値
+        結合データ(5) = 失敗回数増加.プロパティ_数値
+        Dim 結果値 As String = Join(結合データ, ";"c)
+        Return 結果値
+    End Function
+    ''' <summary>
+    ''' The counters are created with "ID" plus the third entry before being overwritten. Needs six
+    ''' numeric entries, and extra ones are ignored.
+    ''' </summary>
+    Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
+        Dim 保存データ As String = 内容
+        Dim 分解済みデータ() As String = 保存データ.Split(";"c)
+
+        初期設定("ID" + 分解済みデータ(2))
+        判定条件.プロパティ_数値 = CInt(分解済みデータ(0))
+        判定条件2.プロパティ_数値 = CInt(分解済みデータ(1))
+        判定条件3.プロパティ_数値 = CInt(分解済みデータ(2))
+        判定条件4.プロパティ_数値 = CInt(分解済みデータ(3))
+        成功確率.プロパティ_数値 = CInt(分解済みデータ(4))
+        失敗回数増加.プロパティ_数値 = CInt(分解済みデータ(5))
+    End Sub
+End Class

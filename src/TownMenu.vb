@@ -1,0 +1,123 @@
+Public Class TownMenu
+    Public Delegate Sub ShopSelectedHandler(ShopName As String)
+    Public Delegate Sub CommandHandler(cmdName As String)
+    Public Delegate Sub MenuClosedHandler()
+
+    Public Event ShopSelected As ShopSelectedHandler
+    Public Event CommandInvoked As CommandHandler
+    Public Event Closed As MenuClosedHandler
+
+    Private WithEvents Disp As PictureBox
+    Private cmd() As CellControl = New CellControl(14) {}
+    Private ToolTipLabel As Label
+    Private Sub TownMenu_CmdClick(ByVal CmdName As String)
+        If Me.Disp.Visible = False Then Exit Sub
+        If Me.Disp.Enabled = False Then Exit Sub
+        ' Disabling here drops further clicks until Open enables the screen again, so a choice is
+        ' routed only once.
+        Me.Disp.Enabled = False
+
+        Select Case CmdName
+            Case "錬金", "武器屋", "造船所", "ドック", "交易所", "買い取り屋", "編成", "酒場", "ギルド", "洞窟探検", "システム", "情報", "出航"
+                RaiseEvent ShopSelected(CmdName)
+            Case "セーブ"
+                RaiseEvent CommandInvoked("save")
+            Case "ロード"
+                RaiseEvent CommandInvoked("load")
+        End Select
+    End Sub
+
+
+    Private Sub cmd_MouseEnter(ByVal CmdName As String)
+        Me.ToolTipLabel.Text = CmdName
+    End Sub
+    Private Sub cmd_MouseLeave()
+        Me.ToolTipLabel.Text = ""
+    End Sub
+
+    ''' <summary>
+    ''' 町メニューを開かせる
+    ''' </summary>
+    Public Sub Open()
+        Call GameData.DrawVoyageReport(Me.Disp)
+        ' Only when the current stage equals the stage count, and Text.Stage exceeds neither, does
+        ' the menu become usable. Otherwise the trial-end dialog runs, Closed is raised and Disp
+        ' stays disabled.
+        If GameData.Save.CurrentStage() = GameData.Index.StageCount() AndAlso GameData.Text.Stage <= GameData.Save.CurrentStage() AndAlso GameData.Text.Stage <= GameData.Index.StageCount() Then
+            With Me.Disp
+                .BringToFront()
+                .Enabled = True
+            End With
+        Else
+            Me.Disp.BringToFront()
+
+            Dim フォーム As New TrialEndForm
+            フォーム.ShowDialog()
+            ' A form shown with ShowDialog is not disposed when it closes, so it is disposed here.
+            Call フォーム.Dispose()
+
+            RaiseEvent Closed()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' 町メニューを作る
+    ''' </summary>
+    Public Sub New(ByRef fm As Form)
+        MyBase.New()
+
+        Me.Disp = New PictureBox
+        Dim cnv As New Bitmap(fm.Width, fm.Height)
+        Using g As Graphics = Graphics.FromImage(cnv)
+            g.DrawImage(GameData.Images.部品("出航"), 0, 0, New Rectangle(0, 0, cnv.Width, cnv.Height), GraphicsUnit.Pixel)
+        End Using
+
+        With Me.Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(fm.Width, fm.Height)
+            .Image = cnv
+            ' Clicks are ignored until Open enables the screen.
+            .Enabled = False
+            .Visible = True
+        End With
+        fm.Controls.Add(Me.Disp)
+
+        ' v1, v2 and msg are read by the same index and must each hold 15 entries to match
+        ' cmd(14).
+        Dim v1 As Integer() = {0, 1, 1, 1, 0, 0, 2, 0, 2, 1, 2, 3, 2, 3, 3}
+        Dim v2 As Integer() = {3, 3, 2, 1, 0, 2, 2, 1, 1, 0, 0, 2, 3, 0, 1}
+        Dim cmd As CellControl
+        Dim msg As String() = {"出航", "造船所", "ドック", "交易所", "武器屋", "買い取り屋", "錬金", "編成", "酒場", "ギルド", "洞窟探検", "情報", "システム", "セーブ", "ロード"}
+
+        For i% = 0 To 14
+            ' Four buttons per row on a 55px pitch. For example, i=14 gives column 2, row 3, at
+            ' (685, 349).
+            Me.cmd(i) = New CellControl(New Point(575 + (i Mod 4) * 55, 184 + (i \ 4) * 55), New Size(50, 50), CellControl.CheckBoxStyle.Button, 0)
+            cmd = Me.cmd(i)
+            With cmd
+                .画像設置(Me.Disp.Image, GameData.Images.部品("メニュbase"), GameData.Images.部品("メニュover"), 50, 50, v1(i), v2(i), msg(i))
+                .Visible = True
+                .Enabled = True
+            End With
+            ' The Tag holds the command name that TownMenu_CmdClick matches on.
+            Me.cmd(i).Tag = msg(i)
+            AddHandler cmd.クリックされた, AddressOf TownMenu_CmdClick
+            AddHandler cmd.マウスが来た, AddressOf cmd_MouseEnter
+            AddHandler cmd.マウスが去った, AddressOf cmd_MouseLeave
+            Me.Disp.Controls.Add(Me.cmd(i))
+        Next
+
+        Me.ToolTipLabel = New Label
+        With Me.ToolTipLabel
+            .Location = New Point(575, 422)
+            .Size = New Size(120, 25)
+            .Font = New Font("MS UI Gothic", 14)
+            .ForeColor = Color.White
+            .TextAlign = ContentAlignment.MiddleLeft
+            .BackColor = Color.Transparent
+        End With
+        Me.Disp.Controls.Add(Me.ToolTipLabel)
+    End Sub
+
+
+End Class
