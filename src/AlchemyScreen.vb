@@ -158,13 +158,13 @@ Public Class AlchemyScreen
     '************************************************************************
     '錬金（クラフト）
     '************************************************************************
-    Private Sub リスト_ProcClicked_Rist() Handles cList.ProcSelected
+    Private Sub リスト_ProcClicked_Rist() Handles cList.PointerLeft
         ' Returns the preview to the chosen item after a drag-over showed another row.
         Call Drawing(pSelectID)
 
     End Sub
 
-    Private Sub リスト_ProcDragOver(ByVal intID As Integer, ByVal intY As Integer) Handles cList.ProcDragOver
+    Private Sub リスト_ProcDragOver(ByVal intID As Integer, ByVal intY As Integer) Handles cList.ItemPointed
 
         ' This is a hover preview only, and pSelectID is left unchanged.
         Dim xid As Integer = CInt(cList.Find(intID, "ID"))
@@ -173,7 +173,7 @@ Public Class AlchemyScreen
 
     End Sub
 
-    Private Sub リスト_ProcClicked(ByVal intID As Integer, ByVal intY As Integer) Handles cList.ProcClicked
+    Private Sub リスト_ProcClicked(ByVal intID As Integer, ByVal intY As Integer) Handles cList.SelectionChanged
 
         If cList.fAlive(intID) Then
             pSelectID = CInt(cList.Find(intID, "ID"))
@@ -193,7 +193,7 @@ Public Class AlchemyScreen
 
         End If
     End Sub
-    Private Sub リスト_ProcClicked_Subrist(ByVal intID As Integer, ByVal intY As Integer) Handles cSubList.ProcClicked
+    Private Sub リスト_ProcClicked_Subrist(ByVal intID As Integer, ByVal intY As Integer) Handles cSubList.SelectionChanged
 
         If cSubList.fAlive(intID) Then
 
@@ -229,8 +229,8 @@ Public Class AlchemyScreen
         Dim xPos As Point = New Point(320 + (800 - xSize.Width) \ 2, 0 + (600 - xSize.Height) \ 2)
 
         Dim xBmp As Bitmap = Overlays.yBitmap(Disp)
-        Calc.drawTable(xBmp, xPos, xSize, Color.Black, 50)
-        Calc.drawBorder(xBmp, xPos, xSize, Color.Gold, 1)
+        Calc.FillShade(xBmp, xPos, xSize, Color.Black, 50)
+        Calc.DrawFrame(xBmp, xPos, xSize, Color.Gold, 1)
 
 
         Using g As Graphics = Graphics.FromImage(xBmp)

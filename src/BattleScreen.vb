@@ -199,16 +199,16 @@ Public Class BattleScreen
             If enemySlots(j) > 0 Then
                 Dim foe As Unit = enemies("ID" & enemySlots(j))
                 With foe
-                    Painter.DrawText(g, .Label, statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(g, .Label, statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
 
                     If analysisFlag.GetValue() = 1 Then '解析スキル
-                        Painter.DrawText(g, .Shield, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
+                        Calc.DrawText(g, .Shield, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
                     Else
-                        Painter.DrawText(g, "不明", statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
+                        Calc.DrawText(g, "不明", statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
 
 
-                    Painter.DrawText(g, 0, statusFont, New RectangleF(posX + 205, posY + 35, 40, 30), Color.White, StringAlignment.Near, StringAlignment.Far)
+                    Calc.DrawText(g, 0, statusFont, New RectangleF(posX + 205, posY + 35, 40, 30), Color.White, StringAlignment.Near, StringAlignment.Far)
 
                     Dim imageName As String = "縮小" & .Name
                     Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
@@ -230,11 +230,11 @@ Public Class BattleScreen
             If playerSlots(j) > 0 Then
                 Dim member As Colony = partyMembers("ID" & playerSlots(j))
                 With member
-                    Painter.DrawText(g, GameData.Progress.GetBaseName(playerSlots(j)), statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(g, GameData.Progress.GetBaseName(playerSlots(j)), statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
 
-                    Painter.DrawText(g, .Stock, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(g, .Stock, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
 
-                    Painter.DrawText(g, .Reserve, statusFont, New RectangleF(posX + 205, posY + 35, 40, 30), Color.White, StringAlignment.Near, StringAlignment.Far)
+                    Calc.DrawText(g, .Reserve, statusFont, New RectangleF(posX + 205, posY + 35, 40, 30), Color.White, StringAlignment.Near, StringAlignment.Far)
 
                     Dim imageName As String = "縮小" & GameData.Progress.GetSailorName(playerSlots(j))
                     Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
@@ -368,7 +368,7 @@ Public Class BattleScreen
         Dim area As RectangleF = New RectangleF(560 - halfWidth, 300, 2 * halfWidth, 60)
         g.DrawImage(GameData.Images.GetImage("洞窟戦闘"), area.Left, area.Top, area, GraphicsUnit.Pixel)
         If message <> "" Then
-            Painter.DrawText(g, message, messageFont, area, Color.White, StringAlignment.Center, StringAlignment.Far)
+            Calc.DrawText(g, message, messageFont, area, Color.White, StringAlignment.Center, StringAlignment.Far)
         End If
 
     End Sub
@@ -412,14 +412,14 @@ Public Class BattleScreen
                 'ビットブロック転送
                 allyG.DrawImage(Disp.Image, 0, 0, New Rectangle(allyArrows(j).Left, allyArrows(j).Top, allyArrows(j).Width, allyArrows(j).Height), GraphicsUnit.Pixel)
 
-                Painter.DrawFrame(allyG, New Point(0, 0), New Size(allyArrows(j).Width, allyArrows(j).Height), Color.Aqua, 20)
+                Calc.FillShade(allyG, New Point(0, 0), New Size(allyArrows(j).Width, allyArrows(j).Height), Color.Aqua, 20)
                 Dim column As Integer = j Mod 3
                 If column = 0 Then
-                    Painter.DrawText(allyG, "待機", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(allyG, "待機", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     If actorSkills(column) > 0 Then
                         Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
-                        Painter.DrawText(allyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
+                        Calc.DrawText(allyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
                 End If
             End Using
@@ -427,14 +427,14 @@ Public Class BattleScreen
                 'ビットブロック転送
                 enemyG.DrawImage(Disp.Image, 0, 0, New Rectangle(enemyArrows(j).Left, enemyArrows(j).Top, enemyArrows(j).Width, enemyArrows(j).Height), GraphicsUnit.Pixel)
 
-                Painter.DrawFrame(enemyG, New Point(0, 0), New Size(enemyArrows(j).Width, enemyArrows(j).Height), Color.Aqua, 20)
+                Calc.FillShade(enemyG, New Point(0, 0), New Size(enemyArrows(j).Width, enemyArrows(j).Height), Color.Aqua, 20)
                 Dim column As Integer = j Mod 3
                 If column = 0 Then
-                    Painter.DrawText(enemyG, "通常攻撃", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(enemyG, "通常攻撃", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     If actorSkills(column) > 0 Then
                         Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
-                        Painter.DrawText(enemyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
+                        Calc.DrawText(enemyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
                 End If
 
@@ -485,7 +485,7 @@ Public Class BattleScreen
                         Dim sailor As StatBlock = GameData.Progress.GetSailor(.ActorId)
                         Dim member As Colony = partyMembers("ID" & .ActorId)
                         If Not member.IsAlerted Then
-                            Dim row As New MenuRow(2)
+                            Dim row As New Row(2)
                             row.SetColumn(0, .Id)
                             If .Initiative < 100 Then
                                 Dim rate As Double = 1 + (GetPlayerEffectTotal(.ActorId, EffectKind.Speed) / 100)
@@ -502,7 +502,7 @@ Public Class BattleScreen
                     Else
                         Dim foe As Unit = enemies("ID" & .ActorId)
                         If foe.Shield > 0 Then
-                            Dim row As New MenuRow(2)
+                            Dim row As New Row(2)
                             row.SetColumn(0, .Id)
                             If .Initiative < 100 Then
                                 Dim rate As Double = 1 + (GetEnemyEffectTotal(.ActorId, EffectKind.Speed) / 100)
@@ -518,7 +518,7 @@ Public Class BattleScreen
                         End If
                     End If
                 Else
-                    Dim row As New MenuRow(2)
+                    Dim row As New Row(2)
                     row.SetColumn(0, .Id)
                     If .Initiative < 100 Then
                         Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
@@ -552,7 +552,7 @@ Public Class BattleScreen
 
             rect.Location = New Point(queueArea.Left, queueArea.Top)
 
-            Dim listed As MenuRow
+            Dim listed As Row
             For Each listed In rows
                 Dim queued As TurnEntry = turnQueue("ID" & listed.GetColumn(0))
                 With queued
@@ -578,8 +578,8 @@ Public Class BattleScreen
                         rect.Location = New Point(280, rect.Top + 20)
                     End If
 
-                    Painter.DrawFrame(g, New Point(rect.Left, rect.Top), rect.Size.ToSize, tint, 50)
-                    Painter.DrawText(g, label, labelFont, rect, Color.White, StringAlignment.Near, StringAlignment.Near)
+                    Calc.FillShade(g, New Point(rect.Left, rect.Top), rect.Size.ToSize, tint, 50)
+                    Calc.DrawText(g, label, labelFont, rect, Color.White, StringAlignment.Near, StringAlignment.Near)
                     rect.Location = New Point(rect.Left + rect.Width + 5, queueArea.Top)
                 End With
 
@@ -649,7 +649,7 @@ Public Class BattleScreen
                     End If
                 End If
                 If canAct Then
-                    Dim row As New MenuRow(1)
+                    Dim row As New Row(1)
                     row.SetColumn(0, .Id)
                     row.SetColumn(1, Fix(.Initiative * 1000))
                     candidates.Add(row)
@@ -663,7 +663,7 @@ Public Class BattleScreen
             keys.AddKey(1)
             Dim comparer As New RowComparer(keys)
             candidates.Sort(comparer)
-            For Each row As MenuRow In candidates
+            For Each row As Row In candidates
                 best = turnQueue("ID" & row.GetColumn(0))
                 Exit For
             Next
@@ -821,7 +821,7 @@ Public Class BattleScreen
                             Dim regenerating As Colony = partyMembers("ID" & .ActorId)
                             Dim amount As Integer = CInt(regenerating.MaxStock * 0.05)
                             regenerating.ResetStock(amount)
-                            message = Painter.AppendLine(message, "リジェネ効果で体力が" & amount & "回復")
+                            message = Calc.AppendLine(message, "リジェネ効果で体力が" & amount & "回復")
                             turnMessage = message
                         End If
 
@@ -1018,7 +1018,7 @@ Public Class BattleScreen
                                                             dam = Fix(GetStat(.ActorId, StatKind.Vitality) * (used.Power / 100))
                                                         End If
                                                         Dim text As String = dam
-                                                        Painter.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
+                                                        Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
                                                         dam = text
                                                         ally.ResetStock(dam)
 
@@ -1036,7 +1036,7 @@ Public Class BattleScreen
                                                                 With item
                                                                     AddPlayerEffect(playerSlots(l), .Stat2, .Stat3, .Stat6)
 
-                                                                    message = Painter.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                                    message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
                                                                 End With
                                                             Next
                                                         End If
@@ -1049,7 +1049,7 @@ Public Class BattleScreen
                                                                 caster.Consume(cost)
                                                                 message = GameData.Progress.GetBaseName(playerSlots(l)) & "のSPが1回復した" & vbCrLf & GameData.Progress.GetBaseName(currentActor) & "の体力が" & cost & "減った"
                                                             Case 81 'デュープ
-                                                                Dim kind As Integer = Painter.RandomBetween(1, 6)
+                                                                Dim kind As Integer = Calc.RandomBetween(1, 6)
                                                                 message = GameData.Progress.GetEffectName(kind) & "が100%になった"
                                                                 AddPlayerEffect(playerSlots(l), kind, 100, 10)
                                                         End Select
@@ -1122,9 +1122,9 @@ Public Class BattleScreen
                                                         dam3 = Fix(dam3 * odr)
 
                                                         Dim critical As Integer = GetStat(currentActor, StatKind.Insight)
-                                                        If critical >= Painter.RandomBetween(1, 100) Then
+                                                        If critical >= Calc.RandomBetween(1, 100) Then
                                                             dam2 = Fix(dam2 * 1.5)
-                                                            message = Painter.AppendLine(message, "必殺")
+                                                            message = Calc.AppendLine(message, "必殺")
                                                         End If
 
                                                         If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.SureHit) Then
@@ -1151,9 +1151,9 @@ Public Class BattleScreen
                                                             dam2 = Fix(dam2 * odr)
 
                                                             Dim critical As Integer = GetStat(currentActor, StatKind.Insight)
-                                                            If critical >= Painter.RandomBetween(1, 100) Then
+                                                            If critical >= Calc.RandomBetween(1, 100) Then
                                                                 dam2 = Fix(dam2 * 1.5)
-                                                                message = Painter.AppendLine(message, "必殺")
+                                                                message = Calc.AppendLine(message, "必殺")
                                                             End If
 
                                                             Select Case selectedSkill
@@ -1226,7 +1226,7 @@ Public Class BattleScreen
                                                     End If
 
                                                     '命中
-                                                    If hit >= Painter.RandomBetween(1, 100) OrElse hit = 0 Then
+                                                    If hit >= Calc.RandomBetween(1, 100) OrElse hit = 0 Then
 
                                                         If IsInstantKill(selectedSkill) Then
                                                             message = target.Label & "を仕留めた"
@@ -1250,7 +1250,7 @@ Public Class BattleScreen
                                                                     For Each item In effects
                                                                         With item
                                                                             AddEnemyEffect(target.Health, .Stat2, .Stat3, .Stat6)
-                                                                            message = Painter.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                                            message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
                                                                         End With
                                                                     Next
                                                                 End If
@@ -1264,7 +1264,7 @@ Public Class BattleScreen
                                                             DrawMessage(g, message)
 
                                                             Dim text As String = dam
-                                                            Painter.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
+                                                            Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
                                                             dam = text
 
                                                             Disp.Refresh()
@@ -1378,7 +1378,7 @@ Public Class BattleScreen
                         If foe.Damage < 3 Then
                             acts = True
 
-                            If foe.Level > 0 AndAlso Painter.RandomBetween(1, 100) Mod 3 = 0 Then
+                            If foe.Level > 0 AndAlso Calc.RandomBetween(1, 100) Mod 3 = 0 Then
                                 skillId = foe.Level
                             End If
 
@@ -1530,7 +1530,7 @@ Public Class BattleScreen
                                             End If
 
 
-                                            If hit >= Painter.RandomBetween(1, 100) OrElse hit = 0 Then
+                                            If hit >= Calc.RandomBetween(1, 100) OrElse hit = 0 Then
                                                 Dim victim As Colony = partyMembers("ID" & playerSlots(i))
 
                                                 Dim resist As Integer = -1 * GetPlayerEffectTotal(playerSlots(i), EffectKind.Resistance)
@@ -1558,7 +1558,7 @@ Public Class BattleScreen
                                                 DrawEnemyStage(g, foe.Name)
 
                                                 Dim text As String = dam
-                                                Painter.DrawText(g, text, messageFont, New Rectangle(160, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
+                                                Calc.DrawText(g, text, messageFont, New Rectangle(160, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
                                                 dam = text
 
 
@@ -1744,7 +1744,7 @@ Public Class BattleScreen
                                                 For Each item In effects
                                                     With item
                                                         AddEnemyEffect(target.Health, .Stat2, .Stat3, .Stat6)
-                                                        message = Painter.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                        message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
                                                     End With
                                                 Next
                                             End If
@@ -1754,7 +1754,7 @@ Public Class BattleScreen
                                             DrawMessage(g, message)
 
                                             Dim text As String = dam
-                                            Painter.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
+                                            Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
                                             dam = text
 
                                             DrawEnemySlots(g)
@@ -1797,7 +1797,7 @@ Public Class BattleScreen
                                                     dam = Fix(GetStat(.ActorId, StatKind.Vitality) * (spell.Power / 100))
                                                 End If
                                                 Dim text As String = dam
-                                                Painter.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
+                                                Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
 
                                                 dam = text
 
@@ -1818,7 +1818,7 @@ Public Class BattleScreen
                                                         With item
                                                             AddPlayerEffect(playerSlots(i), .Stat2, .Stat3, .Stat6)
 
-                                                            message = Painter.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                            message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
                                                         End With
                                                     Next
                                                 End If
@@ -2150,7 +2150,7 @@ Public Class BattleScreen
             lower = upper
             upper = swap
         End If
-        Dim result As Object = Painter.RandomBetween(lower, upper)
+        Dim result As Object = Calc.RandomBetween(lower, upper)
         Return result
     End Function
 
@@ -2192,7 +2192,7 @@ Public Class BattleScreen
 
         Dim picked As Integer
         If count >= 0 Then
-            picked = Painter.RandomBetween(0, count - 1)
+            picked = Calc.RandomBetween(0, count - 1)
 
             For j As Integer = 0 To 5
                 If j = picked Then

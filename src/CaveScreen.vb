@@ -69,12 +69,12 @@ Public Class CaveScreen
         Using g As Graphics = Graphics.FromImage(imgBG)
             g.DrawImage(cCave.GetFloorImage(), lngOffsetX, lngOffsetY, New Rectangle(0, 0, 768, 576), GraphicsUnit.Pixel)
         End Using
-        Calc.ui(imgBG, ptDialog, szDialog, Color.Black, 50)
-        Calc.uq(imgBG, ptDialog, szDialog, Color.Gold, 1)
+        Calc.FillShade(imgBG, ptDialog, szDialog, Color.Black, 50)
+        Calc.DrawFrame(imgBG, ptDialog, szDialog, Color.Gold, 1)
         If FLGDrawText Then
             Using g As Graphics = Graphics.FromImage(imgBG)
                 Dim fn As New Font("MS UI Gothic", 12)
-                Calc.ut(g, strMessage, fn, New RectangleF(ptDialog.X + 20, ptDialog.Y + 20, 760, 410), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, strMessage, fn, New RectangleF(ptDialog.X + 20, ptDialog.Y + 20, 760, 410), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 fn.Dispose()
             End Using
         End If
@@ -114,8 +114,8 @@ Public Class CaveScreen
         Using g As Graphics = Graphics.FromImage(imgBG)
             g.DrawImage(cCave.GetFloorImage(), lngOffsetX, lngOffsetY, New Rectangle(0, 0, 768, 576), GraphicsUnit.Pixel)
         End Using
-        Calc.ui(imgBG, ptDialog, szDialog, Color.Black, 50)
-        Calc.uq(imgBG, ptDialog, szDialog, Color.Gold, 1)
+        Calc.FillShade(imgBG, ptDialog, szDialog, Color.Black, 50)
+        Calc.DrawFrame(imgBG, ptDialog, szDialog, Color.Gold, 1)
         FLGServiMSG = True
         cMSG = New Overlays.ConfirmDialog(cMSGBase, ptDialog, szDialog, imgBG, "はい", "いいえ")
         cMSG.aac(strMessage, clList, strListType, strKey, FLGMulti, FLGOption, 16)
@@ -237,7 +237,7 @@ Public Class CaveScreen
         Using g As Graphics = Graphics.FromImage(pcMsgBG.Image)
             With pcMsgBG
                 g.DrawImage(imgMsgBG, 0, 0, New Rectangle(0, 0, .Width, .Height), GraphicsUnit.Pixel)
-                Calc.up(g, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
+                Calc.DrawFrame(g, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
                 If lngMemberID > 0 Then
                     stat = GameData.Progress.GetSailor(lngMemberID)
                     member = CType(clMember("ID" & CStr(lngMemberID)), Colony)
@@ -278,16 +278,16 @@ Public Class CaveScreen
                     Next
 
                     For IDX As Integer = 0 To strTitle.Length - 1
-                        Calc.ut(g, strTitle(IDX), fn, New RectangleF(1, 1 + IDX * 20, 50, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                        Calc.DrawText(g, strTitle(IDX), fn, New RectangleF(1, 1 + IDX * 20, 50, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         If IDX <= 7 Then
-                            Calc.ut(g, strValue(IDX), fn, New RectangleF(40, 1 + IDX * 20, 60, 19), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                            Calc.DrawText(g, strValue(IDX), fn, New RectangleF(40, 1 + IDX * 20, 60, 19), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                         Else
-                            Calc.ut(g, strValue(IDX), fn, New RectangleF(50, 1 + IDX * 20, 120, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, strValue(IDX), fn, New RectangleF(50, 1 + IDX * 20, 120, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         End If
                     Next
                     For IDX As Integer = 0 To strSkill.Length - 1
                         If strSkill(IDX) <> "" Then
-                            Calc.ut(g, strSkill(IDX), fn, New RectangleF(100, 1 + IDX * 20, 145, 19), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                            Calc.DrawText(g, strSkill(IDX), fn, New RectangleF(100, 1 + IDX * 20, 145, 19), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                         End If
                     Next
                 End If
@@ -457,11 +457,11 @@ Public Class CaveScreen
         For IDX As Integer = 0 To 3
             Select Case IDX
                 Case 0
-                    lngLoad = CInt(lngLoad + ca食料(IDX).vm() * 2)
+                    lngLoad = CInt(lngLoad + ca食料(IDX).GetValue() * 2)
                 Case 1
-                    lngLoad = CInt(lngLoad + ca食料(IDX).vm() * 3)
+                    lngLoad = CInt(lngLoad + ca食料(IDX).GetValue() * 3)
                 Case Else
-                    lngLoad = CInt(lngLoad + ca食料(IDX).vm())
+                    lngLoad = CInt(lngLoad + ca食料(IDX).GetValue())
             End Select
         Next
         Dim intBonus As Integer
@@ -530,19 +530,19 @@ Public Class CaveScreen
                         sz = GameData.Images.rl(strImage)
                         fn = New Font("MS UI Gothic", 14)
                         g.DrawImage(GameData.Images.rj(strImage), 3, 3, New Rectangle(0, 0, sz.Width, 48), GraphicsUnit.Pixel)
-                        Calc.ut(g, GameData.Progress.GetBaseName(.Capacity), fn, New RectangleF(50, 1, 110, 19), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                        Calc.DrawText(g, GameData.Progress.GetBaseName(.Capacity), fn, New RectangleF(50, 1, 110, 19), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                         If Not .IsAlerted Then
-                            Calc.ut(g, .Stock, fn, New Rectangle(50, 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                            Calc.ut(g, "/", fn, New Rectangle(105, 20, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                            Calc.ut(g, .MaxStock, fn, New Rectangle(120, 20, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                            Calc.ut(g, .Limit, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                            Calc.ut(g, "/", fn, New Rectangle(105, 40, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                            Calc.ut(g, "100", fn, New Rectangle(120, 40, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, .Stock, fn, New Rectangle(50, 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                            Calc.DrawText(g, "/", fn, New Rectangle(105, 20, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, .MaxStock, fn, New Rectangle(120, 20, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, .Limit, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                            Calc.DrawText(g, "/", fn, New Rectangle(105, 40, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, "100", fn, New Rectangle(120, 40, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                         Else
-                            Calc.ut(g, "行動不能", fn, New Rectangle(50, 20, 110, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                            Calc.ut(g, .Limit, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                            Calc.ut(g, "/", fn, New Rectangle(105, 40, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                            Calc.ut(g, "100", fn, New Rectangle(120, 40, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, "行動不能", fn, New Rectangle(50, 20, 110, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                            Calc.DrawText(g, .Limit, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                            Calc.DrawText(g, "/", fn, New Rectangle(105, 40, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, "100", fn, New Rectangle(120, 40, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                         End If
                         fn.Dispose()
                     End Using
@@ -567,10 +567,10 @@ Public Class CaveScreen
             Dim fnCount As Font
             Dim fnInfo As Font
             g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + intIndex * 85, 200, 80, 80), GraphicsUnit.Pixel)
-            Calc.up(g, 79, 79, 1, Color.Gold)
+            Calc.DrawFrame(g, 79, 79, 1, Color.Gold)
             g.DrawImage(GameData.Images.rj(strName), 2, 0, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
             fnCount = New Font("MS UI Gothic", 14)
-            Calc.ut(g, CStr(ca食料(intIndex).vm()) & "個", fnCount, New RectangleF(25, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Calc.DrawText(g, CStr(ca食料(intIndex).GetValue()) & "個", fnCount, New RectangleF(25, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Dim strInfo(2) As String
             Select Case kind
                 Case FoodKind.Fruit
@@ -592,7 +592,7 @@ Public Class CaveScreen
             End Select
             fnInfo = New Font("MS UI Gothic", 12)
             For IDX As Integer = 0 To strInfo.Length - 1
-                Calc.ut(g, strInfo(IDX), fnInfo, New RectangleF(1, 20 + IDX * 20, 78, 19), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, strInfo(IDX), fnInfo, New RectangleF(1, 20 + IDX * 20, 78, 19), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             Next
             fnCount.Dispose()
             fnInfo.Dispose()
@@ -604,11 +604,11 @@ Public Class CaveScreen
         Using g As Graphics = Graphics.FromImage(pbLift.Image)
             Dim fn As New Font("MS UI Gothic", 14)
             g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(pbLift.Left, pbLift.Top, pbLift.Width, pbLift.Height), GraphicsUnit.Pixel)
-            Calc.up(g, pbLift.Width, pbLift.Height, 1, Color.White)
+            Calc.DrawFrame(g, pbLift.Width, pbLift.Height, 1, Color.White)
             g.DrawImage(GameData.Images.rj("荷物"), 0, 0, New Rectangle(0, 0, 24, 24), GraphicsUnit.Pixel)
-            Calc.ut(g, CStr(GetLoad()), fn, New Rectangle(30, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-            Calc.ut(g, "/", fn, New Rectangle(80, 0, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-            Calc.ut(g, CStr(GetCapacity()), fn, New Rectangle(90, 0, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            Calc.DrawText(g, CStr(GetLoad()), fn, New Rectangle(30, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Calc.DrawText(g, "/", fn, New Rectangle(80, 0, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            Calc.DrawText(g, CStr(GetCapacity()), fn, New Rectangle(90, 0, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             fn.Dispose()
         End Using
         pbLift.Refresh()
@@ -618,9 +618,9 @@ Public Class CaveScreen
         Using g As Graphics = Graphics.FromImage(pbDisk.Image)
             Dim fn As New Font("MS UI Gothic", 14)
             g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(pbDisk.Left, pbDisk.Top, pbDisk.Width, pbDisk.Height), GraphicsUnit.Pixel)
-            Calc.up(g, pbDisk.Width, pbDisk.Height, 1, Color.White)
+            Calc.DrawFrame(g, pbDisk.Width, pbDisk.Height, 1, Color.White)
             g.DrawImage(GameData.Images.rj("拡大円盤石"), 0, 0, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
-            Calc.ut(g, CStr(CountDiskStones()), fn, New Rectangle(34, 0, 46, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(CountDiskStones()), fn, New Rectangle(34, 0, 46, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             fn.Dispose()
         End Using
         pbDisk.Refresh()
@@ -628,7 +628,7 @@ Public Class CaveScreen
 
     Private Function GetHungerRate() As Integer
         Dim intRate As Integer = 0
-        Select Case caTrapLevel.vm()
+        Select Case caTrapLevel.GetValue()
             Case 1
                 intRate = 5
             Case 2
@@ -813,7 +813,7 @@ Public Class CaveScreen
             End With
         Next
         If intCount > 0 Then
-            intTarget = Calc.ts(1, intCount)
+            intTarget = Calc.RandomBetween(1, intCount)
             intIndex = 1
             For Each item As Combatant In clHavingItems
                 With item
@@ -865,24 +865,24 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Armor
                 lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
                 ship = GameData.Index.cdc(lngItemID)
-                intEnergy = Calc.ts(6, 18)
+                intEnergy = Calc.RandomBetween(6, 18)
             Case TimeSlot.SlotCategory.DiskStone
                 intEnergy = 5
-                lngItemID = Calc.ts(1, 29)
+                lngItemID = Calc.RandomBetween(1, 29)
             Case TimeSlot.SlotCategory.Helmet
                 lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
                 ship = GameData.Index.cdc(lngItemID)
-                intEnergy = Calc.ts(4, 17)
+                intEnergy = Calc.RandomBetween(4, 17)
             Case TimeSlot.SlotCategory.Shield
                 lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
                 ship = GameData.Index.cdc(lngItemID)
-                intEnergy = Calc.ts(8, 14)
+                intEnergy = Calc.RandomBetween(8, 14)
             Case TimeSlot.SlotCategory.SecretBook
                 intEnergy = 1
             Case TimeSlot.SlotCategory.Weapon
                 lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
                 ship = GameData.Index.cdc(lngItemID)
-                intEnergy = Calc.ts(6, 15)
+                intEnergy = Calc.RandomBetween(6, 15)
             Case TimeSlot.SlotCategory.KeyItem
                 ship = GameData.Index.cdc(lngItemID)
                 intEnergy = ship.Cannons
@@ -912,27 +912,27 @@ Public Class CaveScreen
                 intGood = New Integer() {1, 3, 4, 7, 9}
                 intBad = New Integer() {2, 5, 6, 8}
                 ship = GameData.Index.cdc(lngItemID)
-                intRoll = Calc.ts(1, 100)
+                intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
                     intCount = ship.Crew
                 Else
-                    intCount = Calc.ts(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.Crew)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
                         If intLast > 0 Then
-                            If Calc.ts(1, 100) <= 35 Then
+                            If Calc.RandomBetween(1, 100) <= 35 Then
                                 intAffix = intLast
                             Else
-                                intAffix = Calc.ts(1, 9)
+                                intAffix = Calc.RandomBetween(1, 9)
                             End If
                         Else
-                            If Calc.ts(1, 100) <= 70 Then
-                                intAffix = intGood(Calc.ts(0, intGood.Length - 1))
+                            If Calc.RandomBetween(1, 100) <= 70 Then
+                                intAffix = intGood(Calc.RandomBetween(0, intGood.Length - 1))
                             Else
-                                intAffix = intBad(Calc.ts(0, intBad.Length - 1))
+                                intAffix = intBad(Calc.RandomBetween(0, intBad.Length - 1))
                             End If
                             intLast = intAffix
                         End If
@@ -943,36 +943,36 @@ Public Class CaveScreen
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
                 ship = GameData.Index.cdc(lngItemID)
-                intRoll = Calc.ts(1, 100)
+                intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
                     intCount = ship.Crew
                 Else
-                    intCount = Calc.ts(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.Crew)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
-                        If Calc.ts(1, 100) <= 5 Then
-                            intElement = Calc.ts(0, 3)
+                        If Calc.RandomBetween(1, 100) <= 5 Then
+                            intElement = Calc.RandomBetween(0, 3)
                             If Not FLGUsed(intElement) Then
                                 intAffix = 7 + intElement
                                 FLGUsed(intElement) = True
                             Else
-                                intAffix = Calc.ts(1, 6)
+                                intAffix = Calc.RandomBetween(1, 6)
                             End If
                             intLast = 0
                         ElseIf intLast > 0 Then
-                            If Calc.ts(1, 100) <= 35 Then
+                            If Calc.RandomBetween(1, 100) <= 35 Then
                                 intAffix = intLast
                             Else
-                                intAffix = Calc.ts(1, 6)
+                                intAffix = Calc.RandomBetween(1, 6)
                             End If
                         Else
-                            If Calc.ts(1, 100) <= 70 Then
-                                intAffix = intGood(Calc.ts(0, intGood.Length - 1))
+                            If Calc.RandomBetween(1, 100) <= 70 Then
+                                intAffix = intGood(Calc.RandomBetween(0, intGood.Length - 1))
                             Else
-                                intAffix = intBad(Calc.ts(0, intBad.Length - 1))
+                                intAffix = intBad(Calc.RandomBetween(0, intBad.Length - 1))
                             End If
                             intLast = intAffix
                         End If
@@ -983,27 +983,27 @@ Public Class CaveScreen
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
                 ship = GameData.Index.cdc(lngItemID)
-                intRoll = Calc.ts(1, 100)
+                intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
                     intCount = ship.Crew
                 Else
-                    intCount = Calc.ts(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.Crew)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
                         If intLast > 0 Then
-                            If Calc.ts(1, 100) <= 35 Then
+                            If Calc.RandomBetween(1, 100) <= 35 Then
                                 intAffix = intLast
                             Else
-                                intAffix = Calc.ts(1, 6)
+                                intAffix = Calc.RandomBetween(1, 6)
                             End If
                         Else
-                            If Calc.ts(1, 100) <= 70 Then
-                                intAffix = intGood(Calc.ts(0, intGood.Length - 1))
+                            If Calc.RandomBetween(1, 100) <= 70 Then
+                                intAffix = intGood(Calc.RandomBetween(0, intGood.Length - 1))
                             Else
-                                intAffix = intBad(Calc.ts(0, intBad.Length - 1))
+                                intAffix = intBad(Calc.RandomBetween(0, intBad.Length - 1))
                             End If
                             intLast = intAffix
                         End If
@@ -1014,27 +1014,27 @@ Public Class CaveScreen
                 intGood = New Integer() {2, 3, 5}
                 intBad = New Integer() {1, 4, 6}
                 ship = GameData.Index.cdc(lngItemID)
-                intRoll = Calc.ts(1, 100)
+                intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
                     intCount = ship.Crew
                 Else
-                    intCount = Calc.ts(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.Crew)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
                         If intLast > 0 Then
-                            If Calc.ts(1, 100) <= 35 Then
+                            If Calc.RandomBetween(1, 100) <= 35 Then
                                 intAffix = intLast
                             Else
-                                intAffix = Calc.ts(1, 6)
+                                intAffix = Calc.RandomBetween(1, 6)
                             End If
                         Else
-                            If Calc.ts(1, 100) <= 70 Then
-                                intAffix = intGood(Calc.ts(0, intGood.Length - 1))
+                            If Calc.RandomBetween(1, 100) <= 70 Then
+                                intAffix = intGood(Calc.RandomBetween(0, intGood.Length - 1))
                             Else
-                                intAffix = intBad(Calc.ts(0, intBad.Length - 1))
+                                intAffix = intBad(Calc.RandomBetween(0, intBad.Length - 1))
                             End If
                             intLast = intAffix
                         End If
@@ -1054,9 +1054,9 @@ Public Class CaveScreen
         Dim lngKeyItem As Integer
         For IDX As Integer = 0 To intCount - 1
             If mode = TimeSlot.SlotMode.Floor Then
-                Select Case Calc.ts(1, 100) Mod 9
+                Select Case Calc.RandomBetween(1, 100) Mod 9
                     Case 0, 3
-                        Select Case Calc.ts(0, 3)
+                        Select Case Calc.RandomBetween(0, 3)
                             Case 0
                                 kind = TimeSlot.SlotCategory.Meat
                             Case 1
@@ -1089,7 +1089,7 @@ Public Class CaveScreen
                     End If
                 End If
                 If Not FLGKeyItem Then
-                    Select Case Calc.ts(1, 100) Mod 8
+                    Select Case Calc.RandomBetween(1, 100) Mod 8
                         Case 0
                             kind = TimeSlot.SlotCategory.Treasure
                         Case 1
@@ -1128,7 +1128,7 @@ Public Class CaveScreen
         Dim intMonster() As Integer
         Dim intUsed() As Integer
         Dim mon As Unit
-        Dim intGroups As Integer = Calc.ts(arrCave.gkv \ 2, arrCave.gkv)
+        Dim intGroups As Integer = Calc.RandomBetween(arrCave.gkv \ 2, arrCave.gkv)
         Dim intSerial As Integer
         Dim intCount As Integer = 0
         Dim clMonsterList As Collection = GameData.Index.cci()
@@ -1158,21 +1158,21 @@ Public Class CaveScreen
 
         intSerial = 1
         For intGroup As Integer = 1 To intGroups
-            intPattern = Calc.tw(Calc.tu(0, 5), Calc.ts(1, 10000000))
-            intLast = Calc.ts(0, 5)
+            intPattern = Calc.Shuffle(Calc.Sequence(0, 5), Calc.RandomBetween(1, 10000000))
+            intLast = Calc.RandomBetween(0, 5)
             If arrCave.gku = 5 Then
-                intLast = Calc.ts(0, 3)
+                intLast = Calc.RandomBetween(0, 3)
             End If
             For IDX As Integer = 0 To intUsed.Length - 1
                 intUsed(IDX) = 0
             Next
             For IDX As Integer = 0 To intLast
-                intPick = Calc.ts(0, intMonster.Length - 1)
+                intPick = Calc.RandomBetween(0, intMonster.Length - 1)
                 lngMonsterID = intMonster(intPick)
                 intPos = intPattern(IDX)
                 intUsed(intPick) += 1
                 If arrCave.gku = 5 AndAlso intLast = 0 Then
-                    lngMonsterID = Calc.ts(8, 10)
+                    lngMonsterID = Calc.RandomBetween(8, 10)
                     intPos = 1
                 End If
                 mon = New Unit("ID" & CStr(intSerial), lngMonsterID)
@@ -1287,12 +1287,12 @@ Public Class CaveScreen
 
     Private Function LoseFood(ByVal kind As FoodKind, ByVal intMax As Integer, Optional ByVal intMin As Integer = 1) As Integer
         Dim intLost As Integer = 0
-        If ca食料(CInt(kind) - 1).vm() > 0 Then
-            intLost = Calc.ts(intMin, intMax)
-            If intLost > ca食料(CInt(kind) - 1).vm() Then
-                intLost = CInt(ca食料(CInt(kind) - 1).vm())
+        If ca食料(CInt(kind) - 1).GetValue() > 0 Then
+            intLost = Calc.RandomBetween(intMin, intMax)
+            If intLost > ca食料(CInt(kind) - 1).GetValue() Then
+                intLost = CInt(ca食料(CInt(kind) - 1).GetValue())
             End If
-            ca食料(CInt(kind) - 1).vl(intLost)
+            ca食料(CInt(kind) - 1).Subtract(intLost)
         End If
         Return intLost
     End Function
@@ -1396,7 +1396,7 @@ Public Class CaveScreen
                             End If
                             strMsg = GameData.Progress.GainExperience(.Capacity, intExp)
                             If strMsg <> "" Then
-                                strLevelUp = Calc.ua(strLevelUp, strMsg)
+                                strLevelUp = Calc.AppendLine(strLevelUp, strMsg)
                                 .MaxStock = GameData.Progress.GetStatValue(.Capacity, StatBlock.SlotKey.Stamina)
                                 DrawMember(.Progress)
                             End If
@@ -1429,7 +1429,7 @@ Public Class CaveScreen
         Select Case kind
             Case TimeSlot.SlotCategory.Medicine, TimeSlot.SlotCategory.Meat, TimeSlot.SlotCategory.Fruit, TimeSlot.SlotCategory.Herb
                 strName = GetFoodName(CType(kind, FoodKind))
-                ca食料(CInt(kind) - 1).vk(1)
+                ca食料(CInt(kind) - 1).AddValue(1)
                 DrawFood(CType(kind, FoodKind))
             Case TimeSlot.SlotCategory.Armor
                 strName = GetCaveItemName(lngSerial)
@@ -1567,8 +1567,8 @@ Public Class CaveScreen
                 PartyWipedOut()
             End If
         End If
-        If caWeakTurns.vm() > 0 Then
-            caWeakTurns.vl(1)
+        If caWeakTurns.GetValue() > 0 Then
+            caWeakTurns.Subtract(1)
         End If
     End Sub
 
@@ -1581,12 +1581,12 @@ Public Class CaveScreen
         Dim lngTarget As Integer
         Dim intLost As Integer
         strComment = ""
-        Dim intRate As Integer = CInt(caTrapLevel.vm() * 20 - 10)
+        Dim intRate As Integer = CInt(caTrapLevel.GetValue() * 20 - 10)
         If FLGCareful Then
             intRate = CInt(intRate / 2)
         End If
 
-        If intRate >= Calc.ts(1, 100) Then
+        If intRate >= Calc.RandomBetween(1, 100) Then
             cCave.PlayTrapAnimation(trap)
             Select Case trap
                 Case DungeonMap.TrapKind.Teleport, DungeonMap.TrapKind.Alarm, DungeonMap.TrapKind.Pitfall
@@ -1595,21 +1595,21 @@ Public Class CaveScreen
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
-                                intHit = Calc.ts(20, 30)
+                                intHit = Calc.RandomBetween(20, 30)
                                 If .Kind = Colony.ResourceKind.Light Then
                                     intHit -= 15
                                 ElseIf .Kind = Colony.ResourceKind.Heavy Then
                                     intHit += 15
                                 End If
                                 If GameData.Player.HasMatchingAffix(.Capacity, 1) Then
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
-                                ElseIf intHit <= Calc.ts(1, 100) Then
-                                    intDamage = Calc.ts(.MaxStock \ 6, .MaxStock \ 3)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                ElseIf intHit <= Calc.RandomBetween(1, 100) Then
+                                    intDamage = Calc.RandomBetween(.MaxStock \ 6, .MaxStock \ 3)
                                     .Consume(intDamage)
                                     DrawMember(.Progress)
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
                                 Else
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
                                 End If
                             End If
                         End With
@@ -1618,7 +1618,7 @@ Public Class CaveScreen
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
-                                intHit = Calc.ts(25, 40)
+                                intHit = Calc.RandomBetween(25, 40)
                                 If .Kind = Colony.ResourceKind.Light Then
                                     intHit -= 15
                                     If intHit < 10 Then intHit = 10
@@ -1627,17 +1627,17 @@ Public Class CaveScreen
                                 End If
                                 intDamage = CInt(Fix(.Stock * (intHit / 100)))
                                 If GameData.Player.HasMatchingAffix(.Capacity, 4) Then
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
                                 Else
                                     .Consume(intDamage)
                                     DrawMember(.Progress)
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
                                 End If
                             End If
                         End With
                     Next
                     lngTarget = PickRandomItem()
-                    If lngTarget > 0 AndAlso Calc.ts(1, 100) >= 50 Then
+                    If lngTarget > 0 AndAlso Calc.RandomBetween(1, 100) >= 50 Then
                         BreakItem(lngTarget)
                         strMessage = GetCaveItemName(lngTarget) & "が壊れた"
                     End If
@@ -1648,8 +1648,8 @@ Public Class CaveScreen
                         strMessage = GetCaveItemName(lngTarget) & "が呪われた"
                     End If
                 Case DungeonMap.TrapKind.Weakness
-                    If caWeakTurns.vm() = 0 Then
-                        caWeakTurns.vn(Calc.ts(4, 10))
+                    If caWeakTurns.GetValue() = 0 Then
+                        caWeakTurns.SetValue(Calc.RandomBetween(4, 10))
                         strMessage = "衰弱状態になった"
                     End If
                 Case DungeonMap.TrapKind.Rust
@@ -1662,21 +1662,21 @@ Public Class CaveScreen
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
-                                intHit = Calc.ts(20, 35)
+                                intHit = Calc.RandomBetween(20, 35)
                                 If .Kind = Colony.ResourceKind.Light Then
                                     intHit -= 15
                                 ElseIf .Kind = Colony.ResourceKind.Heavy Then
                                     intHit += 15
                                 End If
                                 If GameData.Player.HasMatchingAffix(.Capacity, 3) Then
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
-                                ElseIf intHit >= Calc.ts(1, 100) Then
-                                    intDamage = Calc.ts(30, 50)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                ElseIf intHit >= Calc.RandomBetween(1, 100) Then
+                                    intDamage = Calc.RandomBetween(30, 50)
                                     .Consume(intDamage)
                                     DrawMember(.Progress)
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
                                 Else
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
                                 End If
                             End If
                         End With
@@ -1685,26 +1685,26 @@ Public Class CaveScreen
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
-                                intHit = Calc.ts(20, 40)
+                                intHit = Calc.RandomBetween(20, 40)
                                 If .Kind = Colony.ResourceKind.Light Then
                                     intHit -= 15
                                 ElseIf .Kind = Colony.ResourceKind.Heavy Then
                                     intHit += 15
                                 End If
                                 If GameData.Player.HasMatchingAffix(.Capacity, 2) Then
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
-                                ElseIf intHit >= Calc.ts(1, 100) Then
-                                    intDamage = Calc.ts(5, 20)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                ElseIf intHit >= Calc.RandomBetween(1, 100) Then
+                                    intDamage = Calc.RandomBetween(5, 20)
                                     .Consume(intDamage)
                                     DrawMember(.Progress)
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
                                 Else
-                                    strComment = Calc.ua(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
                                 End If
                             End If
                         End With
                     Next
-                    Select Case Calc.ts(1, 100) Mod 4
+                    Select Case Calc.RandomBetween(1, 100) Mod 4
                         Case 0
                             intLost = LoseFood(FoodKind.Meat, 5, 1)
                             If intLost > 0 Then
@@ -1743,7 +1743,7 @@ Public Class CaveScreen
             cCave.ShowMessage(cCave.GetTrapName(trap) & "を避けた")
         End If
 
-        If Calc.ts(1, 100) Mod 3 = 0 Then
+        If Calc.RandomBetween(1, 100) Mod 3 = 0 Then
             FLGShowCell = True
         Else
             Select Case trap
@@ -1772,7 +1772,7 @@ Public Class CaveScreen
         clItemEffects.Clear()
         clDropItem.Clear()
         clFieldMonster.Clear()
-        caWeakTurns.vn(0)
+        caWeakTurns.SetValue(0)
 
         GameData.Books.sw("探検")
 
@@ -1792,7 +1792,7 @@ Public Class CaveScreen
         Next
 
         For IDX As Integer = 0 To 3
-            ca食料(IDX).vn(CInt(clInput.wa(IDX)))
+            ca食料(IDX).SetValue(CInt(clInput.wa(IDX)))
             DrawFood(CType(IDX + 1, FoodKind))
         Next
 
@@ -1894,7 +1894,7 @@ Public Class CaveScreen
         Disp.Controls.Add(pbDisk)
 
         caTrapLevel = New Counter("王国見聞録", 0)
-        caTrapLevel.vn(3)
+        caTrapLevel.SetValue(3)
 
         caWeakTurns = New Counter("王国見聞録", 0)
 
@@ -1923,7 +1923,7 @@ Public Class CaveScreen
 
         Using gpspBG As Graphics = Graphics.FromImage(Disp.Image)
             Dim fn As New Font("MS UI Gothic", 14)
-            Calc.ut(gpspBG, "罠チェック", fn, New RectangleF(lngMenuLeft, 350, 200, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(gpspBG, "罠チェック", fn, New RectangleF(lngMenuLeft, 350, 200, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             fn.Dispose()
         End Using
 
@@ -1942,19 +1942,19 @@ Public Class CaveScreen
         Dim imgMsgBGBackup As Bitmap = Overlays.yt(Disp)
         Using gMG As Graphics = Graphics.FromImage(imgMsgBG)
             gMG.DrawImage(imgMsgBGBackup, 0, 0, New Rectangle(pcMsgBG.Left, pcMsgBG.Top, imgMsgBG.Width, imgMsgBG.Height), GraphicsUnit.Pixel)
-            Calc.uj(gMG, New Point(0, 0), imgMsgBG.Size, Color.Black, 50)
+            Calc.FillShade(gMG, New Point(0, 0), imgMsgBG.Size, Color.Black, 50)
         End Using
         imgMsgBGBackup.Dispose()
     End Sub
 
     Private Sub ChkTrap_Click(ByVal sender As Object, ByVal e As MouseEventArgs)
         Dim intLevel As Integer = CInt(CType(sender, PictureBox).Tag)
-        If intLevel = caTrapLevel.vm() Then
+        If intLevel = caTrapLevel.GetValue() Then
             cCHK_Trap(intLevel - 1).fvt = True
         Else
             cCHK_Trap(intLevel - 1).fvt = True
-            cCHK_Trap(CInt(caTrapLevel.vm() - 1)).fvt = False
-            caTrapLevel.vn(intLevel)
+            cCHK_Trap(CInt(caTrapLevel.GetValue() - 1)).fvt = False
+            caTrapLevel.SetValue(intLevel)
         End If
     End Sub
 
@@ -1982,7 +1982,7 @@ Public Class CaveScreen
         If FLGInStopping = True Then Exit Sub
         lngDropItemNo = CInt(CType(sender, PictureBox).Tag)
 
-        If ca食料(lngDropItemNo).vm() > 0 Then
+        If ca食料(lngDropItemNo).GetValue() > 0 Then
             Dim cCursor As Cursor
             Dim result As System.Windows.Forms.DragDropEffects = pbItems(lngDropItemNo).DoDragDrop("食料:" & CStr(lngDropItemNo + 1), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
             Dim strFood As String = GetFoodName(CType(lngDropItemNo + 1, FoodKind))
@@ -2084,7 +2084,7 @@ Public Class CaveScreen
                     With member
                         If .Progress = lngDropTo Then
                             .ApplyTierBonus(lngPack)
-                            ca食料(CInt(lngPack) - 1).vl(1)
+                            ca食料(CInt(lngPack) - 1).Subtract(1)
                             DrawMember(.Progress)
                             DrawFood(lngPack)
                             DrawLoad()
@@ -2183,7 +2183,7 @@ Public Class CaveScreen
         End If
     End Sub
 
-    Private Sub cMSG_Closed() Handles cMSG.ftg
+    Private Sub cMSG_Closed() Handles cMSG.Closed
         FLGServiMSG = False
     End Sub
 
@@ -2196,7 +2196,7 @@ Public Class CaveScreen
     Private Sub pbDisk_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbDisk.MouseClick
         Dim intTarget As Integer
         If FLGInStopping = True Then Exit Sub
-        If caWeakTurns.vm() > 0 Then
+        If caWeakTurns.GetValue() > 0 Then
             ShowConfirm("", False, False)
             Exit Sub
         End If
@@ -2268,7 +2268,7 @@ Public Class CaveScreen
                     Select Case effect
                         Case DiskStoneEffect.FoodIncrease
                             For IDX As Integer = 0 To 3
-                                ca食料(IDX).vk(Calc.ts(2, 5))
+                                ca食料(IDX).AddValue(Calc.RandomBetween(2, 5))
                                 DrawFood(CType(IDX + 1, FoodKind))
                             Next
                             cCave.ShowMessage("食料が増えた")
@@ -2303,7 +2303,7 @@ Public Class CaveScreen
                                 cCave.ShowMessage("識別されている円盤石はなかった")
                             End If
                         Case DiskStoneEffect.CreateNewStone
-                            Dim lngCard As Integer = AddItem(TimeSlot.SlotCategory.DiskStone, Calc.ts(1, 29), 5)
+                            Dim lngCard As Integer = AddItem(TimeSlot.SlotCategory.DiskStone, Calc.RandomBetween(1, 29), 5)
                             For Each member As Colony In clMember
                                 With member
                                     If Not .IsAlerted AndAlso GameData.Progress.HasLearnedSkill(.Capacity, 35) Then
@@ -2316,7 +2316,7 @@ Public Class CaveScreen
                             TakeItem(lngCard)
                         Case DiskStoneEffect.Transform
                             Dim lngNewItem As Integer
-                            Dim lngItemID As Integer = Calc.ts(1, 325)
+                            Dim lngItemID As Integer = Calc.RandomBetween(1, 325)
                             Dim cfgItem As ShipRecord = GameData.Index.cdc(lngItemID)
                             Dim newKind As TimeSlot.SlotCategory
                             Select Case cfgItem.Speed
@@ -2399,7 +2399,7 @@ Public Class CaveScreen
                                 End With
                             Next
                             If intCount > 0 Then
-                                intPick = Calc.ts(0, intCount - 1)
+                                intPick = Calc.RandomBetween(0, intCount - 1)
                                 intIndex = 0
                                 For Each item As Combatant In clHavingItems
                                     With item
@@ -2417,8 +2417,8 @@ Public Class CaveScreen
                                 cCave.ShowMessage("奪われるアイテムがなかった")
                             End If
                         Case DiskStoneEffect.Weaken
-                            If caWeakTurns.vm() <= 0 Then
-                                caWeakTurns.vn(Calc.ts(4, 10))
+                            If caWeakTurns.GetValue() <= 0 Then
+                                caWeakTurns.SetValue(Calc.RandomBetween(4, 10))
                                 cCave.ShowMessage("衰弱状態になった")
                             End If
                         Case DiskStoneEffect.Escape

@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class CaveScreen2
     Public Delegate Sub ReturnHandler()
-    Public Delegate Sub ExpeditionHandler(ByVal clMember As Collection, ByVal CaveID As Integer, ByVal HavingItem As MenuRow)
+    Public Delegate Sub ExpeditionHandler(ByVal clMember As Collection, ByVal CaveID As Integer, ByVal HavingItem As Row)
 
     ''' <summary>戻るボタンが押されたときに発生します</summary>
     Public Event ReturnRequested As ReturnHandler
@@ -159,12 +159,12 @@ Partial Public Class CaveScreen2
             For i As Integer = 0 To Me.memberSlot.Length - 1
                 g.DrawImage(GameData.Images.GetImage("拡大" & pc(i)), 788, 25 + i * 50, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
                 '重量背景
-                Painter.FillShade(g, New Point(820, 17 + i * 50), New Size(200, 20), Color.Black, 50)
+                Calc.FillShade(g, New Point(820, 17 + i * 50), New Size(200, 20), Color.Black, 50)
                 '文字枠追加
-                Painter.DrawText(g, pc(i) & "(重量" & Me.clPerItemSpace(i) & ")", _
+                Calc.DrawText(g, pc(i) & "(重量" & Me.clPerItemSpace(i) & ")", _
                                                               New RectangleF(820, 17 + i * 50, 100, 20), f, Color.White, _
                                                               StringAlignment.Near, StringAlignment.Center, False)
-                Painter.DrawText(g, Me.clPerItemUseSpace(i) & "エニス", _
+                Calc.DrawText(g, Me.clPerItemUseSpace(i) & "エニス", _
                                                               New RectangleF(920, 17 + i * 50, 100, 20), f, Color.White, _
                                                               StringAlignment.Near, StringAlignment.Far, False)
             Next
@@ -247,20 +247,20 @@ Partial Public Class CaveScreen2
             Gr.DrawImage(GameData.Images.GetImage("洞窟探検"), 320 + Area.Left, _
              0 + Area.Top, _
              Area, GraphicsUnit.Pixel)
-            Painter.FillShade(Gr, New Point(320 + Area.Left, 0 + Area.Top), _
+            Calc.FillShade(Gr, New Point(320 + Area.Left, 0 + Area.Top), _
                  Area.Size, Color.Black, 50)
             ' The weight is drawn in red when it exceeds capacity.
             If MemberWeight > cpMember Then
-                Painter.DrawText(Gr, MemberWeight, New RectangleF(320 + Area.Left, 0 + Area.Top, 70, 25), f, Color.Red, _
+                Calc.DrawText(Gr, MemberWeight, New RectangleF(320 + Area.Left, 0 + Area.Top, 70, 25), f, Color.Red, _
                                                               StringAlignment.Far, StringAlignment.Center, False)
             Else
-                Painter.DrawText(Gr, MemberWeight, New RectangleF(320 + Area.Left, 0 + Area.Top, 70, 25), f, Color.White, _
+                Calc.DrawText(Gr, MemberWeight, New RectangleF(320 + Area.Left, 0 + Area.Top, 70, 25), f, Color.White, _
                                                               StringAlignment.Far, StringAlignment.Center, False)
             End If
             '枠文字
-            Painter.DrawText(Gr, "/", New RectangleF(320 + Area.Left + 70, 0 + Area.Top, 20, 25), f, Color.White, _
+            Calc.DrawText(Gr, "/", New RectangleF(320 + Area.Left + 70, 0 + Area.Top, 20, 25), f, Color.White, _
                                                          StringAlignment.Center, StringAlignment.Center, False)
-            Painter.DrawText(Gr, cpMember, New RectangleF(320 + Area.Left + 90, 0 + Area.Top, 60, 25), f, Color.White, _
+            Calc.DrawText(Gr, cpMember, New RectangleF(320 + Area.Left + 90, 0 + Area.Top, 60, 25), f, Color.White, _
                                                          StringAlignment.Near, StringAlignment.Center, False)
             f.Dispose()
         End Using
@@ -288,8 +288,8 @@ Partial Public Class CaveScreen2
                 ' shade over it looks translucent.
                 g.DrawImage(Me.Disp.Image, 0, 0, New Rectangle(.Left, .Top, .Width, .Height), GraphicsUnit.Pixel)
             End With
-            Painter.FillShade(g, New Point(0, 0), Me.cNSPic.Size, Color.Black, 50)
-            Painter.DrawFrame(g, Me.cNSPic.Size.Width - 1, Me.cNSPic.Size.Height - 1, 1, Color.Gold)
+            Calc.FillShade(g, New Point(0, 0), Me.cNSPic.Size, Color.Black, 50)
+            Calc.DrawFrame(g, Me.cNSPic.Size.Width - 1, Me.cNSPic.Size.Height - 1, 1, Color.Gold)
 
             If PerID > 0 Then
                 Dim PerData As StatBlock = GameData.Progress.GetSailor(PerID)
@@ -314,7 +314,7 @@ Partial Public Class CaveScreen2
 
                 Dim MeiSc As ArrayList = GameData.Progress.GetPerkRows(PerID)
                 Dim n As Integer = 0
-                For Each d As MenuRow In MeiSc
+                For Each d As Row In MeiSc
                     his(5 + n) = d.Values(0)
                     n += 1
                 Next
@@ -338,22 +338,22 @@ Partial Public Class CaveScreen2
                 Next
 
                 For i As Integer = 0 To cap.Length - 1
-                    Painter.DrawText(g, cap(i), New RectangleF(1, 1 + i * 20, 50, 19), f, Color.White, _
+                    Calc.DrawText(g, cap(i), New RectangleF(1, 1 + i * 20, 50, 19), f, Color.White, _
                           StringAlignment.Near, StringAlignment.Center, False)
                     ' Stats (rows 0-7) are right-aligned in a narrow column. Equipment names (rows
                     ' 8-11) are left-aligned in a wider column.
                     If i <= 7 Then
-                        Painter.DrawText(g, buf(i), New RectangleF(40, 1 + i * 20, 60, 19), f, Color.White, _
+                        Calc.DrawText(g, buf(i), New RectangleF(40, 1 + i * 20, 60, 19), f, Color.White, _
                           StringAlignment.Far, StringAlignment.Center, False)
                     Else
-                        Painter.DrawText(g, buf(i), New RectangleF(50, 1 + i * 20, 120, 19), f, Color.White, _
+                        Calc.DrawText(g, buf(i), New RectangleF(50, 1 + i * 20, 120, 19), f, Color.White, _
                              StringAlignment.Near, StringAlignment.Center, False)
                     End If
                 Next
 
                 For i As Integer = 0 To his.Length - 1
                     If his(i) <> "" Then
-                        Painter.DrawText(g, his(i), New RectangleF(100, 1 + i * 20, 145, 19), f, Color.White, _
+                        Calc.DrawText(g, his(i), New RectangleF(100, 1 + i * 20, 145, 19), f, Color.White, _
                               StringAlignment.Far, StringAlignment.Center, False)
                     End If
                 Next
@@ -376,8 +376,8 @@ Partial Public Class CaveScreen2
                 ' it covers.
                 Gr.DrawImage(GameData.Images.GetImage("洞窟探検"), 0 + 0, 0 + 0, _
                              New Rectangle(.Left - 320, .Top - 0, .Width, .Height), GraphicsUnit.Pixel)
-                Painter.FillShade(Gr, New Point(0, 0), .Size, Color.Black, 50)
-                Painter.DrawFrame(Gr, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
+                Calc.FillShade(Gr, New Point(0, 0), .Size, Color.Black, 50)
+                Calc.DrawFrame(Gr, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
 
                 ' An ID of 0 means an empty slot, which keeps only the shaded frame.
                 If Me.clMemberID(Index) > 0 Then
@@ -391,7 +391,7 @@ Partial Public Class CaveScreen2
 
                     '文字枠追加
                     Dim fo As String = GameData.Progress.GetBaseName(Me.clMemberID(Index))
-                    Painter.DrawText(Gr, fo, New RectangleF(80, 2, 100, 50), f, Color.White, _
+                    Calc.DrawText(Gr, fo, New RectangleF(80, 2, 100, 50), f, Color.White, _
                           StringAlignment.Near, StringAlignment.Center, False)
 
                 End If

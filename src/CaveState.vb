@@ -981,31 +981,31 @@ Public Class CaveState
         For Each member As StatBlock2 In partyMembers
             parts(0) &= member.Serialize & ":"
         Next
-        parts(0) = Calc.tz(parts(0))
+        parts(0) = Calc.TrimLastChar(parts(0))
         For Each placement As DeviceState In placements
             parts(1) &= placement.Serialize & ":"
         Next
-        parts(1) = Calc.tz(parts(1))
+        parts(1) = Calc.TrimLastChar(parts(1))
         For Each channel As ChannelSet In markCounts
             parts(2) &= channel.Serialize & ":"
         Next
-        parts(2) = Calc.tz(parts(2))
+        parts(2) = Calc.TrimLastChar(parts(2))
         For Each entry As Mark In marks
             parts(3) &= entry.epg & ":"
         Next
-        parts(3) = Calc.tz(parts(3))
+        parts(3) = Calc.TrimLastChar(parts(3))
         For Each tile As SevenSlotState In tiles
             parts(4) &= tile.Serialize & ":"
         Next
-        parts(4) = Calc.tz(parts(4))
+        parts(4) = Calc.TrimLastChar(parts(4))
         For Each stone As SixSlotState In stones
             parts(5) &= stone.Serialize & ":"
         Next
-        parts(5) = Calc.tz(parts(5))
+        parts(5) = Calc.TrimLastChar(parts(5))
         For Each talisman As SixSlotStore In talismans
             parts(6) &= talisman.Serialize & ":"
         Next
-        parts(6) = Calc.tz(parts(6))
+        parts(6) = Calc.TrimLastChar(parts(6))
         Dim result As String = String.Join("/", parts)
         Return result
     End Function
@@ -1079,9 +1079,9 @@ Public Class CaveState
 
         Dim tileSeedValue As Integer
 
-        Dim seeds() As Integer = Calc.tu(15, 1, 10000000, If(seed = 0, 10000001, seed))
-        Dim stoneSet1() As Integer = Calc.tv(20, 1, 5, seeds(0)) : Dim stoneSet2() As Integer = Calc.tv(20, 6, 11, seeds(6)) : Dim stoneSet3() As Integer = Calc.tv(20, 12, 17, seeds(7))
-        Dim stoneSet4() As Integer = Calc.tv(20, 18, 23, seeds(8)) : Dim stoneSet5() As Integer = Calc.tv(20, 24, 29, seeds(9))
+        Dim seeds() As Integer = Calc.RandomInts(15, 1, 10000000, If(seed = 0, 10000001, seed))
+        Dim stoneSet1() As Integer = Calc.RandomSpread(20, 1, 5, seeds(0)) : Dim stoneSet2() As Integer = Calc.RandomSpread(20, 6, 11, seeds(6)) : Dim stoneSet3() As Integer = Calc.RandomSpread(20, 12, 17, seeds(7))
+        Dim stoneSet4() As Integer = Calc.RandomSpread(20, 18, 23, seeds(8)) : Dim stoneSet5() As Integer = Calc.RandomSpread(20, 24, 29, seeds(9))
         For region As Integer = 1 To 20
             For slot As Integer = 1 To 5
                 Dim stone As New SixSlotState("ID" & ((region - 1) * 5 + slot)) : With stone
@@ -1107,8 +1107,8 @@ Public Class CaveState
             End Select
         Next
 
-        Dim talismanValues1() As Integer = Calc.tw(talismanGroup1, seeds(10)), talismanValues2() As Integer = Calc.tw(talismanGroup2, seeds(11)), talismanValues3() As Integer = Calc.tw(talismanGroup3, seeds(12))
-        Dim talismanValues4() As Integer = Calc.tw(talismanGroup4, seeds(13)), talismanValues5() As Integer = Calc.tw(talismanGroup5, seeds(14))
+        Dim talismanValues1() As Integer = Calc.Shuffle(talismanGroup1, seeds(10)), talismanValues2() As Integer = Calc.Shuffle(talismanGroup2, seeds(11)), talismanValues3() As Integer = Calc.Shuffle(talismanGroup3, seeds(12))
+        Dim talismanValues4() As Integer = Calc.Shuffle(talismanGroup4, seeds(13)), talismanValues5() As Integer = Calc.Shuffle(talismanGroup5, seeds(14))
         For region As Integer = 1 To 20
             For slot As Integer = 1 To 5
                 Dim talisman As New SixSlotStore("ID" & ((region - 1) * 5 + slot)) : With talisman
@@ -1134,10 +1134,10 @@ Public Class CaveState
             End Select
         Next
 
-        tileSeedValue = If(tileSeed = 0, 10000001, tileSeed) : Dim tileValues1() As Integer = Calc.tw(tileSet1, tileSeedValue) : Dim tileValues2() As Integer = Calc.tw(tileSet2, seeds(1))
-        Dim tileValues3() As Integer = Calc.tw(tileSet3, seeds(2)) : Dim tileValues4() As Integer = Calc.tw(tileSet4, seeds(3)) : Dim tileValues5() As Integer = Calc.tw(tileSet5, seeds(4))
+        tileSeedValue = If(tileSeed = 0, 10000001, tileSeed) : Dim tileValues1() As Integer = Calc.Shuffle(tileSet1, tileSeedValue) : Dim tileValues2() As Integer = Calc.Shuffle(tileSet2, seeds(1))
+        Dim tileValues3() As Integer = Calc.Shuffle(tileSet3, seeds(2)) : Dim tileValues4() As Integer = Calc.Shuffle(tileSet4, seeds(3)) : Dim tileValues5() As Integer = Calc.Shuffle(tileSet5, seeds(4))
         Dim count1 As Integer = 0, count2 As Integer = 0, count3 As Integer = 0, count4 As Integer = 0, count5 As Integer = 0
-        Dim levels() As Integer = Calc.tw(Calc.tu(1, 20), seeds(5))
+        Dim levels() As Integer = Calc.Shuffle(Calc.Sequence(1, 20), seeds(5))
 
         For shipId As Integer = 326 To 415 'AからEタイプの洞窟データの初期化
             Dim ship As ShipRecord = GameData.Index.cdc(shipId) : tile = New SevenSlotState("ID" & shipId)
@@ -1183,10 +1183,10 @@ Public Class CaveState
             Next
             GameData.CurrentVoyage.dtg(0, voyageName)
         Else
-            Dim highMin As Integer = 2, highMax As Integer = 25, lowMin As Integer = 1, lowMax As Integer = 10, memberSeeds() As Integer = Calc.tu(11, 1, 10000000, seed)
-            Dim defenses() As Integer = Calc.tu(20, highMin, highMax, memberSeeds(0)), speeds() As Integer = Calc.tu(20, highMin, highMax, memberSeeds(1)), ranges() As Integer = Calc.tu(20, highMin, highMax, memberSeeds(2)), morales() As Integer = Calc.tu(20, highMin, highMax, memberSeeds(3)), healths() As Integer = Calc.tu(20, highMin, highMax, memberSeeds(4))
-            Dim armors() As Integer = Calc.tu(20, lowMin, lowMax, memberSeeds(5)), accuracies() As Integer = Calc.tu(20, lowMin, lowMax, memberSeeds(6)), evasions() As Integer = Calc.tu(20, lowMin, lowMax, memberSeeds(7)), trainings() As Integer = Calc.tu(20, lowMin, lowMax, memberSeeds(8)), supplies() As Integer = Calc.tu(20, lowMin, lowMax, memberSeeds(9))
-            Dim startPlacements() As Integer = Calc.tv(20, 1, 37, memberSeeds(10)) '仲間になるキャラの初期化
+            Dim highMin As Integer = 2, highMax As Integer = 25, lowMin As Integer = 1, lowMax As Integer = 10, memberSeeds() As Integer = Calc.RandomInts(11, 1, 10000000, seed)
+            Dim defenses() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(0)), speeds() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(1)), ranges() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(2)), morales() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(3)), healths() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(4))
+            Dim armors() As Integer = Calc.RandomInts(20, lowMin, lowMax, memberSeeds(5)), accuracies() As Integer = Calc.RandomInts(20, lowMin, lowMax, memberSeeds(6)), evasions() As Integer = Calc.RandomInts(20, lowMin, lowMax, memberSeeds(7)), trainings() As Integer = Calc.RandomInts(20, lowMin, lowMax, memberSeeds(8)), supplies() As Integer = Calc.RandomInts(20, lowMin, lowMax, memberSeeds(9))
+            Dim startPlacements() As Integer = Calc.RandomSpread(20, 1, 37, memberSeeds(10)) '仲間になるキャラの初期化
 
             For memberIndex As Integer = 0 To 19
                 Dim newMember As New StatBlock2("ID" & (memberIndex + 1)) : With newMember
@@ -1199,12 +1199,12 @@ Public Class CaveState
             GameData.CurrentVoyage.dtg(0, voyageName)
         End If
 
-        Dim markSeeds() As Integer = Calc.tu(100, 1, 10000000, If(seed = 0, 10000001, seed)) '円盤石の初期化
+        Dim markSeeds() As Integer = Calc.RandomInts(100, 1, 10000000, If(seed = 0, 10000001, seed)) '円盤石の初期化
         Dim caves As Collection = GameData.Index.ccf() : Dim effects() As Integer, values() As Integer
 
         For Each caveDef As CaveDefinition In caves
             With caveDef
-                effects = Calc.tw(Calc.tu(1, 29), markSeeds(.gkr - 1)) : values = Calc.tw(Calc.tu(1, 35), markSeeds(.gkr - 1))
+                effects = Calc.Shuffle(Calc.Sequence(1, 29), markSeeds(.gkr - 1)) : values = Calc.Shuffle(Calc.Sequence(1, 35), markSeeds(.gkr - 1))
                 For index As Integer = 0 To effects.Length - 1
                     Dim newMark As New Mark("ID" & .gkr) : newMark.gsj = .gkr : newMark.gsk = effects(index) : newMark.gsl = values(index)
                     marks.Add(newMark)
@@ -1214,7 +1214,7 @@ Public Class CaveState
     End Sub
 
     Public Sub AssignTileSlots()
-        Dim seeds() As Integer = Calc.tu(15, 1, 10000000, 1), count2 As Integer, count3 As Integer, count4 As Integer, count5 As Integer
+        Dim seeds() As Integer = Calc.RandomInts(15, 1, 10000000, 1), count2 As Integer, count3 As Integer, count4 As Integer, count5 As Integer
         Dim tile As SevenSlotState
         Dim tileSet1(19) As Integer, tileSet2(19) As Integer, tileSet3(19) As Integer, tileSet4(19) As Integer, tileSet5(19) As Integer
         For i As Integer = 1 To 100
@@ -1226,10 +1226,10 @@ Public Class CaveState
                 Case 4 : tileSet4((i - 1) \ 5) = i
             End Select
         Next
-        Dim tileValues2() As Integer = Calc.tw(tileSet2, seeds(1)), tileValues3() As Integer = Calc.tw(tileSet3, seeds(2)), tileValues4() As Integer = Calc.tw(tileSet4, seeds(3)), tileValues5() As Integer = Calc.tw(tileSet5, seeds(4))
+        Dim tileValues2() As Integer = Calc.Shuffle(tileSet2, seeds(1)), tileValues3() As Integer = Calc.Shuffle(tileSet3, seeds(2)), tileValues4() As Integer = Calc.Shuffle(tileSet4, seeds(3)), tileValues5() As Integer = Calc.Shuffle(tileSet5, seeds(4))
 
         count2 = 0 : count3 = 0 : count4 = 0 : count5 = 0
-        Dim levels() As Integer = Calc.tw(Calc.tu(1, 20), seeds(5))
+        Dim levels() As Integer = Calc.Shuffle(Calc.Sequence(1, 20), seeds(5))
 
         For shipId As Integer = 336 To 415
             Dim ship As ShipRecord = GameData.Index.cdc(shipId) : tile = DirectCast(tiles("ID" & (shipId - 325)), SevenSlotState)

@@ -25,13 +25,13 @@ Partial Public Class ChannelSet
 
         Select Case タグ
             Case Slot.Slot1
-                結果値 = アイテム数.プロパティ_数値
+                結果値 = アイテム数.GetValue()
             Case Slot.Slot2
-                結果値 = 授与可能数.プロパティ_数値
+                結果値 = 授与可能数.GetValue()
             Case Slot.Slot3
-                結果値 = ロック数.プロパティ_数値
+                結果値 = ロック数.GetValue()
             Case Slot.Slot4
-                結果値 = 限界数.プロパティ_数値
+                結果値 = 限界数.GetValue()
             Case Else
                 結果値 = 0
         End Select
@@ -40,35 +40,35 @@ Partial Public Class ChannelSet
     End Function
     Public Property Value1() As Integer
         Get
-            Return アイテム数.プロパティ_数値
+            Return アイテム数.GetValue()
         End Get
         Set(ByVal value As Integer)
-            アイテム数.プロパティ_数値 = value
+            アイテム数.SetValue(value)
 
         End Set
     End Property
     Public Property Value2() As Integer
         Get
-            Return 授与可能数.プロパティ_数値
+            Return 授与可能数.GetValue()
         End Get
         Set(ByVal value As Integer)
-            授与可能数.プロパティ_数値 = value
+            授与可能数.SetValue(value)
         End Set
     End Property
     Public Property Value3() As Integer
         Get
-            Return ロック数.プロパティ_数値
+            Return ロック数.GetValue()
         End Get
         Set(ByVal value As Integer)
-            ロック数.プロパティ_数値 = value
+            ロック数.SetValue(value)
         End Set
     End Property
     Public Property Value4() As Integer
         Get
-            Return 限界数.プロパティ_数値
+            Return 限界数.GetValue()
         End Get
         Set(ByVal value As Integer)
-            限界数.プロパティ_数値 = value
+            限界数.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -78,7 +78,7 @@ Partial Public Class ChannelSet
     Public Property Flag() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 消滅不可能.プロパティ_数値 = 1 Then
+            If 消滅不可能.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -87,9 +87,9 @@ Partial Public Class ChannelSet
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                消滅不可能.プロパティ_数値 = 1
+                消滅不可能.SetValue(1)
             Else
-                消滅不可能.プロパティ_数値 = 0
+                消滅不可能.SetValue(0)
             End If
 
         End Set
@@ -99,11 +99,11 @@ Partial Public Class ChannelSet
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(4) As String
-        結合データ(0) = アイテム数.プロパティ_数値
-        結合データ(1) = 授与可能数.プロパティ_数値
-        結合データ(2) = ロック数.プロパティ_数値
-        結合データ(3) = 限界数.プロパティ_数値
-        結合データ(4) = 消滅不可能.プロパティ_数値
+        結合データ(0) = アイテム数.GetValue()
+        結合データ(1) = 授与可能数.GetValue()
+        結合データ(2) = ロック数.GetValue()
+        結合データ(3) = 限界数.GetValue()
+        結合データ(4) = 消滅不可能.GetValue()
         Dim 結果値 As String = Join(結合データ, ";"c)
         Return 結果値
     End Function
@@ -120,10 +120,10 @@ Partial Public Class ChannelSet
         Dim 分解済みデータ() As String = 保存データ.Split(";"c)
 
         初期設定("ID" + 分解済みデータ(0))
-        アイテム数.プロパティ_数値 = CInt(分解済みデータ(0))
-        授与可能数.プロパティ_数値 = CInt(分解済みデータ(1))
-        ロック数.プロパティ_数値 = CInt(分解済みデータ(2))
-        限界数.プロパティ_数値 = CInt(分解済みデータ(3))
-        消滅不可能.プロパティ_数値 = CInt(分解済みデータ(4))
+        アイテム数.SetValue(CInt(分解済みデータ(0)))
+        授与可能数.SetValue(CInt(分解済みデータ(1)))
+        ロック数.SetValue(CInt(分解済みデータ(2)))
+        限界数.SetValue(CInt(分解済みデータ(3)))
+        消滅不可能.SetValue(CInt(分解済みデータ(4)))
     End Sub
 End Class

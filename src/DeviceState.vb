@@ -30,15 +30,15 @@ Public Class DeviceState
 
         Select Case タグ
             Case Channel.Channel1
-                結果値 = LP.プロパティ_数値
+                結果値 = LP.GetValue()
             Case Channel.Channel2
-                結果値 = MP.プロパティ_数値
+                結果値 = MP.GetValue()
             Case Channel.Channel3
-                結果値 = 魔化.プロパティ_数値
+                結果値 = 魔化.GetValue()
             Case Channel.Channel4
-                結果値 = 増強.プロパティ_数値
+                結果値 = 増強.GetValue()
             Case Channel.Channel5
-                結果値 = 血統.プロパティ_数値
+                結果値 = 血統.GetValue()
             Case Else
                 結果値 = 0
         End Select
@@ -48,18 +48,18 @@ Public Class DeviceState
 
     Public Property Value1() As Integer
         Get
-            Return LP.プロパティ_数値
+            Return LP.GetValue()
         End Get
         Set(ByVal value As Integer)
-            LP.プロパティ_数値 = value
+            LP.SetValue(value)
         End Set
     End Property
     Public Property Value2() As Integer
         Get
-            Return MP.プロパティ_数値
+            Return MP.GetValue()
         End Get
         Set(ByVal value As Integer)
-            MP.プロパティ_数値 = value
+            MP.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -69,7 +69,7 @@ Public Class DeviceState
     Public Property Flag() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 魔化.プロパティ_数値 = 1 Then
+            If 魔化.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -78,53 +78,53 @@ Public Class DeviceState
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                魔化.プロパティ_数値 = 1
+                魔化.SetValue(1)
             Else
-                魔化.プロパティ_数値 = 0
+                魔化.SetValue(0)
             End If
         End Set
     End Property
     Public Property Value4() As Integer
         Get
-            Return 増強.プロパティ_数値
+            Return 増強.GetValue()
         End Get
         Set(ByVal value As Integer)
-            増強.プロパティ_数値 = value
+            増強.SetValue(value)
         End Set
     End Property
     Public Property Value5() As Integer
         Get
-            Return 血統点数.プロパティ_数値
+            Return 血統点数.GetValue()
         End Get
         Set(ByVal value As Integer)
-            血統点数.プロパティ_数値 = value
+            血統点数.SetValue(value)
         End Set
     End Property
     Public Property Value6() As Integer
         Get
-            Return 血統.プロパティ_数値
+            Return 血統.GetValue()
         End Get
         Set(ByVal value As Integer)
-            血統.プロパティ_数値 = value
+            血統.SetValue(value)
         End Set
     End Property
     Public Property Value7() As Integer
         Get
-            Return 魔人レベル.プロパティ_数値
+            Return 魔人レベル.GetValue()
         End Get
         Set(ByVal value As Integer)
-            魔人レベル.プロパティ_数値 = value
+            魔人レベル.SetValue(value)
         End Set
     End Property
     Public Sub Increase5(加算値 As Integer)
-        血統点数.メソッド_数値加算(加算値)
+        血統点数.AddValue(加算値)
     End Sub
     Public Sub Decrease5(減算値 As Integer)
-        血統点数.メソッド_数値減算(減算値)
+        血統点数.Subtract(減算値)
     End Sub
 
     Public Sub Increment6()
-        血統.メソッド_数値加算(1)
+        血統.AddValue(1)
     End Sub
     Private Sub 初期設定(ByRef 引数 As String)
         LP = New Counter(引数, 0, "")
@@ -146,13 +146,13 @@ Public Class DeviceState
     Public Function Serialize() As String
         Dim 結合データ(6) As String
 
-        結合データ(0) = LP.プロパティ_数値
-        結合データ(1) = MP.プロパティ_数値
-        結合データ(2) = 魔化.プロパティ_数値
-        結合データ(3) = 増強.プロパティ_数値
-        結合データ(4) = 血統点数.プロパティ_数値
-        結合データ(5) = 血統.プロパティ_数値
-        結合データ(6) = 魔人レベル.プロパティ_数値
+        結合データ(0) = LP.GetValue()
+        結合データ(1) = MP.GetValue()
+        結合データ(2) = 魔化.GetValue()
+        結合データ(3) = 増強.GetValue()
+        結合データ(4) = 血統点数.GetValue()
+        結合データ(5) = 血統.GetValue()
+        結合データ(6) = 魔人レベル.GetValue()
 
         Dim 結果値 As String = Join(結合データ, ";"c)
         Return 結果値
@@ -167,16 +167,16 @@ Public Class DeviceState
 
         初期設定("ID" + 分解済みデータ(0))
 
-        LP.プロパティ_数値 = CInt(分解済みデータ(0))
-        MP.プロパティ_数値 = CInt(分解済みデータ(1))
-        魔化.プロパティ_数値 = CInt(分解済みデータ(2))
-        増強.プロパティ_数値 = CInt(分解済みデータ(3))
-        血統点数.プロパティ_数値 = CInt(分解済みデータ(4))
-        血統.プロパティ_数値 = CInt(分解済みデータ(5))
+        LP.SetValue(CInt(分解済みデータ(0)))
+        MP.SetValue(CInt(分解済みデータ(1)))
+        魔化.SetValue(CInt(分解済みデータ(2)))
+        増強.SetValue(CInt(分解済みデータ(3)))
+        血統点数.SetValue(CInt(分解済みデータ(4)))
+        血統.SetValue(CInt(分解済みデータ(5)))
         ' The seventh entry loads only when there are exactly seven. With six, or with more than
         ' seven, 魔人レベル keeps the value from 初期設定.
         If UBound(分解済みデータ) = 6 Then
-            魔人レベル.プロパティ_数値 = CInt(分解済みデータ(6))
+            魔人レベル.SetValue(CInt(分解済みデータ(6)))
         End If
     End Sub
 

@@ -325,7 +325,7 @@ Public Class DungeonMap
       Case CaveScreen.DiskStoneEffect.MonsterWarp
         If MonList.Count > 0 Then
           ' Walks to the fmoncnt-th monster in enumeration order.
-          Dim fmoncnt As Integer = Calc.RandomRange(0, MonList.Count - 1)
+          Dim fmoncnt As Integer = Calc.RandomBetween(0, MonList.Count - 1)
           Dim i As Integer = 0
           For Each mon As Token In MonList
             If fmoncnt = i Then
@@ -362,8 +362,8 @@ Public Class DungeonMap
 
       Case CaveScreen.DiskStoneEffect.RandomWarp
         ' Any cell may be chosen, including the current one.
-        frow = Calc.RandomRange(1, MANXNum)
-        fcol = Calc.RandomRange(1, MANYNum)
+        frow = Calc.RandomBetween(1, MANXNum)
+        fcol = Calc.RandomBetween(1, MANYNum)
         If ExistsMonster(frow, fcol) Then
           JumpToMonster(frow, fcol)
         Else
@@ -386,7 +386,7 @@ Public Class DungeonMap
         If TrsNum > 0 Then
           Dim fTrsNum As Integer = 0
           ' Picks the n-th full box in enumeration order, counted with the same test as above.
-          TrsNum = Calc.RandomRange(0, TrsNum - 1)
+          TrsNum = Calc.RandomBetween(0, TrsNum - 1)
           For Each itm As TimeSlot In ItemList
             If itm.Mode = TimeSlot.SlotMode.宝箱 AndAlso itm.LastValue > 0 Then
               If fTrsNum = TrsNum Then
@@ -446,7 +446,7 @@ Public Class DungeonMap
         For Each mon As Token In MonList
           ' Only awake monsters get 5 to 8 turns of sleep; one already asleep keeps its count.
           If mon.Amount = 0 Then
-            mon.Amount = Calc.RandomRange(5, 8)
+            mon.Amount = Calc.RandomBetween(5, 8)
           End If
         Next
 
@@ -458,7 +458,7 @@ Public Class DungeonMap
         SetInfo("体が重くなった", "")
         ' An active Slowness is not extended; a new roll happens only once REPHaste is back at 0.
         If REPHaste.GetValue() = 0 Then
-          REPHaste.SetValue(Calc.RandomRange(4, 7))
+          REPHaste.SetValue(Calc.RandomBetween(4, 7))
         End If
 
       Case CaveScreen.DiskStoneEffect.PlayerSleep
@@ -511,7 +511,7 @@ Public Class DungeonMap
         SetInfo("洞窟からモンスターの気配が減った", "")
         If MonList.Count > 0 Then
           ' Removes one monster chosen at random; nothing happens on an empty list.
-          Dim fmoncnt As Integer = Calc.RandomRange(0, MonList.Count - 1)
+          Dim fmoncnt As Integer = Calc.RandomBetween(0, MonList.Count - 1)
           Dim i As Integer = 0
           For Each mon As Token In MonList
             If fmoncnt = i Then
@@ -546,8 +546,8 @@ Public Class DungeonMap
         Dim fcol As Integer
         Do
           ' Retries random cells until one holds no monster.
-          frow = Calc.RandomRange(1, MANXNum)
-          fcol = Calc.RandomRange(1, MANYNum)
+          frow = Calc.RandomBetween(1, MANXNum)
+          fcol = Calc.RandomBetween(1, MANYNum)
           FLGfree = True
           For Each mon As Token In MonList
             If mon.Secondary = frow AndAlso mon.Primary = fcol Then
@@ -864,8 +864,8 @@ Public Class DungeonMap
       Dim frow As Integer
       Dim fcol As Integer
       Do
-        frow = Calc.RandomRange(1, MANXNum)
-        fcol = Calc.RandomRange(1, MANYNum)
+        frow = Calc.RandomBetween(1, MANXNum)
+        fcol = Calc.RandomBetween(1, MANYNum)
         FLGfree = IsMonsterFree(frow, fcol, 0)
         ' Re-rolls any cell that holds another monster or is the player's start cell.
         If FLGfree AndAlso frow = pRow AndAlso fcol = pCol Then
@@ -1324,8 +1324,8 @@ Public Class DungeonMap
     Dim fcol As Integer
     '階段の座標を決定
     Do
-      pRow = Calc.RandomRange(1, MANXNum)
-      pCol = Calc.RandomRange(1, MANYNum)
+      pRow = Calc.RandomBetween(1, MANXNum)
+      pCol = Calc.RandomBetween(1, MANYNum)
       FLGok = False
       ftile = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
       fIndex = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Index)
@@ -1400,7 +1400,7 @@ Public Class DungeonMap
       Dim fmode As Integer = GetItmMode(frow, fcol)
       If fmode = 0 Then
         ' The trap kind is drawn from 1 to 10, the range of TrapKind.
-        AddItemList(fFDUP(fk), frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomRange(1, 10))
+        AddItemList(fFDUP(fk), frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
         fTrapCnt += 1
         ' Placement stops once fTrapCnt exceeds MANXNum, so a 10-row floor gets at most 11 traps,
         ' and fewer when free cells run out.
@@ -1420,7 +1420,7 @@ Public Class DungeonMap
     Dim fcol As Integer
     ' Tries ftgtID + 1 random cells (0 To ftgtID); cells that already hold an entry are skipped,
     ' so fewer traps may be added.
-    Dim ftgtID As Integer = Calc.RandomRange(MANXNum \ 2, MANXNum)
+    Dim ftgtID As Integer = Calc.RandomBetween(MANXNum \ 2, MANXNum)
     For Each itm As TimeSlot In ItemList
       If itm.FirstValue > fmaxID Then
         fmaxID = itm.FirstValue
@@ -1430,11 +1430,11 @@ Public Class DungeonMap
     ' duplicate key.
     fmaxID += 1
     For i As Integer = 0 To ftgtID
-      frow = Calc.RandomRange(1, MANXNum)
-      fcol = Calc.RandomRange(1, MANYNum)
+      frow = Calc.RandomBetween(1, MANXNum)
+      fcol = Calc.RandomBetween(1, MANYNum)
       Dim fmode As Integer = GetItmMode(frow, fcol)
       If fmode = 0 Then
-        AddItemList(fmaxID + i, frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomRange(1, 10))
+        AddItemList(fmaxID + i, frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
         ' TrapFound 0 keeps the new trap hidden until it is stepped on. MoveChara then reveals it
         ' and reports FLGChecked False.
         SetCellStatistic(frow, fcol, Statistics.StatisticKind.TrapFound, 0)
@@ -1518,7 +1518,7 @@ Public Class DungeonMap
       Next
     Next
     'マップをランダムに作成
-    Creatingfloor(Calc.RandomRange(1, 10000000))
+    Creatingfloor(Calc.RandomBetween(1, 10000000))
     'フロア生成後に、階段と宝箱とモンスターを作成
     CreateFloorList(fstartRow, fstartCol, pBoxItems, pFloorItems)
     ' Monsters avoid the start cell, which is the stairs cell chosen by CreateFloorList. Their IDs

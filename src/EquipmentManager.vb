@@ -59,7 +59,7 @@ Public Class EquipmentManager
     Public Sub ClearAll()
         items.Clear()
         affixes.Clear()
-        Call goldCounter.vn(0)
+        Call goldCounter.SetValue(0)
     End Sub
 
     Public Sub LoadState(ByVal data As String)
@@ -72,7 +72,7 @@ Public Class EquipmentManager
         parts = text.Split("/")
         Call ClearAll()
 
-        Call goldCounter.vn(CInt(parts(0)))
+        Call goldCounter.SetValue(CInt(parts(0)))
 
         If parts.Length >= 1 Then
             fields = parts(1).Split(":")
@@ -103,17 +103,17 @@ Public Class EquipmentManager
         Dim entry As ItemEntry
         Dim affix As CounterTrio
 
-        parts(0) = goldCounter.vm
+        parts(0) = goldCounter.GetValue
 
         For Each entry In items
             parts(1) = parts(1) + entry.esq() + ":"
         Next
-        parts(1) = Calc.tz(parts(1))
+        parts(1) = Calc.TrimLastChar(parts(1))
 
         For Each affix In affixes
             parts(2) = parts(2) + affix.ToText() + ":"
         Next
-        parts(2) = Calc.tz(parts(2))
+        parts(2) = Calc.TrimLastChar(parts(2))
 
         result = String.Join("/", parts)
 
@@ -142,7 +142,7 @@ Public Class EquipmentManager
             End With
         Next
         If candidates.Count > 0 Then
-            Dim target As Integer = Calc.ts(0, candidates.Count - 1)
+            Dim target As Integer = Calc.RandomBetween(0, candidates.Count - 1)
             Dim index As Integer = 0
 
             For Each candidate As Row In candidates
@@ -200,7 +200,7 @@ Public Class EquipmentManager
             End With
         Next
         If candidates.Count > 0 Then
-            Dim target As Integer = Calc.ts(0, candidates.Count - 1)
+            Dim target As Integer = Calc.RandomBetween(0, candidates.Count - 1)
             Dim index As Integer = 0
 
             For Each candidate As Row In candidates
@@ -753,7 +753,7 @@ Public Class EquipmentManager
                     range = 6
             End Select
             If chance > 0 Then
-                Dim rolls() As Integer = Calc.tu(1, 1, 100, affixId)
+                Dim rolls() As Integer = Calc.RandomInts(1, 1, 100, affixId)
                 If rolls(0) <= chance * 5 Then
                     Dim special As Integer = 0
                     Select Case item.Speed
@@ -1268,7 +1268,7 @@ Public Class EquipmentManager
                         label += "(女)"
                     End If
 
-                    result = Calc.ua(result, label)
+                    result = Calc.AppendLine(result, label)
                 End If
             End With
         Next
@@ -1417,15 +1417,15 @@ Public Class EquipmentManager
     End Function
 
     Public Sub AddGold(ByVal amount As Integer)
-        goldCounter.vk(amount)
+        goldCounter.AddValue(amount)
     End Sub
 
     Public Sub SpendGold(ByVal amount As Integer)
-        goldCounter.vl(amount)
+        goldCounter.Subtract(amount)
     End Sub
 
     Public Function GetGold() As Integer
-        Dim gold As Integer = CInt(goldCounter.vm())
+        Dim gold As Integer = CInt(goldCounter.GetValue())
         Return gold
     End Function
 

@@ -45,8 +45,8 @@ Partial Public Class FormationScreen
         Dim clientsize As Size = New Size(800, 600)
         Dim m As Point = New Point(320 + (800 - clientsize.Width) \ 2, 0 + (600 - clientsize.Height) \ 2)
         Dim bmp As Bitmap = Overlays.GetBitmapView(Me.Disp)
-        Calc.DrawBoxOnBitmap(bmp, m, clientsize, Color.Black, 50)
-        Calc.DrawFrameOnBitmap(bmp, m, clientsize, Color.Gold, 1)
+        Calc.FillShade(bmp, m, clientsize, Color.Black, 50)
+        Calc.DrawFrame(bmp, m, clientsize, Color.Gold, 1)
         echange = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, m, clientsize, bmp, "はい", "いいえ")
         cMSG.open(text, item, caption, "ID", False, True, 20)
@@ -81,8 +81,8 @@ Partial Public Class FormationScreen
         Dim clientsize As Size = New Size(480, 360)
         Dim m As Point = New Point(320 + (800 - clientsize.Width) \ 2, 0 + (600 - clientsize.Height) \ 2)
         Dim bmp As Bitmap = Overlays.GetBitmapView(Me.Disp)
-        Calc.DrawBoxOnBitmap(bmp, m, clientsize, Color.Black, 50)
-        Calc.DrawFrameOnBitmap(bmp, m, clientsize, Color.Gold, 1)
+        Calc.FillShade(bmp, m, clientsize, Color.Black, 50)
+        Calc.DrawFrame(bmp, m, clientsize, Color.Gold, 1)
         echange = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, m, clientsize, bmp, "はい", "いいえ")
         cMSG.open(text, buttondraw, False, 10)
@@ -297,15 +297,15 @@ Partial Public Class FormationScreen
             gr.DrawImage(GameData.Images.GetBitmap("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
 
             If cpid > 0 Then
-                Calc.DrawBox(gr, New Point(320 + rec.Left, 0 + rec.Top), rec.Size, Color.Black, 50)
+                Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), rec.Size, Color.Black, 50)
 
                 Dim ship As StatBlock = GameData.Progress.GetSailor(cpid)
                 Dim weight As Integer = GameData.Player.SumEquippedValue(cpid)
-                Calc.DrawStringFromRectF(gr, "重量", fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                Calc.DrawStringFromRectF(gr, weight, fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 100, 25), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawStringFromRectF(gr, "/", fmt, New RectangleF(320 + rec.Left + 100, 0 + rec.Top + 0, 20, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Calc.DrawText(gr, "重量", fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(gr, weight, fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 100, 25), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(gr, "/", fmt, New RectangleF(320 + rec.Left + 100, 0 + rec.Top + 0, 20, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 With ship
-                    Calc.DrawStringFromRectF(gr, .Slot6, fmt, New RectangleF(320 + rec.Left + 120, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(gr, .Slot6, fmt, New RectangleF(320 + rec.Left + 120, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 End With
             End If
         End Using
@@ -327,25 +327,25 @@ Partial Public Class FormationScreen
             gr.DrawImage(GameData.Images.GetBitmap("編成"), 0, 0, _
                 New Rectangle(Me.cEquipment(cpart).Left - 320, Me.cEquipment(cpart).Top - 0, Me.cEquipment(cpart).Width, Me.cEquipment(cpart).Height), GraphicsUnit.Pixel)
             If disable = False Then
-                Calc.DrawBox(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Black, 50)
+                Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Black, 50)
             Else
-                Calc.DrawBox(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Gray, 50)
+                Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Gray, 50)
             End If
 
             If disable = False Then
-                Calc.DrawBoxLine(gr, Me.cEquipment(cpart).Width - 1, Me.cEquipment(cpart).Height - 1, 1, Color.Gold)
+                Calc.DrawFrame(gr, Me.cEquipment(cpart).Width - 1, Me.cEquipment(cpart).Height - 1, 1, Color.Gold)
             Else
-                Calc.DrawBoxLine(gr, Me.cEquipment(cpart).Width - 1, Me.cEquipment(cpart).Height - 1, 1, Color.Aqua)
+                Calc.DrawFrame(gr, Me.cEquipment(cpart).Width - 1, Me.cEquipment(cpart).Height - 1, 1, Color.Aqua)
             End If
 
             If cpid = 0 Then
-                Calc.DrawStringFromRectF(gr, buki(cpart), fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(gr, buki(cpart), fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             Else
                 itd = GameData.Progress.GetResourceValue(cpid, CType(cpart, PartyRoster.ResourceKind))
 
                 If itd > 0 Then
                     Dim ird As IdLabelPair = GameData.Index.GetItemEntry(itd)
-                    Calc.DrawStringFromRectF(gr, buki(cpart) & "(" & ird.Label & ")", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                    Calc.DrawText(gr, buki(cpart) & "(" & ird.Label & ")", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                     name = ""
                     weight = GameData.Player.FindEquippedEntryId(cpid, CType(cpart, PartyRoster.ResourceKind))
@@ -356,7 +356,7 @@ Partial Public Class FormationScreen
                         Dim tmp_hit As Integer
                         Dim tmp_weight As Integer
                         GameData.Player.ReadEntryStats(weight, name, tmp5, tmp_weight, tmp_hit)
-                        Calc.DrawStringFromRectF(gr, name & "(スロット=" & CStr(tmp3) & " 価格=" & CStr(tmp4) & ")", fmt, New RectangleF(0, 20, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                        Calc.DrawText(gr, name & "(スロット=" & CStr(tmp3) & " 価格=" & CStr(tmp4) & ")", fmt, New RectangleF(0, 20, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                         Select Case cpart
                             Case 0 '武器
@@ -364,18 +364,18 @@ Partial Public Class FormationScreen
                                 Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Critical)
 
                                 If tmp9 = 0 Then tmp9 = 2 Else tmp9 = 2 + tmp9 * 3
-                                Calc.DrawStringFromRectF(gr, "攻撃=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & " 命中=" & CStr(tmp_hit) & " 会心=" & CStr(tmp9), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "攻撃=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & " 命中=" & CStr(tmp_hit) & " 会心=" & CStr(tmp9), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 1 '防具
-                                Calc.DrawStringFromRectF(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & GameData.Player.DescribeSetBonus(weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & GameData.Player.DescribeSetBonus(weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 2 '兜
-                                Calc.DrawStringFromRectF(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 3 '盾
-                                Calc.DrawStringFromRectF(gr, "回避=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "回避=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                         End Select
                     End If
 
                 Else
-                    Calc.DrawStringFromRectF(gr, buki(cpart) & "(装備不可)", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                    Calc.DrawText(gr, buki(cpart) & "(装備不可)", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 End If
             End If
         End Using
@@ -395,7 +395,7 @@ Partial Public Class FormationScreen
             gr.DrawImage(GameData.Images.GetBitmap("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
 
             If cpid > 0 Then
-                Calc.DrawBox(gr, New Point(320 + rec.Left, 0 + rec.Top), New Size(rec.Width, rec.Height), Color.Black, 50)
+                Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), New Size(rec.Width, rec.Height), Color.Black, 50)
 
                 Dim ci As StatBlock = GameData.Progress.GetSailor(cpid)
 
@@ -431,7 +431,7 @@ Partial Public Class FormationScreen
 
                 For index As Integer = 0 To scstr.Length - 1
                     If scstr(index) <> "" Then
-                        Calc.DrawStringFromRectF(gr, scstr(index), fmt, New RectangleF(320 + rec.Left, 0 + rec.Top + 50 + index * 20, rec.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                        Calc.DrawText(gr, scstr(index), fmt, New RectangleF(320 + rec.Left, 0 + rec.Top + 50 + index * 20, rec.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                     End If
                 Next
             End If
@@ -449,8 +449,8 @@ Partial Public Class FormationScreen
         Using gr As Graphics = Graphics.FromImage(Me.cDetailImage.Image)
             gr.DrawImage(Disp.Image, 0, 0, New Rectangle(Me.cDetailImage.Left, Me.cDetailImage.Top, Me.cDetailImage.Width, Me.cDetailImage.Height), GraphicsUnit.Pixel)
 
-            Calc.DrawBox(gr, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
-            Calc.DrawBoxLine(gr, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
+            Calc.FillShade(gr, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
+            Calc.DrawFrame(gr, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
 
             Dim ci As StatBlock = GameData.Progress.GetSailor(vnum)
 
@@ -471,11 +471,11 @@ Partial Public Class FormationScreen
             Dim fmt2 As Font
             fmt2 = New Font(fname, fsize)
 
-            Calc.DrawStringFromRectF(gr, "SP " & CStr(ci.Slot11), fmt2, New RectangleF(1, 1, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(gr, "SP " & CStr(ci.Slot11), fmt2, New RectangleF(1, 1, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
             For index As Integer = 0 To scstr.Length - 1
                 If scstr(index) <> "" Then
-                    Calc.DrawStringFromRectF(gr, scstr(index), fmt2, New RectangleF(1, 1 + 20 + index * 20, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(gr, scstr(index), fmt2, New RectangleF(1, 1 + 20 + index * 20, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 End If
             Next
 
@@ -484,7 +484,7 @@ Partial Public Class FormationScreen
         Me.cDetailImage.Refresh()
     End Sub
 
-    Private Sub selectlist() Handles cList.ItemSelected
+    Private Sub selectlist() Handles cList.PointerLeft
         Select Case Me.TargetKind
             Case ScreenMode.Members
                 For i As Integer = 0 To Me.cEquipment.Length - 1
@@ -502,7 +502,7 @@ Partial Public Class FormationScreen
         End Select
     End Sub
 
-    Private Sub selectlistValue(ByVal value As Integer, ByVal index As Integer) Handles cList.ItemActivated
+    Private Sub selectlistValue(ByVal value As Integer, ByVal index As Integer) Handles cList.ItemPointed
         Select Case Me.TargetKind
             Case ScreenMode.Members
                 Dim t As Integer = CInt(Me.cList.getItemParam(value, "ID"))
@@ -518,7 +518,7 @@ Partial Public Class FormationScreen
         End Select
     End Sub
 
-    Private Sub selectlist2(ByVal value As Integer, ByVal index As Integer) Handles cList.GridChanged
+    Private Sub selectlist2(ByVal value As Integer, ByVal index As Integer) Handles cList.SelectionChanged
         If Me.cList.isSelect(value) = True Then
             Select Case Me.TargetKind
                 Case ScreenMode.Crew
@@ -608,11 +608,11 @@ Partial Public Class FormationScreen
         End If
     End Sub
 
-    Private Sub selectcancel() Handles cSubList1.ItemSelected
+    Private Sub selectcancel() Handles cSubList1.PointerLeft
         If Me.TargetKind = ScreenMode.Formation Then Me.cDetailImage.Visible = False
     End Sub
 
-    Private Sub selectlistthink(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.ItemActivated
+    Private Sub selectlistthink(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.ItemPointed
         If Me.TargetKind = ScreenMode.Formation Then
             Dim thinkparam As Integer = CInt(Me.cSubList1.getItemParam(value, "ID"))
             If thinkparam < 1000 Then
@@ -621,8 +621,8 @@ Partial Public Class FormationScreen
                     Dim fmt As Font = New Font("MS UI Gothic", 12)
                     Using gr As Graphics = Graphics.FromImage(Me.cDetailImage.Image)
                         gr.DrawImage(Disp.Image, 0, 0, New Rectangle(Me.cDetailImage.Left, Me.cDetailImage.Top, Me.cDetailImage.Width, Me.cDetailImage.Height), GraphicsUnit.Pixel)
-                        Calc.DrawBox(gr, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
-                        Calc.DrawBoxLine(gr, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
+                        Calc.FillShade(gr, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
+                        Calc.DrawFrame(gr, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
 
                         Dim cnt As Integer = 0
                         For Each y As StatsRecord In effects
@@ -656,7 +656,7 @@ Partial Public Class FormationScreen
                                     End If
                                     msg = msg & "(" & y.Stat6 & "ターン継続)"
                             End Select
-                            Calc.DrawStringFromRectF(gr, msg, fmt, New RectangleF(1, 1 + cnt * 20, Me.cDetailImage.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(gr, msg, fmt, New RectangleF(1, 1 + cnt * 20, Me.cDetailImage.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             cnt += 1
                         Next
                     End Using
@@ -667,10 +667,10 @@ Partial Public Class FormationScreen
                     Dim fmt As Font = New Font("MS UI Gothic", 12)
                     Using gis As Graphics = Graphics.FromImage(Me.cDetailImage.Image)
                         gis.DrawImage(Disp.Image, 0, 0, New Rectangle(Me.cDetailImage.Left, Me.cDetailImage.Top, Me.cDetailImage.Width, Me.cDetailImage.Height), GraphicsUnit.Pixel)
-                        Calc.DrawBox(gis, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
-                        Calc.DrawBoxLine(gis, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
+                        Calc.FillShade(gis, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
+                        Calc.DrawFrame(gis, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
 
-                        Calc.DrawStringFromRectF(gis, "特殊効果なし", fmt, New RectangleF(1, 1, Me.cDetailImage.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                        Calc.DrawText(gis, "特殊効果なし", fmt, New RectangleF(1, 1, Me.cDetailImage.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     End Using
                     fmt.Dispose()
                     Me.cDetailImage.Refresh()
@@ -682,7 +682,7 @@ Partial Public Class FormationScreen
         End If
     End Sub
 
-    Private Sub selectlistcmd(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.GridChanged
+    Private Sub selectlistcmd(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.SelectionChanged
         If Me.cSubList1.isSelect(value) = True Then
             Select Case Me.TargetKind
                 Case ScreenMode.Crew
@@ -745,7 +745,7 @@ Partial Public Class FormationScreen
         Me.cCMD.clear()
     End Sub
 
-    Private Sub delegateOK() Handles cMSG.DialogClosed
+    Private Sub delegateOK() Handles cMSG.Closed
         Me.echange = False
     End Sub
 

@@ -46,7 +46,7 @@ Public Class GameDataLoader
 
             Dim iString() As String
 
-            Dim uByte As Byte() = Calc.DecryptByUid(iByte, 復号ID)
+            Dim uByte As Byte() = Calc.Decrypt(iByte, 復号ID)
             ' The decrypted bytes are read as UTF-16 little-endian (Encoding.Unicode), two bytes
             ' per character. The key must produce text in that encoding for the ';' split to find
             ' the sections.
@@ -87,7 +87,7 @@ Public Class GameDataLoader
                 Me.国ID時の文字列読み込み(iString(20))
                 Me.場所ID時の文字列読み込み(iString(21))
 
-                時間.InputLong(iString(22))
+                時間.SetValue(iString(22))
 
 
             Else
@@ -833,7 +833,7 @@ Public Class GameDataLoader
     ''' returns whatever the Counter held when it was constructed.
     ''' </summary>
     Public Function GetStoredCount() As Integer
-        Dim cn As Integer = Me.時間.OutputLong
+        Dim cn As Integer = Me.時間.GetValue
         Return cn
     End Function
 End Class

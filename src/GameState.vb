@@ -154,9 +154,9 @@ Public Class GameState
 
                     If .gtr = 0 Then
                         If GameData.Player.cji(targetId) Then
-                            place = Calc.ua(place, "　(残)")
+                            place = Calc.AppendLine(place, "　(残)")
                         Else
-                            place = Calc.ua(place, "　(追加)")
+                            place = Calc.AppendLine(place, "　(追加)")
                         End If
                     End If
                     description = place
@@ -169,8 +169,8 @@ Public Class GameState
 
     Public Sub AdvanceTurns(ByVal turns As Integer)
 
-        turnCounter.vk(turns)
-        seedCounter.vn(Calc.ts(1, 100))
+        turnCounter.AddValue(turns)
+        seedCounter.SetValue(Calc.RandomBetween(1, 100))
         For i As Integer = 1 To turns
 
             '各ギルドのターン
@@ -181,30 +181,30 @@ Public Class GameState
     Public Sub AddMoney(ByVal amount As Integer)
         If amount > 0 Then
             GameData.Books.sw("お金")
-            moneyCounter.vk(amount)
+            moneyCounter.AddValue(amount)
         End If
     End Sub
     Public Sub SubtractMoney(ByVal amount As Integer)
         If amount > 0 Then
             GameData.Books.sw("お金")
-            moneyCounter.vl(amount)
+            moneyCounter.Subtract(amount)
         End If
     End Sub
     Public ReadOnly Property Money As Integer
         Get
-            Dim result As Integer = moneyCounter.vm
+            Dim result As Integer = moneyCounter.GetValue
             Return result
         End Get
     End Property
     Public ReadOnly Property Turn As Integer
         Get
-            Dim result As Integer = turnCounter.vm
+            Dim result As Integer = turnCounter.GetValue
             Return result
         End Get
     End Property
     Public ReadOnly Property PlayType As Integer
         Get
-            Dim result As Integer = playTypeCounter.vm
+            Dim result As Integer = playTypeCounter.GetValue
             Return result
         End Get
     End Property
@@ -217,29 +217,29 @@ Public Class GameState
 
     Public Property CurrentIsland As Integer
         Get
-            Dim result As Integer = currentIslandCounter.vm
+            Dim result As Integer = currentIslandCounter.GetValue
             Return result
         End Get
         Set(ByVal value As Integer)
 
-            currentIslandCounter.vn(value)
+            currentIslandCounter.SetValue(value)
         End Set
     End Property
     Public Property Seed As Integer
         Get
-            Dim result As Integer = seedCounter.vm
+            Dim result As Integer = seedCounter.GetValue
             Return result
         End Get
         Set(ByVal value As Integer)
 
-            seedCounter.vn(value)
+            seedCounter.SetValue(value)
         End Set
     End Property
 
     ''' <summary>ゲームクリアフラグ</summary>
     Public Property EndingFlag As Boolean
         Get
-            If endingFlagCounter.vm = 1 Then
+            If endingFlagCounter.GetValue = 1 Then
                 Return True
             Else
                 Return False
@@ -248,9 +248,9 @@ Public Class GameState
         Set(ByVal value As Boolean)
 
             If value = True Then
-                endingFlagCounter.vn(1)
+                endingFlagCounter.SetValue(1)
             Else
-                endingFlagCounter.vn(0)
+                endingFlagCounter.SetValue(0)
             End If
         End Set
     End Property
@@ -514,7 +514,7 @@ Public Class GameState
             .gto = kind
             .gts = targetId
             .gtp = locationId
-            .gtq = turnCounter.vm
+            .gtq = turnCounter.GetValue
         End With
 
         quests.Add(newEntry, "ID" & newEntry.gtn)
@@ -526,7 +526,7 @@ Public Class GameState
             With quest
 
                 If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId Then
-                    .gtr = turnCounter.vm
+                    .gtr = turnCounter.GetValue
                     Exit For
                 End If
             End With
@@ -540,7 +540,7 @@ Public Class GameState
         For Each quest As QuestEntry In quests
             With quest
                 If .gtn = entryId Then
-                    .gtr = turnCounter.vm
+                    .gtr = turnCounter.GetValue
                     Exit For
                 End If
             End With
@@ -551,15 +551,15 @@ Public Class GameState
     Public Sub StartNewGame(ByVal islandName As String, ByVal playMode As Integer, ByVal option1 As Integer, ByVal option2 As Integer)
         ResetState()
         currentIslandNameText = islandName
-        moneyCounter.vn(3000)
-        turnCounter.vn(1)
-        playTypeCounter.vn(playMode)
-        currentIslandCounter.vn(17)
-        seedCounter.vn(Calc.ts(1, 100))
+        moneyCounter.SetValue(3000)
+        turnCounter.SetValue(1)
+        playTypeCounter.SetValue(playMode)
+        currentIslandCounter.SetValue(17)
+        seedCounter.SetValue(Calc.RandomBetween(1, 100))
         playClock.yq()
-        endingFlagCounter.vn(0)
-        extraCounter1.vn(option1)
-        extraCounter2.vn(option2)
+        endingFlagCounter.SetValue(0)
+        extraCounter1.SetValue(option1)
+        extraCounter2.SetValue(option2)
     End Sub
 
     ''' <summary>終了されてないクエスト,を出来た順に終わらせるべし</summary>
@@ -583,7 +583,7 @@ Public Class GameState
                         '前の部屋のキーが表示されている場合救助は終了している
                         If record.Id = 342 Then
                             '救助が終了している場合
-                            .gtr = turnCounter.vm
+                            .gtr = turnCounter.GetValue
                             Continue For
 
                         End If
@@ -598,14 +598,14 @@ Public Class GameState
 
         ResetState()
 
-        moneyCounter.vn(CInt(parts(0)))
-        turnCounter.vn(CInt(parts(1)))
-        playTypeCounter.vn(CInt(parts(2)))
+        moneyCounter.SetValue(CInt(parts(0)))
+        turnCounter.SetValue(CInt(parts(1)))
+        playTypeCounter.SetValue(CInt(parts(2)))
         currentIslandNameText = parts(3)
-        currentIslandCounter.vn(CInt(parts(4)))
-        seedCounter.vn(CInt(parts(5)))
+        currentIslandCounter.SetValue(CInt(parts(4)))
+        seedCounter.SetValue(CInt(parts(5)))
         playClock.yr(parts(6))
-        endingFlagCounter.vn(CInt(parts(7)))
+        endingFlagCounter.SetValue(CInt(parts(7)))
 
         If parts.Length >= 9 Then
 
@@ -623,8 +623,8 @@ Public Class GameState
         '修正でふえた
         '旧バージョンの場合はこれは実行されない
         If parts.Length > 9 Then
-            extraCounter1.vn(CInt(parts(9)))
-            extraCounter2.vn(CInt(parts(10)))
+            extraCounter1.SetValue(CInt(parts(9)))
+            extraCounter2.SetValue(CInt(parts(10)))
         End If
     End Sub
     Public Function BuildStatusLine() As String
@@ -636,10 +636,10 @@ Public Class GameState
         Dim assemblyVersion As System.Version = executingAssembly.GetName().Version
 
         fields(0) = currentIslandNameText
-        fields(1) = playTypeCounter.vm
-        fields(2) = turnCounter.vm
-        fields(3) = moneyCounter.vm
-        fields(4) = currentIslandCounter.vm
+        fields(1) = playTypeCounter.GetValue
+        fields(2) = turnCounter.GetValue
+        fields(3) = moneyCounter.GetValue
+        fields(4) = currentIslandCounter.GetValue
         fields(5) = GameData.Progress.bxu
         fields(6) = GameData.Player.ciz
         fields(7) = Now.ToString("yyyy/MM/dd HH:mm:ss")
@@ -654,21 +654,21 @@ Public Class GameState
     ''' <summary>クエストを文字列で返します</summary>
     Public Function Serialize() As String
         Dim fields(10) As String
-        fields(0) = moneyCounter.vm
-        fields(1) = turnCounter.vm
-        fields(2) = playTypeCounter.vm
+        fields(0) = moneyCounter.GetValue
+        fields(1) = turnCounter.GetValue
+        fields(2) = playTypeCounter.GetValue
         fields(3) = currentIslandNameText
-        fields(4) = currentIslandCounter.vm
-        fields(5) = seedCounter.vm
+        fields(4) = currentIslandCounter.GetValue
+        fields(5) = seedCounter.GetValue
         fields(6) = playClock.yp
-        fields(7) = endingFlagCounter.vm
+        fields(7) = endingFlagCounter.GetValue
         For Each quest As QuestEntry In quests
             fields(8) = fields(8) & quest.eyi & ":"
         Next
-        fields(8) = Calc.tz(fields(8))
+        fields(8) = Calc.TrimLastChar(fields(8))
 
-        fields(9) = extraCounter1.vm
-        fields(10) = extraCounter2.vm
+        fields(9) = extraCounter1.GetValue
+        fields(10) = extraCounter2.GetValue
         Dim result As String = Join(fields, "/")
         Return result
     End Function
@@ -678,7 +678,7 @@ Public Class GameState
         playTypeCounter = New Counter("王国見聞録", 0, "PlayType")
         currentIslandCounter = New Counter("王国見聞録", 0, "CurrentIsland")
         seedCounter = New Counter("王国見聞録", 0, "Seed")
-        moneyCounter.fsl = 99999999
+        moneyCounter.Maximum = 99999999
         playClock = New PlayTimer()
         endingFlagCounter = New Counter("王国見聞録", 0, "EndingFLG")
         extraCounter1 = New Counter("王国見聞録", 0, "")

@@ -432,7 +432,7 @@ Partial Public Class GuildMenu
         Pos = New System.Drawing.Point(320 + (800 - Sz.Width) \ 2, 0 + (600 - Sz.Height) \ 2)
 
         BackImage = Overlays.CaptureImage(Disp)
-        Calc.FillRectangle(BackImage, Pos, Sz, Color.Black, 50)
+        Calc.FillShade(BackImage, Pos, Sz, Color.Black, 50)
         Calc.DrawFrame(BackImage, Pos, Sz, Color.Gold, 1)
 
         cMSG_Active = True
@@ -461,7 +461,7 @@ Partial Public Class GuildMenu
         Return Result
     End Function
 
-    Private Sub cLi_ItemClicked(idx As Integer, IDX2 As Integer) Handles cList.ItemClicked
+    Private Sub cLi_ItemClicked(idx As Integer, IDX2 As Integer) Handles cList.SelectionChanged
         Dim KND As Integer = 0
 
         If cList.IsSelected(idx) = True Then

@@ -35,17 +35,17 @@ Public Class Combatant
             Case CombatValue.Kind
                 Return CInt(Me.rank)
             Case CombatValue.Health
-                Return CInt(Me.kouka.getInt())
+                Return CInt(Me.kouka.GetValue())
             Case CombatValue.Poison
-                Return CInt(Me.finalnum.getInt())
+                Return CInt(Me.finalnum.GetValue())
             Case CombatValue.Blind
-                Return CInt(Me.suki.getInt())
+                Return CInt(Me.suki.GetValue())
             Case CombatValue.Energy
-                Return CInt(Me.watasunuki.getInt())
+                Return CInt(Me.watasunuki.GetValue())
             Case CombatValue.Broken
-                Return CInt(Me.break.getInt())
+                Return CInt(Me.break.GetValue())
             Case CombatValue.Cursed
-                Return CInt(Me.control.getInt())
+                Return CInt(Me.control.GetValue())
         End Select
         Return 0
     End Function
@@ -64,22 +64,22 @@ Public Class Combatant
 
     End Function
     Public Sub ClearBroken()
-        Me.break.setInt(0)
+        Me.break.SetValue(0)
     End Sub
     Public Sub ClearCursed()
-        Me.control.setInt(0)
+        Me.control.SetValue(0)
     End Sub
     Public Sub ApplyBlind()
-        Me.suki.setInt(1)
+        Me.suki.SetValue(1)
     End Sub
     Public Sub ApplyBreak()
-        Me.break.setInt(1)
+        Me.break.SetValue(1)
     End Sub
     Public Sub ApplyCurse()
-        Me.control.setInt(1)
+        Me.control.SetValue(1)
     End Sub
     Public Sub ApplyPoison()
-        Me.finalnum.setInt(1)
+        Me.finalnum.SetValue(1)
     End Sub
     Public ReadOnly Property Serial As Integer
         Get
@@ -88,13 +88,13 @@ Public Class Combatant
     End Property
     Public ReadOnly Property Health As Integer
         Get
-            Return CInt(Me.kouka.getInt())
+            Return CInt(Me.kouka.GetValue())
         End Get
     End Property
     Public ReadOnly Property IsPoisoned As Boolean
         Get
             ' Only exactly 1 reads as true; any other stored value reads as false.
-            If Me.finalnum.getInt() = 1 Then
+            If Me.finalnum.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -102,7 +102,7 @@ Public Class Combatant
     End Property
     Public ReadOnly Property IsBlinded As Boolean
         Get
-            If Me.suki.getInt() = 1 Then
+            If Me.suki.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -111,7 +111,7 @@ Public Class Combatant
 
     Public ReadOnly Property IsBroken As Boolean
         Get
-            If Me.break.getInt() = 1 Then
+            If Me.break.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -119,7 +119,7 @@ Public Class Combatant
     End Property
     Public ReadOnly Property IsCursed As Boolean
         Get
-            If Me.control.getInt() = 1 Then
+            If Me.control.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -133,7 +133,7 @@ Public Class Combatant
     End Property
     Public ReadOnly Property Energy As Integer
         Get
-            Return CInt(Me.watasunuki.getInt())
+            Return CInt(Me.watasunuki.GetValue())
         End Get
     End Property
     ''' <summary>
@@ -149,7 +149,7 @@ Public Class Combatant
         Me.kouka = New Counter(ID_1, 0, "")
         ' Health is written through setInt after the counter is built, whereas energy is passed as
         ' the second constructor argument.
-        Me.kouka.setInt(stock)
+        Me.kouka.SetValue(stock)
         Me.finalnum = New Counter(ID_1, 0, "")
         Me.suki = New Counter(ID_1, 0, "")
         Me.watasunuki = New Counter(ID_1, udon, "")
@@ -180,38 +180,38 @@ Public Class CounterTrio
     Public Function GetCounter(type As CounterKey) As Integer
         Select Case type
             Case CounterKey.First
-                Return CInt(ID.getInt())
+                Return CInt(ID.GetValue())
             Case CounterKey.Second
-                Return CInt(Sitei.getInt())
+                Return CInt(Sitei.GetValue())
             Case CounterKey.Third
-                Return CInt(nokori_kai.getInt())
+                Return CInt(nokori_kai.GetValue())
             Case Else
         End Select
         Return 0
     End Function
     Public Property First As Integer
         Get
-            Return CInt(Me.ID.getInt())
+            Return CInt(Me.ID.GetValue())
         End Get
         Set(value As Integer)
-            Me.ID.setInt(value)
+            Me.ID.SetValue(value)
         End Set
     End Property
 
     Public Property Second As Integer
         Get
-            Return CInt(Me.Sitei.getInt())
+            Return CInt(Me.Sitei.GetValue())
         End Get
         Set(value As Integer)
-            Me.Sitei.setInt(value)
+            Me.Sitei.SetValue(value)
         End Set
     End Property
     Public Property Third As Integer
         Get
-            Return CInt(Me.nokori_kai.getInt())
+            Return CInt(Me.nokori_kai.GetValue())
         End Get
         Set(value As Integer)
-            Me.nokori_kai.setInt(value)
+            Me.nokori_kai.SetValue(value)
         End Set
     End Property
 
@@ -232,9 +232,9 @@ Public Class CounterTrio
     ''' </summary>
     Public Function ToText() As String
         Dim buffs(2) As String
-        buffs(0) = CStr(Me.ID.getInt())
-        buffs(1) = CStr(Me.Sitei.getInt())
-        buffs(2) = CStr(Me.nokori_kai.getInt())
+        buffs(0) = CStr(Me.ID.GetValue())
+        buffs(1) = CStr(Me.Sitei.GetValue())
+        buffs(2) = CStr(Me.nokori_kai.GetValue())
 
         Dim al As String = Join(buffs, ";")
         Return al
@@ -252,9 +252,9 @@ Public Class CounterTrio
         Dim key As String = "ID" + buffs(0)
         newe(key)
 
-        Me.ID.setInt(CInt(buffs(0)))
-        Me.Sitei.setInt(CInt(buffs(1)))
-        Me.nokori_kai.setInt(CInt(buffs(2)))
+        Me.ID.SetValue(CInt(buffs(0)))
+        Me.Sitei.SetValue(CInt(buffs(1)))
+        Me.nokori_kai.SetValue(CInt(buffs(2)))
 
     End Sub
     Public Enum CounterKey

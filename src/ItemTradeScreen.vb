@@ -211,7 +211,7 @@ Public Class ItemTradeScreen
         cCMD.fxm = "修理する"
     End Sub
 
-    Private Sub cCMD_Click() Handles cCMD.fxy
+    Private Sub cCMD_Click() Handles cCMD.Clicked
         '決定された
 
         '処理のコスト/リソース/処理したID
@@ -377,30 +377,30 @@ Public Class ItemTradeScreen
 
             g.DrawImage(GameData.Images.rj("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
 
-            Calc.uj(g, infoRect.Location, infoRect.Size, Color.Black, 50)
+            Calc.FillShade(g, infoRect.Location, infoRect.Size, Color.Black, 50)
             Dim labelWidth As Integer = 100
-            Calc.ut(g, "売却金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 0, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(g, "売却金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 0, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
             Select Case mode
                 Case "識別"
-                    Calc.ut(g, "鑑定金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+                    Calc.DrawText(g, "鑑定金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
                 Case "売却"
-                    Calc.ut(g, "所持数", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+                    Calc.DrawText(g, "所持数", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
                 Case "修理"
-                    Calc.ut(g, "修理金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+                    Calc.DrawText(g, "修理金額", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 20, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
             End Select
-            Calc.ut(g, "所持金", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 40, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(g, "所持金", drawFont, New RectangleF(infoRect.Left, infoRect.Top + 40, labelWidth, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
 
-            Calc.ut(g, resource, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 0, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Calc.DrawText(g, resource, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 0, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             If mode = "売却" Then
                 If sellCount + GameData.Player.GetEntryCount > GameData.Player.MaxEntryCount Then
-                    Calc.ut(g, (sellCount + GameData.Player.GetEntryCount) & "/" & GameData.Player.MaxEntryCount, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(g, (sellCount + GameData.Player.GetEntryCount) & "/" & GameData.Player.MaxEntryCount, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
                 Else
-                    Calc.ut(g, (sellCount + GameData.Player.GetEntryCount) & "/" & GameData.Player.MaxEntryCount, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(g, (sellCount + GameData.Player.GetEntryCount) & "/" & GameData.Player.MaxEntryCount, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
             Else
-                Calc.ut(g, cost, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(g, cost, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
-            Calc.ut(g, GameData.Text.gkx, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 40, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Calc.DrawText(g, GameData.Text.gkx, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 40, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Disp.Refresh()
         End Using
 
@@ -408,7 +408,7 @@ Public Class ItemTradeScreen
         cCMD.fxs = GameData.Text.gkx + resource >= cost
     End Sub
 
-    Private Sub cList_Changed(ByVal index As Integer, ByVal state As Integer) Handles cList.ful
+    Private Sub cList_Changed(ByVal index As Integer, ByVal state As Integer) Handles cList.SelectionChanged
         Static busy As Boolean
         If busy Then
             Exit Sub
@@ -613,7 +613,7 @@ Public Class ItemTradeScreen
     End Function
 
 
-    Private Sub cAllCheck_Click() Handles cAllCheck.fxy
+    Private Sub cAllCheck_Click() Handles cAllCheck.Clicked
         '全てにチェック
         For i As Integer = 0 To cList.fuh
             cList.aej(i, True)
@@ -622,7 +622,7 @@ Public Class ItemTradeScreen
     End Sub
 
 
-    Private Sub cReverse_Click() Handles cReverse.fxy
+    Private Sub cReverse_Click() Handles cReverse.Clicked
         '反転にチェック
         For i As Integer = 0 To cList.fuh
             cList.aej(i, Not cList.aei(i))

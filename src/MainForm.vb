@@ -158,10 +158,10 @@ Public Class MainForm
         key(9) = &H0
         key(10) = &H0
         key(11) = &H0
-        Dim keyword() As Byte = Calc.Mcrypt(key, "体験版 王国見聞録") ' 基盤としたキー
+        Dim keyword() As Byte = Calc.Decrypt(key, "体験版 王国見聞録") ' 基盤としたキー
         ' The decrypted bytes are read as UTF-16 text and must parse as a number, or CLng
         ' throws.
-        GameData.Save.setKey(CLng(System.Text.Encoding.Unicode.GetString(keyword))) ' データへキーを格納
+        GameData.Save.SetValue(CLng(System.Text.Encoding.Unicode.GetString(keyword))) ' データへキーを格納
         If initSuccess Then
 
             Me.cTitle.readMessage("ゲームデータ読み込み")
@@ -198,7 +198,7 @@ Public Class MainForm
         End If
 
         '--------------------------------------------------------------------------
-        If (initSuccess AndAlso GameData.Save.getCurrentDataNumber() = GameData.Index.getDataNumber()) Then
+        If (initSuccess AndAlso GameData.Save.GetValue() = GameData.Index.getDataNumber()) Then
 
             '-------------------------------
             ' 画面構築
@@ -352,8 +352,8 @@ Public Class MainForm
         ' by CStr. The island is shown either way.
         If CBool(GameData.Sound("autosave1")) = True Then
             If stats.Stat1 > 0 Then
-                If GameData.Save.getCurrentDataNumber() = GameData.Index.getDataNumber() Then
-                    If GameData.Text.savedNumber <= GameData.Save.getCurrentDataNumber() Then
+                If GameData.Save.GetValue() = GameData.Index.getDataNumber() Then
+                    If GameData.Text.savedNumber <= GameData.Save.GetValue() Then
                         If GameData.Text.savedNumber <= GameData.Index.getDataNumber() Then
                             Me.cSaveLoad.save()
 

@@ -102,7 +102,7 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' 要素選択時のリストの更新
     ''' </summary>
-    Private Sub ListChange(ByVal id As Integer, ByVal OptInt As Integer) Handles cList.ItemActivated
+    Private Sub ListChange(ByVal id As Integer, ByVal OptInt As Integer) Handles cList.ItemPointed
         ' The event gives a row index. The record ID is read from that row's "ID" column, and
         ' CInt throws if the value is not numeric.
         Dim mID As Integer = CInt(cList.GetTitle(id, "ID"))
@@ -139,7 +139,7 @@ Public Class MapDetailPanel
                 ' An ID of 0, sent when an item is selected, only clears the area.
                 If mID > 0 Then
                     Dim mFont As New Font("MS UI Gothic", 14)
-                    Calc.DrawAlpha(g, DrawBackRct.Location, DrawBackRct.Size, Color.Black, 50)
+                    Calc.FillShade(g, DrawBackRct.Location, DrawBackRct.Size, Color.Black, 50)
                     Select Case StrList
                         Case "島"
                             Dim PBInfo As Row = GameData.Master.LandProduction(mID)
@@ -290,7 +290,7 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' 項目なにもなしのリスト描画
     ''' </summary>
-    Private Sub LisMakeDraw() Handles cList.ItemSelected
+    Private Sub LisMakeDraw() Handles cList.PointerLeft
         LisMakeDraw(0)
     End Sub
 

@@ -155,7 +155,7 @@ Public Class NavalBattleScreen
                         End If
                     Case Tactic.ShortRest
                         If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_K) <> "なし" Then
-                            If myTacticUses(i - 5).vm = 1 Then
+                            If myTacticUses(i - 5).GetValue = 1 Then
                                 If myPersonnel.Stat8 > 0 Then
                                     Flag = True
                                     limit = "1"
@@ -165,7 +165,7 @@ Public Class NavalBattleScreen
                         End If
                     Case Tactic.Smokescreen, Tactic.FalseSurrender, Tactic.FalseBombardment, Tactic.Decoy
                         If myPersonnel.Flag5 Then
-                            If myTacticUses(i - 5).vm = 1 Then
+                            If myTacticUses(i - 5).GetValue = 1 Then
                                 If i = Tactic.FalseSurrender Then
                                     If myPersonnel.Stat12 > 0 Then
                                         Flag = True
@@ -193,7 +193,7 @@ Public Class NavalBattleScreen
             Next i
         Else
             If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_K) <> "なし" Then
-                If myTacticUses(0).vm = 1 Then
+                If myTacticUses(0).GetValue = 1 Then
                     If myPersonnel.Stat8 > 0 Then
                         limit = "1"
                         rate = 100
@@ -212,18 +212,18 @@ Public Class NavalBattleScreen
                 Flag = False
                 Select Case i
                     Case Tactic.FalseBait
-                        If myPersonnel.Flag5 AndAlso myBaitUses(i - 10).vm > 0 Then
+                        If myPersonnel.Flag5 AndAlso myBaitUses(i - 10).GetValue > 0 Then
                             If i = Tactic.FalseBait AndAlso myPersonnel.Stat12 > 0 Then
                                 Flag = True
                             End If
                             rate = GetSuccessRate(CType(i, Tactic))
-                            limit = CStr(myBaitUses(i - 10).vm)
+                            limit = CStr(myBaitUses(i - 10).GetValue)
                         End If
                     Case Tactic.ScatterBait
-                        If myPersonnel.Flag1 AndAlso myBaitUses(i - 10).vm > 0 Then
+                        If myPersonnel.Flag1 AndAlso myBaitUses(i - 10).GetValue > 0 Then
                             Flag = True
                             rate = GetSuccessRate(CType(i, Tactic))
-                            limit = CStr(myBaitUses(i - 10).vm)
+                            limit = CStr(myBaitUses(i - 10).GetValue)
                         End If
                     Case Tactic.Intimidate
                         If myPersonnel.Flag5 AndAlso myPersonnel.Stat7 > 0 Then
@@ -247,7 +247,7 @@ Public Class NavalBattleScreen
 
     Private Function GetTruceCost() As Integer
         Dim retv As Integer
-        retv = 5000 * Calc.ts(CInt(myEnemySeatype.Value2 ^ 2), CInt(myEnemySeatype.Value2 ^ 3)) + myEnemyShip.gud * 1000 + myEnemyShip.gtz * 100
+        retv = 5000 * Calc.RandomBetween(CInt(myEnemySeatype.Value2 ^ 2), CInt(myEnemySeatype.Value2 ^ 3)) + myEnemyShip.gud * 1000 + myEnemyShip.gtz * 100
         Return retv
     End Function
 
@@ -680,7 +680,7 @@ Public Class NavalBattleScreen
         Dim repi As Integer
         Dim sr As Territory
         sr = GameData.Index.ccw(myPersonnel.Stat2)
-        Damage = Calc.ts(sr.Level \ 2, sr.Level)
+        Damage = Calc.RandomBetween(sr.Level \ 2, sr.Level)
         If Damage = 0 Then Damage = 1
         If myPersonnel.Stat11 > myPersonnel.Stat12 Then
             arms = myPersonnel.Stat12
@@ -692,11 +692,11 @@ Public Class NavalBattleScreen
 
         Dim i As Integer
         For i = 1 To arms
-            If Calc.ts(repi \ 5, repi) >= Calc.ts(rst \ 5, CInt(rst * 1.5)) Then
+            If Calc.RandomBetween(repi \ 5, repi) >= Calc.RandomBetween(rst \ 5, CInt(rst * 1.5)) Then
                 If myPersonnel.Flag4 = True Then
-                    Damage = Damage + Calc.ts(2, CInt(Fix(sr.Level * 1.5)))
+                    Damage = Damage + Calc.RandomBetween(2, CInt(Fix(sr.Level * 1.5)))
                 Else
-                    Damage = Damage + Calc.ts(1, sr.Level)
+                    Damage = Damage + Calc.RandomBetween(1, sr.Level)
                 End If
             End If
         Next i
@@ -712,7 +712,7 @@ Public Class NavalBattleScreen
         Dim repi As Integer
         Dim sr As Territory
         sr = GameData.Index.ccw(myEnemyShip.gtx)
-        Damage = Calc.ts(sr.Level \ 2, sr.Level)
+        Damage = Calc.RandomBetween(sr.Level \ 2, sr.Level)
         If Damage = 0 Then Damage = 1
 
         If myEnemyShip.gua < myEnemyShip.gty Then
@@ -725,8 +725,8 @@ Public Class NavalBattleScreen
 
         Dim i As Integer
         For i = 1 To arms
-            If Calc.ts(repi \ 5, repi) >= Calc.ts(rst \ 5, CInt(rst * 1.5)) Then
-                Damage = Damage + Calc.ts(1, sr.Level)
+            If Calc.RandomBetween(repi \ 5, repi) >= Calc.RandomBetween(rst \ 5, CInt(rst * 1.5)) Then
+                Damage = Damage + Calc.RandomBetween(1, sr.Level)
             End If
         Next i
         retv = Damage
@@ -746,7 +746,7 @@ Public Class NavalBattleScreen
         Damage = 0
         Dim i As Integer
         For i = 1 To myPersonnel.Stat7
-            If Calc.ts(1, 100) <= 10 * repi Then
+            If Calc.RandomBetween(1, 100) <= 10 * repi Then
                 Damage = Damage + 1
             End If
         Next i
@@ -773,7 +773,7 @@ Public Class NavalBattleScreen
         Damage = 0
         Dim i As Integer
         For i = 1 To myEnemyShip.gtz
-            If Calc.ts(1, 100) <= 10 * repi Then
+            If Calc.RandomBetween(1, 100) <= 10 * repi Then
                 Damage = Damage + 1
             End If
         Next i
@@ -856,11 +856,11 @@ Public Class NavalBattleScreen
                         Dim f1 As Boolean = False
                         Select Case myEnemySeatype.Value2
                             Case 1
-                                If Calc.ts(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.ts(2, 4) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.RandomBetween(2, 4) Then f1 = True
                             Case 2
-                                If Calc.ts(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.ts(3, 7) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.RandomBetween(3, 7) Then f1 = True
                             Case 3
-                                If Calc.ts(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.ts(5, 12) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.RandomBetween(5, 12) Then f1 = True
                         End Select
                         If f1 = False Then
                             amount = GetEnemyCrewLoss()
@@ -916,11 +916,11 @@ Public Class NavalBattleScreen
                         Dim f1 As Boolean = False
                         Select Case myEnemySeatype.Value2
                             Case 1
-                                If Calc.ts(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.ts(2, 10) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.RandomBetween(2, 10) Then f1 = True
                             Case 2
-                                If Calc.ts(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.ts(10, 25) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.RandomBetween(10, 25) Then f1 = True
                             Case 3
-                                If Calc.ts(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.ts(15, 40) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.RandomBetween(15, 40) Then f1 = True
                         End Select
 
                         If f1 = False Then
@@ -1125,9 +1125,9 @@ Public Class NavalBattleScreen
                         If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) >= myEnemy.gum * 2 Then
                             amount = 0
                             For i = 1 To myPersonnel.Stat7
-                                If Calc.ts(1, 100) + (3 - cz) * bonusStep >= Calc.ts(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
                                     amount = amount + 1
-                                    If Calc.ts(1, 100) <= (3 - cz) * 10 Then
+                                    If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
                                         amount = amount + 1
                                     End If
                                 End If
@@ -1141,7 +1141,7 @@ Public Class NavalBattleScreen
                                 amount = 1 + myEnemy.gum \ 6
                                 Dim i2 As Integer
                                 For i2 = 1 To 2 + myEnemy.gum \ 8
-                                    If Calc.ts(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    If Calc.RandomBetween(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
                                         amount = amount + 1
                                     End If
                                 Next i2
@@ -1151,7 +1151,7 @@ Public Class NavalBattleScreen
                                 crew = myPersonnel.Stat7
                                 amount = 1
                                 For i = 1 To crew
-                                    If Calc.ts(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    If Calc.RandomBetween(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
                                         amount = amount + 1
                                     End If
                                 Next i
@@ -1165,7 +1165,7 @@ Public Class NavalBattleScreen
                             amount = 1 + myEnemy.gum \ 6
                             Dim i2 As Integer
                             For i2 = 1 To 2 + myEnemy.gum \ 8
-                                If Calc.ts(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                If Calc.RandomBetween(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i2
@@ -1175,7 +1175,7 @@ Public Class NavalBattleScreen
                             crew = myPersonnel.Stat7
                             amount = 1
                             For i = 1 To crew
-                                If Calc.ts(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                If Calc.RandomBetween(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i
@@ -1188,9 +1188,9 @@ Public Class NavalBattleScreen
                             If myPersonnel.Stat10 > 0 AndAlso myPersonnel.Stat7 > 0 Then
                                 amount = 0
                                 For i = 1 To myPersonnel.Stat7
-                                    If Calc.ts(1, 100) + (3 - cz) * bonusStep >= Calc.ts(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                    If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
                                         amount = amount + 1
-                                        If Calc.ts(1, 100) <= (3 - cz) * 10 Then
+                                        If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
                                             amount = amount + 1
                                         End If
                                     End If
@@ -1202,10 +1202,10 @@ Public Class NavalBattleScreen
                         End If
                     Case 0
                         Dim Hit As Boolean = False
-                        If Calc.ts(1, 100) Mod 4 = 0 Then Hit = True
+                        If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
                         Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 5 * mySeaship.Value7))
                         If Hit = True Then
-                            If Calc.ts(mod1 \ 3, mod1) >= Calc.ts(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
+                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
                                 Hit = False
                             End If
                         End If
@@ -1213,9 +1213,9 @@ Public Class NavalBattleScreen
                         If Hit = False Then
                             amount = 0
                             For i = 1 To myPersonnel.Stat7
-                                If Calc.ts(5, 100) + (3 - cz) * bonusStep >= Calc.ts(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                If Calc.RandomBetween(5, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
                                     amount = amount + 1
-                                    If Calc.ts(1, 100) <= (3 - cz) * 10 Then
+                                    If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
                                         amount = amount + 1
                                     End If
                                 End If
@@ -1233,7 +1233,7 @@ Public Class NavalBattleScreen
                     Case 1
                         Dim sr As Territory
                         sr = GameData.Index.ccw(myPersonnel.Stat2)
-                        amount = Calc.ts(sr.Level \ 2, sr.Level)
+                        amount = Calc.RandomBetween(sr.Level \ 2, sr.Level)
                         If amount = 0 Then amount = 1
                         Dim shots As Integer
                         If myPersonnel.Stat11 > myPersonnel.Stat12 Then
@@ -1244,11 +1244,11 @@ Public Class NavalBattleScreen
                         Dim i2 As Integer
                         For i2 = 1 To shots
                             Dim skill As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_E)
-                            If Calc.ts(skill \ 3, skill) >= Calc.ts(myEnemy.guk * 2, myEnemy.guk * 12) Then
+                            If Calc.RandomBetween(skill \ 3, skill) >= Calc.RandomBetween(myEnemy.guk * 2, myEnemy.guk * 12) Then
                                 If myPersonnel.Flag4 = True Then
-                                    amount = amount + Calc.ts(2, CInt(Fix(sr.Level * 1.5)))
+                                    amount = amount + Calc.RandomBetween(2, CInt(Fix(sr.Level * 1.5)))
                                 Else
-                                    amount = amount + Calc.ts(1, sr.Level)
+                                    amount = amount + Calc.RandomBetween(1, sr.Level)
                                 End If
                             End If
                         Next i2
@@ -1263,9 +1263,9 @@ Public Class NavalBattleScreen
                     Case 1
                         Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 5 * mySeaship.Value7))
                         Dim Hit As Boolean = False
-                        If Calc.ts(1, 100) Mod 4 = 0 Then Hit = True
+                        If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
                         If Hit = True Then
-                            If Calc.ts(mod1 \ 3, mod1) >= Calc.ts(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
+                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
                                 Hit = False
                             End If
                         End If
@@ -1273,7 +1273,7 @@ Public Class NavalBattleScreen
                             amount = 1 + myEnemy.gum \ 6
                             Dim i2 As Integer
                             For i2 = 1 To 2 + myEnemy.gum \ 8
-                                If Calc.ts(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                If Calc.RandomBetween(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i2
@@ -1282,7 +1282,7 @@ Public Class NavalBattleScreen
                             crew = myPersonnel.Stat7
                             amount = 1
                             For i = 1 To crew
-                                If Calc.ts(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.ts(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                If Calc.RandomBetween(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i
@@ -1470,18 +1470,18 @@ Public Class NavalBattleScreen
         e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
         Dim weapon As Territory
         e.DrawImage(GameData.Images.rj("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
-        Calc.ut(e, myPersonnel.Label, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        Calc.DrawText(e, myPersonnel.Label, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
         If myPersonnel.Stat2 > 0 Then
             weapon = GameData.Index.ccw(myPersonnel.Stat2)
-            Calc.ut(e, weapon.Name & " " & CStr(myPersonnel.Stat11) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+            Calc.DrawText(e, weapon.Name & " " & CStr(myPersonnel.Stat11) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         Else
-            Calc.ut(e, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+            Calc.DrawText(e, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         End If
-        Calc.ut(e, myPersonnel.Stat10, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.ut(e, CStr(mySeaship.Value7), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.ut(e, myPersonnel.Stat12, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.ut(e, myPersonnel.Stat7, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.ut(e, myPersonnel.Stat8, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Stat10, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, CStr(mySeaship.Value7), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Stat12, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Stat7, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Stat8, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
     End Sub
 
     Private Sub DrawShip(ByRef e As Graphics)
@@ -1512,30 +1512,30 @@ Public Class NavalBattleScreen
         Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
         e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
         e.DrawImage(GameData.Images.rj("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
-        Calc.ut(e, myEnemyShip.guj, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        Calc.DrawText(e, myEnemyShip.guj, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
         weapon = GameData.Index.ccw(myEnemyShip.gtx)
-        Calc.ut(e, weapon.Name & " " & CStr(myEnemyShip.gty) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        Calc.DrawText(e, weapon.Name & " " & CStr(myEnemyShip.gty) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
 
-        If myIntel(0).vm = 1 Then
-            Calc.ut(e, myEnemyShip.gud, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        If myIntel(0).GetValue = 1 Then
+            Calc.DrawText(e, myEnemyShip.gud, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
-            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
-        Calc.ut(e, myEnemyShip.guf, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myEnemyShip.guf, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
 
-        If myIntel(1).vm = 1 Then
-            Calc.ut(e, myEnemyShip.gua, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        If myIntel(1).GetValue = 1 Then
+            Calc.DrawText(e, myEnemyShip.gua, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
-            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
 
-        If myIntel(2).vm = 1 Then
-            Calc.ut(e, myEnemyShip.gtz, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Calc.ut(e, CStr(myEnemyShip.gui), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        If myIntel(2).GetValue = 1 Then
+            Calc.DrawText(e, myEnemyShip.gtz, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, CStr(myEnemyShip.gui), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
-            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Calc.ut(e, "不明", myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
     End Sub
 
@@ -1546,7 +1546,7 @@ Public Class NavalBattleScreen
         Dim sr As Size = GameData.Images.rl(myEnemy.guo)
         e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
         e.DrawImage(GameData.Images.rj(myEnemy.guo), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
-        If myIntel(0).vm = 1 Then
+        If myIntel(0).GetValue = 1 Then
             Dim bar As Bitmap = New Bitmap(100, 10)
             Using barGraphics = Graphics.FromImage(bar)
                 Dim brush As System.Drawing.Drawing2D.LinearGradientBrush = New System.Drawing.Drawing2D.LinearGradientBrush(barGraphics.VisibleClipBounds, Color.Red, Color.Aqua, System.Drawing.Drawing2D.LinearGradientMode.Horizontal)
@@ -1560,16 +1560,16 @@ Public Class NavalBattleScreen
                 barWidth = bar.Width
             End If
             e.DrawImage(bar, left, top + panel.Height - bar.Height, New Rectangle(0, 0, barWidth, bar.Height), GraphicsUnit.Pixel)
-            Calc.up(e, New Point(left, top + panel.Height - bar.Height), New Point(left + barWidth - 1, top + panel.Height - 1), 1, Color.Gold)
+            Calc.DrawFrame(e, New Point(left, top + panel.Height - bar.Height), New Point(left + barWidth - 1, top + panel.Height - 1), 1, Color.Gold)
             bar.Dispose()
         End If
-        If myIntel(1).vm = 1 Then
-            Calc.ut(e, myEnemy.gul, myInfoFont1, New RectangleF(left, top + panel.Height - 30, sr.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        If myIntel(1).GetValue = 1 Then
+            Calc.DrawText(e, myEnemy.gul, myInfoFont1, New RectangleF(left, top + panel.Height - 30, sr.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         End If
     End Sub
 
     Private Sub DrawMessage(ByRef e As Graphics, TextData As String, Optional slp As Integer = 0)
-        Calc.ut(e, TextData, myInfoFont1, New RectangleF(260, 200, 600, 80), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        Calc.DrawText(e, TextData, myInfoFont1, New RectangleF(260, 200, 600, 80), Color.White, StringAlignment.Center, StringAlignment.Center, False)
         Disp.Refresh()
         Application.DoEvents()
         If slp > 0 Then System.Threading.Thread.Sleep(slp)
@@ -1585,15 +1585,15 @@ Public Class NavalBattleScreen
             myPart(i).aog()
             myPart(i).fxs = True
         Next i
-        myFleeCount.vn(0)
+        myFleeCount.SetValue(0)
         GameData.Books.sw("海戦")
         myIsWar = True
         myPersonnel = player
         For i = 0 To myTacticUses.Length - 1
-            myTacticUses(i).vn(1)
+            myTacticUses(i).SetValue(1)
         Next i
         For i = 0 To myIntel.Length - 1
-            myIntel(i).vn(0)
+            myIntel(i).SetValue(0)
         Next i
         If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
             myPart(1).fxs = False
@@ -1642,9 +1642,9 @@ Public Class NavalBattleScreen
                     Case Is >= 150 : rank = 1
                 End Select
         End Select
-        order = Calc.tw(Calc.tu(0, 2), 0)
+        order = Calc.Shuffle(Calc.Sequence(0, 2), 0)
         For i = 0 To rank - 1
-            myIntel(order(i)).vn(1)
+            myIntel(order(i)).SetValue(1)
         Next i
         mySeaship = GameData.Index.ccu(myPersonnel.Stat1)
         Using g = Graphics.FromImage(Disp.Image)
@@ -1667,12 +1667,12 @@ Public Class NavalBattleScreen
             myPart(i).aog()
             myPart(i).fxs = True
         Next i
-        myFleeCount.vn(0)
+        myFleeCount.SetValue(0)
         GameData.Books.sw("海戦")
         myIsWar = False
-        myBaitUses(0).vn(5)
-        myBaitUses(1).vn(3)
-        myTacticUses(0).vn(1)
+        myBaitUses(0).SetValue(5)
+        myBaitUses(1).SetValue(3)
+        myTacticUses(0).SetValue(1)
         myPersonnel = player
         If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
             myPart(1).fxs = False
@@ -1695,14 +1695,14 @@ Public Class NavalBattleScreen
             .gup = myEnemyBase.Step
         End With
         For i = 0 To myIntel.Length - 1
-            myIntel(i).vn(0)
+            myIntel(i).SetValue(0)
         Next i
-        threshold = CInt(myEnemyBase.Index * Calc.ts(7, 10) + myEnemyBase.Index ^ 2 \ Calc.ts(4, 7))
+        threshold = CInt(myEnemyBase.Index * Calc.RandomBetween(7, 10) + myEnemyBase.Index ^ 2 \ Calc.RandomBetween(4, 7))
         If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= threshold Then
-            myIntel(0).vn(1)
+            myIntel(0).SetValue(1)
         End If
         If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= threshold * 1.25 Then
-            myIntel(1).vn(1)
+            myIntel(1).SetValue(1)
         End If
         Using g = Graphics.FromImage(Disp.Image)
             DrawBackground(g)
@@ -1766,16 +1766,16 @@ Public Class NavalBattleScreen
 
     Private Sub ChooseFleetAction()
         If myEnemyShip.gua > 0 Then
-            myFleetAction.vn(Calc.ts(0, 2))
-        ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
-            myFleetAction.vn(0)
+            myFleetAction.SetValue(Calc.RandomBetween(0, 2))
+        ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
+            myFleetAction.SetValue(0)
         Else
-            myFleetAction.vn(2)
+            myFleetAction.SetValue(2)
         End If
     End Sub
 
     Private Sub ChooseMonsterAction()
-        myMonsterAction.vn(Calc.ts(0, 1))
+        myMonsterAction.SetValue(Calc.RandomBetween(0, 1))
     End Sub
 
     Private Sub myButtonClick(ByVal e As Integer)
@@ -1789,7 +1789,7 @@ Public Class NavalBattleScreen
         Dim enemyAction As Integer
         Dim i As Integer
         If myIsWar Then
-            enemyAction = CInt(myFleetAction.vm)
+            enemyAction = CInt(myFleetAction.GetValue)
             Select Case e
                 Case 3
                     Dim ret As String = ShowSelect("どの計略を使いますか?", GetTacticList(), "計略", "ID", False, True)
@@ -1797,17 +1797,17 @@ Public Class NavalBattleScreen
                     selected = CType(CInt(ret), Tactic)
                     Select Case selected
                         Case Tactic.Flee
-                            If GetSuccessRate(selected) >= Calc.ts(1, 100) OrElse myFleeCount.vm >= 4 OrElse myFleetAction.vm = 2 Then
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) OrElse myFleeCount.GetValue >= 4 OrElse myFleetAction.GetValue = 2 Then
                                 isEscaped = True
                                 msg = GetTacticName(selected) & "に成功した"
                             Else
                                 myAction = 2
                                 enemyAction = 0
                                 msg = GetTacticName(selected) & "に失敗した"
-                                myFleeCount.vk(1)
+                                myFleeCount.AddValue(1)
                             End If
                         Case Tactic.Taunt
-                            If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                 myAction = 2
                                 enemyAction = 1
                                 msg = GetTacticName(selected) & "に成功した"
@@ -1817,7 +1817,7 @@ Public Class NavalBattleScreen
                                 msg = GetTacticName(selected) & "に失敗した"
                             End If
                         Case Tactic.PowerStrike
-                            If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                 myAction = 0
                                 enemyAction = 0
                                 msg = GetTacticName(selected) & "に成功した"
@@ -1830,21 +1830,21 @@ Public Class NavalBattleScreen
                             Dim cost As Integer
                             cost = GetTruceCost()
                             If cost <= GameData.Text.gkx Then
-                                If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                     isEscaped = True
                                     msg = CStr(cost) & "エニス払って停戦した"
                                 Else
-                                    cost = CInt(cost / Calc.ts(3, 10))
+                                    cost = CInt(cost / Calc.RandomBetween(3, 10))
                                     msg = "停戦交渉に失敗した" & vbCrLf & CStr(cost) & "エニスを奪われた"
                                 End If
                                 GameData.Text.dnq(cost)
                             Else
-                                If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                                If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                     isEscaped = True
                                     msg = CStr(GameData.Text.gkx) & "エニス払って停戦した"
                                 Else
                                     msg = "停戦交渉に失敗した" & vbCrLf & "相手の要求" & CStr(cost) & "エニスに届かなかった"
-                                    cost = CInt(cost / Calc.ts(3, 10))
+                                    cost = CInt(cost / Calc.RandomBetween(3, 10))
                                     msg = msg & vbCrLf & CStr(cost) & "エニス奪われた"
                                 End If
                                 GameData.Text.dnq(GameData.Text.gkx)
@@ -1862,16 +1862,16 @@ Public Class NavalBattleScreen
                                 ChooseFleetAction()
                                 If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
                                     Dim isSure As Boolean = False
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
                                         isSure = True
-                                    ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                                    ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                         isSure = True
                                     End If
                                     If isSure = False Then
-                                        Select Case myFleetAction.vm
+                                        Select Case myFleetAction.GetValue
                                             Case 0
                                                 If myEnemyShip.gua > 0 Then
-                                                    If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                    If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                                         msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                                     Else
                                                         msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
@@ -1880,14 +1880,14 @@ Public Class NavalBattleScreen
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                                 End If
                                             Case 1
-                                                If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
                                                 Else
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                                 End If
                                             Case 2
                                                 If myEnemyShip.gua > 0 Then
-                                                    If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                    If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                                         msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
                                                     Else
                                                         msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
@@ -1897,7 +1897,7 @@ Public Class NavalBattleScreen
                                                 End If
                                         End Select
                                     Else
-                                        Select Case myFleetAction.vm
+                                        Select Case myFleetAction.GetValue
                                             Case 0
                                                 msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
                                             Case 1
@@ -1924,7 +1924,7 @@ Public Class NavalBattleScreen
                             End If
                         Case Tactic.ShortRest
                             For i = 1 To myPersonnel.Stat8
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.ts(1, 100) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
@@ -1932,7 +1932,7 @@ Public Class NavalBattleScreen
                             If healed > myPersonnel.Stat8 Then healed = myPersonnel.Stat8
                             myPersonnel.Stat7 = myPersonnel.Stat7 + healed
                             myPersonnel.Stat8 = myPersonnel.Stat8 - healed
-                            myTacticUses(0).vn(0)
+                            myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
                             If myPersonnel.Stat7 = 0 Then
                                 myPart(0).fxs = False
@@ -1951,16 +1951,16 @@ Public Class NavalBattleScreen
                             ChooseFleetAction()
                             If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
                                     isSure = True
-                                ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                                ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
                                 End If
                                 If isSure = False Then
-                                    Select Case myFleetAction.vm
+                                    Select Case myFleetAction.GetValue
                                         Case 0
                                             If myEnemyShip.gua > 0 Then
-                                                If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                                 Else
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
@@ -1969,14 +1969,14 @@ Public Class NavalBattleScreen
                                                 msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                             End If
                                         Case 1
-                                            If Calc.ts(1, 100) Mod 2 = 0 Then
+                                            If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                                 msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
                                             Else
                                                 msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                             End If
                                         Case 2
                                             If myEnemyShip.gua > 0 Then
-                                                If Calc.ts(1, 100) Mod 2 = 0 Then
+                                                If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
                                                 Else
                                                     msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
@@ -1986,7 +1986,7 @@ Public Class NavalBattleScreen
                                             End If
                                     End Select
                                 Else
-                                    Select Case myFleetAction.vm
+                                    Select Case myFleetAction.GetValue
                                         Case 0
                                             msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
                                         Case 1
@@ -2016,17 +2016,17 @@ Public Class NavalBattleScreen
                         Case Tactic.FalseSurrender
                             myAction = 1
                             enemyAction = 0
-                            myTacticUses(2).vn(0)
+                            myTacticUses(2).SetValue(0)
                             msg = GetTacticName(selected) & "に成功した"
                         Case Tactic.FalseBombardment
                             myAction = 0
                             enemyAction = 2
-                            myTacticUses(3).vn(0)
+                            myTacticUses(3).SetValue(0)
                             msg = GetTacticName(selected) & "に成功した"
                         Case Tactic.Decoy
                             myAction = 2
                             enemyAction = 1
-                            myTacticUses(4).vn(0)
+                            myTacticUses(4).SetValue(0)
                             msg = GetTacticName(selected) & "に成功した"
                     End Select
             End Select
@@ -2070,16 +2070,16 @@ Public Class NavalBattleScreen
                     ChooseFleetAction()
                     If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
                             isSure = True
-                        ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                        ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
                         End If
                         If isSure = False Then
-                            Select Case myFleetAction.vm
+                            Select Case myFleetAction.GetValue
                                 Case 0
                                     If myEnemyShip.gua > 0 Then
-                                        If Calc.ts(1, 100) Mod 2 = 0 Then
+                                        If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                             msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                         Else
                                             msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
@@ -2088,14 +2088,14 @@ Public Class NavalBattleScreen
                                         msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                     End If
                                 Case 1
-                                    If Calc.ts(1, 100) Mod 2 = 0 Then
+                                    If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                         msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
                                     Else
                                         msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
                                     End If
                                 Case 2
                                     If myEnemyShip.gua > 0 Then
-                                        If Calc.ts(1, 100) Mod 2 = 0 Then
+                                        If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                             msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
                                         Else
                                             msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
@@ -2105,7 +2105,7 @@ Public Class NavalBattleScreen
                                     End If
                             End Select
                         Else
-                            Select Case myFleetAction.vm
+                            Select Case myFleetAction.GetValue
                                 Case 0
                                     msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
                                 Case 1
@@ -2137,7 +2137,7 @@ Public Class NavalBattleScreen
                 RaiseEvent BattleEnded(myReturnFLG, False)
             End If
         Else
-            enemyAction = CInt(myMonsterAction.vm)
+            enemyAction = CInt(myMonsterAction.GetValue)
             Select Case e
                 Case 3
                     Dim ret As String = ShowSelect("どの計略を使いますか?", GetTacticList(), "計略", "ID", False, True)
@@ -2145,21 +2145,21 @@ Public Class NavalBattleScreen
                     selected = CType(CInt(ret), Tactic)
                     Select Case selected
                         Case Tactic.Flee
-                            If GetSuccessRate(selected) >= Calc.ts(1, 100) OrElse myFleeCount.vm >= 4 OrElse myMonsterAction.vm = 0 Then
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) OrElse myFleeCount.GetValue >= 4 OrElse myMonsterAction.GetValue = 0 Then
                                 isEscaped = True
                                 msg = GetTacticName(selected) & "に成功した"
                             Else
                                 myAction = 2
                                 enemyAction = 1
                                 msg = GetTacticName(selected) & "に失敗した"
-                                myFleeCount.vk(1)
+                                myFleeCount.AddValue(1)
                             End If
                         Case Tactic.Intimidate
                             myAction = 0
                             enemyAction = 0
                             msg = GetTacticName(selected) & "に成功した"
                         Case Tactic.FalseBait
-                            If GetSuccessRate(selected) >= Calc.ts(1, 100) Then
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                 myAction = 1
                                 enemyAction = 1
                                 msg = GetTacticName(selected) & "に成功した"
@@ -2168,21 +2168,21 @@ Public Class NavalBattleScreen
                                 enemyAction = 0
                                 msg = GetTacticName(selected) & "に失敗した"
                             End If
-                            myBaitUses(0).vl(1)
+                            myBaitUses(0).Subtract(1)
                         Case Tactic.ScatterBait
-                            If GetSuccessRate(selected) >= Calc.ts(1, 100) OrElse myFleeCount.vm >= 4 Then
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) OrElse myFleeCount.GetValue >= 4 Then
                                 isEscaped = True
                                 msg = GetTacticName(selected) & "に成功した"
                             Else
                                 myAction = 2
                                 enemyAction = 1
                                 msg = GetTacticName(selected) & "に失敗した"
-                                myFleeCount.vk(1)
+                                myFleeCount.AddValue(1)
                             End If
-                            myBaitUses(1).vl(1)
+                            myBaitUses(1).Subtract(1)
                         Case Tactic.ShortRest
                             For i = 1 To myPersonnel.Stat8
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.ts(1, 100) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
@@ -2190,7 +2190,7 @@ Public Class NavalBattleScreen
                             If healed > myPersonnel.Stat8 Then healed = myPersonnel.Stat8
                             myPersonnel.Stat7 = myPersonnel.Stat7 + healed
                             myPersonnel.Stat8 = myPersonnel.Stat8 - healed
-                            myTacticUses(0).vn(0)
+                            myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
                             If myPersonnel.Stat7 = 0 Then
                                 myPart(0).fxs = False
@@ -2209,20 +2209,20 @@ Public Class NavalBattleScreen
                             ChooseMonsterAction()
                             If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
                                     isSure = True
-                                ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                                ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
                                 End If
                                 If isSure = False Then
-                                    Select Case myMonsterAction.vm
+                                    Select Case myMonsterAction.GetValue
                                         Case 1
                                             msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
                                         Case 0
                                             msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
                                     End Select
                                 Else
-                                    Select Case myMonsterAction.vm
+                                    Select Case myMonsterAction.GetValue
                                         Case 0
                                             msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
                                         Case 1
@@ -2282,20 +2282,20 @@ Public Class NavalBattleScreen
                     ChooseMonsterAction()
                     If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.ts(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
                             isSure = True
-                        ElseIf Calc.ts(1, 100) Mod 2 = 0 Then
+                        ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
                         End If
                         If isSure = False Then
-                            Select Case myMonsterAction.vm
+                            Select Case myMonsterAction.GetValue
                                 Case 1
                                     msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
                                 Case 0
                                     msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
                             End Select
                         Else
-                            Select Case myMonsterAction.vm
+                            Select Case myMonsterAction.GetValue
                                 Case 0
                                     msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
                                 Case 1
@@ -2335,8 +2335,8 @@ Public Class NavalBattleScreen
         pos = New Point((Disp.Width - dialogSize.Width) \ 2, (Disp.Height - dialogSize.Height) \ 2)
         Dim result As Boolean
         back = Overlays.yt(Disp)
-        Calc.ui(back, pos, dialogSize, Color.Black, 50)
-        Calc.uq(back, pos, dialogSize, Color.Gold, 1)
+        Calc.FillShade(back, pos, dialogSize, Color.Black, 50)
+        Calc.DrawFrame(back, pos, dialogSize, Color.Gold, 1)
         myWaiting = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
         cMSG.aac(text, False, False, 10)
@@ -2363,8 +2363,8 @@ Public Class NavalBattleScreen
         pos = New Point((Disp.Width - dialogSize.Width) \ 2, (Disp.Height - dialogSize.Height) \ 2)
         Dim ret As String
         back = Overlays.yt(Disp)
-        Calc.ui(back, pos, dialogSize, Color.Black, 50)
-        Calc.uq(back, pos, dialogSize, Color.Gold, 1)
+        Calc.FillShade(back, pos, dialogSize, Color.Black, 50)
+        Calc.DrawFrame(back, pos, dialogSize, Color.Gold, 1)
         myWaiting = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
         cMSG.aac(text, items, header, keyName, option1, option2, 16)
@@ -2389,7 +2389,7 @@ Public Class NavalBattleScreen
     Private Sub Disp_Click(sender As Object, e As EventArgs) Handles Disp.Click
     End Sub
 
-    Private Sub cMSG_Closed() Handles cMSG.ftg
+    Private Sub cMSG_Closed() Handles cMSG.Closed
         myWaiting = False
     End Sub
 End Class

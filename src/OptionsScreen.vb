@@ -262,7 +262,7 @@ Public Class OptionsScreen
 
     '音量調節
 
-    Private Sub スクロール_Changing_BGM(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cBGM.Changing
+    Private Sub スクロール_Changing_BGM(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cBGM.ValueChanged
         ' Saves the setting and sets the live volume together, so the change takes effect without
         ' leaving the screen.
         lblBGM.Text = p1
@@ -272,7 +272,7 @@ Public Class OptionsScreen
 
 
     End Sub
-    Private Sub スクロール_Changing_SE(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cSE.Changing
+    Private Sub スクロール_Changing_SE(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cSE.ValueChanged
         lblSE.Text = p1
 
         GameData.Sound("se") = p1

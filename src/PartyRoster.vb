@@ -190,28 +190,28 @@ Public Class PartyRoster
         Dim str(7) As String '名簿の情報を格納する
         str(0) = Me.captain.Serialize()   '船長情報
         str(1) = Me.captainEntry.Serialize()   '船長の経験値
-        str(2) = Me.captainSkills(0).Value() '習得スキル1
-        str(3) = Me.captainSkills(1).Value() '習得スキル2
+        str(2) = Me.captainSkills(0).GetValue() '習得スキル1
+        str(3) = Me.captainSkills(1).GetValue() '習得スキル2
         Dim str2 As String
         For Each emp As StatBlock In Me.stats '船員情報
             str(4) += emp.Serialize() & ":"
         Next
-        str(4) = Calc.TrimLast(str(4))
+        str(4) = Calc.TrimLastChar(str(4))
         Dim rsv As LearnedSkill         'スキル情報
         For Each rsv In Me.skills
             str(5) = str(5) & rsv.Serialize() & ":"
         Next
-        str(5) = Calc.TrimLast(str(5))
+        str(5) = Calc.TrimLastChar(str(5))
         Dim flt As CrewEntry         '加入状況
         For Each flt In Me.crew
             str(6) = str(6) & flt.Serialize() & ":"
         Next
-        str(6) = Calc.TrimLast(str(6))
+        str(6) = Calc.TrimLastChar(str(6))
         Dim prt As PerkEntry         '特技情報
         For Each prt In Me.perks
             str(7) = str(7) & prt.Serialize() & ":"
         Next
-        str(7) = Calc.TrimLast(str(7))
+        str(7) = Calc.TrimLastChar(str(7))
         str2 = String.Join("/", str) '各部分を"/"で結合する
         Return str2
     End Function
@@ -269,7 +269,7 @@ Public Class PartyRoster
             With f
                 If .Joined = True Then
                     If .Role > 0 Then
-                        bonus = Calc.RandomInt(1, 3)
+                        bonus = Calc.RandomBetween(1, 3)
                     Else
                         bonus = 0
                     End If
@@ -471,7 +471,7 @@ Public Class PartyRoster
         If typeNumber = 100 Then
             Dim i As Integer = 0
             Do
-                If Me.captainSkills(i).Value() = memberNumber Then
+                If Me.captainSkills(i).GetValue() = memberNumber Then
                     rtn = True
                     Exit Do
                 End If
@@ -498,7 +498,7 @@ Public Class PartyRoster
     Public Function GetSkillLevelAt(ByVal ID As Integer, ByVal num As Integer) As Integer
         Dim rtn As Integer = 0
         If ID = 100 Then
-            rtn = CInt(Me.captainSkills(num - 1).Value())
+            rtn = CInt(Me.captainSkills(num - 1).GetValue())
         Else
             Dim i As Integer = 1
             Dim rsv As LearnedSkill
@@ -528,9 +528,9 @@ Public Class PartyRoster
         '-船長
         If number = 100 Then
             For i = 0 To 1
-                If Me.captainSkills(i).Value() > 0 Then
+                If Me.captainSkills(i).GetValue() > 0 Then
                     Dim rsv As Section12Record
-                    rsv = GameData.Index.GetSkill(CInt(Me.captainSkills(i).Value()))
+                    rsv = GameData.Index.GetSkill(CInt(Me.captainSkills(i).GetValue()))
                     If horumonNM = "" Then
                         horumonNM = rsv.Name
                     Else
@@ -861,25 +861,25 @@ Public Class PartyRoster
         Dim slw6 As LearnedSkill
         '-船長
         If number = 100 Then
-            If Me.captainSkills(0).Value() = 0 OrElse Me.captainSkills(1).Value() = 0 Then
+            If Me.captainSkills(0).GetValue() = 0 OrElse Me.captainSkills(1).GetValue() = 0 Then
                 slw = GameData.Index.GetSkills()
                 For Each skn In slw
                     skr = skn
                     If skr.Group = Me.captain.Slot2 Then
                         f = False
                         For l = 0 To 1
-                            If Me.captainSkills(l).Value() = skr.Id Then
+                            If Me.captainSkills(l).GetValue() = skr.Id Then
                                 f = True
                                 Exit For
                             End If
                         Next
                         If Me.captain.Slot2 = 22 And Not f Then
-                            If Me.captainSkills(0).Value() = 0 Then
+                            If Me.captainSkills(0).GetValue() = 0 Then
                                 If skr.Level = 30 Then
                                     f = True
                                 End If
                             Else
-                                Dim rsa As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(0).Value()))
+                                Dim rsa As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(0).GetValue()))
                                 If skr.Category <> rsa.Category Then
                                     f = True
                                 End If
@@ -929,8 +929,8 @@ Public Class PartyRoster
                     Case CombatPerk.Silentcast, CombatPerk.MagicBoost
                         If number = 100 Then
                             For j = 0 To 1
-                                If Me.captainSkills(j).Value() > 0 Then
-                                    Dim riu As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(j).Value()))
+                                If Me.captainSkills(j).GetValue() > 0 Then
+                                    Dim riu As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(j).GetValue()))
                                     If riu.ChargeTurns > 0 Then
                                         f = True
                                     End If
@@ -1826,7 +1826,7 @@ Public Class PartyRoster
         Dim rsv As LearnedSkill
         If ID = 100 Then
             '-空いている枠に登録
-            If Me.captainSkills(0).Value() = 0 Then
+            If Me.captainSkills(0).GetValue() = 0 Then
                 Me.captainSkills(0).SetValue(value)
             Else
                 Me.captainSkills(1).SetValue(value)
@@ -1903,12 +1903,12 @@ Public Class PartyRoster
                         sousyoumae(5) = Me.captain.Slot10
                         riu = GameData.Index.GetRace(Me.captain.Slot2)
                         For j = 1 To n
-                            .VitalityGrowth += (riu.Attr3 * 3 + Calc.RandomInt(0, 5) + Me.captain.Slot4)
-                            .StrengthGrowth += (riu.Attr4 * 3 + Calc.RandomInt(0, 5) + Me.captain.Slot4)
-                            .AgilityGrowth += (riu.Attr5 * 3 + Calc.RandomInt(0, 5) + Me.captain.Slot4)
-                            .IntelligenceGrowth += (riu.Attr6 * 3 + Calc.RandomInt(0, 5) + Me.captain.Slot4)
-                            .SpiritGrowth += (riu.Attr7 * 3 + Calc.RandomInt(0, 5) + Me.captain.Slot4)
-                            .CharmGrowth += (riu.Attr8 * 3 + Calc.RandomInt(0, 5) + Me.captain.Slot4)
+                            .VitalityGrowth += (riu.Attr3 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .StrengthGrowth += (riu.Attr4 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .AgilityGrowth += (riu.Attr5 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .IntelligenceGrowth += (riu.Attr6 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .SpiritGrowth += (riu.Attr7 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .CharmGrowth += (riu.Attr8 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
                         Next
                         '-
                         Dim sousyoum(5) As Integer
@@ -1981,12 +1981,12 @@ Public Class PartyRoster
                             sousyoumae(5) = emp.Slot10
                             riu = GameData.Index.GetRace(emp.Slot2)
                             For j = 1 To n
-                                .VitalityGrowth += (riu.Attr3 * 3 + Calc.RandomInt(0, 5) + emp.Slot4)
-                                .StrengthGrowth += (riu.Attr4 * 3 + Calc.RandomInt(0, 5) + emp.Slot4)
-                                .AgilityGrowth += (riu.Attr5 * 3 + Calc.RandomInt(0, 5) + emp.Slot4)
-                                .IntelligenceGrowth += (riu.Attr6 * 3 + Calc.RandomInt(0, 5) + emp.Slot4)
-                                .SpiritGrowth += (riu.Attr7 * 3 + Calc.RandomInt(0, 5) + emp.Slot4)
-                                .CharmGrowth += (riu.Attr8 * 3 + Calc.RandomInt(0, 5) + emp.Slot4)
+                                .VitalityGrowth += (riu.Attr3 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .StrengthGrowth += (riu.Attr4 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .AgilityGrowth += (riu.Attr5 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .IntelligenceGrowth += (riu.Attr6 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .SpiritGrowth += (riu.Attr7 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .CharmGrowth += (riu.Attr8 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
                             Next
                             '-
                             Dim sousyoum(5) As Integer
@@ -2148,19 +2148,19 @@ Public Class PartyRoster
             .Slot1 = 100
             .Slot2 = raceId
             .Slot15 = 1
-            .Slot16 = Calc.RandomInt(1, 7)
-            .Slot17 = Calc.RandomInt(8, 17)
-            .Slot18 = Calc.RandomInt(18, 27)
-            .Slot4 = Calc.RandomInt(8, 10)
+            .Slot16 = Calc.RandomBetween(1, 7)
+            .Slot17 = Calc.RandomBetween(8, 17)
+            .Slot18 = Calc.RandomBetween(18, 27)
+            .Slot4 = Calc.RandomBetween(8, 10)
             race = GameData.Index.GetRace(.Slot2)
             low = 6
             high = 16
-            .Slot5 = Calc.RandomInt(race.Attr3 + 5, race.Attr3 + 10) * 4
-            .Slot6 = Calc.RandomInt(race.Attr4 + low, race.Attr4 + high)
-            .Slot7 = Calc.RandomInt(race.Attr5 + low, race.Attr5 + high)
-            .Slot8 = Calc.RandomInt(race.Attr6 + low, race.Attr6 + high)
-            .Slot9 = Calc.RandomInt(race.Attr7 + low, race.Attr7 + high)
-            .Slot10 = Calc.RandomInt(race.Attr8 + low, race.Attr8 + high)
+            .Slot5 = Calc.RandomBetween(race.Attr3 + 5, race.Attr3 + 10) * 4
+            .Slot6 = Calc.RandomBetween(race.Attr4 + low, race.Attr4 + high)
+            .Slot7 = Calc.RandomBetween(race.Attr5 + low, race.Attr5 + high)
+            .Slot8 = Calc.RandomBetween(race.Attr6 + low, race.Attr6 + high)
+            .Slot9 = Calc.RandomBetween(race.Attr7 + low, race.Attr7 + high)
+            .Slot10 = Calc.RandomBetween(race.Attr8 + low, race.Attr8 + high)
             Me.captainEntry = New CrewEntry("ID" & .Slot1)
             Me.captainEntry.CrewId = .Slot1
             Me.captainEntry.Recruitable = True
@@ -2227,7 +2227,7 @@ Public Class PartyRoster
             growthMid = Calc.RandomInts(52, 6, 9, seeds(5))
             growthHigh = Calc.RandomInts(52, 5, 8, seeds(6))
             growthTop = Calc.RandomInts(52, 4, 7, seeds(7))
-            conditions = Calc.Shuffle(Calc.RandomInts(1, 52), seeds(8))
+            conditions = Calc.Shuffle(Calc.Sequence(1, 52), seeds(8))
             countLow = Calc.RandomInts(52, 0, 2, seeds(9))
             countMid = Calc.RandomInts(52, 1, 5, seeds(10))
             countHigh = Calc.RandomInts(52, 3, 6, seeds(11))

@@ -32,45 +32,45 @@ Public Class PlayerStats
         Dim result As Integer
         Select Case kind
             Case StatKind.Slot1
-                result = CInt(pStat1.vm())
+                result = CInt(pStat1.GetValue())
             Case StatKind.Slot2
-                result = CInt(pStat2.vm())
+                result = CInt(pStat2.GetValue())
             Case StatKind.Slot3
-                result = CInt(pStat3.vm())
+                result = CInt(pStat3.GetValue())
             Case StatKind.Slot4
-                result = CInt(pStat4.vm())
+                result = CInt(pStat4.GetValue())
             Case StatKind.Slot5
-                result = CInt(pStat5.vm())
+                result = CInt(pStat5.GetValue())
             Case StatKind.Slot6
-                result = CInt(pStat6.vm())
+                result = CInt(pStat6.GetValue())
             Case StatKind.Slot7
-                result = CInt(pStat7.vm())
+                result = CInt(pStat7.GetValue())
             Case StatKind.Slot8
-                result = CInt(pStat8.vm())
+                result = CInt(pStat8.GetValue())
             Case StatKind.Slot9
-                result = CInt(pStat9.vm())
+                result = CInt(pStat9.GetValue())
             Case StatKind.Slot10
-                result = CInt(pStat10.vm())
+                result = CInt(pStat10.GetValue())
             ' Slots 11 to 16 read the six flags as raw numbers, so they can return values
             ' other than 0 and 1.
             Case StatKind.Slot11
-                result = CInt(pFlag1.vm())
+                result = CInt(pFlag1.GetValue())
             Case StatKind.Slot12
-                result = CInt(pFlag2.vm())
+                result = CInt(pFlag2.GetValue())
             Case StatKind.Slot13
-                result = CInt(pFlag3.vm())
+                result = CInt(pFlag3.GetValue())
             Case StatKind.Slot14
-                result = CInt(pFlag4.vm())
+                result = CInt(pFlag4.GetValue())
             Case StatKind.Slot15
-                result = CInt(pFlag5.vm())
+                result = CInt(pFlag5.GetValue())
             Case StatKind.Slot16
-                result = CInt(pFlag6.vm())
+                result = CInt(pFlag6.GetValue())
             ' Slots 17 and 18 follow the flags, matching their position after the label in the
             ' saved line.
             Case StatKind.Slot17
-                result = CInt(pStat11.vm())
+                result = CInt(pStat11.GetValue())
             Case StatKind.Slot18
-                result = CInt(pStat12.vm())
+                result = CInt(pStat12.GetValue())
             ' This also covers 0 and any cast value outside 1 to 18.
             Case Else
                 result = 0
@@ -81,91 +81,91 @@ Public Class PlayerStats
 
     Public Property Stat1() As Integer
         Get
-            Return CInt(pStat1.vm())
+            Return CInt(pStat1.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat1.vn(value)
+            pStat1.SetValue(value)
         End Set
     End Property
 
     Public Property Stat2() As Integer
         Get
-            Return CInt(pStat2.vm())
+            Return CInt(pStat2.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat2.vn(value)
+            pStat2.SetValue(value)
         End Set
     End Property
 
     Public Property Stat3() As Integer
         Get
-            Return CInt(pStat3.vm())
+            Return CInt(pStat3.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat3.vn(value)
+            pStat3.SetValue(value)
         End Set
     End Property
 
     Public Property Stat4() As Integer
         Get
-            Return CInt(pStat4.vm())
+            Return CInt(pStat4.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat4.vn(value)
+            pStat4.SetValue(value)
         End Set
     End Property
 
     Public Property Stat5() As Integer
         Get
-            Return CInt(pStat5.vm())
+            Return CInt(pStat5.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat5.vn(value)
+            pStat5.SetValue(value)
         End Set
     End Property
 
     Public Property Stat6() As Integer
         Get
-            Return CInt(pStat6.vm())
+            Return CInt(pStat6.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat6.vn(value)
+            pStat6.SetValue(value)
         End Set
     End Property
 
     Public Property Stat7() As Integer
         Get
-            Return CInt(pStat7.vm())
+            Return CInt(pStat7.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat7.vn(value)
+            pStat7.SetValue(value)
         End Set
     End Property
 
     Public Property Stat8() As Integer
         Get
-            Return CInt(pStat8.vm())
+            Return CInt(pStat8.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat8.vn(value)
+            pStat8.SetValue(value)
         End Set
     End Property
 
     Public Property Stat9() As Integer
         Get
-            Return CInt(pStat9.vm())
+            Return CInt(pStat9.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat9.vn(value)
+            pStat9.SetValue(value)
         End Set
     End Property
 
     Public Property Stat10() As Integer
         Get
-            Return CInt(pStat10.vm())
+            Return CInt(pStat10.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat10.vn(value)
+            pStat10.SetValue(value)
         End Set
     End Property
 
@@ -175,7 +175,7 @@ Public Class PlayerStats
     ''' </summary>
     Public Property Flag1() As Boolean
         Get
-            If pFlag1.vm() = 1L Then
+            If pFlag1.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -183,16 +183,16 @@ Public Class PlayerStats
         End Get
         Set(ByVal value As Boolean)
             If value Then
-                pFlag1.vn(1L)
+                pFlag1.SetValue(1L)
             Else
-                pFlag1.vn(0L)
+                pFlag1.SetValue(0L)
             End If
         End Set
     End Property
 
     Public Property Flag2() As Boolean
         Get
-            If pFlag2.vm() = 1L Then
+            If pFlag2.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -200,16 +200,16 @@ Public Class PlayerStats
         End Get
         Set(ByVal value As Boolean)
             If value Then
-                pFlag2.vn(1L)
+                pFlag2.SetValue(1L)
             Else
-                pFlag2.vn(0L)
+                pFlag2.SetValue(0L)
             End If
         End Set
     End Property
 
     Public Property Flag3() As Boolean
         Get
-            If pFlag3.vm() = 1L Then
+            If pFlag3.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -217,16 +217,16 @@ Public Class PlayerStats
         End Get
         Set(ByVal value As Boolean)
             If value Then
-                pFlag3.vn(1L)
+                pFlag3.SetValue(1L)
             Else
-                pFlag3.vn(0L)
+                pFlag3.SetValue(0L)
             End If
         End Set
     End Property
 
     Public Property Flag4() As Boolean
         Get
-            If pFlag4.vm() = 1L Then
+            If pFlag4.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -234,16 +234,16 @@ Public Class PlayerStats
         End Get
         Set(ByVal value As Boolean)
             If value Then
-                pFlag4.vn(1L)
+                pFlag4.SetValue(1L)
             Else
-                pFlag4.vn(0L)
+                pFlag4.SetValue(0L)
             End If
         End Set
     End Property
 
     Public Property Flag5() As Boolean
         Get
-            If pFlag5.vm() = 1L Then
+            If pFlag5.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -251,16 +251,16 @@ Public Class PlayerStats
         End Get
         Set(ByVal value As Boolean)
             If value Then
-                pFlag5.vn(1L)
+                pFlag5.SetValue(1L)
             Else
-                pFlag5.vn(0L)
+                pFlag5.SetValue(0L)
             End If
         End Set
     End Property
 
     Public Property Flag6() As Boolean
         Get
-            If pFlag6.vm() = 1L Then
+            If pFlag6.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -268,9 +268,9 @@ Public Class PlayerStats
         End Get
         Set(ByVal value As Boolean)
             If value Then
-                pFlag6.vn(1L)
+                pFlag6.SetValue(1L)
             Else
-                pFlag6.vn(0L)
+                pFlag6.SetValue(0L)
             End If
         End Set
     End Property
@@ -286,19 +286,19 @@ Public Class PlayerStats
 
     Public Property Stat11() As Integer
         Get
-            Return CInt(pStat11.vm())
+            Return CInt(pStat11.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat11.vn(value)
+            pStat11.SetValue(value)
         End Set
     End Property
 
     Public Property Stat12() As Integer
         Get
-            Return CInt(pStat12.vm())
+            Return CInt(pStat12.GetValue())
         End Get
         Set(ByVal value As Integer)
-            pStat12.vn(value)
+            pStat12.SetValue(value)
         End Set
     End Property
 
@@ -327,7 +327,7 @@ Public Class PlayerStats
         pStat12 = New Counter(source, 0L, "")
         ' Only pStat9 gets this setting. It has to come after pStat9 is created, or it would
         ' hit Nothing.
-        pStat9.fsl = 100L
+        pStat9.Maximum = 100L
     End Sub
 
     Public Sub New(ByRef source As String)
@@ -342,27 +342,27 @@ Public Class PlayerStats
     Public Function Serialize() As String
         ' A VB array bound is the upper index, so this holds 19 elements, indexed 0 to 18.
         Dim parts(18) As String
-        parts(0) = CStr(pStat1.vm())
-        parts(1) = CStr(pStat2.vm())
-        parts(2) = CStr(pStat3.vm())
-        parts(3) = CStr(pStat4.vm())
-        parts(4) = CStr(pStat5.vm())
-        parts(5) = CStr(pStat6.vm())
-        parts(6) = CStr(pStat7.vm())
-        parts(7) = CStr(pStat8.vm())
-        parts(8) = CStr(pStat9.vm())
-        parts(9) = CStr(pStat10.vm())
-        parts(10) = CStr(pFlag1.vm())
-        parts(11) = CStr(pFlag2.vm())
-        parts(12) = CStr(pFlag3.vm())
-        parts(13) = CStr(pFlag4.vm())
-        parts(14) = CStr(pFlag5.vm())
-        parts(15) = CStr(pFlag6.vm())
+        parts(0) = CStr(pStat1.GetValue())
+        parts(1) = CStr(pStat2.GetValue())
+        parts(2) = CStr(pStat3.GetValue())
+        parts(3) = CStr(pStat4.GetValue())
+        parts(4) = CStr(pStat5.GetValue())
+        parts(5) = CStr(pStat6.GetValue())
+        parts(6) = CStr(pStat7.GetValue())
+        parts(7) = CStr(pStat8.GetValue())
+        parts(8) = CStr(pStat9.GetValue())
+        parts(9) = CStr(pStat10.GetValue())
+        parts(10) = CStr(pFlag1.GetValue())
+        parts(11) = CStr(pFlag2.GetValue())
+        parts(12) = CStr(pFlag3.GetValue())
+        parts(13) = CStr(pFlag4.GetValue())
+        parts(14) = CStr(pFlag5.GetValue())
+        parts(15) = CStr(pFlag6.GetValue())
         ' The label is written as is, so it must not contain a semicolon, or the fields after
         ' it move when the line is read back.
         parts(16) = pLabel
-        parts(17) = CStr(pStat11.vm())
-        parts(18) = CStr(pStat12.vm())
+        parts(17) = CStr(pStat11.GetValue())
+        parts(18) = CStr(pStat12.GetValue())
         Return Join(parts, ";")
     End Function
 
@@ -377,27 +377,27 @@ Public Class PlayerStats
         InitializeCounters(source)
         ' CInt throws InvalidCastException on text that is not numeric. It parses using the
         ' current culture and rounds fractions to even, so "2.5" gives 2.
-        pStat1.vn(CInt(parts(0)))
-        pStat2.vn(CInt(parts(1)))
-        pStat3.vn(CInt(parts(2)))
-        pStat4.vn(CInt(parts(3)))
-        pStat5.vn(CInt(parts(4)))
-        pStat6.vn(CInt(parts(5)))
-        pStat7.vn(CInt(parts(6)))
-        pStat8.vn(CInt(parts(7)))
-        pStat9.vn(CInt(parts(8)))
-        pStat10.vn(CInt(parts(9)))
+        pStat1.SetValue(CInt(parts(0)))
+        pStat2.SetValue(CInt(parts(1)))
+        pStat3.SetValue(CInt(parts(2)))
+        pStat4.SetValue(CInt(parts(3)))
+        pStat5.SetValue(CInt(parts(4)))
+        pStat6.SetValue(CInt(parts(5)))
+        pStat7.SetValue(CInt(parts(6)))
+        pStat8.SetValue(CInt(parts(7)))
+        pStat9.SetValue(CInt(parts(8)))
+        pStat10.SetValue(CInt(parts(9)))
         ' Flags are restored without being limited to 0 or 1, so a saved 2 stays 2 and reads
         ' as False.
-        pFlag1.vn(CInt(parts(10)))
-        pFlag2.vn(CInt(parts(11)))
-        pFlag3.vn(CInt(parts(12)))
-        pFlag4.vn(CInt(parts(13)))
-        pFlag5.vn(CInt(parts(14)))
-        pFlag6.vn(CInt(parts(15)))
+        pFlag1.SetValue(CInt(parts(10)))
+        pFlag2.SetValue(CInt(parts(11)))
+        pFlag3.SetValue(CInt(parts(12)))
+        pFlag4.SetValue(CInt(parts(13)))
+        pFlag5.SetValue(CInt(parts(14)))
+        pFlag6.SetValue(CInt(parts(15)))
         pLabel = parts(16)
-        pStat11.vn(CInt(parts(17)))
-        pStat12.vn(CInt(parts(18)))
+        pStat11.SetValue(CInt(parts(17)))
+        pStat12.SetValue(CInt(parts(18)))
     End Sub
 
     Public Enum StatKind As Integer

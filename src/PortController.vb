@@ -96,7 +96,7 @@ Partial Public Class PortController
 
         ' The check passes only when gky ≤ cdl ≤ vm. For example, gky 2, cdl 3 and vm 5 pass,
         ' while vm 2 fails. A failure shows the trial end form instead of the port.
-        If GameData.Save.vm >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.vm AndAlso GameData.Text.gky <= GameData.Index.cdl Then
+        If GameData.Save.GetValue >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.GetValue AndAlso GameData.Text.gky <= GameData.Index.cdl Then
             GameData.Books.sw("島")
 
             ' With party members, ItemTradeScreen opens, and the autosave and port return happen
@@ -129,13 +129,13 @@ Partial Public Class PortController
         GameData.Text.dno(IslandIndex)
 
         If GameData.Sound("autosave2") Then
-            If GameData.Save.vm >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.vm AndAlso GameData.Text.gky <= GameData.Index.cdl Then
+            If GameData.Save.GetValue >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.GetValue AndAlso GameData.Text.gky <= GameData.Index.cdl Then
                 RaiseEvent AutosaveRequested()
             End If
         End If
 
 
-        If GameData.Save.vm >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.vm AndAlso GameData.Text.gky <= GameData.Index.cdl Then
+        If GameData.Save.GetValue >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.GetValue AndAlso GameData.Text.gky <= GameData.Index.cdl Then
             cPort.Open()
             GameData.Books.sw("島")
         Else

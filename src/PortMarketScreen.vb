@@ -154,9 +154,9 @@ Partial Public Class PortMarketScreen
                 ' The source point is (YY, XX) because 交易所 is drawn at x 320 on Disp and this box
                 ' is placed at 320 + YY. That way its backdrop lines up with the screen behind it.
                 G.DrawImage(GameData.Images.rj("交易所"), 0, 0, New Rectangle(YY, XX, wBMP(i).Width, wBMP(i).Height), GraphicsUnit.Pixel)
-                Calc.uj(G, New Point(0, 0), wBMP(i).Size, Color.Black, 50)
-                Calc.ut(G, "可能な限り購入", TmpFont, New RectangleF(0, 0, wBMP(i).Width, wBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                Calc.up(G, wBMP(i).Width - 1, wBMP(i).Height - 1, 1, Color.Gold)
+                Calc.FillShade(G, New Point(0, 0), wBMP(i).Size, Color.Black, 50)
+                Calc.DrawText(G, "可能な限り購入", TmpFont, New RectangleF(0, 0, wBMP(i).Width, wBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Calc.DrawFrame(G, wBMP(i).Width - 1, wBMP(i).Height - 1, 1, Color.Gold)
             End Using
             Me.bAutoSet(i) = New PictureBox
             With Me.bAutoSet(i)
@@ -174,9 +174,9 @@ Partial Public Class PortMarketScreen
             YY = 400 + wBMP(i).Width
             Using G As Graphics = Graphics.FromImage(bBMP(i))
                 G.DrawImage(GameData.Images.rj("交易所"), 0, 0, New Rectangle(YY, XX, bBMP(i).Width, bBMP(i).Height), GraphicsUnit.Pixel)
-                Calc.uj(G, New Point(0, 0), bBMP(i).Size, Color.Black, 50)
-                Calc.ut(G, "０にする", TmpFont, New RectangleF(0, 0, wBMP(i).Width, bBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                Calc.up(G, bBMP(i).Width - 1, bBMP(i).Height - 1, 1, Color.Gold)
+                Calc.FillShade(G, New Point(0, 0), bBMP(i).Size, Color.Black, 50)
+                Calc.DrawText(G, "０にする", TmpFont, New RectangleF(0, 0, wBMP(i).Width, bBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Calc.DrawFrame(G, bBMP(i).Width - 1, bBMP(i).Height - 1, 1, Color.Gold)
             End Using
             Me.bAutoBuy(i) = New PictureBox
             With Me.bAutoBuy(i)
@@ -194,7 +194,7 @@ Partial Public Class PortMarketScreen
 
     End Sub
 
-    Private Sub cPort_Click() Handles cPort.fxy
+    Private Sub cPort_Click() Handles cPort.Clicked
         Me.Kobai = False
         ' Disabling Disp stops input until the next Show.
         Me.Disp.Enabled = False
@@ -250,7 +250,7 @@ Partial Public Class PortMarketScreen
                     If ItemList.Count > XX Then
                         Me.cAddItem(XX).Visible = True
                         Path = GameData.Master.dlv(mData.wa(0))
-                        Calc.uj(G, New Point(342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70), New Size(48, 48), Color.Black, 50)
+                        Calc.FillShade(G, New Point(342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70), New Size(48, 48), Color.Black, 50)
                         With Me.cAddItem(XX)
                             ' Every refresh resets each slider to zero, which is how a finished
                             ' purchase clears its amounts.
@@ -314,7 +314,7 @@ Partial Public Class PortMarketScreen
         Me.Disp.Refresh()
         Me.cStockWrite()
     End Sub
-    Private Sub cChange_Click() Handles cChange.fxy
+    Private Sub cChange_Click() Handles cChange.Clicked
         If Me.cChange.fxm = "特産品を売却する" Then
             Me.cChange.fxm = "特産品を購入する"
             Me.cBuy.fxm = "売却"
@@ -328,7 +328,7 @@ Partial Public Class PortMarketScreen
         End If
     End Sub
 
-    Private Sub cBuy_Click() Handles cBuy.fxy
+    Private Sub cBuy_Click() Handles cBuy.Clicked
         Dim MonChange As Integer
         Dim SelList(5) As Integer
         If Me.Kobai = False Then
@@ -394,7 +394,7 @@ Partial Public Class PortMarketScreen
                 Dim Max As Integer = 42 - OldList(i) - (6 - GameData.Text.gkz) * 3
                 Dim Ari As Integer = (SelList(i) * 2) \ Max
                 Dim UnKai As Integer = (SelList(i) * 2) - Ari * Max
-                If Fix(Max / 100 * UnKai) >= Calc.ts(1, 100) Then Ari += 1
+                If Fix(Max / 100 * UnKai) >= Calc.RandomBetween(1, 100) Then Ari += 1
                 If Ari > 0 Then
                     ' Each group raises a different stat than the one read into OldList: Armor
                     ' drives Defense, Accuracy drives Speed, Evasion drives Range, Training drives
@@ -423,22 +423,22 @@ Partial Public Class PortMarketScreen
 
             Dim Bmp As Bitmap = Overlays.yt(Me.Disp)
 
-            Calc.ui(Bmp, FmLoc, FmSize, Color.Black, 50)
-            Calc.uq(Bmp, FmLoc, FmSize, Color.Gold, 1)
+            Calc.FillShade(Bmp, FmLoc, FmSize, Color.Black, 50)
+            Calc.DrawFrame(Bmp, FmLoc, FmSize, Color.Gold, 1)
             Dim XX As Integer = 0
             Dim GapY As Integer = 250
             Using G As Graphics = Graphics.FromImage(Bmp)
                 Dim Font As New Font("MS UI Gothic", 14)
                 Dim Font2 As New Font("MS UI Gothic", 12)
-                Calc.ut(G, GameData.Master.dmj(GameData.Text.glb) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(G, GameData.Master.dmj(GameData.Text.glb) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
                 ' Entries run down columns of eight, 250 pixels apart. For example, entry 9 sits
                 ' in column 1, row 1.
                 For Each mData As Row In strList
                     G.DrawImage(GameData.Images.rj(mData.wa(0)), FmLoc.X + 22 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                    Calc.ut(G, mData.wa(0), Font, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), 200, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    Calc.ut(G, "価格 = " & mData.wa(1), Font2, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    Calc.ut(G, "生産量 = " & mData.wa(2), Font2, New RectangleF(FmLoc.X + 70 + 100 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, mData.wa(0), Font, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), 200, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, "価格 = " & mData.wa(1), Font2, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, "生産量 = " & mData.wa(2), Font2, New RectangleF(FmLoc.X + 70 + 100 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     XX += 1
                 Next
                 Font.Dispose()
@@ -499,13 +499,13 @@ Partial Public Class PortMarketScreen
 
             '特産品の種類枠
             G.DrawImage(GameData.Images.rj("交易所"), mSelRect.Left, mSelRect.Top, New Rectangle(mSelRect.Left - 320, mSelRect.Top - 0, mSelRect.Width, mSelRect.Height), GraphicsUnit.Pixel)
-            Calc.uj(G, mSelRect.Location, mSelRect.Size, Color.Black, 50)
+            Calc.FillShade(G, mSelRect.Location, mSelRect.Size, Color.Black, 50)
 
 
-            Calc.ut(G, "貨物種類", mFont, New RectangleF(mSelRect.Left, mSelRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
-            Calc.ut(G, "貨物数", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
-            Calc.ut(G, "代金", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 40, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
-            Calc.ut(G, "所持金", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 60, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "貨物種類", mFont, New RectangleF(mSelRect.Left, mSelRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "貨物数", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "代金", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 40, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "所持金", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 60, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
 
             ' In buy mode the button is enabled only when some slider is above zero and no limit
             ' is passed. The limits are at most 10 cargo kinds, total cargo within
@@ -539,27 +539,27 @@ Partial Public Class PortMarketScreen
                     mNum += CInt(mData.wa(1))
                 Next
                 If mSum > 10 Then
-                    Calc.ut(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
                     mRed = False
                 Else
-                    Calc.ut(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.ut(G, "/ 10", mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ 10", mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 If mNum > Mana Then
-                    Calc.ut(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
                     mRed = False
                 Else
-                    Calc.ut(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.ut(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                 If mKanwa > GameData.Text.gkx Then
-                    Calc.ut(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
                     mRed = False
                 Else
-                    Calc.ut(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.ut(G, GameData.Text.gkx, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, GameData.Text.gkx, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Else
                 '********************************************************************************
                 For Each mData As Row In Me.SellItem
@@ -578,16 +578,16 @@ Partial Public Class PortMarketScreen
                         End If
                     End If
                 Next
-                Calc.ut(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                Calc.ut(G, "/ 10", mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ 10", mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                 '********************************************************************************
-                Calc.ut(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                Calc.ut(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                Calc.ut(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
 
-                Calc.ut(G, GameData.Text.gkx, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, GameData.Text.gkx, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
         End Using
         ' fxs follows mRed, so every redraw re-decides whether the trade button can be used.
@@ -597,7 +597,7 @@ Partial Public Class PortMarketScreen
 
     End Sub
 
-    Private Sub cMSG_OK_Click() Handles cMSG.ftg
+    Private Sub cMSG_OK_Click() Handles cMSG.Closed
         Me.bResult = False
     End Sub
     Private Sub CopyClick(ByVal sender As Object, ByVal e As System.EventArgs)

@@ -52,13 +52,13 @@ Partial Public Class SeaMapPanel
         ' Autosave runs only while still inside the turn limit, and before the trial-end branch
         ' below can show its dialog.
         If CBool(GameData.Sound("autosave1")) AndAlso data.Stat1 > 0 Then
-            If GameData.Save.GetTurnLimit() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
+            If GameData.Save.GetValue() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
                 RaiseEvent AutoSaveRequested()
             End If
         End If
 
         ' Both turn limits must be equal and the turn must be within them, or the trial is over.
-        If GameData.Save.GetTurnLimit() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
+        If GameData.Save.GetValue() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
             Disp.Enabled = True
             GameData.Books.PlayIslandBGM("島")
             Call SailingView(True)
@@ -150,7 +150,7 @@ Partial Public Class SeaMapPanel
             .Enabled = True
         End With
     End Sub
-    Private Sub cPort_Pressed() Handles cPort.Pressed
+    Private Sub cPort_Pressed() Handles cPort.Clicked
         ' Disp is disabled before the event so further clicks are ignored while the handler runs.
         Disp.Enabled = False
         RaiseEvent Dismissed()
@@ -438,7 +438,7 @@ Partial Public Class SeaMapPanel
         End If
     End Sub
 
-    Private Sub cCMD_Pressed() Handles cCMD.Pressed
+    Private Sub cCMD_Pressed() Handles cCMD.Clicked
         If Phase = MapMode.Request Then
             Disp.Enabled = False
             Dim HitID As GameState.QuestKind
@@ -471,7 +471,7 @@ Partial Public Class SeaMapPanel
         End If
     End Sub
 
-    Private Sub cList_GridChanged(ByVal row As Integer, ByVal column As Integer) Handles cList.GridChanged
+    Private Sub cList_GridChanged(ByVal row As Integer, ByVal column As Integer) Handles cList.SelectionChanged
         ' Without a selected row, MeetingID is cleared and the command stays inactive.
         If cList.SelectedItemExists(row) Then
             cCMD.Active = True

@@ -29,9 +29,9 @@ Partial Public Class SellWindow
             cg.DrawImage(GameData.Images.rj("買い取り屋"), 340, 530, New Rectangle(20, 530, 600, 20), GraphicsUnit.Pixel)
 
             If list.Count = 0 Then
-                Calc.ut(cg, "所持アイテムがありません(装備しているものは売却できません)", f, New RectangleF(340, 530, 600, 40), Color.Yellow, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(cg, "所持アイテムがありません(装備しているものは売却できません)", f, New RectangleF(340, 530, 600, 40), Color.Yellow, StringAlignment.Near, StringAlignment.Near, False)
             Else
-                Calc.ut(cg, "売却可能アイテム" & list.Count & "個(装備しているものは売却できません)", f, New RectangleF(340, 530, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(cg, "売却可能アイテム" & list.Count & "個(装備しているものは売却できません)", f, New RectangleF(340, 530, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             End If
 
         End Using
@@ -58,7 +58,7 @@ Partial Public Class SellWindow
                         ' right; the third row (cnt = 2) starts at Top + 80.
                         cg.DrawImage(GameData.Images.rj("錬金" & item.wa(1)),
                                      320 + 売却マス矩形.Left, 0 + 売却マス矩形.Top + cnt * 40, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
-                        Calc.ut(cg, GameData.Player.cir(item.wa(1)), f, New RectangleF(320 + 売却マス矩形.Left + 30, 0 + 売却マス矩形.Top + 40 * cnt, 売却マス矩形.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                        Calc.DrawText(cg, GameData.Player.cir(item.wa(1)), f, New RectangleF(320 + 売却マス矩形.Left + 30, 0 + 売却マス矩形.Top + 40 * cnt, 売却マス矩形.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         cnt += 1
                     Next
                 End If
@@ -77,7 +77,7 @@ Partial Public Class SellWindow
         Disp.Enabled = True
     End Sub
 
-    Private Sub 売却ポートクリック() Handles cPort.fxy
+    Private Sub 売却ポートクリック() Handles cPort.Clicked
         cSell.fxs = False
         ' The window is disabled before Completed is raised, so the handler finds it inactive.
         Disp.Enabled = False
@@ -85,14 +85,14 @@ Partial Public Class SellWindow
     End Sub
 
 
-    Private Sub アイテムクリック(ByVal num As Integer, ByVal where As Integer) Handles cList.fum
+    Private Sub アイテムクリック(ByVal num As Integer, ByVal where As Integer) Handles cList.ItemPointed
         Dim ID As Integer
         ID = CInt(cList.aeh(num, "ID"))
         売却対象描画(ID)
 
     End Sub
 
-    Private Sub アイテム毎確認値段の更新(ByVal num As Integer, ByVal where As Integer) Handles cList.ful
+    Private Sub アイテム毎確認値段の更新(ByVal num As Integer, ByVal where As Integer) Handles cList.SelectionChanged
 
         Dim amount As Integer = 0 '売却収入
         Dim itemcount As Integer = 0 '売却数
@@ -116,14 +116,14 @@ Partial Public Class SellWindow
             ' Disp.Image keeps earlier drawing, so the old total is erased before the new one is
             ' written.
             g.DrawImage(GameData.Images.rj("買い取り屋"), 320 + 選択表示矩形.Left, 0 + 選択表示矩形.Top, 選択表示矩形, GraphicsUnit.Pixel)
-            Calc.ut(g, itemcount & "個売却 合計売却金額" & amount & "エニス", f, New RectangleF(320 + 選択表示矩形.Left, 0 + 選択表示矩形.Top, 選択表示矩形.Width, 選択表示矩形.Height), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(g, itemcount & "個売却 合計売却金額" & amount & "エニス", f, New RectangleF(320 + 選択表示矩形.Left, 0 + 選択表示矩形.Top, 選択表示矩形.Width, 選択表示矩形.Height), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             f.Dispose()
         End Using
         Disp.Refresh()
 
     End Sub
 
-    Private Sub 売却確定クリック() Handles cSell.fxy
+    Private Sub 売却確定クリック() Handles cSell.Clicked
         Dim amount As Integer
         For i As Integer = 0 To cList.fuh
             If cList.aei(i) = True Then ' 売却する場合

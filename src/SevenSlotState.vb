@@ -27,18 +27,18 @@ Partial Public Class SevenSlotState
 
     Public Property Value1() As Integer
         Get
-            Return 条件.プロパティ_数値
+            Return 条件.GetValue()
         End Get
         Set(ByVal value As Integer)
-            条件.プロパティ_数値 = value
+            条件.SetValue(value)
         End Set
     End Property
     Public Property Value2() As Integer
         Get
-            Return 条件変数1.プロパティ_数値
+            Return 条件変数1.GetValue()
         End Get
         Set(ByVal value As Integer)
-            条件変数1.プロパティ_数値 = value
+            条件変数1.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -47,7 +47,7 @@ Partial Public Class SevenSlotState
     Public Property Flag3() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 条件否定フラグ.プロパティ_数値 = 1 Then
+            If 条件否定フラグ.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -56,41 +56,41 @@ Partial Public Class SevenSlotState
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                条件否定フラグ.プロパティ_数値 = 1
+                条件否定フラグ.SetValue(1)
             Else
-                条件否定フラグ.プロパティ_数値 = 0
+                条件否定フラグ.SetValue(0)
             End If
 
         End Set
     End Property
     Public Property Value4() As Integer
         Get
-            Return 条件変数2.プロパティ_数値
+            Return 条件変数2.GetValue()
         End Get
         Set(ByVal value As Integer)
-            条件変数2.プロパティ_数値 = value
+            条件変数2.SetValue(value)
         End Set
     End Property
     Public Property Value5() As Integer
         Get
-            Return 成功確率.プロパティ_数値
+            Return 成功確率.GetValue()
         End Get
         Set(ByVal value As Integer)
-            成功確率.プロパティ_数値 = value
+            成功確率.SetValue(value)
         End Set
     End Property
     Public Property Value6() As Integer
         Get
-            Return 失敗回数増加.プロパティ_数値
+            Return 失敗回数増加.GetValue()
         End Get
         Set(ByVal value As Integer)
-            失敗回数増加.プロパティ_数値 = value
+            失敗回数増加.SetValue(value)
         End Set
     End Property
     Public Property Flag7() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 成功.プロパティ_数値 = 1 Then
+            If 成功.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -99,9 +99,9 @@ Partial Public Class SevenSlotState
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                成功.プロパティ_数値 = 1
+                成功.SetValue(1)
             Else
-                成功.プロパティ_数値 = 0
+                成功.SetValue(0)
             End If
         End Set
     End Property
@@ -115,17 +115,17 @@ Partial Public Class SevenSlotState
         Dim 結果値 As Integer = 0
         Select Case タグ
             Case Port.Port1
-                結果値 = 条件.プロパティ_数値
+                結果値 = 条件.GetValue()
             Case Port.Port2
-                結果値 = 条件変数1.プロパティ_数値
+                結果値 = 条件変数1.GetValue()
             Case Port.Port3
-                結果値 = 条件否定フラグ.プロパティ_数値
+                結果値 = 条件否定フラグ.GetValue()
             Case Port.Port6
-                結果値 = 条件変数2.プロパティ_数値
+                結果値 = 条件変数2.GetValue()
             Case Port.Port7
-                結果値 = 成功確率.プロパティ_数値
+                結果値 = 成功確率.GetValue()
             Case Port.Port8
-                結果値 = 失敗回数増加.プロパティ_数値
+                結果値 = 失敗回数増加.GetValue()
             Case Else
                 結果値 = 0
         End Select
@@ -140,13 +140,13 @@ Partial Public Class SevenSlotState
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(6) As String
-        結合データ(0) = 条件.プロパティ_数値
-        結合データ(1) = 条件変数1.プロパティ_数値
-        結合データ(2) = 条件否定フラグ.プロパティ_数値
-        結合データ(3) = 条件変数2.プロパティ_数値
-        結合データ(4) = 成功確率.プロパティ_数値
-        結合データ(5) = 失敗回数増加.プロパティ_数値
-        結合データ(6) = 成功.プロパティ_数値
+        結合データ(0) = 条件.GetValue()
+        結合データ(1) = 条件変数1.GetValue()
+        結合データ(2) = 条件否定フラグ.GetValue()
+        結合データ(3) = 条件変数2.GetValue()
+        結合データ(4) = 成功確率.GetValue()
+        結合データ(5) = 失敗回数増加.GetValue()
+        結合データ(6) = 成功.GetValue()
         Dim 結果値 As String = Join(結合データ, ";"c)
         Return 結果値
     End Function
@@ -159,13 +159,13 @@ Partial Public Class SevenSlotState
         Dim 分解済みデータ() As String = 保存データ.Split(";"c)
 
         初期設定("ID" + 分解済みデータ(0))
-        条件.プロパティ_数値 = CInt(分解済みデータ(0))
-        条件変数1.プロパティ_数値 = CInt(分解済みデータ(1))
-        条件否定フラグ.プロパティ_数値 = CInt(分解済みデータ(2))
-        条件変数2.プロパティ_数値 = CInt(分解済みデータ(3))
-        成功確率.プロパティ_数値 = CInt(分解済みデータ(4))
-        失敗回数増加.プロパティ_数値 = CInt(分解済みデータ(5))
-        成功.プロパティ_数値 = CInt(分解済みデータ(6))
+        条件.SetValue(CInt(分解済みデータ(0)))
+        条件変数1.SetValue(CInt(分解済みデータ(1)))
+        条件否定フラグ.SetValue(CInt(分解済みデータ(2)))
+        条件変数2.SetValue(CInt(分解済みデータ(3)))
+        成功確率.SetValue(CInt(分解済みデータ(4)))
+        失敗回数増加.SetValue(CInt(分解済みデータ(5)))
+        成功.SetValue(CInt(分解済みデータ(6)))
 
     End Sub
 End Class

@@ -33,7 +33,7 @@ Public Class ShipyardPanel2
 
             '港が選ばれている場合
             If (port > 0) Then
-                Calc.rectSet(gr, New Point(950, 110), New Size(125, 100), Color.Black, 50)
+                Calc.FillShade(gr, New Point(950, 110), New Size(125, 100), Color.Black, 50)
                 Dim myfont As New Font("MS UI Gothic", 14)
                 Dim city As ProfileRecord = GameData.Index.getPortInfoFromID(port)
                 Dim s As Size = GameData.Images.getStringSize(city.Text & "東")
@@ -47,8 +47,8 @@ Public Class ShipyardPanel2
                 Dim bvalue() As String = {city.Value11, city.Value10, city.Value12, city.Value13}
                 Dim i As Integer
                 For i = 0 To bname.Length - 1
-                    Calc.stringSet(gr, bname(i), myfont, New RectangleF(950, 110 + 25 * i, 80, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                    Calc.stringSet(gr, bvalue(i), myfont, New RectangleF(1020, 110 + 25 * i, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(gr, bname(i), myfont, New RectangleF(950, 110 + 25 * i, 80, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                    Calc.DrawText(gr, bvalue(i), myfont, New RectangleF(1020, 110 + 25 * i, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 Next
                 myfont.Dispose()
             End If
@@ -251,7 +251,7 @@ Public Class ShipyardPanel2
     ''' Leaving the screen resets the selection only if a ship was chosen. In every case it disables
     ''' the display and raises Refreshed so the owner can redraw.
     ''' </summary>
-    Private Sub licCheck() Handles cPort.ButtonClick
+    Private Sub licCheck() Handles cPort.Clicked
         If (portList > 0) Then
             Dim crect As Rectangle
             Dim i As Integer
@@ -306,7 +306,7 @@ Public Class ShipyardPanel2
         Disp.Enabled = False
         RaiseEvent Refreshed()
     End Sub
-    Private Sub licChange() Handles cList.ItemSelected
+    Private Sub licChange() Handles cList.PointerLeft
         ' This redraws the chosen ship's info, because hovering or selecting another item may have
         ' replaced it.
         sum(portList)
@@ -314,12 +314,12 @@ Public Class ShipyardPanel2
     ''' <summary>
     ''' Activating an item only previews its stats. Selection and pricing happen in clList3.
     ''' </summary>
-    Private Sub clClik(ByVal page As Integer, ByVal same As Integer) Handles cList.ItemActivated
+    Private Sub clClik(ByVal page As Integer, ByVal same As Integer) Handles cList.ItemPointed
         Dim setnum As Integer
         setnum = cList.getInformation(page, "ID")
         sum(setnum)
     End Sub
-    Private Sub clList3(ByVal page As Integer, ByVal same As Integer) Handles cList.GridChanged
+    Private Sub clList3(ByVal page As Integer, ByVal same As Integer) Handles cList.SelectionChanged
         If (cList.enabledCheck(page)) Then
             Dim MaxSailor As Integer
             portList = cList.getInformation(page, "ID")
@@ -442,35 +442,35 @@ Public Class ShipyardPanel2
         Using gr = Graphics.FromImage(Disp.Image)
             Dim myfont = New Font("MS UI Gothic", 14)
             gr.DrawImage(GameData.Images.getImage("造船所"), 320 + bRect.Left, 0 + bRect.Top, New Rectangle(bRect.Left, bRect.Top, bRect.Width, bRect.Height), GraphicsUnit.Pixel)
-            Calc.rectSet(gr, New Point(320 + bRect.Left, 0 + bRect.Top), New Size(bRect.Width, bRect.Height), Color.Black, 50)
-            Calc.stringSet(gr, "船室", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.FillShade(gr, New Point(320 + bRect.Left, 0 + bRect.Top), New Size(bRect.Width, bRect.Height), Color.Black, 50)
+            Calc.DrawText(gr, "船室", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
             If (BuySp.Value9 < havepage) Then
-                Calc.stringSet(gr, havepage, myfont, New RectangleF(320 + bRect.Left + 80, 0 + bRect.Top, 50, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(gr, havepage, myfont, New RectangleF(320 + bRect.Left + 80, 0 + bRect.Top, 50, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
             Else
-                Calc.stringSet(gr, havepage, myfont, New RectangleF(320 + bRect.Left + 80, 0 + bRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(gr, havepage, myfont, New RectangleF(320 + bRect.Left + 80, 0 + bRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
 
-            Calc.stringSet(gr, "/ " & BuySp.Value9, myfont, New RectangleF(320 + bRect.Left + 130, 0 + bRect.Top, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            Calc.DrawText(gr, "/ " & BuySp.Value9, myfont, New RectangleF(320 + bRect.Left + 130, 0 + bRect.Top, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-            Calc.stringSet(gr, "船代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 25, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.stringSet(gr, "大砲代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.stringSet(gr, "特殊室", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 75, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.stringSet(gr, "合計", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 100, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.stringSet(gr, "船売却代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 125, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.stringSet(gr, "総額", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 150, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.stringSet(gr, "所持金", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 175, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "船代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 25, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "大砲代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "特殊室", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 75, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "合計", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 100, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "船売却代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 125, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "総額", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 150, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(gr, "所持金", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 175, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
 
-            Calc.stringSet(gr, pnum, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 25, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.stringSet(gr, charterpage, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 50, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.stringSet(gr, shellpage, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 75, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.stringSet(gr, pnum + shellpage + charterpage, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 100, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.stringSet(gr, sellValue, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 125, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, pnum, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 25, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, charterpage, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 50, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, shellpage, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 75, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, pnum + shellpage + charterpage, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 100, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, sellValue, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 125, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             ' This shows trade-in minus cost, so a negative figure is what the player must pay.
             ' The test below uses the opposite sign.
-            Calc.stringSet(gr, sellValue - (pnum + shellpage + charterpage), myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 150, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.stringSet(gr, GameData.Text.moneyNOW, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 175, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, sellValue - (pnum + shellpage + charterpage), myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 150, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, GameData.Text.moneyNOW, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 175, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             myfont.Dispose()
         End Using
         Disp.Refresh()
@@ -489,7 +489,7 @@ Public Class ShipyardPanel2
     ''' The cost here is worked out the same way as in BuyCheck, and the two must stay in step, or
     ''' the enabled button and the amount actually paid will disagree.
     ''' </summary>
-    Private Sub cBuyEnd() Handles cBuy.ButtonClick
+    Private Sub cBuyEnd() Handles cBuy.Clicked
         Dim sp As PlayerStats
         Dim sPort, gvalue, gnum, gunpage As Integer
         Dim BestPort As ProfileRecord = GameData.Index.getPortInfoFromID(portList)
@@ -616,7 +616,7 @@ Public Class ShipyardPanel2
         Disp.Enabled = False
         RaiseEvent Refreshed()
     End Sub
-    Private Sub cGunListChange(ByVal page As Integer, same As Integer) Handles cGunList.GridChanged
+    Private Sub cGunListChange(ByVal page As Integer, same As Integer) Handles cGunList.SelectionChanged
 
 
         ' Both branches call BuyCheck again, because the gun cost depends on whether a gun is

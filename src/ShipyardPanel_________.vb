@@ -313,7 +313,7 @@ Partial Public Class ShipyardPanel
 
 
     'キャンセルボタン
-    Private Sub cPort_Pressed() Handles cPort.Pressed
+    Private Sub cPort_Pressed() Handles cPort.Clicked
 
         cSubList.Visible = False
         csNum.Visible = False
@@ -329,17 +329,17 @@ Partial Public Class ShipyardPanel
         Disp.Enabled = False
         RaiseEvent Closed()
     End Sub
-    Private Sub cList_ItemSelected() Handles cList.ItemSelected
+    Private Sub cList_ItemSelected() Handles cList.PointerLeft
         '選択した番号から　ステータスへの変更
         DrawStatus(selectedWork)
     End Sub
-    Private Sub cList_ItemActivated(ByVal index As Integer, ByVal button As Integer) Handles cList.ItemActivated
+    Private Sub cList_ItemActivated(ByVal index As Integer, ByVal button As Integer) Handles cList.ItemPointed
         Dim workId As Integer
         workId = CInt(cList.GetValue(index, "ID"))
         DrawStatus(workId)
     End Sub
     '作成工事選択
-    Private Sub cList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cList.GridChanged
+    Private Sub cList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cList.SelectionChanged
         If cList.IsChecked(index) = True Then
 
             '1の工事　2,3,4,5の拡張　6,7,8,9,10,11の設置
@@ -479,7 +479,7 @@ Partial Public Class ShipyardPanel
 
     End Sub
     '大砲を選択
-    Private Sub cSubList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cSubList.GridChanged
+    Private Sub cSubList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cSubList.SelectionChanged
         If cSubList.IsChecked(index) = True Then
             csNum.Visible = True
             countButton.Visible = True

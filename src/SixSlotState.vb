@@ -26,15 +26,15 @@ Public Class SixSlotState
 
         Select Case タグ
             Case Lane.Lane1
-                結果値 = 判定条件.プロパティ_数値
+                結果値 = 判定条件.GetValue()
             Case Lane.Lane2
-                結果値 = ステータス.プロパティ_数値
+                結果値 = ステータス.GetValue()
             Case Lane.Lane3
-                結果値 = 判定条件2.プロパティ_数値
+                結果値 = 判定条件2.GetValue()
             Case Lane.Lane4
-                結果値 = 判定条件4.プロパティ_数値
+                結果値 = 判定条件4.GetValue()
             Case Lane.Lane5
-                結果値 = 成功確率.プロパティ_数値
+                結果値 = 成功確率.GetValue()
             Case Else
                 結果値 = 0
         End Select
@@ -44,34 +44,34 @@ Public Class SixSlotState
 
     Public Property Value1() As Integer
         Get
-            Return 判定条件.プロパティ_数値
+            Return 判定条件.GetValue()
         End Get
         Set(ByVal value As Integer)
-            判定条件.プロパティ_数値 = value
+            判定条件.SetValue(value)
         End Set
     End Property
     Public Property Value2() As Integer
         Get
-            Return ステータス.プロパティ_数値
+            Return ステータス.GetValue()
         End Get
         Set(ByVal value As Integer)
-            ステータス.プロパティ_数値 = value
+            ステータス.SetValue(value)
         End Set
     End Property
     Public Property Value3() As Integer
         Get
-            Return 判定条件2.プロパティ_数値
+            Return 判定条件2.GetValue()
         End Get
         Set(ByVal value As Integer)
-            判定条件2.プロパティ_数値 = value
+            判定条件2.SetValue(value)
         End Set
     End Property
     Public Property Value4() As Integer
         Get
-            Return 判定条件4.プロパティ_数値
+            Return 判定条件4.GetValue()
         End Get
         Set(ByVal value As Integer)
-            判定条件4.プロパティ_数値 = value
+            判定条件4.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -80,7 +80,7 @@ Public Class SixSlotState
     Public Property Flag6() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 失敗回数増加.プロパティ_数値 = 1 Then
+            If 失敗回数増加.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -89,9 +89,9 @@ Public Class SixSlotState
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                失敗回数増加.プロパティ_数値 = 1
+                失敗回数増加.SetValue(1)
             Else
-                失敗回数増加.プロパティ_数値 = 0
+                失敗回数増加.SetValue(0)
 
             End If
         End Set
@@ -102,7 +102,7 @@ Public Class SixSlotState
     Public Property Flag5() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 成功確率.プロパティ_数値 = 1 Then
+            If 成功確率.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -111,9 +111,9 @@ Public Class SixSlotState
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                成功確率.プロパティ_数値 = 1
+                成功確率.SetValue(1)
             Else
-                成功確率.プロパティ_数値 = 0
+                成功確率.SetValue(0)
             End If
         End Set
     End Property
@@ -133,12 +133,12 @@ Public Class SixSlotState
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(5) As String
-        結合データ(0) = 判定条件.プロパティ_数値
-        結合データ(1) = ステータス.プロパティ_数値
-        結合データ(2) = 判定条件2.プロパティ_数値
-        結合データ(3) = 判定条件4.プロパティ_数値
-        結合データ(4) = 成功確率.プロパティ_数値
-        結合データ(5) = 失敗回数増加.プロパティ_数値
+        結合データ(0) = 判定条件.GetValue()
+        結合データ(1) = ステータス.GetValue()
+        結合データ(2) = 判定条件2.GetValue()
+        結合データ(3) = 判定条件4.GetValue()
+        結合データ(4) = 成功確率.GetValue()
+        結合データ(5) = 失敗回数増加.GetValue()
         Dim 結果値 As String = Join(結合データ, ";"c)
         Return 結果値
     End Function
@@ -151,11 +151,11 @@ Public Class SixSlotState
         Dim 分解済みデータ() As String = 保存データ.Split(";"c)
 
         初期設定("ID" + 分解済みデータ(3))
-        判定条件.プロパティ_数値 = CInt(分解済みデータ(0))
-        ステータス.プロパティ_数値 = CInt(分解済みデータ(1))
-        判定条件2.プロパティ_数値 = CInt(分解済みデータ(2))
-        判定条件4.プロパティ_数値 = CInt(分解済みデータ(3))
-        成功確率.プロパティ_数値 = CInt(分解済みデータ(4))
-        失敗回数増加.プロパティ_数値 = CInt(分解済みデータ(5))
+        判定条件.SetValue(CInt(分解済みデータ(0)))
+        ステータス.SetValue(CInt(分解済みデータ(1)))
+        判定条件2.SetValue(CInt(分解済みデータ(2)))
+        判定条件4.SetValue(CInt(分解済みデータ(3)))
+        成功確率.SetValue(CInt(分解済みデータ(4)))
+        失敗回数増加.SetValue(CInt(分解済みデータ(5)))
     End Sub
 End Class

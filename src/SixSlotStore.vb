@@ -25,15 +25,15 @@ Partial Public Class SixSlotStore
 
         Select Case タグ
             Case Bank.Bank1
-                結果値 = 判定条件.プロパティ_数値
+                結果値 = 判定条件.GetValue()
             Case Bank.Bank2
-                結果値 = 判定条件2.プロパティ_数値
+                結果値 = 判定条件2.GetValue()
             Case Bank.Bank3
-                結果値 = 判定条件3.プロパティ_数値
+                結果値 = 判定条件3.GetValue()
             Case Bank.Bank4
-                結果値 = 判定条件4.プロパティ_数値
+                結果値 = 判定条件4.GetValue()
             Case Bank.Bank5
-                結果値 = 成功確率.プロパティ_数値
+                結果値 = 成功確率.GetValue()
             Case Else
                 結果値 = 0
         End Select
@@ -43,26 +43,26 @@ Partial Public Class SixSlotStore
 
     Public Property Value1() As Integer
         Get
-            Return 判定条件.プロパティ_数値
+            Return 判定条件.GetValue()
         End Get
         Set(ByVal value As Integer)
-            判定条件.プロパティ_数値 = value
+            判定条件.SetValue(value)
         End Set
     End Property
     Public Property Value2() As Integer
         Get
-            Return 判定条件2.プロパティ_数値
+            Return 判定条件2.GetValue()
         End Get
         Set(ByVal value As Integer)
-            判定条件2.プロパティ_数値 = value
+            判定条件2.SetValue(value)
         End Set
     End Property
     Public Property Value3() As Integer
         Get
-            Return 判定条件3.プロパティ_数値
+            Return 判定条件3.GetValue()
         End Get
         Set(ByVal value As Integer)
-            判定条件3.プロパティ_数値 = value
+            判定条件3.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -71,7 +71,7 @@ Partial Public Class SixSlotStore
     Public Property Flag4() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 判定条件4.プロパティ_数値 = 1 Then
+            If 判定条件4.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -80,18 +80,18 @@ Partial Public Class SixSlotStore
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                判定条件4.プロパティ_数値 = 1
+                判定条件4.SetValue(1)
             Else
-                判定条件4.プロパティ_数値 = 0
+                判定条件4.SetValue(0)
             End If
         End Set
     End Property
     Public Property Value5() As Integer
         Get
-            Return 成功確率.プロパティ_数値
+            Return 成功確率.GetValue()
         End Get
         Set(ByVal value As Integer)
-            成功確率.プロパティ_数値 = value
+            成功確率.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -100,7 +100,7 @@ Partial Public Class SixSlotStore
     Public Property Flag6() As Boolean
         Get
             Dim 結果値 As Boolean
-            If 失敗回数増加.プロパティ_数値 = 1 Then
+            If 失敗回数増加.GetValue() = 1 Then
                 結果値 = True
             Else
                 結果値 = False
@@ -109,9 +109,9 @@ Partial Public Class SixSlotStore
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
-                失敗回数増加.プロパティ_数値 = 1
+                失敗回数増加.SetValue(1)
             Else
-                失敗回数増加.プロパティ_数値 = 0
+                失敗回数増加.SetValue(0)
 
             End If
         End Set
@@ -124,12 +124,12 @@ Partial Public Class SixSlotStore
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(5) As String
-        結合データ(0) = 判定条件.プロパティ_数値
-        結合データ(1) = 判定条件2.プロパティ_数値
-        結合データ(2) = 判定条件3.プロパティ_数値
-        結合データ(3) = 判定条件4.プロパティ_数値
-        結合データ(4) = 成功確率.プロパティ_数値
-        結合データ(5) = 失敗回数増加.プロパティ_数値
+        結合データ(0) = 判定条件.GetValue()
+        結合データ(1) = 判定条件2.GetValue()
+        結合データ(2) = 判定条件3.GetValue()
+        結合データ(3) = 判定条件4.GetValue()
+        結合データ(4) = 成功確率.GetValue()
+        結合データ(5) = 失敗回数増加.GetValue()
         Dim 結果値 As String = Join(結合データ, ";"c)
         Return 結果値
     End Function
@@ -142,11 +142,11 @@ Partial Public Class SixSlotStore
         Dim 分解済みデータ() As String = 保存データ.Split(";"c)
 
         初期設定("ID" + 分解済みデータ(2))
-        判定条件.プロパティ_数値 = CInt(分解済みデータ(0))
-        判定条件2.プロパティ_数値 = CInt(分解済みデータ(1))
-        判定条件3.プロパティ_数値 = CInt(分解済みデータ(2))
-        判定条件4.プロパティ_数値 = CInt(分解済みデータ(3))
-        成功確率.プロパティ_数値 = CInt(分解済みデータ(4))
-        失敗回数増加.プロパティ_数値 = CInt(分解済みデータ(5))
+        判定条件.SetValue(CInt(分解済みデータ(0)))
+        判定条件2.SetValue(CInt(分解済みデータ(1)))
+        判定条件3.SetValue(CInt(分解済みデータ(2)))
+        判定条件4.SetValue(CInt(分解済みデータ(3)))
+        成功確率.SetValue(CInt(分解済みデータ(4)))
+        失敗回数増加.SetValue(CInt(分解済みデータ(5)))
     End Sub
 End Class

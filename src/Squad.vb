@@ -230,7 +230,7 @@ Public Class Squad
 
         '//アイテムを持っているなら
         If Me.troopList.Count > 0 Then
-            Dim r As Integer = Calc.RandomRange(0, Me.troopList.Count - 1)
+            Dim r As Integer = Calc.RandomBetween(0, Me.troopList.Count - 1)
             Dim c As Integer = 0
             For Each k As SquadSlot In Me.troopList
                 With k
@@ -240,7 +240,7 @@ Public Class Squad
                         ' Value2 of the Stat1 profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
                         ' any other value leaves it uncapped. For example, 40 held with Value2 of
                         ' 2 gives at most 25.
-                        su = Calc.RandomRange(1, .Amount)
+                        su = Calc.RandomBetween(1, .Amount)
                         Dim item As ProfileRecord = GameData.Index.GetProfile(Me.config.Stat1)
                         Select Case item.Value2
                             Case 1
@@ -537,10 +537,10 @@ Public Class Squad
             ' Any other cid is passed to Calc.RandomSeeds as its last argument. Each group from 1
             ' to 20 then gets one unit from each of three picks made over 1–8, 9–16 and 17–24.
             ' Each pick must return at least 20 values, since index i - 1 runs up to 19.
-            Dim id1() As Integer = Calc.RandomSeeds(3, 1, 10000000, cid)
-            Dim id1_1() As Integer = Calc.RandomPicks(20, 1, 8, id1(0))
-            Dim id1_2() As Integer = Calc.RandomPicks(20, 9, 16, id1(1))
-            Dim id1_3() As Integer = Calc.RandomPicks(20, 17, 24, id1(2))
+            Dim id1() As Integer = Calc.RandomInts(3, 1, 10000000, cid)
+            Dim id1_1() As Integer = Calc.RandomSpread(20, 1, 8, id1(0))
+            Dim id1_2() As Integer = Calc.RandomSpread(20, 9, 16, id1(1))
+            Dim id1_3() As Integer = Calc.RandomSpread(20, 17, 24, id1(2))
 
             For i As Integer = 1 To 20
                 Dim c As New UnitSlot("ID" & i)

@@ -43,187 +43,187 @@ Public Class StatBlock
     Public Function GetSlotValue(e As SlotKey) As Integer
         Select Case e
             Case SlotKey.Key1
-                Return CInt(体力.vm())
+                Return CInt(体力.GetValue())
             Case SlotKey.Key2
-                Return CInt(知力.vm())
+                Return CInt(知力.GetValue())
             Case SlotKey.Key3
-                Return CInt(速度.vm())
+                Return CInt(速度.GetValue())
             Case SlotKey.Key4
-                Return CInt(精神力.vm())
+                Return CInt(精神力.GetValue())
             Case SlotKey.Key5
-                Return CInt(生命力.vm())
+                Return CInt(生命力.GetValue())
             Case SlotKey.Key6
-                Return CInt(筋力.vm())
+                Return CInt(筋力.GetValue())
             Case SlotKey.Key7
-                Return CInt(外見.vm())
+                Return CInt(外見.GetValue())
             Case SlotKey.Key8
-                Return CInt(応変力.vm())
+                Return CInt(応変力.GetValue())
             Case SlotKey.Key9
-                Return CInt(打撃力.vm())
+                Return CInt(打撃力.GetValue())
             Case SlotKey.Key10
-                Return CInt(気力.vm())
+                Return CInt(気力.GetValue())
             Case SlotKey.Key11
-                Return CInt(器用さ.vm())
+                Return CInt(器用さ.GetValue())
             Case SlotKey.Key12
-                Return CInt(歩く.vm())
+                Return CInt(歩く.GetValue())
             Case SlotKey.Key13
-                Return CInt(動く.vm())
+                Return CInt(動く.GetValue())
             Case SlotKey.Key14
-                Return CInt(集中力.vm())
+                Return CInt(集中力.GetValue())
             Case SlotKey.Key15
-                Return CInt(支配力.vm())
+                Return CInt(支配力.GetValue())
             Case SlotKey.Key16
-                Return CInt(分析力.vm())
+                Return CInt(分析力.GetValue())
             Case SlotKey.Key17
-                Return CInt(数学.vm())
+                Return CInt(数学.GetValue())
             Case SlotKey.Key18
-                Return CInt(人望.vm())
+                Return CInt(人望.GetValue())
             Case Else : Return 0
         End Select
     End Function
 
     Public Property Slot1 As Integer
         Get
-            Return CInt(体力.vm())
+            Return CInt(体力.GetValue())
         End Get
         Set(value As Integer)
-            体力.vn(value)
+            体力.SetValue(value)
         End Set
     End Property
     Public Property Slot2 As Integer
         Get
-            Return CInt(知力.vm())
+            Return CInt(知力.GetValue())
         End Get
         Set(value As Integer)
-            知力.vn(value)
+            知力.SetValue(value)
         End Set
     End Property
     Public Property Slot3 As Integer
         Get
-            Return CInt(速度.vm())
+            Return CInt(速度.GetValue())
         End Get
         Set(value As Integer)
-            速度.vn(value)
+            速度.SetValue(value)
         End Set
     End Property
     Public Property Slot4 As Integer
         Get
-            Return CInt(精神力.vm())
+            Return CInt(精神力.GetValue())
         End Get
         Set(value As Integer)
-            精神力.vn(value)
+            精神力.SetValue(value)
         End Set
     End Property
     Public Property Slot5 As Integer
         Get
-            Return CInt(生命力.vm())
+            Return CInt(生命力.GetValue())
         End Get
         Set(value As Integer)
-            生命力.vn(value)
+            生命力.SetValue(value)
         End Set
     End Property
     Public Property Slot6 As Integer
         Get
-            Return CInt(筋力.vm())
+            Return CInt(筋力.GetValue())
         End Get
         Set(value As Integer)
-            筋力.vn(value)
+            筋力.SetValue(value)
         End Set
     End Property
     Public Property Slot7 As Integer
         Get
-            Return CInt(外見.vm())
+            Return CInt(外見.GetValue())
         End Get
         Set(value As Integer)
-            外見.vn(value)
+            外見.SetValue(value)
         End Set
     End Property
     Public Property Slot8 As Integer
         Get
-            Return CInt(応変力.vm())
+            Return CInt(応変力.GetValue())
         End Get
         Set(value As Integer)
-            応変力.vn(value)
+            応変力.SetValue(value)
         End Set
     End Property
     Public Property Slot9 As Integer
         Get
-            Return CInt(打撃力.vm())
+            Return CInt(打撃力.GetValue())
         End Get
         Set(value As Integer)
-            打撃力.vn(value)
+            打撃力.SetValue(value)
         End Set
     End Property
     Public Property Slot10 As Integer
         Get
-            Return CInt(気力.vm())
+            Return CInt(気力.GetValue())
         End Get
         Set(value As Integer)
-            気力.vn(value)
+            気力.SetValue(value)
         End Set
     End Property
     Public Property Slot11 As Integer
         Get
-            Return CInt(器用さ.vm())
+            Return CInt(器用さ.GetValue())
         End Get
         Set(value As Integer)
-            器用さ.vn(value)
+            器用さ.SetValue(value)
         End Set
     End Property
     Public Property Slot12 As Integer
         Get
-            Return CInt(歩く.vm())
+            Return CInt(歩く.GetValue())
         End Get
         Set(value As Integer)
-            歩く.vn(value)
+            歩く.SetValue(value)
         End Set
     End Property
     Public Property Slot13 As Integer
         Get
-            Return CInt(動く.vm())
+            Return CInt(動く.GetValue())
         End Get
         Set(value As Integer)
-            動く.vn(value)
+            動く.SetValue(value)
         End Set
     End Property
     Public Property Slot14 As Integer
         Get
-            Return CInt(集中力.vm())
+            Return CInt(集中力.GetValue())
         End Get
         Set(value As Integer)
-            集中力.vn(value)
+            集中力.SetValue(value)
         End Set
     End Property
     Public Property Slot15 As Integer
         Get
-            Return CInt(支配力.vm())
+            Return CInt(支配力.GetValue())
         End Get
         Set(value As Integer)
-            支配力.vn(value)
+            支配力.SetValue(value)
         End Set
     End Property
     Public Property Slot16 As Integer
         Get
-            Return CInt(分析力.vm())
+            Return CInt(分析力.GetValue())
         End Get
         Set(value As Integer)
-            分析力.vn(value)
+            分析力.SetValue(value)
         End Set
     End Property
     Public Property Slot17 As Integer
         Get
-            Return CInt(数学.vm())
+            Return CInt(数学.GetValue())
         End Get
         Set(value As Integer)
-            数学.vn(value)
+            数学.SetValue(value)
         End Set
     End Property
     Public Property Slot18 As Integer
         Get
-            Return CInt(人望.vm())
+            Return CInt(人望.GetValue())
         End Get
         Set(value As Integer)
-            人望.vn(value)
+            人望.SetValue(value)
         End Set
     End Property
 
@@ -250,7 +250,7 @@ Public Class StatBlock
         数学 = New Counter(zDefID, 0, "")
         人望 = New Counter(zDefID, 0, "")
 
-        支配力.fsl = 99
+        支配力.Maximum = 99
 
 
     End Sub
@@ -260,24 +260,24 @@ Public Class StatBlock
 
     Public Function Serialize() As String
         Dim mArr(17) As String
-        mArr(0) = CStr(体力.vm())
-        mArr(1) = CStr(知力.vm())
-        mArr(2) = CStr(速度.vm())
-        mArr(3) = CStr(精神力.vm())
-        mArr(4) = CStr(生命力.vm())
-        mArr(5) = CStr(筋力.vm())
-        mArr(6) = CStr(外見.vm())
-        mArr(7) = CStr(応変力.vm())
-        mArr(8) = CStr(打撃力.vm())
-        mArr(9) = CStr(気力.vm())
-        mArr(10) = CStr(器用さ.vm())
-        mArr(11) = CStr(歩く.vm())
-        mArr(12) = CStr(動く.vm())
-        mArr(13) = CStr(集中力.vm())
-        mArr(14) = CStr(支配力.vm())
-        mArr(15) = CStr(分析力.vm())
-        mArr(16) = CStr(数学.vm())
-        mArr(17) = CStr(人望.vm())
+        mArr(0) = CStr(体力.GetValue())
+        mArr(1) = CStr(知力.GetValue())
+        mArr(2) = CStr(速度.GetValue())
+        mArr(3) = CStr(精神力.GetValue())
+        mArr(4) = CStr(生命力.GetValue())
+        mArr(5) = CStr(筋力.GetValue())
+        mArr(6) = CStr(外見.GetValue())
+        mArr(7) = CStr(応変力.GetValue())
+        mArr(8) = CStr(打撃力.GetValue())
+        mArr(9) = CStr(気力.GetValue())
+        mArr(10) = CStr(器用さ.GetValue())
+        mArr(11) = CStr(歩く.GetValue())
+        mArr(12) = CStr(動く.GetValue())
+        mArr(13) = CStr(集中力.GetValue())
+        mArr(14) = CStr(支配力.GetValue())
+        mArr(15) = CStr(分析力.GetValue())
+        mArr(16) = CStr(数学.GetValue())
+        mArr(17) = CStr(人望.GetValue())
         Return Join(mArr, ";")
     End Function
     Public Sub New(ByRef zDefID As String, mString As String)
@@ -285,24 +285,24 @@ Public Class StatBlock
 
         初期化("ID" & mArr(0))
 
-        体力.vn(CInt(mArr(0)))
-        知力.vn(CInt(mArr(1)))
-        速度.vn(CInt(mArr(2)))
-        精神力.vn(CInt(mArr(3)))
-        生命力.vn(CInt(mArr(4)))
-        筋力.vn(CInt(mArr(5)))
-        外見.vn(CInt(mArr(6)))
-        応変力.vn(CInt(mArr(7)))
-        打撃力.vn(CInt(mArr(8)))
-        気力.vn(CInt(mArr(9)))
-        器用さ.vn(CInt(mArr(10)))
-        歩く.vn(CInt(mArr(11)))
-        動く.vn(CInt(mArr(12)))
-        集中力.vn(CInt(mArr(13)))
-        支配力.vn(CInt(mArr(14)))
-        分析力.vn(CInt(mArr(15)))
-        数学.vn(CInt(mArr(16)))
-        人望.vn(CInt(mArr(17)))
+        体力.SetValue(CInt(mArr(0)))
+        知力.SetValue(CInt(mArr(1)))
+        速度.SetValue(CInt(mArr(2)))
+        精神力.SetValue(CInt(mArr(3)))
+        生命力.SetValue(CInt(mArr(4)))
+        筋力.SetValue(CInt(mArr(5)))
+        外見.SetValue(CInt(mArr(6)))
+        応変力.SetValue(CInt(mArr(7)))
+        打撃力.SetValue(CInt(mArr(8)))
+        気力.SetValue(CInt(mArr(9)))
+        器用さ.SetValue(CInt(mArr(10)))
+        歩く.SetValue(CInt(mArr(11)))
+        動く.SetValue(CInt(mArr(12)))
+        集中力.SetValue(CInt(mArr(13)))
+        支配力.SetValue(CInt(mArr(14)))
+        分析力.SetValue(CInt(mArr(15)))
+        数学.SetValue(CInt(mArr(16)))
+        人望.SetValue(CInt(mArr(17)))
 
     End Sub
 

@@ -256,25 +256,25 @@ Public Class Colony
     Public Sub ApplyTierBonus(food As CaveScreen.FoodKind)
         Select Case food
             Case CaveScreen.FoodKind.Meal
-                hp_.Add(100)
-                sp_.Add(25)
+                hp_.AddValue(100)
+                sp_.AddValue(25)
             Case CaveScreen.FoodKind.Ration
-                hp_.Add(150)
-                sp_.Add(5)
-                sit_.Add(1)
+                hp_.AddValue(150)
+                sp_.AddValue(5)
+                sit_.AddValue(1)
                 If IsPaused Then
                     congeal_.SetValue(0)
                 End If
             Case CaveScreen.FoodKind.Feast
-                hp_.Add(500)
-                sp_.Add(5)
-                sit_.Add(5)
+                hp_.AddValue(500)
+                sp_.AddValue(5)
+                sit_.AddValue(5)
                 If IsPaused Then
                     congeal_.SetValue(0)
                 End If
             Case CaveScreen.FoodKind.Herb
-                hp_.Add(50)
-                sp_.Add(50)
+                hp_.AddValue(50)
+                sp_.AddValue(50)
         End Select
 
     End Sub
@@ -313,7 +313,7 @@ Public Class Colony
             sit_.SetValue(sit_.Maximum)
         Else
 
-            sit_.Add(s)
+            sit_.AddValue(s)
         End If
     End Sub
 
@@ -329,7 +329,7 @@ Public Class Colony
             hp_.SetValue(hp_.Maximum)
         Else
 
-            hp_.Add(s)
+            hp_.AddValue(s)
         End If
     End Sub
 

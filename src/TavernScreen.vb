@@ -298,8 +298,8 @@ Public Class TavernScreen
                 ' x = (800-480)\2+320 = 480, y = (600-360)\2 = 120.
                 Dim msWindowLocation As New Point((800 - msWindowSize.Width) \ 2 + 320, (600 - msWindowSize.Height) \ 2 + 0)
                 Dim msBitmap As Drawing.Bitmap = Overlays.CaptureImage(Me.Disp)
-                Calc.ShadeBitmap(msBitmap, msWindowLocation, msWindowSize, Color.Black, 50)
-                Calc.FrameBitmap(msBitmap, msWindowLocation, msWindowSize, Color.Gold, 1)
+                Calc.FillShade(msBitmap, msWindowLocation, msWindowSize, Color.Black, 50)
+                Calc.DrawFrame(msBitmap, msWindowLocation, msWindowSize, Color.Gold, 1)
                 Using g As Drawing.Graphics = Drawing.Graphics.FromImage(msBitmap)
                     Using msgFont As New Drawing.Font("MS UI Gothic", 14)
                     End Using
@@ -391,7 +391,7 @@ Public Class TavernScreen
                    GameData.Images.GetImage("酒場"), 320 + infoArea.Left, 0 + infoArea.Top, infoArea, GraphicsUnit.Pixel)
 
             If memberId > 0 Then
-                Calc.ShadeGraphics(g, New System.Drawing.Point(320 + infoArea.Left, 0 + infoArea.Top), New System.Drawing.Size(infoArea.Width, infoArea.Height), Color.Black, 50)
+                Calc.FillShade(g, New System.Drawing.Point(320 + infoArea.Left, 0 + infoArea.Top), New System.Drawing.Size(infoArea.Width, infoArea.Height), Color.Black, 50)
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
                 Dim job As StatBlock3 = GameData.Index.GetJob(sailor.Slot2)
 
@@ -446,11 +446,11 @@ Public Class TavernScreen
         infoFont.Dispose()
     End Sub
 
-    Private Sub ListSelected() Handles cList.ItemSelected
+    Private Sub ListSelected() Handles cList.PointerLeft
         DrawMemberInfo(selectedId)
     End Sub
 
-    Private Sub ListActivated(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemActivated
+    Private Sub ListActivated(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
         Dim memberId As Integer = Me.cList.GetValue(index, "ID")
         DrawMemberInfo(memberId)
     End Sub
@@ -459,7 +459,7 @@ Public Class TavernScreen
     ''' Only enabled rows can be confirmed. Choosing a disabled row resets selectedId to 0 so that a
     ''' stale id cannot be submitted.
     ''' </summary>
-    Private Sub ListGridChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.GridChanged
+    Private Sub ListGridChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
         If Me.cList.IsRowEnabled(index) = True Then
             Me.selectedId = Me.cList.GetValue(index, "ID")
             cCMD.Active = True
@@ -484,7 +484,7 @@ Public Class TavernScreen
         End If
     End Sub
 
-    Private Sub MessageClosed() Handles cMSG.DialogClosed
+    Private Sub MessageClosed() Handles cMSG.Closed
         waitingForDialog = False
     End Sub
 

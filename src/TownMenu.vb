@@ -43,7 +43,7 @@ Public Class TownMenu
         ' Only when the current stage equals the stage count, and Text.Stage exceeds neither, does
         ' the menu become usable. Otherwise the trial-end dialog runs, Closed is raised and Disp
         ' stays disabled.
-        If GameData.Save.CurrentStage() = GameData.Index.StageCount() AndAlso GameData.Text.Stage <= GameData.Save.CurrentStage() AndAlso GameData.Text.Stage <= GameData.Index.StageCount() Then
+        If GameData.Save.GetValue() = GameData.Index.StageCount() AndAlso GameData.Text.Stage <= GameData.Save.GetValue() AndAlso GameData.Text.Stage <= GameData.Index.StageCount() Then
             With Me.Disp
                 .BringToFront()
                 .Enabled = True

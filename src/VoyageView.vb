@@ -389,7 +389,7 @@ Partial Public Class VoyageView
                         ' succeeds when Stat7 does not exceed a roll between 0.75 and 1.25 times
                         ' that role's bonus.
                         If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.交友係) <> "なし" Then
-                            If stats.Stat7 <= Calc.RandomInt(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) * 0.75, GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) * 1.25) Then
+                            If stats.Stat7 <= Calc.RandomBetween(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) * 0.75, GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) * 1.25) Then
                                 stats.Stat9 /= 2
                                 AddMessage(GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.交友係) & "が説得に成功しました")
                                 Redraw(gfx, pos, heading, 500)
@@ -403,11 +403,11 @@ Partial Public Class VoyageView
                         ' chosen by ship.Value2. With Stat9 at 40 and Value2 = 1, only rolls below
                         ' 20 out of up to 250 count.
                         If ship.Value2 = 1 Then
-                            If Calc.RandomInt(1, 250) < stats.Stat9 - 20 Then mutiny = True
+                            If Calc.RandomBetween(1, 250) < stats.Stat9 - 20 Then mutiny = True
                         ElseIf ship.Value2 = 2 Then
-                            If Calc.RandomInt(1, 175) < stats.Stat9 - 15 Then mutiny = True
+                            If Calc.RandomBetween(1, 175) < stats.Stat9 - 15 Then mutiny = True
                         Else
-                            If Calc.RandomInt(1, 100) < stats.Stat9 - 10 Then mutiny = True
+                            If Calc.RandomBetween(1, 100) < stats.Stat9 - 10 Then mutiny = True
                         End If
 
                         If mutiny Then
@@ -415,15 +415,15 @@ Partial Public Class VoyageView
                             ' ceiling grows with Value2: 150, 300 or 700.
                             Select Case ship.Value2
                                 Case 1
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomInt(1, 150) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 150) Then
                                         mutiny = False
                                     End If
                                 Case 2
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomInt(1, 300) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 300) Then
                                         mutiny = False
                                     End If
                                 Case 3
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomInt(1, 700) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 700) Then
                                         mutiny = False
                                     End If
                             End Select
@@ -464,7 +464,7 @@ Partial Public Class VoyageView
                     End If
                     ' At most one injured crew member recovers per day, on a roll against the 医者
                     ' bonus.
-                    If stats.Stat8 > 0 AndAlso GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.医者) >= Calc.RandomInt(1, 250) Then
+                    If stats.Stat8 > 0 AndAlso GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.医者) >= Calc.RandomBetween(1, 250) Then
                         stats.Stat7 += 1
                         stats.Stat8 -= 1
                         AddMessage("怪我人が回復しました")
@@ -474,13 +474,13 @@ Partial Public Class VoyageView
                     If stats.Stat10 < ship.Value4 AndAlso stats.Flag6 Then
                         If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.鍛冶師) <> "なし" Then
                             Dim repairBase As Integer = ship.Value14 * 3
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.鍛冶師) >= Calc.RandomInt(repairBase \ 2, repairBase) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.鍛冶師) >= Calc.RandomBetween(repairBase \ 2, repairBase) Then
                                 ' Repairs are capped at 5 points a day: Value4 = 50 with Stat10 =
                                 ' 47 gives a random 1 to 3. The outer check keeps this at 1 or
                                 ' more, so the range is never empty.
                                 Dim repair As Integer = ship.Value4 - stats.Stat10
                                 If repair > 5 Then repair = 5
-                                repair = Calc.RandomInt(1, repair)
+                                repair = Calc.RandomBetween(1, repair)
                                 stats.Stat10 += repair
                                 AddMessage("船の耐久が回復+" & CStr(repair))
                                 Redraw(gfx, pos, heading, 0)
@@ -492,7 +492,7 @@ Partial Public Class VoyageView
                 ' A fishing pass adds 2 to 4 food instead of moving the ship. No monster or event
                 ' can happen on that pass.
                 If food = 0 Then
-                    Dim caught As Integer = Calc.RandomInt(2, 4)
+                    Dim caught As Integer = Calc.RandomBetween(2, 4)
                     food += caught
                     totalTicks += 5
                     AddMessage("食料がないので釣りをしました(食料+" & caught & ")")
@@ -500,11 +500,11 @@ Partial Public Class VoyageView
                 Else
                     ' Larger crews grumble more often: crew 50 gives sqrt(100) = 10, so only rolls
                     ' under 10 raise Stat9.
-                    If Math.Sqrt((crew * 2)) > Calc.RandomInt(1, 100) Then
-                        stats.Stat9 += Calc.RandomInt(1, 5)
+                    If Math.Sqrt((crew * 2)) > Calc.RandomBetween(1, 100) Then
+                        stats.Stat9 += Calc.RandomBetween(1, 5)
                     End If
                     If stats.Flag3 Then
-                        stats.Stat9 -= Calc.RandomInt(1, 2)
+                        stats.Stat9 -= Calc.RandomBetween(1, 2)
                         If stats.Stat9 < 0 Then
                             stats.Stat9 = 0
                         End If
@@ -517,27 +517,27 @@ Partial Public Class VoyageView
                         ' Each pass, 3 rolls in 250, 175 or 100 start a fight, but only once at
                         ' least 20, 15 or 10 passes have gone by. A Value2 outside 1 to 3 never
                         ' meets a monster.
-                        If Calc.RandomInt(1, 250) <= 3 AndAlso monsterSteps >= 20 Then
+                        If Calc.RandomBetween(1, 250) <= 3 AndAlso monsterSteps >= 20 Then
                             monster = True
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomInt(1, 250) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomBetween(1, 250) Then
                                 monster = False
                                 AddMessage("モンスターを回避した")
                                 Redraw(gfx, pos, heading, 0)
                             End If
                         End If
                     ElseIf ship.Value2 = 2 Then
-                        If Calc.RandomInt(1, 175) <= 3 AndAlso monsterSteps >= 15 Then
+                        If Calc.RandomBetween(1, 175) <= 3 AndAlso monsterSteps >= 15 Then
                             monster = True
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomInt(1, 500) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomBetween(1, 500) Then
                                 monster = False
                                 AddMessage("モンスターを回避した")
                                 Redraw(gfx, pos, heading, 0)
                             End If
                         End If
                     ElseIf ship.Value2 = 3 Then
-                        If Calc.RandomInt(1, 100) <= 3 AndAlso monsterSteps >= 10 Then
+                        If Calc.RandomBetween(1, 100) <= 3 AndAlso monsterSteps >= 10 Then
                             monster = True
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomInt(1, 1000) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomBetween(1, 1000) Then
                                 monster = False
                                 AddMessage("モンスターを回避した")
                                 Redraw(gfx, pos, heading, 0)
@@ -551,13 +551,13 @@ Partial Public Class VoyageView
                         ' points at 20, 50 and 85. Any other value gives ranks 3 to 5, with cut
                         ' points at 25 and 60.
                         If ship.Value2 = 1 Then
-                            If Calc.RandomInt(1, 100) < 80 Then
+                            If Calc.RandomBetween(1, 100) < 80 Then
                                 rank = 1
                             Else
                                 rank = 2
                             End If
                         ElseIf ship.Value2 = 2 Then
-                            Dim roll As Integer = Calc.RandomInt(1, 100)
+                            Dim roll As Integer = Calc.RandomBetween(1, 100)
                             If roll <= 20 Then
                                 rank = 1
                             ElseIf roll <= 50 Then
@@ -568,7 +568,7 @@ Partial Public Class VoyageView
                                 rank = 4
                             End If
                         Else
-                            Dim roll As Integer = Calc.RandomInt(1, 100)
+                            Dim roll As Integer = Calc.RandomBetween(1, 100)
                             If roll <= 25 Then
                                 rank = 3
                             ElseIf roll <= 60 Then
@@ -582,15 +582,15 @@ Partial Public Class VoyageView
                         ' later sets the food reward.
                         Select Case rank
                             Case 1
-                                monsterId = Calc.RandomInt(1, 5) '難易度決める
+                                monsterId = Calc.RandomBetween(1, 5) '難易度決める
                             Case 2
-                                monsterId = Calc.RandomInt(6, 11)
+                                monsterId = Calc.RandomBetween(6, 11)
                             Case 3
-                                monsterId = Calc.RandomInt(12, 17)
+                                monsterId = Calc.RandomBetween(12, 17)
                             Case 4
-                                monsterId = Calc.RandomInt(18, 23)
+                                monsterId = Calc.RandomBetween(18, 23)
                             Case Else
-                                monsterId = Calc.RandomInt(24, 29)
+                                monsterId = Calc.RandomBetween(24, 29)
                         End Select
                         GameData.Books.Play("警報")
                         AddMessage("モンスターと遭遇しました")
@@ -621,7 +621,7 @@ Partial Public Class VoyageView
                         Else
                             If battleWon Then
                                 Dim monsterData As RecordLine = GameData.Index.GetMonster(monsterId)
-                                Dim gained As Integer = Calc.RandomInt(monsterData.Step * 2, monsterData.Step * 4)
+                                Dim gained As Integer = Calc.RandomBetween(monsterData.Step * 2, monsterData.Step * 4)
                                 ' The reward is capped so food never passes foodMax. Step 5 yields
                                 ' 10 to 20, but with 95 of 100 food only 5 is added.
                                 If food + gained > foodMax Then gained = foodMax - food
@@ -652,14 +652,14 @@ Partial Public Class VoyageView
                         ' least 20 such passes since the last event; one of four kinds is then
                         ' picked.
                         eventSteps += 1
-                        If Calc.RandomInt(1, 100) < 3 AndAlso eventSteps >= 20 Then
+                        If Calc.RandomBetween(1, 100) < 3 AndAlso eventSteps >= 20 Then
                             eventSteps = 0
                             Dim happened As Boolean = False
-                            Select Case Calc.RandomInt(1, 4)
+                            Select Case Calc.RandomBetween(1, 4)
                                 Case 1
                                     ' The wave hits unless the 測量士 bonus reaches a roll from 10 to
                                     ' Value14 × 25. With no cargo picked, nothing is lost.
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) < Calc.RandomInt(10, ship.Value14 * 25) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) < Calc.RandomBetween(10, ship.Value14 * 25) Then
                                         Dim itemId As Integer
                                         Dim itemCount As Integer
                                         If GameData.CurrentVoyage.PickCargo(itemId, itemCount) Then
@@ -678,15 +678,15 @@ Partial Public Class VoyageView
                                         Dim ratsCome As Boolean = True
                                         Select Case ship.Value2
                                             Case 1
-                                                If Calc.RandomInt(1, 100) Mod 4 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomInt(1, 150) Then
+                                                If Calc.RandomBetween(1, 100) Mod 4 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 150) Then
                                                     ratsCome = False
                                                 End If
                                             Case 2
-                                                If Calc.RandomInt(1, 100) Mod 8 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomInt(1, 300) Then
+                                                If Calc.RandomBetween(1, 100) Mod 8 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 300) Then
                                                     ratsCome = False
                                                 End If
                                             Case 3
-                                                If Calc.RandomInt(1, 100) Mod 16 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomInt(1, 750) Then
+                                                If Calc.RandomBetween(1, 100) Mod 16 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 750) Then
                                                     ratsCome = False
                                                 End If
                                         End Select
@@ -698,9 +698,9 @@ Partial Public Class VoyageView
                                                 Case 1
                                                     lost = 1
                                                 Case 2
-                                                    lost = Calc.RandomInt(3, 8)
+                                                    lost = Calc.RandomBetween(3, 8)
                                                 Case 3
-                                                    lost = Calc.RandomInt(6, 15)
+                                                    lost = Calc.RandomBetween(6, 15)
                                             End Select
 
                                             If food < lost Then lost = food
@@ -717,25 +717,25 @@ Partial Public Class VoyageView
                                         Dim hurt As Boolean = True
                                         Select Case ship.Value2
                                             Case 1
-                                                If Calc.RandomInt(1, 100) Mod 3 = 0 Then hurt = False
+                                                If Calc.RandomBetween(1, 100) Mod 3 = 0 Then hurt = False
                                             Case 2
-                                                If Calc.RandomInt(1, 100) Mod 7 = 0 Then hurt = False
+                                                If Calc.RandomBetween(1, 100) Mod 7 = 0 Then hurt = False
                                             Case 3
-                                                If Calc.RandomInt(1, 100) Mod 12 = 0 Then hurt = False
+                                                If Calc.RandomBetween(1, 100) Mod 12 = 0 Then hurt = False
                                         End Select
                                         If hurt Then
                                             Dim hurtCount As Integer
                                             Select Case ship.Value2
                                                 Case 1
                                                     If stats.Stat7 >= 10 Then
-                                                        hurtCount = Calc.RandomInt(1, 2)
+                                                        hurtCount = Calc.RandomBetween(1, 2)
                                                     Else
                                                         hurtCount = 1
                                                     End If
                                                 Case 2
-                                                    hurtCount = Calc.RandomInt(2, 6)
+                                                    hurtCount = Calc.RandomBetween(2, 6)
                                                 Case 3
-                                                    hurtCount = Calc.RandomInt(3, 10)
+                                                    hurtCount = Calc.RandomBetween(3, 10)
                                             End Select
                                             If hurtCount > stats.Stat7 Then hurtCount = stats.Stat7
                                             If hurtCount > 0 Then
@@ -752,16 +752,16 @@ Partial Public Class VoyageView
                                     Dim damage As Integer = 0
                                     Select Case ship.Value2
                                         Case 1
-                                            If safety <= Calc.RandomInt(1, 200) Then
+                                            If safety <= Calc.RandomBetween(1, 200) Then
                                                 damage = 1
                                             End If
                                         Case 2
-                                            If safety <= Calc.RandomInt(1, 400) Then
-                                                damage = Calc.RandomInt(3, 6)
+                                            If safety <= Calc.RandomBetween(1, 400) Then
+                                                damage = Calc.RandomBetween(3, 6)
                                             End If
                                         Case 3
-                                            If safety <= Calc.RandomInt(1, 800) Then
-                                                damage = Calc.RandomInt(5, 10)
+                                            If safety <= Calc.RandomBetween(1, 800) Then
+                                                damage = Calc.RandomBetween(5, 10)
                                             End If
                                     End Select
                                     If damage > 0 Then

@@ -12,9 +12,9 @@ Partial Public Class ShopView
 			' Equality means the limit is reached, so the yellow limit message is shown instead of
 			' the count.
 			If GameData.Player.ciz() = GameData.Player.ciw() Then
-				Calc.ut(outbuf, "所持アイテムが限界です(" & GameData.Player.ciw() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Yellow, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+				Calc.DrawText(outbuf, "所持アイテムが限界です(" & GameData.Player.ciw() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Yellow, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 			Else
-				Calc.ut(outbuf, "所持アイテム" & GameData.Player.ciz() & "個(最大" & GameData.Player.ciw() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Black, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+				Calc.DrawText(outbuf, "所持アイテム" & GameData.Player.ciz() & "個(最大" & GameData.Player.ciw() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Black, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 			End If
 		End Using
 		status_font.Dispose()
@@ -67,7 +67,7 @@ Partial Public Class ShopView
 					Dim list_text_font As New Drawing.Font("MS UI Gothic", 14)
 
 					'<描画------------------------------------------------------------------------------------------------------------------>
-					Calc.ut(outbuf, GameData.Player.cjh(.Speed), list_text_font, New Drawing.RectangleF(320 + Me.detailArea.Left, 0 + Me.detailArea.Top, detailArea.Width, detailArea.Height), Drawing.Color.White, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+					Calc.DrawText(outbuf, GameData.Player.cjh(.Speed), list_text_font, New Drawing.RectangleF(320 + Me.detailArea.Left, 0 + Me.detailArea.Top, detailArea.Width, detailArea.Height), Drawing.Color.White, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 					'<dispose--------------------------------------------------------------------------------------------------------------->
 					list_text_font.Dispose()
 				End With
@@ -88,26 +88,26 @@ Partial Public Class ShopView
 	End Sub
 
 	''' <summary>閉じるイベント</summary>
-	Private Sub OnClose() Handles cPort.fxy
+	Private Sub OnClose() Handles cPort.Clicked
 		' Disp is disabled before Dismissed is raised, so it takes no input while closing.
 		Me.Disp.Enabled = False
 		RaiseEvent Dismissed()
 	End Sub
 
 	''' <summary>アイテムリストカーソルイベント</summary>
-	Private Sub OnItemSelected() Handles cList.fun
+	Private Sub OnItemSelected() Handles cList.PointerLeft
 		Me.DrawItemDetail(Me.selectedId)
 	End Sub
 
 	''' <summary>アイテムリスト決定イベント</summary>
-	Private Sub OnItemActivated(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.fum
+	Private Sub OnItemActivated(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.ItemPointed
 		Dim item_id As Integer = cList.aeh(obj_id, "ID")
 
 		Me.DrawItemDetail(item_id)
 	End Sub
 
 	''' <summary>アイテムリスト選択変更イベント</summary>
-	Private Sub OnGridChanged(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.ful
+	Private Sub OnGridChanged(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.SelectionChanged
 		If Me.cList.aei(obj_id) Then
 			Me.selectedId = cList.aeh(obj_id, "ID")
 			Dim temp__ As ShipRecord = GameData.Index.cdc(Me.selectedId)
@@ -126,7 +126,7 @@ Partial Public Class ShopView
 	End Sub
 
 	''' <summary>買うイベント</summary>
-	Private Sub OnBuy() Handles cBuy.fxy
+	Private Sub OnBuy() Handles cBuy.Clicked
 		Dim pp As Integer
 		With GameData.Index.cdc(Me.selectedId)
 			pp = GameData.Player.cja(.Id)

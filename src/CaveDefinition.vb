@@ -1,0 +1,2 @@
+Public Class CaveDefinition
+End Class

@@ -1,0 +1,2 @@
+Public Class CrewEntry
+End Class

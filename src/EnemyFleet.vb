@@ -1,0 +1,2 @@
+Public Class EnemyFleet
+End Class

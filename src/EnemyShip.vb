@@ -1,0 +1,2 @@
+Public Class EnemyShip
+End Class

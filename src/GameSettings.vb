@@ -1,0 +1,2 @@
+Public Class GameSettings
+End Class

@@ -1,0 +1,2 @@
+Public Class ImageStore
+End Class

@@ -1,0 +1,2 @@
+Public Class PlayTimer
+End Class

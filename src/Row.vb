@@ -1,0 +1,2 @@
+Public Class Row
+End Class

@@ -1,0 +1,2 @@
+Public Class Section12Record
+End Class

@@ -1,0 +1,2 @@
+Public Class Section17Record
+End Class

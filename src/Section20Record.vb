@@ -1,0 +1,2 @@
+Public Class Section20Record
+End Class

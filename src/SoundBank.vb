@@ -1,0 +1,2 @@
+Public Class SoundBank
+End Class

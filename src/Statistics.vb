@@ -1,0 +1,5 @@
+Public Class Statistics
+    Public Enum StatisticKind
+        A
+    End Enum
+End Class

@@ -1,0 +1,2 @@
+Public Class TableBuilder
+End Class

@@ -1,0 +1,2 @@
+Public Class TurnEntry
+End Class
