@@ -133,7 +133,7 @@ Partial Public Class CaveScreen2
                 .SlotIndex = i
                 .AllowDrop = True
             End With
-            AddHandler Me.memberSlot(i).ValueChanged, AddressOf Me.ItemSlot_ValueChanged
+            AddHandler Me.memberSlot(i).NumberChanged, AddressOf Me.ItemSlot_ValueChanged
             Me.Disp.Controls.Add(Me.memberSlot(i))
             Me.clItemCMD(i) = New ActionButton(New Point(1020, 37 + i * 50), New Size(40, 20))
             With Me.clItemCMD(i)
