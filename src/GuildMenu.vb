@@ -297,7 +297,7 @@ Partial Public Class GuildMenu
 
                 If Accepted = True Then
                     If GameData.Player.HasItem(ItemID) = True Then
-                        Item = GameData.Index.GetRecord(ItemID)
+                        Item = GameData.Index.GetSection11Record(ItemID)
                         コマンド問合せ(Item.Name & "を渡しました(友好度+" & Level * 3 & ")", False)
                         GameData.Player.RemoveItem(ItemID)
                         GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 3)

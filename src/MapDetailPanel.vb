@@ -143,7 +143,7 @@ Public Class MapDetailPanel
                     Select Case StrList
                         Case "島"
                             Dim PBInfo As Row = GameData.Master.LandProduction(mID)
-                            Dim MriInfo As ExtendedRecord = GameData.Index.DangerInfo(mID)
+                            Dim MriInfo As ExtendedRecord = GameData.Index.GetSection8Record(mID)
                             Dim ArrowStr As String = "矢印"
                             Dim DrawArrowPos As Point
 
@@ -190,7 +190,7 @@ Public Class MapDetailPanel
                             Next i
                         Case "仲間"
                             Dim PiInfo As StatBlock = GameData.Progress.GetSailor(mID)
-                            Dim hInfo As StatBlock3 = GameData.Index.GetHeaderStatus(PiInfo.Slot2)
+                            Dim hInfo As StatBlock3 = GameData.Index.GetSection4Record(PiInfo.Slot2)
                             Dim gStr As String = "", jSize As Size
 
                             ' ID 100 uses the player portrait. Other IDs use the note of their
@@ -221,7 +221,7 @@ Public Class MapDetailPanel
                                 ' the slot is allowed but nothing is equipped, the entry stays
                                 ' Nothing and only the title is drawn.
                                 If 0 < ArmorID Then
-                                    Dim aInfo As IdLabelPair = GameData.Index.GetArmorInfo(ArmorID)
+                                    Dim aInfo As IdLabelPair = GameData.Index.GetSection7Record(ArmorID)
                                     Dim StateStr As String = "", rAtk As Integer, rDef As Integer, rAgl As Integer
                                     Dim pwID As Integer = GameData.Player.GetEquippedItemId(mID, CType(i, PartyRoster.ResourceKind))
                                     If 0 < pwID Then

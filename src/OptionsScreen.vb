@@ -268,7 +268,7 @@ Public Class OptionsScreen
         lblBGM.Text = p1
 
         GameData.Sound("bgm") = p1
-        GameData.Books.VolumeBGM = p1
+        GameData.Books.BgmVolume = p1
 
 
     End Sub
@@ -276,7 +276,7 @@ Public Class OptionsScreen
         lblSE.Text = p1
 
         GameData.Sound("se") = p1
-        GameData.Books.VolumeSE = p1
+        GameData.Books.SeVolume = p1
 
 
     End Sub
@@ -294,7 +294,7 @@ Public Class OptionsScreen
 
 
     Private Sub 閲覧() Handles cPlay.Clicked
-        GameData.Books.sWarning("お金")
+        GameData.Books.Play("お金")
 
     End Sub
 

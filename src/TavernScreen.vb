@@ -74,7 +74,7 @@ Public Class TavernScreen
 
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetStats
         If stats.Stat1 > 0 Then
-            Dim t_Life As ProfileRecord = GameData.Index.GetProfile(stats.Stat1)
+            Dim t_Life As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
             ' The remaining room is Value11 * Stat4 - Stat7. Hiring adds to Stat7, so the slider
             ' can never go past that room. Example: 10 * 3 - 25 gives a maximum of 5.
             If t_Life.Value11 * stats.Stat4 > stats.Stat7 Then
@@ -393,7 +393,7 @@ Public Class TavernScreen
             If memberId > 0 Then
                 Calc.FillShade(g, New System.Drawing.Point(320 + infoArea.Left, 0 + infoArea.Top), New System.Drawing.Size(infoArea.Width, infoArea.Height), Color.Black, 50)
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
-                Dim job As StatBlock3 = GameData.Index.GetJob(sailor.Slot2)
+                Dim job As StatBlock3 = GameData.Index.GetSection4Record(sailor.Slot2)
 
                 Dim temp As String = ""
                 ' Id 100 uses the player thumbnail instead of a job thumbnail.
