@@ -23,13 +23,13 @@ Public Class AlchemyScreen
     ''' Rebuilds both lists. A list with no entries is hidden and a message is drawn in its place.
     ''' </summary>
     Private Sub ListUpdate()
-        Dim alist1 As ArrayList = GameData.Player.FindRist_List
-        Dim alist2 As ArrayList = GameData.Player.FindRist_Sublist
+        Dim alist1 As ArrayList = GameData.Player.BuildUsableRows
+        Dim alist2 As ArrayList = GameData.Player.BuildMaterialRows
 
 
         If alist1.Count > 0 Then  'アイテム一覧を更新
             With cList
-                .Add(GameData.Table.Log("錬金可能アイテム"), alist1)
+                .SetItems(GameData.Table.GetColumns("錬金可能アイテム"), alist1)
             End With
 
             If cList.Visible = False Then
@@ -41,7 +41,7 @@ Public Class AlchemyScreen
         End If
 
         If alist2.Count > 0 Then
-            cSubList.Add(GameData.Table.Log("錬金用アイテム"), alist2)
+            cSubList.SetItems(GameData.Table.GetColumns("錬金用アイテム"), alist2)
 
             If cSubList.Visible = False Then
                 cSubList.Visible = True
@@ -59,7 +59,7 @@ Public Class AlchemyScreen
 
             ' Restores the message area before drawing. The background is offset 320 pixels, so
             ' source (300, 360) lands at (620, 360).
-            g2.DrawImage(GameData.Images.gBitmap("錬金"), 320 + _rect.Left, 0 + _rect.Top, _rect, GraphicsUnit.Pixel)
+            g2.DrawImage(GameData.Images.GetImage("錬金"), 320 + _rect.Left, 0 + _rect.Top, _rect, GraphicsUnit.Pixel)
 
             If alist1.Count = 0 Then
 
@@ -86,13 +86,13 @@ Public Class AlchemyScreen
         Dim fnt As Font
 
         Using g As Graphics = Graphics.FromImage(Disp.Image)
-            g.DrawImage(GameData.Images.gBitmap("錬金"), 320 + pClip.Left, 0 + pClip.Top, New Rectangle(pClip.Left, pClip.Top, pClip.Width, pClip.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("錬金"), 320 + pClip.Left, 0 + pClip.Top, New Rectangle(pClip.Left, pClip.Top, pClip.Width, pClip.Height), GraphicsUnit.Pixel)
 
             If 錬金ID > 0 Then
 
                 fnt = New Font("MS UI Gothic", 14.0!)
 
-                alist = GameData.Player.FindRist_Rist(錬金ID)
+                alist = GameData.Player.BuildAffixRows(錬金ID)
 
                 If alist.Count > 0 Then
 
@@ -101,9 +101,9 @@ Public Class AlchemyScreen
                     For Each pData In alist
                         ' Each row is 40 pixels tall, with a 27-pixel icon and the text 30 pixels
                         ' in, so the third row (i = 2) starts at pClip.Top + 80.
-                        g.DrawImage(GameData.Images.gBitmap("錬金" + pData.gItem(1)), 320 + pClip.Left, 0 + pClip.Top + (i * 40), New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
+                        g.DrawImage(GameData.Images.GetImage("錬金" + pData.Cell(1)), 320 + pClip.Left, 0 + pClip.Top + (i * 40), New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
 
-                        Call Calc.drawText(g, GameData.Player.Find(pData.gItem(1)), fnt, New RectangleF(320 + pClip.Left + 30, 0 + pClip.Top + 40 * i, pClip.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                        Call Calc.drawText(g, GameData.Player.TranslateAffix(pData.Cell(1)), fnt, New RectangleF(320 + pClip.Left + 30, 0 + pClip.Top + 40 * i, pClip.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
 
                         i = i + 1
@@ -138,6 +138,77 @@ Public Class AlchemyScreen
     End Sub
 
     ''' <summary>
+    ''' 錬金画面を作ります。背景の上に各コントロールが自分を描きます。
+    ''' </summary>
+    Public Sub New(ByRef pForm As Form)
+
+        Disp = New PictureBox
+
+        Dim xBitmap As New Bitmap(pForm.Width, pForm.Height)
+
+        Using g As Graphics = Graphics.FromImage(xBitmap)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
+            ' 錬金の画像は x 320 から 800x600 で置く
+            g.DrawImage(GameData.Images.GetImage("錬金"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
+        End Using
+
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(pForm.Width, pForm.Height)
+            .Image = xBitmap
+            .Enabled = False
+            .Visible = True
+        End With
+
+        pForm.Controls.Add(Disp)
+
+        ' 錬金の付与一覧（40px 一行）を描く領域。錬金画像の座標で、リストの右側
+        pClip = New Rectangle(590, 25, 200, 320)
+
+        '港に戻る
+        cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
+        With cPort
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "港に戻る"
+        End With
+        Disp.Controls.Add(cPort)
+
+        '錬金可能リスト
+        cList = New ItemListBox(New Point(345, 25), Disp.Image, False)
+        With cList
+            .FlickEnabled = False
+            .VisibleRows = 11
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+            .Visible = False
+        End With
+        Disp.Controls.Add(cList)
+
+        '錬金用リスト（錬金石）
+        cSubList = New ItemListBox(New Point(345, 360), Disp.Image, False)
+        With cSubList
+            .FlickEnabled = False
+            .VisibleRows = 6
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+            .Visible = False
+        End With
+        Disp.Controls.Add(cSubList)
+
+        '錬金する
+        cCMD = New ActionButton(New Point(965, 562), New Size(150, 25))
+        With cCMD
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "錬金する"
+            .Active = False
+        End With
+        Disp.Controls.Add(cCMD)
+
+        Disp.Refresh()
+
+    End Sub
+
+    ''' <summary>
     ''' The selection is cleared and the preview wiped before control goes back to the owner.
     ''' </summary>
     Private Sub フレーム_Clicked() Handles cPort.Clicked
@@ -167,7 +238,7 @@ Public Class AlchemyScreen
     Private Sub リスト_ProcDragOver(ByVal intID As Integer, ByVal intY As Integer) Handles cList.ItemPointed
 
         ' This is a hover preview only, and pSelectID is left unchanged.
-        Dim xid As Integer = CInt(cList.Find(intID, "ID"))
+        Dim xid As Integer = CInt(cList.GetValue(intID, "ID"))
 
         Call Drawing(xid)
 
@@ -175,13 +246,13 @@ Public Class AlchemyScreen
 
     Private Sub リスト_ProcClicked(ByVal intID As Integer, ByVal intY As Integer) Handles cList.SelectionChanged
 
-        If cList.fAlive(intID) Then
-            pSelectID = CInt(cList.Find(intID, "ID"))
+        If cList.IsChecked(intID) Then
+            pSelectID = CInt(cList.GetValue(intID, "ID"))
 
             ' The command is enabled only when both an item and a stone are chosen.
             If pSubID > 0 Then
 
-                cCMD.fEnabled = True
+                cCMD.Active = True
             End If
 
 
@@ -189,24 +260,24 @@ Public Class AlchemyScreen
             '選択を解除した場合は戻す
             pSelectID = 0
 
-            cCMD.fEnabled = False
+            cCMD.Active = False
 
         End If
     End Sub
     Private Sub リスト_ProcClicked_Subrist(ByVal intID As Integer, ByVal intY As Integer) Handles cSubList.SelectionChanged
 
-        If cSubList.fAlive(intID) Then
+        If cSubList.IsChecked(intID) Then
 
-            pSubID = CInt(cSubList.Find(intID, "ID"))
+            pSubID = CInt(cSubList.GetValue(intID, "ID"))
 
             If pSelectID > 0 Then
-                cCMD.fEnabled = True
+                cCMD.Active = True
             End If
 
         Else
             pSubID = 0
 
-            cCMD.fEnabled = False
+            cCMD.Active = False
 
         End If
     End Sub
@@ -214,7 +285,7 @@ Public Class AlchemyScreen
 
     Private Sub コマンド_Clicked() Handles cCMD.Clicked
         ' The returned string keys both the result icon and the name shown beside it.
-        Dim xStr As String = GameData.Player.Button(pSelectID, pSubID)
+        Dim xStr As String = GameData.Player.TryEnhanceItem(pSelectID, pSubID)
         Disp.Enabled = False
 
         RaiseEvent Beginning()
@@ -228,7 +299,7 @@ Public Class AlchemyScreen
         ' Centred in an 800 by 600 area that starts 320 pixels in: (320 + 160, 120) = (480, 120).
         Dim xPos As Point = New Point(320 + (800 - xSize.Width) \ 2, 0 + (600 - xSize.Height) \ 2)
 
-        Dim xBmp As Bitmap = Overlays.yBitmap(Disp)
+        Dim xBmp As Bitmap = Overlays.CaptureImage(Disp)
         Calc.FillShade(xBmp, xPos, xSize, Color.Black, 50)
         Calc.DrawFrame(xBmp, xPos, xSize, Color.Gold, 1)
 
@@ -236,8 +307,8 @@ Public Class AlchemyScreen
         Using g As Graphics = Graphics.FromImage(xBmp)
 
             Dim fnt As New Font("MS UI Gothic", 14.0!)
-            g.DrawImage(GameData.Images.gBitmap("錬金" + xStr), xPos.X + 50, xPos.Y + 20, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
-            Call Calc.drawText(g, GameData.Player.Find(xStr) + "が付与されました", fnt, New RectangleF(xPos.X + 80, xPos.Y + 20, 300, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            g.DrawImage(GameData.Images.GetImage("錬金" + xStr), xPos.X + 50, xPos.Y + 20, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
+            Call Calc.drawText(g, GameData.Player.TranslateAffix(xStr) + "が付与されました", fnt, New RectangleF(xPos.X + 80, xPos.Y + 20, 300, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             fnt.Dispose()
 
         End Using
@@ -247,7 +318,7 @@ Public Class AlchemyScreen
 
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, xPos, xSize, xBmp, "はい", "いいえ")
 
-        cMSG.Add("", False, False, 10)
+        cMSG.ShowMessage("", False, False, 10)
         Application.DoEvents()
         ' Blocks this handler until the dialog closes, pumping messages every 100 ms so the dialog
         ' still gets input. Disp was disabled above, so this screen takes none meanwhile.
@@ -262,14 +333,14 @@ Public Class AlchemyScreen
         Disp.BringToFront()
 
 
-        cMSG.Destroy()
+        cMSG.CloseDialog()
         cMSG = Nothing
 
         RaiseEvent Completed()
         Disp.Enabled = True
 
-        cCMD.fEnabled = False
-        cCMD.subReset()
+        cCMD.Active = False
+        cCMD.ResetState()
 
         ' Both choices are cleared so the next run needs a fresh item and stone. The lists are
         ' then rebuilt from the player's current items.

@@ -59,6 +59,74 @@ Public Class BattleScreen
         Insight = 8
     End Enum
 
+    ''' <summary>洞窟戦闘画面を作成する</summary>
+    ''' <param name="frmBase">表示を行うフォーム</param>
+    Public Sub New(ByVal frmBase As Form)
+        MyBase.New()
+
+        Dim ImgBG As New Bitmap(1120, 630)
+        Using gBG As Graphics = Graphics.FromImage(ImgBG)
+            gBG.DrawImage(GameData.Images.GetImage("洞窟戦闘"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
+        End Using
+
+        Disp = New PictureBox
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(1120, 630)
+            .Image = ImgBG
+            .Enabled = False
+        End With
+        frmBase.Controls.Add(Disp)
+
+        partyMembers = New Microsoft.VisualBasic.Collection
+        enemies = New Microsoft.VisualBasic.Collection
+        turnQueue = New Microsoft.VisualBasic.Collection
+        playerEffects = New Microsoft.VisualBasic.Collection
+        enemyEffects = New Microsoft.VisualBasic.Collection
+        ReDim playerSlots(5)
+        ReDim enemySlots(5)
+        ReDim actorSkills(2)
+        '行動順の表示範囲
+        queueArea = New Rectangle(280, 250, 830, 45)
+
+        statusFont = New Font("MS UI Gothic", 14)
+        labelFont = New Font("MS UI Gothic", 12)
+        messageFont = New Font("MS UI Gothic", 16)
+
+        ReDim sleepFlags(5)
+        For IDX As Integer = 0 To 5
+            sleepFlags(IDX) = New Counter("王国見聞録", 0)
+        Next
+        analysisFlag = New Counter("王国見聞録", 0)
+
+        '矢印（スロットごとに 待機/通常攻撃, 技1, 技2）
+        ReDim allyArrows(17)
+        ReDim enemyArrows(17)
+        For IDX As Integer = 0 To 17
+            Dim slot As Integer = IDX \ 3
+            Dim column As Integer = IDX Mod 3
+            allyArrows(IDX) = MakeArrow(New Point(300 - (slot \ 3) * 260 + 80, (slot Mod 3) * 80 + 20 + column * 22), IDX)
+            enemyArrows(IDX) = MakeArrow(New Point(580 + (slot \ 3) * 260 + 80, (slot Mod 3) * 80 + 20 + column * 22), 18 + IDX)
+        Next
+    End Sub
+
+    ''' <summary>矢印ピクチャーを作成する</summary>
+    Private Function MakeArrow(ByVal pos As Point, ByVal tagValue As Integer) As PictureBox
+        Dim arrow As New PictureBox
+        With arrow
+            .Location = pos
+            .Size = New Size(160, 22)
+            .Image = New Bitmap(160, 22)
+            .Tag = tagValue
+            .Visible = False
+            AddHandler .MouseClick, AddressOf Arrow_MouseClick
+            AddHandler .MouseEnter, AddressOf Arrow_MouseEnter
+            AddHandler .MouseLeave, AddressOf Arrow_MouseLeave
+        End With
+        Disp.Controls.Add(arrow)
+        Return arrow
+    End Function
+
     Private Function GetPlayerEffectTotal(ByVal actorId As Integer, ByVal kind As EffectKind) As Integer
         Dim total As Integer = 0
         Dim effect As Attributes
@@ -418,7 +486,7 @@ Public Class BattleScreen
                     Calc.DrawText(allyG, "待機", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     If actorSkills(column) > 0 Then
-                        Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
+                        Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
                         Calc.DrawText(allyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
                 End If
@@ -433,7 +501,7 @@ Public Class BattleScreen
                     Calc.DrawText(enemyG, "通常攻撃", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     If actorSkills(column) > 0 Then
-                        Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
+                        Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
                         Calc.DrawText(enemyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
                 End If
@@ -486,16 +554,16 @@ Public Class BattleScreen
                         Dim member As Colony = partyMembers("ID" & .ActorId)
                         If Not member.IsAlerted Then
                             Dim row As New Row(2)
-                            row.SetColumn(0, .Id)
+                            row.SetCell(0, .Id)
                             If .Initiative < 100 Then
                                 Dim rate As Double = 1 + (GetPlayerEffectTotal(.ActorId, EffectKind.Speed) / 100)
                                 Dim speed As Double = Math.Sqrt(sailor.Slot7 / 10 * rate)
                                 Dim turnsLeft As Integer = CInt(((100 - .Initiative) / speed))
-                                row.SetColumn(1, turnsLeft)
-                                row.SetColumn(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
+                                row.SetCell(1, turnsLeft)
+                                row.SetCell(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
                             Else
-                                row.SetColumn(1, 0)
-                                row.SetColumn(2, baseScore - Fix(.Initiative * 100))
+                                row.SetCell(1, 0)
+                                row.SetCell(2, baseScore - Fix(.Initiative * 100))
                             End If
                             rows.Add(row)
                         End If
@@ -503,32 +571,32 @@ Public Class BattleScreen
                         Dim foe As Unit = enemies("ID" & .ActorId)
                         If foe.Shield > 0 Then
                             Dim row As New Row(2)
-                            row.SetColumn(0, .Id)
+                            row.SetCell(0, .Id)
                             If .Initiative < 100 Then
                                 Dim rate As Double = 1 + (GetEnemyEffectTotal(.ActorId, EffectKind.Speed) / 100)
-                                Dim speed As Double = Math.Sqrt(foe(Unit.UnitStat.Speed) / 10 * rate)
+                                Dim speed As Double = Math.Sqrt(foe(Unit.UnitStat.Agility) / 10 * rate)
                                 Dim turnsLeft As Integer = CInt(((100 - .Initiative) / speed))
-                                row.SetColumn(1, turnsLeft)
-                                row.SetColumn(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
+                                row.SetCell(1, turnsLeft)
+                                row.SetCell(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
                             Else
-                                row.SetColumn(1, 0)
-                                row.SetColumn(2, baseScore - Fix(.Initiative * 100))
+                                row.SetCell(1, 0)
+                                row.SetCell(2, baseScore - Fix(.Initiative * 100))
                             End If
                             rows.Add(row)
                         End If
                     End If
                 Else
                     Dim row As New Row(2)
-                    row.SetColumn(0, .Id)
+                    row.SetCell(0, .Id)
                     If .Initiative < 100 Then
-                        Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
+                        Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
                         Dim speed As Double = (50 - spell.CastTime) / 5
                         Dim turnsLeft As Integer = CInt(((100 - .Initiative) / speed))
-                        row.SetColumn(1, turnsLeft)
-                        row.SetColumn(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
+                        row.SetCell(1, turnsLeft)
+                        row.SetCell(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
                     Else
-                        row.SetColumn(1, 0)
-                        row.SetColumn(2, baseScore - Fix(.Initiative * 100))
+                        row.SetCell(1, 0)
+                        row.SetCell(2, baseScore - Fix(.Initiative * 100))
                     End If
                     rows.Add(row)
                 End If
@@ -554,7 +622,7 @@ Public Class BattleScreen
 
             Dim listed As Row
             For Each listed In rows
-                Dim queued As TurnEntry = turnQueue("ID" & listed.GetColumn(0))
+                Dim queued As TurnEntry = turnQueue("ID" & listed.Cell(0))
                 With queued
                     Dim label As String = ""
                     Dim tint As Color
@@ -568,7 +636,7 @@ Public Class BattleScreen
                             tint = Color.Yellow
                         End If
                     Else
-                        Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
+                        Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
                         label = spell.Name & "(" & GameData.Progress.GetBaseName(.ActorId) & ")"
                         tint = Color.Aqua
                     End If
@@ -620,11 +688,11 @@ Public Class BattleScreen
                                 Dim foe As Unit = enemies("ID" & .ActorId)
                                 If foe.Shield > 0 Then
                                     Dim rate As Double = 1 + (GetEnemyEffectTotal(.ActorId, EffectKind.Speed) / 100)
-                                    .Initiative = .Initiative + Math.Sqrt(foe(Unit.UnitStat.Speed) / 10 * rate) '敵の精神の早さ
+                                    .Initiative = .Initiative + Math.Sqrt(foe(Unit.UnitStat.Agility) / 10 * rate) '敵の精神の早さ
                                 End If
                             End If
                         Else
-                            Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
+                            Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
                             .Initiative = .Initiative + ((50 - spell.CastTime) / 5)
                         End If
                     End With
@@ -650,8 +718,8 @@ Public Class BattleScreen
                 End If
                 If canAct Then
                     Dim row As New Row(1)
-                    row.SetColumn(0, .Id)
-                    row.SetColumn(1, Fix(.Initiative * 1000))
+                    row.SetCell(0, .Id)
+                    row.SetCell(1, Fix(.Initiative * 1000))
                     candidates.Add(row)
                 End If
             End With
@@ -664,7 +732,7 @@ Public Class BattleScreen
             Dim comparer As New RowComparer(keys)
             candidates.Sort(comparer)
             For Each row As Row In candidates
-                best = turnQueue("ID" & row.GetColumn(0))
+                best = turnQueue("ID" & row.Cell(0))
                 Exit For
             Next
         Else
@@ -804,7 +872,7 @@ Public Class BattleScreen
                                 canAct = False
                                 message = "学者は攻撃できない"
                             Case Else
-                                If GameData.Player.FindEquippedItemId(.ActorId, PartyRoster.ResourceKind.Weapon) = 0 Then
+                                If GameData.Player.FindEquippedItemId(.ActorId, PartyRoster.ResourceKind.Base) = 0 Then
                                     canAct = False
                                     message = "武器を装備していない"
                                 End If
@@ -817,7 +885,7 @@ Public Class BattleScreen
                             End If
                         Next
 
-                        If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.Regeneration) Then
+                        If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.Regen) Then
                             Dim regenerating As Colony = partyMembers("ID" & .ActorId)
                             Dim amount As Integer = CInt(regenerating.MaxStock * 0.05)
                             regenerating.ResetStock(amount)
@@ -883,16 +951,16 @@ Public Class BattleScreen
 
                             Dim startsCasting As Boolean = False
                             If selectedSkill > 0 Then
-                                Dim chosen As Section12Record = GameData.Index.GetSkill(selectedSkill)
+                                Dim chosen As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
                                 If chosen.CastTime > 0 Then
                                     Select Case sailor.Slot2
                                         Case 24, 25 'パイレル
-                                            If Not GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.SwiftCast) Then
+                                            If Not GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.QuickDance) Then
                                                 startsCasting = True
                                                 skipAction = True
                                             End If
                                         Case Else
-                                            If Not GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.QuickChant) Then
+                                            If Not GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.Silentcast) Then
                                                 '味方魔法で詠唱中断なし
                                                 skipAction = True
                                                 startsCasting = True
@@ -913,16 +981,16 @@ Public Class BattleScreen
                                     '通常攻撃の場合
                                     Select Case sailor.Slot2
                                         Case 2, 11, 12 '射撃,弓
-                                            animation = GameData.Index.GetEffect(31)
+                                            animation = GameData.Index.GetSection18Record(31)
                                         Case Else
-                                            animation = GameData.Index.GetEffect(86)
+                                            animation = GameData.Index.GetSection18Record(86)
                                     End Select
 
                                     targets(selectedTarget - 6) = True
                                     message = GameData.Progress.GetBaseName(.ActorId) & "の通常攻撃"
                                 Else
-                                    Dim chosen As Section12Record = GameData.Index.GetSkill(selectedSkill)
-                                    animation = GameData.Index.GetEffect(chosen.EffectId)
+                                    Dim chosen As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
+                                    animation = GameData.Index.GetSection18Record(chosen.EffectId)
                                     message = GameData.Progress.GetBaseName(.ActorId) & "の" & chosen.Name
                                     Select Case chosen.TargetSide
                                         Case 0 '個人
@@ -1008,7 +1076,7 @@ Public Class BattleScreen
                                                     Next
 
                                                     '効果
-                                                    Dim used As Section12Record = GameData.Index.GetSkill(selectedSkill)
+                                                    Dim used As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
                                                     If used.Category = 5 Then '蘇生である場合
                                                         Dim dam As Integer
                                                         If used.CastTime = 0 Then '自分のHPＭＡＸ
@@ -1097,11 +1165,11 @@ Public Class BattleScreen
                                                     If selectedSkill = 0 Then
                                                         '通常攻撃
                                                         hit = GetStat(currentActor, StatKind.Focus)
-                                                        If attacker.Product = Colony.ProductKind.Focused Then
+                                                        If attacker.Product = PartyRoster.Trait.KeenEyed Then
                                                             hit = hit + 10 '肉体破壊
-                                                        ElseIf attacker.Product = Colony.ProductKind.Distracted Then
+                                                        ElseIf attacker.Product = PartyRoster.Trait.Gambler Then
                                                             hit = hit - 10
-                                                        ElseIf attacker.Product = Colony.ProductKind.Shaky Then
+                                                        ElseIf attacker.Product = PartyRoster.Trait.Nearsighted Then
                                                             hit = hit - 15
                                                         End If
 
@@ -1116,7 +1184,7 @@ Public Class BattleScreen
                                                         odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Attack) / 100)
                                                         dam2 = Fix(dam2 * odr)
 
-                                                        dam3 = target(Unit.UnitStat.Defense)
+                                                        dam3 = target(Unit.UnitStat.Vigor)
 
                                                         odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
                                                         dam3 = Fix(dam3 * odr)
@@ -1127,13 +1195,13 @@ Public Class BattleScreen
                                                             message = Calc.AppendLine(message, "必殺")
                                                         End If
 
-                                                        If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.SureHit) Then
+                                                        If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.Focus) Then
                                                             hit = 0
                                                         End If
 
 
                                                     Else
-                                                        Dim used As Section12Record = GameData.Index.GetSkill(selectedSkill)
+                                                        Dim used As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
 
                                                         hit = 100
                                                         odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Magic) / 100)
@@ -1163,19 +1231,19 @@ Public Class BattleScreen
                                                                     hit = 50
                                                             End Select
 
-                                                            If attacker.Product = Colony.ProductKind.Focused Then
+                                                            If attacker.Product = PartyRoster.Trait.KeenEyed Then
                                                                 hit = hit + 10 '肉体破壊
-                                                            ElseIf attacker.Product = Colony.ProductKind.Distracted Then
+                                                            ElseIf attacker.Product = PartyRoster.Trait.Gambler Then
                                                                 hit = hit - 10
-                                                            ElseIf attacker.Product = Colony.ProductKind.Shaky Then
+                                                            ElseIf attacker.Product = PartyRoster.Trait.Nearsighted Then
                                                                 hit = hit - 15
                                                             End If
 
-                                                            If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.SureHit) Then
+                                                            If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.Focus) Then
                                                                 hit = 0
                                                             End If
 
-                                                            dam3 = target(Unit.UnitStat.Defense)
+                                                            dam3 = target(Unit.UnitStat.Vigor)
 
                                                             odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
                                                             dam3 = Fix(dam3 * odr)
@@ -1184,7 +1252,7 @@ Public Class BattleScreen
                                                             dam2 = GetStat(currentActor, StatKind.Vitality)
                                                             dam2 = Fix(dam2 * (used.Power / 10))
 
-                                                            dam3 = target(Unit.UnitStat.MagicDefense)
+                                                            dam3 = target(Unit.UnitStat.Wisdom)
 
                                                             odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
                                                             dam3 = Fix(dam3 * odr)
@@ -1193,19 +1261,19 @@ Public Class BattleScreen
 
                                                     '距離
                                                     Dim ryo As Integer = 0
-                                                    If attacker.Product = Colony.ProductKind.Melee Then
+                                                    If attacker.Product = PartyRoster.Trait.Lonely Then
                                                         ryo = CountDistance(1, currentActor)
                                                         If ryo <= 2 Then
                                                             dam2 = Fix(dam2 * (1 - (4 - ryo) / 10))
                                                         ElseIf ryo > 3 Then
                                                             dam2 = Fix(dam2 * (1 + (ryo - 2) / 10))
                                                         End If
-                                                    ElseIf attacker.Product = Colony.ProductKind.Ranged Then
+                                                    ElseIf attacker.Product = PartyRoster.Trait.LikesMen Then
                                                         ryo = CountDistance(3, currentActor)
                                                         If ryo > 3 Then
                                                             dam2 = Fix(dam2 * (1 + (ryo - 3) / 10))
                                                         End If
-                                                    ElseIf attacker.Product = Colony.ProductKind.MidRange Then
+                                                    ElseIf attacker.Product = PartyRoster.Trait.LikesWomen Then
                                                         ryo = CountDistance(2, currentActor)
                                                         If ryo > 3 Then
                                                             dam2 = Fix(dam2 * (1 + (ryo - 3) / 10))
@@ -1219,7 +1287,7 @@ Public Class BattleScreen
                                                     End If
 
                                                     If selectedSkill > 0 Then
-                                                        Dim resisted As Section12Record = GameData.Index.GetSkill(selectedSkill)
+                                                        Dim resisted As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
                                                         If resisted.Category = target.Weight Then
                                                             dam = dam / 3
                                                         End If
@@ -1327,7 +1395,7 @@ Public Class BattleScreen
                                     End If
                                     .Id = NextTurnId()
                                 End With
-                                Dim spell As Section12Record = GameData.Index.GetSkill(selectedSkill)
+                                Dim spell As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
                                 turnQueue.Add(casting, "ID" & casting.Id)
 
                                 message = GameData.Progress.GetBaseName(current.ActorId) & "は" & spell.Name & "の準備に入った"
@@ -1385,7 +1453,7 @@ Public Class BattleScreen
                         Else
                             '再詠唱中断中
                             If foe.Level > 0 Then '詠唱中
-                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.Level)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(foe.Level)
                                 If enemySkill.Bonus5 = 1 Then '再詠唱中断
                                     acts = True
                                     skillId = foe.Level
@@ -1401,7 +1469,7 @@ Public Class BattleScreen
                                 message = foe.Label & "の攻撃"
                                 targets(PickTarget(False)) = True
                             Else
-                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.Level)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(foe.Level)
 
                                 message = foe.Label & "の" & enemySkill.Title
                                 '攻撃対象
@@ -1432,13 +1500,13 @@ Public Class BattleScreen
                         Dim animation As HeaderRecord
                         If showsAttack Then
                             If skillId = 0 Then
-                                animation = GameData.Index.GetEffect(85)
+                                animation = GameData.Index.GetSection18Record(85)
                             Else
-                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(skillId)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(skillId)
                                 If enemySkill.Bonus6 = 0 Then
-                                    animation = GameData.Index.GetEffect(85)
+                                    animation = GameData.Index.GetSection18Record(85)
                                 Else
-                                    animation = GameData.Index.GetEffect(enemySkill.Bonus6)
+                                    animation = GameData.Index.GetSection18Record(enemySkill.Bonus6)
                                 End If
                             End If
 
@@ -1471,7 +1539,7 @@ Public Class BattleScreen
                                             Dim odr As Double
                                             Dim dam, dam2, dam3, hit As Integer
                                             If skillId = 0 Then '通常攻撃
-                                                dam2 = foe(Unit.UnitStat.Attack)
+                                                dam2 = foe(Unit.UnitStat.Power)
 
                                                 odr = 1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100)
                                                 dam2 = Fix(dam2 * odr)
@@ -1493,9 +1561,9 @@ Public Class BattleScreen
                                                 End If
 
                                             Else 'スキル
-                                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(skillId)
+                                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(skillId)
 
-                                                dam2 = foe(Unit.UnitStat.Attack)
+                                                dam2 = foe(Unit.UnitStat.Power)
                                                 odr = (1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100))
                                                 odr = odr * (enemySkill.Bonus1 / 10)
 
@@ -1525,7 +1593,7 @@ Public Class BattleScreen
 
                                             '狙われにくい
 
-                                            If target.Product = Colony.ProductKind.Hidden Then
+                                            If target.Product = PartyRoster.Trait.Swift Then
                                                 hit = hit - 10
                                             End If
 
@@ -1541,9 +1609,9 @@ Public Class BattleScreen
 
 
                                                 '防御体勢等
-                                                If target.Product = Colony.ProductKind.Guarding Then '防御体勢
+                                                If target.Product = PartyRoster.Trait.Sturdy Then '防御体勢
                                                     dam = Fix(dam * 0.8)
-                                                ElseIf target.Product = Colony.ProductKind.Reckless Then
+                                                ElseIf target.Product = PartyRoster.Trait.Frail Then
                                                     dam = Fix(dam * 1.2)
                                                 End If
 
@@ -1607,7 +1675,7 @@ Public Class BattleScreen
                         targets(i) = False
                     Next
 
-                    Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
+                    Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
                     Using g As Graphics = Graphics.FromImage(Disp.Image)
                         DrawAllyStage(g, .ActorId)
                         DrawEnemyStage(g, "")
@@ -1654,7 +1722,7 @@ Public Class BattleScreen
                     End If
 
                     If found Then
-                        Dim animation As HeaderRecord = GameData.Index.GetEffect(spell.EffectId)
+                        Dim animation As HeaderRecord = GameData.Index.GetSection18Record(spell.EffectId)
                         message = GameData.Progress.GetBaseName(.ActorId) & "の" & spell.Name
 
                         Dim sheet As Size = GameData.Images.GetImageSize(animation.Label) 'エフェクト全体
@@ -1697,26 +1765,26 @@ Public Class BattleScreen
 
                                             dam2 = Fix(dam2 * (spell.Power / 10))
                                             Dim ryo As Integer = 0
-                                            If caster.Product = Colony.ProductKind.Melee Then
+                                            If caster.Product = PartyRoster.Trait.Lonely Then
                                                 ryo = CountDistance(1, currentActor)
                                                 If ryo <= 2 Then
                                                     dam2 = Fix(dam2 * (1 - ((4 - ryo) / 10)))
                                                 ElseIf ryo > 3 Then
                                                     dam2 = Fix(dam2 * (1 + ((ryo - 2) / 10)))
                                                 End If
-                                            ElseIf caster.Product = Colony.ProductKind.Ranged Then
+                                            ElseIf caster.Product = PartyRoster.Trait.LikesMen Then
                                                 ryo = CountDistance(3, currentActor)
                                                 If ryo > 3 Then
                                                     dam2 = Fix(dam2 * (1 + ((ryo - 3) / 10)))
                                                 End If
-                                            ElseIf caster.Product = Colony.ProductKind.MidRange Then
+                                            ElseIf caster.Product = PartyRoster.Trait.LikesWomen Then
                                                 ryo = CountDistance(2, currentActor)
                                                 If ryo > 3 Then
                                                     dam2 = Fix(dam2 * (1 + ((ryo - 3) / 10)))
                                                 End If
                                             End If
 
-                                            dam3 = target(Unit.UnitStat.MagicDefense)
+                                            dam3 = target(Unit.UnitStat.Wisdom)
 
                                             odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Evasion) / 100)
                                             dam3 = Fix(dam3 * odr)
@@ -1878,7 +1946,7 @@ Public Class BattleScreen
     Private Function IsInstantKill(ByVal skillId As Integer) As Boolean
         Dim result As Boolean = False
 
-        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSkillEffects()
+        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSection21Records()
 
         Dim record As StatsRecord
         For Each record In records
@@ -1898,7 +1966,7 @@ Public Class BattleScreen
     Private Function IsWeakness(ByVal skillId As Integer, ByVal element As Integer) As Boolean
         Dim result As Boolean = False
 
-        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSkillEffects()
+        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSection21Records()
 
         Dim record As StatsRecord
         For Each record In records
@@ -1943,7 +2011,7 @@ Public Class BattleScreen
     Private Function CollectStatusEffects(ByVal skillId As Integer, ByVal forEnemy As Boolean) As Microsoft.VisualBasic.Collection
         Dim result As New Microsoft.VisualBasic.Collection
 
-        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSkillEffects()
+        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSection21Records()
 
         Dim record As StatsRecord
         For Each record In records
@@ -1979,7 +2047,7 @@ Public Class BattleScreen
                 For Each member In partyMembers
                     With member
                         If Not .IsAlerted AndAlso .Capacity <> actorId AndAlso .Capacity <> 100 Then
-                            Dim island As IslandRecord = GameData.Index.GetIslandRecord(.Capacity)
+                            Dim island As IslandRecord = GameData.Index.GetSection9Record(.Capacity)
                             If island.Rank = 2 Then
                                 count = count + 1
                             End If
@@ -1992,7 +2060,7 @@ Public Class BattleScreen
                     With member
                         If Not .IsAlerted AndAlso .Capacity <> actorId Then
                             If .Capacity <> 100 Then
-                                Dim island As IslandRecord = GameData.Index.GetIslandRecord(.Capacity)
+                                Dim island As IslandRecord = GameData.Index.GetSection9Record(.Capacity)
                                 If island.Rank = 2 Then
                                     count = count + 1
                                 End If
@@ -2015,10 +2083,10 @@ Public Class BattleScreen
 
         Select Case kind
             Case StatKind.Power
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Power)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
 
                     Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Attack) / 100)
 
@@ -2027,10 +2095,10 @@ Public Class BattleScreen
                     result = 1
                 End If
             Case StatKind.Insight
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Critical)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Hit)
 
                     Dim bonus As Double = GetPlayerEffectTotal(actorId, EffectKind.Critical)
 
@@ -2043,22 +2111,22 @@ Public Class BattleScreen
                 Else
                     result = 0
                 End If
-                If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.KeenEye) Then
+                If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Observe) Then
                     result = result + 5
                 End If
             Case StatKind.Guard
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Armor)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Primary)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Power)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                     result = itemValue
                 Else
                     result = 1
                 End If
-                itemId = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Helmet)
+                itemId = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Secondary)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Power)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                     result = result + itemValue
                 Else
                     result = 1
@@ -2067,10 +2135,10 @@ Public Class BattleScreen
                 Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Defense) / 100)
                 result = Fix(itemValue * rate)
             Case StatKind.Focus
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Accuracy)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Weight)
 
                     Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Magic) / 100)
 
@@ -2084,11 +2152,11 @@ Public Class BattleScreen
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(actorId)
                 result = Fix(sailor.Slot8 / 5)
 
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
                     If record.Speed = 8 Then '盾　防御力アップ
-                        itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Power)
+                        itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                         result = Fix(result * (1 + (itemValue / 100)))
                     End If
                 End If
@@ -2105,12 +2173,12 @@ Public Class BattleScreen
                 Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Evasion) / 100)
                 result = Fix(result * rate)
             Case StatKind.Agility
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Accessory)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Tertiary)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetShipRecord(itemId)
-                    result = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Power)
+                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    result = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                 End If
-                If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Nimble) Then
+                If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Dodge) Then
                     result = result + 10
                 End If
             Case StatKind.Endurance
@@ -2119,7 +2187,7 @@ Public Class BattleScreen
                 If itemValue > 0 Then
                     result = itemValue
                 End If
-                If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Nimble) Then
+                If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Dodge) Then
                     result = result + 10
                 End If
             Case Else
@@ -2228,7 +2296,7 @@ Public Class BattleScreen
 
         If slot < 6 Then
             If actorSkills(column) > 0 Then
-                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
+                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
                 Select Case skill.TargetSide
                     Case 0 '個人
                     Case 1 '味方
@@ -2263,7 +2331,7 @@ Public Class BattleScreen
             End If
         Else
             If actorSkills(column) > 0 Then
-                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
+                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
                 If skill.TargetSide = 2 Then
                     Select Case skill.TargetRange
                         Case 0 '個人
@@ -2353,7 +2421,7 @@ Public Class BattleScreen
                         End If
                         For j As Integer = 1 To 2
                             If actorSkills(j) > 0 Then
-                                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(j))
+                                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(j))
                                 Dim usable As Boolean = False
                                 If skill.TargetSide = 0 Then
                                     If playerSlots(hovered) = currentActor Then
@@ -2384,7 +2452,7 @@ Public Class BattleScreen
 
                         For j As Integer = 1 To 2
                             If actorSkills(j) > 0 Then
-                                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(j))
+                                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(j))
                                 Dim usable As Boolean = False
                                 If skill.TargetSide = 2 Then
                                     If skill.Reach = 0 Then

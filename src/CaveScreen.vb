@@ -65,7 +65,7 @@ Public Class CaveScreen
         RaiseEvent BusyStarted()
         szDialog = New Size(800, 450)
         ptDialog = New Point((Disp.Width - szDialog.Width) \ 2, (Disp.Height - szDialog.Height) \ 2)
-        imgBG = Overlays.yt(Disp)
+        imgBG = Overlays.CaptureImage(Disp)
         Using g As Graphics = Graphics.FromImage(imgBG)
             g.DrawImage(cCave.GetFloorImage(), lngOffsetX, lngOffsetY, New Rectangle(0, 0, 768, 576), GraphicsUnit.Pixel)
         End Using
@@ -81,9 +81,9 @@ Public Class CaveScreen
         FLGServiMSG = True
         cMSG = New Overlays.ConfirmDialog(cMSGBase, ptDialog, szDialog, imgBG, "はい", "いいえ")
         If Not FLGDrawText Then
-            cMSG.aac(strMessage, False, False, 10)
+            cMSG.ShowMessage(strMessage, False, False, 10)
         Else
-            cMSG.aac("", False, False, 10)
+            cMSG.ShowMessage("", False, False, 10)
         End If
         Application.DoEvents()
         Do
@@ -91,10 +91,10 @@ Public Class CaveScreen
             Application.DoEvents()
         Loop While FLGServiMSG
         Application.DoEvents()
-        FLGResult = cMSG.zz()
+        FLGResult = cMSG.IsAccepted()
         imgBG.Dispose()
         Disp.BringToFront()
-        cMSG.aab()
+        cMSG.CloseDialog()
         cMSG = Nothing
         RaiseEvent BusyEnded()
         Disp.Enabled = True
@@ -110,7 +110,7 @@ Public Class CaveScreen
         RaiseEvent BusyStarted()
         szDialog = New Size(800, 450)
         ptDialog = New Point((Disp.Width - szDialog.Width) \ 2, (Disp.Height - szDialog.Height) \ 2)
-        imgBG = Overlays.yt(Disp)
+        imgBG = Overlays.CaptureImage(Disp)
         Using g As Graphics = Graphics.FromImage(imgBG)
             g.DrawImage(cCave.GetFloorImage(), lngOffsetX, lngOffsetY, New Rectangle(0, 0, 768, 576), GraphicsUnit.Pixel)
         End Using
@@ -118,14 +118,14 @@ Public Class CaveScreen
         Calc.DrawFrame(imgBG, ptDialog, szDialog, Color.Gold, 1)
         FLGServiMSG = True
         cMSG = New Overlays.ConfirmDialog(cMSGBase, ptDialog, szDialog, imgBG, "はい", "いいえ")
-        cMSG.aac(strMessage, clList, strListType, strKey, FLGMulti, FLGOption, 16)
+        cMSG.ShowMessage(strMessage, clList, strListType, strKey, FLGMulti, FLGOption, 16)
         Application.DoEvents()
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
         Loop While FLGServiMSG
-        If cMSG.zz() Then
-            strResult = cMSG.aaa()
+        If cMSG.IsAccepted() Then
+            strResult = cMSG.SelectValue()
         Else
             strResult = ""
         End If
@@ -258,14 +258,14 @@ Public Class CaveScreen
                     clPerk = GameData.Progress.GetPerkRows(lngMemberID)
                     intPerk = 0
                     For Each rw As Row In clPerk
-                        strSkill(5 + intPerk) = rw.wa(0)
+                        strSkill(5 + intPerk) = rw.Cell(0)
                         intPerk += 1
                     Next
 
                     For intSlot As Integer = 0 To 3
                         lngEquipID = GameData.Progress.GetResourceValue(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
                         If lngEquipID > 0 Then
-                            pair = GameData.Index.ccy(lngEquipID)
+                            pair = GameData.Index.GetSection7Record(lngEquipID)
                             strName = ""
                             lngEntryID = GameData.Player.FindEquippedEntryId(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
                             If lngEntryID > 0 Then
@@ -313,7 +313,7 @@ Public Class CaveScreen
                     End With
                 Next
                 If FLGIdentified Then
-                    ship = GameData.Index.cdc(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
+                    ship = GameData.Index.GetSection11Record(GetItemValue(lngSerial, Combatant.CombatValue.Health))
                     For Each effect As CounterTrio In clItemEffects
                         With effect
                             If .Second = lngSerial Then
@@ -354,82 +354,82 @@ Public Class CaveScreen
                 If .Second = lngSerial Then
                     Select Case intType
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            If stat = EquipmentManager.StatKind.Power Then
+                            If stat = EquipmentManager.StatKind.Attack Then
                                 If .Third = 1 Then
                                     intBonus += 1
                                 ElseIf .Third = 5 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Weight Then
+                            ElseIf stat = EquipmentManager.StatKind.Price Then
                                 If .Third = 2 Then
                                     intBonus += 1
                                 ElseIf .Third = 4 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Beauty Then
+                            ElseIf stat = EquipmentManager.StatKind.Critical Then
                                 If .Third = 3 Then
                                     intBonus += 1
                                 ElseIf .Third = 6 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Quality Then
+                            ElseIf stat = EquipmentManager.StatKind.Weight Then
                                 If .Third = 7 Then
                                     intBonus += 1
                                 ElseIf .Third = 8 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Affixes Then
+                            ElseIf stat = EquipmentManager.StatKind.Durability Then
                                 intBonus += 1
                             End If
                         Case 9, 10, 11, 13, 14
-                            If stat = EquipmentManager.StatKind.Power Then
+                            If stat = EquipmentManager.StatKind.Attack Then
                                 If .Third = 1 Then
                                     intBonus += 1
                                 ElseIf .Third = 2 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Weight Then
+                            ElseIf stat = EquipmentManager.StatKind.Price Then
                                 If .Third = 3 Then
                                     intBonus += 1
                                 ElseIf .Third = 4 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Beauty Then
+                            ElseIf stat = EquipmentManager.StatKind.Critical Then
                                 If .Third = 5 Then
                                     intBonus += 1
                                 ElseIf .Third = 6 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Affixes Then
+                            ElseIf stat = EquipmentManager.StatKind.Durability Then
                                 intBonus += 1
                             End If
                         Case 12
-                            If stat = EquipmentManager.StatKind.Power Then
+                            If stat = EquipmentManager.StatKind.Attack Then
                                 If .Third = 5 Then
                                     intBonus += 1
                                 ElseIf .Third = 6 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Weight Then
+                            ElseIf stat = EquipmentManager.StatKind.Price Then
                                 If .Third = 1 Then
                                     intBonus += 1
                                 ElseIf .Third = 2 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Beauty Then
+                            ElseIf stat = EquipmentManager.StatKind.Critical Then
                                 If .Third = 3 Then
                                     intBonus += 1
                                 ElseIf .Third = 4 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Affixes Then
+                            ElseIf stat = EquipmentManager.StatKind.Durability Then
                                 intBonus += 1
                             End If
                     End Select
                 End If
             End With
         Next
-        If stat <> EquipmentManager.StatKind.Affixes Then
+        If stat <> EquipmentManager.StatKind.Durability Then
             If intBonus < -4 Then
                 intBonus = -4
             ElseIf intBonus > 4 Then
@@ -473,9 +473,9 @@ Public Class CaveScreen
                         Case TimeSlot.SlotCategory.SecretBook, TimeSlot.SlotCategory.DiskStone
                             lngLoad += .Energy
                         Case Else
-                            ship = GameData.Index.cdc(.Health)
-                            intBonus = GetAffixBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Weight)
-                            lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Weight, intBonus)
+                            ship = GameData.Index.GetSection11Record(.Health)
+                            intBonus = GetAffixBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Price)
+                            lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)
                     End Select
                 End If
             End With
@@ -526,10 +526,10 @@ Public Class CaveScreen
                     FLGFound = True
                     strImage = "縮小" & GameData.Progress.GetSailorName(.Capacity)
                     Using g As Graphics = Graphics.FromImage(pbMember(.Progress).Image)
-                        g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (.Progress \ 3), 60 * (.Progress Mod 3), 180, 60), GraphicsUnit.Pixel)
-                        sz = GameData.Images.rl(strImage)
+                        g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (.Progress \ 3), 60 * (.Progress Mod 3), 180, 60), GraphicsUnit.Pixel)
+                        sz = GameData.Images.GetImageSize(strImage)
                         fn = New Font("MS UI Gothic", 14)
-                        g.DrawImage(GameData.Images.rj(strImage), 3, 3, New Rectangle(0, 0, sz.Width, 48), GraphicsUnit.Pixel)
+                        g.DrawImage(GameData.Images.GetImage(strImage), 3, 3, New Rectangle(0, 0, sz.Width, 48), GraphicsUnit.Pixel)
                         Calc.DrawText(g, GameData.Progress.GetBaseName(.Capacity), fn, New RectangleF(50, 1, 110, 19), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                         If Not .IsAlerted Then
                             Calc.DrawText(g, .Stock, fn, New Rectangle(50, 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
@@ -554,7 +554,7 @@ Public Class CaveScreen
 
         If Not FLGFound Then
             Using g As Graphics = Graphics.FromImage(pbMember(intSlot).Image)
-                g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (intSlot \ 3), 60 * (intSlot Mod 3), 180, 60), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (intSlot \ 3), 60 * (intSlot Mod 3), 180, 60), GraphicsUnit.Pixel)
             End Using
             pbMember(intSlot).Refresh()
         End If
@@ -566,9 +566,9 @@ Public Class CaveScreen
         Using g As Graphics = Graphics.FromImage(pbItems(intIndex).Image)
             Dim fnCount As Font
             Dim fnInfo As Font
-            g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + intIndex * 85, 200, 80, 80), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + intIndex * 85, 200, 80, 80), GraphicsUnit.Pixel)
             Calc.DrawFrame(g, 79, 79, 1, Color.Gold)
-            g.DrawImage(GameData.Images.rj(strName), 2, 0, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage(strName), 2, 0, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
             fnCount = New Font("MS UI Gothic", 14)
             Calc.DrawText(g, CStr(ca食料(intIndex).GetValue()) & "個", fnCount, New RectangleF(25, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Dim strInfo(2) As String
@@ -603,9 +603,9 @@ Public Class CaveScreen
     Private Sub DrawLoad()
         Using g As Graphics = Graphics.FromImage(pbLift.Image)
             Dim fn As New Font("MS UI Gothic", 14)
-            g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(pbLift.Left, pbLift.Top, pbLift.Width, pbLift.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(pbLift.Left, pbLift.Top, pbLift.Width, pbLift.Height), GraphicsUnit.Pixel)
             Calc.DrawFrame(g, pbLift.Width, pbLift.Height, 1, Color.White)
-            g.DrawImage(GameData.Images.rj("荷物"), 0, 0, New Rectangle(0, 0, 24, 24), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("荷物"), 0, 0, New Rectangle(0, 0, 24, 24), GraphicsUnit.Pixel)
             Calc.DrawText(g, CStr(GetLoad()), fn, New Rectangle(30, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Calc.DrawText(g, "/", fn, New Rectangle(80, 0, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             Calc.DrawText(g, CStr(GetCapacity()), fn, New Rectangle(90, 0, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
@@ -617,9 +617,9 @@ Public Class CaveScreen
     Private Sub DrawDiskCount()
         Using g As Graphics = Graphics.FromImage(pbDisk.Image)
             Dim fn As New Font("MS UI Gothic", 14)
-            g.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(pbDisk.Left, pbDisk.Top, pbDisk.Width, pbDisk.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(pbDisk.Left, pbDisk.Top, pbDisk.Width, pbDisk.Height), GraphicsUnit.Pixel)
             Calc.DrawFrame(g, pbDisk.Width, pbDisk.Height, 1, Color.White)
-            g.DrawImage(GameData.Images.rj("拡大円盤石"), 0, 0, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("拡大円盤石"), 0, 0, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
             Calc.DrawText(g, CStr(CountDiskStones()), fn, New Rectangle(34, 0, 46, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             fn.Dispose()
         End Using
@@ -654,12 +654,12 @@ Public Class CaveScreen
             With member
                 If Not .IsAlerted Then
                     If FLGRest Then
-                        .bur(1, intOver)
+                        .Starve(1, intOver)
                     Else
-                        .bur(GetHungerRate(), intOver)
+                        .Starve(GetHungerRate(), intOver)
                     End If
                     If .Limit <= 10 AndAlso Not FLGHungry Then
-                        GameData.Books.sw("空腹")
+                        GameData.Books.Play("空腹")
                         FLGHungry = True
                     End If
                     DrawMember(.Progress)
@@ -705,14 +705,14 @@ Public Class CaveScreen
             With item
                 If .IsBlinded AndAlso .Kind = TimeSlot.SlotCategory.DiskStone AndAlso Not .IsBroken AndAlso Not .IsCursed Then
                     rw = New Row(3)
-                    rw.wb(0, CStr(0))
-                    rw.wb(1, GetCaveItemName(.Serial))
-                    If GameData.Master.dmt(arrCave.gkr, .Health) Then
-                        rw.wb(2, GameData.Master.dmw(.Health))
+                    rw.SetCell(0, CStr(0))
+                    rw.SetCell(1, GetCaveItemName(.Serial))
+                    If GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
+                        rw.SetCell(2, GameData.Master.GetTalismanEffectText(.Health))
                     Else
-                        rw.wb(2, "")
+                        rw.SetCell(2, "")
                     End If
-                    rw.wb(3, CStr(.Serial))
+                    rw.SetCell(3, CStr(.Serial))
                     clList.Add(rw)
                     rw = Nothing
                 End If
@@ -734,17 +734,17 @@ Public Class CaveScreen
                 strName = ""
                 Select Case .Kind
                     Case TimeSlot.SlotCategory.DiskStone
-                        If Not GameData.Master.dmt(arrCave.gkr, .Health) Then
-                            rec = GameData.Index.cct(GameData.Master.dms(arrCave.gkr, .Health))
+                        If Not GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
+                            rec = GameData.Index.GetSection2Record(GameData.Master.GetMarkValue(arrCave.Id, .Health))
                             strName = rec.Text & "円盤石"
                         Else
-                            stone = GameData.Index.ccs(.Health)
+                            stone = GameData.Index.GetSection1Record(.Health)
                             strName = stone.Text & "の円盤石"
                         End If
                     Case TimeSlot.SlotCategory.SecretBook
                         strName = "秘技書"
                     Case Else
-                        ship = GameData.Index.cdc(.Health)
+                        ship = GameData.Index.GetSection11Record(.Health)
                         strName = ship.Name
                 End Select
                 strResult = strName
@@ -766,30 +766,30 @@ Public Class CaveScreen
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.SecretBook, TimeSlot.SlotCategory.DiskStone
                             rwOther = New Row(6)
-                            rwOther.wb(0, CStr(0))
-                            rwOther.wb(1, GetCaveItemName(.Serial))
-                            rwOther.wb(2, cCave.GetItemName(.Kind))
-                            rwOther.wb(3, "")
-                            rwOther.wb(4, CStr(.Energy))
-                            rwOther.wb(5, .GetStatusText())
-                            rwOther.wb(6, CStr(.Serial))
+                            rwOther.SetCell(0, CStr(0))
+                            rwOther.SetCell(1, GetCaveItemName(.Serial))
+                            rwOther.SetCell(2, cCave.GetItemName(.Kind))
+                            rwOther.SetCell(3, "")
+                            rwOther.SetCell(4, CStr(.Energy))
+                            rwOther.SetCell(5, .GetStatusText())
+                            rwOther.SetCell(6, CStr(.Serial))
                             clList.Add(rwOther)
                             rwOther = Nothing
                         Case Else
-                            ship = GameData.Index.cdc(.Health)
+                            ship = GameData.Index.GetSection11Record(.Health)
                             rwEquip = New Row(6)
-                            rwEquip.wb(0, CStr(0))
-                            rwEquip.wb(1, GetCaveItemName(.Serial))
-                            rwEquip.wb(2, cCave.GetItemName(.Kind, ship.Speed))
+                            rwEquip.SetCell(0, CStr(0))
+                            rwEquip.SetCell(1, GetCaveItemName(.Serial))
+                            rwEquip.SetCell(2, cCave.GetItemName(.Kind, ship.Speed))
                             If Not .IsPoisoned Then
-                                rwEquip.wb(3, "")
+                                rwEquip.SetCell(3, "")
                             Else
-                                rwEquip.wb(3, GetAffixText(.Serial))
+                                rwEquip.SetCell(3, GetAffixText(.Serial))
                             End If
-                            intBonus = GetAffixBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Weight)
-                            rwEquip.wb(4, CStr(GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Weight, intBonus)))
-                            rwEquip.wb(5, .GetStatusText())
-                            rwEquip.wb(6, CStr(.Serial))
+                            intBonus = GetAffixBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Price)
+                            rwEquip.SetCell(4, CStr(GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)))
+                            rwEquip.SetCell(5, .GetStatusText())
+                            rwEquip.SetCell(6, CStr(.Serial))
                             clList.Add(rwEquip)
                             rwEquip = Nothing
                     End Select
@@ -863,36 +863,36 @@ Public Class CaveScreen
         Dim ship As ShipRecord
         Select Case kind
             Case TimeSlot.SlotCategory.Armor
-                lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
-                ship = GameData.Index.cdc(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 18)
             Case TimeSlot.SlotCategory.DiskStone
                 intEnergy = 5
                 lngItemID = Calc.RandomBetween(1, 29)
             Case TimeSlot.SlotCategory.Helmet
-                lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
-                ship = GameData.Index.cdc(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(4, 17)
             Case TimeSlot.SlotCategory.Shield
-                lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
-                ship = GameData.Index.cdc(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(8, 14)
             Case TimeSlot.SlotCategory.SecretBook
                 intEnergy = 1
             Case TimeSlot.SlotCategory.Weapon
-                lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
-                ship = GameData.Index.cdc(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 15)
             Case TimeSlot.SlotCategory.KeyItem
-                ship = GameData.Index.cdc(lngItemID)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = ship.Cannons
             Case TimeSlot.SlotCategory.Treasure
-                lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
-                ship = GameData.Index.cdc(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = ship.Cannons
-            Case TimeSlot.SlotCategory.Accessory
-                lngItemID = GameData.Player.PickMatchingId(arrCave.gku, kind)
-                ship = GameData.Index.cdc(lngItemID)
+            Case TimeSlot.SlotCategory.Material
+                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = ship.Cannons
         End Select
     End Sub
@@ -911,7 +911,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Weapon
                 intGood = New Integer() {1, 3, 4, 7, 9}
                 intBad = New Integer() {2, 5, 6, 8}
-                ship = GameData.Index.cdc(lngItemID)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -942,7 +942,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Armor
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
-                ship = GameData.Index.cdc(lngItemID)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -982,7 +982,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Helmet
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
-                ship = GameData.Index.cdc(lngItemID)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -1013,7 +1013,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Shield
                 intGood = New Integer() {2, 3, 5}
                 intBad = New Integer() {1, 4, 6}
-                ship = GameData.Index.cdc(lngItemID)
+                ship = GameData.Index.GetSection11Record(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -1053,7 +1053,7 @@ Public Class CaveScreen
         Dim FLGKeyItem As Boolean = False
         Dim lngKeyItem As Integer
         For IDX As Integer = 0 To intCount - 1
-            If mode = TimeSlot.SlotMode.Floor Then
+            If mode = TimeSlot.SlotMode.アイテム Then
                 Select Case Calc.RandomBetween(1, 100) Mod 9
                     Case 0, 3
                         Select Case Calc.RandomBetween(0, 3)
@@ -1067,7 +1067,7 @@ Public Class CaveScreen
                                 kind = TimeSlot.SlotCategory.Medicine
                         End Select
                     Case 2
-                        kind = TimeSlot.SlotCategory.Accessory
+                        kind = TimeSlot.SlotCategory.Material
                     Case 4
                         kind = TimeSlot.SlotCategory.Helmet
                     Case 5
@@ -1079,9 +1079,9 @@ Public Class CaveScreen
                     Case 1, 8
                         kind = TimeSlot.SlotCategory.DiskStone
                 End Select
-            ElseIf mode = TimeSlot.SlotMode.Chest Then
-                If IDX = 0 AndAlso GameData.Text.dob(arrCave.gkr) Then
-                    lngKeyItem = GameData.Text.doc(arrCave.gkr)
+            ElseIf mode = TimeSlot.SlotMode.宝箱 Then
+                If IDX = 0 AndAlso GameData.Text.ContainsTownTarget(arrCave.Id) Then
+                    lngKeyItem = GameData.Text.GetTargetValue(arrCave.Id)
                     If lngKeyItem > 0 AndAlso Not GameData.Player.HasItemEntry(lngKeyItem) Then
                         kind = TimeSlot.SlotCategory.KeyItem
                         lngItemID = lngKeyItem
@@ -1115,10 +1115,10 @@ Public Class CaveScreen
 
             RollItem(kind, lngItemID, intEnergy)
             rw = New Row(1)
-            rw.wb(0, CStr(AddItem(kind, lngItemID, intEnergy)))
-            rw.wb(1, CStr(CInt(kind)))
-            clList.Add(rw, "ID" & rw.wa(0))
-            RollAffixes(kind, CInt(rw.wa(0)), lngItemID)
+            rw.SetCell(0, CStr(AddItem(kind, lngItemID, intEnergy)))
+            rw.SetCell(1, CStr(CInt(kind)))
+            clList.Add(rw, "ID" & rw.Cell(0))
+            RollAffixes(kind, CInt(rw.Cell(0)), lngItemID)
             rw = Nothing
         Next
         Return clList
@@ -1131,7 +1131,7 @@ Public Class CaveScreen
         Dim intGroups As Integer = Calc.RandomBetween(arrCave.gkv \ 2, arrCave.gkv)
         Dim intSerial As Integer
         Dim intCount As Integer = 0
-        Dim clMonsterList As Collection = GameData.Index.cci()
+        Dim clMonsterList As Collection = GameData.Index.GetSection13Records()
         Dim intPattern() As Integer
         Dim intLast As Integer
         Dim intPick As Integer
@@ -1139,7 +1139,7 @@ Public Class CaveScreen
         Dim lngMonsterID As Integer
         For Each rec As WideRecord In clMonsterList
             With rec
-                If .Column10 = arrCave.gku Then
+                If .Column10 = arrCave.CostId Then
                     intCount += 1
                 End If
             End With
@@ -1149,7 +1149,7 @@ Public Class CaveScreen
         intSerial = 0
         For Each rec As WideRecord In clMonsterList
             With rec
-                If .Column10 = arrCave.gku Then
+                If .Column10 = arrCave.CostId Then
                     intMonster(intSerial) = .Id
                     intSerial += 1
                 End If
@@ -1160,7 +1160,7 @@ Public Class CaveScreen
         For intGroup As Integer = 1 To intGroups
             intPattern = Calc.Shuffle(Calc.Sequence(0, 5), Calc.RandomBetween(1, 10000000))
             intLast = Calc.RandomBetween(0, 5)
-            If arrCave.gku = 5 Then
+            If arrCave.CostId = 5 Then
                 intLast = Calc.RandomBetween(0, 3)
             End If
             For IDX As Integer = 0 To intUsed.Length - 1
@@ -1171,7 +1171,7 @@ Public Class CaveScreen
                 lngMonsterID = intMonster(intPick)
                 intPos = intPattern(IDX)
                 intUsed(intPick) += 1
-                If arrCave.gku = 5 AndAlso intLast = 0 Then
+                If arrCave.CostId = 5 AndAlso intLast = 0 Then
                     lngMonsterID = Calc.RandomBetween(8, 10)
                     intPos = 1
                 End If
@@ -1235,8 +1235,8 @@ Public Class CaveScreen
                 If .Serial = lngSerial Then
                     .ApplyPoison()
                     If .Kind = TimeSlot.SlotCategory.DiskStone Then
-                        If Not GameData.Master.dmt(arrCave.gkr, .Health) Then
-                            GameData.Master.dmu(arrCave.gkr, .Health)
+                        If Not GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
+                            GameData.Master.SetMarkFlag(arrCave.Id, .Health)
                         End If
                     End If
                     Exit For
@@ -1356,7 +1356,7 @@ Public Class CaveScreen
             System.Threading.Thread.Sleep(10)
         Loop While FLGServiMSG
 
-        GameData.Books.sw("探検")
+        GameData.Books.Play("探検")
         For IDX As Integer = 0 To 5
             DrawMember(IDX)
         Next
@@ -1371,7 +1371,7 @@ Public Class CaveScreen
                 End With
             Next
             If intDefeated > 0 Then
-                Select Case arrCave.gku
+                Select Case arrCave.CostId
                     Case 1
                         intDefeated = intDefeated * 1
                     Case 2
@@ -1388,23 +1388,23 @@ Public Class CaveScreen
                     With member
                         If .Stock > 0 Then
                             intExp = intDefeated
-                            If GameData.Progress.HasPerk(.Capacity, PartyRoster.CombatPerk.FastLearner) Then
+                            If GameData.Progress.HasPerk(.Capacity, PartyRoster.CombatPerk.Mimic) Then
                                 intExp = CInt(Fix(intExp * 1.25))
                             End If
-                            If .Product = Colony.ProductKind.Scholar Then
+                            If .Product = PartyRoster.Trait.Practical Then
                                 intExp = CInt(Fix(intExp * 1.25))
                             End If
                             strMsg = GameData.Progress.GainExperience(.Capacity, intExp)
                             If strMsg <> "" Then
                                 strLevelUp = Calc.AppendLine(strLevelUp, strMsg)
-                                .MaxStock = GameData.Progress.GetStatValue(.Capacity, StatBlock.SlotKey.Stamina)
+                                .MaxStock = GameData.Progress.GetStatValue(.Capacity, StatBlock.SlotKey.Key5)
                                 DrawMember(.Progress)
                             End If
                         End If
                     End With
                 Next
                 If strLevelUp <> "" Then
-                    GameData.Books.sw("レベルアップ")
+                    GameData.Books.Play("レベルアップ")
                     ShowConfirm(strLevelUp, False, True)
                 End If
                 DrawLoad()
@@ -1455,7 +1455,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Treasure
                 strName = GetCaveItemName(lngSerial)
                 FLGEquip = True
-            Case TimeSlot.SlotCategory.Accessory
+            Case TimeSlot.SlotCategory.Material
                 strName = GetCaveItemName(lngSerial)
                 FLGEquip = True
             Case Else
@@ -1473,10 +1473,10 @@ Public Class CaveScreen
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 33)
                             Case TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 34)
-                            Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Accessory
+                            Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 35)
                             Case TimeSlot.SlotCategory.Weapon
-                                ship = GameData.Index.cdc(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
+                                ship = GameData.Index.GetSection11Record(GetItemValue(lngSerial, Combatant.CombatValue.Health))
                                 Select Case ship.Speed
                                     Case 3, 4
                                         FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 37)
@@ -1519,7 +1519,7 @@ Public Class CaveScreen
                 If .IsBlinded AndAlso .Kind <> TimeSlot.SlotCategory.DiskStone Then
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.Treasure
-                            ship = GameData.Index.cdc(.Health)
+                            ship = GameData.Index.GetSection11Record(.Health)
                             If .IsCursed Then
                                 lngGold = CInt(lngGold + ship.Cargo * 0.75)
                             ElseIf .IsBroken Then
@@ -1543,9 +1543,9 @@ Public Class CaveScreen
             End With
         Next
         Me.ShowConfirm("洞窟から脱出しました" & vbCrLf & vbCrLf & "秘技書" & CStr(intBooks) & "冊入手" & vbCrLf & vbCrLf & "売却アイテム" & CStr(lngGold) & "エニス", False, False)
-        GameData.Text.dnp(lngGold)
+        GameData.Text.AddMoney(lngGold)
         GameData.Player.AddGold(intBooks)
-        RaiseEvent CaveCleared(arrCave.gkr, clItem, clEffect)
+        RaiseEvent CaveCleared(arrCave.Id, clItem, clEffect)
     End Sub
 
     Private Sub cCave_EncounterStarted() Handles cCave.EncounterStarted
@@ -1589,16 +1589,16 @@ Public Class CaveScreen
         If intRate >= Calc.RandomBetween(1, 100) Then
             cCave.PlayTrapAnimation(trap)
             Select Case trap
-                Case DungeonMap.TrapKind.Teleport, DungeonMap.TrapKind.Alarm, DungeonMap.TrapKind.Pitfall
+                Case DungeonMap.TrapKind.Teleport, DungeonMap.TrapKind.Sleep, DungeonMap.TrapKind.Confusion
                     cCave.RunTrapEffect(trap)
-                Case DungeonMap.TrapKind.Dart
+                Case DungeonMap.TrapKind.Fire
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
                                 intHit = Calc.RandomBetween(20, 30)
-                                If .Kind = Colony.ResourceKind.Light Then
+                                If .Kind = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
-                                ElseIf .Kind = Colony.ResourceKind.Heavy Then
+                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
                                 If GameData.Player.HasMatchingAffix(.Capacity, 1) Then
@@ -1614,15 +1614,15 @@ Public Class CaveScreen
                             End If
                         End With
                     Next
-                Case DungeonMap.TrapKind.Quake
+                Case DungeonMap.TrapKind.Landmine
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
                                 intHit = Calc.RandomBetween(25, 40)
-                                If .Kind = Colony.ResourceKind.Light Then
+                                If .Kind = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
                                     If intHit < 10 Then intHit = 10
-                                ElseIf .Kind = Colony.ResourceKind.Heavy Then
+                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 10
                                 End If
                                 intDamage = CInt(Fix(.Stock * (intHit / 100)))
@@ -1652,20 +1652,20 @@ Public Class CaveScreen
                         caWeakTurns.SetValue(Calc.RandomBetween(4, 10))
                         strMessage = "衰弱状態になった"
                     End If
-                Case DungeonMap.TrapKind.Rust
+                Case DungeonMap.TrapKind.RollingStone
                     lngTarget = PickRandomItem()
                     If lngTarget > 0 Then
                         BreakItem(lngTarget)
                         strMessage = GetCaveItemName(lngTarget) & "が壊れた"
                     End If
-                Case DungeonMap.TrapKind.Blade
+                Case DungeonMap.TrapKind.Tornado
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
                                 intHit = Calc.RandomBetween(20, 35)
-                                If .Kind = Colony.ResourceKind.Light Then
+                                If .Kind = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
-                                ElseIf .Kind = Colony.ResourceKind.Heavy Then
+                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
                                 If GameData.Player.HasMatchingAffix(.Capacity, 3) Then
@@ -1681,14 +1681,14 @@ Public Class CaveScreen
                             End If
                         End With
                     Next
-                Case DungeonMap.TrapKind.Vermin
+                Case DungeonMap.TrapKind.WaterDrop
                     For Each member As Colony In clMember
                         With member
                             If Not .IsAlerted Then
                                 intHit = Calc.RandomBetween(20, 40)
-                                If .Kind = Colony.ResourceKind.Light Then
+                                If .Kind = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
-                                ElseIf .Kind = Colony.ResourceKind.Heavy Then
+                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
                                 If GameData.Player.HasMatchingAffix(.Capacity, 2) Then
@@ -1747,7 +1747,7 @@ Public Class CaveScreen
             FLGShowCell = True
         Else
             Select Case trap
-                Case DungeonMap.TrapKind.Quake, DungeonMap.TrapKind.Pitfall
+                Case DungeonMap.TrapKind.Landmine, DungeonMap.TrapKind.Confusion
                     FLGShowCell = True
             End Select
         End If
@@ -1764,7 +1764,7 @@ Public Class CaveScreen
         Disp.Enabled = False
         cCave.ShowMessageAndRefresh("全滅しました")
         ShowConfirm("", False, False)
-        RaiseEvent PartyWiped(arrCave.gkr)
+        RaiseEvent PartyWiped(arrCave.Id)
     End Sub
 
     Public Sub LoadCave(ByVal clPartyMember As Collection, ByVal CaveID As Integer, ByVal clInput As Row)
@@ -1774,16 +1774,16 @@ Public Class CaveScreen
         clFieldMonster.Clear()
         caWeakTurns.SetValue(0)
 
-        GameData.Books.sw("探検")
+        GameData.Books.Play("探検")
 
-        arrCave = GameData.Index.cdb(CaveID)
+        arrCave = GameData.Index.GetSection10Record(CaveID)
 
         lngDisplayX = arrCave.gkv
         lngDisplayY = arrCave.gkw
         clMember = clPartyMember
 
         With cCave
-            .LoadFloor(lngDisplayX, lngDisplayY, MakeMonsters(), MakeItemList(TimeSlot.SlotMode.Chest, lngDisplayX), MakeItemList(TimeSlot.SlotMode.Floor, lngDisplayX))
+            .LoadFloor(lngDisplayX, lngDisplayY, MakeMonsters(), MakeItemList(TimeSlot.SlotMode.宝箱, lngDisplayX), MakeItemList(TimeSlot.SlotMode.アイテム, lngDisplayX))
         End With
 
         For IDX As Integer = 0 To 5
@@ -1792,7 +1792,7 @@ Public Class CaveScreen
         Next
 
         For IDX As Integer = 0 To 3
-            ca食料(IDX).SetValue(CInt(clInput.wa(IDX)))
+            ca食料(IDX).SetValue(CInt(clInput.Cell(IDX)))
             DrawFood(CType(IDX + 1, FoodKind))
         Next
 
@@ -1810,7 +1810,7 @@ Public Class CaveScreen
         cMSGBase = frmBase
         Dim ImgBG As New Bitmap(1120, 630)
         Using gBG As Graphics = Graphics.FromImage(ImgBG)
-            gBG.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
+            gBG.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
         End Using
 
         Disp = New PictureBox
@@ -1830,7 +1830,7 @@ Public Class CaveScreen
             asp(IDX) = New Bitmap(180, 60)
             asp(IDX).SetResolution(96.012F, 96.012F)
             Using gspsp As Graphics = Graphics.FromImage(asp(IDX))
-                gspsp.DrawImage(GameData.Images.rj("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (IDX \ 3), 60 * (IDX Mod 3), 180, 60), GraphicsUnit.Pixel)
+                gspsp.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (IDX \ 3), 60 * (IDX Mod 3), 180, 60), GraphicsUnit.Pixel)
             End Using
 
             With pbMember(IDX)
@@ -1907,19 +1907,19 @@ Public Class CaveScreen
         For IDX As Integer = 0 To 4
             cCHK_Trap(IDX) = New CellControl(New Point(lngMenuLeft, 370 + IDX * 30), New Size(200, 20), CellControl.CheckBoxStyle.Radio, IDX + 1)
             With cCHK_Trap(IDX)
-                .fvp = 14
-                .fvy = Color.White
-                .ajo(Disp.Image, GameData.Images.rj("check"), asg(IDX), False, True)
-                .fvr = 50
-                .fvq = Color.Black
+                .FontSize = 14
+                .TextColor = Color.White
+                .SetCheck(Disp.Image, GameData.Images.GetImage("check"), asg(IDX), False, True)
+                .BackAlpha = 50
+                .FillColor = Color.Black
                 .Visible = True
                 .Enabled = True
-                AddHandler .fwh, AddressOf ChkTrap_Click
+                AddHandler .Clicked, AddressOf ChkTrap_Click
             End With
             Disp.Controls.Add(cCHK_Trap(IDX))
         Next
 
-        cCHK_Trap(2).fvt = True
+        cCHK_Trap(2).Checked = True
 
         Using gpspBG As Graphics = Graphics.FromImage(Disp.Image)
             Dim fn As New Font("MS UI Gothic", 14)
@@ -1939,7 +1939,7 @@ Public Class CaveScreen
         Disp.Controls.Add(pcMsgBG)
 
         imgMsgBG = New Bitmap(itemMsgBG.Width, itemMsgBG.Height)
-        Dim imgMsgBGBackup As Bitmap = Overlays.yt(Disp)
+        Dim imgMsgBGBackup As Bitmap = Overlays.CaptureImage(Disp)
         Using gMG As Graphics = Graphics.FromImage(imgMsgBG)
             gMG.DrawImage(imgMsgBGBackup, 0, 0, New Rectangle(pcMsgBG.Left, pcMsgBG.Top, imgMsgBG.Width, imgMsgBG.Height), GraphicsUnit.Pixel)
             Calc.FillShade(gMG, New Point(0, 0), imgMsgBG.Size, Color.Black, 50)
@@ -1950,10 +1950,10 @@ Public Class CaveScreen
     Private Sub ChkTrap_Click(ByVal sender As Object, ByVal e As MouseEventArgs)
         Dim intLevel As Integer = CInt(CType(sender, PictureBox).Tag)
         If intLevel = caTrapLevel.GetValue() Then
-            cCHK_Trap(intLevel - 1).fvt = True
+            cCHK_Trap(intLevel - 1).Checked = True
         Else
-            cCHK_Trap(intLevel - 1).fvt = True
-            cCHK_Trap(CInt(caTrapLevel.GetValue() - 1)).fvt = False
+            cCHK_Trap(intLevel - 1).Checked = True
+            cCHK_Trap(CInt(caTrapLevel.GetValue() - 1)).Checked = False
             caTrapLevel.SetValue(intLevel)
         End If
     End Sub
@@ -1964,13 +1964,13 @@ Public Class CaveScreen
         Dim strFood As String = GetFoodName(CType(lngDropItemNo + 1, FoodKind))
         Dim csIcon As Icon
         If e.Effect = DragDropEffects.Copy Then
-            csIcon = Me.MakeIcon(GameData.Images.rj(strFood), 0, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strFood), 0, True)
         ElseIf e.Effect = DragDropEffects.Move Then
-            csIcon = Me.MakeIcon(GameData.Images.rj(strFood), 1, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strFood), 1, True)
         ElseIf e.Effect = DragDropEffects.None Then
-            csIcon = Me.MakeIcon(GameData.Images.rj(strFood), 2, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strFood), 2, True)
         Else
-            csIcon = Me.MakeIcon(GameData.Images.rj(strFood), 2, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strFood), 2, True)
         End If
         cCursor = New Cursor(csIcon.Handle)
 
@@ -1986,7 +1986,7 @@ Public Class CaveScreen
             Dim cCursor As Cursor
             Dim result As System.Windows.Forms.DragDropEffects = pbItems(lngDropItemNo).DoDragDrop("食料:" & CStr(lngDropItemNo + 1), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
             Dim strFood As String = GetFoodName(CType(lngDropItemNo + 1, FoodKind))
-            Dim csIcon As Icon = Me.MakeIcon(GameData.Images.rj(strFood), 2, True)
+            Dim csIcon As Icon = Me.MakeIcon(GameData.Images.GetImage(strFood), 2, True)
             cCursor = New Cursor(csIcon.Handle)
 
             Cursor.Current = cCursor
@@ -1999,13 +1999,13 @@ Public Class CaveScreen
         Dim csIcon As Icon
         Dim strImage As String = "縮小" & GameData.Progress.GetSailorName(lngDropMemberID)
         If e.Effect = DragDropEffects.Copy Then
-            csIcon = Me.MakeIcon(GameData.Images.rj(strImage), 0, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 0, True)
         ElseIf e.Effect = DragDropEffects.Move Then
-            csIcon = Me.MakeIcon(GameData.Images.rj(strImage), 1, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 1, True)
         ElseIf e.Effect = DragDropEffects.None Then
-            csIcon = Me.MakeIcon(GameData.Images.rj(strImage), 2, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 2, True)
         Else
-            csIcon = Me.MakeIcon(GameData.Images.rj(strImage), 2, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 2, True)
         End If
         cCursor = New Cursor(csIcon.Handle)
 
@@ -2059,7 +2059,7 @@ Public Class CaveScreen
         If lngDropMemberID > 0 Then
             result = pbMember(lngDropMember).DoDragDrop("メンバー:" & CStr(lngDropMemberID), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
             strImage = "縮小" & GameData.Progress.GetSailorName(lngDropMemberID)
-            csIcon = Me.MakeIcon(GameData.Images.rj(strImage), 2, True)
+            csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 2, True)
             cCursor = New Cursor(csIcon.Handle)
 
             Cursor.Current = cCursor
@@ -2150,13 +2150,13 @@ Public Class CaveScreen
                             If .Stock > 0 Then
                                 itDroped = strDroped.Split(":"c)
                                 lngPack = CType(CInt(itDroped(1)), FoodKind)
-                                If .Kind = Colony.ResourceKind.Herbivore Then
+                                If .Kind = PartyRoster.Trait.Vegetarian Then
                                     If lngPack = FoodKind.Meat Then
                                         e.Effect = DragDropEffects.None
                                     Else
                                         e.Effect = DragDropEffects.Move
                                     End If
-                                ElseIf .Kind = Colony.ResourceKind.Carnivore Then
+                                ElseIf .Kind = PartyRoster.Trait.Carnivore Then
                                     Select Case lngPack
                                         Case FoodKind.Fruit, FoodKind.Herb
                                             e.Effect = DragDropEffects.None
@@ -2205,10 +2205,10 @@ Public Class CaveScreen
         If clList.Count > 0 Then
             Dim strSelectCard As String = ShowSelect("使用する円盤石を選択してください", clList, "円盤石使用", "ID", False, True)
             If strSelectCard <> "" Then
-                Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.ItemId), DiskStoneEffect)
-                Dim stone As FlagRecord = GameData.Index.ccs(CInt(effect))
-                If Not GameData.Master.dmt(arrCave.gkr, CInt(effect)) Then
-                    Dim cardName As ShortRecord = GameData.Index.cct(GameData.Master.dms(arrCave.gkr, CInt(effect)))
+                Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.Health), DiskStoneEffect)
+                Dim stone As FlagRecord = GameData.Index.GetSection1Record(CInt(effect))
+                If Not GameData.Master.IsMarkFlagged(arrCave.Id, CInt(effect)) Then
+                    Dim cardName As ShortRecord = GameData.Index.GetSection2Record(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
                     cCave.ShowMessage(cardName.Text & "円盤石を割った")
                 Else
                     cCave.ShowMessage(stone.Text & "の円盤石を割った")
@@ -2226,9 +2226,9 @@ Public Class CaveScreen
                     End If
                 End If
 
-                If Not GameData.Master.dmt(arrCave.gkr, CInt(effect)) Then
-                    Dim unknownName As ShortRecord = GameData.Index.cct(GameData.Master.dms(arrCave.gkr, CInt(effect)))
-                    GameData.Master.dmu(arrCave.gkr, CInt(effect))
+                If Not GameData.Master.IsMarkFlagged(arrCave.Id, CInt(effect)) Then
+                    Dim unknownName As ShortRecord = GameData.Index.GetSection2Record(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
+                    GameData.Master.SetMarkFlag(arrCave.Id, CInt(effect))
                     cCave.ShowMessage(unknownName.Text & "円盤石は" & stone.Text & "の円盤石だった")
                 End If
 
@@ -2285,13 +2285,13 @@ Public Class CaveScreen
                             Next
                             cCave.ShowMessage("全員が癒された")
                         Case DiskStoneEffect.GainItem
-                            Dim lngItemID As Integer = GameData.Player.PickCandidateId(arrCave.gku)
-                            Dim cfgItem As ShipRecord = GameData.Index.cdc(lngItemID)
+                            Dim lngItemID As Integer = GameData.Player.PickCandidateId(arrCave.CostId)
+                            Dim cfgItem As ShipRecord = GameData.Index.GetSection11Record(lngItemID)
                             Dim lngNewItem As Integer = AddItem(TimeSlot.SlotCategory.Treasure, lngItemID, cfgItem.Cannons)
                             cCave.ShowMessage(GetCaveItemName(lngNewItem) & "を手に入れた")
                             TakeItem(lngNewItem)
                         Case DiskStoneEffect.Rewrite
-                            Dim clListCard As ArrayList = GameData.Master.dmv(arrCave.gkr)
+                            Dim clListCard As ArrayList = GameData.Master.GetMarkRowsForCave(arrCave.Id)
                             If clListCard.Count > 0 Then
                                 Dim CardTarget As String = ShowSelect("書き換える円盤石を選択してください", clListCard, "円盤石使用", "ID", False, False)
                                 If CardTarget <> "" Then
@@ -2317,7 +2317,7 @@ Public Class CaveScreen
                         Case DiskStoneEffect.Transform
                             Dim lngNewItem As Integer
                             Dim lngItemID As Integer = Calc.RandomBetween(1, 325)
-                            Dim cfgItem As ShipRecord = GameData.Index.cdc(lngItemID)
+                            Dim cfgItem As ShipRecord = GameData.Index.GetSection11Record(lngItemID)
                             Dim newKind As TimeSlot.SlotCategory
                             Select Case cfgItem.Speed
                                 Case 1, 2, 3, 4, 5, 6, 7, 8
@@ -2331,7 +2331,7 @@ Public Class CaveScreen
                                 Case 15
                                     newKind = TimeSlot.SlotCategory.Treasure
                                 Case 16
-                                    newKind = TimeSlot.SlotCategory.Accessory
+                                    newKind = TimeSlot.SlotCategory.Material
                                 Case Else
                                     lngItemID = 1
                                     newKind = TimeSlot.SlotCategory.Weapon
@@ -2353,7 +2353,7 @@ Public Class CaveScreen
                                                     IdentifyItem(lngNewItem)
                                                     Exit For
                                                 End If
-                                            Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Accessory
+                                            Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
                                                 If GameData.Progress.HasLearnedSkill(.Capacity, 35) Then
                                                     IdentifyItem(lngNewItem)
                                                     Exit For

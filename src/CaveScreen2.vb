@@ -127,9 +127,9 @@ Partial Public Class CaveScreen2
             With Me.memberSlot(i)
                 .Visible = True
                 .Value = 0
-                .Range = 50
-                .SetStartFile(GameData.Images.GetImage("スクロール"))
-                .SetEndFile(Me.Disp.Image)
+                .Maximum = 50
+                .SetScrollImage(GameData.Images.GetImage("スクロール"))
+                .SetBackground(Me.Disp.Image)
                 .SlotIndex = i
                 .AllowDrop = True
             End With
@@ -139,7 +139,7 @@ Partial Public Class CaveScreen2
             With Me.clItemCMD(i)
                 .FontSize = 14
                 .BorderWidth = 0
-                .Alpha = 20
+                .BackAlpha = 20
                 .FillColor = Color.Black
                 .TextColor = Color.White
                 ' These buttons only display the slider count and are not meant to be clicked.
@@ -211,7 +211,7 @@ Partial Public Class CaveScreen2
                 ' Carrying capacity is the sum of each member's Slot6, which the detail panel
                 ' shows as 筋力. It is compared against member weight plus supply weight.
                 cpMember += PerData.Slot6
-                MemberWeight += GameData.Player.GetMemberWeight(Me.clMemberID(i))
+                MemberWeight += GameData.Player.SumEquippedValue(Me.clMemberID(i))
                 adIt = True
             End If
         Next
@@ -226,10 +226,10 @@ Partial Public Class CaveScreen2
         If Me.Selected > 0 AndAlso MemberWeight <= cpMember Then
             ' adIt is set only when at least one slot holds a member.
             If adIt Then
-                Dim iMem As Cave = GameData.Index.GetCave(Me.Selected)
+                Dim iMem As CaveDefinition = GameData.Index.GetSection10Record(Me.Selected)
                 ' The cave's own cost is added to the supply cost only here, so the money check
                 ' below covers supplies plus cave cost.
-                MemberSpace += GameData.Master.GetCaveCost(iMem.CostId)
+                MemberSpace += GameData.Master.GetRankCost(iMem.CostId)
                 '所持金が足りているかチェック
                 If MemberSpace <= GameData.Text.Money Then
                     CanStart = True
@@ -266,6 +266,36 @@ Partial Public Class CaveScreen2
         End Using
         Me.Disp.Refresh()
     End Function
+
+    ''' <summary>実行ボタンが押されたときに発生する</summary>
+    Private Sub RunButton_Clicked(ByVal value As Integer)
+        If Not Me.CanStart() Then
+            Exit Sub
+        End If
+        '探検に行くメンバー
+        Dim clMember As New Collection
+        For i As Integer = 0 To Me.clMemberID.Length - 1
+            If Me.clMemberID(i) > 0 Then
+                Dim PerData As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(i))
+                ' 人物ID, スロット, 体力, 筋力, SP
+                Dim member As New Colony(Me.clMemberID(i), i, PerData.Slot5, PerData.Slot6, PerData.Slot11, "王国見聞録")
+                ' 性格（食事・体格と戦い方）
+                member.Kind = PerData.Slot16
+                member.Product = PerData.Slot17
+                clMember.Add(member, "ID" & CStr(Me.clMemberID(i)))
+            End If
+        Next
+        '持ち物と費用（CanStart と同じ計算）
+        Dim HavingItem As New Row(3)
+        Dim MemberSpace As Integer = GameData.Master.GetRankCost(GameData.Index.GetSection10Record(Me.Selected).CostId)
+        For i As Integer = 0 To Me.memberSlot.Length - 1
+            HavingItem.SetCell(i, Me.memberSlot(i).Value)
+            MemberSpace += Me.memberSlot(i).Value * Me.clPerItemUseSpace(i)
+        Next
+        GameData.Text.SubtractMoney(MemberSpace)
+        Me.Disp.Enabled = False
+        RaiseEvent ExpeditionRequested(clMember, Me.Selected, HavingItem)
+    End Sub
 
     ''' <summary>戻るボタンが押されたときに発生する</summary>
     Private Sub PortButton_Clicked() Handles cPort.Clicked
@@ -315,7 +345,7 @@ Partial Public Class CaveScreen2
                 Dim MeiSc As ArrayList = GameData.Progress.GetPerkRows(PerID)
                 Dim n As Integer = 0
                 For Each d As Row In MeiSc
-                    his(5 + n) = d.Values(0)
+                    his(5 + n) = d.Cell(0)
                     n += 1
                 Next
 
@@ -324,12 +354,12 @@ Partial Public Class CaveScreen2
                     ' A resource value of 0 marks a slot this person cannot equip. Otherwise the
                     ' equipped item's name is shown when an equip ID exists.
                     If ItemID > 0 Then
-                        Dim sst As IdLabelPair = GameData.Index.GetItem(ItemID)
+                        Dim sst As IdLabelPair = GameData.Index.GetSection7Record(ItemID)
                         Dim st As String = ""
-                        Dim sID As Integer = GameData.Player.GetEquipId(PerID, CType(i, PartyRoster.ResourceKind))
+                        Dim sID As Integer = GameData.Player.FindEquippedEntryId(PerID, CType(i, PartyRoster.ResourceKind))
                         If sID > 0 Then
                             Dim UN As Integer, FR As Integer, Ag As Integer
-                            GameData.Player.GetEquipInfo(sID, st, UN, FR, Ag)
+                            GameData.Player.ReadEntryStats(sID, st, UN, FR, Ag)
                             buf(8 + i) = st
                         End If
                     Else
@@ -548,7 +578,7 @@ Partial Public Class CaveScreen2
 
     ''' <summary>洞窟が選択された時に発生する</summary>
     Private Sub CaveList_SelectionChanged(ByVal Index As Integer, ByVal str As Integer) Handles cList.SelectionChanged
-        If Me.cList.IsSelected(Index) Then
+        If Me.cList.IsChecked(Index) Then
             Me.Selected = CInt(Me.cList.GetValue(Index, "ID"))
         Else
             ' Deselecting sets Selected to 0, which CanStart treats as no cave chosen.
@@ -641,10 +671,10 @@ Partial Public Class CaveScreen2
     ''' <summary>洞窟一覧・人物一覧の更新をする</summary>
     Private Sub RefreshLists()
         ' Only the caves for the current port are listed.
-        Dim cList As ArrayList = GameData.Master.GetCaveRows(GameData.Text.PortId)
-        Me.cList.SetData(GameData.Table.GetHeader("洞窟"), cList)
+        Dim cList As ArrayList = GameData.Master.GetRegionMarks(GameData.Text.CurrentIsland)
+        Me.cList.SetItems(GameData.Table.GetColumns("洞窟"), cList)
         Dim cPersonList As ArrayList = GameData.Progress.BuildTargetRows()
-        Me.cPersonList.SetData(GameData.Table.GetHeader("洞窟探索メンバー"), cPersonList)
+        Me.cPersonList.SetItems(GameData.Table.GetColumns("洞窟探索メンバー"), cPersonList)
     End Sub
 
     '外部からの呼び出し//////////////////////////////////////////////////////////////////////////

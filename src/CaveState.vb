@@ -10,7 +10,7 @@ Public Class CaveState
     Public Function CanEnterCave() As Boolean
         Dim result As Boolean = True
 
-        If GameData.Text.gld = False Then
+        If GameData.Text.EndingFlag = False Then
             For Each member As StatBlock2 In partyMembers
                 With member
                     If .Stamina < 100 Then result = False : Exit For
@@ -48,11 +48,11 @@ Public Class CaveState
             If placement.Value2 = 0 Then
                 If IsChannelFlagged(ownerId, placement.Value1) = True Then Continue For
 
-                Dim item As ItemRecord2 = GameData.Index.ccr(placement.Value1), category As TextRecord = GameData.Index.ccx(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
                 If item.Price = 0 AndAlso item.Weight = 0 Then
                     available = True
                 Else
-                    Select Case GameData.Text.gkz
+                    Select Case GameData.Text.PlayType
                         Case 0 : threshold = 1
                         Case 1 : threshold = 100
                         Case 2 : threshold = 400
@@ -97,9 +97,9 @@ Public Class CaveState
 
                 If available = True Then 'リストに表示
                     Dim listRow As New Row(2)
-                    listRow.wb(0, item.Name) '名前
-                    listRow.wb(1, item.Range)
-                    listRow.wb(2, placement.Value4)
+                    listRow.SetCell(0, item.Name) '名前
+                    listRow.SetCell(1, item.Range)
+                    listRow.SetCell(2, placement.Value4)
 
                     result.Add(listRow)
 
@@ -119,11 +119,11 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 > 0 Then
-                    Dim item As ItemRecord2 = GameData.Index.ccr(.Value1), category As TextRecord = GameData.Index.ccx(item.Attack)
+                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack)
                     listRow = New Row(8)
-                    listRow.wb(0, item.Name) : If .Value2 > 0 Then listRow.wb(1, GetLocaleName(.Value2)) Else listRow.wb(1, "")
-                    listRow.wb(2, ComputeScaledValue(.Value4, .Value6)) : listRow.wb(3, .Value6) : listRow.wb(4, item.Range) : listRow.wb(5, .Value5) : listRow.wb(6, category.Text)
-                    listRow.wb(7, item.Defense) : listRow.wb(8, .Value1)
+                    listRow.SetCell(0, item.Name) : If .Value2 > 0 Then listRow.SetCell(1, GetLocaleName(.Value2)) Else listRow.SetCell(1, "")
+                    listRow.SetCell(2, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(3, .Value6) : listRow.SetCell(4, item.Range) : listRow.SetCell(5, .Value5) : listRow.SetCell(6, category.Text)
+                    listRow.SetCell(7, item.Defense) : listRow.SetCell(8, .Value1)
                     result.Add(listRow)
                 End If
             End With
@@ -135,11 +135,11 @@ Public Class CaveState
         Dim result As New ArrayList, listRow As Row
         For Each member As StatBlock2 In partyMembers
             With member
-                Dim record As ExtendedRecord = GameData.Index.ccz(.Attack)
+                Dim record As ExtendedRecord = GameData.Index.GetSection8Record(.Attack)
                 listRow = New Row(8)
-                listRow.wb(0, record.Name) : listRow.wb(1, .Stamina) : listRow.wb(2, GetRankBonus(.Luck))
-                listRow.wb(3, .Defense) : listRow.wb(4, .Speed) : listRow.wb(5, .Range) : listRow.wb(6, .Morale) : listRow.wb(7, .Health)
-                listRow.wb(8, .Attack)
+                listRow.SetCell(0, record.Name) : listRow.SetCell(1, .Stamina) : listRow.SetCell(2, GetRankBonus(.Luck))
+                listRow.SetCell(3, .Defense) : listRow.SetCell(4, .Speed) : listRow.SetCell(5, .Range) : listRow.SetCell(6, .Morale) : listRow.SetCell(7, .Health)
+                listRow.SetCell(8, .Attack)
                 result.Add(listRow)
             End With
         Next
@@ -181,7 +181,7 @@ Public Class CaveState
         For Each stone As SixSlotState In stones
             With stone
                 If .Value1 = region AndAlso .Value2 = slot Then
-                    stoneId = .Value4 : Dim line As RecordLine = GameData.Index.cdg(.Value3) : result = line.Label : Exit For
+                    stoneId = .Value4 : Dim line As RecordLine = GameData.Index.GetSection15Record(.Value3) : result = line.Label : Exit For
                 End If
             End With
         Next
@@ -193,7 +193,7 @@ Public Class CaveState
         For Each talisman As SixSlotStore In talismans
             With talisman
                 If .Value1 = region AndAlso .Value2 = slot Then
-                    talismanId = .Value3 : Dim record As ElevenFieldRecord = GameData.Index.cdf(.Value5) : result = record.Title : Exit For
+                    talismanId = .Value3 : Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(.Value5) : result = record.Title : Exit For
                 End If
             End With
         Next
@@ -205,8 +205,8 @@ Public Class CaveState
         For Each tile As SevenSlotState In tiles
             With tile
                 If .Value4 = level AndAlso .Value5 = grade Then
-                    tileId = .Value1 : Dim ship As ShipRecord = GameData.Index.cdc(.Value2), caveDef As CaveDefinition = GameData.Index.cdb(.Value6), record As ExtendedRecord = GameData.Index.ccz(caveDef.gkt) : shipId = .Value2
-                    result = record.Name & "の" & caveDef.gks & "にあるという" & vbCrLf & ship.Name
+                    tileId = .Value1 : Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Value2), caveDef As CaveDefinition = GameData.Index.GetSection10Record(.Value6), record As ExtendedRecord = GameData.Index.GetSection8Record(caveDef.RegionId) : shipId = .Value2
+                    result = record.Name & "の" & caveDef.Name & "にあるという" & vbCrLf & ship.Name
                     Exit For
                 End If
             End With
@@ -390,7 +390,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value1 = placementId Then
-                    Dim item As ItemRecord2 = GameData.Index.ccr(.Value1)
+                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
                     result = item.Range * (.Value6 + 1) ^ 2 * 5000
                     Exit For
                 End If
@@ -416,7 +416,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value1 = placementId Then
-                    Dim item As ItemRecord2 = GameData.Index.ccr(.Value1)
+                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
                     result = item.Range * 2500
                     Exit For
                 End If
@@ -430,7 +430,7 @@ Public Class CaveState
         For Each member As StatBlock2 In partyMembers
             With member
                 If .Attack = ownerId Then
-                    Dim item As ItemRecord2 = GameData.Index.ccr(placementId)
+                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placementId)
                     Select Case item.Attack
                         Case 1 : If item.Defense <= .Defense Then result = True
                         Case 2 : If item.Defense <= .Speed Then result = True
@@ -473,11 +473,11 @@ Public Class CaveState
 
         For Each placement As DeviceState In placements
             If placement.Value2 = 0 Then
-                Dim item As ItemRecord2 = GameData.Index.ccr(placement.Value1), category As TextRecord = GameData.Index.ccx(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
                 If item.Price = 0 AndAlso item.Weight = 0 Then
                     available = True
                 Else
-                    Select Case GameData.Text.gkz
+                    Select Case GameData.Text.PlayType
                         Case 0 : threshold = 1
                         Case 1 : threshold = 100
                         Case 2 : threshold = 400
@@ -534,11 +534,11 @@ Public Class CaveState
         Dim result As New ArrayList, member As StatBlock2 = DirectCast(partyMembers("ID" & ownerId), StatBlock2), threshold As Integer
         For Each placement As DeviceState In placements
             If placement.Value2 = 0 Then
-                Dim item As ItemRecord2 = GameData.Index.ccr(placement.Value1), category As TextRecord = GameData.Index.ccx(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
                 If item.Price = 0 AndAlso item.Weight = 0 Then
                     available = True
                 Else
-                    Select Case GameData.Text.gkz
+                    Select Case GameData.Text.PlayType
                         Case 0 : threshold = 1
                         Case 1 : threshold = 100
                         Case 2 : threshold = 400
@@ -583,9 +583,9 @@ Public Class CaveState
 
                 If available = True Then 'リストに表示
                     Dim listRow As New Row(7)
-                    listRow.wb(0, 0) : listRow.wb(1, item.Name) : listRow.wb(2, category.Text) : listRow.wb(3, item.Defense) : listRow.wb(4, item.Range) : listRow.wb(5, placement.Value4) : listRow.wb(6, basePrice)
-                    If basePrice > GameData.Text.gkx Then listRow.wd(6, "ff0000") '金額が超えれば赤い文字を表示する
-                    listRow.wb(7, placement.Value1)
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, category.Text) : listRow.SetCell(3, item.Defense) : listRow.SetCell(4, item.Range) : listRow.SetCell(5, placement.Value4) : listRow.SetCell(6, basePrice)
+                    If basePrice > GameData.Text.Money Then listRow.SetColor(6, "ff0000") '金額が超えれば赤い文字を表示する
+                    listRow.SetCell(7, placement.Value1)
 
                     result.Add(listRow)
                 End If
@@ -600,12 +600,12 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 = ownerId AndAlso .Value6 < 4 Then
-                    item = GameData.Index.ccr(.Value1) : cost = GetPlacementValue(.Value1)
+                    item = GameData.Index.GetSection0Record(.Value1) : cost = GetPlacementValue(.Value1)
                     listRow = New Row(8)
-                    listRow.wb(0, 0) : listRow.wb(1, item.Name) : listRow.wb(2, item.Range) : listRow.wb(3, .Value6 + 1) : listRow.wb(4, ComputeScaledValue(.Value4, .Value6)) : listRow.wb(5, ComputeScaledValue(.Value4, .Value6 + 1))
-                    listRow.wb(6, .Value5) : listRow.wb(7, cost)
-                    If cost > GameData.Text.gkx Then listRow.wd(7, "ff0000")
-                    listRow.wb(8, .Value1)
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, item.Range) : listRow.SetCell(3, .Value6 + 1) : listRow.SetCell(4, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(5, ComputeScaledValue(.Value4, .Value6 + 1))
+                    listRow.SetCell(6, .Value5) : listRow.SetCell(7, cost)
+                    If cost > GameData.Text.Money Then listRow.SetColor(7, "ff0000")
+                    listRow.SetCell(8, .Value1)
                     result.Add(listRow)
                 End If
             End With
@@ -628,8 +628,8 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 = ownerId Then
-                    item = GameData.Index.ccr(.Value1) : listRow = New Row(2)
-                    listRow.wb(0, .Value1) : listRow.wb(1, .Value5) : listRow.wb(2, item.Range)
+                    item = GameData.Index.GetSection0Record(.Value1) : listRow = New Row(2)
+                    listRow.SetCell(0, .Value1) : listRow.SetCell(1, .Value5) : listRow.SetCell(2, item.Range)
                     result.Add(listRow)
                 End If
             End With
@@ -702,8 +702,8 @@ Public Class CaveState
         For Each channel As ChannelSet In markCounts
             With channel
                 If .Value2 = ownerId AndAlso .Value4 > 0 Then
-                    item = GameData.Index.ccr(.Value3) : category = GameData.Index.ccx(item.Attack) : listRow = New Row(5)
-                    listRow.wb(0, GetPlacementName(.Value3)) : listRow.wb(1, GetLocaleName(GetPlacementState(.Value3))) : listRow.wb(2, .Value4) : listRow.wb(3, ComputeDistanceFactor(.Value3, ownerId)) : listRow.wb(4, category.Text) : listRow.wb(5, .Value3)
+                    item = GameData.Index.GetSection0Record(.Value3) : category = GameData.Index.GetSection6Record(item.Attack) : listRow = New Row(5)
+                    listRow.SetCell(0, GetPlacementName(.Value3)) : listRow.SetCell(1, GetLocaleName(GetPlacementState(.Value3))) : listRow.SetCell(2, .Value4) : listRow.SetCell(3, ComputeDistanceFactor(.Value3, ownerId)) : listRow.SetCell(4, category.Text) : listRow.SetCell(5, .Value3)
                     result.Add(listRow)
                 End If
             End With
@@ -723,7 +723,7 @@ Public Class CaveState
     Public Function GetPlacementName(ByVal placementId As Integer) As String
         Dim result As String
         Try
-            Dim item As ItemRecord2 = GameData.Index.ccr(placementId)
+            Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placementId)
             result = item.Name
         Catch ex As Exception
             result = ""
@@ -739,16 +739,16 @@ Public Class CaveState
     End Function
 
     Public Function ComputeDistanceFactor(ByVal placementId As Integer, ByVal targetId As Integer) As Integer
-        Dim result As Integer = 0, distance As Long, target As ExtendedRecord = GameData.Index.ccz(targetId)
+        Dim result As Integer = 0, distance As Long, target As ExtendedRecord = GameData.Index.GetSection8Record(targetId)
         For Each placement As DeviceState In placements
             With placement
                 If .Value1 = placementId Then
-                    Dim owner As ExtendedRecord = GameData.Index.ccz(.Value2)
+                    Dim owner As ExtendedRecord = GameData.Index.GetSection8Record(.Value2)
                     Dim dx As Long = Math.Abs(target.Attr17 - owner.Attr17), dy As Long = Math.Abs(target.Attr18 - owner.Attr18)
                     distance = System.Math.Sqrt(System.Math.Pow(dx, 2) + System.Math.Pow(dy, 2))
                     Dim squared As Long = System.Math.Pow(distance, 2), spread As Double = squared / 100000, factor As Double = distance / 350 * (1 + spread / 100)
-                    Dim item As ItemRecord2 = GameData.Index.ccr(.Value1)
-                    Select Case GameData.Text.gkz
+                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
+                    Select Case GameData.Text.PlayType
                         Case 0 : factor *= 3
                         Case 1 : factor *= 2
                         Case 2 : factor *= 1.5
@@ -877,12 +877,12 @@ Public Class CaveState
         For Each member As StatBlock2 In partyMembers
             With member
                 If .Attack = ownerId Then
-                    result.wb(0, .Stamina) : result.wb(1, .Defense) : result.wb(2, .Speed) : result.wb(3, .Range) : result.wb(4, .Morale) : result.wb(5, .Health) : result.wb(6, GetRankBonus(.Luck))
+                    result.SetCell(0, .Stamina) : result.SetCell(1, .Defense) : result.SetCell(2, .Speed) : result.SetCell(3, .Range) : result.SetCell(4, .Morale) : result.SetCell(5, .Health) : result.SetCell(6, GetRankBonus(.Luck))
                     index = 7
                     For Each placement As DeviceState In placements
                         With placement
                             If .Value2 = ownerId Then
-                                result.wb(index, .Value1) : index += 1
+                                result.SetCell(index, .Value1) : index += 1
                             End If
                         End With
                     Next
@@ -898,17 +898,17 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 = ownerId Then
-                    result.wb(index, GetPlacementName(.Value1)) : result.wb(index + 1, ComputeScaledValue(.Value4, .Value6)) : result.wb(index + 2, .Value5) : index += 3
+                    result.SetCell(index, GetPlacementName(.Value1)) : result.SetCell(index + 1, ComputeScaledValue(.Value4, .Value6)) : result.SetCell(index + 2, .Value5) : index += 3
                 End If
             End With
         Next
-        index = 15 : voyageRow = GameData.CurrentVoyage.dsz(ownerId)
-        result.wb(index, voyageRow.wa(0)) : result.wb(index + 1, voyageRow.wa(1)) : result.wb(index + 2, voyageRow.wa(2))
+        index = 15 : voyageRow = GameData.CurrentVoyage.GetUnitNames(ownerId)
+        result.SetCell(index, voyageRow.Cell(0)) : result.SetCell(index + 1, voyageRow.Cell(1)) : result.SetCell(index + 2, voyageRow.Cell(2))
         Return result
     End Function
 
     Public Function GetLocaleName(ByVal ownerId As Integer) As String
-        Dim result As String, record As ExtendedRecord = GameData.Index.ccz(ownerId)
+        Dim result As String, record As ExtendedRecord = GameData.Index.GetSection8Record(ownerId)
         result = record.Name
         Return result
     End Function
@@ -945,24 +945,24 @@ Public Class CaveState
 
     Public Function GetRegionMarks(ByVal regionId As Integer) As ArrayList
         Dim result As New ArrayList, listRow As Row, shipId As Integer, ship As ShipRecord
-        Dim caves As Collection = GameData.Index.ccf()
+        Dim caves As Collection = GameData.Index.GetSection10Records()
 
         For Each caveDef As CaveDefinition In caves
             With caveDef
-                If .gkt = regionId AndAlso .gku = 1 Then
+                If .RegionId = regionId AndAlso .CostId = 1 Then
                     listRow = New Row(5)
-                    listRow.wb(0, 0) : listRow.wb(1, .gks) : listRow.wb(2, GetRankSlotCount(.gku)) : listRow.wb(3, GetRankCost(.gku))
-                    If GameData.Text.dob(.gkr) = True Then
-                        shipId = GameData.Text.doc(.gkr)
-                        If shipId > 0 AndAlso GameData.Player.cji(shipId) = False Then
-                            ship = GameData.Index.cdc(shipId) : listRow.wb(4, ship.Name)
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, .Name) : listRow.SetCell(2, GetRankSlotCount(.CostId)) : listRow.SetCell(3, GetRankCost(.CostId))
+                    If GameData.Text.ContainsTownTarget(.Id) = True Then
+                        shipId = GameData.Text.GetTargetValue(.Id)
+                        If shipId > 0 AndAlso GameData.Player.HasItemEntry(shipId) = False Then
+                            ship = GameData.Index.GetSection11Record(shipId) : listRow.SetCell(4, ship.Name)
                         Else
-                            listRow.wb(4, "")
+                            listRow.SetCell(4, "")
                         End If
                     Else
-                        listRow.wb(4, "")
+                        listRow.SetCell(4, "")
                     End If
-                    listRow.wb(5, .gkr)
+                    listRow.SetCell(5, .Id)
                     result.Add(listRow)
                 End If
             End With
@@ -1140,7 +1140,7 @@ Public Class CaveState
         Dim levels() As Integer = Calc.Shuffle(Calc.Sequence(1, 20), seeds(5))
 
         For shipId As Integer = 326 To 415 'AからEタイプの洞窟データの初期化
-            Dim ship As ShipRecord = GameData.Index.cdc(shipId) : tile = New SevenSlotState("ID" & shipId)
+            Dim ship As ShipRecord = GameData.Index.GetSection11Record(shipId) : tile = New SevenSlotState("ID" & shipId)
             With tile
                 .Value2 = shipId : .Value1 = shipId - 325 : .Value5 = ship.Durability
                 Select Case .Value5
@@ -1155,7 +1155,7 @@ Public Class CaveState
 
         For itemId As Integer = 1 To 100
             placement = New DeviceState("ID" & itemId)
-            Dim item As ItemRecord2 = GameData.Index.ccr(itemId)
+            Dim item As ItemRecord2 = GameData.Index.GetSection0Record(itemId)
             With placement
                 .Value1 = itemId : .Value2 = 0 : .Flag = False : .Value4 = item.Power
             End With
@@ -1172,7 +1172,7 @@ Public Class CaveState
         Next
 
         If seed = 0 Then
-            Dim records As Collection = GameData.Index.ccd()
+            Dim records As Collection = GameData.Index.GetSection8Records()
             For Each record As ExtendedRecord In records
                 With record
                     member = New StatBlock2("ID" & .Id) : member.Attack = .Id : member.Defense = .Attr3 : member.Speed = .Attr4 : member.Range = .Attr5
@@ -1181,7 +1181,7 @@ Public Class CaveState
                     partyMembers.Add(member, "ID" & member.Attack) : SetPlacementState(.Attr2, .Id) : RaisePlacementCap(.Attr2, 100)
                 End With
             Next
-            GameData.CurrentVoyage.dtg(0, voyageName)
+            GameData.CurrentVoyage.InitializeSquad(0, voyageName)
         Else
             Dim highMin As Integer = 2, highMax As Integer = 25, lowMin As Integer = 1, lowMax As Integer = 10, memberSeeds() As Integer = Calc.RandomInts(11, 1, 10000000, seed)
             Dim defenses() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(0)), speeds() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(1)), ranges() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(2)), morales() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(3)), healths() As Integer = Calc.RandomInts(20, highMin, highMax, memberSeeds(4))
@@ -1196,17 +1196,17 @@ Public Class CaveState
                 End With
                 partyMembers.Add(newMember, "ID" & (memberIndex + 1)) : SetPlacementState(startPlacements(memberIndex), memberIndex + 1) : RaisePlacementCap(startPlacements(memberIndex), 100)
             Next
-            GameData.CurrentVoyage.dtg(0, voyageName)
+            GameData.CurrentVoyage.InitializeSquad(0, voyageName)
         End If
 
         Dim markSeeds() As Integer = Calc.RandomInts(100, 1, 10000000, If(seed = 0, 10000001, seed)) '円盤石の初期化
-        Dim caves As Collection = GameData.Index.ccf() : Dim effects() As Integer, values() As Integer
+        Dim caves As Collection = GameData.Index.GetSection10Records() : Dim effects() As Integer, values() As Integer
 
         For Each caveDef As CaveDefinition In caves
             With caveDef
-                effects = Calc.Shuffle(Calc.Sequence(1, 29), markSeeds(.gkr - 1)) : values = Calc.Shuffle(Calc.Sequence(1, 35), markSeeds(.gkr - 1))
+                effects = Calc.Shuffle(Calc.Sequence(1, 29), markSeeds(.Id - 1)) : values = Calc.Shuffle(Calc.Sequence(1, 35), markSeeds(.Id - 1))
                 For index As Integer = 0 To effects.Length - 1
-                    Dim newMark As New Mark("ID" & .gkr) : newMark.gsj = .gkr : newMark.gsk = effects(index) : newMark.gsl = values(index)
+                    Dim newMark As New Mark("ID" & .Id) : newMark.gsj = .Id : newMark.gsk = effects(index) : newMark.gsl = values(index)
                     marks.Add(newMark)
                 Next
             End With
@@ -1232,7 +1232,7 @@ Public Class CaveState
         Dim levels() As Integer = Calc.Shuffle(Calc.Sequence(1, 20), seeds(5))
 
         For shipId As Integer = 336 To 415
-            Dim ship As ShipRecord = GameData.Index.cdc(shipId) : tile = DirectCast(tiles("ID" & (shipId - 325)), SevenSlotState)
+            Dim ship As ShipRecord = GameData.Index.GetSection11Record(shipId) : tile = DirectCast(tiles("ID" & (shipId - 325)), SevenSlotState)
             With tile
                 Select Case .Value5
                     Case 1
@@ -1278,9 +1278,9 @@ Public Class CaveState
         For Each entry As Mark In marks
             With entry
                 If .gsj = caveId AndAlso .gsk <> 13 AndAlso .gsm = True Then
-                    flag = GameData.Index.ccs(.gsk) : listRow = New Row(3)
-                    listRow.wb(0, 0) : listRow.wb(1, flag.Text & "の円盤石") : listRow.wb(2, GetTalismanEffectText(.gsk))
-                    listRow.wb(3, .gsk)
+                    flag = GameData.Index.GetSection1Record(.gsk) : listRow = New Row(3)
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, flag.Text & "の円盤石") : listRow.SetCell(2, GetTalismanEffectText(.gsk))
+                    listRow.SetCell(3, .gsk)
                     result.Add(listRow)
                 End If
             End With
@@ -1329,7 +1329,7 @@ Public Class CaveState
 
     Public Sub AdvancePlacementWear()
         Dim stepSize As Integer
-        Select Case GameData.Text.gkz
+        Select Case GameData.Text.PlayType
             Case 0 : stepSize = 10
             Case 1 : stepSize = 15
             Case 2 : stepSize = 20

@@ -108,6 +108,13 @@ Partial Public Class ChannelSet
         Return 結果値
     End Function
 
+    Private Sub 初期設定(ByRef 引数 As String)
+        アイテム数 = New Counter(引数, 0, "")
+        授与可能数 = New Counter(引数, 0, "")
+        ロック数 = New Counter(引数, 0, "")
+        限界数 = New Counter(引数, 0, "")
+        消滅不可能 = New Counter(引数, 0, "")
+    End Sub
     Public Sub New(ByRef 引数 As String)
         初期設定(引数)
     End Sub

@@ -97,7 +97,7 @@ Public Class DungeonMap
   Public Function GetItemName(ByVal pitmtype As TimeSlot.SlotCategory, ByVal pitmVar As Integer) As String
     Dim fret As String = ""
     Select Case pitmtype
-      Case TimeSlot.SlotCategory.防具
+      Case TimeSlot.SlotCategory.Armor
         fret = "服"
         Select Case pitmVar
           Case 9
@@ -107,23 +107,23 @@ Public Class DungeonMap
           Case 11
             fret = "服"
         End Select
-      Case TimeSlot.SlotCategory.円盤石
+      Case TimeSlot.SlotCategory.DiskStone
         fret = "円盤石"
-      Case TimeSlot.SlotCategory.木の実
+      Case TimeSlot.SlotCategory.Fruit
         fret = "果物"
-      Case TimeSlot.SlotCategory.薬草
+      Case TimeSlot.SlotCategory.Herb
         fret = "薬草"
-      Case TimeSlot.SlotCategory.特等品
+      Case TimeSlot.SlotCategory.KeyItem
         fret = "重要アイテム"
-      Case TimeSlot.SlotCategory.薬
+      Case TimeSlot.SlotCategory.Medicine
         fret = "薬"
-      Case TimeSlot.SlotCategory.肉
+      Case TimeSlot.SlotCategory.Meat
         fret = "肉"
-      Case TimeSlot.SlotCategory.盾
+      Case TimeSlot.SlotCategory.Shield
         fret = "盾"
-      Case TimeSlot.SlotCategory.秘技書
+      Case TimeSlot.SlotCategory.SecretBook
         fret = "秘技書"
-      Case TimeSlot.SlotCategory.武器
+      Case TimeSlot.SlotCategory.Weapon
         fret = "武器"
         Select Case pitmVar
           Case 1
@@ -145,7 +145,7 @@ Public Class DungeonMap
           Case Else
             fret = ""
         End Select
-      Case TimeSlot.SlotCategory.洞窟帽子
+      Case TimeSlot.SlotCategory.Helmet
         fret = "洞窟帽子"
         Select Case pitmVar
           Case 13
@@ -155,9 +155,9 @@ Public Class DungeonMap
           Case Else
             fret = ""
         End Select
-      Case TimeSlot.SlotCategory.売却
+      Case TimeSlot.SlotCategory.Treasure
         fret = "売却アイテム"
-      Case TimeSlot.SlotCategory.鉱石
+      Case TimeSlot.SlotCategory.Material
         fret = "鉱石"
     End Select
     Return fret
@@ -170,31 +170,31 @@ Public Class DungeonMap
   Public Function GetItemName(ByVal pitmtype As TimeSlot.SlotCategory) As String
     Dim fret As String = ""
     Select Case pitmtype
-      Case TimeSlot.SlotCategory.防具
+      Case TimeSlot.SlotCategory.Armor
         fret = "服"
-      Case TimeSlot.SlotCategory.円盤石
+      Case TimeSlot.SlotCategory.DiskStone
         fret = "円盤石"
-      Case TimeSlot.SlotCategory.木の実
+      Case TimeSlot.SlotCategory.Fruit
         fret = "果物"
-      Case TimeSlot.SlotCategory.薬草
+      Case TimeSlot.SlotCategory.Herb
         fret = "薬草"
-      Case TimeSlot.SlotCategory.特等品
+      Case TimeSlot.SlotCategory.KeyItem
         fret = "重要アイテム"
-      Case TimeSlot.SlotCategory.薬
+      Case TimeSlot.SlotCategory.Medicine
         fret = "薬"
-      Case TimeSlot.SlotCategory.肉
+      Case TimeSlot.SlotCategory.Meat
         fret = "肉"
-      Case TimeSlot.SlotCategory.盾
+      Case TimeSlot.SlotCategory.Shield
         fret = "盾"
-      Case TimeSlot.SlotCategory.秘技書
+      Case TimeSlot.SlotCategory.SecretBook
         fret = "秘技書"
-      Case TimeSlot.SlotCategory.武器
+      Case TimeSlot.SlotCategory.Weapon
         fret = "武器"
-      Case TimeSlot.SlotCategory.洞窟帽子
+      Case TimeSlot.SlotCategory.Helmet
         fret = "洞窟帽子"
-      Case TimeSlot.SlotCategory.売却
+      Case TimeSlot.SlotCategory.Treasure
         fret = "売却アイテム"
-      Case TimeSlot.SlotCategory.鉱石
+      Case TimeSlot.SlotCategory.Material
         fret = "鉱石"
     End Select
     Return fret
@@ -322,7 +322,7 @@ Public Class DungeonMap
     FLGNowRunProcess = True
     Disp.Enabled = False
     Select Case e
-      Case CaveScreen.DiskStoneEffect.MonsterWarp
+      Case CaveScreen.DiskStoneEffect.Enlighten
         If MonList.Count > 0 Then
           ' Walks to the fmoncnt-th monster in enumeration order.
           Dim fmoncnt As Integer = Calc.RandomBetween(0, MonList.Count - 1)
@@ -340,7 +340,7 @@ Public Class DungeonMap
           SetInfo("モンスターがいない", "")
         End If
 
-      Case CaveScreen.DiskStoneEffect.StairsWarp
+      Case CaveScreen.DiskStoneEffect.Sharpen
         ' LoadFloor always adds one 階段 entry.
         For Each itm As TimeSlot In ItemList
           If itm.Mode = TimeSlot.SlotMode.階段 Then
@@ -360,7 +360,7 @@ Public Class DungeonMap
         SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.RandomWarp
+      Case CaveScreen.DiskStoneEffect.Bless
         ' Any cell may be chosen, including the current one.
         frow = Calc.RandomBetween(1, MANXNum)
         fcol = Calc.RandomBetween(1, MANYNum)
@@ -373,7 +373,7 @@ Public Class DungeonMap
         SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.TreasureWarp
+      Case CaveScreen.DiskStoneEffect.Strengthen
         Dim TrsNum As Integer = 0
         ' LastValue 0 marks an opened box (RedrawCell and MANDrawMapping draw it as opened), so
         ' only full boxes are counted and targeted.
@@ -409,25 +409,25 @@ Public Class DungeonMap
           SetInfo("宝箱がなかった", "")
         End If
 
-      Case CaveScreen.DiskStoneEffect.Lighten
+      Case CaveScreen.DiskStoneEffect.Guard
         ' REPDarkened 1 lifts the vision mask (MANDrawMask draws only at 0) and lets every visible
         ' monster step animate.
         REPDarkened.SetValue(1)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.MonsterMapping
+      Case CaveScreen.DiskStoneEffect.Ward
         ' REPDetected above 0 draws every monster on the minimap, on mapped cells or not.
         REPDetected.SetValue(1)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.MonsterVanish
+      Case CaveScreen.DiskStoneEffect.Quicken
         SetInfo("洞窟からモンスターの気配が消えた", "")
         For Each mon As Token In MonList
           MonList.Remove("ID" & mon.ID)
         Next
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.TrapVanish
+      Case CaveScreen.DiskStoneEffect.Fortify
         SetInfo("フロアの罠が消えた", "")
         Using fg As Graphics = Graphics.FromImage(MANMainMap)
           For Each itm As TimeSlot In ItemList
@@ -441,7 +441,7 @@ Public Class DungeonMap
           Next
         End Using
 
-      Case CaveScreen.DiskStoneEffect.MonsterSleep
+      Case CaveScreen.DiskStoneEffect.Soothe
         SetInfo("モンスターは眠りについた", "")
         For Each mon As Token In MonList
           ' Only awake monsters get 5 to 8 turns of sleep; one already asleep keeps its count.
@@ -450,18 +450,18 @@ Public Class DungeonMap
           End If
         Next
 
-      Case CaveScreen.DiskStoneEffect.TrapIncrease
+      Case CaveScreen.DiskStoneEffect.Restore
         SetInfo("洞窟に罠が増えた", "")
         ItmTrp()
 
-      Case CaveScreen.DiskStoneEffect.Slowness
+      Case CaveScreen.DiskStoneEffect.Recharge
         SetInfo("体が重くなった", "")
         ' An active Slowness is not extended; a new roll happens only once REPHaste is back at 0.
         If REPHaste.GetValue() = 0 Then
           REPHaste.SetValue(Calc.RandomBetween(4, 7))
         End If
 
-      Case CaveScreen.DiskStoneEffect.PlayerSleep
+      Case CaveScreen.DiskStoneEffect.Reveal
         ' Up to 5 turns pass, with monsters moving each turn. The loop ends early when a battle is
         ' won (REPSleep cleared) or a handler left FLGContinue False.
         REPSleep.SetValue(1)
@@ -480,7 +480,7 @@ Public Class DungeonMap
         '除外フラグを設定
         FLGmove = False
 
-      Case CaveScreen.DiskStoneEffect.Confusion
+      Case CaveScreen.DiskStoneEffect.Inspect
         Dim fClst() As Integer
         For fi As Integer = 1 To 5
           SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
@@ -507,7 +507,7 @@ Public Class DungeonMap
         '除外フラグを設定
         FLGmove = False
 
-      Case CaveScreen.DiskStoneEffect.MonsterDecrease
+      Case CaveScreen.DiskStoneEffect.LoseStone
         SetInfo("洞窟からモンスターの気配が減った", "")
         If MonList.Count > 0 Then
           ' Removes one monster chosen at random; nothing happens on an empty list.

@@ -130,12 +130,12 @@ Public Class EquipmentManager
         Dim result As Integer = 0
 
         candidates = New Collection
-        For Each item As ShipRecord In GameData.Index.ccg()
+        For Each item As ShipRecord In GameData.Index.GetSection11Records()
             With item
                 If .Speed = 15 Then
                     If .Durability <= level Then
                         candidateRow = New Row(0)
-                        candidateRow.wb(0, .Id)
+                        candidateRow.SetCell(0, .Id)
                         candidates.Add(candidateRow)
                     End If
                 End If
@@ -147,7 +147,7 @@ Public Class EquipmentManager
 
             For Each candidate As Row In candidates
                 If index = target Then
-                    result = CInt(candidate.wa(0))
+                    result = CInt(candidate.Cell(0))
                     Exit For
                 End If
                 index += 1
@@ -163,7 +163,7 @@ Public Class EquipmentManager
         Dim matched As Boolean
 
         candidates = New Collection
-        For Each item As ShipRecord In GameData.Index.ccg()
+        For Each item As ShipRecord In GameData.Index.GetSection11Records()
             With item
                 matched = False
                 Select Case .Speed
@@ -180,7 +180,7 @@ Public Class EquipmentManager
                             matched = True
                         End If
                     Case 13, 14
-                        If category = TimeSlot.SlotCategory.Accessory AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Helmet AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
                             matched = True
                         End If
                     Case 15
@@ -194,7 +194,7 @@ Public Class EquipmentManager
                 End Select
                 If matched Then
                     candidateRow = New Row(0)
-                    candidateRow.wb(0, .Id)
+                    candidateRow.SetCell(0, .Id)
                     candidates.Add(candidateRow)
                 End If
             End With
@@ -205,7 +205,7 @@ Public Class EquipmentManager
 
             For Each candidate As Row In candidates
                 If index = target Then
-                    result = CInt(candidate.wa(0))
+                    result = CInt(candidate.Cell(0))
                     Exit For
                 End If
                 index += 1
@@ -220,13 +220,13 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 Dim isNew As Boolean
-                Dim item As ShipRecord = GameData.Index.cdc(.gsp)
+                Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
 
                 isNew = True
                 If item.Speed = 16 Then
                     For Each existing As Row In rows
-                        If CInt(existing.wa(10)) = .gsp Then
-                            existing.wb(7, CInt(existing.wa(7)) + 1)
+                        If CInt(existing.Cell(10)) = .gsp Then
+                            existing.SetCell(7, CInt(existing.Cell(7)) + 1)
                             isNew = False
                             Exit For
                         End If
@@ -234,21 +234,21 @@ Public Class EquipmentManager
                 End If
                 If isNew = True Then
                     newRow = New Row(10)
-                    newRow.wb(0, item.Name)
-                    newRow.wb(1, GetCategoryName(item.Speed))
-                    newRow.wb(2, ComputeStatValue(item, .gsn, StatKind.Attack))
-                    newRow.wb(3, ComputeStatValue(item, .gsn, StatKind.Weight))
-                    newRow.wb(4, ComputeStatValue(item, .gsn, StatKind.Price))
-                    newRow.wb(5, ComputeStatValue(item, .gsn, StatKind.Durability))
-                    newRow.wb(6, ComputeStatValue(item, .gsn, StatKind.Critical))
-                    newRow.wb(7, "")
+                    newRow.SetCell(0, item.Name)
+                    newRow.SetCell(1, GetCategoryName(item.Speed))
+                    newRow.SetCell(2, ComputeStatValue(item, .gsn, StatKind.Attack))
+                    newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Weight))
+                    newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Price))
+                    newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Durability))
+                    newRow.SetCell(6, ComputeStatValue(item, .gsn, StatKind.Critical))
+                    newRow.SetCell(7, "")
                     If .gso > 0 Then
-                        newRow.wb(8, GameData.Progress.GetBaseName(.gso))
+                        newRow.SetCell(8, GameData.Progress.GetBaseName(.gso))
                     Else
-                        newRow.wb(8, "")
+                        newRow.SetCell(8, "")
                     End If
-                    newRow.wb(9, .gsn)
-                    newRow.wb(10, .gsp)
+                    newRow.SetCell(9, .gsn)
+                    newRow.SetCell(10, .gsp)
                     rows.Add(newRow)
                 End If
             End With
@@ -264,7 +264,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     total += ComputeStatValue(item, .gsn, StatKind.Price)
                 End If
             End With
@@ -280,16 +280,16 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     Select Case item.Speed
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            itemKind = PartyRoster.ResourceKind.Weapon
+                            itemKind = PartyRoster.ResourceKind.Base
                         Case 9, 10, 11
-                            itemKind = PartyRoster.ResourceKind.Armor
+                            itemKind = PartyRoster.ResourceKind.Primary
                         Case 12
-                            itemKind = PartyRoster.ResourceKind.Shield
+                            itemKind = PartyRoster.ResourceKind.Tertiary
                         Case 13, 14
-                            itemKind = PartyRoster.ResourceKind.Accessory
+                            itemKind = PartyRoster.ResourceKind.Secondary
                     End Select
                     If itemKind = kind Then
                         .gso = 0
@@ -308,16 +308,16 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     Select Case item.Speed
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            itemKind = PartyRoster.ResourceKind.Weapon
+                            itemKind = PartyRoster.ResourceKind.Base
                         Case 9, 10, 11
-                            itemKind = PartyRoster.ResourceKind.Armor
+                            itemKind = PartyRoster.ResourceKind.Primary
                         Case 12
-                            itemKind = PartyRoster.ResourceKind.Shield
+                            itemKind = PartyRoster.ResourceKind.Tertiary
                         Case 13, 14
-                            itemKind = PartyRoster.ResourceKind.Accessory
+                            itemKind = PartyRoster.ResourceKind.Secondary
                     End Select
                     If itemKind = kind Then
                         result = .gsp
@@ -335,7 +335,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gsn = entryId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     Select Case item.Speed
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             result = ""
@@ -376,16 +376,16 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     Select Case item.Speed
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            itemKind = PartyRoster.ResourceKind.Weapon
+                            itemKind = PartyRoster.ResourceKind.Base
                         Case 9, 10, 11
-                            itemKind = PartyRoster.ResourceKind.Armor
+                            itemKind = PartyRoster.ResourceKind.Primary
                         Case 12
-                            itemKind = PartyRoster.ResourceKind.Shield
+                            itemKind = PartyRoster.ResourceKind.Tertiary
                         Case 13, 14
-                            itemKind = PartyRoster.ResourceKind.Accessory
+                            itemKind = PartyRoster.ResourceKind.Secondary
                     End Select
                     If itemKind = kind Then
                         result = .gsn
@@ -417,7 +417,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If entry.gsn = entryId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     result = ComputeStatValue(item, .gsn, stat)
 
                     Exit For
@@ -434,7 +434,7 @@ Public Class EquipmentManager
         For Each entry In items
             With entry
                 If .gsn = entryId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     name = item.Name
                     attack = ComputeStatValue(item, .gsn, StatKind.Attack)
                     price = ComputeStatValue(item, .gsn, StatKind.Price)
@@ -451,7 +451,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     Select Case item.Speed
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
@@ -490,7 +490,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gsn = entryId Then
-                    item = GameData.Index.cdc(.gsp)
+                    item = GameData.Index.GetSection11Record(.gsp)
                     Select Case item.Speed
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
@@ -525,7 +525,7 @@ Public Class EquipmentManager
 
     Public Function CanEquipWithinBudget(ByVal ownerId As Integer, ByVal kind As PartyRoster.ResourceKind, ByVal entryId As Integer) As Boolean
         Dim result As Boolean = False
-        Dim budget As Integer = GameData.Progress.GetStatValue(ownerId, StatBlock.SlotKey.Magic)
+        Dim budget As Integer = GameData.Progress.GetStatValue(ownerId, StatBlock.SlotKey.Key6)
         Dim currentId As Integer = FindEquippedEntryId(ownerId, kind)
         Dim currentAttack As Integer = 0
         Dim currentPrice As Integer = 0
@@ -542,7 +542,7 @@ Public Class EquipmentManager
             With other
                 If .gso = ownerId Then
                     If .gsn <> currentId Then
-                        Dim otherItem As ShipRecord = GameData.Index.cdc(.gsp)
+                        Dim otherItem As ShipRecord = GameData.Index.GetSection11Record(.gsp)
                         total = total + ComputeStatValue(otherItem, .gsn, StatKind.Price)
                     End If
                 End If
@@ -552,7 +552,7 @@ Public Class EquipmentManager
         For Each candidate As ItemEntry In items
             With candidate
                 If .gsn = entryId Then
-                    Dim candidateItem As ShipRecord = GameData.Index.cdc(.gsp)
+                    Dim candidateItem As ShipRecord = GameData.Index.GetSection11Record(.gsp)
                     '残りの魔力が足りているかどうかを見る
                     If budget >= total + ComputeStatValue(candidateItem, .gsn, StatKind.Price) Then
                         result = True
@@ -589,7 +589,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = 0 Then
-                    Dim item As ShipRecord = GameData.Index.cdc(.gsp)
+                    Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
                     Dim attack As Integer = ComputeStatValue(item, .gsn, StatKind.Attack)
                     Dim price As Integer = ComputeStatValue(item, .gsn, StatKind.Price)
                     Dim weight As Integer = 0
@@ -600,94 +600,94 @@ Public Class EquipmentManager
                     If item.Speed = wantedType Then
                         If CanEquipWithinBudget(ownerId, kind, .gsn) = True Then
                             Select Case kind
-                                Case PartyRoster.ResourceKind.Weapon
+                                Case PartyRoster.ResourceKind.Base
                                     newRow = New Row(8)
-                                Case PartyRoster.ResourceKind.Armor
+                                Case PartyRoster.ResourceKind.Primary
                                     newRow = New Row(10)
                                 Case Else
                                     newRow = New Row(6)
                             End Select
-                            newRow.wb(0, 0)
-                            newRow.wb(1, item.Name)
+                            newRow.SetCell(0, 0)
+                            newRow.SetCell(1, item.Name)
                             If attack > currentAttack Then
-                                newRow.wd(2, "")
-                                newRow.wb(2, attack & "(+" & attack - currentAttack & ")")
+                                newRow.SetColor(2, "")
+                                newRow.SetCell(2, attack & "(+" & attack - currentAttack & ")")
                             ElseIf attack < currentAttack Then
-                                newRow.wd(2, "")
-                                newRow.wb(2, attack & "(" & attack - currentAttack & ")")
+                                newRow.SetColor(2, "")
+                                newRow.SetCell(2, attack & "(" & attack - currentAttack & ")")
                             Else
-                                newRow.wb(2, attack & "(" & attack - currentAttack & ")")
+                                newRow.SetCell(2, attack & "(" & attack - currentAttack & ")")
                             End If
                             Select Case kind
-                                Case PartyRoster.ResourceKind.Weapon
+                                Case PartyRoster.ResourceKind.Base
                                     weight = ComputeStatValue(item, .gsn, StatKind.Weight)
                                     If weight > currentWeight Then
-                                        newRow.wb(3, weight & "(+" & weight - currentWeight & ")")
-                                        newRow.wd(3, "")
+                                        newRow.SetCell(3, weight & "(+" & weight - currentWeight & ")")
+                                        newRow.SetColor(3, "")
                                     ElseIf weight < currentWeight Then
-                                        newRow.wb(3, weight & "(" & weight - currentWeight & ")")
-                                        newRow.wd(3, "")
+                                        newRow.SetCell(3, weight & "(" & weight - currentWeight & ")")
+                                        newRow.SetColor(3, "")
                                     Else
-                                        newRow.wb(3, weight & "(" & weight - currentWeight & ")")
+                                        newRow.SetCell(3, weight & "(" & weight - currentWeight & ")")
                                     End If
                                     hit = ComputeStatValue(item, .gsn, StatKind.Hit)
                                     If hit = 0 Then
-                                        newRow.wb(4, 2)
+                                        newRow.SetCell(4, 2)
                                     Else
-                                        newRow.wb(4, hit * 3 + 2)
+                                        newRow.SetCell(4, hit * 3 + 2)
                                     End If
                                     If price > currentPrice Then
-                                        newRow.wb(5, price & "(+" & price - currentPrice & ")")
-                                        newRow.wd(5, "")
+                                        newRow.SetCell(5, price & "(+" & price - currentPrice & ")")
+                                        newRow.SetColor(5, "")
                                     Else
-                                        newRow.wb(5, price & "(" & price - currentPrice & ")")
-                                        newRow.wd(5, "")
+                                        newRow.SetCell(5, price & "(" & price - currentPrice & ")")
+                                        newRow.SetColor(5, "")
                                     End If
-                                    newRow.wb(6, durability)
-                                    newRow.wb(7, critical)
-                                    newRow.wb(8, .gsn)
-                                Case PartyRoster.ResourceKind.Armor
+                                    newRow.SetCell(6, durability)
+                                    newRow.SetCell(7, critical)
+                                    newRow.SetCell(8, .gsn)
+                                Case PartyRoster.ResourceKind.Primary
                                     If HasAffixAtLevel(.gsn, 1) = True Then
-                                        newRow.wb(3, "○")
+                                        newRow.SetCell(3, "○")
                                     Else
-                                        newRow.wb(3, "×")
+                                        newRow.SetCell(3, "×")
                                     End If
                                     If HasAffixAtLevel(.gsn, 2) = True Then
-                                        newRow.wb(4, "○")
+                                        newRow.SetCell(4, "○")
                                     Else
-                                        newRow.wb(4, "×")
+                                        newRow.SetCell(4, "×")
                                     End If
                                     If HasAffixAtLevel(.gsn, 3) = True Then
-                                        newRow.wb(5, "○")
+                                        newRow.SetCell(5, "○")
                                     Else
-                                        newRow.wb(5, "×")
+                                        newRow.SetCell(5, "×")
                                     End If
                                     If HasAffixAtLevel(.gsn, 4) = True Then
-                                        newRow.wb(6, "○")
+                                        newRow.SetCell(6, "○")
                                     Else
-                                        newRow.wb(6, "×")
+                                        newRow.SetCell(6, "×")
                                     End If
                                     If price > currentPrice Then
-                                        newRow.wb(7, price & "(+" & price - currentPrice & ")")
-                                        newRow.wd(7, "")
+                                        newRow.SetCell(7, price & "(+" & price - currentPrice & ")")
+                                        newRow.SetColor(7, "")
                                     Else
-                                        newRow.wb(7, price & "(" & price - currentPrice & ")")
-                                        newRow.wd(7, "")
+                                        newRow.SetCell(7, price & "(" & price - currentPrice & ")")
+                                        newRow.SetColor(7, "")
                                     End If
-                                    newRow.wb(8, durability)
-                                    newRow.wb(9, critical)
-                                    newRow.wb(10, .gsn)
+                                    newRow.SetCell(8, durability)
+                                    newRow.SetCell(9, critical)
+                                    newRow.SetCell(10, .gsn)
                                 Case Else
                                     If price > currentPrice Then
-                                        newRow.wb(3, price & "(+" & price - currentPrice & ")")
-                                        newRow.wd(3, "")
+                                        newRow.SetCell(3, price & "(+" & price - currentPrice & ")")
+                                        newRow.SetColor(3, "")
                                     Else
-                                        newRow.wb(3, price & "(" & price - currentPrice & ")")
-                                        newRow.wd(3, "")
+                                        newRow.SetCell(3, price & "(" & price - currentPrice & ")")
+                                        newRow.SetColor(3, "")
                                     End If
-                                    newRow.wb(4, durability)
-                                    newRow.wb(5, critical)
-                                    newRow.wb(6, .gsn)
+                                    newRow.SetCell(4, durability)
+                                    newRow.SetCell(5, critical)
+                                    newRow.SetCell(6, .gsn)
                             End Select
                             rows.Add(newRow)
                         End If
@@ -736,9 +736,9 @@ Public Class EquipmentManager
         Dim result As String = ""
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.cdc(entry.gsp)
-            Dim material As ShipRecord = GameData.Index.cdc(materialId)
-            Dim affixId As Integer = material.Id + GameData.Text.glb + GameData.Text.glc + FindEntryIdByItem(materialId)
+            Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
+            Dim material As ShipRecord = GameData.Index.GetSection11Record(materialId)
+            Dim affixId As Integer = material.Id + GameData.Text.CurrentIsland + GameData.Text.Seed + FindEntryIdByItem(materialId)
             Dim range As Integer = 0
             Dim chance As Integer = 0
             Dim picked As Boolean = False
@@ -837,7 +837,7 @@ Public Class EquipmentManager
         Dim result As String = ""
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.cdc(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
             Select Case item.Speed
                 Case 1, 2, 3, 4, 5, 6, 7, 8
                     Select Case affixId
@@ -911,13 +911,13 @@ Public Class EquipmentManager
         index = 0
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.cdc(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
             For Each affix As CounterTrio In affixes
                 With affix
                     If .Second = entryId Then
                         newRow = New Row(1)
-                        newRow.wb(0, index)
-                        newRow.wb(1, AffixName(entryId, .Third))
+                        newRow.SetCell(0, index)
+                        newRow.SetCell(1, AffixName(entryId, .Third))
                         rows.Add(newRow)
                         index += 1
                     End If
@@ -1230,7 +1230,7 @@ Public Class EquipmentManager
     Public Function GetCategoryName(ByVal categoryId As Integer) As String
         Dim result As String = ""
         Dim categories As Collection
-        categories = GameData.Index.ccc()
+        categories = GameData.Index.GetSection7Records()
         For Each pair As IdLabelPair In categories
             With pair
                 If .Id = categoryId Then
@@ -1245,7 +1245,7 @@ Public Class EquipmentManager
     Public Function GetEquipableJobs(ByVal categoryId As Integer) As String
         Dim jobs As Collection
         Dim result As String = "装備可能職種"
-        jobs = GameData.Index.cbz()
+        jobs = GameData.Index.GetSection4Records()
         For Each job As StatBlock3 In jobs
             Dim canEquip As Boolean
             With job
@@ -1294,7 +1294,7 @@ Public Class EquipmentManager
 
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.cdc(.gsp)
+                item = GameData.Index.GetSection11Record(.gsp)
                 If .gso = 0 AndAlso item.Speed <> 17 Then
                     result = ComputeStatValue(item, .gsn, StatKind.Critical)
                     Exit For
@@ -1315,18 +1315,18 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.cdc(.gsp)
+                item = GameData.Index.GetSection11Record(.gsp)
                 If .gso = 0 AndAlso item.Speed <> 17 Then
                     newRow = New Row(8)
-                    newRow.wb(0, 0)
-                    newRow.wb(1, item.Name)
-                    newRow.wb(2, GameData.Player.GetCategoryName(item.Speed))
-                    newRow.wb(3, ComputeStatValue(item, .gsn, StatKind.Attack))
-                    newRow.wb(4, ComputeStatValue(item, .gsn, StatKind.Weight))
-                    newRow.wb(5, ComputeStatValue(item, .gsn, StatKind.Price))
-                    newRow.wb(6, ComputeStatValue(item, .gsn, StatKind.Durability))
-                    newRow.wb(7, ComputeStatValue(item, .gsn, StatKind.Critical))
-                    newRow.wb(8, .gsn)
+                    newRow.SetCell(0, 0)
+                    newRow.SetCell(1, item.Name)
+                    newRow.SetCell(2, GameData.Player.GetCategoryName(item.Speed))
+                    newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Attack))
+                    newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Weight))
+                    newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Price))
+                    newRow.SetCell(6, ComputeStatValue(item, .gsn, StatKind.Durability))
+                    newRow.SetCell(7, ComputeStatValue(item, .gsn, StatKind.Critical))
+                    newRow.SetCell(8, .gsn)
                     rows.Add(newRow)
                 End If
             End With
@@ -1340,18 +1340,18 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.cdc(.gsp)
+                item = GameData.Index.GetSection11Record(.gsp)
                 If .gso = 0 AndAlso ComputeStatValue(item, .gsn, StatKind.Durability) > 0 Then
                     newRow = New Row(8)
-                    newRow.wb(0, 0)
-                    newRow.wb(1, item.Name)
-                    newRow.wb(2, GameData.Player.GetCategoryName(item.Speed))
-                    newRow.wb(3, ComputeStatValue(item, .gsn, StatKind.Attack))
-                    newRow.wb(4, ComputeStatValue(item, .gsn, StatKind.Weight))
-                    newRow.wb(5, ComputeStatValue(item, .gsn, StatKind.Price))
-                    newRow.wb(6, ComputeStatValue(item, .gsn, StatKind.Durability))
-                    newRow.wb(7, ComputeStatValue(item, .gsn, StatKind.Critical))
-                    newRow.wb(8, .gsn)
+                    newRow.SetCell(0, 0)
+                    newRow.SetCell(1, item.Name)
+                    newRow.SetCell(2, GameData.Player.GetCategoryName(item.Speed))
+                    newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Attack))
+                    newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Weight))
+                    newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Price))
+                    newRow.SetCell(6, ComputeStatValue(item, .gsn, StatKind.Durability))
+                    newRow.SetCell(7, ComputeStatValue(item, .gsn, StatKind.Critical))
+                    newRow.SetCell(8, .gsn)
                     rows.Add(newRow)
                 End If
             End With
@@ -1364,22 +1364,22 @@ Public Class EquipmentManager
         Dim newRow As Row
         For Each entry As ItemEntry In items
             With entry
-                Dim item As ShipRecord = GameData.Index.cdc(.gsp)
+                Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
                 If item.Speed = 16 Then
                     Dim found As Boolean = False
                     For Each existing As Row In rows
-                        If CInt(existing.wa(3)) = .gsp Then
+                        If CInt(existing.Cell(3)) = .gsp Then
                             found = True
-                            existing.wb(2, CInt(existing.wa(2)) + 1)
+                            existing.SetCell(2, CInt(existing.Cell(2)) + 1)
                             Exit For
                         End If
                     Next
                     If found = False Then
                         newRow = New Row(3)
-                        newRow.wb(0, 0)
-                        newRow.wb(1, item.Name)
-                        newRow.wb(2, 1)
-                        newRow.wb(3, .gsp)
+                        newRow.SetCell(0, 0)
+                        newRow.SetCell(1, item.Name)
+                        newRow.SetCell(2, 1)
+                        newRow.SetCell(3, .gsp)
                         rows.Add(newRow)
                     End If
                 End If
@@ -1406,7 +1406,7 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each current In items
             With current
-                item = GameData.Index.cdc(.gsp)
+                item = GameData.Index.GetSection11Record(.gsp)
                 If item.Speed = itemType AndAlso .gsn <> excludeId Then
                     newRow = New Row(6)
                     rows.Add(newRow)

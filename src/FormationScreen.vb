@@ -44,12 +44,12 @@ Partial Public Class FormationScreen
         RaiseEvent Opening()
         Dim clientsize As Size = New Size(800, 600)
         Dim m As Point = New Point(320 + (800 - clientsize.Width) \ 2, 0 + (600 - clientsize.Height) \ 2)
-        Dim bmp As Bitmap = Overlays.GetBitmapView(Me.Disp)
+        Dim bmp As Bitmap = Overlays.CaptureImage(Me.Disp)
         Calc.FillShade(bmp, m, clientsize, Color.Black, 50)
         Calc.DrawFrame(bmp, m, clientsize, Color.Gold, 1)
         echange = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, m, clientsize, bmp, "はい", "いいえ")
-        cMSG.open(text, item, caption, "ID", False, True, 20)
+        cMSG.ShowMessage(text, item, caption, "ID", False, True, 20)
 
         Application.DoEvents()
 
@@ -60,14 +60,14 @@ Partial Public Class FormationScreen
 
         Application.DoEvents()
 
-        ok = cMSG.isapply()
+        ok = cMSG.IsAccepted()
         If ok = True Then
             chose = CInt(cMSG.selectvalue())
         End If
         bmp.Dispose()
         Disp.BringToFront()
 
-        cMSG.close()
+        cMSG.CloseDialog()
         cMSG = Nothing
         RaiseEvent Closing()
         Disp.Enabled = True
@@ -80,12 +80,12 @@ Partial Public Class FormationScreen
         RaiseEvent Opening()
         Dim clientsize As Size = New Size(480, 360)
         Dim m As Point = New Point(320 + (800 - clientsize.Width) \ 2, 0 + (600 - clientsize.Height) \ 2)
-        Dim bmp As Bitmap = Overlays.GetBitmapView(Me.Disp)
+        Dim bmp As Bitmap = Overlays.CaptureImage(Me.Disp)
         Calc.FillShade(bmp, m, clientsize, Color.Black, 50)
         Calc.DrawFrame(bmp, m, clientsize, Color.Gold, 1)
         echange = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, m, clientsize, bmp, "はい", "いいえ")
-        cMSG.open(text, buttondraw, False, 10)
+        cMSG.ShowMessage(text, buttondraw, False, 10)
 
         Application.DoEvents()
 
@@ -96,11 +96,11 @@ Partial Public Class FormationScreen
 
         Application.DoEvents()
 
-        Dim no As Boolean = cMSG.isapply()
+        Dim no As Boolean = cMSG.IsAccepted()
         bmp.Dispose()
         Disp.BringToFront()
 
-        cMSG.close()
+        cMSG.CloseDialog()
         cMSG = Nothing
         RaiseEvent Closing()
         Disp.Enabled = True
@@ -109,11 +109,11 @@ Partial Public Class FormationScreen
     End Function
 
     Private Sub checkcanchangeFighter()
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetFleetStats()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
         If GameData.Progress.CountJoined() = 0 OrElse stats.Stat1 = 0 Then
-            Me.cSubList2(2).enablesetimage = False
+            Me.cSubList2(2).Active = False
         Else
-            Me.cSubList2(2).enablesetimage = True
+            Me.cSubList2(2).Active = True
         End If
     End Sub
 
@@ -134,8 +134,8 @@ Partial Public Class FormationScreen
 
         Dim bmp_main As Bitmap = New Bitmap(m_Form.Width, m_Form.Height)
         Using gr As Graphics = Graphics.FromImage(bmp_main)
-            gr.DrawImage(GameData.Images.GetBitmap("出航"), 0, 0, New Rectangle(0, 0, bmp_main.Width, bmp_main.Height), GraphicsUnit.Pixel)
-            gr.DrawImage(GameData.Images.GetBitmap("編成"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
+            gr.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, bmp_main.Width, bmp_main.Height), GraphicsUnit.Pixel)
+            gr.DrawImage(GameData.Images.GetImage("編成"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
         End Using
 
         With Me.Disp
@@ -149,7 +149,7 @@ Partial Public Class FormationScreen
 
         Me.cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
         With Me.cPort
-            .Round = 14
+            .FontSize = 14
             .SetBackground(Disp.Image)
             .Caption = "港に戻る"
         End With
@@ -169,18 +169,18 @@ Partial Public Class FormationScreen
 
         Me.cList = New ItemListBox(New Point(345, 25), Disp.Image, False)
         With Me.cList
-            .margin = False
-            .linemax = 11
-            .setimage(GameData.Images.GetBitmap("スクロール"))
+            .FlickEnabled = False
+            .VisibleRows = 11
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
             .Visible = False
         End With
         Disp.Controls.Add(Me.cList)
 
         Me.cSubList1 = New ItemListBox(New Point(345, 250), Disp.Image, False)
         With Me.cSubList1
-            .margin = False
-            .linemax = 15
-            .setimage(GameData.Images.GetBitmap("スクロール"))
+            .FlickEnabled = False
+            .VisibleRows = 15
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
             .Visible = False
         End With
         Disp.Controls.Add(Me.cSubList1)
@@ -189,18 +189,18 @@ Partial Public Class FormationScreen
         For i As Integer = 0 To Me.cSubList2.Length - 1
             Me.cSubList2(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
             With Me.cSubList2(i)
-                .Round = 14
+                .FontSize = 14
                 .SetBackground(Disp.Image)
                 .Caption = text(i)
-                .indexed = i + 1
-                AddHandler .ButtonClicked, AddressOf drawpart
+                .Value = i + 1
+                AddHandler .Clicked, AddressOf drawpart
             End With
             Disp.Controls.Add(Me.cSubList2(i))
         Next
 
         Me.cCMD = New ActionButton(New Point(965, 562), New Size(150, 25))
         With Me.cCMD
-            .Round = 14
+            .FontSize = 14
             .SetBackground(Disp.Image)
             .Caption = "決定"
             .Visible = False
@@ -209,7 +209,7 @@ Partial Public Class FormationScreen
 
         Me.cCancel = New ActionButton(New Point(795, 562), New Size(150, 25))
         With Me.cCancel
-            .Round = 14
+            .FontSize = 14
             .SetBackground(Disp.Image)
             .Caption = "戻る"
             .Visible = False
@@ -234,7 +234,7 @@ Partial Public Class FormationScreen
             Disp.Controls.Add(Me.cEquipment(i))
         Next
 
-        AddHandler Me.cCancel.Clicked, AddressOf cancelclick
+        AddHandler Me.cCancel.Clicked, AddressOf ReturnToMenu
     End Sub
 
     Private Sub returnport() Handles cPort.Clicked
@@ -252,7 +252,7 @@ Partial Public Class FormationScreen
         Me.cSubList1.Visible = False
 
         Me.cCMD.Visible = Not tf
-        Me.cCMD.enablesetimage = False
+        Me.cCMD.Active = False
         Me.cCancel.Visible = Not tf
 
         For index = 0 To Me.cEquipment.Length - 1
@@ -269,22 +269,22 @@ Partial Public Class FormationScreen
         Select Case Me.TargetKind
             Case ScreenMode.Members
                 Dim item1 As ArrayList = GameData.Progress.BuildMemberRows(False)
-                Me.cList.linemax = 16
-                Me.cList.draw(GameData.Table.GetColumns("メンバー"), item1)
+                Me.cList.VisibleRows = 16
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), item1)
                 Me.cList.Visible = True
                 For i As Integer = 0 To Me.cEquipment.Length - 1
                     Me.viewequipment(0, i, False)
                     Me.cEquipment(i).Visible = True
                 Next
             Case ScreenMode.Crew
-                Me.cList.linemax = 11
-                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewList()
-                Me.cList.draw(GameData.Table.GetColumns("船員"), item1)
+                Me.cList.VisibleRows = 11
+                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildBuildingRows()
+                Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
                 Me.cList.Visible = True
             Case ScreenMode.Formation
-                Me.cList.linemax = 11
+                Me.cList.VisibleRows = 11
                 Dim item1 As ArrayList = GameData.Progress.BuildCrewRows(True)
-                Me.cList.draw(GameData.Table.GetColumns("編成"), item1)
+                Me.cList.SetItems(GameData.Table.GetColumns("編成"), item1)
                 Me.cList.Visible = True
         End Select
 
@@ -294,7 +294,7 @@ Partial Public Class FormationScreen
         Dim rec As Rectangle = New Rectangle(250, 562, 200, 25)
         Dim fmt As Font = New Font("MS UI Gothic", 14)
         Using gr As Graphics = Graphics.FromImage(Disp.Image)
-            gr.DrawImage(GameData.Images.GetBitmap("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
+            gr.DrawImage(GameData.Images.GetImage("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
 
             If cpid > 0 Then
                 Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), rec.Size, Color.Black, 50)
@@ -324,7 +324,7 @@ Partial Public Class FormationScreen
         Dim fmt As Font = New Font("MS UI Gothic", 12)
 
         Using gr As Graphics = Graphics.FromImage(Me.cEquipment(cpart).Image)
-            gr.DrawImage(GameData.Images.GetBitmap("編成"), 0, 0, _
+            gr.DrawImage(GameData.Images.GetImage("編成"), 0, 0, _
                 New Rectangle(Me.cEquipment(cpart).Left - 320, Me.cEquipment(cpart).Top - 0, Me.cEquipment(cpart).Width, Me.cEquipment(cpart).Height), GraphicsUnit.Pixel)
             If disable = False Then
                 Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Black, 50)
@@ -350,8 +350,8 @@ Partial Public Class FormationScreen
                     name = ""
                     weight = GameData.Player.FindEquippedEntryId(cpid, CType(cpart, PartyRoster.ResourceKind))
                     If weight > 0 Then
-                        Dim tmp4 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Price)
-                        Dim tmp3 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Slot)
+                        Dim tmp4 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Critical)
+                        Dim tmp3 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Durability)
                         Dim tmp5 As Integer
                         Dim tmp_hit As Integer
                         Dim tmp_weight As Integer
@@ -361,7 +361,7 @@ Partial Public Class FormationScreen
                         Select Case cpart
                             Case 0 '武器
                                 Dim itda As ShipRecord = GameData.Index.GetSection11Record(GameData.Player.GetItemIdOfEntry(weight))
-                                Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Critical)
+                                Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Hit)
 
                                 If tmp9 = 0 Then tmp9 = 2 Else tmp9 = 2 + tmp9 * 3
                                 Calc.DrawText(gr, "攻撃=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & " 命中=" & CStr(tmp_hit) & " 会心=" & CStr(tmp9), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
@@ -392,7 +392,7 @@ Partial Public Class FormationScreen
         rec = New Rectangle(550, 25, 240, 400)
 
         Using gr As Graphics = Graphics.FromImage(Disp.Image)
-            gr.DrawImage(GameData.Images.GetBitmap("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
+            gr.DrawImage(GameData.Images.GetImage("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
 
             If cpid > 0 Then
                 Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), New Size(rec.Width, rec.Height), Color.Black, 50)
@@ -408,8 +408,8 @@ Partial Public Class FormationScreen
                     job = si.Note
                 End If
 
-                Dim bmpsize As Size = GameData.Images.GetBitmapSize("縮小" & job)
-                gr.DrawImage(GameData.Images.GetBitmap("縮小" & job), 320 + rec.Left, 0 + rec.Top + (49 - bmpsize.Height), New Rectangle(0, 0, bmpsize.Width, bmpsize.Height), GraphicsUnit.Pixel)
+                Dim bmpsize As Size = GameData.Images.GetImageSize("縮小" & job)
+                gr.DrawImage(GameData.Images.GetImage("縮小" & job), 320 + rec.Left, 0 + rec.Top + (49 - bmpsize.Height), New Rectangle(0, 0, bmpsize.Width, bmpsize.Height), GraphicsUnit.Pixel)
 
                 Dim scstr(13) As String
                 Dim cs As StatBlock = GameData.Progress.GetSailor(cpid)
@@ -424,7 +424,7 @@ Partial Public Class FormationScreen
                 Dim cnt As Integer = 0
                 If xx.Count > 0 Then
                     For Each xt As Row In xx
-                        scstr(6 + cnt) = xt.line(0)
+                        scstr(6 + cnt) = xt.Cell(0)
                         cnt += 1
                     Next
                 End If
@@ -464,7 +464,7 @@ Partial Public Class FormationScreen
             Dim cnt As Integer = 0
 
             For Each xt As Row In xx
-                scstr(5 + cnt) = xt.line(cnt)
+                scstr(5 + cnt) = xt.Cell(0)
                 cnt += 1
             Next
 
@@ -505,7 +505,7 @@ Partial Public Class FormationScreen
     Private Sub selectlistValue(ByVal value As Integer, ByVal index As Integer) Handles cList.ItemPointed
         Select Case Me.TargetKind
             Case ScreenMode.Members
-                Dim t As Integer = CInt(Me.cList.getItemParam(value, "ID"))
+                Dim t As Integer = CInt(Me.cList.GetValue(value, "ID"))
                 For i As Integer = 0 To Me.cEquipment.Length - 1
                     Me.viewequipment(t, i, False)
                 Next
@@ -513,29 +513,29 @@ Partial Public Class FormationScreen
                 Me.viewequipmentinfo2(t)
                 Me.cDetailImage.Visible = True
             Case ScreenMode.Formation
-                Dim t As Integer = CInt(Me.cList.getItemParam(value, "ID"))
+                Dim t As Integer = CInt(Me.cList.GetValue(value, "ID"))
                 Me.viewequipmentinfo(t)
         End Select
     End Sub
 
     Private Sub selectlist2(ByVal value As Integer, ByVal index As Integer) Handles cList.SelectionChanged
-        If Me.cList.isSelect(value) = True Then
+        If Me.cList.IsChecked(value) = True Then
             Select Case Me.TargetKind
                 Case ScreenMode.Crew
-                    Me.TargetEquipmentKind = CType(Me.cList.getItemParam(value, "ID"), PartyRoster.ShipRole)
+                    Me.TargetEquipmentKind = CType(Me.cList.GetValue(value, "ID"), PartyRoster.ShipRole)
                     Dim item1 As ArrayList = GameData.Progress.BuildRoleRows(Me.TargetEquipmentKind)
-                    Me.cSubList1.draw(GameData.Table.GetColumns("船役職"), item1)
+                    Me.cSubList1.SetItems(GameData.Table.GetColumns("船役職"), item1)
                     Me.cSubList1.Visible = True
                 Case ScreenMode.Members
-                    Me.cPart = CInt(Me.cList.getItemParam(value, "ID"))
+                    Me.cPart = CInt(Me.cList.GetValue(value, "ID"))
                     For i As Integer = 0 To Me.cEquipment.Length - 1
                         Me.cEquipmentInfo(i) = GameData.Progress.GetResourceValue(Me.cPart, CType(i, PartyRoster.ResourceKind))
                     Next
                 Case ScreenMode.Formation
-                    Me.cPart = CInt(Me.cList.getItemParam(value, "ID"))
+                    Me.cPart = CInt(Me.cList.GetValue(value, "ID"))
                     Dim item1 As ArrayList = GameData.Progress.BuildSkillRows(Me.cPart)
                     If item1.Count > 0 Then
-                        Me.cSubList1.draw(GameData.Table.GetColumns("技リスト"), item1)
+                        Me.cSubList1.SetItems(GameData.Table.GetColumns("技リスト"), item1)
                         Me.cSubList1.Visible = True
                     Else
                         Me.cSubList1.Visible = False
@@ -555,7 +555,7 @@ Partial Public Class FormationScreen
                     Me.cSubList1.Visible = False
             End Select
         End If
-        Me.cCMD.enablesetimage = False
+        Me.cCMD.Active = False
     End Sub
 
     Private Sub equipment(ByVal sender As Object, ByVal mevnt As System.Windows.Forms.MouseEventArgs)
@@ -614,7 +614,7 @@ Partial Public Class FormationScreen
 
     Private Sub selectlistthink(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.ItemPointed
         If Me.TargetKind = ScreenMode.Formation Then
-            Dim thinkparam As Integer = CInt(Me.cSubList1.getItemParam(value, "ID"))
+            Dim thinkparam As Integer = CInt(Me.cSubList1.GetValue(value, "ID"))
             If thinkparam < 1000 Then
                 Dim effects As Collection = GameData.Progress.GetSkillEffects(thinkparam)
                 If effects.Count > 0 Then
@@ -683,17 +683,17 @@ Partial Public Class FormationScreen
     End Sub
 
     Private Sub selectlistcmd(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.SelectionChanged
-        If Me.cSubList1.isSelect(value) = True Then
+        If Me.cSubList1.IsChecked(value) = True Then
             Select Case Me.TargetKind
                 Case ScreenMode.Crew
-                    Me.cCMD.enablesetimage = True
-                    Me.cPart = CInt(Me.cSubList1.getItemParam(value, "ID"))
+                    Me.cCMD.Active = True
+                    Me.cPart = CInt(Me.cSubList1.GetValue(value, "ID"))
                 Case ScreenMode.Formation
-                    Me.SelectThink = CInt(Me.cSubList1.getItemParam(value, "ID"))
+                    Me.SelectThink = CInt(Me.cSubList1.GetValue(value, "ID"))
                     If GameData.Player.GetGold() >= GameData.Progress.GetSkillPower(Me.SelectThink) Then
-                        Me.cCMD.enablesetimage = True
+                        Me.cCMD.Active = True
                     Else
-                        Me.cCMD.enablesetimage = False
+                        Me.cCMD.Active = False
                     End If
                 Case ScreenMode.Members
             End Select
@@ -705,7 +705,7 @@ Partial Public Class FormationScreen
                     Me.SelectThink = 0
                 Case ScreenMode.Members
             End Select
-            Me.cCMD.enablesetimage = False
+            Me.cCMD.Active = False
         End If
     End Sub
 
@@ -720,8 +720,8 @@ Partial Public Class FormationScreen
                 GameData.Progress.ClearCrewRole(Me.cPart)
                 GameData.Progress.AssignRole(Me.cPart, Me.TargetEquipmentKind)
 
-                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewList()
-                Me.cList.draw(GameData.Table.GetColumns("船員"), item1)
+                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildBuildingRows()
+                Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
                 Me.cSubList1.Visible = False
             Case ScreenMode.Formation
                 Dim price As Integer = GameData.Progress.GetSkillPower(Me.SelectThink)
@@ -735,14 +735,14 @@ Partial Public Class FormationScreen
                 End If
 
                 Dim item1 As ArrayList = GameData.Progress.BuildCrewRows(True)
-                Me.cList.draw(GameData.Table.GetColumns("編成"), item1)
+                Me.cList.SetItems(GameData.Table.GetColumns("編成"), item1)
                 Me.cSubList1.Visible = False
                 Me.cPart = 0
                 Me.viewequipmentinfo(0)
                 GameData.DrawVoyageReport(Me.Disp)
         End Select
-        Me.cCMD.enablesetimage = False
-        Me.cCMD.clear()
+        Me.cCMD.Active = False
+        Me.cCMD.ResetState()
     End Sub
 
     Private Sub delegateOK() Handles cMSG.Closed

@@ -1,5 +1,8 @@
 Imports System.Drawing.Drawing2D
 
+' テスト (tests/Voyage.Tests) から GameData を使えるように。
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Voyage.Tests")>
+
 ''' <summary>
 ''' Shared game objects and constants, reachable from every form. The fields created with New exist
 ''' once the module is first touched.

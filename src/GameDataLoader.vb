@@ -38,11 +38,11 @@ Public Class GameDataLoader
         ' The path is built from the executable's folder, not the current directory, so it does
         ' not change with how the program is started.
         Dim GameDataPath As String = System.Windows.Forms.Application.StartupPath & "\Data\krpegamedatatrial.yrt"
-        Dim FileIn As Boolean = GameData.PackFileStore.FileExists(GameDataPath)
+        Dim FileIn As Boolean = GameData.Resources.FileExists(GameDataPath)
 
         If FileIn = True Then
 
-            Dim iByte As Byte() = GameData.PackFileStore.ReadFile(GameDataPath)
+            Dim iByte As Byte() = GameData.Resources.ReadAllBytes(GameDataPath)
 
             Dim iString() As String
 
@@ -529,6 +529,9 @@ Public Class GameDataLoader
     End Function
     Public Function GetSection9Records() As Collection
         Return Me.あいてむID
+    End Function
+    Public Function GetSection10Records() As Collection
+        Return Me.武器ID
     End Function
     Public Function GetSection11Records() As Collection
         Return Me.鎧ID

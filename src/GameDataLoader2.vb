@@ -11,7 +11,7 @@ Public Class GameDataLoader2
         Dim path As String = Application.StartupPath & "\Data\krpegamedatatrial.yrt"
         loaded = GameData.Resources.FileExists(path)
         If loaded Then
-            Dim raw() As Byte = GameData.Resources.ReadBytes(path)
+            Dim raw() As Byte = GameData.Resources.ReadAllBytes(path)
             Dim decoded() As Byte = Calc.Decrypt(raw, key)
             Dim text As String = System.Text.Encoding.Unicode.GetString(decoded, 0, decoded.Length)
             Dim fields() As String = text.Split(CChar(";"))

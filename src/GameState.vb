@@ -35,38 +35,38 @@ Public Class GameState
                 Dim tmp As Integer
 
                 Select Case kind
-                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.bxh(quest.gts)
-                    Case QuestKind.Subjugation : tmp = GameData.Progress.bxh(quest.gts)
-                    Case QuestKind.GuildSubjugation : tmp = GameData.Master.dks(quest.gts)
-                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.dkt(quest.gts)
-                    Case QuestKind.GuildExploration : tmp = GameData.Master.dkk(quest.gts)
-                    Case QuestKind.Exploration : tmp = GameData.Progress.bxj(quest.gts)
+                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.GetSailorGroup(quest.gts)
+                    Case QuestKind.Subjugation : tmp = GameData.Progress.GetSailorGroup(quest.gts)
+                    Case QuestKind.GuildSubjugation : tmp = GameData.Master.GetStoneLevel(quest.gts)
+                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.GetTalismanLevel(quest.gts)
+                    Case QuestKind.GuildExploration : tmp = GameData.Master.GetTileValue(quest.gts)
+                    Case QuestKind.Exploration : tmp = GameData.Progress.GetShipValue(quest.gts)
                 End Select
 
                 Select Case kind
 
                     '討伐
                     Case QuestKind.MonsterHunt
-                        Dim record As RecordLine = GameData.Index.cdg(quest.gtp)
-                        reportRow.wb(0, record.Label & "の討伐")
+                        Dim record As RecordLine = GameData.Index.GetSection15Record(quest.gtp)
+                        reportRow.SetCell(0, record.Label & "の討伐")
                         Exit Select
                     Case QuestKind.Subjugation
-                        Dim record As ElevenFieldRecord = GameData.Index.cdf(quest.gtp)
-                        reportRow.wb(0, record.Title & "の討伐")
+                        Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(quest.gtp)
+                        reportRow.SetCell(0, record.Title & "の討伐")
                         Exit Select
                         '依頼
                     Case QuestKind.GuildSubjugation
-                        Dim record As RecordLine = GameData.Index.cdg(GameData.Master.dkx(quest.gts))
-                        reportRow.wb(0, record.Label & "の討伐")
+                        Dim record As RecordLine = GameData.Index.GetSection15Record(GameData.Master.GetStoneSlot(quest.gts))
+                        reportRow.SetCell(0, record.Label & "の討伐")
                         Exit Select
                     Case QuestKind.GuildMonsterHunt
-                        Dim record As ElevenFieldRecord = GameData.Index.cdf(GameData.Master.dky(quest.gts))
-                        reportRow.wb(0, record.Title & "の討伐")
+                        Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(GameData.Master.GetTalismanSlot(quest.gts))
+                        reportRow.SetCell(0, record.Title & "の討伐")
                         Exit Select
                         '救助
                     Case QuestKind.Exploration, QuestKind.GuildExploration
-                        Dim record As ShipRecord = GameData.Index.cdc(tmp)
-                        reportRow.wb(0, record.Name & "の探索")
+                        Dim record As ShipRecord = GameData.Index.GetSection11Record(tmp)
+                        reportRow.SetCell(0, record.Name & "の探索")
                         Exit Select
 
                 End Select
@@ -77,42 +77,42 @@ Public Class GameState
                     Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
 
                         'ギルドの名前を表示
-                        reportRow.wb(1, GameData.Master.dmj(tmp) & "ギルド")
+                        reportRow.SetCell(1, GameData.Master.GetLocaleName(tmp) & "ギルド")
 
                         '目的地がギルドだけの場合表示したいので
-                        reportRow.wb(4, GameData.Master.dmj(tmp))
+                        reportRow.SetCell(4, GameData.Master.GetLocaleName(tmp))
 
                         '大まかな場所を表示
 
                     Case QuestKind.Exploration, QuestKind.Subjugation, QuestKind.MonsterHunt
 
 
-                        reportRow.wb(1, GameData.Progress.bwe(quest.gts))
+                        reportRow.SetCell(1, GameData.Progress.GetBaseName(quest.gts))
                         '目的地を省略している場合の処理
                         If quest.gts = 100 Then
-                            reportRow.wb(4, "")
+                            reportRow.SetCell(4, "")
 
                             'ギルドを表示
                         Else
 
-                            Dim stats As StatBlock = GameData.Progress.bxs(quest.gts)
-                            reportRow.wb(4, GameData.Master.dmj(stats.Slot13))
+                            Dim stats As StatBlock = GameData.Progress.GetSailor(quest.gts)
+                            reportRow.SetCell(4, GameData.Master.GetLocaleName(stats.Slot13))
                         End If
 
                     Case QuestKind.GuildExploration
-                        reportRow.wb(1, GameData.Master.dmj(GameData.Master.dkl(quest.gts)) & "ギルド")
-                        reportRow.wb(4, GameData.Master.dmj(GameData.Master.dkl(quest.gts)))
+                        reportRow.SetCell(1, GameData.Master.GetLocaleName(GameData.Master.GetTileLevel(quest.gts)) & "ギルド")
+                        reportRow.SetCell(4, GameData.Master.GetLocaleName(GameData.Master.GetTileLevel(quest.gts)))
 
                 End Select
                 '期日
-                reportRow.wb(2, quest.gtq & "日")
+                reportRow.SetCell(2, quest.gtq & "日")
                 '期限
                 If quest.gtr = 0 Then
-                    reportRow.wb(3, "")
+                    reportRow.SetCell(3, "")
                 Else
-                    reportRow.wb(3, quest.gtr & "日")
+                    reportRow.SetCell(3, quest.gtr & "日")
                 End If
-                reportRow.wb(5, quest.gtn)
+                reportRow.SetCell(5, quest.gtn)
                 rows.Add(reportRow)
             End With
         Next
@@ -135,25 +135,25 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        targetId = GameData.Progress.bxj(.gts)
-                        record = GameData.Index.cdc(targetId)
-                        areaId = GameData.Progress.bxk(.gts)
+                        targetId = GameData.Progress.GetShipValue(.gts)
+                        record = GameData.Index.GetSection11Record(targetId)
+                        areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.dkk(.gts)
-                        record = GameData.Index.cdc(targetId)
+                        targetId = GameData.Master.GetTileValue(.gts)
+                        record = GameData.Index.GetSection11Record(targetId)
                         'エリアのID
-                        areaId = GameData.Master.dmg(targetId)
+                        areaId = GameData.Master.GetTileSlot(targetId)
                     End If
                     If targetId <= 0 Then Exit For
-                    Dim cave As CaveDefinition = GameData.Index.cdb(areaId)
+                    Dim cave As CaveDefinition = GameData.Index.GetSection10Record(areaId)
 
                     Dim place As String = ""
                     'エリアの場所
-                    place = GameData.Master.dmj(cave.gkt) & "の" & cave.gks
+                    place = GameData.Master.GetLocaleName(cave.RegionId) & "の" & cave.Name
 
                     If .gtr = 0 Then
-                        If GameData.Player.cji(targetId) Then
+                        If GameData.Player.HasItemEntry(targetId) Then
                             place = Calc.AppendLine(place, "　(残)")
                         Else
                             place = Calc.AppendLine(place, "　(追加)")
@@ -174,19 +174,19 @@ Public Class GameState
         For i As Integer = 1 To turns
 
             '各ギルドのターン
-            GameData.Master.dmx()
+            GameData.Master.AdvancePlacementWear()
         Next
     End Sub
 
     Public Sub AddMoney(ByVal amount As Integer)
         If amount > 0 Then
-            GameData.Books.sw("お金")
+            GameData.Books.Play("お金")
             moneyCounter.AddValue(amount)
         End If
     End Sub
     Public Sub SubtractMoney(ByVal amount As Integer)
         If amount > 0 Then
-            GameData.Books.sw("お金")
+            GameData.Books.Play("お金")
             moneyCounter.Subtract(amount)
         End If
     End Sub
@@ -271,12 +271,12 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        areaId = GameData.Progress.bxk(.gts)
+                        areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.dkk(.gts)
+                        targetId = GameData.Master.GetTileValue(.gts)
                         'エリアのID
-                        areaId = GameData.Master.dmg(targetId)
+                        areaId = GameData.Master.GetTileSlot(targetId)
                     End If
                     If areaId = areaToFind Then
                         found = True
@@ -304,19 +304,19 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        areaId = GameData.Progress.bxk(.gts)
+                        areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.dkk(.gts)
+                        targetId = GameData.Master.GetTileValue(.gts)
                         'エリアのID
-                        areaId = GameData.Master.dmg(targetId)
+                        areaId = GameData.Master.GetTileSlot(targetId)
                     End If
                     If areaId = areaToFind Then
                         If kind = QuestKind.Exploration Then
-                            result = GameData.Progress.bxj(.gts)
+                            result = GameData.Progress.GetShipValue(.gts)
                             Exit For
                         ElseIf kind = QuestKind.GuildExploration Then
-                            result = GameData.Master.dkk(.gts)
+                            result = GameData.Master.GetTileValue(.gts)
                             Exit For
                         End If
                         Exit For
@@ -367,10 +367,10 @@ Public Class GameState
                     Case QuestKind.Subjugation
                         location = .gtp
                     Case QuestKind.GuildSubjugation
-                        location = GameData.Master.dkx(.gts)
+                        location = GameData.Master.GetStoneSlot(.gts)
 
                     Case QuestKind.GuildMonsterHunt
-                        location = GameData.Master.dky(.gts)
+                        location = GameData.Master.GetTalismanSlot(.gts)
                 End Select
 
             End With
@@ -391,34 +391,34 @@ Public Class GameState
                     Dim ownerGuild As Integer
                     Select Case kind
                         Case QuestKind.MonsterHunt
-                            ownerGuild = GameData.Progress.bxh(.gts)
+                            ownerGuild = GameData.Progress.GetSailorGroup(.gts)
                         Case QuestKind.Subjugation
-                            ownerGuild = GameData.Progress.bxh(.gts)
+                            ownerGuild = GameData.Progress.GetSailorGroup(.gts)
                         Case QuestKind.GuildSubjugation
-                            ownerGuild = GameData.Master.dks(.gts)
+                            ownerGuild = GameData.Master.GetStoneLevel(.gts)
                         Case QuestKind.GuildMonsterHunt
-                            ownerGuild = GameData.Master.dkt(.gts)
+                            ownerGuild = GameData.Master.GetTalismanLevel(.gts)
                     End Select
                     If ownerGuild = guildId Then
                         Dim reportRow As New Row(3)
-                        reportRow.wb(0, 0)
+                        reportRow.SetCell(0, 0)
                         Select Case kind
                             Case QuestKind.MonsterHunt
-                                Dim record As RecordLine = GameData.Index.cdg(.gtp)
-                                reportRow.wb(1, record.Label & "の討伐")
+                                Dim record As RecordLine = GameData.Index.GetSection15Record(.gtp)
+                                reportRow.SetCell(1, record.Label & "の討伐")
                                 Exit Select
                             Case QuestKind.Subjugation
-                                Dim record As ElevenFieldRecord = GameData.Index.cdf(.gtp)
-                                reportRow.wb(1, record.Title & "の討伐")
+                                Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(.gtp)
+                                reportRow.SetCell(1, record.Title & "の討伐")
                                 Exit Select
 
                             Case QuestKind.GuildSubjugation
-                                Dim record As RecordLine = GameData.Index.cdg(GameData.Master.dkx(.gts))
-                                reportRow.wb(1, record.Label & "の討伐")
+                                Dim record As RecordLine = GameData.Index.GetSection15Record(GameData.Master.GetStoneSlot(.gts))
+                                reportRow.SetCell(1, record.Label & "の討伐")
                                 Exit Select
                             Case QuestKind.GuildMonsterHunt
-                                Dim record As ElevenFieldRecord = GameData.Index.cdf(GameData.Master.dky(.gts))
-                                reportRow.wb(1, record.Title & "の討伐")
+                                Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(GameData.Master.GetTalismanSlot(.gts))
+                                reportRow.SetCell(1, record.Title & "の討伐")
                                 Exit Select
                         End Select
 
@@ -427,17 +427,17 @@ Public Class GameState
                             Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
 
 
-                                reportRow.wb(2, GameData.Master.dmj(guildId) & "ギルド")
+                                reportRow.SetCell(2, GameData.Master.GetLocaleName(guildId) & "ギルド")
 
-                                reportRow.wb(3, .gtn)
+                                reportRow.SetCell(3, .gtn)
 
                                 result.Add(reportRow)
 
                             Case QuestKind.Subjugation, QuestKind.MonsterHunt
 
-                                reportRow.wb(2, GameData.Progress.bwe(.gts))
+                                reportRow.SetCell(2, GameData.Progress.GetBaseName(.gts))
 
-                                reportRow.wb(3, .gtn)
+                                reportRow.SetCell(3, .gtn)
 
                                 result.Add(reportRow)
 
@@ -556,7 +556,7 @@ Public Class GameState
         playTypeCounter.SetValue(playMode)
         currentIslandCounter.SetValue(17)
         seedCounter.SetValue(Calc.RandomBetween(1, 100))
-        playClock.yq()
+        playClock.Reset()
         endingFlagCounter.SetValue(0)
         extraCounter1.SetValue(option1)
         extraCounter2.SetValue(option2)
@@ -573,12 +573,12 @@ Public Class GameState
 
                 Select Case kind
                     Case QuestKind.GuildExploration
-                        targetId = GameData.Master.dkk(.gts)
+                        targetId = GameData.Master.GetTileValue(.gts)
                 End Select
                 '動物救助,指名手配
                 Select Case kind
                     Case QuestKind.GuildExploration
-                        Dim record As ShipRecord = GameData.Index.cdc(targetId)
+                        Dim record As ShipRecord = GameData.Index.GetSection11Record(targetId)
 
                         '前の部屋のキーが表示されている場合救助は終了している
                         If record.Id = 342 Then
@@ -604,7 +604,7 @@ Public Class GameState
         currentIslandNameText = parts(3)
         currentIslandCounter.SetValue(CInt(parts(4)))
         seedCounter.SetValue(CInt(parts(5)))
-        playClock.yr(parts(6))
+        playClock.Restore(parts(6))
         endingFlagCounter.SetValue(CInt(parts(7)))
 
         If parts.Length >= 9 Then
@@ -640,10 +640,10 @@ Public Class GameState
         fields(2) = turnCounter.GetValue
         fields(3) = moneyCounter.GetValue
         fields(4) = currentIslandCounter.GetValue
-        fields(5) = GameData.Progress.bxu
-        fields(6) = GameData.Player.ciz
+        fields(5) = GameData.Progress.CountJoined
+        fields(6) = GameData.Player.GetEntryCount
         fields(7) = Now.ToString("yyyy/MM/dd HH:mm:ss")
-        fields(8) = playClock.ys(DateDiff(DateInterval.Second, lastSaveTime, Now))
+        fields(8) = playClock.AddAndFormat(DateDiff(DateInterval.Second, lastSaveTime, Now))
 
         fields(9) = assemblyVersion.Major & "." & assemblyVersion.Minor
 
@@ -660,7 +660,7 @@ Public Class GameState
         fields(3) = currentIslandNameText
         fields(4) = currentIslandCounter.GetValue
         fields(5) = seedCounter.GetValue
-        fields(6) = playClock.yp
+        fields(6) = playClock.SaveText
         fields(7) = endingFlagCounter.GetValue
         For Each quest As QuestEntry In quests
             fields(8) = fields(8) & quest.eyi & ":"

@@ -31,20 +31,87 @@ Public Class ItemTradeScreen
     Private infoRect As Rectangle
 
 
+    Public Sub New(ByRef owner As Form)
+        MyBase.New()
+
+        Disp = New PictureBox
+        Dim canvas As New Bitmap(owner.Width, owner.Height)
+        Using cg As Graphics = Graphics.FromImage(canvas)
+            cg.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
+            cg.DrawImage(GameData.Images.GetImage("洞窟探検"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
+        End Using
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = canvas
+            .Enabled = False
+            .Visible = True
+        End With
+        owner.Controls.Add(Disp)
+
+        'コマンド（見出しは Open で決める）
+        cCMD = New ActionButton(New Point(965, 562), New Size(150, 25))
+        With cCMD
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "入手する"
+        End With
+        Disp.Controls.Add(cCMD)
+
+        'すべてにチェック
+        cAllCheck = New ActionButton(New Point(665, 562), New Size(140, 25))
+        With cAllCheck
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "全てにチェック"
+        End With
+        Disp.Controls.Add(cAllCheck)
+
+        'チェックを反転
+        cReverse = New ActionButton(New Point(815, 562), New Size(140, 25))
+        With cReverse
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "チェックを反転"
+        End With
+        Disp.Controls.Add(cReverse)
+
+        'アイテムリスト(複数チェック)
+        cList = New ItemListBox(New Point(345, 25), Disp.Image, True)
+        With cList
+            .VisibleRows = 20
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+        End With
+        Disp.Controls.Add(cList)
+
+        tally = New Counter("王国見聞録", 0)
+
+        '価格に対する割合
+        identifyRate = 0.1
+        brokenSellRate = 0.5
+        brokenRepairRate = 0.3
+        cursedSellRate = 0.25
+        cursedRepairRate = 0.5
+
+        ' 情報欄は画面座標、背景は 洞窟探検 画像の座標（画像は x 320 に描いてある）
+        infoRect = New Rectangle(345, 500, 300, 60)
+        backSourceRect = New Rectangle(infoRect.Left - 320, infoRect.Top, infoRect.Width, infoRect.Height)
+    End Sub
+
     Private Function BuildAcquireList() As ArrayList
         Dim list As New ArrayList
 
         For Each item As Combatant In items
             With item
                 Dim row As New Row(5)
-                Dim ship As ShipRecord = GameData.Index.cdc(.Health)
-                row.wb(0, 0)
-                row.wb(1, ship.Name)
-                row.wb(2, GameData.Player.GetCategoryName(ship.Speed))
-                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Speed, EquipmentManager.StatKind.装備)
-                row.wb(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.装備, bonus))
-                row.wb(4, GetTraitText(.Serial))
-                row.wb(5, .Serial)
+                Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                row.SetCell(0, 0)
+                row.SetCell(1, ship.Name)
+                row.SetCell(2, GameData.Player.GetCategoryName(ship.Speed))
+                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Critical)
+                row.SetCell(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus))
+                row.SetCell(4, GetTraitText(.Serial))
+                row.SetCell(5, .Serial)
                 list.Add(row)
             End With
         Next
@@ -58,24 +125,24 @@ Public Class ItemTradeScreen
             With item
                 If .IsBroken = True OrElse .IsCursed = True Then
                     Dim row As New Row(7)
-                    Dim ship As ShipRecord = GameData.Index.cdc(.Health)
-                    row.wb(0, 0)
-                    row.wb(1, ship.Name)
-                    row.wb(2, GameData.Player.GetCategoryName(ship.Speed))
+                    Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                    row.SetCell(0, 0)
+                    row.SetCell(1, ship.Name)
+                    row.SetCell(2, GameData.Player.GetCategoryName(ship.Speed))
                     If .IsBroken = True Then
-                        row.wb(3, ship.Cargo * brokenSellRate)
-                        row.wb(4, ship.Cargo * brokenRepairRate)
+                        row.SetCell(3, ship.Cargo * brokenSellRate)
+                        row.SetCell(4, ship.Cargo * brokenRepairRate)
                     Else
-                        row.wb(3, ship.Cargo * cursedSellRate)
-                        row.wb(4, ship.Cargo * cursedRepairRate)
+                        row.SetCell(3, ship.Cargo * cursedSellRate)
+                        row.SetCell(4, ship.Cargo * cursedRepairRate)
                     End If
-                    row.wb(5, .GetStatusText)
+                    row.SetCell(5, .GetStatusText)
                     If .IsPoisoned = True Then
-                        row.wb(6, GetTraitText(.Serial))
+                        row.SetCell(6, GetTraitText(.Serial))
                     Else
-                        row.wb(6, "")
+                        row.SetCell(6, "")
                     End If
-                    row.wb(7, .Serial)
+                    row.SetCell(7, .Serial)
                     list.Add(row)
                 End If
             End With
@@ -89,16 +156,16 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 Select Case .Kind
-                    Case TimeSlot.SlotCategory.装備品, TimeSlot.SlotCategory.汎用品, TimeSlot.SlotCategory.未識別武器, TimeSlot.SlotCategory.補助
+                    Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                         If .IsPoisoned = False Then
                             Dim row As New Row(5)
-                            row.wb(0, 0)
-                            Dim ship As ShipRecord = GameData.Index.cdc(.Health)
-                            row.wb(1, ship.Name)
-                            row.wb(2, GameData.Player.GetCategoryName(ship.Speed))
-                            row.wb(3, ship.Cargo)
-                            row.wb(4, ship.Cargo * identifyRate)
-                            row.wb(5, .Serial)
+                            row.SetCell(0, 0)
+                            Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                            row.SetCell(1, ship.Name)
+                            row.SetCell(2, GameData.Player.GetCategoryName(ship.Speed))
+                            row.SetCell(3, ship.Cargo)
+                            row.SetCell(4, ship.Cargo * identifyRate)
+                            row.SetCell(5, .Serial)
                             list.Add(row)
                         End If
 
@@ -113,7 +180,7 @@ Public Class ItemTradeScreen
 
         For Each item As Combatant In items
             With item
-                If .Kind = TimeSlot.SlotCategory.固有Lv1 Then
+                If .Kind = TimeSlot.SlotCategory.KeyItem Then
                     If .IsCursed = False Then
                         If .IsBroken = False Then
                             removed = removed + 1
@@ -132,8 +199,8 @@ Public Class ItemTradeScreen
 
         For Each item As Combatant In items
             With item
-                If .Kind = TimeSlot.SlotCategory.召喚獣 Then
-                    Dim ship As ShipRecord = GameData.Index.cdc(.Health)
+                If .Kind = TimeSlot.SlotCategory.Treasure Then
+                    Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
                     If .IsCursed = True Then
                         experience += ship.Cargo * 0.75
                     ElseIf .IsBroken = True Then
@@ -162,21 +229,21 @@ Public Class ItemTradeScreen
         Dim repairList As ArrayList = BuildRepairList()
         If repairList.Count > 0 Then
             dij_SetRepair()
-            cList.adv(GameData.Table.yk("修理アイテム"), repairList)
+            cList.SetItems(GameData.Table.GetColumns("修理アイテム"), repairList)
         Else
             Dim identifyList As ArrayList = BuildIdentifyList() '識別一覧
             If identifyList.Count > 0 Then
                 '識別モード
                 mode = "識別"
-                cCMD.fxm = "鑑定する"
-                cList.adv(GameData.Table.yk("識別アイテム"), identifyList)
+                cCMD.Caption = "鑑定する"
+                cList.SetItems(GameData.Table.GetColumns("識別アイテム"), identifyList)
             Else
                 '売却モード
                 mode = "売却"
-                cCMD.fxm = "入手する"
+                cCMD.Caption = "入手する"
                 Dim acquireList As ArrayList = BuildAcquireList() '売却一覧
                 If acquireList.Count > 0 Then
-                    cList.adv(GameData.Table.yk("入手アイテム"), acquireList)
+                    cList.SetItems(GameData.Table.GetColumns("入手アイテム"), acquireList)
                 Else
                     showScreen = False
                 End If
@@ -189,7 +256,7 @@ Public Class ItemTradeScreen
             '背景を書き込んで表示
             GameData.DrawVoyageReport(Disp)
             Using g As Graphics = Graphics.FromImage(Disp.Image)
-                g.DrawImage(GameData.Images.rj("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
                 Disp.Refresh()
             End Using
 
@@ -208,7 +275,7 @@ Public Class ItemTradeScreen
 
     Private Sub dij_SetRepair()
         mode = "修理"
-        cCMD.fxm = "修理する"
+        cCMD.Caption = "修理する"
     End Sub
 
     Private Sub cCMD_Click() Handles cCMD.Clicked
@@ -219,15 +286,15 @@ Public Class ItemTradeScreen
         Dim resource As Integer = 0  'リソース
         Dim showScreen As Boolean = True    '表示するか否か
         Dim processed As Integer = 0 '処理数
-        For i As Integer = 0 To cList.fuh
+        For i As Integer = 0 To cList.LastIndex
             '処理
             Try
                 'データ
-                Dim id As Integer = cList.aeh(i, "ID")
+                Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.cdc(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
 
-                If cList.aei(i) = True Then
+                If cList.IsChecked(i) = True Then
                     '選択まま
 
                     Select Case mode
@@ -259,8 +326,8 @@ Public Class ItemTradeScreen
                         Case "識別"
                             resource += ship.Cargo
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.装備)
-                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.装備, bonus)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.Critical)
+                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
                                 resource += ship.Cargo * brokenSellRate
@@ -274,18 +341,18 @@ Public Class ItemTradeScreen
             End Try
         Next
 
-        GameData.Text.dnp(resource)
-        GameData.Text.dnq(cost)
+        GameData.Text.AddMoney(resource)
+        GameData.Text.SubtractMoney(cost)
         GameData.DrawVoyageReport(Disp)
 
         '再表示
         Select Case mode
             Case "識別"
                 mode = "売却"
-                cCMD.fxm = "入手する"
+                cCMD.Caption = "入手する"
                 Dim acquireList As ArrayList = BuildAcquireList()
                 If acquireList.Count > 0 Then
-                    cList.adv(GameData.Table.yk("入手アイテム"), acquireList)
+                    cList.SetItems(GameData.Table.GetColumns("入手アイテム"), acquireList)
                 Else
                     showScreen = False
                 End If
@@ -295,14 +362,14 @@ Public Class ItemTradeScreen
                 Dim identifyList As ArrayList = BuildIdentifyList() '識別一覧
                 If identifyList.Count > 0 Then
                     mode = "識別"
-                    cCMD.fxm = "鑑定する"
-                    cList.adv(GameData.Table.yk("識別アイテム"), identifyList)
+                    cCMD.Caption = "鑑定する"
+                    cList.SetItems(GameData.Table.GetColumns("識別アイテム"), identifyList)
                 Else
                     mode = "売却"
-                    cCMD.fxm = "入手する"
+                    cCMD.Caption = "入手する"
                     Dim acquireList As ArrayList = BuildAcquireList() '売却一覧
                     If acquireList.Count > 0 Then
-                        cList.adv(GameData.Table.yk("入手アイテム"), acquireList)
+                        cList.SetItems(GameData.Table.GetColumns("入手アイテム"), acquireList)
                     Else
                         showScreen = False
                     End If
@@ -327,15 +394,15 @@ Public Class ItemTradeScreen
         Dim showScreen As Boolean = True    '表示するか否か
         Dim processed As Integer = 0   '処理数
         Dim sellCount As Integer = 0
-        For i As Integer = 0 To cList.fuh
+        For i As Integer = 0 To cList.LastIndex
             '処理
             Try
                 'データ
-                Dim id As Integer = cList.aeh(i, "ID")
+                Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.cdc(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
 
-                If cList.aei(i) = True Then
+                If cList.IsChecked(i) = True Then
                     '選択まま
 
                     Select Case mode
@@ -356,8 +423,8 @@ Public Class ItemTradeScreen
                         Case "識別"
                             resource += ship.Cargo
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.装備)
-                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.装備, bonus)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.Critical)
+                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
                                 resource += ship.Cargo * brokenSellRate
@@ -375,7 +442,7 @@ Public Class ItemTradeScreen
             Dim drawFont As New Font("MS UI Gothic", 12)
 
 
-            g.DrawImage(GameData.Images.rj("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("洞窟探検"), infoRect.Left, infoRect.Top, backSourceRect, GraphicsUnit.Pixel)
 
             Calc.FillShade(g, infoRect.Location, infoRect.Size, Color.Black, 50)
             Dim labelWidth As Integer = 100
@@ -400,12 +467,12 @@ Public Class ItemTradeScreen
             Else
                 Calc.DrawText(g, cost, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 20, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
-            Calc.DrawText(g, GameData.Text.gkx, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 40, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+            Calc.DrawText(g, GameData.Text.Money, drawFont, New RectangleF(infoRect.Left + labelWidth, infoRect.Top + 40, infoRect.Width - labelWidth, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Disp.Refresh()
         End Using
 
         '実行可能かどうか
-        cCMD.fxs = GameData.Text.gkx + resource >= cost
+        cCMD.Active = GameData.Text.Money + resource >= cost
     End Sub
 
     Private Sub cList_Changed(ByVal index As Integer, ByVal state As Integer) Handles cList.SelectionChanged
@@ -429,77 +496,77 @@ Public Class ItemTradeScreen
                     Select Case category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             '武器
-                            If kind = EquipmentManager.StatKind.利き腕 Then
+                            If kind = EquipmentManager.StatKind.Attack Then
                                 If .Third = 1 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 5 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.生物 Then
+                            ElseIf kind = EquipmentManager.StatKind.Price Then
                                 If .Third = 2 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 4 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.装備 Then
+                            ElseIf kind = EquipmentManager.StatKind.Critical Then
                                 If .Third = 3 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 6 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.飛翔 Then
+                            ElseIf kind = EquipmentManager.StatKind.Weight Then
                                 If .Third = 7 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 8 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.脚 Then
+                            ElseIf kind = EquipmentManager.StatKind.Durability Then
                                 bonus = bonus + 1
                             End If
                         Case 9, 10, 11, 13, 14
                             '盾
-                            If kind = EquipmentManager.StatKind.利き腕 Then
+                            If kind = EquipmentManager.StatKind.Attack Then
                                 If .Third = 1 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 2 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.生物 Then
+                            ElseIf kind = EquipmentManager.StatKind.Price Then
                                 If .Third = 3 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 4 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.装備 Then
+                            ElseIf kind = EquipmentManager.StatKind.Critical Then
                                 If .Third = 5 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 6 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.脚 Then
+                            ElseIf kind = EquipmentManager.StatKind.Durability Then
                                 bonus = bonus + 1
                             End If
                         Case 12
                             '指輪
-                            If kind = EquipmentManager.StatKind.利き腕 Then
+                            If kind = EquipmentManager.StatKind.Attack Then
                                 If .Third = 5 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 6 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.生物 Then
+                            ElseIf kind = EquipmentManager.StatKind.Price Then
                                 If .Third = 1 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 2 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.装備 Then
+                            ElseIf kind = EquipmentManager.StatKind.Critical Then
                                 If .Third = 3 Then
                                     bonus = bonus + 1
                                 ElseIf .Third = 4 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.脚 Then
+                            ElseIf kind = EquipmentManager.StatKind.Durability Then
                                 bonus = bonus + 1
                             End If
 
@@ -508,7 +575,7 @@ Public Class ItemTradeScreen
             End With
         Next
 
-        If kind <> EquipmentManager.StatKind.脚 Then
+        If kind <> EquipmentManager.StatKind.Durability Then
             If bonus < -4 Then
                 bonus = -4
             ElseIf bonus > 4 Then
@@ -523,11 +590,11 @@ Public Class ItemTradeScreen
 
         Dim item As Combatant = items("ID" & serial)
         Select Case item.Kind
-            Case TimeSlot.SlotCategory.固有Lv2
-            Case TimeSlot.SlotCategory.固有Lv1
-            Case TimeSlot.SlotCategory.装備品, TimeSlot.SlotCategory.汎用品, TimeSlot.SlotCategory.未識別武器, TimeSlot.SlotCategory.補助
+            Case TimeSlot.SlotCategory.Material
+            Case TimeSlot.SlotCategory.KeyItem
+            Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                 '性格
-                Dim ship As ShipRecord = GameData.Index.cdc(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
                 For Each trait As CounterTrio In traits
                     With trait
                         If .Second = serial Then
@@ -615,8 +682,8 @@ Public Class ItemTradeScreen
 
     Private Sub cAllCheck_Click() Handles cAllCheck.Clicked
         '全てにチェック
-        For i As Integer = 0 To cList.fuh
-            cList.aej(i, True)
+        For i As Integer = 0 To cList.LastIndex
+            cList.SetChecked(i, True)
         Next
         DrawSummary()
     End Sub
@@ -624,8 +691,8 @@ Public Class ItemTradeScreen
 
     Private Sub cReverse_Click() Handles cReverse.Clicked
         '反転にチェック
-        For i As Integer = 0 To cList.fuh
-            cList.aej(i, Not cList.aei(i))
+        For i As Integer = 0 To cList.LastIndex
+            cList.SetChecked(i, Not cList.IsChecked(i))
         Next
         DrawSummary()
     End Sub

@@ -168,7 +168,7 @@ Public Class MainForm
 
             ' The data number loaded here must match the save counter's, or no screens are
             ' built.
-            GameData.Index.load("体験版 王国見聞録")
+            GameData.Index.LoadGameData("体験版 王国見聞録")
 
         End If
         '-------------------------------
@@ -198,7 +198,7 @@ Public Class MainForm
         End If
 
         '--------------------------------------------------------------------------
-        If (initSuccess AndAlso GameData.Save.GetValue() = GameData.Index.getDataNumber()) Then
+        If (initSuccess AndAlso GameData.Save.GetValue() = GameData.Index.GetStoredCount()) Then
 
             '-------------------------------
             ' 画面構築
@@ -328,10 +328,10 @@ Public Class MainForm
     Private Sub cCityMonsterEncountered(ByVal code As Integer) Handles cCity.MonsterEncountered
         ' Mode 1 marks battles started from the port. BattleEnded passes it back so the result
         ' returns to the port controller.
-        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.getStats(), code, 1)
+        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetConfig(), code, 1)
     End Sub
     Private Sub cCityPirateEncountered(ByVal code As Integer) Handles cCity.PirateEncountered
-        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.getStats(), code, 1)
+        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetConfig(), code, 1)
     End Sub
     Private Sub cCitySeaDeparted() Handles cCity.SeaDeparted
         fDisableForm = False ' フォームを操作できるようにする
@@ -340,21 +340,21 @@ Public Class MainForm
     Private Sub cJouneyMonsterEncountered(ByVal code As Integer) Handles cJouney.MonsterEncountered
         ' Mode 2 marks battles started during a voyage, so the result returns to the voyage
         ' view.
-        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.getStats(), code, 2)
+        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetConfig(), code, 2)
     End Sub
     Private Sub cJouneyPirateEncountered(ByVal code As Integer) Handles cJouney.PirateEncountered
-        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.getStats(), code, 2)
+        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetConfig(), code, 2)
     End Sub
     Private Sub cJouneyVoyageCompleted() Handles cJouney.VoyageCompleted
-        Dim stats As PlayerStats = GameData.CurrentVoyage.getStats()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
         ' Autosave runs only if autosave1 is on, Stat1 is above 0, the data numbers match, and
         ' savedNumber is no greater than either. CBool expects the "True"/"False" text written
         ' by CStr. The island is shown either way.
         If CBool(GameData.Sound("autosave1")) = True Then
             If stats.Stat1 > 0 Then
-                If GameData.Save.GetValue() = GameData.Index.getDataNumber() Then
-                    If GameData.Text.savedNumber <= GameData.Save.GetValue() Then
-                        If GameData.Text.savedNumber <= GameData.Index.getDataNumber() Then
+                If GameData.Save.GetValue() = GameData.Index.GetStoredCount() Then
+                    If GameData.Text.Turn <= GameData.Save.GetValue() Then
+                        If GameData.Text.Turn <= GameData.Index.GetStoredCount() Then
                             Me.cSaveLoad.save()
 
                         End If

@@ -35,6 +35,80 @@ Public Class MapDetailPanel
     Private P_Land_Rct As Rectangle, P_Tokusan_Rct As Rectangle, P_Ship_Rct As Rectangle, P_Zing_Rct As Rectangle, P_Arm_Rct As Rectangle, P_Irai_Rct As Rectangle
 
     ''' <summary>
+    ''' 情報画面を作ります。背景は「出航」だけで、左側に詳細、右側の上に種類のボタン、その下にリストを置きます。
+    ''' </summary>
+    Public Sub New(ByRef pForm As Form)
+        Disp = New PictureBox
+
+        Dim xBitmap As New Bitmap(pForm.Width, pForm.Height)
+        Using g As Graphics = Graphics.FromImage(xBitmap)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
+        End Using
+
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(pForm.Width, pForm.Height)
+            .Image = xBitmap
+            .Enabled = False
+            .Visible = True
+        End With
+        pForm.Controls.Add(Disp)
+
+        ' 詳細の描画領域（画面の座標）。島はその下 (100, 470) にミニマップも描く
+        P_Land_Rct = New Rectangle(10, 2, 300, 466)
+        P_Zing_Rct = New Rectangle(10, 10, 300, 370)
+        P_Ship_Rct = New Rectangle(10, 10, 300, 300)
+        P_Tokusan_Rct = New Rectangle(10, 10, 300, 50)
+        P_Arm_Rct = New Rectangle(10, 10, 300, 240)
+        P_Irai_Rct = New Rectangle(10, 10, 300, 200)
+
+        '港に戻る
+        cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
+        With cPort
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "港に戻る"
+        End With
+        Disp.Controls.Add(cPort)
+
+        'リスト
+        cList = New ItemListBox(New Point(345, 35), Disp.Image, False)
+        With cList
+            .FlickEnabled = False
+            .VisibleRows = 20
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+            .Visible = False
+        End With
+        Disp.Controls.Add(cList)
+
+        '種類のボタン（Tag にリスト名）
+        Dim names() As String = {"島", "船", "仲間", "アイテム", "依頼", "特産品"}
+        ReDim cOptionList(names.Length - 1)
+        For i As Integer = 0 To names.Length - 1
+            cOptionList(i) = New CellControl(New Point(345 + i * 110, 5), New Size(105, 25), CellControl.CheckBoxStyle.Radio, 0)
+            With cOptionList(i)
+                .FontSize = 14
+                .SetCheck(Disp.Image, GameData.Images.GetImage("check"), names(i), False, True)
+                .Tag = names(i)
+                AddHandler .Clicked, AddressOf OptionClicked
+            End With
+            Disp.Controls.Add(cOptionList(i))
+        Next i
+
+        Disp.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' 種類のボタンを押したとき、そのボタンだけを選んだ状態にしてリストを替えます。
+    ''' </summary>
+    Private Sub OptionClicked(ByVal sender As Object, ByVal e As MouseEventArgs)
+        For Each opt As CellControl In cOptionList
+            opt.Checked = (opt Is sender)
+        Next opt
+        ListChange(CStr(CType(sender, CellControl).Tag))
+    End Sub
+
+    ''' <summary>
     ''' リストを非表示にし、表示領域を前面に出します。
     ''' </summary>
     Public Sub ClearSelection()
@@ -78,18 +152,18 @@ Public Class MapDetailPanel
 
             Dim dList As ArrayList
             Select Case TypeName
-                Case "島" : dList = GameData.Master.MarineTitleList()
-                Case "船" : dList = GameData.CurrentVoyage.ShipInfoTitleList()
+                Case "島" : dList = GameData.Master.GetPartyRows()
+                Case "船" : dList = GameData.CurrentVoyage.BuildCityList()
                 Case "仲間" : dList = GameData.Progress.BuildPartyRows()
-                Case "アイテム" : dList = GameData.Player.ItemTitleList()
-                Case "依頼" : dList = GameData.Text.VisibleTitleList()
-                Case "特産品" : dList = GameData.Master.TokusanTitleList()
+                Case "アイテム" : dList = GameData.Player.BuildItemRows()
+                Case "依頼" : dList = GameData.Text.BuildReport()
+                Case "特産品" : dList = GameData.Master.GetPlacedRows()
                 Case Else : dList = New ArrayList
             End Select
 
             ' An empty result hides the list instead of writing it with no rows.
             If dList.Count > 0 Then
-                cList.Write(GameData.Table.GetListTitle(ListTitle), dList)
+                cList.SetItems(GameData.Table.GetColumns(ListTitle), dList)
                 cList.Visible = True
             Else
                 cList.Visible = False
@@ -105,7 +179,7 @@ Public Class MapDetailPanel
     Private Sub ListChange(ByVal id As Integer, ByVal OptInt As Integer) Handles cList.ItemPointed
         ' The event gives a row index. The record ID is read from that row's "ID" column, and
         ' CInt throws if the value is not numeric.
-        Dim mID As Integer = CInt(cList.GetTitle(id, "ID"))
+        Dim mID As Integer = CInt(cList.GetValue(id, "ID"))
         LisMakeDraw(mID)
     End Sub
 
@@ -142,7 +216,7 @@ Public Class MapDetailPanel
                     Calc.FillShade(g, DrawBackRct.Location, DrawBackRct.Size, Color.Black, 50)
                     Select Case StrList
                         Case "島"
-                            Dim PBInfo As Row = GameData.Master.LandProduction(mID)
+                            Dim PBInfo As Row = GameData.Master.BuildEquipmentRecord(mID)
                             Dim MriInfo As ExtendedRecord = GameData.Index.GetSection8Record(mID)
                             Dim ArrowStr As String = "矢印"
                             Dim DrawArrowPos As Point
@@ -169,11 +243,11 @@ Public Class MapDetailPanel
                             ' 49 px high (48 px icon plus a 1 px gap). An empty name skips its
                             ' row but keeps the row's place.
                             For i = 0 To 12 Step 3
-                                If PBInfo.Value(i) <> "" Then
-                                    g.DrawImage(GameData.Images.GetImage(PBInfo.Value(i)), DrawBackRct.Left + 1, DrawBackRct.Top + 1 + 49 * (i \ 3), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                                If PBInfo.Cell(i) <> "" Then
+                                    g.DrawImage(GameData.Images.GetImage(PBInfo.Cell(i)), DrawBackRct.Left + 1, DrawBackRct.Top + 1 + 49 * (i \ 3), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
 
-                                    Calc.DrawText(g, "生産量 = " & PBInfo.Value(i + 1), mFont, New RectangleF(DrawBackRct.Left + 50, DrawBackRct.Top + 1 + 49 * (i \ 3), DrawBackRct.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                                    Calc.DrawText(g, "倉庫数 = " & PBInfo.Value(i + 2), mFont, New RectangleF(DrawBackRct.Left + 50, DrawBackRct.Top + 25 + 49 * (i \ 3), DrawBackRct.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                    Calc.DrawText(g, "生産量 = " & PBInfo.Cell(i + 1), mFont, New RectangleF(DrawBackRct.Left + 50, DrawBackRct.Top + 1 + 49 * (i \ 3), DrawBackRct.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                    Calc.DrawText(g, "倉庫数 = " & PBInfo.Cell(i + 2), mFont, New RectangleF(DrawBackRct.Left + 50, DrawBackRct.Top + 25 + 49 * (i \ 3), DrawBackRct.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                 End If
                             Next
 
@@ -183,10 +257,10 @@ Public Class MapDetailPanel
                             Dim HaffHeight() As Integer = {48, 72, 96}
                             Dim jSize As Size, Pos As Integer = 0
                             For i = 15 To 17
-                                jSize = GameData.Images.GetSize(PBInfo.Value(i) & "東")
+                                jSize = GameData.Images.GetImageSize(PBInfo.Cell(i) & "東")
                                 Pos += HaffHeight(i - 15)
-                                g.DrawImage(GameData.Images.GetImage(PBInfo.Value(i) & "東"), DrawBackRct.Left + 1, DrawBackRct.Top + 250 + Pos - jSize.Height, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
-                                Calc.DrawText(g, PBInfo.Value(i), mFont, New RectangleF(DrawBackRct.Left + jSize.Width + 2, DrawBackRct.Top + 250 + Pos - 20, DrawBackRct.Width - jSize.Width - 2, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                g.DrawImage(GameData.Images.GetImage(PBInfo.Cell(i) & "東"), DrawBackRct.Left + 1, DrawBackRct.Top + 250 + Pos - jSize.Height, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
+                                Calc.DrawText(g, PBInfo.Cell(i), mFont, New RectangleF(DrawBackRct.Left + jSize.Width + 2, DrawBackRct.Top + 250 + Pos - 20, DrawBackRct.Width - jSize.Width - 2, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             Next i
                         Case "仲間"
                             Dim PiInfo As StatBlock = GameData.Progress.GetSailor(mID)
@@ -196,7 +270,7 @@ Public Class MapDetailPanel
                             ' ID 100 uses the player portrait. Other IDs use the note of their
                             ' job header.
                             If mID = 100 Then gStr = "プレイヤー" Else gStr = hInfo.Note
-                            jSize = GameData.Images.GetSize("縮小" & gStr)
+                            jSize = GameData.Images.GetImageSize("縮小" & gStr)
                             ' The portrait is bottom-aligned within the first 49 px.
                             g.DrawImage(GameData.Images.GetImage("縮小" & gStr), DrawBackRct.Left, DrawBackRct.Top + (49 - jSize.Height), New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
 
@@ -223,9 +297,9 @@ Public Class MapDetailPanel
                                 If 0 < ArmorID Then
                                     Dim aInfo As IdLabelPair = GameData.Index.GetSection7Record(ArmorID)
                                     Dim StateStr As String = "", rAtk As Integer, rDef As Integer, rAgl As Integer
-                                    Dim pwID As Integer = GameData.Player.GetEquippedItemId(mID, CType(i, PartyRoster.ResourceKind))
+                                    Dim pwID As Integer = GameData.Player.FindEquippedEntryId(mID, CType(i, PartyRoster.ResourceKind))
                                     If 0 < pwID Then
-                                        GameData.Player.GetItemState(pwID, StateStr, rAtk, rDef, rAgl)
+                                        GameData.Player.ReadEntryStats(pwID, StateStr, rAtk, rDef, rAgl)
                                         mEItem(i) = StateStr
                                     End If
                                 Else
@@ -241,7 +315,7 @@ Public Class MapDetailPanel
                             Dim ItemList As ArrayList = GameData.Progress.GetPerkRows(mID), ic As Integer = 0
                             If ItemList.Count > 0 Then
                                 For Each ai As Row In ItemList
-                                    StrData(3 + ic) = ai.Value(0)
+                                    StrData(3 + ic) = ai.Cell(0)
                                     ic += 1
                                 Next ai
                             End If
@@ -254,29 +328,29 @@ Public Class MapDetailPanel
                                 End If
                             Next
                         Case "船"
-                            Dim ustr As String = GameData.CurrentVoyage.ShipName(mID) & "東"
-                            Dim jSize As Size = GameData.Images.GetSize(ustr)
+                            Dim ustr As String = GameData.CurrentVoyage.GetCityName(mID) & "東"
+                            Dim jSize As Size = GameData.Images.GetImageSize(ustr)
                             ' The ship image is centred in the area by its own size.
                             g.DrawImage(GameData.Images.GetImage(ustr), DrawBackRct.Left + (DrawBackRct.Width - jSize.Width) \ 2, DrawBackRct.Top + (DrawBackRct.Height - jSize.Height) \ 2, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
                         Case "特産品"
-                            g.DrawImage(GameData.Images.GetImage(GameData.Master.Tokusan(mID)), DrawBackRct.Left + 1, DrawBackRct.Top + 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage(GameData.Master.GetPlacementName(mID)), DrawBackRct.Left + 1, DrawBackRct.Top + 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         Case "アイテム"
                             If mID > 0 Then
-                                Dim ArmList As ArrayList = GameData.Player.GetAlchemyList(mID)
+                                Dim ArmList As ArrayList = GameData.Player.BuildAffixRows(mID)
                                 If ArmList.Count > 0 Then
                                     Dim ai As Row, cc As Integer = 0
                                     For Each ai In ArmList
                                         ' Each alchemy part takes a 40 px row: a 27x40 icon
                                         ' with its name to the right.
-                                        g.DrawImage(GameData.Images.GetImage("錬金" & ai.Value(1)), P_Arm_Rct.Left, P_Arm_Rct.Top + cc * 40, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
-                                        Calc.DrawText(g, GameData.Player.GetItemName(ai.Value(1)), mFont, New RectangleF(P_Arm_Rct.Left + 30, P_Arm_Rct.Top + 40 * cc, P_Arm_Rct.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        g.DrawImage(GameData.Images.GetImage("錬金" & ai.Cell(1)), P_Arm_Rct.Left, P_Arm_Rct.Top + cc * 40, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
+                                        Calc.DrawText(g, GameData.Player.TranslateAffix(ai.Cell(1)), mFont, New RectangleF(P_Arm_Rct.Left + 30, P_Arm_Rct.Top + 40 * cc, P_Arm_Rct.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                         cc += 1
                                     Next ai
                                 End If
                             End If
                         Case "依頼"
                             If mID > 0 Then
-                                Calc.DrawText(g, GameData.Text.GetInformation(mID), mFont, New RectangleF(DrawBackRct.Left + 1, DrawBackRct.Top + 1, DrawBackRct.Width, DrawBackRct.Height), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(g, GameData.Text.DescribeEntry(mID), mFont, New RectangleF(DrawBackRct.Left + 1, DrawBackRct.Top + 1, DrawBackRct.Width, DrawBackRct.Height), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             End If
                     End Select
                     mFont.Dispose()

@@ -126,7 +126,7 @@ Public Class NavalBattleScreen
         Dim list As ArrayList = New ArrayList
         item = New Row(6)
         With item
-            .wb(0, CStr(0)) : .wb(1, GetTacticName(Tactic.Flee)) : .wb(2, "") : .wb(3, CStr(GetSuccessRate(Tactic.Flee))) : .wb(4, "") : .wb(5, "") : .wb(6, CStr(1))
+            .SetCell(0, CStr(0)) : .SetCell(1, GetTacticName(Tactic.Flee)) : .SetCell(2, "") : .SetCell(3, CStr(GetSuccessRate(Tactic.Flee))) : .SetCell(4, "") : .SetCell(5, "") : .SetCell(6, CStr(1))
         End With
         list.Add(item)
 
@@ -142,11 +142,11 @@ Public Class NavalBattleScreen
                 Flag = False
                 Select Case i
                     Case Tactic.Taunt, Tactic.PowerStrike, Tactic.Truce
-                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                             If i = Tactic.PowerStrike Then
                                 If myPersonnel.Stat7 > 0 Then Flag = True
                             ElseIf i = Tactic.Truce Then
-                                If GameData.Text.gkx > 0 Then Flag = True
+                                If GameData.Text.Money > 0 Then Flag = True
                             Else
                                 Flag = True
                             End If
@@ -154,7 +154,7 @@ Public Class NavalBattleScreen
                             limit = "無制限"
                         End If
                     Case Tactic.ShortRest
-                        If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_K) <> "なし" Then
+                        If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
                             If myTacticUses(i - 5).GetValue = 1 Then
                                 If myPersonnel.Stat8 > 0 Then
                                     Flag = True
@@ -186,13 +186,13 @@ Public Class NavalBattleScreen
                     Call GetTacticDescription(CType(i, Tactic), desc(0), desc(1))
                     item = New Row(6)
                     With item
-                        .wb(0, CStr(0)) : .wb(1, GetTacticName(CType(i, Tactic))) : .wb(2, limit) : .wb(3, CStr(rate)) : .wb(4, desc(0)) : .wb(5, desc(1)) : .wb(6, CStr(i))
+                        .SetCell(0, CStr(0)) : .SetCell(1, GetTacticName(CType(i, Tactic))) : .SetCell(2, limit) : .SetCell(3, CStr(rate)) : .SetCell(4, desc(0)) : .SetCell(5, desc(1)) : .SetCell(6, CStr(i))
                     End With
                     list.Add(item)
                 End If
             Next i
         Else
-            If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_K) <> "なし" Then
+            If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
                 If myTacticUses(0).GetValue = 1 Then
                     If myPersonnel.Stat8 > 0 Then
                         limit = "1"
@@ -200,7 +200,7 @@ Public Class NavalBattleScreen
                         Call GetTacticDescription(Tactic.ShortRest, desc(0), desc(1))
                         item = New Row(6)
                         With item
-                            .wb(0, CStr(0)) : .wb(1, GetTacticName(Tactic.ShortRest)) : .wb(2, limit) : .wb(3, CStr(rate)) : .wb(4, desc(0)) : .wb(5, desc(1)) : .wb(6, CStr(Tactic.ShortRest))
+                            .SetCell(0, CStr(0)) : .SetCell(1, GetTacticName(Tactic.ShortRest)) : .SetCell(2, limit) : .SetCell(3, CStr(rate)) : .SetCell(4, desc(0)) : .SetCell(5, desc(1)) : .SetCell(6, CStr(Tactic.ShortRest))
                         End With
                         list.Add(item)
                     End If
@@ -236,7 +236,7 @@ Public Class NavalBattleScreen
                     Call GetTacticDescription(CType(i, Tactic), desc(0), desc(1))
                     item = New Row(6)
                     With item
-                        .wb(0, CStr(0)) : .wb(1, GetTacticName(CType(i, Tactic))) : .wb(2, limit) : .wb(3, CStr(rate)) : .wb(4, desc(0)) : .wb(5, desc(1)) : .wb(6, CStr(i))
+                        .SetCell(0, CStr(0)) : .SetCell(1, GetTacticName(CType(i, Tactic))) : .SetCell(2, limit) : .SetCell(3, CStr(rate)) : .SetCell(4, desc(0)) : .SetCell(5, desc(1)) : .SetCell(6, CStr(i))
                     End With
                     list.Add(item)
                 End If
@@ -253,7 +253,7 @@ Public Class NavalBattleScreen
 
     Private Function GetSuccessRate(e As Tactic) As Integer
         Dim retv As Integer = 100
-        Dim cf As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) \ 5
+        Dim cf As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) \ 5
         Select Case e
             Case Tactic.Flee
                 retv = 20
@@ -606,7 +606,7 @@ Public Class NavalBattleScreen
 
     Private Sub SetupShipTurn()
         Dim shipSize As Size
-        shipSize = GameData.Images.rl(mySeaship.Text & "東")
+        shipSize = GameData.Images.GetImageSize(mySeaship.Text & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = 40 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 180 : myShipArc.ArcHeight = 80
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -615,7 +615,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyTurn()
         Dim shipSize As Size
-        shipSize = GameData.Images.rl(myEnemySeatype.Text & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Text & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = -40 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 180 : myEnemyArc.ArcHeight = 80
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -624,7 +624,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupShipBoarding()
         Dim shipSize As Size
-        shipSize = GameData.Images.rl(mySeaship.Text & "東")
+        shipSize = GameData.Images.GetImageSize(mySeaship.Text & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = -120 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 300 : myShipArc.ArcHeight = 40
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -633,7 +633,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyBoarding()
         Dim shipSize As Size
-        shipSize = GameData.Images.rl(myEnemySeatype.Text & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Text & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = 120 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 300 : myEnemyArc.ArcHeight = 40
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -642,7 +642,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupShipGunnery()
         Dim shipSize As Size
-        shipSize = GameData.Images.rl(mySeaship.Text & "東")
+        shipSize = GameData.Images.GetImageSize(mySeaship.Text & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = 0 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 60 : myShipArc.ArcHeight = 100
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -651,7 +651,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyGunnery()
         Dim shipSize As Size
-        shipSize = GameData.Images.rl(myEnemySeatype.Text & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Text & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = 0 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 60 : myEnemyArc.ArcHeight = 100
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -660,13 +660,13 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupMonsterCharge()
         Dim monsterSize As Size
-        monsterSize = GameData.Images.rl(myEnemy.guo)
+        monsterSize = GameData.Images.GetImageSize(myEnemy.guo)
         myMonsterArc.Step = 30 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
         myMonsterArc.Range = 360 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
     End Sub
     Private Sub SetupMonsterDive()
         Dim monsterSize As Size
-        monsterSize = GameData.Images.rl(myEnemy.guo)
+        monsterSize = GameData.Images.GetImageSize(myEnemy.guo)
         myMonsterArc.Step = 0 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
         myMonsterArc.Range = 0 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
     End Sub
@@ -679,7 +679,7 @@ Public Class NavalBattleScreen
         arms = 0
         Dim repi As Integer
         Dim sr As Territory
-        sr = GameData.Index.ccw(myPersonnel.Stat2)
+        sr = GameData.Index.GetSection5Record(myPersonnel.Stat2)
         Damage = Calc.RandomBetween(sr.Level \ 2, sr.Level)
         If Damage = 0 Then Damage = 1
         If myPersonnel.Stat11 > myPersonnel.Stat12 Then
@@ -687,7 +687,7 @@ Public Class NavalBattleScreen
         Else
             arms = myPersonnel.Stat11
         End If
-        repi = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_E)
+        repi = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
         Dim rst As Integer = myEnemySeatype.Value7 * mySeaship.Value14
 
         Dim i As Integer
@@ -711,7 +711,7 @@ Public Class NavalBattleScreen
         arms = 0
         Dim repi As Integer
         Dim sr As Territory
-        sr = GameData.Index.ccw(myEnemyShip.gtx)
+        sr = GameData.Index.GetSection5Record(myEnemyShip.gtx)
         Damage = Calc.RandomBetween(sr.Level \ 2, sr.Level)
         If Damage = 0 Then Damage = 1
 
@@ -736,7 +736,7 @@ Public Class NavalBattleScreen
         Dim retv As Integer
         Dim Damage As Integer
         Damage = 0
-        Dim repi As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) / myEnemyShip.guc
+        Dim repi As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) / myEnemyShip.guc
         If repi > 3 Then
             repi = 3
         ElseIf repi < 0.3 Then
@@ -763,7 +763,7 @@ Public Class NavalBattleScreen
         Dim Damage As Integer
         Damage = 0
 
-        Dim repi As Double = myEnemyShip.guc / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H)
+        Dim repi As Double = myEnemyShip.guc / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
         If repi > 3 Then
             repi = 3
         ElseIf repi < 0.3 Then
@@ -822,7 +822,7 @@ Public Class NavalBattleScreen
             Case 0
                 Select Case enemyAction
                     Case 0
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) >= myEnemyShip.guc Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemyShip.guc Then
                             amount = GetEnemyCrewLoss()
                             myEnemyShip.gtz = myEnemyShip.gtz - amount
                             msg = myEnemyShip.guj & "の" & CStr(amount) & "人が怪我しました"
@@ -852,7 +852,7 @@ Public Class NavalBattleScreen
                             msg = myEnemyShip.guj & "は砲弾がない"
                         End If
                     Case 2
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 10 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 10 * mySeaship.Value7))
                         Dim f1 As Boolean = False
                         Select Case myEnemySeatype.Value2
                             Case 1
@@ -879,7 +879,7 @@ Public Class NavalBattleScreen
                         msg = myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
                     Case 1
                         Dim sr As Territory
-                        sr = GameData.Index.ccw(myPersonnel.Stat2)
+                        sr = GameData.Index.GetSection5Record(myPersonnel.Stat2)
                         If sr.Level >= myEnemyShip.gue Then
                             amount = GetShipGunDamage()
                             myEnemyShip.gud = myEnemyShip.gud - amount
@@ -912,7 +912,7 @@ Public Class NavalBattleScreen
             Case 2
                 Select Case enemyAction
                     Case 0
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 15 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * mySeaship.Value7))
                         Dim f1 As Boolean = False
                         Select Case myEnemySeatype.Value2
                             Case 1
@@ -942,12 +942,12 @@ Public Class NavalBattleScreen
         Using g = Graphics.FromImage(Disp.Image)
             Dim i As Integer
             For i = 1 To frames
-                g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
                 Select Case myAction
                     Case 0
                         DrawShipArc(g, i)
                         If i = myShipArc.Range \ myShipArc.Step AndAlso enemyAction <> 1 Then
-                            GameData.Books.sw("白兵") '//白兵音
+                            GameData.Books.Play("白兵") '//白兵音
                         End If
                         If i >= myShipArc.Range * 2 \ myShipArc.Step Then over = True
                     Case 1
@@ -955,22 +955,22 @@ Public Class NavalBattleScreen
                             DrawShipArc(g, i)
                         ElseIf enemyAction = 1 AndAlso i < myShipArc.Range \ myShipArc.Step + 7 Then
                             If i = myShipArc.Range \ myShipArc.Step + 1 Then
-                                GameData.Books.sw("発射") '//発射音
+                                GameData.Books.Play("発射") '//発射音
                             End If
                             DrawShipArc(g, i, False)
                             Dim shotA As Point
                             shotA.X = myShipArc.OriginX + myShipArc.Position.X + (i - myShipArc.Range \ myShipArc.Step + 1) * 55
                             shotA.Y = myShipArc.OriginY + myShipArc.Position.Y
-                            g.DrawImage(GameData.Images.rj("砲弾1"), shotA.X, shotA.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage("砲弾1"), shotA.X, shotA.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                         ElseIf i < myShipArc.Range \ myShipArc.Step + 5 Then
                             If i = myShipArc.Range \ myShipArc.Step + 1 Then
-                                GameData.Books.sw("発射") '//発射音
+                                GameData.Books.Play("発射") '//発射音
                             End If
                             DrawShipArc(g, i, False)
                             Dim shotC As Point
                             shotC.X = myShipArc.OriginX + myShipArc.Position.X + (i - myShipArc.Range \ myShipArc.Step + 1) * 40
                             shotC.Y = myShipArc.OriginY + myShipArc.Position.Y + (i - myShipArc.Range \ myShipArc.Step + 1) * 15
-                            g.DrawImage(GameData.Images.rj("砲弾1"), shotC.X, shotC.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage("砲弾1"), shotC.X, shotC.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                         Else
                             over = True
                             DrawShipArc(g, i)
@@ -983,32 +983,32 @@ Public Class NavalBattleScreen
                     Case 0
                         DrawEnemyArc(g, i)
                         If myAction = 2 AndAlso i = myEnemyArc.Range \ myEnemyArc.Step Then
-                            GameData.Books.sw("白兵") '//白兵音
+                            GameData.Books.Play("白兵") '//白兵音
                         End If
                     Case 1
                         If i <= myEnemyArc.Range \ myEnemyArc.Step Then
                             DrawEnemyArc(g, i)
                         ElseIf myAction = 1 AndAlso i < myEnemyArc.Range \ myEnemyArc.Step + 7 Then
                             If i = myEnemyArc.Range \ myEnemyArc.Step + 1 Then
-                                GameData.Books.sw("発射") '//発射音
+                                GameData.Books.Play("発射") '//発射音
                             End If
                             DrawEnemyArc(g, i, False)
                             Dim shotB As Point
                             shotB.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 55
                             shotB.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y
                             If myEnemyShip.gua > 0 Then
-                                g.DrawImage(GameData.Images.rj("砲弾1"), shotB.X, shotB.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                                g.DrawImage(GameData.Images.GetImage("砲弾1"), shotB.X, shotB.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                             End If
                         ElseIf i < myEnemyArc.Range \ myEnemyArc.Step + 5 Then
                             If i = myEnemyArc.Range \ myEnemyArc.Step + 1 Then
-                                GameData.Books.sw("発射") '//発射音
+                                GameData.Books.Play("発射") '//発射音
                             End If
                             DrawEnemyArc(g, i, False)
                             Dim shotD As Point
                             shotD.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 40
                             shotD.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y + (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 15
                             If myEnemyShip.gua > 0 Then
-                                g.DrawImage(GameData.Images.rj("砲弾1"), shotD.X, shotD.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                                g.DrawImage(GameData.Images.GetImage("砲弾1"), shotD.X, shotD.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                             End If
                         Else
                             DrawEnemyArc(g, i)
@@ -1025,17 +1025,17 @@ Public Class NavalBattleScreen
 
             If myAction = 1 Then
                 myPersonnel.Stat12 = myPersonnel.Stat12 - myPersonnel.Stat11
-                If myPersonnel.Stat12 <= 0 Then myPart(1).fxs = False
+                If myPersonnel.Stat12 <= 0 Then myPart(1).Active = False
             End If
 
             If myPersonnel.Stat7 = 0 Then
-                myPart(0).fxs = False
+                myPart(0).Active = False
             End If
 
             If enemyAction = 1 Then
                 myEnemyShip.gua = myEnemyShip.gua - myEnemyShip.gty
             End If
-            g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
             DrawEnemyShip(g)
             DrawShipInfo(g)
@@ -1056,12 +1056,12 @@ Public Class NavalBattleScreen
 
         Dim p As String = myEnemySeatype.Text & GetEnemyDirection(myEnemyArc.Angle)
         Dim imageSize As Size
-        imageSize = GameData.Images.rl(p)
+        imageSize = GameData.Images.GetImageSize(p)
         If myEnemyArc.PreviousPosition.X = myEnemyArc.Position.X AndAlso myEnemyArc.PreviousPosition.Y = myEnemyArc.Position.Y Then
-            e.DrawImage(GameData.Images.rj(p), myEnemyArc.OriginX + myEnemyArc.PreviousPosition.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+            e.DrawImage(GameData.Images.GetImage(p), myEnemyArc.OriginX + myEnemyArc.PreviousPosition.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
             Exit Sub
         End If
-        e.DrawImage(GameData.Images.rj(p), myEnemyArc.OriginX + myEnemyArc.Position.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(p), myEnemyArc.OriginX + myEnemyArc.Position.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         If myEnemyArc.PreviousPosition.X = 0 AndAlso myEnemyArc.PreviousPosition.Y = 0 Then myEnemyArc.PreviousPosition = myEnemyArc.Position
 
         If advance = True Then
@@ -1110,7 +1110,7 @@ Public Class NavalBattleScreen
             frames = shipFrames
         End If
 
-        cz = (myEnemy.gum * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H)
+        cz = (myEnemy.gum * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
         If cz > 3 Then
             cz = 3
         ElseIf cz < 0.3 Then
@@ -1122,7 +1122,7 @@ Public Class NavalBattleScreen
             Case 0
                 Select Case enemyAction
                     Case 1
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_H) >= myEnemy.gum * 2 Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemy.gum * 2 Then
                             amount = 0
                             For i = 1 To myPersonnel.Stat7
                                 If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
@@ -1203,7 +1203,7 @@ Public Class NavalBattleScreen
                     Case 0
                         Dim Hit As Boolean = False
                         If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 5 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Value7))
                         If Hit = True Then
                             If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
                                 Hit = False
@@ -1232,7 +1232,7 @@ Public Class NavalBattleScreen
                 Select Case enemyAction
                     Case 1
                         Dim sr As Territory
-                        sr = GameData.Index.ccw(myPersonnel.Stat2)
+                        sr = GameData.Index.GetSection5Record(myPersonnel.Stat2)
                         amount = Calc.RandomBetween(sr.Level \ 2, sr.Level)
                         If amount = 0 Then amount = 1
                         Dim shots As Integer
@@ -1243,7 +1243,7 @@ Public Class NavalBattleScreen
                         End If
                         Dim i2 As Integer
                         For i2 = 1 To shots
-                            Dim skill As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_E)
+                            Dim skill As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
                             If Calc.RandomBetween(skill \ 3, skill) >= Calc.RandomBetween(myEnemy.guk * 2, myEnemy.guk * 12) Then
                                 If myPersonnel.Flag4 = True Then
                                     amount = amount + Calc.RandomBetween(2, CInt(Fix(sr.Level * 1.5)))
@@ -1261,7 +1261,7 @@ Public Class NavalBattleScreen
             Case 2
                 Select Case enemyAction
                     Case 1
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_G) / 5 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Value7))
                         Dim Hit As Boolean = False
                         If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
                         If Hit = True Then
@@ -1304,12 +1304,12 @@ Public Class NavalBattleScreen
         Using g = Graphics.FromImage(Disp.Image)
             Dim frame As Integer
             For frame = 1 To frames
-                g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
                 Select Case myAction
                     Case 0
                         DrawShipArc(g, frame)
                         If frame = myShipArc.Range \ myShipArc.Step Then
-                            GameData.Books.sw("白兵") '//白兵音
+                            GameData.Books.Play("白兵") '//白兵音
                         End If
                         If frame >= myShipArc.Range * 2 \ myShipArc.Step Then over = True
                     Case 1
@@ -1317,22 +1317,22 @@ Public Class NavalBattleScreen
                             DrawShipArc(g, frame)
                         ElseIf enemyAction = 0 AndAlso frame < myShipArc.Range \ myShipArc.Step + 7 Then
                             If frame = myShipArc.Range \ myShipArc.Step + 1 Then
-                                GameData.Books.sw("発射") '//発射音
+                                GameData.Books.Play("発射") '//発射音
                             End If
                             DrawShipArc(g, frame, False)
                             Dim shotA As Point
                             shotA.X = myShipArc.OriginX + myShipArc.Position.X + (frame - myShipArc.Range \ myShipArc.Step + 1) * 55
                             shotA.Y = myShipArc.OriginY + myShipArc.Position.Y + (frame - myShipArc.Range \ myShipArc.Step + 1) * 25
-                            g.DrawImage(GameData.Images.rj("砲弾1"), shotA.X, shotA.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage("砲弾1"), shotA.X, shotA.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                         ElseIf frame < myShipArc.Range \ myShipArc.Step + 5 Then
                             If frame = myShipArc.Range \ myShipArc.Step + 1 Then
-                                GameData.Books.sw("発射") '//発射音
+                                GameData.Books.Play("発射") '//発射音
                             End If
                             DrawShipArc(g, frame, False)
                             Dim shotC As Point
                             shotC.X = myShipArc.OriginX + myShipArc.Position.X + (frame - myShipArc.Range \ myShipArc.Step + 1) * 40
                             shotC.Y = myShipArc.OriginY + myShipArc.Position.Y + (frame - myShipArc.Range \ myShipArc.Step + 1) * 15
-                            g.DrawImage(GameData.Images.rj("砲弾1"), shotC.X, shotC.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage("砲弾1"), shotC.X, shotC.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                         Else
                             over = True
                             DrawShipArc(g, frame)
@@ -1360,7 +1360,7 @@ Public Class NavalBattleScreen
                             DrawMonsterSurface(g, frame - ((myMonsterArc.Range \ myMonsterArc.Step) * 2 + 2))
                         End If
                         If myAction = 2 AndAlso frame = myMonsterArc.Range \ myMonsterArc.Step Then
-                            GameData.Books.sw("hit79") '//hit79
+                            GameData.Books.Play("hit79") '//hit79
                         End If
                 End Select
                 If over = True Then DrawMessage(g, msg)
@@ -1372,13 +1372,13 @@ Public Class NavalBattleScreen
             If myAction = 1 Then
                 myPersonnel.Stat12 = myPersonnel.Stat12 - myPersonnel.Stat11
                 If myPersonnel.Stat12 <= 0 Then
-                    myPart(1).fxs = False
+                    myPart(1).Active = False
                 End If
             End If
             If myPersonnel.Stat7 = 0 Then
-                myPart(0).fxs = False
+                myPart(0).Active = False
             End If
-            g.DrawImage(GameData.Images.rj("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
             If myEnemy.gul > 0 Then
                 DrawMonster(g)
@@ -1393,8 +1393,8 @@ Public Class NavalBattleScreen
 
     Private Sub DrawMonsterCharge(ByRef e As Graphics, frame As Integer)
         myMonsterArc.Position.X = myMonsterArc.Progress
-        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
-        e.DrawImage(GameData.Images.rj(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
         myMonsterArc.Progress = myMonsterArc.Progress - myMonsterArc.Step
         If myMonsterArc.Progress = myMonsterArc.Range Then
             myMonsterArc.IsMovingForward = True
@@ -1402,14 +1402,14 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub DrawMonsterSurface(ByRef e As Graphics, frame As Integer)
         myMonsterArc.Position.X = 0
-        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
         If frame <= 5 Then
             Dim rowHeight As Integer = sr.Height \ 5
             If sr.Height Mod 5 <> 0 Then
                 rowHeight = rowHeight + 1
             End If
             Dim shown As Integer = rowHeight * frame
-            e.DrawImage(GameData.Images.rj(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + sr.Height - shown, New Rectangle(0, 0, sr.Width, shown), GraphicsUnit.Pixel)
+            e.DrawImage(GameData.Images.GetImage(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + sr.Height - shown, New Rectangle(0, 0, sr.Width, shown), GraphicsUnit.Pixel)
         Else
             DrawMonster(e)
         End If
@@ -1418,13 +1418,13 @@ Public Class NavalBattleScreen
         myMonsterArc.Position.X = myMonsterArc.Progress
         Dim rowHeight As Integer
         Dim hidden As Integer
-        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
         rowHeight = sr.Height \ 5
         If sr.Height Mod 5 <> 0 Then
             rowHeight = rowHeight + 1
         End If
         hidden = rowHeight * frame
-        e.DrawImage(GameData.Images.rj(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + hidden, New Rectangle(0, 0, sr.Width, sr.Height - hidden), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + hidden, New Rectangle(0, 0, sr.Width, sr.Height - hidden), GraphicsUnit.Pixel)
         If frame = 5 Then
             myMonsterArc.IsReversed = True
         End If
@@ -1440,12 +1440,12 @@ Public Class NavalBattleScreen
 
         Dim p As String = mySeaship.Text & GetShipDirection(myShipArc.Angle)
         Dim imageSize As Size
-        imageSize = GameData.Images.rl(p)
+        imageSize = GameData.Images.GetImageSize(p)
         If myShipArc.PreviousPosition.X = myShipArc.Position.X AndAlso myShipArc.PreviousPosition.Y = myShipArc.Position.Y Then
-            e.DrawImage(GameData.Images.rj(p), myShipArc.OriginX + myShipArc.PreviousPosition.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+            e.DrawImage(GameData.Images.GetImage(p), myShipArc.OriginX + myShipArc.PreviousPosition.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
             Exit Sub
         End If
-        e.DrawImage(GameData.Images.rj(p), myShipArc.OriginX + myShipArc.Position.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(p), myShipArc.OriginX + myShipArc.Position.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         If myShipArc.PreviousPosition.X = 0 AndAlso myShipArc.PreviousPosition.Y = 0 Then myShipArc.PreviousPosition = myShipArc.Position
 
         If advance = True Then
@@ -1460,19 +1460,19 @@ Public Class NavalBattleScreen
     End Sub
 
     Private Sub DrawBackground(ByRef e As Graphics)
-        e.DrawImage(GameData.Images.rj("海背景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage("海背景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
     End Sub
 
     Private Sub DrawShipInfo(ByRef e As Graphics)
         Dim left As Integer = 310
         Dim top As Integer = 40
         Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
-        e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
         Dim weapon As Territory
-        e.DrawImage(GameData.Images.rj("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
         Calc.DrawText(e, myPersonnel.Label, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
         If myPersonnel.Stat2 > 0 Then
-            weapon = GameData.Index.ccw(myPersonnel.Stat2)
+            weapon = GameData.Index.GetSection5Record(myPersonnel.Stat2)
             Calc.DrawText(e, weapon.Name & " " & CStr(myPersonnel.Stat11) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         Else
             Calc.DrawText(e, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
@@ -1487,22 +1487,22 @@ Public Class NavalBattleScreen
     Private Sub DrawShip(ByRef e As Graphics)
         Dim area As Rectangle = New Rectangle(230, 400, 100, 100)
         Dim p As String = mySeaship.Text & "東"
-        Dim imageSize As Size = GameData.Images.rl(p)
-        e.DrawImage(GameData.Images.rj("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.rj(p), PlayerX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        Dim imageSize As Size = GameData.Images.GetImageSize(p)
+        e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(p), PlayerX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
     Private Sub DrawEnemyShip(ByRef e As Graphics)
         Dim area As Rectangle = New Rectangle(750, 400, 100, 100)
         Dim p As String = myEnemySeatype.Text & "西"
-        Dim imageSize As Size = GameData.Images.rl(p)
-        e.DrawImage(GameData.Images.rj("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.rj(p), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        Dim imageSize As Size = GameData.Images.GetImageSize(p)
+        e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(p), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
     Private Sub DrawMonster(ByRef e As Graphics)
         Dim area As Rectangle = New Rectangle(700, 300, 200, 200)
-        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
-        e.DrawImage(GameData.Images.rj("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.rj(myEnemy.guo), EnemyX - sr.Width \ 2, BaseY - sr.Height, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), EnemyX - sr.Width \ 2, BaseY - sr.Height, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
     End Sub
 
     Private Sub DrawEnemyShipInfo(ByRef e As Graphics)
@@ -1510,11 +1510,11 @@ Public Class NavalBattleScreen
         Dim top As Integer = 40
         Dim weapon As Territory
         Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
-        e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.rj("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
         Calc.DrawText(e, myEnemyShip.guj, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
-        weapon = GameData.Index.ccw(myEnemyShip.gtx)
+        weapon = GameData.Index.GetSection5Record(myEnemyShip.gtx)
         Calc.DrawText(e, weapon.Name & " " & CStr(myEnemyShip.gty) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
 
         If myIntel(0).GetValue = 1 Then
@@ -1543,9 +1543,9 @@ Public Class NavalBattleScreen
         Dim left As Integer = 620
         Dim top As Integer = 40
         Dim panel As Rectangle = New Rectangle(left, top, 250, 140)
-        Dim sr As Size = GameData.Images.rl(myEnemy.guo)
-        e.DrawImage(GameData.Images.rj("海背景"), left, top, panel, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.rj(myEnemy.guo), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
         If myIntel(0).GetValue = 1 Then
             Dim bar As Bitmap = New Bitmap(100, 10)
             Using barGraphics = Graphics.FromImage(bar)
@@ -1582,11 +1582,11 @@ Public Class NavalBattleScreen
         Dim rank As Integer
         Dim i As Integer
         For i = 0 To myPart.Length - 1
-            myPart(i).aog()
-            myPart(i).fxs = True
+            myPart(i).ResetState()
+            myPart(i).Active = True
         Next i
         myFleeCount.SetValue(0)
-        GameData.Books.sw("海戦")
+        GameData.Books.Play("海戦")
         myIsWar = True
         myPersonnel = player
         For i = 0 To myTacticUses.Length - 1
@@ -1596,17 +1596,17 @@ Public Class NavalBattleScreen
             myIntel(i).SetValue(0)
         Next i
         If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
-            myPart(1).fxs = False
+            myPart(1).Active = False
         End If
         If myPersonnel.Stat7 = 0 Then
-            myPart(0).fxs = False
+            myPart(0).Active = False
         End If
         myReturnFLG = returnFLG
-        record = GameData.Index.cdf(enemyId)
+        record = GameData.Index.GetSection14Record(enemyId)
         myEnemyShip = Nothing
         myEnemyShip = New EnemyFleet("ID" & CStr(enemyId), record.Title)
-        myEnemySeatype = GameData.Index.ccu(record.Column4)
-        weapon = GameData.Index.ccw(record.Column5)
+        myEnemySeatype = GameData.Index.GetSection3Record(record.Column4)
+        weapon = GameData.Index.GetSection5Record(record.Column5)
         With myEnemyShip
             .gtx = record.Column5
             .gty = record.Column6
@@ -1624,19 +1624,19 @@ Public Class NavalBattleScreen
         rank = 0
         Select Case myEnemySeatype.Value2
             Case 1
-                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C)
+                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist)
                     Case Is >= 200 : rank = 3
                     Case Is >= 100 : rank = 2
                     Case Is >= 50 : rank = 1
                 End Select
             Case 2
-                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C)
+                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist)
                     Case Is >= 400 : rank = 3
                     Case Is >= 200 : rank = 2
                     Case Is >= 100 : rank = 1
                 End Select
             Case 3
-                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C)
+                Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist)
                     Case Is >= 600 : rank = 3
                     Case Is >= 300 : rank = 2
                     Case Is >= 150 : rank = 1
@@ -1646,7 +1646,7 @@ Public Class NavalBattleScreen
         For i = 0 To rank - 1
             myIntel(order(i)).SetValue(1)
         Next i
-        mySeaship = GameData.Index.ccu(myPersonnel.Stat1)
+        mySeaship = GameData.Index.GetSection3Record(myPersonnel.Stat1)
         Using g = Graphics.FromImage(Disp.Image)
             DrawBackground(g)
             DrawShipInfo(g)
@@ -1664,26 +1664,26 @@ Public Class NavalBattleScreen
         Dim threshold As Integer
         Dim i As Integer
         For i = 0 To myPart.Length - 1
-            myPart(i).aog()
-            myPart(i).fxs = True
+            myPart(i).ResetState()
+            myPart(i).Active = True
         Next i
         myFleeCount.SetValue(0)
-        GameData.Books.sw("海戦")
+        GameData.Books.Play("海戦")
         myIsWar = False
         myBaitUses(0).SetValue(5)
         myBaitUses(1).SetValue(3)
         myTacticUses(0).SetValue(1)
         myPersonnel = player
         If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
-            myPart(1).fxs = False
+            myPart(1).Active = False
         End If
         If myPersonnel.Stat7 = 0 Then
-            myPart(0).fxs = False
+            myPart(0).Active = False
         End If
         myReturnFLG = returnFLG
         myPersonnel = player
-        mySeaship = GameData.Index.ccu(myPersonnel.Stat1)
-        myEnemyBase = GameData.Index.cdg(enemyId)
+        mySeaship = GameData.Index.GetSection3Record(myPersonnel.Stat1)
+        myEnemyBase = GameData.Index.GetSection15Record(enemyId)
         myEnemy = Nothing
         myEnemy = New EnemyShip(myEnemyBase.Label)
         With myEnemy
@@ -1698,10 +1698,10 @@ Public Class NavalBattleScreen
             myIntel(i).SetValue(0)
         Next i
         threshold = CInt(myEnemyBase.Index * Calc.RandomBetween(7, 10) + myEnemyBase.Index ^ 2 \ Calc.RandomBetween(4, 7))
-        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= threshold Then
+        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= threshold Then
             myIntel(0).SetValue(1)
         End If
-        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= threshold * 1.25 Then
+        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= threshold * 1.25 Then
             myIntel(1).SetValue(1)
         End If
         Using g = Graphics.FromImage(Disp.Image)
@@ -1725,7 +1725,7 @@ Public Class NavalBattleScreen
         Back = New Bitmap(owner.Width, owner.Height)
         Back.SetResolution(96.012F, 96.012F)
         Using MG = Graphics.FromImage(Back)
-            MG.DrawImage(GameData.Images.rj("海背景"), 0, 0, New Rectangle(0, 0, Back.Width, Back.Height), GraphicsUnit.Pixel)
+            MG.DrawImage(GameData.Images.GetImage("海背景"), 0, 0, New Rectangle(0, 0, Back.Width, Back.Height), GraphicsUnit.Pixel)
         End Using
         With Disp
             .Location = New Point(0, 0)
@@ -1741,12 +1741,12 @@ Public Class NavalBattleScreen
         For i = 0 To myPart.Length - 1
             myPart(i) = New ActionButton(New Point(25, 25 + i * 40), New Size(150, 25))
             With myPart(i)
-                .fxo = 14
-                .aof(Disp.Image)
-                .fxm = captions(i)
-                .fxd = i
+                .FontSize = 14
+                .SetBackground(Disp.Image)
+                .Caption = captions(i)
+                .Value = i
                 .Visible = True
-                AddHandler .fyb, AddressOf myButtonClick
+                AddHandler .Clicked, AddressOf myButtonClick
             End With
             Disp.Controls.Add(myPart(i))
         Next i
@@ -1829,7 +1829,7 @@ Public Class NavalBattleScreen
                         Case Tactic.Truce
                             Dim cost As Integer
                             cost = GetTruceCost()
-                            If cost <= GameData.Text.gkx Then
+                            If cost <= GameData.Text.Money Then
                                 If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                     isEscaped = True
                                     msg = CStr(cost) & "エニス払って停戦した"
@@ -1837,17 +1837,17 @@ Public Class NavalBattleScreen
                                     cost = CInt(cost / Calc.RandomBetween(3, 10))
                                     msg = "停戦交渉に失敗した" & vbCrLf & CStr(cost) & "エニスを奪われた"
                                 End If
-                                GameData.Text.dnq(cost)
+                                GameData.Text.SubtractMoney(cost)
                             Else
                                 If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                     isEscaped = True
-                                    msg = CStr(GameData.Text.gkx) & "エニス払って停戦した"
+                                    msg = CStr(GameData.Text.Money) & "エニス払って停戦した"
                                 Else
                                     msg = "停戦交渉に失敗した" & vbCrLf & "相手の要求" & CStr(cost) & "エニスに届かなかった"
                                     cost = CInt(cost / Calc.RandomBetween(3, 10))
                                     msg = msg & vbCrLf & CStr(cost) & "エニス奪われた"
                                 End If
-                                GameData.Text.dnq(GameData.Text.gkx)
+                                GameData.Text.SubtractMoney(GameData.Text.Money)
                             End If
                             If isEscaped = False Then
                                 Using g = Graphics.FromImage(Disp.Image)
@@ -1860,9 +1860,9 @@ Public Class NavalBattleScreen
                                     Disp.Refresh()
                                 End Using
                                 ChooseFleetAction()
-                                If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                                If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                     Dim isSure As Boolean = False
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
                                         isSure = True
                                     ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                         isSure = True
@@ -1924,7 +1924,7 @@ Public Class NavalBattleScreen
                             End If
                         Case Tactic.ShortRest
                             For i = 1 To myPersonnel.Stat8
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.RandomBetween(1, 100) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
@@ -1935,9 +1935,9 @@ Public Class NavalBattleScreen
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
                             If myPersonnel.Stat7 = 0 Then
-                                myPart(0).fxs = False
+                                myPart(0).Active = False
                             Else
-                                myPart(0).fxs = True
+                                myPart(0).Active = True
                             End If
                             Using g = Graphics.FromImage(Disp.Image)
                                 DrawBackground(g)
@@ -1949,9 +1949,9 @@ Public Class NavalBattleScreen
                                 Disp.Refresh()
                             End Using
                             ChooseFleetAction()
-                            If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                            If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
                                     isSure = True
                                 ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
@@ -2056,11 +2056,11 @@ Public Class NavalBattleScreen
                     RaiseEvent BattleEnded(myReturnFLG, False)
                 ElseIf myEnemyShip.gud <= 0 OrElse myEnemyShip.gtz = 0 Then
                     If myEnemyShip.gtz = 0 Then
-                        Dim seatype As ProfileRecord = GameData.Index.ccu(myEnemyShip.guh)
+                        Dim seatype As ProfileRecord = GameData.Index.GetSection3Record(myEnemyShip.guh)
                         Dim reward As Integer = seatype.Value3 \ 2
-                        Dim weapon As Territory = GameData.Index.ccw(myEnemyShip.gtx)
+                        Dim weapon As Territory = GameData.Index.GetSection5Record(myEnemyShip.gtx)
                         reward = reward + weapon.Multiplier * myEnemyShip.gty
-                        GameData.Text.dnp(reward)
+                        GameData.Text.AddMoney(reward)
                         ShowMessage(myEnemyShip.guj & "に勝利した" & vbCrLf & "海賊船を売って" & CStr(reward) & "エニスを入手", False)
                     Else
                         ShowMessage(myEnemyShip.guj & "に勝利した", False)
@@ -2068,9 +2068,9 @@ Public Class NavalBattleScreen
                     RaiseEvent BattleEnded(myReturnFLG, True)
                 Else
                     ChooseFleetAction()
-                    If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                    If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
                             isSure = True
                         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
@@ -2182,7 +2182,7 @@ Public Class NavalBattleScreen
                             myBaitUses(1).Subtract(1)
                         Case Tactic.ShortRest
                             For i = 1 To myPersonnel.Stat8
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_K) \ 3 >= Calc.RandomBetween(1, 100) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
@@ -2193,9 +2193,9 @@ Public Class NavalBattleScreen
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
                             If myPersonnel.Stat7 = 0 Then
-                                myPart(0).fxs = False
+                                myPart(0).Active = False
                             Else
-                                myPart(0).fxs = True
+                                myPart(0).Active = True
                             End If
                             Using g = Graphics.FromImage(Disp.Image)
                                 DrawBackground(g)
@@ -2207,9 +2207,9 @@ Public Class NavalBattleScreen
                                 Disp.Refresh()
                             End Using
                             ChooseMonsterAction()
-                            If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                            If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
                                     isSure = True
                                 ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
@@ -2280,9 +2280,9 @@ Public Class NavalBattleScreen
                     RaiseEvent BattleEnded(myReturnFLG, True)
                 Else
                     ChooseMonsterAction()
-                    If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.dbF_C) <> "なし" Then
+                    If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.dbF_C) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
                             isSure = True
                         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
@@ -2334,21 +2334,21 @@ Public Class NavalBattleScreen
         Dim dialogSize As Size = New Size(640, 320)
         pos = New Point((Disp.Width - dialogSize.Width) \ 2, (Disp.Height - dialogSize.Height) \ 2)
         Dim result As Boolean
-        back = Overlays.yt(Disp)
+        back = Overlays.CaptureImage(Disp)
         Calc.FillShade(back, pos, dialogSize, Color.Black, 50)
         Calc.DrawFrame(back, pos, dialogSize, Color.Gold, 1)
         myWaiting = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
-        cMSG.aac(text, False, False, 10)
+        cMSG.ShowMessage(text, False, False, 10)
         Application.DoEvents()
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
         Loop While myWaiting
         Application.DoEvents()
-        result = cMSG.zz()
+        result = cMSG.IsAccepted()
         Disp.BringToFront()
-        cMSG.aab()
+        cMSG.CloseDialog()
         cMSG = Nothing
         back.Dispose()
         Disp.Enabled = True
@@ -2362,23 +2362,23 @@ Public Class NavalBattleScreen
         Dim dialogSize As Size = New Size(800, 450)
         pos = New Point((Disp.Width - dialogSize.Width) \ 2, (Disp.Height - dialogSize.Height) \ 2)
         Dim ret As String
-        back = Overlays.yt(Disp)
+        back = Overlays.CaptureImage(Disp)
         Calc.FillShade(back, pos, dialogSize, Color.Black, 50)
         Calc.DrawFrame(back, pos, dialogSize, Color.Gold, 1)
         myWaiting = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
-        cMSG.aac(text, items, header, keyName, option1, option2, 16)
+        cMSG.ShowMessage(text, items, header, keyName, option1, option2, 16)
         Application.DoEvents()
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
         Loop While myWaiting
-        If cMSG.zz() Then
-            ret = cMSG.aaa()
+        If cMSG.IsAccepted() Then
+            ret = cMSG.SelectValue()
         Else
             ret = ""
         End If
-        cMSG.aab()
+        cMSG.CloseDialog()
         cMSG = Nothing
         Disp.Enabled = True
         back.Dispose()

@@ -27,19 +27,19 @@ Public Class OptionsScreen
 
         With GameData.Sound
 
-            cBGM.nValue = CInt(!bgm)
-            cSE.nValue = CInt(!se)
+            cBGM.Value = CInt(!bgm)
+            cSE.Value = CInt(!se)
 
             If CBool(!autosave1) Then
-                cAutoSave1.nBack = True
+                cAutoSave1.Checked = True
             Else
-                cAutoSave1.nBack = False
+                cAutoSave1.Checked = False
             End If
 
             If CBool(!autosave2) Then
-                cAutoSave2.nBack = True
+                cAutoSave2.Checked = True
             Else
-                cAutoSave2.nBack = False
+                cAutoSave2.Checked = False
             End If
 
         End With
@@ -57,8 +57,8 @@ Public Class OptionsScreen
 
         Dim fnt As New Font("MS UI Gothic", 14.0!)
         Using g As Graphics = Graphics.FromImage(Disp.Image)
-            Call Calc.drawText(g, cBGM.nValue, fnt, New RectangleF(300, 80, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Call Calc.drawText(g, cSE.nValue, fnt, New RectangleF(300, 150, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Call Calc.drawText(g, cBGM.Value, fnt, New RectangleF(300, 80, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Call Calc.drawText(g, cSE.Value, fnt, New RectangleF(300, 150, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
         End Using
 
         fnt.Dispose()
@@ -81,7 +81,7 @@ Public Class OptionsScreen
 
         Using g As Graphics = Graphics.FromImage(xBitmap)
 
-            g.DrawImage(GameData.Images.gBitmap("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
         End Using
 
 
@@ -100,18 +100,18 @@ Public Class OptionsScreen
         cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
 
         With cPort
-            .fSpc = 14
+            .FontSize = 14
 
             With Disp
 
                 ' The image is read, passed and assigned back so Disp shows what the call drew.
                 Dim img As Image = .Image
-                cPort.subTriming(img)
+                cPort.SetBackground(img)
                 .Image = img
 
             End With
 
-            .fString = "港に戻る"
+            .Caption = "港に戻る"
 
         End With
 
@@ -121,14 +121,14 @@ Public Class OptionsScreen
 
         With cBGM
 
-            .fPer = True
+            .PercentMode = True
 
             With Disp
 
-                Dim bmp As Bitmap = GameData.Images.gBitmap("スクロール")
-                cBGM.subSelect(bmp)
+                Dim bmp As Bitmap = GameData.Images.GetImage("スクロール")
+                cBGM.SetScrollImage(bmp)
                 Dim img As Image = .Image
-                cBGM.subScroll(img)
+                cBGM.SetBackground(img)
                 .Image = img
             End With
 
@@ -140,14 +140,14 @@ Public Class OptionsScreen
         cSE = New ValueSlider(New Point(50, 150), New Size(250, 20))
 
         With cSE
-            .fPer = True
+            .PercentMode = True
 
             With Disp
 
-                Dim bmp As Bitmap = GameData.Images.gBitmap("スクロール")
-                cSE.subSelect(bmp)
+                Dim bmp As Bitmap = GameData.Images.GetImage("スクロール")
+                cSE.SetScrollImage(bmp)
                 Dim img As Image = .Image
-                cSE.subScroll(img)
+                cSE.SetBackground(img)
                 .Image = img
             End With
 
@@ -158,13 +158,13 @@ Public Class OptionsScreen
         ' Sits on the SE row, to the right of its value.
         cPlay = New ActionButton(New Point(350, 150), New Size(25, 25))
         With cPlay
-            .fSpc = 14
-            .fString = "♪"
+            .FontSize = 14
+            .Caption = "♪"
 
             With Disp
 
                 Dim img As Image = .Image
-                cPlay.subTriming(img)
+                cPlay.SetBackground(img)
                 .Image = img
             End With
 
@@ -175,11 +175,11 @@ Public Class OptionsScreen
 
         cAutoSave1 = New CellControl(New Point(50, 220), New Size(200, 25), CellControl.CheckBoxStyle.Check, 0)
         With cAutoSave1
-            .fSpc = 14
+            .FontSize = 14
 
             With Disp
                 Dim img As Image = .Image
-                cAutoSave1.subCheck(img, GameData.Images.gBitmap("check"), "島に到着したとき(討伐含む)", False, True)
+                cAutoSave1.SetCheck(img, GameData.Images.GetImage("check"), "島に到着したとき(討伐含む)", False, True)
 
                 .Image = img
 
@@ -191,11 +191,11 @@ Public Class OptionsScreen
 
         cAutoSave2 = New CellControl(New Point(50, 250), New Size(200, 25), CellControl.CheckBoxStyle.Check, 0)
         With cAutoSave2
-            .fSpc = 14
+            .FontSize = 14
 
             With Disp
                 Dim img As Image = .Image
-                cAutoSave2.subCheck(img, GameData.Images.gBitmap("check"), "洞窟から脱出したとき", False, True)
+                cAutoSave2.SetCheck(img, GameData.Images.GetImage("check"), "洞窟から脱出したとき", False, True)
 
                 .Image = img
             End With
@@ -284,11 +284,11 @@ Public Class OptionsScreen
 
     Private Sub ラジオボタン_Clicked_AutoSave1(ByVal sender As Object, ByVal e As EventArgs) Handles cAutoSave1.Clicked
         ' Stored under the key that LoadSettings reads back.
-        GameData.Sound("autosave1") = cAutoSave1.nBack
+        GameData.Sound("autosave1") = cAutoSave1.Checked
 
     End Sub
     Private Sub ラジオボタン_Clicked_AutoSave2(ByVal sender As Object, ByVal e As EventArgs) Handles cAutoSave2.Clicked
-        GameData.Sound("autosave2") = cAutoSave2.nBack
+        GameData.Sound("autosave2") = cAutoSave2.Checked
 
     End Sub
 

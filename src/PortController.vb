@@ -89,15 +89,15 @@ Partial Public Class PortController
     End Sub
 
     Public Sub EnterIsland(caveId As Integer, members As Collection, items As Collection)
-        Dim cave As CaveDefinition = GameData.Index.cdb(caveId)
-        Dim IslandIndex As Integer = GameData.Master.dmk(cave.gku)
+        Dim cave As CaveDefinition = GameData.Index.GetSection10Record(caveId)
+        Dim IslandIndex As Integer = GameData.Master.GetRankSlotCount(cave.CostId)
         ' GameData.Text.dno runs before the check below reads GameData.Text.gky.
-        GameData.Text.dno(IslandIndex)
+        GameData.Text.AdvanceTurns(IslandIndex)
 
         ' The check passes only when gky ≤ cdl ≤ vm. For example, gky 2, cdl 3 and vm 5 pass,
         ' while vm 2 fails. A failure shows the trial end form instead of the port.
-        If GameData.Save.GetValue >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.GetValue AndAlso GameData.Text.gky <= GameData.Index.cdl Then
-            GameData.Books.sw("島")
+        If GameData.Save.GetValue >= GameData.Index.GetStoredCount AndAlso GameData.Text.Turn <= GameData.Save.GetValue AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount Then
+            GameData.Books.Play("島")
 
             ' With party members, ItemTradeScreen opens, and the autosave and port return happen
             ' later in cReturnCave_Completed. With no members, both happen here.
@@ -124,20 +124,20 @@ Partial Public Class PortController
     ''' before the port opens, and "島" is announced after cPort.Open rather than before it.
     ''' </summary>
     Public Sub ReturnToIsland(caveId As Integer)
-        Dim cave As CaveDefinition = GameData.Index.cdb(caveId)
-        Dim IslandIndex As Integer = GameData.Master.dmk(cave.gku)
-        GameData.Text.dno(IslandIndex)
+        Dim cave As CaveDefinition = GameData.Index.GetSection10Record(caveId)
+        Dim IslandIndex As Integer = GameData.Master.GetRankSlotCount(cave.CostId)
+        GameData.Text.AdvanceTurns(IslandIndex)
 
         If GameData.Sound("autosave2") Then
-            If GameData.Save.GetValue >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.GetValue AndAlso GameData.Text.gky <= GameData.Index.cdl Then
+            If GameData.Save.GetValue >= GameData.Index.GetStoredCount AndAlso GameData.Text.Turn <= GameData.Save.GetValue AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount Then
                 RaiseEvent AutosaveRequested()
             End If
         End If
 
 
-        If GameData.Save.GetValue >= GameData.Index.cdl AndAlso GameData.Text.gky <= GameData.Save.GetValue AndAlso GameData.Text.gky <= GameData.Index.cdl Then
+        If GameData.Save.GetValue >= GameData.Index.GetStoredCount AndAlso GameData.Text.Turn <= GameData.Save.GetValue AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount Then
             cPort.Open()
-            GameData.Books.sw("島")
+            GameData.Books.Play("島")
         Else
             Dim trialForm As New TrialEndForm
             trialForm.ShowDialog()
@@ -150,7 +150,7 @@ Partial Public Class PortController
     ''' Pass False to reopen the port without announcing "島".
     ''' </summary>
     Public Sub ShowIsland(Optional announce As Boolean = True)
-        If announce Then GameData.Books.sw("島")
+        If announce Then GameData.Books.Play("島")
         cPort.Open()
     End Sub
 
@@ -261,7 +261,7 @@ Partial Public Class PortController
 
     Private Sub cGuild_TradeCompleted() Handles cGuild.TradeCompleted
         ' "エンディング" is announced before any EndingReached listener runs.
-        GameData.Books.sw("エンディング")
+        GameData.Books.Play("エンディング")
         RaiseEvent EndingReached()
     End Sub
 
@@ -292,6 +292,10 @@ Partial Public Class PortController
 
     Private Sub cVoyage_IslandChosen(islandId As Integer) Handles cVoyage.IslandChosen
         RaiseEvent IslandVisited(islandId)
+    End Sub
+
+    Private Sub cAdventure_ReturnRequested() Handles cAdventure.ReturnRequested
+        cPort.Open()
     End Sub
 
     Private Sub cAdventure_ExpeditionRequested(members As Collection, caveId As Integer, havingItem As Row) Handles cAdventure.ExpeditionRequested

@@ -30,8 +30,8 @@ Partial Public Class PortMarketScreen
         '背景画像指定
         Dim Bmp As Bitmap = New Bitmap(parent.Width, parent.Height)
         Using G As Graphics = Graphics.FromImage(Bmp)
-            G.DrawImage(GameData.Images.rj("出航"), 0, 0, New Rectangle(0, 0, Bmp.Width, Bmp.Height), GraphicsUnit.Pixel)
-            G.DrawImage(GameData.Images.rj("交易所"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
+            G.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, Bmp.Width, Bmp.Height), GraphicsUnit.Pixel)
+            G.DrawImage(GameData.Images.GetImage("交易所"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
         End Using
         With Me.Disp '描画先
             .Location = New Point(0, 0)
@@ -47,30 +47,30 @@ Partial Public Class PortMarketScreen
         '港に戻る
         Me.cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
         With Me.cPort
-            .fxo = 14
-            .aof(Me.Disp.Image)
-            .fxm = "港に戻る"
+            .FontSize = 14
+            .SetBackground(Me.Disp.Image)
+            .Caption = "港に戻る"
         End With
         Me.Disp.Controls.Add(Me.cPort)
 
         '購入
         Me.cBuy = New ActionButton(New Point(965, 562), New Size(150, 25))
         With Me.cBuy
-            .fxo = 14
-            .aof(Me.Disp.Image)
-            .fxm = "購入"
+            .FontSize = 14
+            .SetBackground(Me.Disp.Image)
+            .Caption = "購入"
             ' The button stays disabled until cStockWrite finds a valid selection.
-            .fxs = False
+            .Active = False
         End With
         Me.Disp.Controls.Add(Me.cBuy)
 
         '全売却ボタン
         Me.cAllSell = New ActionButton(New Point(765, 562), New Size(150, 25))
         With Me.cAllSell
-            .fxo = 14
-            .aof(Me.Disp.Image)
-            .fxm = "全売却"
-            .fxs = True
+            .FontSize = 14
+            .SetBackground(Me.Disp.Image)
+            .Caption = "全売却"
+            .Active = True
             .Visible = False
         End With
         Me.Disp.Controls.Add(Me.cAllSell)
@@ -78,10 +78,10 @@ Partial Public Class PortMarketScreen
 
         Me.cChange = New ActionButton(New Point(340, 562), New Size(200, 25))
         With Me.cChange
-            .fxo = 14
-            .aof(Me.Disp.Image)
-            .fxm = "特産品を売却する"
-            .fxs = True
+            .FontSize = 14
+            .SetBackground(Me.Disp.Image)
+            .Caption = "特産品を売却する"
+            .Active = True
         End With
         Me.Disp.Controls.Add(Me.cChange)
 
@@ -91,53 +91,53 @@ Partial Public Class PortMarketScreen
             Me.cAddItem(i) = New ValueSlider(New Point(390 + (i \ 5) * 380, 80 + (i Mod 5) * 70), New Size(300, 20))
             With Me.cAddItem(i)
                 .Visible = False
-                .fux = 20
-                .agp(GameData.Images.rj("スクロール"))
-                .ago(Me.Disp.Image)
+                .Maximum = 20
+                .SetScrollImage(GameData.Images.GetImage("スクロール"))
+                .SetBackground(Me.Disp.Image)
                 ' fuu carries the slot index that Scrolled receives as Pos.
-                .fuu = i
-                AddHandler .fvl, AddressOf Me.Scrolled
+                .SlotIndex = i
+                AddHandler .NumberChanged, AddressOf Me.Scrolled
             End With
             Me.Disp.Controls.Add(Me.cAddItem(i))
 
             Me.cStockKind(i) = New ActionButton(New Point(390 + (i \ 5) * 380, 52 + (i Mod 5) * 70), New Size(160, 28))
             With Me.cStockKind(i)
-                .fxo = 14
-                .fxl = 0
-                .fxi = 20
-                .fxj = Color.Black
-                .fxq = Color.White
-                .fxs = False
-                .aof(Me.Disp.Image)
-                .fxm = ""
+                .FontSize = 14
+                .BorderWidth = 0
+                .BackAlpha = 20
+                .FillColor = Color.Black
+                .TextColor = Color.White
+                .Active = False
+                .SetBackground(Me.Disp.Image)
+                .Caption = ""
                 .Visible = False
             End With
             Me.Disp.Controls.Add(Me.cStockKind(i))
             Me.cStockPrice(i) = New ActionButton(New Point(550 + (i \ 5) * 380, 52 + (i Mod 5) * 70), New Size(60, 28))
             With Me.cStockPrice(i)
-                .fxo = 14
-                .fxl = 0
-                .fxi = 20
-                .fxj = Color.Black
-                .fxq = Color.White
-                .fxs = False
-                .fxn = StringAlignment.Far
-                .aof(Me.Disp.Image)
-                .fxm = ""
+                .FontSize = 14
+                .BorderWidth = 0
+                .BackAlpha = 20
+                .FillColor = Color.Black
+                .TextColor = Color.White
+                .Active = False
+                .TextAlign = StringAlignment.Far
+                .SetBackground(Me.Disp.Image)
+                .Caption = ""
                 .Visible = False
             End With
             Me.Disp.Controls.Add(Me.cStockPrice(i))
             Me.cStockNum(i) = New ActionButton(New Point(610 + (i \ 5) * 380, 52 + (i Mod 5) * 70), New Size(80, 28))
             With Me.cStockNum(i)
-                .fxo = 14
-                .fxl = 0
-                .fxi = 20
-                .fxj = Color.Black
-                .fxq = Color.White
-                .fxs = False
-                .fxn = StringAlignment.Far
-                .aof(Me.Disp.Image)
-                .fxm = ""
+                .FontSize = 14
+                .BorderWidth = 0
+                .BackAlpha = 20
+                .FillColor = Color.Black
+                .TextColor = Color.White
+                .Active = False
+                .TextAlign = StringAlignment.Far
+                .SetBackground(Me.Disp.Image)
+                .Caption = ""
                 .Visible = False
             End With
             Me.Disp.Controls.Add(Me.cStockNum(i))
@@ -153,7 +153,7 @@ Partial Public Class PortMarketScreen
             Using G As Graphics = Graphics.FromImage(wBMP(i))
                 ' The source point is (YY, XX) because 交易所 is drawn at x 320 on Disp and this box
                 ' is placed at 320 + YY. That way its backdrop lines up with the screen behind it.
-                G.DrawImage(GameData.Images.rj("交易所"), 0, 0, New Rectangle(YY, XX, wBMP(i).Width, wBMP(i).Height), GraphicsUnit.Pixel)
+                G.DrawImage(GameData.Images.GetImage("交易所"), 0, 0, New Rectangle(YY, XX, wBMP(i).Width, wBMP(i).Height), GraphicsUnit.Pixel)
                 Calc.FillShade(G, New Point(0, 0), wBMP(i).Size, Color.Black, 50)
                 Calc.DrawText(G, "可能な限り購入", TmpFont, New RectangleF(0, 0, wBMP(i).Width, wBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 Calc.DrawFrame(G, wBMP(i).Width - 1, wBMP(i).Height - 1, 1, Color.Gold)
@@ -173,7 +173,7 @@ Partial Public Class PortMarketScreen
             XX = 52 + i * 70
             YY = 400 + wBMP(i).Width
             Using G As Graphics = Graphics.FromImage(bBMP(i))
-                G.DrawImage(GameData.Images.rj("交易所"), 0, 0, New Rectangle(YY, XX, bBMP(i).Width, bBMP(i).Height), GraphicsUnit.Pixel)
+                G.DrawImage(GameData.Images.GetImage("交易所"), 0, 0, New Rectangle(YY, XX, bBMP(i).Width, bBMP(i).Height), GraphicsUnit.Pixel)
                 Calc.FillShade(G, New Point(0, 0), bBMP(i).Size, Color.Black, 50)
                 Calc.DrawText(G, "０にする", TmpFont, New RectangleF(0, 0, wBMP(i).Width, bBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 Calc.DrawFrame(G, bBMP(i).Width - 1, bBMP(i).Height - 1, 1, Color.Gold)
@@ -204,7 +204,7 @@ Partial Public Class PortMarketScreen
     Private Sub Scrolled(ByVal Pos As Integer, ByVal Val As Integer)
         ' Hidden sliders belong to unused slots and are not redrawn.
         If Me.cAddItem(Pos).Visible = True Then
-            Me.cStockNum(Pos).fxm = Val & "/" & Me.cAddItem(Pos).fux
+            Me.cStockNum(Pos).Caption = Val & "/" & Me.cAddItem(Pos).Maximum
             Me.cStockWrite()
         End If
     End Sub
@@ -214,8 +214,8 @@ Partial Public Class PortMarketScreen
     Public Sub Show()
         Me.Kobai = False
         Me.cShow()
-        Me.cChange.fxm = "特産品を売却する"
-        Me.cBuy.fxm = "購入"
+        Me.cChange.Caption = "特産品を売却する"
+        Me.cBuy.Caption = "購入"
         GameData.DrawVoyageReport(Me.Disp)
         With Me.Disp
             .BringToFront()
@@ -228,14 +228,14 @@ Partial Public Class PortMarketScreen
         Dim ItemList As ArrayList
         ' SellItem always holds the current cargo in both modes, because cStockWrite and CopyClick
         ' count cargo kinds and amounts from it.
-        Me.SellItem = GameData.CurrentVoyage.dsn(True)
+        Me.SellItem = GameData.CurrentVoyage.GetTroopRows(True)
         ' Kobai True means sell mode, where the sliders list cargo from dsn(False). Otherwise they
         ' list the town's goods, and bArrow keeps each slot's item id for buying.
         If Me.Kobai Then
-            ItemList = GameData.CurrentVoyage.dsn(False)
+            ItemList = GameData.CurrentVoyage.GetTroopRows(False)
             Me.cAllSell.Visible = True
         Else
-            ItemList = GameData.Master.dll(GameData.Text.glb)
+            ItemList = GameData.Master.GetPlacementDetails(GameData.Text.CurrentIsland)
             Me.cAllSell.Visible = False
         End If
         For i As Integer = 0 To 4
@@ -245,33 +245,34 @@ Partial Public Class PortMarketScreen
         Using G As Graphics = Graphics.FromImage(Me.Disp.Image)
             If ItemList.Count > 0 Then
                 For Each mData As Row In ItemList
-                    G.DrawImage(GameData.Images.rj("交易所"), 342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70, New Rectangle(22 + (XX \ 5) * 378, 52 + (XX Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
+                    G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70, New Rectangle(22 + (XX \ 5) * 378, 52 + (XX Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
                     Dim Path As String
                     If ItemList.Count > XX Then
                         Me.cAddItem(XX).Visible = True
-                        Path = GameData.Master.dlv(mData.wa(0))
+                        Path = GameData.Master.GetPlacementName(mData.Cell(0))
                         Calc.FillShade(G, New Point(342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70), New Size(48, 48), Color.Black, 50)
+                        ' The price is set first: setting the slider raises Scrolled, which reads it.
+                        Me.cStockPrice(XX).Caption = mData.Cell(2)
                         With Me.cAddItem(XX)
                             ' Every refresh resets each slider to zero, which is how a finished
                             ' purchase clears its amounts.
-                            .fuw = 0
+                            .Value = 0
                             ' wa(1) is the slider maximum. wa(2) is the shown unit price, which
                             ' cStockWrite multiplies by the slider value.
-                            .fux = mData.wa(1)
-                            G.DrawImage(GameData.Images.rj(Path), 342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            .Maximum = mData.Cell(1)
+                            G.DrawImage(GameData.Images.GetImage(Path), 342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         End With
                         Me.cStockKind(XX).Visible = True
-                        Me.cStockKind(XX).fxm = Path
+                        Me.cStockKind(XX).Caption = Path
                         Me.cStockNum(XX).Visible = True
                         Me.cStockPrice(XX).Visible = True
-                        Me.cStockNum(XX).fxm = 0 & "/" & mData.wa(1)
-                        Me.cStockPrice(XX).fxm = mData.wa(2)
+                        Me.cStockNum(XX).Caption = 0 & "/" & mData.Cell(1)
 
                         If Me.Kobai = False Then
                             ' bArrow has five entries and only slots 0 to 4 have auto buttons, so
                             ' buy mode relies on the town offering at most five goods. Sell mode
                             ' can fill all ten sliders.
-                            Me.bArrow(XX) = mData.wa(0)
+                            Me.bArrow(XX) = mData.Cell(0)
                         End If
 
 
@@ -291,7 +292,7 @@ Partial Public Class PortMarketScreen
                 Next
                 If XX < 10 Then
                     For YY As Integer = XX To 9
-                        G.DrawImage(GameData.Images.rj("交易所"), 342 + (YY \ 5) * 380, 52 + (YY Mod 5) * 70, New Rectangle(22 + (YY \ 5) * 378, 52 + (YY Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
+                        G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (YY \ 5) * 380, 52 + (YY Mod 5) * 70, New Rectangle(22 + (YY \ 5) * 378, 52 + (YY Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
                         Me.cAddItem(YY).Visible = False
                         Me.cStockKind(YY).Visible = False
                         Me.cStockPrice(YY).Visible = False
@@ -306,7 +307,7 @@ Partial Public Class PortMarketScreen
                     Me.cStockKind(i).Visible = False
                     Me.cStockPrice(i).Visible = False
                     Me.cStockNum(i).Visible = False
-                    G.DrawImage(GameData.Images.rj("交易所"), 342 + (i \ 5) * 380, 52 + (i Mod 5) * 70, New Rectangle(22 + (i \ 5) * 378, 52 + (i Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
+                    G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (i \ 5) * 380, 52 + (i Mod 5) * 70, New Rectangle(22 + (i \ 5) * 378, 52 + (i Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
                 Next
                 Me.cAllSell.Visible = False
             End If
@@ -315,17 +316,28 @@ Partial Public Class PortMarketScreen
         Me.cStockWrite()
     End Sub
     Private Sub cChange_Click() Handles cChange.Clicked
-        If Me.cChange.fxm = "特産品を売却する" Then
-            Me.cChange.fxm = "特産品を購入する"
-            Me.cBuy.fxm = "売却"
+        If Me.cChange.Caption = "特産品を売却する" Then
+            Me.cChange.Caption = "特産品を購入する"
+            Me.cBuy.Caption = "売却"
             Me.Kobai = True
             Me.cShow()
         Else
-            Me.cChange.fxm = "特産品を売却する"
-            Me.cBuy.fxm = "購入"
+            Me.cChange.Caption = "特産品を売却する"
+            Me.cBuy.Caption = "購入"
             Me.Kobai = False
             Me.cShow()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' 全売却: every listed good at its full amount, sold as 売却 sells it.
+    ''' </summary>
+    Private Sub cAllSell_Click() Handles cAllSell.Clicked
+        If Me.Kobai = False Then Exit Sub
+        For i As Integer = 0 To 9
+            If Me.cAddItem(i).Visible Then Me.cAddItem(i).Value = Me.cAddItem(i).Maximum
+        Next
+        Me.cBuy_Click()
     End Sub
 
     Private Sub cBuy_Click() Handles cBuy.Clicked
@@ -337,45 +349,44 @@ Partial Public Class PortMarketScreen
             For i As Integer = 0 To 4
                 ' Only the five buy slots are read, and bArrow maps each one to its item id.
                 If Me.cAddItem(i).Visible Then
-                    If cAddItem(i).fuw > 0 Then
-                        Dim CItem As ItemRecord2 = GameData.Index.ccr(Me.bArrow(i))
-                        MonChange += (CItem.Range * Me.cAddItem(i).fuw)
+                    If cAddItem(i).Value > 0 Then
+                        Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(Me.bArrow(i))
+                        MonChange += (CItem.Range * Me.cAddItem(i).Value)
 
-                        GameData.CurrentVoyage.dso(Me.bArrow(i), Me.cAddItem(i).fuw)
-                        GameData.Master.dlo(Me.bArrow(i), Me.cAddItem(i).fuw)
+                        GameData.CurrentVoyage.AddTroops(Me.bArrow(i), Me.cAddItem(i).Value)
+                        GameData.Master.SetPlacementValue(Me.bArrow(i), Me.cAddItem(i).Value)
 
                         ' CItem.Attack picks the stat group and must lie in 0 to 5, the bounds of
                         ' SelList.
-                        SelList(CItem.Attack) += Me.cAddItem(i).fuw
+                        SelList(CItem.Attack) += Me.cAddItem(i).Value
                     End If
                 End If
             Next
-            GameData.Text.dnq(MonChange)
+            GameData.Text.SubtractMoney(MonChange)
         Else
             '売却 ********************************************************************************
             Dim YY As Integer = 0
-            ' Slider YY is paired with row YY of SellItem, so dsn(True) and dsn(False) must list
-            ' cargo in the same order.
-            For Each mData As Row In Me.SellItem
-                If Me.cAddItem(YY).fuw > 0 Then
-                    MonChange += (GameData.Master.dlx(mData.wa(0), GameData.Text.glb) * Me.cAddItem(YY).fuw)
+            ' Slider YY is paired with row YY of the list cShow gave the sliders, dsn(False).
+            For Each mData As Row In GameData.CurrentVoyage.GetTroopRows(False)
+                If Me.cAddItem(YY).Value > 0 Then
+                    MonChange += (GameData.Master.ComputeDistanceFactor(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(YY).Value)
 
-                    GameData.CurrentVoyage.dsr(mData.wa(0), Me.cAddItem(YY).fuw)
-                    GameData.Master.dlu(GameData.Text.glb, mData.wa(0), Me.cAddItem(YY).fuw)
+                    GameData.CurrentVoyage.RemoveTroops(mData.Cell(0), Me.cAddItem(YY).Value)
+                    GameData.Master.AddMarkCount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
 
-                    Dim CItem As ItemRecord2 = GameData.Index.ccr(mData.wa(0))
-                    SelList(CItem.Attack) += Me.cAddItem(YY).fuw
+                    Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(mData.Cell(0))
+                    SelList(CItem.Attack) += Me.cAddItem(YY).Value
 
                     ' Sell amounts are cleared here. Buy amounts are cleared later, when cShow
                     ' runs at the end.
-                    Me.cAddItem(YY).fuw = 0
+                    Me.cAddItem(YY).Value = 0
                 End If
                 YY += 1
             Next
-            GameData.Text.dnp(MonChange)
+            GameData.Text.AddMoney(MonChange)
         End If
 
-        Dim CList As StatBlock2 = GameData.Master.dlr(GameData.Text.glb)
+        Dim CList As StatBlock2 = GameData.Master.FindPartyById(GameData.Text.CurrentIsland)
         ' Slot 0 stays unused so the indices match SelList and the 1 to 5 loop below. Goods whose
         ' Attack is 0 land in SelList(0) and never raise a stat.
         Dim OldList(5) As Integer
@@ -391,7 +402,7 @@ Partial Public Class PortMarketScreen
                 ' rises and as Text.gkz drops below 6. For example, an old stat of 10 with gkz 6
                 ' gives Max 32. Selling 20 units gives 40 \ 32 = 1 point with remainder 8, and
                 ' Fix(0.32 * 8) = 2 is then tested against Calc.ts(1, 100) for one more point.
-                Dim Max As Integer = 42 - OldList(i) - (6 - GameData.Text.gkz) * 3
+                Dim Max As Integer = 42 - OldList(i) - (6 - GameData.Text.PlayType) * 3
                 Dim Ari As Integer = (SelList(i) * 2) \ Max
                 Dim UnKai As Integer = (SelList(i) * 2) - Ari * Max
                 If Fix(Max / 100 * UnKai) >= Calc.RandomBetween(1, 100) Then Ari += 1
@@ -414,14 +425,14 @@ Partial Public Class PortMarketScreen
 
         ' The dialog appears only when the town can now produce new goods. Otherwise the screen
         ' refreshes straight away.
-        Dim strList As Collection = GameData.Master.dkg(GameData.Text.glb)
+        Dim strList As Collection = GameData.Master.GetAvailableActions(GameData.Text.CurrentIsland)
         If strList.Count > 0 Then
             Me.Disp.Enabled = False
             Dim FmSize As New Size(900, 480)
             ' Centers the 900 by 480 panel in Disp. A client area 1280 wide would give X = 190.
             Dim FmLoc As New Point((Me.Disp.ClientSize.Width - FmSize.Width) \ 2, (Me.Disp.ClientSize.Height - FmSize.Height) \ 2)
 
-            Dim Bmp As Bitmap = Overlays.yt(Me.Disp)
+            Dim Bmp As Bitmap = Overlays.CaptureImage(Me.Disp)
 
             Calc.FillShade(Bmp, FmLoc, FmSize, Color.Black, 50)
             Calc.DrawFrame(Bmp, FmLoc, FmSize, Color.Gold, 1)
@@ -430,15 +441,15 @@ Partial Public Class PortMarketScreen
             Using G As Graphics = Graphics.FromImage(Bmp)
                 Dim Font As New Font("MS UI Gothic", 14)
                 Dim Font2 As New Font("MS UI Gothic", 12)
-                Calc.DrawText(G, GameData.Master.dmj(GameData.Text.glb) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(G, GameData.Master.GetLocaleName(GameData.Text.CurrentIsland) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
                 ' Entries run down columns of eight, 250 pixels apart. For example, entry 9 sits
                 ' in column 1, row 1.
                 For Each mData As Row In strList
-                    G.DrawImage(GameData.Images.rj(mData.wa(0)), FmLoc.X + 22 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                    Calc.DrawText(G, mData.wa(0), Font, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), 200, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    Calc.DrawText(G, "価格 = " & mData.wa(1), Font2, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    Calc.DrawText(G, "生産量 = " & mData.wa(2), Font2, New RectangleF(FmLoc.X + 70 + 100 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    G.DrawImage(GameData.Images.GetImage(mData.Cell(0)), FmLoc.X + 22 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    Calc.DrawText(G, mData.Cell(0), Font, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), 200, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, "価格 = " & mData.Cell(1), Font2, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, "生産量 = " & mData.Cell(2), Font2, New RectangleF(FmLoc.X + 70 + 100 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     XX += 1
                 Next
                 Font.Dispose()
@@ -451,7 +462,7 @@ Partial Public Class PortMarketScreen
             ' Assigning the WithEvents field is what hooks cMSG_OK_Click to this dialog. Without
             ' it the wait loop below would never end.
             Me.cMSG = New Overlays.ConfirmDialog(GameData.MainForm, FmLoc, FmSize, Bmp, "はい", "いいえ")
-            Me.cMSG.aac("", False, False, 10)
+            Me.cMSG.ShowMessage("", False, False, 10)
 
             ' The dialog is waited for by polling. DoEvents keeps the UI running until
             ' cMSG_OK_Click clears bResult, which is the only place it is cleared. Disp was
@@ -466,7 +477,7 @@ Partial Public Class PortMarketScreen
             Bmp.Dispose()
             ' Disp is raised back over the dialog before the dialog is torn down.
             Me.Disp.BringToFront()
-            Me.cMSG.aab()
+            Me.cMSG.CloseDialog()
             Me.cMSG = Nothing
             RaiseEvent DialogClosed()
             Me.Disp.Enabled = True
@@ -474,13 +485,13 @@ Partial Public Class PortMarketScreen
 
         ' Resets the button. cShow below calls cStockWrite, which re-decides fxs from the now
         ' cleared sliders.
-        Me.cBuy.fxs = False
-        Me.cBuy.aog()
+        Me.cBuy.Active = False
+        Me.cBuy.ResetState()
         Me.cShow()
         GameData.DrawVoyageReport(Me.Disp)
     End Sub
     Private Sub cStockWrite()
-        Dim Mana As Integer = GameData.CurrentVoyage.dtf
+        Dim Mana As Integer = GameData.CurrentVoyage.CalculateProduction
         Dim mNum As Integer = 0
         Dim mKanwa As Integer = 0
         Dim mSum As Integer = Me.SellItem.Count
@@ -498,7 +509,7 @@ Partial Public Class PortMarketScreen
         Using G As Graphics = Graphics.FromImage(Me.Disp.Image)
 
             '特産品の種類枠
-            G.DrawImage(GameData.Images.rj("交易所"), mSelRect.Left, mSelRect.Top, New Rectangle(mSelRect.Left - 320, mSelRect.Top - 0, mSelRect.Width, mSelRect.Height), GraphicsUnit.Pixel)
+            G.DrawImage(GameData.Images.GetImage("交易所"), mSelRect.Left, mSelRect.Top, New Rectangle(mSelRect.Left - 320, mSelRect.Top - 0, mSelRect.Width, mSelRect.Height), GraphicsUnit.Pixel)
             Calc.FillShade(G, mSelRect.Location, mSelRect.Size, Color.Black, 50)
 
 
@@ -516,27 +527,27 @@ Partial Public Class PortMarketScreen
                     If Me.cAddItem(i).Visible Then
                         Dim NowSell As Boolean = False
                         For Each mData As Row In Me.SellItem
-                            If Me.bArrow(i) = CInt(mData.wa(0)) Then NowSell = True : Exit For
+                            If Me.bArrow(i) = CInt(mData.Cell(0)) Then NowSell = True : Exit For
                         Next
                         ' A kind already in the hold adds no new kind. For example, 8 kinds held
                         ' plus 3 new ones gives 11, which blocks the purchase.
                         If NowSell = False Then
-                            If Me.cAddItem(i).fuw > 0 Then mSum += 1
+                            If Me.cAddItem(i).Value > 0 Then mSum += 1
                         End If
-                        If Me.cAddItem(i).fuw > 0 Then
+                        If Me.cAddItem(i).Value > 0 Then
 
-                            mNum += Me.cAddItem(i).fuw
+                            mNum += Me.cAddItem(i).Value
                             mRed = True
 
                         End If
-                        mKanwa += (Me.cAddItem(i).fuw * CInt(Me.cStockPrice(i).fxm))
+                        mKanwa += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
 
                     End If
                 Next
                 ' Cargo already aboard counts toward capacity together with the amounts being
                 ' bought.
                 For Each mData As Row In Me.SellItem
-                    mNum += CInt(mData.wa(1))
+                    mNum += CInt(mData.Cell(1))
                 Next
                 If mSum > 10 Then
                     Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
@@ -553,28 +564,28 @@ Partial Public Class PortMarketScreen
                 End If
                 Calc.DrawText(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                If mKanwa > GameData.Text.gkx Then
+                If mKanwa > GameData.Text.Money Then
                     Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
                     mRed = False
                 Else
                     Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.DrawText(G, GameData.Text.gkx, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Else
                 '********************************************************************************
                 For Each mData As Row In Me.SellItem
-                    mNum += CInt(mData.wa(1))
+                    mNum += CInt(mData.Cell(1))
                 Next
 
                 ' Sell mode never marks a limit red, since cargo only goes down. A kind counts as
                 ' gone only when its whole amount is sold.
                 For i As Integer = 0 To 9
                     If Me.cAddItem(i).Visible Then
-                        If Me.cAddItem(i).fuw > 0 Then
+                        If Me.cAddItem(i).Value > 0 Then
                             mRed = True
-                            mNum -= Me.cAddItem(i).fuw
-                            If Me.cAddItem(i).fuw = Me.cAddItem(i).fux Then mSum -= 1
-                            mKanwa += (Me.cAddItem(i).fuw * CInt(Me.cStockPrice(i).fxm))
+                            mNum -= Me.cAddItem(i).Value
+                            If Me.cAddItem(i).Value = Me.cAddItem(i).Maximum Then mSum -= 1
+                            mKanwa += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
                         End If
                     End If
                 Next
@@ -587,11 +598,11 @@ Partial Public Class PortMarketScreen
 
                 Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
 
-                Calc.DrawText(G, GameData.Text.gkx, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
         End Using
         ' fxs follows mRed, so every redraw re-decides whether the trade button can be used.
-        Me.cBuy.fxs = mRed
+        Me.cBuy.Active = mRed
         Me.Disp.Refresh()
         mFont.Dispose()
 
@@ -602,7 +613,7 @@ Partial Public Class PortMarketScreen
     End Sub
     Private Sub CopyClick(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim Index As Integer = CType(sender, PictureBox).Tag
-        Dim Mana As Integer = GameData.CurrentVoyage.dtf
+        Dim Mana As Integer = GameData.CurrentVoyage.CalculateProduction
         Dim mSum As Integer = Me.SellItem.Count
         Dim mNum As Integer = 0
         Dim mKanwa As Integer = 0
@@ -615,39 +626,39 @@ Partial Public Class PortMarketScreen
             If Me.cAddItem(i).Visible = True Then
                 Dim NowSell As Boolean = False
                 For Each mData As Row In Me.SellItem
-                    If Me.bArrow(i) = CInt(mData.wa(0)) Then NowSell = True : Exit For
+                    If Me.bArrow(i) = CInt(mData.Cell(0)) Then NowSell = True : Exit For
                 Next
                 If NowSell = False Then
-                    If Me.cAddItem(i).fuw > 0 Then mSum += 1
+                    If Me.cAddItem(i).Value > 0 Then mSum += 1
                 End If
-                If Me.cAddItem(i).fuw > 0 AndAlso i <> Index Then
-                    mNum += Me.cAddItem(i).fuw
+                If Me.cAddItem(i).Value > 0 AndAlso i <> Index Then
+                    mNum += Me.cAddItem(i).Value
                 End If
-                mKanwa += (Me.cAddItem(i).fuw * CInt(Me.cStockPrice(i).fxm))
+                mKanwa += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
             End If
         Next
         For Each mData As Row In Me.SellItem
-            mNum += CInt(mData.wa(1))
+            mNum += CInt(mData.Cell(1))
         Next
         If mSum > 10 Then mSwitch = False
         If mNum > Mana Then mSwitch = False
-        If mKanwa > GameData.Text.gkx Then mSwitch = False
+        If mKanwa > GameData.Text.Money Then mSwitch = False
         If mSwitch Then
 
             ' Worked example: capacity 100, with 60 aboard and 10 in another slot, leaves 30. A
             ' dlk cap of 25 lowers that to 25. At unit price Range 50 and 1000 money, 1250 is too
             ' much, so 1000 \ 50 = 20. A result of 0 or less leaves the slider as it was.
             CopyVal = Mana - mNum
-            If CopyVal > GameData.Master.dlk(Me.bArrow(Index)) Then CopyVal = GameData.Master.dlk(Me.bArrow(Index))
-            Dim CItem As ItemRecord2 = GameData.Index.ccr(Me.bArrow(Index))
+            If CopyVal > GameData.Master.GetPlacementOffset(Me.bArrow(Index)) Then CopyVal = GameData.Master.GetPlacementOffset(Me.bArrow(Index))
+            Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(Me.bArrow(Index))
             ' CItem.Range is the same unit price that cBuy_Click charges on a purchase.
-            If CItem.Range * CopyVal > GameData.Text.gkx Then CopyVal = GameData.Text.gkx \ CItem.Range
-            If CopyVal > 0 Then Me.cAddItem(Index).fuw = CopyVal
+            If CItem.Range * CopyVal > GameData.Text.Money Then CopyVal = GameData.Text.Money \ CItem.Range
+            If CopyVal > 0 Then Me.cAddItem(Index).Value = CopyVal
         End If
     End Sub
     Private Sub BuyZeroClick(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim Index As Integer = CType(sender, PictureBox).Tag
-        Me.cAddItem(Index).fuw = 0
+        Me.cAddItem(Index).Value = 0
     End Sub
 
     Public Delegate Sub CloseHandler()

@@ -30,21 +30,21 @@ Partial Public Class SeaMapPanel
 
         ShowAllIsland = flgAutoSave
 
-        data = GameData.CurrentVoyage.GetPlayer()
+        data = GameData.CurrentVoyage.GetConfig()
         If ShowAllIsland Then
             ' MeetingID still holds the request chosen in cCMD_Pressed. SailingView zeroes it, so
             ' this must run before SailingView.
             GameData.Text.CompleteEntry(MeetingID)
             data.Stat8 = 0
-            GameData.CurrentVoyage.UpdatePlayer(data)
-            GameData.CurrentVoyage.ResetRoute()
+            GameData.CurrentVoyage.SetConfig(data)
+            GameData.CurrentVoyage.RecalculateLimit()
         ElseIf data.Stat10 = 0 Then
-            GameData.CurrentVoyage.LoadSailingMap()
-            GameData.CurrentVoyage.GetMovedTime()
+            GameData.CurrentVoyage.ResetConfig()
+            GameData.CurrentVoyage.ClearTroops()
         Else
             data.Stat8 = 0
-            GameData.CurrentVoyage.UpdatePlayer(data)
-            GameData.CurrentVoyage.ResetRoute()
+            GameData.CurrentVoyage.SetConfig(data)
+            GameData.CurrentVoyage.RecalculateLimit()
         End If
         ' The turn advances before the limit checks, so the turn just reached is the one tested.
         GameData.Text.AdvanceTurns(1)
@@ -52,15 +52,15 @@ Partial Public Class SeaMapPanel
         ' Autosave runs only while still inside the turn limit, and before the trial-end branch
         ' below can show its dialog.
         If CBool(GameData.Sound("autosave1")) AndAlso data.Stat1 > 0 Then
-            If GameData.Save.GetValue() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
+            If GameData.Save.GetValue() = GameData.Index.GetStoredCount() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount() Then
                 RaiseEvent AutoSaveRequested()
             End If
         End If
 
         ' Both turn limits must be equal and the turn must be within them, or the trial is over.
-        If GameData.Save.GetValue() = GameData.Index.GetTurnLimit() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetTurnLimit() Then
+        If GameData.Save.GetValue() = GameData.Index.GetStoredCount() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount() Then
             Disp.Enabled = True
-            GameData.Books.PlayIslandBGM("島")
+            GameData.Books.Play("島")
             Call SailingView(True)
 
             Call SetShowCMDList()
@@ -80,7 +80,7 @@ Partial Public Class SeaMapPanel
     End Sub
     Private Sub SetShowCMDList()
         Dim data As PlayerStats
-        data = GameData.CurrentVoyage.GetPlayer()
+        data = GameData.CurrentVoyage.GetConfig()
         ' With no current island (Stat1 = 0), both port commands are disabled.
         If data.Stat1 = 0 Then
             Port(0).Active = False
@@ -88,7 +88,7 @@ Partial Public Class SeaMapPanel
             Exit Sub
         End If
         Dim island As ProfileRecord
-        island = GameData.Index.GetFromIslandID(data.Stat1)
+        island = GameData.Index.GetSection3Record(data.Stat1)
         ' Both commands need Stat7 of at least the island's Value5. Port(0) also needs Money of at
         ' least SumJoinedPower, and Port(1) needs at least one guild request.
         If data.Stat7 < island.Value5 Then
@@ -124,15 +124,15 @@ Partial Public Class SeaMapPanel
         ' line drawn earlier.
         Using g As Graphics = Graphics.FromImage(cMap.Image)
             With g
-                .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
-                .DrawImage(GameData.Images.GetGraphicFromClass("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
+                .DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
+                .DrawImage(GameData.Images.GetImage("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
             End With
         End Using
         cMap.Refresh()
         Using g As Graphics = Graphics.FromImage(Disp.Image)
             With g
-                .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 310, 470, New Rectangle(310, 470, 800, 120), GraphicsUnit.Pixel)
-                .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
+                .DrawImage(GameData.Images.GetImage("出航"), 310, 470, New Rectangle(310, 470, 800, 120), GraphicsUnit.Pixel)
+                .DrawImage(GameData.Images.GetImage("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
             End With
         End Using
         Disp.Refresh()
@@ -168,9 +168,9 @@ Partial Public Class SeaMapPanel
             Case MapMode.Island
                 '出航
                 Using g As Graphics = Graphics.FromImage(Disp.Image)
-                    g.DrawImage(GameData.Images.GetGraphicFromClass("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
+                    g.DrawImage(GameData.Images.GetImage("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
 
-                    SosikiPos = GameData.CurrentVoyage.GetCargoList(True)
+                    SosikiPos = GameData.CurrentVoyage.GetTroopRows(True)
                     If SosikiPos.Count > 0 Then
                         Dim i As Integer
                         Dim fnt As Font
@@ -181,11 +181,11 @@ Partial Public Class SeaMapPanel
                         fnt = New Font("MS UI Gothic", 14)
                         For Each card In SosikiPos
                             With card
-                                ItemType = GameData.Index.GetFromItemID(CInt(.ItemID(0)))
+                                ItemType = GameData.Index.GetSection0Record(CInt(.Cell(0)))
                                 ' Cargo is laid out in columns of five. Item i goes to column i \
                                 ' 5 and row i Mod 5, so i = 7 sits at x 920, y 260.
-                                g.DrawImage(GameData.Images.GetGraphicFromClass(ItemType.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                                Calc.DrawText(g, .ItemID(1), fnt, New RectangleF(870 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, 50, 50), Color.White, StringAlignment.Near, StringAlignment.Far, False)
+                                g.DrawImage(GameData.Images.GetImage(ItemType.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                                Calc.DrawText(g, .Cell(1), fnt, New RectangleF(870 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, 50, 50), Color.White, StringAlignment.Near, StringAlignment.Far, False)
                             End With
                             i += 1
                         Next
@@ -203,7 +203,7 @@ Partial Public Class SeaMapPanel
                 v = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
                 ' With no requests, every control stays hidden, cCancel included.
                 If v.Count > 0 Then
-                    cList.SetList(GameData.Table.GetMessageBoxFromID("討伐依頼"), v)
+                    cList.SetItems(GameData.Table.GetColumns("討伐依頼"), v)
                     cList.Visible = True
 
                     cCMD.Visible = True
@@ -235,7 +235,7 @@ Partial Public Class SeaMapPanel
         p = MapMemory.GetPixel(e.X, e.Y)
 
         Dim Area As Collection
-        Area = GameData.Index.GetPortList()
+        Area = GameData.Index.GetSection8Records()
 
         Dim key As String
         ' The island is found by pixel colour. MapMemory's colour at the cursor, as six hex
@@ -271,7 +271,7 @@ Partial Public Class SeaMapPanel
             End If
 
             Dim List As Collection
-            List = GameData.Index.GetLinkIsland()
+            List = GameData.Index.GetSection15Records()
             Dim p1 As Point
             p1 = New Point(-1, -1)
             Dim p2 As Point
@@ -282,8 +282,8 @@ Partial Public Class SeaMapPanel
             Dim Obj As MetricSet
             Using g As Graphics = Graphics.FromImage(cMap.Image)
                 With g
-                    .DrawImage(GameData.Images.GetGraphicFromClass("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
-                    .DrawImage(GameData.Images.GetGraphicFromClass("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
+                    .DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
+                    .DrawImage(GameData.Images.GetImage("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
 
                     For Each Obj In List
                         With Obj
@@ -325,25 +325,25 @@ Partial Public Class SeaMapPanel
                 fnt = New Font("MS UI Gothic", 14)
 
                 Dim DH As PlayerStats
-                DH = GameData.CurrentVoyage.GetPlayer()
+                DH = GameData.CurrentVoyage.GetConfig()
 
                 '速度計算
                 Dim PorokSoku As Integer
                 Dim iSoku As ProfileRecord
                 ' Speed and crew factors come from the current island (Stat1), not the hovered
                 ' one.
-                iSoku = GameData.Index.GetFromIslandID(DH.Stat1)
+                iSoku = GameData.Index.GetSection3Record(DH.Stat1)
                 ' The tests run from the highest tier down, so their order matters. With bonus B
                 ' and threshold V = Value14: B >= 4V gives x1.25, B >= 3V gives x1.1, B < V gives
                 ' x0.75, B < 2V gives x0.9, and otherwise x1. The result is rounded into an
                 ' Integer: Value8 10 gives 12.5, which rounds to 12.
-                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                     PorokSoku = iSoku.Value8 * 1.25
-                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                     PorokSoku = iSoku.Value8 * 1.1
-                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                     PorokSoku = iSoku.Value8 * 0.75
-                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(ShipRole.Navigator) Then
+                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                     PorokSoku = iSoku.Value8 * 0.9
                 Else
                     PorokSoku = iSoku.Value8
@@ -353,13 +353,13 @@ Partial Public Class SeaMapPanel
                 Dim Kion As Integer
                 ' These are the same tiers as speed, but for sailors. They give 15, 12, 5, 8 or 10
                 ' as the divisor factor.
-                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 15
-                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 12
-                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 5
-                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(ShipRole.Sailor) Then
+                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 8
                 Else
                     Kion = 10
@@ -379,7 +379,7 @@ Partial Public Class SeaMapPanel
                 ' least 25. It gives (2+1)*6 = 18 with Flag1 and a smaller bonus, and (2+1)*6 = 18
                 ' without Flag1.
                 If DH.Flag1 Then
-                    If DayNum <= GameData.Progress.GetRoleBonus(ShipRole.Cook) Then
+                    If DayNum <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Cook) Then
                         Syokuryo = (DayNum \ 20 + 1) * BaseTick
                     Else
                         Syokuryo = (DayNum \ 12 + 1) * BaseTick
@@ -388,34 +388,34 @@ Partial Public Class SeaMapPanel
                     Syokuryo = (DayNum \ 10 + 1) * BaseTick
                 End If
 
-                tmh = GameData.Index.GetPortFromID(SelectID)
+                tmh = GameData.Index.GetSection8Record(SelectID)
                 Dim IP2 As StatBlock2
-                IP2 = GameData.Master.GetStatsFromID(SelectID)
+                IP2 = GameData.Master.FindPartyById(SelectID)
 
                 Calc.DrawText(g, tmh.Name & " 友好度 = " & IP2.Stamina & " 距離 = " & JyoreiNum, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 Calc.DrawText(g, "予想航海日数 = " & BaseTick & " 必要食料 = " & Syokuryo & "(" & (DH.Stat3 * iSoku.Value10) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                g.DrawImage(GameData.Images.GetGraphicFromClass("島技術"), SelectRect.Left, SelectRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("島技術"), SelectRect.Left, SelectRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
                 Calc.DrawText(g, IP2.Defense, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(g, IP2.Speed, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(g, IP2.Range, fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(g, IP2.Morale, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(g, IP2.Health, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, CStr(GameData.Master.GetRateText(IP2.Luck)), fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, CStr(GameData.Master.GetRankBonus(IP2.Luck)), fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
 
                 Dim item As Row
                 Dim ItemType As ItemRecord2
                 Dim i As Integer
                 Dim TmpS As Collections.ArrayList
-                TmpS = GameData.Master.GetItemsFromID(SelectID)
+                TmpS = GameData.Master.GetPlacementDetails(SelectID)
 
                 i = 0
                 For Each item In TmpS
-                    ItemType = GameData.Index.GetFromItemID(CInt(item.ItemID(0)))
+                    ItemType = GameData.Index.GetSection0Record(CInt(item.Cell(0)))
                     ' Goods go in a single row 60 pixels apart with no wrapping.
-                    g.DrawImage(GameData.Images.GetGraphicFromClass(ItemType.Name), 310 + i * 60, 520, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    g.DrawImage(GameData.Images.GetImage(ItemType.Name), 310 + i * 60, 520, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
 
-                    Calc.DrawText(g, item.ItemID(1), fnt, New RectangleF(310 + i * 60, 570, 48, 18), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+                    Calc.DrawText(g, item.Cell(1), fnt, New RectangleF(310 + i * 60, 570, 48, 18), Color.White, StringAlignment.Center, StringAlignment.Far, False)
                     i += 1
                 Next
                 Disp.Refresh()
@@ -424,11 +424,11 @@ Partial Public Class SeaMapPanel
             cMap.Refresh()
         ElseIf Not flg AndAlso key = "000000" Then
             Using g As Graphics = Graphics.FromImage(cMap.Image)
-                g.DrawImage(GameData.Images.GetGraphicFromClass("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
-                g.DrawImage(GameData.Images.GetGraphicFromClass("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
             End Using
             Using g As Graphics = Graphics.FromImage(Disp.Image)
-                g.DrawImage(GameData.Images.GetGraphicFromClass("出航"), 310, 470, New Rectangle(310, 470, 800, 120), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("出航"), 310, 470, New Rectangle(310, 470, 800, 120), GraphicsUnit.Pixel)
             End Using
             Disp.Refresh()
 
@@ -449,16 +449,16 @@ Partial Public Class SeaMapPanel
             HitID = GameData.Text.GetEntryKind(MeetingID)
             Dispose = True
             ShowAllIsland = False
-            GameData.CurrentVoyage.ResetRoute()
+            GameData.CurrentVoyage.RecalculateLimit()
 
             Select Case HitID
                 Case GameState.QuestKind.MonsterHunt
                     RaiseEvent MonsterEncountered(GameData.Text.GetEntryLocation(MeetingID))
-                Case GameState.QuestKind.PirateHunt
+                Case GameState.QuestKind.Subjugation
                     RaiseEvent PirateEncountered(GameData.Text.GetEntryLocation(MeetingID))
-                Case GameState.QuestKind.MonsterSurvey
+                Case GameState.QuestKind.GuildSubjugation
                     RaiseEvent MonsterEncountered(GameData.Text.GetEntryLocation(MeetingID))
-                Case GameState.QuestKind.PirateEscort
+                Case GameState.QuestKind.GuildMonsterHunt
                     RaiseEvent PirateEncountered(GameData.Text.GetEntryLocation(MeetingID))
             End Select
             If Dispose Then Exit Sub
@@ -473,13 +473,113 @@ Partial Public Class SeaMapPanel
 
     Private Sub cList_GridChanged(ByVal row As Integer, ByVal column As Integer) Handles cList.SelectionChanged
         ' Without a selected row, MeetingID is cleared and the command stays inactive.
-        If cList.SelectedItemExists(row) Then
+        If cList.IsChecked(row) Then
             cCMD.Active = True
-            MeetingID = CInt(cList.SelectedItem(row, "ID"))
+            MeetingID = CInt(cList.GetValue(row, "ID"))
         Else
             cCMD.Active = False
             MeetingID = 0
         End If
+    End Sub
+
+    Private Sub Port_Clicked(ByVal mode As Integer)
+        ' Port(0) は出航(島を選ぶ)、Port(1) は討伐依頼の一覧
+        Call ShowCommand(mode)
+    End Sub
+
+    Private Sub cCancel_Pressed() Handles cCancel.Clicked
+        ' 島選び・依頼選びをやめて出航画面に戻る
+        Call SailingView(True)
+        Call SetShowCMDList()
+
+        GameData.DrawVoyageReport(Disp)
+    End Sub
+
+    Public Sub New(ByRef owner As Form)
+        Dim back As Bitmap
+        Dim captions() As String
+        Dim i As Integer
+
+        Disp = New PictureBox
+
+        '背景("出航")
+        back = New Bitmap(owner.Width, owner.Height)
+        Using g As Graphics = Graphics.FromImage(back)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, back.Width, back.Height), GraphicsUnit.Pixel)
+        End Using
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = back
+            .Enabled = False
+            .Visible = True
+        End With
+        owner.Controls.Add(Disp)
+
+        cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
+        With cPort
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "港に戻る"
+        End With
+        Disp.Controls.Add(cPort)
+
+        '出航・討伐依頼
+        ReDim Port(1)
+        captions = New String() {"出航", "討伐依頼"}
+        For i = 0 To Port.Length - 1
+            Port(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
+            With Port(i)
+                .FontSize = 14
+                .SetBackground(Disp.Image)
+                .Caption = captions(i)
+                .Value = i
+                AddHandler .Clicked, AddressOf Port_Clicked
+            End With
+            Disp.Controls.Add(Port(i))
+        Next i
+
+        '海図(「出航」の 310,160 から 500×300 を切り抜いた上に描く)
+        cMap = New PictureBox
+        With cMap
+            .Location = New Point(310, 160)
+            .Size = New Size(500, 300)
+            .Image = New Bitmap(500, 300)
+            .Visible = False
+        End With
+        Disp.Controls.Add(cMap)
+        ' 島の判定用。海図の島の画素の色が港の Note("RRGGBB")、海は透明(000000)
+        MapMemory = New Bitmap(GameData.Images.GetImage("海図"))
+
+        ' 島技術(240×40)は海図の下、友好度・距離の左に描く
+        SelectRect = New Rectangle(310, 470, 240, 40)
+
+        cList = New ItemListBox(New Point(345, 25), Disp.Image, False)
+        With cList
+            .FlickEnabled = False
+            .VisibleRows = 21
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+            .Visible = False
+        End With
+        Disp.Controls.Add(cList)
+
+        cCMD = New ActionButton(New Point(965, 562), New Size(150, 25))
+        With cCMD
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "決定"
+            .Visible = False
+        End With
+        Disp.Controls.Add(cCMD)
+
+        cCancel = New ActionButton(New Point(795, 562), New Size(150, 25))
+        With cCancel
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "戻る"
+            .Visible = False
+        End With
+        Disp.Controls.Add(cCancel)
     End Sub
 
     Public Delegate Sub DismissedHandler()

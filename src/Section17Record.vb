@@ -1,2 +1,26 @@
+''' <summary>
+''' データ第17部の行。行は "ID,文字列"。
+''' </summary>
 Public Class Section17Record
+    Private zint As Integer
+    Private z文字列 As String
+
+    Sub New()
+
+    End Sub
+
+    Public Sub Parse(txの内容 As String)
+
+        Dim mArr() As String = txの内容.Split(","c)
+        zint = CInt(mArr(0))
+        z文字列 = mArr(1)
+
+    End Sub
+
+    ReadOnly Property Id() As Integer
+        Get
+            Return zint
+        End Get
+    End Property
+
 End Class

@@ -132,6 +132,15 @@ Partial Public Class SevenSlotState
         Return 結果値
     End Function
 
+    Private Sub 初期設定(ByRef 引数 As String)
+        条件 = New Counter(引数, 0, "")
+        条件変数1 = New Counter(引数, 0, "")
+        条件否定フラグ = New Counter(引数, 0, "")
+        条件変数2 = New Counter(引数, 0, "")
+        成功確率 = New Counter(引数, 0, "")
+        失敗回数増加 = New Counter(引数, 0, "")
+        成功 = New Counter(引数, 0, "")
+    End Sub
     Public Sub New(ByRef 引数 As String)
         初期設定(引数)
     End Sub

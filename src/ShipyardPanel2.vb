@@ -35,8 +35,8 @@ Public Class ShipyardPanel2
             If (port > 0) Then
                 Calc.FillShade(gr, New Point(950, 110), New Size(125, 100), Color.Black, 50)
                 Dim myfont As New Font("MS UI Gothic", 14)
-                Dim city As ProfileRecord = GameData.Index.getPortInfoFromID(port)
-                Dim s As Size = GameData.Images.getStringSize(city.Text & "東")
+                Dim city As ProfileRecord = GameData.Index.GetSection3Record(port)
+                Dim s As Size = GameData.Images.GetImageSize(city.Text & "東")
                 ' The name image is placed so that its bottom edge sits at y = 105, just above the
                 ' panel.
                 gr.DrawImage(GameData.Images.getImage(city.Text & "東"), 950, 105 - s.Height, New Rectangle(0, 0, s.Width, s.Height), GraphicsUnit.Pixel)
@@ -58,8 +58,8 @@ Public Class ShipyardPanel2
 #End Region
 
     Private Sub lsshow()
-        cList.setList(GameData.Table.getList("造船所"), GameData.CurrentVoyage.playerMission(GameData.Text.nowPlayer))
-        cGunList.setList(GameData.Table.getList("大砲"), GameData.CurrentVoyage.gunMission())
+        cList.SetItems(GameData.Table.GetColumns("造船所"), GameData.CurrentVoyage.GetUnitRows(GameData.Text.CurrentIsland))
+        cGunList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetRegions())
         ' The gun list stays hidden until a ship is chosen in clList3.
         cGunList.Visible = False
     End Sub
@@ -91,34 +91,34 @@ Public Class ShipyardPanel2
         '基本操作
         cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
         With cPort
-            .txtsize = 14
-            .setImage(Disp.Image)
-            .string = "港に戻る"
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "港に戻る"
             Disp.Controls.Add(cPort)
         End With
 
         cList = New ItemListBox(New Point(345, 25), Disp.Image, False)
         With cList
-            .fplt = False
-            .plt = 21
-            .setScroll(GameData.Images.getImage("スクロール"))
+            .FlickEnabled = False
+            .ScrollWidth = 21
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
         End With
         Disp.Controls.Add(cList)
 
         cBuy = New ActionButton(New Point(965, 562), New Size(150, 25))
         With cBuy
-            .txtsize = 14
-            .setImage(Disp.Image)
-            .string = "購入"
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "購入"
             .active = False
             Disp.Controls.Add(cBuy)
         End With
 
         cGunList = New ItemListBox(New Point(345, 125), Disp.Image, False)
         With cGunList
-            .fplt = False
-            .plt = 21
-            .setScroll(GameData.Images.getImage("スクロール"))
+            .FlickEnabled = False
+            .ScrollWidth = 21
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
         End With
         Disp.Controls.Add(cGunList)
 
@@ -127,41 +127,41 @@ Public Class ShipyardPanel2
         csGun = New ValueSlider(New Point(320 + portsubX, 140), New Size(200, 20))
         With csGun
             .Visible = False
-            .pageMAX = 20
-            .setScrollBar(GameData.Images.getImage("スクロール"))
-            .setImage(Disp.Image)
+            .Maximum = 20
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
+            .SetBackground(Disp.Image)
         End With
         Disp.Controls.Add(csGun)
         csSailor = New ValueSlider(New Point(320 + portsubX, 170), New Size(200, 20))
         With csSailor
             .Visible = False
-            .setScrollBar(GameData.Images.getImage("スクロール"))
-            .setImage(Disp.Image)
-            .pageMAX = 20
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
+            .SetBackground(Disp.Image)
+            .Maximum = 20
         End With
         Disp.Controls.Add(csSailor)
         csFood = New ValueSlider(New Point(320 + portsubX, 200), New Size(200, 20))
         With csFood
             .Visible = False
-            .setScrollBar(GameData.Images.getImage("スクロール"))
-            .setImage(Disp.Image)
-            .pageMAX = 20
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
+            .SetBackground(Disp.Image)
+            .Maximum = 20
         End With
         Disp.Controls.Add(csFood)
         csCargo = New ValueSlider(New Point(320 + portsubX, 230), New Size(200, 20))
         With csCargo
             .Visible = False
-            .pageMAX = 20
-            .setScrollBar(GameData.Images.getImage("スクロール"))
-            .setImage(Disp.Image)
+            .Maximum = 20
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
+            .SetBackground(Disp.Image)
         End With
         Disp.Controls.Add(csCargo)
         csShell = New ValueSlider(New Point(320 + portsubX, 260), New Size(200, 20))
         With csShell
             .Visible = False
-            .pageMAX = 20
-            .setScrollBar(GameData.Images.getImage("スクロール"))
-            .setImage(Disp.Image)
+            .Maximum = 20
+            .SetScrollImage(GameData.Images.getImage("スクロール"))
+            .SetBackground(Disp.Image)
         End With
         Disp.Controls.Add(csShell)
 
@@ -173,33 +173,33 @@ Public Class ShipyardPanel2
             ' 1 to 4 are the four room sliders.
             CsNow(i) = New ActionButton(New Point(320 + portsubX - 80, 140 + i * 30), New Size(80, 20))
             With CsNow(i)
-                .txtsize = 14
-                .txtsubX = 0
-                .txtsubY = 20
-                .bcolor = Color.Black
-                .fcolor = Color.White
+                .FontSize = 14
+                .BorderWidth = 0
+                .BackAlpha = 20
+                .FillColor = Color.Black
+                .TextColor = Color.White
                 .active = False
-                .setImage(Disp.Image)
-                .string = bname(i)
+                .SetBackground(Disp.Image)
+                .Caption = bname(i)
                 .Visible = False
             End With
             Disp.Controls.Add(CsNow(i))
 
             CsNowHave(i) = New ActionButton(New Point(320 + portsubX + 200, 140 + i * 30), New Size(40, 20))
             With CsNowHave(i)
-                .txtsize = 14
-                .txtsubX = 0
-                .txtsubY = 20
-                .bcolor = Color.Black
-                .fcolor = Color.White
-                .align = StringAlignment.Far
+                .FontSize = 14
+                .BorderWidth = 0
+                .BackAlpha = 20
+                .FillColor = Color.Black
+                .TextColor = Color.White
+                .TextAlign = StringAlignment.Far
                 .active = False
-                .setImage(Disp.Image)
+                .SetBackground(Disp.Image)
                 ' The gun row has no "/" and an empty need column, because guns use no capacity
                 ' value.
-                .string = 0
+                .Caption = 0
                 If (i > 0) Then
-                    .string = 0 & "/"
+                    .Caption = 0 & "/"
                 End If
                 .Visible = False
             End With
@@ -207,17 +207,17 @@ Public Class ShipyardPanel2
 
             CsNeedHave(i) = New ActionButton(New Point(320 + portsubX + 240, 140 + i * 30), New Size(40, 20))
             With CsNeedHave(i)
-                .txtsize = 14
-                .txtsubX = 0
-                .txtsubY = 20
-                .bcolor = Color.Black
-                .fcolor = Color.White
-                .align = StringAlignment.Far
+                .FontSize = 14
+                .BorderWidth = 0
+                .BackAlpha = 20
+                .FillColor = Color.Black
+                .TextColor = Color.White
+                .TextAlign = StringAlignment.Far
                 .active = False
-                .setImage(Disp.Image)
-                .string = 0
+                .SetBackground(Disp.Image)
+                .Caption = 0
                 If (i = 0) Then
-                    .string = ""
+                    .Caption = ""
                 End If
                 .Visible = False
             End With
@@ -231,16 +231,16 @@ Public Class ShipyardPanel2
         For i = 0 To 5
             cCheck(i) = New CellControl(New Point(320 + portsubX - 80, 330 + i * 30), New Size(200, 20), CellControl.CheckBoxStyle.Check, 0)
             With cCheck(i)
-                .txtsize = 14
-                .txtColor = Color.White
+                .FontSize = 14
+                .TextColor = Color.White
                 .setCheck(Disp.Image, GameData.Images.getImage("check"), bname2(i) & " (費用+" & cCharterLost(i) & ")", False, True)
-                .boxsize = 50
-                .boxaColor = Color.Black
+                .BackAlpha = 50
+                .FillColor = Color.Black
                 .Visible = False
                 .Enabled = True
                 ' Toggling a special room changes both cost and room usage, so the button state is
                 ' checked again.
-                AddHandler .checkChange, AddressOf cclend
+                AddHandler .Clicked, AddressOf cclend
             End With
             Disp.Controls.Add(cCheck(i))
         Next
@@ -275,7 +275,7 @@ Public Class ShipyardPanel2
             cGunList.Visible = False
 
             For i = 0 To 5
-                cCheck(i).fcheck = False
+                cCheck(i).Checked = False
                 cCheck(i).Visible = False
             Next
 
@@ -284,14 +284,14 @@ Public Class ShipyardPanel2
                 CsNowHave(i).Visible = False
                 CsNeedHave(i).Visible = False
             Next
-            csCargo.pageSET = 0
+            csCargo.Value = 0
             csCargo.Visible = False
             csFood.Visible = False
             csSailor.Visible = False
-            csShell.pageSET = 0
+            csShell.Value = 0
             csShell.Visible = False
             csGun.Visible = False
-            csGun.pageSET = 0
+            csGun.Value = 0
 
             portList = 0
             sum(0)
@@ -316,24 +316,24 @@ Public Class ShipyardPanel2
     ''' </summary>
     Private Sub clClik(ByVal page As Integer, ByVal same As Integer) Handles cList.ItemPointed
         Dim setnum As Integer
-        setnum = cList.getInformation(page, "ID")
+        setnum = cList.GetValue(page, "ID")
         sum(setnum)
     End Sub
     Private Sub clList3(ByVal page As Integer, ByVal same As Integer) Handles cList.SelectionChanged
-        If (cList.enabledCheck(page)) Then
+        If (cList.IsChecked(page)) Then
             Dim MaxSailor As Integer
-            portList = cList.getInformation(page, "ID")
+            portList = cList.GetValue(page, "ID")
             ' BuySp is set only here. The slider handlers read it, and the sliders are only
             ' visible after this branch has run.
-            BuySp = GameData.Index.getPortInfoFromID(portList)
+            BuySp = GameData.Index.GetSection3Record(portList)
             For i As Integer = 1 To 5
                 ' Picks the smallest sailor room count from 1 to 5 whose crew capacity (Value11
                 ' per room) reaches Value5. For example, Value11 = 10 and Value5 = 25 gives 3
                 ' rooms, because 30 >= 25. If no count up to 5 is enough, the sailor bounds stay
                 ' as they were and MaxSailor stays 0.
                 If (BuySp.Value11 * i >= BuySp.Value5) Then
-                    csSailor.pageMIN = i
-                    csSailor.pageMAX = BuySp.Value9 - 1
+                    csSailor.Minimum = i
+                    csSailor.Maximum = BuySp.Value9 - 1
                     ' This is the room left for the other kinds once the minimum sailor rooms are
                     ' placed, minus one. For example, Value9 = 12 and i = 3 gives 12 - 3 - 1 = 8,
                     ' so cargo and shells go up to 8 and food up to 9.
@@ -348,21 +348,21 @@ Public Class ShipyardPanel2
                 CsNeedHave(i).Visible = True
             Next
             csCargo.Visible = True
-            csCargo.pageMAX = MaxSailor
+            csCargo.Maximum = MaxSailor
             csFood.Visible = True
             ' At least one food room is required. Its upper bound is one more than the other room
             ' kinds.
-            csFood.pageMIN = 1
-            csFood.pageMAX = MaxSailor + 1
+            csFood.Minimum = 1
+            csFood.Maximum = MaxSailor + 1
             csSailor.Visible = True
             csShell.Visible = True
-            csShell.pageMAX = MaxSailor
+            csShell.Maximum = MaxSailor
             ' The need column starts from the sliders' current values, because food and sailor are
             ' not reset between ships.
-            CsNeedHave(1).string = csSailor.pageSET * BuySp.Value11
-            CsNeedHave(2).string = csFood.pageSET * BuySp.Value10
-            CsNeedHave(3).string = csCargo.pageSET * BuySp.Value12
-            CsNeedHave(4).string = csShell.pageSET * BuySp.Value13
+            CsNeedHave(1).Caption = csSailor.Value * BuySp.Value11
+            CsNeedHave(2).Caption = csFood.Value * BuySp.Value10
+            CsNeedHave(3).Caption = csCargo.Value * BuySp.Value12
+            CsNeedHave(4).Caption = csShell.Value * BuySp.Value13
 
             For i As Integer = 0 To 5
                 cCheck(i).Visible = True
@@ -371,10 +371,10 @@ Public Class ShipyardPanel2
             cGunList.Visible = True
 
             ' The gun count is limited by the ship's Value6.
-            csGun.pageMAX = BuySp.Value6
+            csGun.Maximum = BuySp.Value6
 
             ' A gun chosen for an earlier ship stays selected, so its row is shown again here.
-            If (cGunList.nowsame >= 0) Then
+            If (cGunList.SelectedRow >= 0) Then
                 csGun.Visible = True
                 CsNow(0).Visible = True
                 CsNowHave(0).Visible = True
@@ -409,33 +409,33 @@ Public Class ShipyardPanel2
     Private Function BuyCheck() As Boolean
         Dim result As Boolean = False
         Dim havepage, pnum, charterpage, gunpage As Integer
-        Dim BP As ProfileRecord = GameData.Index.getPortInfoFromID(portList)
+        Dim BP As ProfileRecord = GameData.Index.GetSection3Record(portList)
         havepage = 0
         pnum = BP.Value3
-        Dim sellValue As Integer = GameData.CurrentVoyage.sellValue()
+        Dim sellValue As Integer = GameData.CurrentVoyage.CalculateUpkeep()
         ' Room usage is the four slider counts plus one room for each checked special room. It is
         ' compared against the ship's room capacity, Value9.
-        havepage = havepage + csFood.pageSET
-        havepage = havepage + csSailor.pageSET
-        havepage = havepage + csShell.pageSET
-        havepage = havepage + csCargo.pageSET
+        havepage = havepage + csFood.Value
+        havepage = havepage + csSailor.Value
+        havepage = havepage + csShell.Value
+        havepage = havepage + csCargo.Value
         Dim shellpage As Integer = 0
         Dim bRect As Rectangle
         For i As Integer = 0 To 5
-            If (cCheck(i).fcheck = True) Then
+            If (cCheck(i).Checked = True) Then
                 shellpage = shellpage + cCharterLost(i)
                 havepage = havepage + 1
             End If
         Next
 
         charterpage = 0
-        gunpage = cGunList.nowsame
+        gunpage = cGunList.SelectedRow
         If (gunpage >= 0) Then
             Dim gp As Territory
-            gp = GameData.Index.getGunInfoFromID(cGunList.getInformation(gunpage, "ID"))
+            gp = GameData.Index.GetSection5Record(cGunList.GetValue(gunpage, "ID"))
             ' The gun cost is the per-gun Multiplier times the gun count. A selected gun with a
             ' count of 0 costs nothing.
-            charterpage = gp.Multiplier * csGun.pageSET
+            charterpage = gp.Multiplier * csGun.Value
         End If
         bRect = New Rectangle(580, 330, 210, 200)
 
@@ -470,7 +470,7 @@ Public Class ShipyardPanel2
             ' This shows trade-in minus cost, so a negative figure is what the player must pay.
             ' The test below uses the opposite sign.
             Calc.DrawText(gr, sellValue - (pnum + shellpage + charterpage), myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 150, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.DrawText(gr, GameData.Text.moneyNOW, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 175, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(gr, GameData.Text.Money, myfont, New RectangleF(320 + bRect.Left + 100, 0 + bRect.Top + 175, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
             myfont.Dispose()
         End Using
         Disp.Refresh()
@@ -480,7 +480,7 @@ Public Class ShipyardPanel2
         ' more than the money held. A trade-in larger than the cost gives a negative value, which
         ' always passes.
         pnum = pnum + shellpage + charterpage - sellValue
-        If (pnum <= GameData.Text.moneyNOW AndAlso havepage <= BuySp.Value9) Then
+        If (pnum <= GameData.Text.Money AndAlso havepage <= BuySp.Value9) Then
             result = True
         End If
         Return result
@@ -492,27 +492,27 @@ Public Class ShipyardPanel2
     Private Sub cBuyEnd() Handles cBuy.Clicked
         Dim sp As PlayerStats
         Dim sPort, gvalue, gnum, gunpage As Integer
-        Dim BestPort As ProfileRecord = GameData.Index.getPortInfoFromID(portList)
+        Dim BestPort As ProfileRecord = GameData.Index.GetSection3Record(portList)
         sPort = BestPort.Value3
-        Dim sellValue As Integer = GameData.CurrentVoyage.sellValue()
+        Dim sellValue As Integer = GameData.CurrentVoyage.CalculateUpkeep()
         gvalue = 0
         gnum = 0
-        gunpage = cGunList.nowsame
+        gunpage = cGunList.SelectedRow
         Dim cval As Integer
         Dim crect As Rectangle
         Dim sGun As Territory
         ' A gun counts only when one is selected and its count is above 0. Otherwise gnum stays 0,
         ' which is stored as "no gun" with a gun count of 0.
-        If (gunpage >= 0 AndAlso csGun.pageSET > 0) Then
-            gnum = cGunList.getInformation(gunpage, "ID")
-            sGun = GameData.Index.getGunInfoFromID(gnum)
-            gvalue = sGun.Multiplier * csGun.pageSET
+        If (gunpage >= 0 AndAlso csGun.Value > 0) Then
+            gnum = cGunList.GetValue(gunpage, "ID")
+            sGun = GameData.Index.GetSection5Record(gnum)
+            gvalue = sGun.Multiplier * csGun.Value
         End If
 
         cval = 0
         Dim i As Integer
         For i = 0 To 5
-            If (cCheck(i).fcheck = True) Then
+            If (cCheck(i).Checked = True) Then
                 cval = cval + cCharterLost(i)
             End If
         Next
@@ -520,9 +520,11 @@ Public Class ShipyardPanel2
         ' This can be negative when the trade-in is worth more than the new ship.
         sPort = sPort + cval + gvalue - sellValue
 
-        GameData.Text.payMoney(sPort)
+        GameData.Text.SubtractMoney(sPort)
+        ' Paying takes only positive amounts; a trade-in worth more than the new ship is paid out.
+        If sPort < 0 Then GameData.Text.AddMoney(-sPort)
 
-        sp = GameData.CurrentVoyage.Charter()
+        sp = GameData.CurrentVoyage.GetConfig()
 
         Dim rli As Integer
         With sp
@@ -531,20 +533,20 @@ Public Class ShipyardPanel2
             If (gnum = 0) Then
                 .Stat11 = 0
             Else
-                .Stat11 = csGun.pageSET
+                .Stat11 = csGun.Value
             End If
-            .Stat3 = csFood.pageSET
-            .Stat6 = csShell.pageSET
-            .Stat5 = csCargo.pageSET
-            .Stat4 = csSailor.pageSET
+            .Stat3 = csFood.Value
+            .Stat6 = csShell.Value
+            .Stat5 = csCargo.Value
+            .Stat4 = csSailor.Value
             ' The check boxes do not map to flags in order: check 1 goes to Flag3 and check 2 goes
             ' to Flag2. Keep this mapping if bname2 or cCharterLost is reordered.
-            .Flag1 = cCheck(0).fcheck
-            .Flag3 = cCheck(1).fcheck
-            .Flag2 = cCheck(2).fcheck
-            .Flag4 = cCheck(3).fcheck
-            .Flag5 = cCheck(4).fcheck
-            .Flag6 = cCheck(5).fcheck
+            .Flag1 = cCheck(0).Checked
+            .Flag3 = cCheck(1).Checked
+            .Flag2 = cCheck(2).Checked
+            .Flag4 = cCheck(3).Checked
+            .Flag5 = cCheck(4).Checked
+            .Flag6 = cCheck(5).Checked
 
 
             .Stat10 = BuySp.Value4
@@ -557,13 +559,13 @@ Public Class ShipyardPanel2
 
             ' Cargo above the new cargo capacity (Value12 per cargo room) is passed to
             ' reliefAPPLY. For example, 450 held with 3 rooms of 100 gives 150.
-            If (GameData.CurrentVoyage.reliefNOW() > BuySp.Value12 * .Stat5) Then
-                rli = GameData.CurrentVoyage.reliefNOW() - BuySp.Value12 * .Stat5
-                GameData.CurrentVoyage.reliefAPPLY(rli)
+            If (GameData.CurrentVoyage.TotalTroops() > BuySp.Value12 * .Stat5) Then
+                rli = GameData.CurrentVoyage.TotalTroops() - BuySp.Value12 * .Stat5
+                GameData.CurrentVoyage.ConsumeTroops(rli)
             End If
         End With
 
-        GameData.CurrentVoyage.muniSET(sp)
+        GameData.CurrentVoyage.SetConfig(sp)
 
         ' This reset is the same as the one in licCheck, except that it always runs. Only the
         ' cargo, shell and gun sliders are set back to 0; food and sailor keep their values.
@@ -586,7 +588,7 @@ Public Class ShipyardPanel2
         cGunList.Visible = False
 
         For i = 0 To 5
-            cCheck(i).fcheck = False
+            cCheck(i).Checked = False
             cCheck(i).Visible = False
         Next
 
@@ -595,14 +597,14 @@ Public Class ShipyardPanel2
             CsNowHave(i).Visible = False
             CsNeedHave(i).Visible = False
         Next
-        csCargo.pageSET = 0
+        csCargo.Value = 0
         csCargo.Visible = False
         csFood.Visible = False
         csSailor.Visible = False
-        csShell.pageSET = 0
+        csShell.Value = 0
         csShell.Visible = False
         csGun.Visible = False
-        csGun.pageSET = 0
+        csGun.Value = 0
 
         portList = 0
         sum(0)
@@ -612,7 +614,7 @@ Public Class ShipyardPanel2
         End Using
         Disp.Refresh()
         cBuy.active = False
-        cBuy.draw()
+        cBuy.ResetState()
         Disp.Enabled = False
         RaiseEvent Refreshed()
     End Sub
@@ -621,7 +623,7 @@ Public Class ShipyardPanel2
 
         ' Both branches call BuyCheck again, because the gun cost depends on whether a gun is
         ' selected.
-        If (cGunList.enabledCheck(page)) Then
+        If (cGunList.IsChecked(page)) Then
             csGun.Visible = True
             CsNow(0).Visible = True
             CsNowHave(0).Visible = True
@@ -644,35 +646,35 @@ Public Class ShipyardPanel2
     Private Sub csGunChange(ByRef page As Integer, ByRef same As Boolean) Handles csGun.ValueChanged
 
         '建造の数に関するものは値の変わるラベルを変えておく
-        CsNowHave(0).string = page & " "
+        CsNowHave(0).Caption = page & " "
         cBuy.active = BuyCheck()
     End Sub
     Private Sub csSailorChange(ByRef page As Integer, ByRef same As Boolean) Handles csSailor.ValueChanged
 
-        CsNowHave(1).string = page & "/"
+        CsNowHave(1).Caption = page & "/"
         ' The need value is this kind's capacity per room times the room count. For example, 10
         ' per room times 4 rooms is 40.
-        CsNeedHave(1).string = BuySp.Value11 * page
+        CsNeedHave(1).Caption = BuySp.Value11 * page
         cBuy.active = BuyCheck()
     End Sub
     Private Sub csFoodChange(ByRef page As Integer, ByRef same As Boolean) Handles csFood.ValueChanged
 
-        CsNowHave(2).string = page & "/"
-        CsNeedHave(2).string = BuySp.Value10 * page
+        CsNowHave(2).Caption = page & "/"
+        CsNeedHave(2).Caption = BuySp.Value10 * page
         cBuy.active = BuyCheck()
 
     End Sub
     Private Sub csCargoChange(ByRef page As Integer, ByRef same As Boolean) Handles csCargo.ValueChanged
 
-        CsNowHave(3).string = page & "/"
-        CsNeedHave(3).string = BuySp.Value12 * page
+        CsNowHave(3).Caption = page & "/"
+        CsNeedHave(3).Caption = BuySp.Value12 * page
         cBuy.active = BuyCheck()
 
     End Sub
     Private Sub csShellChange(ByRef page As Integer, ByRef same As Boolean) Handles csShell.ValueChanged
 
-        CsNowHave(4).string = page & "/"
-        CsNeedHave(4).string = BuySp.Value13 * page
+        CsNowHave(4).Caption = page & "/"
+        CsNeedHave(4).Caption = BuySp.Value13 * page
         cBuy.active = BuyCheck()
 
     End Sub

@@ -45,8 +45,8 @@ Partial Public Class ShipyardPanel
             Dim textFont As New Font("MS UI Gothic", 14)
             Dim shipType As ProfileRecord
 
-            shipType = GameData.Index.GetShipType(ship.Stat1)   'デフォルトの船の情報
-            Dim iconSize As Size = GameData.Images.GetSize(shipType.Text & "東")
+            shipType = GameData.Index.GetSection3Record(ship.Stat1)   'デフォルトの船の情報
+            Dim iconSize As Size = GameData.Images.GetImageSize(shipType.Text & "東")
             g.DrawImage(GameData.Images.GetImage("ドック"), 980, 200, New Rectangle(660, 200, 100, 100), GraphicsUnit.Pixel)
             Dim iconArea As New Rectangle(270, 450, 100, 100)
             g.DrawImage(GameData.Images.GetImage("ドック"), 320 + iconArea.Left, 0 + iconArea.Top, iconArea, GraphicsUnit.Pixel)
@@ -59,7 +59,7 @@ Partial Public Class ShipyardPanel
             Dim values() As String = New String(labels.Length - 1) {}
             values(0) = ship.Stat10 & "/" & shipType.Value4
             If ship.Stat2 > 0 Then
-                values(1) = GameData.CurrentVoyage.GetCannonName(ship.Stat2) & " " & ship.Stat11 & "門"
+                values(1) = GameData.CurrentVoyage.GetRegionName(ship.Stat2) & " " & ship.Stat11 & "門"
             Else
                 values(1) = "大砲なし"
             End If
@@ -110,10 +110,10 @@ Partial Public Class ShipyardPanel
         Dim rows As New ArrayList
 
         Dim current As PlayerStats
-        current = GameData.CurrentVoyage.GetShip()
+        current = GameData.CurrentVoyage.GetConfig()
         If current.Stat1 > 0 Then
             Dim shipType As ProfileRecord
-            shipType = GameData.Index.GetShipType(current.Stat1)
+            shipType = GameData.Index.GetSection3Record(current.Stat1)
             Dim i As Integer
             Dim used As Integer = 0
             Dim canRemove(3) As Boolean
@@ -123,10 +123,10 @@ Partial Public Class ShipyardPanel
 
             Dim item As Row
             item = New Row(3)
-            item.SetValue(0, 0)
-            item.SetValue(1, "")
-            item.SetValue(2, "")
-            item.SetValue(3, 25)
+            item.SetCell(0, 0)
+            item.SetCell(1, "船名の変更")
+            item.SetCell(2, "")
+            item.SetCell(3, 25)
             rows.Add(item)
             used += stats.Stat4
 
@@ -145,7 +145,7 @@ Partial Public Class ShipyardPanel
             End If
 
             used += stats.Stat5
-            If stats.Stat5 > 0 AndAlso shipType.Value12 * current.Stat5 - GameData.CurrentVoyage.GetCargoUsed() >= shipType.Value12 Then
+            If stats.Stat5 > 0 AndAlso shipType.Value12 * current.Stat5 - GameData.CurrentVoyage.TotalTroops() >= shipType.Value12 Then
                 canRemove(2) = True
             End If
 
@@ -158,13 +158,15 @@ Partial Public Class ShipyardPanel
                 used += 1
                 hasRoom(0) = True
             End If
+            ' Flag3 is the 娯楽室 (index 1) and Flag2 the 診察室 (index 2), as in DrawStatus and the
+            ' shipyard.
             If stats.Flag2 = True Then
                 used += 1
-                hasRoom(1) = True
+                hasRoom(2) = True
             End If
             If stats.Flag3 = True Then
                 used += 1
-                hasRoom(2) = True
+                hasRoom(1) = True
             End If
             If stats.Flag4 = True Then
                 used += 1
@@ -182,24 +184,24 @@ Partial Public Class ShipyardPanel
                 Select Case shipType.Value2
                     Case 1
                         item = New Row(3)
-                        item.SetValue(0, 0)
-                        item.SetValue(1, "")
-                        item.SetValue(2, (shipType.Value4 - stats.Stat10) * 100)
-                        item.SetValue(3, 1)
+                        item.SetCell(0, 0)
+                        item.SetCell(1, "船体の修理")
+                        item.SetCell(2, (shipType.Value4 - stats.Stat10) * 100)
+                        item.SetCell(3, 1)
                         rows.Add(item)
                     Case 2
                         item = New Row(3)
-                        item.SetValue(0, 0)
-                        item.SetValue(1, "")
-                        item.SetValue(2, (shipType.Value4 - stats.Stat10) * 250)
-                        item.SetValue(3, 1)
+                        item.SetCell(0, 0)
+                        item.SetCell(1, "船体の修理")
+                        item.SetCell(2, (shipType.Value4 - stats.Stat10) * 250)
+                        item.SetCell(3, 1)
                         rows.Add(item)
                     Case 3
                         item = New Row(3)
-                        item.SetValue(0, 0)
-                        item.SetValue(1, "")
-                        item.SetValue(2, (shipType.Value4 - stats.Stat10) * 500)
-                        item.SetValue(3, 1)
+                        item.SetCell(0, 0)
+                        item.SetCell(1, "船体の修理")
+                        item.SetCell(2, (shipType.Value4 - stats.Stat10) * 500)
+                        item.SetCell(3, 1)
                         rows.Add(item)
                 End Select
             End If
@@ -207,19 +209,19 @@ Partial Public Class ShipyardPanel
             If shipType.Value9 > used Then
                 For i = 0 To 3
                     item = New Row(3)
-                    item.SetValue(0, 0)
-                    item.SetValue(1, extensionNames(i) & "の増設")
-                    item.SetValue(2, 500)
-                    item.SetValue(3, i + 2)
+                    item.SetCell(0, 0)
+                    item.SetCell(1, extensionNames(i) & "の増設")
+                    item.SetCell(2, 500)
+                    item.SetCell(3, i + 2)
                     rows.Add(item)
                 Next
                 For i = 0 To 5
                     If hasRoom(i) = False Then
                         item = New Row(3)
-                        item.SetValue(0, 0)
-                        item.SetValue(1, roomNames(i) & "の設置")
-                        item.SetValue(2, roomCosts(i))
-                        item.SetValue(3, i + 6)
+                        item.SetCell(0, 0)
+                        item.SetCell(1, roomNames(i) & "の設置")
+                        item.SetCell(2, roomCosts(i))
+                        item.SetCell(3, i + 6)
                         rows.Add(item)
                     End If
                 Next
@@ -227,46 +229,46 @@ Partial Public Class ShipyardPanel
             For i = 0 To 3
                 If canRemove(i) = True Then
                     item = New Row(3)
-                    item.SetValue(0, 0)
-                    item.SetValue(1, extensionNames(i) & "の解体")
-                    item.SetValue(2, 500)
-                    item.SetValue(3, i + 12)
+                    item.SetCell(0, 0)
+                    item.SetCell(1, extensionNames(i) & "の解体")
+                    item.SetCell(2, 500)
+                    item.SetCell(3, i + 12)
                     rows.Add(item)
                 End If
             Next
             For i = 0 To 5
                 If hasRoom(i) = True Then
                     item = New Row(3)
-                    item.SetValue(0, 0)
-                    item.SetValue(1, roomNames(i) & "の解体")
-                    item.SetValue(2, 500)
-                    item.SetValue(3, i + 16)
+                    item.SetCell(0, 0)
+                    item.SetCell(1, roomNames(i) & "の解体")
+                    item.SetCell(2, 500)
+                    item.SetCell(3, i + 16)
                     rows.Add(item)
                 End If
             Next
             If stats.Stat2 = 0 Then
                 item = New Row(3)
-                item.SetValue(0, 0)
-                item.SetValue(1, "")
-                item.SetValue(2, "")
-                item.SetValue(3, 22)
+                item.SetCell(0, 0)
+                item.SetCell(1, "大砲の設置")
+                item.SetCell(2, "")
+                item.SetCell(3, 22)
                 rows.Add(item)
             Else
-                Dim cannon As Territory = GameData.Index.GetCannon(stats.Stat2)
+                Dim cannon As Territory = GameData.Index.GetSection5Record(stats.Stat2)
                 If stats.Stat11 < shipType.Value6 Then
                     item = New Row(3)
-                    item.SetValue(0, 0)
-                    item.SetValue(1, "")
-                    item.SetValue(2, cannon.Multiplier)
-                    item.SetValue(3, 23)
+                    item.SetCell(0, 0)
+                    item.SetCell(1, "大砲の増設")
+                    item.SetCell(2, cannon.Multiplier)
+                    item.SetCell(3, 23)
                     rows.Add(item)
                 End If
                 If stats.Stat11 > 0 Then
                     item = New Row(3)
-                    item.SetValue(0, 0)
-                    item.SetValue(1, "")
-                    item.SetValue(2, cannon.Multiplier)
-                    item.SetValue(3, 24)
+                    item.SetCell(0, 0)
+                    item.SetCell(1, "大砲の解体")
+                    item.SetCell(2, cannon.Multiplier)
+                    item.SetCell(3, 24)
                     rows.Add(item)
                 End If
             End If
@@ -274,7 +276,7 @@ Partial Public Class ShipyardPanel
             cList.Visible = True
 
 
-            cSubList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetCannonList())
+            cSubList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetRegions())
             cSubList.Visible = False
 
         Else
@@ -293,11 +295,131 @@ Partial Public Class ShipyardPanel
 
     End Sub
 
+    Public Sub New(ByRef owner As Form)
+        MyBase.New()
+
+        Disp = New PictureBox
+        Dim canvas As New Bitmap(owner.Width, owner.Height)
+        Using g As Graphics = Graphics.FromImage(canvas)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
+            ' The dock picture fills an 800x600 area starting at x 320, which the other drawing
+            ' offsets on this screen assume.
+            g.DrawImage(GameData.Images.GetImage("ドック"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
+        End Using
+        With Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = canvas
+            .Enabled = False
+            .Visible = True
+        End With
+        owner.Controls.Add(Disp)
+
+        '増設する施設(船員室=Stat4, 食料室=Stat3, 貨物室=Stat5, 砲弾室=Stat6)
+        extensionNames = New String() {"船員室", "食料室", "貨物室", "砲弾室"}
+        '設置する施設と費用(造船所と同じ並び)
+        roomNames = New String() {"調理室", "娯楽室", "診察室", "火薬室", "工作室", "資材室"}
+        roomCosts = New Integer() {2500, 1500, 5000, 7500, 10000, 3000}
+
+        ' statusArea is in background coordinates (drawn at 320 + Left); messageArea is in screen
+        ' coordinates.
+        statusArea = New Rectangle(25, 270, 420, 175)
+        messageArea = New Rectangle(520, 250, 400, 100)
+        spareArea = New Rectangle(380, 25, 400, 220)
+
+        '閉じるボタン
+        cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
+        With cPort
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "港に戻る"
+        End With
+        Disp.Controls.Add(cPort)
+
+        '作成ボタン
+        cCMD = New ActionButton(New Point(965, 562), New Size(150, 25))
+        With cCMD
+            .FontSize = 14
+            .SetBackground(Disp.Image)
+            .Caption = "決定"
+            .Active = False
+        End With
+        Disp.Controls.Add(cCMD)
+
+        '作成工事
+        cList = New ItemListBox(New Point(345, 25), Disp.Image, False)
+        With cList
+            .VisibleRows = 11
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+        End With
+        Disp.Controls.Add(cList)
+
+        '大砲の一覧
+        cSubList = New ItemListBox(New Point(700, 25), Disp.Image, False)
+        With cSubList
+            .VisibleRows = 8
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+            .Visible = False
+        End With
+        Disp.Controls.Add(cSubList)
+
+        '個数
+        csNum = New ValueSlider(New Point(700, 230), New Size(250, 20))
+        With csNum
+            .Visible = False
+            .Maximum = 20
+            .SetScrollImage(GameData.Images.GetImage("スクロール"))
+            .SetBackground(Disp.Image)
+        End With
+        Disp.Controls.Add(csNum)
+
+        countButton = New ActionButton(New Point(950, 228), New Size(50, 25))
+        With countButton
+            .FontSize = 14
+            .BorderWidth = 0
+            .BackAlpha = 20
+            .FillColor = Color.Black
+            .TextColor = Color.White
+            .Active = False
+            .TextAlign = StringAlignment.Near
+            .SetBackground(Disp.Image)
+            .Caption = "0"
+            .Visible = False
+        End With
+        Disp.Controls.Add(countButton)
+
+        costButton = New ActionButton(New Point(700, 200), New Size(250, 25))
+        With costButton
+            .FontSize = 14
+            .BorderWidth = 0
+            .BackAlpha = 20
+            .FillColor = Color.Black
+            .TextColor = Color.White
+            .Active = False
+            .TextAlign = StringAlignment.Far
+            .SetBackground(Disp.Image)
+            .Caption = "0"
+            .Visible = False
+        End With
+        Disp.Controls.Add(costButton)
+
+        '船の名前(8文字まで)
+        txtShipName = New TextBox
+        With txtShipName
+            .Location = New Point(700, 25)
+            .Size = New Size(200, 25)
+            .Font = New Font("MS UI Gothic", 14)
+            .MaxLength = 8
+            .Visible = False
+        End With
+        Disp.Controls.Add(txtShipName)
+    End Sub
+
     Public Sub Open()
         BuildWorkList()
 
         '船の情報を取得　→　ステータス　＆　建設手段の表示
-        ship = GameData.CurrentVoyage.GetShip()
+        ship = GameData.CurrentVoyage.GetConfig()
         If ship.Stat1 > 0 Then
             'ステータスを表示
             DrawStatus(0)
@@ -319,6 +441,7 @@ Partial Public Class ShipyardPanel
         csNum.Visible = False
         countButton.Visible = False
         costButton.Visible = False
+        txtShipName.Visible = False
         If cList.Visible = False Then
             Using g As Graphics = Graphics.FromImage(Disp.Image)
                 g.DrawImage(GameData.Images.GetImage("ドック"), messageArea.Left, messageArea.Top, New Rectangle(messageArea.Left - 320, messageArea.Top - 0, messageArea.Width, messageArea.Height), GraphicsUnit.Pixel)
@@ -353,12 +476,12 @@ Partial Public Class ShipyardPanel
 
             Dim cost As Integer = 0
             'とりあえず0
-            Dim shipType As ProfileRecord = GameData.Index.GetShipType(ship.Stat1)
+            Dim shipType As ProfileRecord = GameData.Index.GetSection3Record(ship.Stat1)
             Select Case selectedWork
                 Case 1
                     'IDが１のもの
                     '改修ドック
-                    Dim current As PlayerStats = GameData.CurrentVoyage.GetShip()
+                    Dim current As PlayerStats = GameData.CurrentVoyage.GetConfig()
                     With current
                         '工事に基づく費用を保管
                         Select Case shipType.Value2
@@ -386,7 +509,7 @@ Partial Public Class ShipyardPanel
                     cost = 500
                 Case 22
                     '大砲の設置
-                    csNum.MaxCount = shipType.Value6
+                    csNum.Maximum = shipType.Value6
                     If cSubList.SelectedRow >= 0 Then
                         cSubList.SetChecked(cSubList.SelectedRow, False)
                     End If
@@ -396,13 +519,13 @@ Partial Public Class ShipyardPanel
                     costButton.Visible = False
                 Case 23
                     '大砲の増設
-                    csNum.MaxCount = shipType.Value6 - ship.Stat11
+                    csNum.Maximum = shipType.Value6 - ship.Stat11
                     csNum.Visible = True
                     countButton.Visible = True
                     costButton.Visible = True
                 Case 24
                     '大砲の解体
-                    csNum.MaxCount = ship.Stat11
+                    csNum.Maximum = ship.Stat11
                     csNum.Visible = True
                     countButton.Visible = True
                     costButton.Visible = True
@@ -452,17 +575,17 @@ Partial Public Class ShipyardPanel
                 '大砲の設置
                 If cSubList.SelectedRow >= 0 Then
                     cannonId = CInt(cSubList.GetValue(cSubList.SelectedRow, "ID"))
-                    Dim cannon As Territory = GameData.Index.GetCannon(cannonId)
+                    Dim cannon As Territory = GameData.Index.GetSection5Record(cannonId)
                     cost = cannon.Multiplier * count
                 End If
             Case 23
                 '大砲の増設
-                Dim cannon As Territory = GameData.Index.GetCannon(ship.Stat2)
+                Dim cannon As Territory = GameData.Index.GetSection5Record(ship.Stat2)
                 cost = cannon.Multiplier * count
                 cannonId = ship.Stat2
             Case 24
                 '大砲の解体
-                Dim cannon As Territory = GameData.Index.GetCannon(ship.Stat2)
+                Dim cannon As Territory = GameData.Index.GetSection5Record(ship.Stat2)
                 cannonId = ship.Stat2
                 cost = cannon.Multiplier * count
                 checkMoney = False
@@ -485,7 +608,7 @@ Partial Public Class ShipyardPanel
             countButton.Visible = True
             costButton.Visible = True
             selectedCannon = CInt(cSubList.GetValue(index, "ID"))
-            UpdateCost(csNum.Count)
+            UpdateCost(csNum.Value)
         Else
             csNum.Visible = False
             countButton.Visible = False
@@ -493,6 +616,122 @@ Partial Public Class ShipyardPanel
             selectedCannon = 0
         End If
     End Sub
+    '作成実行
+    Private Sub cCMD_Pressed() Handles cCMD.Clicked
+        If selectedWork = 0 Then Exit Sub
+        Dim current As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim shipType As ProfileRecord = GameData.Index.GetSection3Record(current.Stat1)
+        Dim cost As Integer = 0
+        Dim count As Integer = csNum.Value
+        Dim cannon As Territory
+        With current
+            Select Case selectedWork
+                Case 1
+                    '船体の修理(費用は一覧と同じ)
+                    Select Case shipType.Value2
+                        Case 1
+                            cost = (shipType.Value4 - .Stat10) * 100
+                        Case 2
+                            cost = (shipType.Value4 - .Stat10) * 250
+                        Case 3
+                            cost = (shipType.Value4 - .Stat10) * 500
+                    End Select
+                    .Stat10 = shipType.Value4
+                Case 2
+                    cost = 500
+                    .Stat4 += 1
+                Case 3
+                    cost = 500
+                    .Stat3 += 1
+                Case 4
+                    cost = 500
+                    .Stat5 += 1
+                Case 5
+                    cost = 500
+                    .Stat6 += 1
+                Case 6, 7, 8, 9, 10, 11
+                    '設置(造船所と同じ対応: 1→Flag3, 2→Flag2)
+                    cost = roomCosts(selectedWork - 6)
+                    SetRoom(current, selectedWork - 6, True)
+                Case 12
+                    cost = 500
+                    .Stat4 -= 1
+                    ' Crew above the new sailor-room capacity leave the ship.
+                    If .Stat7 > .Stat4 * shipType.Value11 Then .Stat7 = .Stat4 * shipType.Value11
+                Case 13
+                    cost = 500
+                    .Stat3 -= 1
+                Case 14
+                    cost = 500
+                    .Stat5 -= 1
+                Case 15
+                    cost = 500
+                    .Stat6 -= 1
+                    ' Shells above the new shell-room capacity are dropped.
+                    If .Stat12 > .Stat6 * shipType.Value13 Then .Stat12 = .Stat6 * shipType.Value13
+                Case 16, 17, 18, 19, 20, 21
+                    cost = 500
+                    SetRoom(current, selectedWork - 16, False)
+                Case 22
+                    '大砲の設置
+                    If selectedCannon = 0 OrElse count = 0 Then Exit Sub
+                    cannon = GameData.Index.GetSection5Record(selectedCannon)
+                    cost = cannon.Multiplier * count
+                    .Stat2 = selectedCannon
+                    .Stat11 = count
+                Case 23
+                    '大砲の増設
+                    cannon = GameData.Index.GetSection5Record(.Stat2)
+                    cost = cannon.Multiplier * count
+                    .Stat11 += count
+                Case 24
+                    '大砲の解体(費用の制限なし: 大砲代が戻る)
+                    cannon = GameData.Index.GetSection5Record(.Stat2)
+                    cost = -cannon.Multiplier * count
+                    .Stat11 -= count
+                    If .Stat11 <= 0 Then
+                        .Stat11 = 0
+                        .Stat2 = 0
+                    End If
+                Case 25
+                    '改称
+                    If txtShipName.Text = "" OrElse txtShipName.Text.Length > 8 Then Exit Sub
+                    cost = 100
+                    .Label = txtShipName.Text
+            End Select
+        End With
+        If cost > 0 Then
+            GameData.Text.SubtractMoney(cost)
+        ElseIf cost < 0 Then
+            GameData.Text.AddMoney(-cost)
+        End If
+        GameData.CurrentVoyage.SetConfig(current)
+
+        '表示を戻す
+        selectedWork = 0
+        selectedCannon = 0
+        csNum.Visible = False
+        cSubList.Visible = False
+        countButton.Visible = False
+        costButton.Visible = False
+        txtShipName.Visible = False
+        cCMD.Active = False
+        cCMD.ResetState()
+        Open()
+    End Sub
+
+    '特殊室の有無(roomNames の並び)
+    Private Sub SetRoom(ByVal stats As PlayerStats, ByVal index As Integer, ByVal value As Boolean)
+        Select Case index
+            Case 0 : stats.Flag1 = value
+            Case 1 : stats.Flag3 = value
+            Case 2 : stats.Flag2 = value
+            Case 3 : stats.Flag4 = value
+            Case 4 : stats.Flag5 = value
+            Case 5 : stats.Flag6 = value
+        End Select
+    End Sub
+
     Private Sub txtShipName_KeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs) Handles txtShipName.KeyPress
         Select Case e.KeyChar
             Case "."c, ":"c, ";"c, ","c, "/"c, "\"c

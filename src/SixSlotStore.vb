@@ -116,6 +116,14 @@ Partial Public Class SixSlotStore
             End If
         End Set
     End Property
+    Private Sub 初期設定(ByRef 引数 As String)
+        判定条件 = New Counter(引数, 0, "")
+        判定条件2 = New Counter(引数, 0, "")
+        判定条件3 = New Counter(引数, 0, "")
+        判定条件4 = New Counter(引数, 0, "")
+        成功確率 = New Counter(引数, 0, "")
+        失敗回数増加 = New Counter(引数, 0, "")
+    End Sub
     Public Sub New(ByRef 引数 As String)
         初期設定(引数)
     End Sub

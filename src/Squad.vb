@@ -88,23 +88,23 @@ Public Class Squad
     ''' </summary>
     Public Function BuildCityList() As ArrayList
         Dim l As New ArrayList
-        Dim hosList As Collection = GameData.Index.GetProfiles
+        Dim hosList As Collection = GameData.Index.GetSection3Records
         For Each hos As ProfileRecord In hosList
             With hos '//冒険者の宿
                 Dim c As New Row(12)
-                c.SetText(0, .Text)
-                c.SetText(1, .Value3)
-                c.SetText(2, .Value4)
-                c.SetText(3, .Value6)
-                c.SetText(4, .Value5)
-                c.SetText(5, .Value8)
-                c.SetText(6, .Value7)
-                c.SetText(7, .Value9)
-                c.SetText(8, .Value11)
-                c.SetText(9, .Value10)
-                c.SetText(10, .Value12)
-                c.SetText(11, .Value13)
-                c.SetText(12, .Value1)
+                c.SetCell(0, .Text)
+                c.SetCell(1, .Value3)
+                c.SetCell(2, .Value4)
+                c.SetCell(3, .Value6)
+                c.SetCell(4, .Value5)
+                c.SetCell(5, .Value8)
+                c.SetCell(6, .Value7)
+                c.SetCell(7, .Value9)
+                c.SetCell(8, .Value11)
+                c.SetCell(9, .Value10)
+                c.SetCell(10, .Value12)
+                c.SetCell(11, .Value13)
+                c.SetCell(12, .Value1)
 
                 l.Add(c)
             End With
@@ -121,11 +121,11 @@ Public Class Squad
         ' Flag2 are set, in that order. Column 0 is always 0 and column 4 holds the role number.
         For i As Integer = 1 To 7
             Dim c As New Row(4)
-            c.SetText(0, 0)
-            c.SetText(1, GameData.Progress.GetRoleName(i))
-            c.SetText(2, GameData.Progress.GetRoleHolderName(i))
-            c.SetText(3, GameData.Progress.GetAptitudeDescription(i))
-            c.SetText(4, i)
+            c.SetCell(0, 0)
+            c.SetCell(1, GameData.Progress.GetRoleName(i))
+            c.SetCell(2, GameData.Progress.GetRoleHolderName(i))
+            c.SetCell(3, GameData.Progress.GetAptitudeDescription(i))
+            c.SetCell(4, i)
 
             list.Add(c)
         Next
@@ -133,29 +133,29 @@ Public Class Squad
         With Me.config
             If .Flag1 Then
                 Dim c As New Row(4)
-                c.SetText(0, 0)
-                c.SetText(1, GameData.Progress.GetRoleName(8))
-                c.SetText(2, GameData.Progress.GetRoleHolderName(8))
-                c.SetText(3, GameData.Progress.GetAptitudeDescription(8))
-                c.SetText(4, 8)
+                c.SetCell(0, 0)
+                c.SetCell(1, GameData.Progress.GetRoleName(8))
+                c.SetCell(2, GameData.Progress.GetRoleHolderName(8))
+                c.SetCell(3, GameData.Progress.GetAptitudeDescription(8))
+                c.SetCell(4, 8)
                 list.Add(c)
             End If
             If .Flag6 Then
                 Dim c As New Row(4)
-                c.SetText(0, 0)
-                c.SetText(1, GameData.Progress.GetRoleName(9))
-                c.SetText(2, GameData.Progress.GetRoleHolderName(9))
-                c.SetText(3, GameData.Progress.GetAptitudeDescription(9))
-                c.SetText(4, 9)
+                c.SetCell(0, 0)
+                c.SetCell(1, GameData.Progress.GetRoleName(9))
+                c.SetCell(2, GameData.Progress.GetRoleHolderName(9))
+                c.SetCell(3, GameData.Progress.GetAptitudeDescription(9))
+                c.SetCell(4, 9)
                 list.Add(c)
             End If
             If .Flag2 Then
                 Dim c As New Row(4)
-                c.SetText(0, 0)
-                c.SetText(1, GameData.Progress.GetRoleName(10))
-                c.SetText(2, GameData.Progress.GetRoleHolderName(10))
-                c.SetText(3, GameData.Progress.GetAptitudeDescription(10))
-                c.SetText(4, 10)
+                c.SetCell(0, 0)
+                c.SetCell(1, GameData.Progress.GetRoleName(10))
+                c.SetCell(2, GameData.Progress.GetRoleHolderName(10))
+                c.SetCell(3, GameData.Progress.GetAptitudeDescription(10))
+                c.SetCell(4, 10)
                 list.Add(c)
             End If
 
@@ -175,7 +175,7 @@ Public Class Squad
             With c
                 Dim flg As Boolean = False
                 If e = False Then
-                    If GameData.Master.GetLocation(.TroopId) <> GameData.Text.CurrentLocation Then
+                    If GameData.Master.GetPlacementState(.TroopId) <> GameData.Text.CurrentIsland Then
                         flg = True
                     End If
                 Else
@@ -183,9 +183,9 @@ Public Class Squad
                 End If
                 If flg Then
                     Dim l As New Row(2)
-                    l.SetText(0, .TroopId)
-                    l.SetText(1, .Amount)
-                    l.SetText(2, GameData.Master.GetPrice(.TroopId, GameData.Text.CurrentLocation))
+                    l.SetCell(0, .TroopId)
+                    l.SetCell(1, .Amount)
+                    l.SetCell(2, GameData.Master.ComputeDistanceFactor(.TroopId, GameData.Text.CurrentIsland))
                     n.Add(l)
                 End If
             End With
@@ -241,7 +241,7 @@ Public Class Squad
                         ' any other value leaves it uncapped. For example, 40 held with Value2 of
                         ' 2 gives at most 25.
                         su = Calc.RandomBetween(1, .Amount)
-                        Dim item As ProfileRecord = GameData.Index.GetProfile(Me.config.Stat1)
+                        Dim item As ProfileRecord = GameData.Index.GetSection3Record(Me.config.Stat1)
                         Select Case item.Value2
                             Case 1
                                 If su > 5 Then su = 5
@@ -323,7 +323,7 @@ Public Class Squad
         ' Stat12 becomes Value13 of the Stat1 profile times Stat6, for example 8 × 3 = 24. When
         ' Stat1 is 0, Stat12 keeps its value.
         If Me.config.Stat1 > 0 Then
-            Dim h As ProfileRecord = GameData.Index.GetProfile(Me.config.Stat1)
+            Dim h As ProfileRecord = GameData.Index.GetSection3Record(Me.config.Stat1)
             Me.config.Stat12 = h.Value13 * Me.config.Stat6
         End If
     End Sub
@@ -335,7 +335,7 @@ Public Class Squad
         ' Any exception from the lookup yields "不明" instead of propagating. GetRegionName has no
         ' such guard.
         Try
-            Dim hos As ProfileRecord = GameData.Index.GetProfile(id)
+            Dim hos As ProfileRecord = GameData.Index.GetSection3Record(id)
             s = hos.Text
         Catch ex As Exception
             s = "不明"
@@ -347,21 +347,21 @@ Public Class Squad
     ''' </summary>
     Public Function GetRegionName(ByVal id As Integer) As String
         Dim s As String = ""
-        Dim bui As Territory = GameData.Index.GetTerritory(id)
+        Dim bui As Territory = GameData.Index.GetSection5Record(id)
         s = bui.Name
         Return s
     End Function
     Public Function GetRegions() As ArrayList
-        Dim buiList As Collection = GameData.Index.GetTerritories
+        Dim buiList As Collection = GameData.Index.GetSection5Records
         Dim l As New ArrayList
         For Each bui As Territory In buiList
             With bui '//部位リスト
                 Dim c As New Row(4)
-                c.SetText(0, 0)
-                c.SetText(1, .Name)
-                c.SetText(2, .Multiplier)
-                c.SetText(3, .Level)
-                c.SetText(4, .Id)
+                c.SetCell(0, 0)
+                c.SetCell(1, .Name)
+                c.SetCell(2, .Multiplier)
+                c.SetCell(3, .Level)
+                c.SetCell(4, .Id)
 
                 l.Add(c)
             End With
@@ -379,7 +379,7 @@ Public Class Squad
         For Each k As UnitSlot In Me.unitList
             With k
                 If .GroupId = cid Then
-                    l.SetText(c, Me.GetCityName(.ProfileId))
+                    l.SetCell(c, Me.GetCityName(.ProfileId))
                     c += 1
                 End If
             End With
@@ -394,22 +394,22 @@ Public Class Squad
         For Each k As UnitSlot In Me.unitList
             With k
                 If .GroupId = cid Then
-                    Dim g As ProfileRecord = GameData.Index.GetProfile(.ProfileId)
+                    Dim g As ProfileRecord = GameData.Index.GetSection3Record(.ProfileId)
                     Dim c As New Row(9)
-                    c.SetText(0, 0)
-                    c.SetText(1, g.Text)
-                    c.SetText(2, g.Value3)
+                    c.SetCell(0, 0)
+                    c.SetCell(1, g.Text)
+                    c.SetCell(2, g.Value3)
                     ' The level column turns red when the current level is below it.
-                    If GameData.Text.Level < g.Value3 Then
+                    If GameData.Text.Money < g.Value3 Then
                         c.SetColor(2, "ff0000")
                     End If
-                    c.SetText(3, g.Value4)
-                    c.SetText(4, g.Value6)
-                    c.SetText(5, g.Value5)
-                    c.SetText(6, g.Value8)
-                    c.SetText(7, g.Value7)
-                    c.SetText(8, g.Value9)
-                    c.SetText(9, g.Value1)
+                    c.SetCell(3, g.Value4)
+                    c.SetCell(4, g.Value6)
+                    c.SetCell(5, g.Value5)
+                    c.SetCell(6, g.Value8)
+                    c.SetCell(7, g.Value7)
+                    c.SetCell(8, g.Value9)
+                    c.SetCell(9, g.Value1)
                     l.Add(c)
                 End If
             End With
@@ -454,10 +454,10 @@ Public Class Squad
             Dim myo As ProfileRecord
             Dim hin As Territory
             With Me.config
-                myo = GameData.Index.GetProfile(.Stat1)
+                myo = GameData.Index.GetSection3Record(.Stat1)
                 euro = myo.Value3 \ 2
                 If .Stat2 > 0 Then
-                    hin = GameData.Index.GetTerritory(.Stat2)
+                    hin = GameData.Index.GetSection5Record(.Stat2)
                     euro += hin.Multiplier * .Stat11
                 End If
             End With
@@ -474,7 +474,7 @@ Public Class Squad
         Dim hp As Integer
         If Me.config.Stat1 > 0 Then
             Dim myo As ProfileRecord
-            myo = GameData.Index.GetProfile(Me.config.Stat1)
+            myo = GameData.Index.GetSection3Record(Me.config.Stat1)
             hp = Me.config.Stat5 * myo.Value12
         Else
             hp = 0
@@ -508,7 +508,7 @@ Public Class Squad
         '冒険者データの生成
         If cid = 0 Then
             '//選択なし　初期冒険者を登録
-            Dim cardList As Collection = GameData.Index.GetExtendedRecords
+            Dim cardList As Collection = GameData.Index.GetSection8Records
             ' When cid is 0, each extended record gives three units, taken from Attr13, Attr14 and
             ' Attr15 and grouped by the record id.
             For Each card As ExtendedRecord In cardList

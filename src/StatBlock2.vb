@@ -256,6 +256,23 @@ Partial Public Class StatBlock2
         End Set
     End Property
 
+    Private Sub Initialize(ByRef id As String)
+        Me.attackCounter = New Counter(id, 0, "")
+        Me.defenseCounter = New Counter(id, 0, "")
+        Me.speedCounter = New Counter(id, 0, "")
+        Me.rangeCounter = New Counter(id, 0, "")
+        Me.moraleCounter = New Counter(id, 0, "")
+        Me.healthCounter = New Counter(id, 0, "")
+        Me.armorCounter = New Counter(id, 0, "")
+        Me.accuracyCounter = New Counter(id, 0, "")
+        Me.evasionCounter = New Counter(id, 0, "")
+        Me.trainingCounter = New Counter(id, 0, "")
+        Me.supplyCounter = New Counter(id, 0, "")
+        Me.staminaCounter = New Counter(id, 0, "")
+        Me.luckCounter = New Counter(id, 0, "")
+        Me.charismaCounter = New Counter(id, 0, "")
+    End Sub
+
     Public Sub New(ByRef id As String)
         ' Initialize runs here, as it does in the parsing constructor, before any counter is used.
         Me.Initialize(id)

@@ -203,7 +203,7 @@ Partial Public Class Unit
     ''' </summary>
     Public Sub New(ByRef key As String, recordId As Integer)
         InitializeCounters(key)
-        base_ = GameData.Catalog.GetRecord(recordId)
+        base_ = GameData.Index.GetSection13Record(recordId)
         Select Case base_.Column10
             Case 1
                 tax.SetValue(Calc.RandomBetween(3, 8))
@@ -231,6 +231,21 @@ Partial Public Class Unit
 
     End Sub
 
+    ''' <summary>
+    ''' Creates every counter under key. The rates imstat_(0..6) are stored in tenths and start at
+    ''' 10, i.e. 1.0.
+    ''' </summary>
+    Private Sub InitializeCounters(ByRef key As String)
+        lv_ = New Counter(key, 0, "")
+        xp_ = New Counter(key, 0, "")
+        yen_ = New Counter(key, 0, "")
+        imrate_ = New Counter(key, 0, "")
+        tax = New Counter(key, 0, "")
+        For i As Integer = 0 To imstat_.Length - 1
+            imstat_(i) = New Counter(key, 10, "")
+        Next
+    End Sub
+
     Private lv_ As Counter
     Private xp_ As Counter
     Private yen_ As Counter
@@ -255,30 +270,42 @@ Public Class Colony
     ''' </summary>
     Public Sub ApplyTierBonus(food As CaveScreen.FoodKind)
         Select Case food
-            Case CaveScreen.FoodKind.Meal
+            Case CaveScreen.FoodKind.Fruit
                 hp_.AddValue(100)
                 sp_.AddValue(25)
-            Case CaveScreen.FoodKind.Ration
+            Case CaveScreen.FoodKind.Herb
                 hp_.AddValue(150)
                 sp_.AddValue(5)
                 sit_.AddValue(1)
                 If IsPaused Then
                     congeal_.SetValue(0)
                 End If
-            Case CaveScreen.FoodKind.Feast
+            Case CaveScreen.FoodKind.Medicine
                 hp_.AddValue(500)
                 sp_.AddValue(5)
                 sit_.AddValue(5)
                 If IsPaused Then
                     congeal_.SetValue(0)
                 End If
-            Case CaveScreen.FoodKind.Herb
+            Case CaveScreen.FoodKind.Meat
                 hp_.AddValue(50)
                 sp_.AddValue(50)
         End Select
 
     End Sub
 
+
+    ''' <summary>
+    ''' One turn in the cave. Satiety (Limit) falls by hunger, not below 0. A starving member
+    ''' (Limit 0) or an overloaded party (over > 0) also loses hunger + over from Stock through
+    ''' Consume, so such a member can fall.
+    ''' </summary>
+    Public Sub Starve(hunger As Integer, over As Integer)
+        sp_.SetValue(Math.Max(0, sp_.GetValue() - hunger))
+        If sp_.GetValue() = 0 OrElse over > 0 Then
+            Consume(hunger + over)
+        End If
+    End Sub
 
     ''' <summary>
     ''' Any nonzero mode counts as paused in IsPaused.
@@ -334,52 +361,23 @@ Public Class Colony
     End Sub
 
     ''' <summary>
-    ''' Resource values run from 1 to 7 and product values from 8 to 17, so the two never
-    ''' overlap.
-    ''' </summary>
-    Public Enum ResourceKind
-
-        Food = 1
-        Wood = 2
-        Stone = 3
-        Iron = 4
-
-        Gold = 5
-        Gem = 6
-        Crystal = 7
-
-    End Enum
-    Public Enum ProductKind
-
-        Bread = 8
-        Plank = 9
-        Brick = 10
-        Tool = 11
-        Weapon = 12
-        Jewel = 13
-        Potion = 14
-        Cloth = 15
-        Armor = 16
-        Cart = 17
-    End Enum
-    ''' <summary>
-    ''' Counters start at 0, and neither enum has a member with that value. A new colony reads
+    ''' Counters start at 0, and PartyRoster.Trait has no member with that value. A new colony reads
     ''' back an unnamed Product and Kind until they are set.
     ''' </summary>
-    Public Property Product() As ProductKind
+    Public Property Product() As PartyRoster.Trait
         Get
             Return see_.GetValue()
         End Get
-        Set(value As ProductKind)
+        Set(value As PartyRoster.Trait)
             see_.SetValue(value)
         End Set
     End Property
 
-    Public Property Kind() As ResourceKind
+    Public Property Kind() As PartyRoster.Trait
         Get
             Return shinpou_.GetValue()
         End Get
-        Set(value As ResourceKind)
+        Set(value As PartyRoster.Trait)
             shinpou_.SetValue(value)
         End Set
     End Property

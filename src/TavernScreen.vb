@@ -72,7 +72,7 @@ Public Class TavernScreen
             menuButtons(2).Active = False
         End If
 
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetStats
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig
         If stats.Stat1 > 0 Then
             Dim t_Life As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
             ' The remaining room is Value11 * Stat4 - Stat7. Hiring adds to Stat7, so the slider
@@ -130,8 +130,8 @@ Public Class TavernScreen
 
         Me.cList = New ItemListBox(New System.Drawing.Point(345, 25), Me.Disp.Image, False)
         With Me.cList
-            .HeaderVisible = False
-            .RowCount = 11
+            .FlickEnabled = False
+            .VisibleRows = 11
             .SetScrollImage(GameData.Images.GetImage("スクロール"))
             .Visible = False
         End With
@@ -151,7 +151,7 @@ Public Class TavernScreen
             .FontSize = 14
             .BorderWidth = 0
             .BackAlpha = 20
-            .ShadeColor = Color.Black
+            .FillColor = Color.Black
             .TextColor = Color.White
             .Active = False
             .TextAlign = Drawing.StringAlignment.Center
@@ -166,7 +166,7 @@ Public Class TavernScreen
             .FontSize = 14
             .BorderWidth = 0
             .BackAlpha = 20
-            .ShadeColor = Color.Black
+            .FillColor = Color.Black
             .TextColor = Color.White
             .Active = False
             .TextAlign = Drawing.StringAlignment.Near
@@ -184,8 +184,8 @@ Public Class TavernScreen
                 .FontSize = 14
                 .SetBackground(Me.Disp.Image)
                 .Caption = captions(i)
-                .ActionId = i + 1
-                AddHandler .ButtonClick, AddressOf Me.MenuButtonClicked
+                .Value = i + 1
+                AddHandler .Clicked, AddressOf Me.MenuButtonClicked
             End With
             Me.Disp.Controls.Add(Me.menuButtons(i))
         Next
@@ -236,15 +236,15 @@ Public Class TavernScreen
                 Me.countLabel.Visible = True
             Case PartyAction.PartMember
                 Dim st_List As ArrayList = GameData.Progress.BuildMemberRows(True)
-                Me.cList.SetRows(GameData.Table.GetColumns("メンバー"), st_List)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
                 Me.cList.Visible = True
             Case PartyAction.InviteMember
                 Dim st_List As ArrayList = GameData.Progress.BuildWaitingRows(GameData.Text.CurrentIsland)
-                Me.cList.SetRows(GameData.Table.GetColumns("メンバー"), st_List)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
                 Me.cList.Visible = True
             Case PartyAction.FindMember
                 Dim st_List As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
-                Me.cList.SetRows(GameData.Table.GetColumns("メンバー"), st_List)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
                 Me.cList.Visible = True
         End Select
     End Sub
@@ -263,15 +263,15 @@ Public Class TavernScreen
                 ' selectedId comes from ListGridChanged. cCMD is active only after an enabled row
                 ' was chosen, so the id is nonzero here.
                 GameData.Progress.MarkAsLeft(Me.selectedId)
-                GameData.Player.ReturnEquipment(Me.selectedId)
+                GameData.Player.ClearOwner(Me.selectedId)
                 GameData.Progress.ClearCrewRole(Me.selectedId)
 
                 DrawMemberInfo(0)
                 ResetMenu()
             Case PartyAction.HireCrew
-                Dim t_Party As PlayerStats = GameData.CurrentVoyage.GetStats()
+                Dim t_Party As PlayerStats = GameData.CurrentVoyage.GetConfig()
                 t_Party.Stat7 += Me.csNum.Value
-                GameData.CurrentVoyage.SetStats(t_Party)
+                GameData.CurrentVoyage.SetConfig(t_Party)
 
                 ' The cost of 10 per head must match costLabel's text and the check in
                 ' CountChanged.
@@ -324,28 +324,28 @@ Public Class TavernScreen
                 ' party, money and entries as they were.
                 If haveGold AndAlso Me.cMSG.IsAccepted() Then
                     Select Case join
-                        Case GameState.QuestKind.Payment
+                        Case GameState.QuestKind.Idle
                             GameData.Text.SubtractMoney(amount)
                             GameData.Progress.SetInParty(Me.selectedId)
-                        Case GameState.QuestKind.Delivery
+                        Case GameState.QuestKind.Exploration
                             ' For Delivery the first acceptance only records an entry. A later
                             ' acceptance, while that entry is pending, adds the member, removes
                             ' the item and completes the entry.
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
                                 GameData.Progress.SetInParty(Me.selectedId)
-                                GameData.Player.RemoveItem(amount)
+                                GameData.Player.RemoveEntryByItem(amount)
                                 GameData.Text.CompleteEntry(join, Me.selectedId, amount)
                             Else
                                 GameData.Text.AddEntry(join, Me.selectedId, amount)
                             End If
-                        Case GameState.QuestKind.Escort
+                        Case GameState.QuestKind.MonsterHunt
                             ' Escort and Errand follow the same two-step rule but take no item.
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
                                 GameData.Progress.SetInParty(Me.selectedId)
                             Else
                                 GameData.Text.AddEntry(join, Me.selectedId, amount)
                             End If
-                        Case GameState.QuestKind.Errand
+                        Case GameState.QuestKind.Subjugation
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
                                 GameData.Progress.SetInParty(Me.selectedId)
                             Else
@@ -365,7 +365,7 @@ Public Class TavernScreen
                 ' available. If nobody is left, the screen goes back to the main menu.
                 Dim st_List As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
                 If st_List.Count > 0 Then
-                    Me.cList.SetRows(GameData.Table.GetColumns("メンバー"), st_List)
+                    Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
                     cCMD.Active = False
                 Else
                     ResetMenu()
@@ -373,7 +373,7 @@ Public Class TavernScreen
                 RaiseEvent ActionFinished()
                 Disp.Enabled = True
         End Select
-        Me.cCMD.Redraw()
+        Me.cCMD.ResetState()
         ' Every command changes party, crew or money, so the voyage report is redrawn afterwards.
         GameData.DrawVoyageReport(Me.Disp)
     End Sub
@@ -403,7 +403,7 @@ Public Class TavernScreen
                     temp = job.Note
                 End If
 
-                Dim thumbSize As Size = GameData.Images.GetSize(String.Concat("縮小", temp))
+                Dim thumbSize As Size = GameData.Images.GetImageSize(String.Concat("縮小", temp))
                 ' Aligns the thumbnail's bottom edge 49 pixels below the panel top. Example: a
                 ' 40-pixel-high image starts 9 pixels down.
                 g.DrawImage(GameData.Images.GetImage(String.Concat("縮小", temp)), 320 + infoArea.Left, 0 + infoArea.Top + (49 - thumbSize.Height), New System.Drawing.Rectangle(0, 0, thumbSize.Width, thumbSize.Height), GraphicsUnit.Pixel)
@@ -428,7 +428,7 @@ Public Class TavernScreen
                         ' lines holds 11 entries and perks start at index 3, so at most 8 perks
                         ' are shown and the rest are dropped.
                         If 3 + perkIndex >= lines.Length Then Exit For
-                        lines(3 + perkIndex) = t_Passive.GetCell(0)
+                        lines(3 + perkIndex) = t_Passive.Cell(0)
                         perkIndex += 1
                     Next
                 End If
@@ -460,7 +460,7 @@ Public Class TavernScreen
     ''' stale id cannot be submitted.
     ''' </summary>
     Private Sub ListGridChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
-        If Me.cList.IsRowEnabled(index) = True Then
+        If Me.cList.IsChecked(index) = True Then
             Me.selectedId = Me.cList.GetValue(index, "ID")
             cCMD.Active = True
         Else

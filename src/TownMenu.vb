@@ -43,7 +43,7 @@ Public Class TownMenu
         ' Only when the current stage equals the stage count, and Text.Stage exceeds neither, does
         ' the menu become usable. Otherwise the trial-end dialog runs, Closed is raised and Disp
         ' stays disabled.
-        If GameData.Save.GetValue() = GameData.Index.StageCount() AndAlso GameData.Text.Stage <= GameData.Save.GetValue() AndAlso GameData.Text.Stage <= GameData.Index.StageCount() Then
+        If GameData.Save.GetValue() = GameData.Index.GetStoredCount() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount() Then
             With Me.Disp
                 .BringToFront()
                 .Enabled = True
@@ -69,7 +69,7 @@ Public Class TownMenu
         Me.Disp = New PictureBox
         Dim cnv As New Bitmap(fm.Width, fm.Height)
         Using g As Graphics = Graphics.FromImage(cnv)
-            g.DrawImage(GameData.Images.部品("出航"), 0, 0, New Rectangle(0, 0, cnv.Width, cnv.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, cnv.Width, cnv.Height), GraphicsUnit.Pixel)
         End Using
 
         With Me.Disp
@@ -95,7 +95,7 @@ Public Class TownMenu
             Me.cmd(i) = New CellControl(New Point(575 + (i Mod 4) * 55, 184 + (i \ 4) * 55), New Size(50, 50), CellControl.CheckBoxStyle.Button, 0)
             cmd = Me.cmd(i)
             With cmd
-                .画像設置(Me.Disp.Image, GameData.Images.部品("メニュbase"), GameData.Images.部品("メニュover"), 50, 50, v1(i), v2(i), msg(i))
+                .画像設置(Me.Disp.Image, GameData.Images.GetImage("メニュbase"), GameData.Images.GetImage("メニュover"), 50, 50, v1(i), v2(i), msg(i))
                 .Visible = True
                 .Enabled = True
             End With

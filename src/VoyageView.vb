@@ -132,6 +132,17 @@ Partial Public Class VoyageView
         End If
 
     End Sub
+    ''' <summary>
+    ''' Pushes a line into the log. Older lines move up one slot, and the newest goes into the last
+    ''' slot, which DrawMessages draws opaque at the bottom.
+    ''' </summary>
+    Private Sub AddMessage(ByVal text As String)
+        For c = 0 To messages.Length - 2
+            messages(c) = messages(c + 1)
+        Next
+        messages(messages.Length - 1) = text
+        If messageIndex < messages.Length Then messageIndex += 1
+    End Sub
     Private Sub DrawMessages(ByRef g As Drawing.Graphics)
         Dim alphaStep As Integer = 20
         Dim fmt As New Drawing.StringFormat
@@ -155,7 +166,7 @@ Partial Public Class VoyageView
     End Sub
     Private Sub DrawStatus(ByRef g As Drawing.Graphics)
         Dim textFont As New Drawing.Font("MS UI Gothic", 16)
-        Calc.DrawText(g, CStr(GameData.Text.Day) & "日", textFont, New RectangleF(10, 10, 120, 20), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Near, False)
+        Calc.DrawText(g, CStr(GameData.Text.Turn) & "日", textFont, New RectangleF(10, 10, 120, 20), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Near, False)
         g.DrawImage(GameData.Images.GetImage("船員"), 10, 30, New Rectangle(0, 0, 30, 25), GraphicsUnit.Pixel)
         g.DrawImage(GameData.Images.GetImage("船員不満"), 10, 60, New Rectangle(0, 0, 30, 25), GraphicsUnit.Pixel)
         g.DrawImage(GameData.Images.GetImage("船員怪我"), 10, 90, New Rectangle(0, 0, 30, 25), GraphicsUnit.Pixel)
@@ -177,17 +188,17 @@ Partial Public Class VoyageView
 
         '現在いる島をスタートにする
         Dim pos As Point
-        Dim startIsland As ExtendedRecord = GameData.Index.GetIsland(GameData.Text.IslandId)
+        Dim startIsland As ExtendedRecord = GameData.Index.GetSection8Record(GameData.Text.CurrentIsland)
         pos = New Point(startIsland.Attr17, startIsland.Attr18)
 
         '航路探す
         Dim routeCount As Integer = 0
-        Dim routeList As Collection = GameData.Index.GetRoutes()
+        Dim routeList As Collection = GameData.Index.GetSection15Records()
         Dim reversed As Boolean = False
         Dim stepDir As Integer = 1
         Dim shipLost As Boolean = False
-        stats = GameData.CurrentVoyage.GetStats()
-        ship = GameData.Index.GetShip(stats.Stat1)
+        stats = GameData.CurrentVoyage.GetConfig()
+        ship = GameData.Index.GetSection3Record(stats.Stat1)
         ' The voyage starts with full stores of Stat3 × ship.Value10.
         foodMax = stats.Stat3 * ship.Value10
         food = foodMax
@@ -198,13 +209,13 @@ Partial Public Class VoyageView
         levelCounter.SetValue(0)
         messageIndex = 0
         GameData.Books.Play("航海")
-        Dim fromId As Integer = GameData.Text.IslandId
+        Dim fromId As Integer = GameData.Text.CurrentIsland
         Dim toId As Integer = ToIslandID
         ' Routes are looked up with the lower island ID first. Sailing from a higher to a lower ID
         ' swaps the pair, and the waypoint array is then filled from its end.
         If fromId > toId Then
             reversed = True
-            toId = GameData.Text.IslandId
+            toId = GameData.Text.CurrentIsland
             fromId = ToIslandID
         End If
         For Each route As MetricSet In routeList
@@ -259,16 +270,16 @@ Partial Public Class VoyageView
             ' A higher 整備士 bonus relative to ship.Value14 gives longer days, so food is eaten less
             ' often. With Value14 = 10: a bonus of 40 or more gives 15, 30-39 gives 12, 20-29
             ' gives 10, 10-19 gives 8, and under 10 gives 5.
-            If ship.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.整備士) Then
+            If ship.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                 dayLength = 15
             Else
-                If ship.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.整備士) Then
+                If ship.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     dayLength = 12
                 Else
-                    If ship.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.整備士) Then
+                    If ship.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                         dayLength = 5
                     Else
-                        If ship.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.整備士) Then
+                        If ship.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                             dayLength = 8
                         Else
                             dayLength = 10
@@ -294,18 +305,18 @@ Partial Public Class VoyageView
                 ' captain modifier. Otherwise the 船長 bonus against Value14 scales speed by 1.25,
                 ' 1.1, 1, 0.9 or 0.75, using the same tiers as dayLength.
                 If stats.Stat7 >= ship.Value5 Then
-                    If ship.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.船長) Then
+                    If ship.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                         ' Assigning a Double to an Integer rounds to even: Value8 = 10 gives 12.5,
                         ' which is stored as 12.
                         speed = ship.Value8 * 1.25
                     Else
-                        If ship.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.船長) Then
+                        If ship.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                             speed = ship.Value8 * 1.1
                         Else
-                            If ship.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.船長) Then
+                            If ship.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                                 speed = ship.Value8 * 0.75
                             Else
-                                If ship.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.船長) Then
+                                If ship.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
                                     speed = ship.Value8 * 0.9
                                 Else
                                     speed = ship.Value8
@@ -324,7 +335,7 @@ Partial Public Class VoyageView
                     ' the 支配人 bonus is at least 45, otherwise 4; without Flag1 it is 5. Every day
                     ' costs at least 1.
                     If stats.Flag1 Then
-                        If crew <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.支配人) Then
+                        If crew <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Cook) Then
                             food -= crew \ 20 + 1 '食料消費
                         Else
                             food -= crew \ 12 + 1 '食料消費
@@ -341,7 +352,7 @@ Partial Public Class VoyageView
                     End If
 
                     dayTicks = 0
-                    GameData.Text.AddDays(1)
+                    GameData.Text.AdvanceTurns(1)
                     ' The level counter advances only on days with food and a full crew.
                     If food > 0 AndAlso stats.Stat7 >= ship.Value5 Then
                         'レベルアップ
@@ -388,13 +399,13 @@ Partial Public Class VoyageView
                         ' Persuasion is tried only when the role holder name is not "なし". It
                         ' succeeds when Stat7 does not exceed a roll between 0.75 and 1.25 times
                         ' that role's bonus.
-                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.交友係) <> "なし" Then
-                            If stats.Stat7 <= Calc.RandomBetween(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) * 0.75, GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) * 1.25) Then
+                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Deputy) <> "なし" Then
+                            If stats.Stat7 <= Calc.RandomBetween(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) * 0.75, GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) * 1.25) Then
                                 stats.Stat9 /= 2
-                                AddMessage(GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.交友係) & "が説得に成功しました")
+                                AddMessage(GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Deputy) & "が説得に成功しました")
                                 Redraw(gfx, pos, heading, 500)
                             Else
-                                AddMessage(GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.交友係) & "は説得に失敗しました")
+                                AddMessage(GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Deputy) & "は説得に失敗しました")
                                 Redraw(gfx, pos, heading, 500)
                             End If
                         End If
@@ -415,15 +426,15 @@ Partial Public Class VoyageView
                             ' ceiling grows with Value2: 150, 300 or 700.
                             Select Case ship.Value2
                                 Case 1
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 150) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 150) Then
                                         mutiny = False
                                     End If
                                 Case 2
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 300) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 300) Then
                                         mutiny = False
                                     End If
                                 Case 3
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 700) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 700) Then
                                         mutiny = False
                                     End If
                             End Select
@@ -448,12 +459,12 @@ Partial Public Class VoyageView
                                 ' without setting voyageOver, and shipLost drives the ending
                                 ' below. The Finally block still disposes gfx.
                                 If GameData.Text.Money >= bonus Then
-                                    GameData.Text.SpendMoney(bonus)
+                                    GameData.Text.SubtractMoney(bonus)
                                     stats.Stat9 /= 3
                                     AddMessage(CStr(bonus) & "エニスのボーナスを支払うことで落ち着きました")
                                     Redraw(gfx, pos, heading, 500)
                                 Else
-                                    AddMessage("船員に船を奪われました。" & GameData.Text.PlayerName & "たちは救命ボードで脱出しました")
+                                    AddMessage("船員に船を奪われました。" & GameData.Text.CurrentIslandName & "たちは救命ボードで脱出しました")
                                     Redraw(gfx, pos, heading, 1000)
                                     shipLost = True
                                     Exit Do
@@ -464,7 +475,7 @@ Partial Public Class VoyageView
                     End If
                     ' At most one injured crew member recovers per day, on a roll against the 医者
                     ' bonus.
-                    If stats.Stat8 > 0 AndAlso GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.医者) >= Calc.RandomBetween(1, 250) Then
+                    If stats.Stat8 > 0 AndAlso GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) >= Calc.RandomBetween(1, 250) Then
                         stats.Stat7 += 1
                         stats.Stat8 -= 1
                         AddMessage("怪我人が回復しました")
@@ -472,9 +483,9 @@ Partial Public Class VoyageView
                     End If
                     ' Repairs need Flag6, missing durability and a named 鍛冶師.
                     If stats.Stat10 < ship.Value4 AndAlso stats.Flag6 Then
-                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.鍛冶師) <> "なし" Then
+                        If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Shipwright) <> "なし" Then
                             Dim repairBase As Integer = ship.Value14 * 3
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.鍛冶師) >= Calc.RandomBetween(repairBase \ 2, repairBase) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Shipwright) >= Calc.RandomBetween(repairBase \ 2, repairBase) Then
                                 ' Repairs are capped at 5 points a day: Value4 = 50 with Stat10 =
                                 ' 47 gives a random 1 to 3. The outer check keeps this at 1 or
                                 ' more, so the range is never empty.
@@ -519,7 +530,7 @@ Partial Public Class VoyageView
                         ' meets a monster.
                         If Calc.RandomBetween(1, 250) <= 3 AndAlso monsterSteps >= 20 Then
                             monster = True
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomBetween(1, 250) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) >= Calc.RandomBetween(1, 250) Then
                                 monster = False
                                 AddMessage("モンスターを回避した")
                                 Redraw(gfx, pos, heading, 0)
@@ -528,7 +539,7 @@ Partial Public Class VoyageView
                     ElseIf ship.Value2 = 2 Then
                         If Calc.RandomBetween(1, 175) <= 3 AndAlso monsterSteps >= 15 Then
                             monster = True
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomBetween(1, 500) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) >= Calc.RandomBetween(1, 500) Then
                                 monster = False
                                 AddMessage("モンスターを回避した")
                                 Redraw(gfx, pos, heading, 0)
@@ -537,7 +548,7 @@ Partial Public Class VoyageView
                     ElseIf ship.Value2 = 3 Then
                         If Calc.RandomBetween(1, 100) <= 3 AndAlso monsterSteps >= 10 Then
                             monster = True
-                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) >= Calc.RandomBetween(1, 1000) Then
+                            If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) >= Calc.RandomBetween(1, 1000) Then
                                 monster = False
                                 AddMessage("モンスターを回避した")
                                 Redraw(gfx, pos, heading, 0)
@@ -620,7 +631,7 @@ Partial Public Class VoyageView
                             Redraw(gfx, pos, heading, 1000)
                         Else
                             If battleWon Then
-                                Dim monsterData As RecordLine = GameData.Index.GetMonster(monsterId)
+                                Dim monsterData As RecordLine = GameData.Index.GetSection15Record(monsterId)
                                 Dim gained As Integer = Calc.RandomBetween(monsterData.Step * 2, monsterData.Step * 4)
                                 ' The reward is capped so food never passes foodMax. Step 5 yields
                                 ' 10 to 20, but with 95 of 100 food only 5 is added.
@@ -659,12 +670,12 @@ Partial Public Class VoyageView
                                 Case 1
                                     ' The wave hits unless the 測量士 bonus reaches a roll from 10 to
                                     ' Value14 × 25. With no cargo picked, nothing is lost.
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.測量士) < Calc.RandomBetween(10, ship.Value14 * 25) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) < Calc.RandomBetween(10, ship.Value14 * 25) Then
                                         Dim itemId As Integer
                                         Dim itemCount As Integer
-                                        If GameData.CurrentVoyage.PickCargo(itemId, itemCount) Then
-                                            GameData.CurrentVoyage.RemoveCargo(itemId, itemCount)
-                                            AddMessage("大波で" & GameData.Master.GetItemName(itemId) & "を" & itemCount & "個失いました")
+                                        If GameData.CurrentVoyage.TryPickRandomTroop(itemId, itemCount) Then
+                                            GameData.CurrentVoyage.RemoveTroops(itemId, itemCount)
+                                            AddMessage("大波で" & GameData.Master.GetPlacementName(itemId) & "を" & itemCount & "個失いました")
                                             happened = True
                                         End If
                                     Else
@@ -678,15 +689,15 @@ Partial Public Class VoyageView
                                         Dim ratsCome As Boolean = True
                                         Select Case ship.Value2
                                             Case 1
-                                                If Calc.RandomBetween(1, 100) Mod 4 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 150) Then
+                                                If Calc.RandomBetween(1, 100) Mod 4 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 150) Then
                                                     ratsCome = False
                                                 End If
                                             Case 2
-                                                If Calc.RandomBetween(1, 100) Mod 8 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 300) Then
+                                                If Calc.RandomBetween(1, 100) Mod 8 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 300) Then
                                                     ratsCome = False
                                                 End If
                                             Case 3
-                                                If Calc.RandomBetween(1, 100) Mod 16 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.交友係) >= Calc.RandomBetween(1, 750) Then
+                                                If Calc.RandomBetween(1, 100) Mod 16 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 750) Then
                                                     ratsCome = False
                                                 End If
                                         End Select
@@ -748,7 +759,7 @@ Partial Public Class VoyageView
                                     End If
                                 Case 4
                                     '岩礁との衝突
-                                    Dim safety As Integer = Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.船長) / 15 * ship.Value7)
+                                    Dim safety As Integer = Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * ship.Value7)
                                     Dim damage As Integer = 0
                                     Select Case ship.Value2
                                         Case 1
@@ -810,28 +821,28 @@ Partial Public Class VoyageView
             If GameData.Text.Money < wages Then
                 GameData.Progress.EndCrewMission()
             End If
-            GameData.Text.SpendMoney(GameData.Progress.SumJoinedPower())
-            GameData.Text.IslandId = ToIslandID
+            GameData.Text.SubtractMoney(GameData.Progress.SumJoinedPower())
+            GameData.Text.CurrentIsland = ToIslandID
 
             ' On arrival Stat9 and Stat8 are zeroed, and the stats are written back before
             ' FinishVoyage.
             stats.Stat9 = 0
             stats.Stat8 = 0
 
-            GameData.CurrentVoyage.SetStats(stats)
-            GameData.CurrentVoyage.FinishVoyage()
+            GameData.CurrentVoyage.SetConfig(stats)
+            GameData.CurrentVoyage.RecalculateLimit()
             RaiseEvent VoyageCompleted()
         Else
             '乗組員、船がなくなってしまったときの処理
             GameData.Progress.EndCrewMission()
 
             '帰りの航路を策定する
-            GameData.CurrentVoyage.ClearRoute()
+            GameData.CurrentVoyage.ClearTroops()
             ' After a loss the party is placed at the island nearest to where the ship stopped.
             ' Both outcomes raise VoyageCompleted, so handlers cannot tell them apart from the
             ' event alone.
-            GameData.Text.IslandId = FindNearestIsland(pos)
-            GameData.CurrentVoyage.ResetVoyage()
+            GameData.Text.CurrentIsland = FindNearestIsland(pos)
+            GameData.CurrentVoyage.ResetConfig()
 
             '港についた通知を出す
             RaiseEvent VoyageCompleted()
@@ -841,7 +852,7 @@ Partial Public Class VoyageView
     Private Function FindNearestIsland(ByVal pos As Point) As Integer
         '一番近い島を求める
         Dim nearestId As Integer = 0
-        Dim islands As Collection = GameData.Index.GetIslands()
+        Dim islands As Collection = GameData.Index.GetSection8Records()
         Dim nearestDist As Integer = 0
         For Each island As ExtendedRecord In islands
             Dim dist As Integer = Math.Sqrt(Math.Abs(pos.X - island.Attr17) ^ 2 + Math.Abs(pos.Y - island.Attr18) ^ 2)

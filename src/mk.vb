@@ -51,7 +51,7 @@ Public Class IntroScene
     Private Sub StoryLine1()
         Dim NS As String = ""
         ' Each use of the player name is wrapped in the same gold color tag.
-        NS &= "ロンデール王国第二王子<color=#ffd700>" & GameData.Text.PlayerName & "</color>は苛立っていた" & vbCrLf
+        NS &= "ロンデール王国第二王子<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>は苛立っていた" & vbCrLf
         NS &= "建国200年を迎え、王国の経済発展は他国が羨むほどの勢いであったが、" & vbCrLf
         NS &= "この国の政治は商人が握っているといっても過言ではないほどの影響力があった" & vbCrLf & vbCrLf
 
@@ -61,14 +61,14 @@ Public Class IntroScene
         NS &= "特に王国御用達商人と呼ばれる１０人の商人の影響力は傑出しており、" & vbCrLf
         NS &= "もう誰にも彼らを止める手立てはなくなってしまった" & vbCrLf & vbCrLf
 
-        NS &= "なによりも<color=#ffd700>" & GameData.Text.PlayerName & "</color>を苛立たせたのは、そのような状況になりながら何もしない父親である国王に対してである" & vbCrLf
+        NS &= "なによりも<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>を苛立たせたのは、そのような状況になりながら何もしない父親である国王に対してである" & vbCrLf
         NS &= "商人の力を削ぐため、規制緩和などの法律を作るように何度も提案したのだが、" & vbCrLf
         NS &= "商売を知らない人間が余計なことをして、王国の経済が破綻したらどうするのだ、と諌められ、" & vbCrLf
         NS &= "ならばと商売を始めてみると、金儲けのような卑しい真似を王族がするな、と怒られた" & vbCrLf
-        NS &= "商人の過度な支配を是正しようとする<color=#ffd700>" & GameData.Text.PlayerName & "</color>は、生産者を始め多くの国民から支持されていた" & vbCrLf
+        NS &= "商人の過度な支配を是正しようとする<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>は、生産者を始め多くの国民から支持されていた" & vbCrLf
         NS &= "一方その人気を危険と判断した王国御用達商人は、王族は中立性を保つため政治活動禁止の法律を作り、彼の動きを縛った" & vbCrLf & vbCrLf
 
-        NS &= "ある日、身動きができずただ海を眺めていた<color=#ffd700>" & GameData.Text.PlayerName & "</color>は、漁から戻ってきた漁師から信じられない話を聞いた" & vbCrLf
+        NS &= "ある日、身動きができずただ海を眺めていた<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>は、漁から戻ってきた漁師から信じられない話を聞いた" & vbCrLf
         NS &= "伝説のローフェ諸島へ行く方法を発見したというのだ" & vbCrLf & vbCrLf
 
         NS &= "ローフェ諸島は古代の歴史書にも書かれている、ロンデール王国の東南に存在する伝説の島々である" & vbCrLf
@@ -87,7 +87,7 @@ Public Class IntroScene
         NS &= "巨大帆船が航行しているとすれば、それなりの規模の人口と技術があると想像できる" & vbCrLf
         NS &= "もしかしたら、王国とは違う独自の文化や発達した技術を持っている可能性がある" & vbCrLf & vbCrLf
 
-        NS &= "<color=#ffd700>" & GameData.Text.PlayerName & "</color>はローフェ諸島に行く方法を聞くと、漁師に船の調達を依頼し、" & vbCrLf
+        NS &= "<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>はローフェ諸島に行く方法を聞くと、漁師に船の調達を依頼し、" & vbCrLf
         NS &= "準備完了の報告を受けると、誰にも言わず、ロンデール王国を飛び出した" & vbCrLf
 
         Me.cMovie.Visible = True
@@ -130,6 +130,110 @@ Public Class IntroScene
 
 End Class
 
+''' <summary>
+''' 体験版の画像カタログ (SoundLoader の画像版)。画像データはないので、呼び出し側が切り取る大きさの
+''' 白紙の代用品を名前で GameData.Images に登録する。海図だけは SeaMapPanel が画素の色で島を探すので、
+''' 各島を Note の色 ("RRGGBB") で塗る。ゲームデータ (GameData.Index) を読んだあとで呼ぶ。
+''' </summary>
 Public Class TitleScreen
+
+    Public Function readStart() As Boolean
+        '背景 (1120×630)
+        AddBlank("出航", 1120, 630, Color.FromArgb(255, 20, 36, 56))
+        AddBlank("海背景", 1120, 630, Color.FromArgb(255, 16, 48, 88))
+        AddBlank("洞窟全景", 1120, 630, Color.FromArgb(255, 40, 32, 28))
+        AddBlank("洞窟戦闘", 1120, 630, Color.FromArgb(255, 48, 28, 28))
+        '各画面の背景 (800×600、x=320 に描く)
+        For Each name As String In New String() {"錬金", "交易所", "編成", "造船所", "酒場", "ギルド", "洞窟探検", "買い取り屋", "武器屋", "ドック"}
+            AddBlank(name, 800, 600, Color.FromArgb(255, 30, 44, 60))
+        Next
+        '海 (5000×3000 の海を等倍で切り取る) と海図 (1/10)
+        AddBlank("海", 5000, 3000, Color.FromArgb(255, 24, 64, 120))
+        Call AddSeaChart()
+        AddBlank("ミニマップ", 250, 150, Color.FromArgb(255, 24, 64, 120))
+        'パネル
+        AddBlank("プレイヤー情報", 300, 100, Color.FromArgb(80, 0, 0, 0))
+        AddBlank("島情報", 300, 150, Color.FromArgb(80, 0, 0, 0))
+        AddBlank("船情報", 300, 130, Color.FromArgb(80, 0, 0, 0))
+        AddBlank("海戦情報", 250, 140, Color.FromArgb(80, 0, 0, 0))
+        AddBlank("島技術", 240, 40, Color.FromArgb(80, 0, 0, 0))
+        AddBlank("洞窟詳細", 240, 66, Color.FromArgb(80, 0, 0, 0))
+        AddBlank("mask", 768, 576, Color.Empty)
+        '部品
+        AddBlank("スクロール", 21, 100, Color.FromArgb(160, 128, 128, 128))
+        AddBlank("check", 20, 20, Color.FromArgb(255, 255, 215, 0))
+        AddBlank("メニュbase", 200, 200, Color.FromArgb(120, 40, 40, 40))
+        AddBlank("メニュover", 200, 200, Color.FromArgb(160, 120, 100, 40))
+        For Each name As String In New String() {"人物", "モンスター", "point", "拡大円盤石"}
+            AddBlank(name, 32, 32, Color.Empty)
+        Next
+        AddBlank("時計", 20, 20, Color.Empty)
+        AddBlank("階段上", 16, 32, Color.Empty)
+        AddBlank("拡大宝箱1", 24, 24, Color.Empty)
+        AddBlank("拡大宝箱2", 24, 32, Color.Empty)
+        AddBlank("荷物", 24, 24, Color.Empty)
+        For Each name As String In New String() {"船員", "船員不満", "船員怪我"}
+            AddBlank(name, 30, 25, Color.Empty)
+        Next
+        AddBlank("肉", 20, 20, Color.Empty)
+        AddBlank("砲弾", 20, 20, Color.Empty)
+        AddBlank("船耐久", 25, 25, Color.Empty)
+        AddBlank("砲弾1", 10, 10, Color.Empty)
+        For Each name As String In New String() {"左上", "右上", "左下", "右下"}
+            AddBlank("矢印" & name, 25, 25, Color.Empty)
+        Next
+
+        'データで決まる名前
+        For Each rec As ProfileRecord In GameData.Index.GetSection3Records()
+            ' 船: 4 方向とも同じ大きさ
+            For Each dir As String In New String() {"東", "西", "南", "北"}
+                AddBlank(rec.Text & dir, 64, 48, Color.Empty)
+            Next
+        Next
+        For Each rec As RecordLine In GameData.Index.GetSection16Records()
+            ' 海の魔物 (5 段に分けて描かれる)
+            AddBlank(rec.Label, 100, 100, Color.Empty)
+        Next
+        For Each rec As WideRecord In GameData.Index.GetSection13Records()
+            AddBlank(rec.Title, 64, 64, Color.Empty)
+        Next
+        For Each rec As HeaderRecord In GameData.Index.GetSection19Records()
+            ' エフェクトは Second 行 × Third 列のコマ割り
+            AddBlank(rec.Label, Math.Max(1, rec.Third) * 96, Math.Max(1, rec.Second) * 96, Color.Empty)
+        Next
+
+        Return True
+    End Function
+
+    ' 白紙の代用品を登録する (Color.Empty は透明のまま)
+    Private Sub AddBlank(ByVal name As String, ByVal w As Integer, ByVal h As Integer, ByVal fill As Color)
+        Dim bm As New Bitmap(w, h, Imaging.PixelFormat.Format32bppArgb)
+        If fill <> Color.Empty Then
+            Using g As Graphics = Graphics.FromImage(bm)
+                g.Clear(fill)
+            End Using
+        End If
+        GameData.Images.AddImage(name, bm)
+    End Sub
+
+    ''' <summary>
+    ''' 海図 (500×300): 海は (0,0,0,0) のまま (SeaMapPanel は "000000" を海とみなす)、
+    ''' 島は (Attr17\10, Attr18\10) を中心に半径 8 の円を Note の色で塗る。
+    ''' </summary>
+    Private Sub AddSeaChart()
+        Dim bm As New Bitmap(500, 300, Imaging.PixelFormat.Format32bppArgb)
+        Using g As Graphics = Graphics.FromImage(bm)
+            g.SmoothingMode = Drawing2D.SmoothingMode.None
+            For Each island As ExtendedRecord In GameData.Index.GetSection8Records()
+                Dim note As String = island.Note
+                If note Is Nothing OrElse note.Length <> 6 Then Continue For
+                Dim col As Color = Color.FromArgb(255, Convert.ToInt32(note.Substring(0, 2), 16), Convert.ToInt32(note.Substring(2, 2), 16), Convert.ToInt32(note.Substring(4, 2), 16))
+                Using b As New SolidBrush(col)
+                    g.FillEllipse(b, island.Attr17 \ 10 - 8, island.Attr18 \ 10 - 8, 16, 16)
+                End Using
+            Next
+        End Using
+        GameData.Images.AddImage("海図", bm)
+    End Sub
 
 End Class

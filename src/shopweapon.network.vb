@@ -8,13 +8,13 @@ Partial Public Class ShopView
 
 			' The background strip is redrawn first so the previous status text is covered before
 			' new text is drawn.
-			outbuf.DrawImage(GameData.Images.rj("武器屋"), 340, 530, New Drawing.Rectangle(20, 530, 400, 40), Drawing.GraphicsUnit.Pixel)
+			outbuf.DrawImage(GameData.Images.GetImage("武器屋"), 340, 530, New Drawing.Rectangle(20, 530, 400, 40), Drawing.GraphicsUnit.Pixel)
 			' Equality means the limit is reached, so the yellow limit message is shown instead of
 			' the count.
-			If GameData.Player.ciz() = GameData.Player.ciw() Then
-				Calc.DrawText(outbuf, "所持アイテムが限界です(" & GameData.Player.ciw() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Yellow, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+			If GameData.Player.GetEntryCount() = GameData.Player.MaxEntryCount() Then
+				Calc.DrawText(outbuf, "所持アイテムが限界です(" & GameData.Player.MaxEntryCount() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Yellow, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 			Else
-				Calc.DrawText(outbuf, "所持アイテム" & GameData.Player.ciz() & "個(最大" & GameData.Player.ciw() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Black, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+				Calc.DrawText(outbuf, "所持アイテム" & GameData.Player.GetEntryCount() & "個(最大" & GameData.Player.MaxEntryCount() & "個)", status_font, New Drawing.RectangleF(340, 530, 400, 40), Drawing.Color.Black, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 			End If
 		End Using
 		status_font.Dispose()
@@ -24,7 +24,7 @@ Partial Public Class ShopView
 
 	''' <summary>アイテムリスト展開</summary>
 	Private Sub LoadItems()
-		Dim ship_list As Collection = GameData.Index.ccg()
+		Dim ship_list As Collection = GameData.Index.GetSection11Records()
 		Dim data As Row
 		Dim tmp_list As New ArrayList
 
@@ -33,25 +33,25 @@ Partial Public Class ShopView
 				' Only records with Durability 1 and Speed of 14 or less are listed.
 				If .Durability = 1 AndAlso .Speed <= 14 Then
 					data = New Row(8)
-					data.wb(0, 0)
-					data.wb(1, .Name)
-					data.wb(2, GameData.Player.cjg(.Speed))
-					data.wb(3, .Hull)
-					data.wb(4, .Sails)
-					data.wb(5, .Cannons)
-					data.wb(6, .Crew)
-					data.wb(7, .Cargo * 2)										'購入価格
+					data.SetCell(0, 0)
+					data.SetCell(1, .Name)
+					data.SetCell(2, GameData.Player.GetCategoryName(.Speed))
+					data.SetCell(3, .Hull)
+					data.SetCell(4, .Sails)
+					data.SetCell(5, .Cannons)
+					data.SetCell(6, .Crew)
+					data.SetCell(7, .Cargo * 2)										'購入価格
 					' Column 7 is coloured red when GameData.Text.gkx is below the price. The row
 					' still stays in the list.
-					If GameData.Text.gkx < .Cargo * 2 Then data.wd(7, "ff0000")			'買えないカラー
-					data.wb(8, .Id)
+					If GameData.Text.Money < .Cargo * 2 Then data.SetColor(7, "ff0000")			'買えないカラー
+					data.SetCell(8, .Id)
 					tmp_list.Add(data)
 				End If
 			End With
 		Next
 		' adv is called only when at least one record qualifies.
 		If tmp_list.Count > 0 Then
-			cList.adv(GameData.Table.yk("武器屋"), tmp_list)
+			cList.SetItems(GameData.Table.GetColumns("武器屋"), tmp_list)
 		End If
 		Me.DrawStatus()
 	End Sub
@@ -59,15 +59,15 @@ Partial Public Class ShopView
 	''' <summary>アイテム詳細描画</summary>
 	Private Sub DrawItemDetail(ByVal ary_id As Integer)
 		Using outbuf As Drawing.Graphics = Drawing.Graphics.FromImage(Disp.Image)
-			outbuf.DrawImage(GameData.Images.rj("武器屋"), 320 + detailArea.Left, 0 + Me.detailArea.Top, New Drawing.Rectangle(Me.detailArea.Left, Me.detailArea.Top, Me.detailArea.Width, Me.detailArea.Height), Drawing.GraphicsUnit.Pixel)
+			outbuf.DrawImage(GameData.Images.GetImage("武器屋"), 320 + detailArea.Left, 0 + Me.detailArea.Top, New Drawing.Rectangle(Me.detailArea.Left, Me.detailArea.Top, Me.detailArea.Width, Me.detailArea.Height), Drawing.GraphicsUnit.Pixel)
 
 			If ary_id > 0 Then
-				With GameData.Index.cdc(ary_id)
+				With GameData.Index.GetSection11Record(ary_id)
 					'<font style------------------------------------------------------------------------------------------------------------->
 					Dim list_text_font As New Drawing.Font("MS UI Gothic", 14)
 
 					'<描画------------------------------------------------------------------------------------------------------------------>
-					Calc.DrawText(outbuf, GameData.Player.cjh(.Speed), list_text_font, New Drawing.RectangleF(320 + Me.detailArea.Left, 0 + Me.detailArea.Top, detailArea.Width, detailArea.Height), Drawing.Color.White, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+					Calc.DrawText(outbuf, GameData.Player.GetEquipableJobs(.Speed), list_text_font, New Drawing.RectangleF(320 + Me.detailArea.Left, 0 + Me.detailArea.Top, detailArea.Width, detailArea.Height), Drawing.Color.White, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 					'<dispose--------------------------------------------------------------------------------------------------------------->
 					list_text_font.Dispose()
 				End With
@@ -75,6 +75,60 @@ Partial Public Class ShopView
 		End Using
 
 		Disp.Refresh()
+	End Sub
+
+	''' <summary>コンストラクタ</summary>
+	Public Sub New(ByRef owner As System.Windows.Forms.Form)
+		MyBase.New()
+
+		Me.Disp = New System.Windows.Forms.PictureBox
+		Dim canvas As New Drawing.Bitmap(owner.Width, owner.Height)
+		Using g As Drawing.Graphics = Drawing.Graphics.FromImage(canvas)
+			g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Drawing.Rectangle(0, 0, canvas.Width, canvas.Height), Drawing.GraphicsUnit.Pixel)
+			' The shop picture fills an 800x600 area starting at x 320, which the other drawing
+			' offsets on this screen assume.
+			g.DrawImage(GameData.Images.GetImage("武器屋"), 320, 0, New Drawing.Rectangle(0, 0, 800, 600), Drawing.GraphicsUnit.Pixel)
+		End Using
+		With Me.Disp
+			.Location = New Drawing.Point(0, 0)
+			.Size = New Drawing.Size(owner.Width, owner.Height)
+			.Image = canvas
+			' Clicks are ignored until Show enables the screen.
+			.Enabled = False
+			.Visible = True
+		End With
+		owner.Controls.Add(Me.Disp)
+
+		'港に戻る
+		Me.cPort = New ActionButton(New Drawing.Point(965, 602), New Drawing.Size(150, 25))
+		With Me.cPort
+			.FontSize = 14
+			.SetBackground(Me.Disp.Image)
+			.Caption = "港に戻る"
+		End With
+		Me.Disp.Controls.Add(Me.cPort)
+
+		'購入
+		Me.cBuy = New ActionButton(New Drawing.Point(965, 562), New Drawing.Size(150, 25))
+		With Me.cBuy
+			.FontSize = 14
+			.SetBackground(Me.Disp.Image)
+			.Caption = "購入"
+			' Buy stays disabled until a row is chosen.
+			.Active = False
+		End With
+		Me.Disp.Controls.Add(Me.cBuy)
+
+		'アイテムリスト
+		Me.cList = New ItemListBox(New Drawing.Point(345, 25), Me.Disp.Image, False)
+		With Me.cList
+			.VisibleRows = 12
+			.SetScrollImage(GameData.Images.GetImage("スクロール"))
+		End With
+		Me.Disp.Controls.Add(Me.cList)
+
+		' The detail text goes under the list, above the status strip at y 530.
+		Me.detailArea = New Drawing.Rectangle(25, 300, 560, 220)
 	End Sub
 
 	''' <summary>メニュー表示</summary>
@@ -101,26 +155,26 @@ Partial Public Class ShopView
 
 	''' <summary>アイテムリスト決定イベント</summary>
 	Private Sub OnItemActivated(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.ItemPointed
-		Dim item_id As Integer = cList.aeh(obj_id, "ID")
+		Dim item_id As Integer = cList.GetValue(obj_id, "ID")
 
 		Me.DrawItemDetail(item_id)
 	End Sub
 
 	''' <summary>アイテムリスト選択変更イベント</summary>
 	Private Sub OnGridChanged(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.SelectionChanged
-		If Me.cList.aei(obj_id) Then
-			Me.selectedId = cList.aeh(obj_id, "ID")
-			Dim temp__ As ShipRecord = GameData.Index.cdc(Me.selectedId)
-			Me.cBuy.fxs = True
+		If Me.cList.IsChecked(obj_id) Then
+			Me.selectedId = cList.GetValue(obj_id, "ID")
+			Dim temp__ As ShipRecord = GameData.Index.GetSection11Record(Me.selectedId)
+			Me.cBuy.Active = True
 			' Buy is enabled only when the held count is below the maximum and the price does not
 			' exceed gkx.
-			If GameData.Player.ciz() < GameData.Player.ciw() AndAlso temp__.Cargo * 2 <= GameData.Text.gkx Then
-				Me.cBuy.fxs = True
+			If GameData.Player.GetEntryCount() < GameData.Player.MaxEntryCount() AndAlso temp__.Cargo * 2 <= GameData.Text.Money Then
+				Me.cBuy.Active = True
 			Else
-				Me.cBuy.fxs = False
+				Me.cBuy.Active = False
 			End If
 		Else
-			Me.cBuy.fxs = False
+			Me.cBuy.Active = False
 			Me.selectedId = 0
 		End If
 	End Sub
@@ -128,15 +182,15 @@ Partial Public Class ShopView
 	''' <summary>買うイベント</summary>
 	Private Sub OnBuy() Handles cBuy.Clicked
 		Dim pp As Integer
-		With GameData.Index.cdc(Me.selectedId)
-			pp = GameData.Player.cja(.Id)
-			GameData.Text.dnq(.Cargo * 2)
+		With GameData.Index.GetSection11Record(Me.selectedId)
+			pp = GameData.Player.AddItemEntry(.Id)
+			GameData.Text.SubtractMoney(.Cargo * 2)
 		End With
 		' The selection is cleared and Buy disabled because the list is reloaded; the next grid
 		' change re-enables it.
 		Me.selectedId = 0
-		Me.cBuy.fxs = False
-		Me.cBuy.aog()
+		Me.cBuy.Active = False
+		Me.cBuy.ResetState()
 
 		Me.LoadItems()
 		Me.DrawItemDetail(0)
