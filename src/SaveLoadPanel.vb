@@ -78,7 +78,6 @@ Public Class SaveLoadPanel
     ''' </summary>
     Public Sub show(ByVal showMode As String)
         mode = showMode
-        selectedSlot = -1
         Using g As Graphics = Graphics.FromImage(Disp.Image)
             g.DrawImage(Back, 0, 0)
             Using fnt As New Font("MS UI Gothic", 20, FontStyle.Bold)
@@ -149,6 +148,7 @@ Public Class SaveLoadPanel
             rows.Add(r)
         Next
         cList.SetItems(GameData.Table.GetColumns("ゲームデータ"), rows)
+        selectedSlot = -1
         cOK.Active = False
     End Sub
 

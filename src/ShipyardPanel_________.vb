@@ -124,7 +124,7 @@ Partial Public Class ShipyardPanel
             Dim item As Row
             item = New Row(3)
             item.SetCell(0, 0)
-            item.SetCell(1, "船名の変更")
+            item.SetCell(1, "")
             item.SetCell(2, "")
             item.SetCell(3, 25)
             rows.Add(item)
@@ -185,21 +185,21 @@ Partial Public Class ShipyardPanel
                     Case 1
                         item = New Row(3)
                         item.SetCell(0, 0)
-                        item.SetCell(1, "船体の修理")
+                        item.SetCell(1, "")
                         item.SetCell(2, (shipType.Value4 - stats.Stat10) * 100)
                         item.SetCell(3, 1)
                         rows.Add(item)
                     Case 2
                         item = New Row(3)
                         item.SetCell(0, 0)
-                        item.SetCell(1, "船体の修理")
+                        item.SetCell(1, "")
                         item.SetCell(2, (shipType.Value4 - stats.Stat10) * 250)
                         item.SetCell(3, 1)
                         rows.Add(item)
                     Case 3
                         item = New Row(3)
                         item.SetCell(0, 0)
-                        item.SetCell(1, "船体の修理")
+                        item.SetCell(1, "")
                         item.SetCell(2, (shipType.Value4 - stats.Stat10) * 500)
                         item.SetCell(3, 1)
                         rows.Add(item)
@@ -249,7 +249,7 @@ Partial Public Class ShipyardPanel
             If stats.Stat2 = 0 Then
                 item = New Row(3)
                 item.SetCell(0, 0)
-                item.SetCell(1, "大砲の設置")
+                item.SetCell(1, "")
                 item.SetCell(2, "")
                 item.SetCell(3, 22)
                 rows.Add(item)
@@ -258,7 +258,7 @@ Partial Public Class ShipyardPanel
                 If stats.Stat11 < shipType.Value6 Then
                     item = New Row(3)
                     item.SetCell(0, 0)
-                    item.SetCell(1, "大砲の増設")
+                    item.SetCell(1, "")
                     item.SetCell(2, cannon.Multiplier)
                     item.SetCell(3, 23)
                     rows.Add(item)
@@ -266,7 +266,7 @@ Partial Public Class ShipyardPanel
                 If stats.Stat11 > 0 Then
                     item = New Row(3)
                     item.SetCell(0, 0)
-                    item.SetCell(1, "大砲の解体")
+                    item.SetCell(1, "")
                     item.SetCell(2, cannon.Multiplier)
                     item.SetCell(3, 24)
                     rows.Add(item)

@@ -16,6 +16,9 @@ Public Class ControlsTests
         Disp = New PictureBox With {.Location = New Point(0, 0), .Size = host.ClientSize, .Image = New Bitmap(1120, 630)}
         host.Controls.Add(Disp)
         host.Show()
+        ' A MainForm closed by an earlier fixture leaves GameData.Images as Nothing (frm_closed does so).
+        GameData.Images = New ImageStore
+        GameData.Table = New TableBuilder
         GameData.InitTables()
     End Sub
 

@@ -18,6 +18,7 @@ Public Class SeaTests
     Private command As Integer = -1
     Private tactic As Integer = 1
     Private pressing As Boolean
+    Private trialEnded As Boolean
     Private ended As New List(Of String)
 
     ''' <summary>Dice that always roll the highest (or the lowest) value RandomBetween allows.</summary>
@@ -54,7 +55,7 @@ Public Class SeaTests
         helper.Start()
         player = New Timer With {.Interval = 50}
         player.Start()
-        command = -1 : tactic = 1 : ended.Clear()
+        command = -1 : tactic = 1 : ended.Clear() : trialEnded = False
         AddHandler Naval().BattleEnded, Sub(mode As Integer, won As Boolean) ended.Add(mode & ":" & won)
     End Sub
 
@@ -116,6 +117,14 @@ Public Class SeaTests
         Return DirectCast(TestStart.Field(TestStart.Field(port, "cPort"), "Disp"), PictureBox).Enabled
     End Function
 
+    ''' <summary>A crew member joins, so sailing costs wages.</summary>
+    Private Shared Sub JoinPaidMember()
+        For Each c As CrewEntry In DirectCast(TestStart.Field(GameData.Progress, "crew"), IEnumerable)
+            GameData.Progress.MarkAsJoined(c.CrewId)
+            If GameData.Progress.SumJoinedPower() > 0 Then Exit For
+        Next
+    End Sub
+
     ''' <summary>The island the current island has the shortest route to.</summary>
     Private Shared Function NearestIsland() As Integer
         Dim here As Integer = GameData.Text.CurrentIsland
@@ -138,6 +147,13 @@ Public Class SeaTests
     ''' <summary>The naval battle's dialogs: in the stratagem list the row of `tactic`, then はい.</summary>
     Private Sub helper_Tick(sender As Object, e As EventArgs) Handles helper.Tick
         If form Is Nothing Then Exit Sub
+        For Each f As Form In Application.OpenForms
+            If TypeOf f Is TrialEndForm Then
+                trialEnded = True
+                DirectCast(TestStart.Field(f, "Button1"), Button).PerformClick()
+                Exit Sub
+            End If
+        Next
         Dim dialog As Object = TestStart.Field(Naval(), "cMSG")
         If dialog Is Nothing Then Exit Sub
         Dim view As PictureBox = DirectCast(TestStart.Field(dialog, "view"), PictureBox)
@@ -177,7 +193,7 @@ Public Class SeaTests
 
     ' ---- J21 ----
     <Test>
-    Public Sub J21_SailRefusedWithoutCrewThenHoverAndClickSailToTheIsland()
+    Public Sub J21_SailRefusedWithoutCrewOrWagesThenHoverAndClickSailToTheIsland()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
         Dim ship As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
         Dim crew As Integer = stats.Stat7
@@ -193,8 +209,17 @@ Public Class SeaTests
         Press(DirectCast(TestStart.Field(Sea(), "cPort"), ActionButton))
         Assert.That(TownEnabled(), [Is].True)
 
-        ' Enough sailors and money for the wages: the island map opens; 戻る closes it.
+        ' Enough sailors but one エニス short of the wages: refused the same way.
         stats.Stat7 = crew
+        JoinPaidMember()
+        Dim wages As Integer = GameData.Progress.SumJoinedPower()
+        GameData.Text.SubtractMoney(GameData.Text.Money - wages + 1)
+        OpenSeaMap()
+        Assert.That(ports(0).Active, [Is].False)
+        Press(DirectCast(TestStart.Field(Sea(), "cPort"), ActionButton))
+
+        ' Sailors and the wages: the island map opens; 戻る closes it.
+        GameData.Text.AddMoney(1)
         OpenSeaMap()
         Assert.That(ports(0).Active, [Is].True)
         Press(ports(0))
@@ -218,11 +243,7 @@ Public Class SeaTests
     ' ---- J22 ----
     <Test>
     Public Sub J22_VoyageMeetsAMonsterFleesAndArrivesWithDaysFoodAndWages()
-        ' A crew member on the payroll, so the arrival pays wages.
-        For Each c As CrewEntry In DirectCast(TestStart.Field(GameData.Progress, "crew"), IEnumerable)
-            GameData.Progress.MarkAsJoined(c.CrewId)
-            If GameData.Progress.SumJoinedPower() > 0 Then Exit For
-        Next
+        JoinPaidMember()
         Dim wages As Integer = GameData.Progress.SumJoinedPower()
         Assert.That(wages, [Is].GreaterThan(0))
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
@@ -257,21 +278,18 @@ Public Class SeaTests
     End Sub
 
     ' ---- J23 ----
-    <Test>
-    Public Sub J23_QuestBattleFromThePortIsWonTheQuestEndsAndTheDayAdvances()
-        ' A guild monster request, taken as the guild takes it.
+    ''' <summary>Takes a guild monster request as the guild does; returns the port's request count.</summary>
+    Private Shared Function TakeMonsterRequest() As Integer
         Dim open As Boolean, stone As Integer
         Dim level As Integer = GameData.Master.FindFreeStoneIndex(GameData.Text.CurrentIsland, open)
         GameData.Master.GetStoneLabel(GameData.Text.CurrentIsland, level, stone)
         GameData.Text.AddEntry(GameState.QuestKind.GuildSubjugation, stone, 0)
         GameData.Master.MarkStoneUsed(stone)
-        Dim requests As Integer = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland).Count
-        Assert.That(requests, [Is].GreaterThan(0))
-        ' A big crew wins by boarding once the monster comes close.
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        stats.Stat7 = 200
-        Dim turn As Integer = GameData.Text.Turn
+        Return GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland).Count
+    End Function
 
+    ''' <summary>出航 → 討伐依頼 → the first request → 決定, then the battle runs to its end.</summary>
+    Private Sub FightFirstRequest()
         OpenSeaMap()
         Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())
         Assert.That(ports(1).Active, [Is].True)
@@ -279,15 +297,41 @@ Public Class SeaTests
         Dim list As ItemListBox = DirectCast(TestStart.Field(Sea(), "cList"), ItemListBox)
         Assert.That(list.Visible, [Is].True)
         PickRow(list, 0)
-        Dice(True)
-        command = 0
         Press(DirectCast(TestStart.Field(Sea(), "cCMD"), ActionButton))
         WaitForBattles(1)
+    End Sub
+
+    <Test>
+    Public Sub J23_QuestBattleFromThePortIsWonTheQuestEndsAndTheDayAdvances()
+        Dim requests As Integer = TakeMonsterRequest()
+        Assert.That(requests, [Is].GreaterThan(0))
+        ' A big crew wins by boarding once the monster comes close.
+        GameData.CurrentVoyage.GetConfig().Stat7 = 200
+        Dim turn As Integer = GameData.Text.Turn
+
+        Dice(True)
+        command = 0
+        FightFirstRequest()
 
         Assert.That(ended, [Is].EqualTo({"1:True"}))
         Assert.That(GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland).Count, [Is].EqualTo(requests - 1))
         Assert.That(GameData.Text.Turn, [Is].EqualTo(turn + 1))
-        Assert.That(ports(0).Visible, [Is].True)
+        Assert.That(DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())(0).Visible, [Is].True)
+        Assert.That(trialEnded, [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub J23_QuestBattleOnTheTrialsLastDayEndsTheTrialAtTheTitle()
+        TakeMonsterRequest()
+        DirectCast(TestStart.Field(GameData.Text, "turnCounter"), Counter).SetValue(GameData.Index.GetStoredCount())
+        command = 3 : tactic = 1    ' 計略 → 逃走
+        FightFirstRequest()
+
+        Assert.That(ended, [Is].EqualTo({"1:False"}))
+        Assert.That(GameData.Text.Turn, [Is].GreaterThan(GameData.Index.GetStoredCount()))
+        Assert.That(trialEnded, [Is].True)
+        Dim title As PictureBox = DirectCast(TestStart.Field(TestStart.Field(form, "cTitle"), "Disp"), PictureBox)
+        Assert.That(form.Controls.GetChildIndex(title), [Is].EqualTo(0))
     End Sub
 
     ' ---- J24 ----

@@ -101,6 +101,28 @@ Public Class StartTests
         Assert.IsTrue(form.IsDisposed OrElse Not form.Visible)
     End Sub
 
+    <Test>
+    Public Sub Start_BrokenSettingXml_UsesDefaults()
+        File.WriteAllText(Path.Combine(Application.StartupPath, "setting.xml"), "<setting><left>x")
+        form = TestStart.Begin()
+        Assert.AreEqual("50", GameData.Sound("bgm"))
+        Assert.AreEqual("50", GameData.Sound("se"))
+        Assert.IsTrue(CBool(GameData.Sound("autosave1")))
+        Assert.IsTrue(CBool(GameData.Sound("autosave2")))
+        File.Delete(Path.Combine(Application.StartupPath, "setting.xml"))
+    End Sub
+
+    <Test>
+    Public Sub SeaChart_CarriesEachIslandColourAtItsPlace()
+        form = TestStart.Begin()
+        Dim chart As Bitmap = GameData.Images.GetImage("海図")
+        Assert.AreEqual(New Size(500, 300), chart.Size)
+        For Each island As ExtendedRecord In GameData.Index.GetSection8Records()
+            Dim p As Color = chart.GetPixel(island.Attr17 \ 10, island.Attr18 \ 10)
+            Assert.AreEqual(island.Note, String.Format("{0:X2}{1:X2}{2:X2}", p.R, p.G, p.B), island.Name)
+        Next
+    End Sub
+
     ' ---- J2 / J3 ----
 
     <Test>
@@ -144,6 +166,20 @@ Public Class StartTests
         TestStart.NewGame(form, "アラン", True)
         clicker.Stop()
         StringAssert.Contains("第二王子アランは苛立っていた", story)
+        Assert.AreSame(PortDisp(), Front())
+    End Sub
+
+    <Test>
+    Public Sub TrialEnd_BackToTitle_ThenNewGameAgain()
+        form = TestStart.Begin()
+        TestStart.NewGame(form, "アラン")
+        GameData.Text.AddMoney(700)
+        ' After the trial-end dialog PortController raises DialogClosed: sounds stop, the title shows
+        TestStart.Raise(TestStart.Field(form, "cCity"), "DialogClosed")
+        Assert.AreSame(TestStart.Field(TestStart.Field(form, "cTitle"), "Disp"), Front())
+        TestStart.NewGame(form, "ベル")
+        Assert.AreEqual("ベル", GameData.Text.CurrentIslandName)
+        Assert.AreEqual(3000, GameData.Text.Money)
         Assert.AreSame(PortDisp(), Front())
     End Sub
 
