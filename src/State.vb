@@ -361,6 +361,35 @@ Public Class Colony
     End Sub
 
     ''' <summary>
+    ''' Resource values run from 1 to 7 and product values from 8 to 17, so the two never
+    ''' overlap.
+    ''' </summary>
+    Public Enum ResourceKind
+
+        Food = 1
+        Wood = 2
+        Stone = 3
+        Iron = 4
+
+        Gold = 5
+        Gem = 6
+        Crystal = 7
+
+    End Enum
+    Public Enum ProductKind
+
+        Bread = 8
+        Plank = 9
+        Brick = 10
+        Tool = 11
+        Weapon = 12
+        Jewel = 13
+        Potion = 14
+        Cloth = 15
+        Armor = 16
+        Cart = 17
+    End Enum
+    ''' <summary>
     ''' Counters start at 0, and PartyRoster.Trait has no member with that value. A new colony reads
     ''' back an unnamed Product and Kind until they are set.
     ''' </summary>
