@@ -99,7 +99,6 @@ Public Class GameInitializer
 
     ''' <summary>プレイ方針の名前 (セーブ一覧の「プレイ方針」)</summary>
     Public Shared Function PolicyName(ByVal policy As Integer) As String
-        If policy < 0 OrElse policy > 4 Then Return CStr(policy)
         Return New String() {"とてもやさしい", "やさしい", "ふつう", "むずかしい", "とてもむずかしい"}(policy)
     End Function
 

@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class ImageStore
     ''' <summary>登録の無い名前に返す仮の画像の大きさ。</summary>
-    Public Const PlaceholderSize As Integer = 48
+    Private Const PlaceholderSize As Integer = 48
 
     Private images As New Dictionary(Of String, Bitmap)
 

@@ -12,7 +12,7 @@ Public Class ItemListBox
     ''' <summary>クリックで行のチェックが変わった (変わった後に起きる)。</summary>
     Public Event SelectionChanged(ByVal index As Integer, ByVal column As Integer)
 
-    Protected Const LineHeight As Integer = 20
+    Private Const LineHeight As Integer = 20
 
     Private background As Image
     Private multiSelect As Boolean

@@ -3,7 +3,6 @@
 ''' </summary>
 Public Class Section17Record
     Private zint As Integer
-    Private z文字列 As String
 
     Sub New()
 
@@ -13,7 +12,6 @@ Public Class Section17Record
 
         Dim mArr() As String = txの内容.Split(","c)
         zint = CInt(mArr(0))
-        z文字列 = mArr(1)
 
     End Sub
 

@@ -521,8 +521,6 @@ Public Class ShipyardPanel2
         sPort = sPort + cval + gvalue - sellValue
 
         GameData.Text.SubtractMoney(sPort)
-        ' Paying takes only positive amounts; a trade-in worth more than the new ship is paid out.
-        If sPort < 0 Then GameData.Text.AddMoney(-sPort)
 
         sp = GameData.CurrentVoyage.GetConfig()
 

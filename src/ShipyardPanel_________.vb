@@ -656,8 +656,6 @@ Partial Public Class ShipyardPanel
                 Case 12
                     cost = 500
                     .Stat4 -= 1
-                    ' Crew above the new sailor-room capacity leave the ship.
-                    If .Stat7 > .Stat4 * shipType.Value11 Then .Stat7 = .Stat4 * shipType.Value11
                 Case 13
                     cost = 500
                     .Stat3 -= 1
@@ -667,8 +665,6 @@ Partial Public Class ShipyardPanel
                 Case 15
                     cost = 500
                     .Stat6 -= 1
-                    ' Shells above the new shell-room capacity are dropped.
-                    If .Stat12 > .Stat6 * shipType.Value13 Then .Stat12 = .Stat6 * shipType.Value13
                 Case 16, 17, 18, 19, 20, 21
                     cost = 500
                     SetRoom(current, selectedWork - 16, False)

@@ -15,7 +15,6 @@ Public Class SoundBank
 
     Private sounds As New Dictionary(Of String, Byte())
     Private modes As New Dictionary(Of String, PlayMode)
-    Private loopLengths As New Dictionary(Of String, Integer)
 
     ' 今鳴っている BGM の名前 ("" は無音)
     Private currentBgm As String = ""
@@ -31,7 +30,6 @@ Public Class SoundBank
     Public Sub AddSound(ByVal name As String, ByVal data() As Byte, ByVal mode As PlayMode, ByVal loopLength As Integer)
         sounds(name) = data
         modes(name) = mode
-        loopLengths(name) = loopLength
     End Sub
 
     ''' <summary>

@@ -390,23 +390,23 @@ Public Class Colony
         Cart = 17
     End Enum
     ''' <summary>
-    ''' Counters start at 0, and PartyRoster.Trait has no member with that value. A new colony reads
+    ''' Counters start at 0, and neither enum has a member with that value. A new colony reads
     ''' back an unnamed Product and Kind until they are set.
     ''' </summary>
-    Public Property Product() As PartyRoster.Trait
+    Public Property Product() As ProductKind
         Get
             Return see_.GetValue()
         End Get
-        Set(value As PartyRoster.Trait)
+        Set(value As ProductKind)
             see_.SetValue(value)
         End Set
     End Property
 
-    Public Property Kind() As PartyRoster.Trait
+    Public Property Kind() As ResourceKind
         Get
             Return shinpou_.GetValue()
         End Get
-        Set(value As PartyRoster.Trait)
+        Set(value As ResourceKind)
             shinpou_.SetValue(value)
         End Set
     End Property

@@ -21,7 +21,7 @@ Public Class Statistics
     ''' <summary>通過済み（0 = まだ）</summary>
     Public Override As Integer
     ''' <summary>罠を見つけた</summary>
-    Public TrapFound As Integer
+    Private TrapFound As Integer
     ''' <summary>マッピング済み</summary>
     Public QuaternaryEnabled As Boolean
 

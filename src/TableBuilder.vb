@@ -31,7 +31,7 @@ Public Class TableBuilder
     ''' <summary>チェック列に描く画像。</summary>
     Public CheckImage As Bitmap
     ''' <summary>チェック列の幅 (画像の大きさ)。</summary>
-    Public CheckSize As Integer = 20
+    Private CheckSize As Integer = 20
 
     Public Sub SetCheckImage(ByVal img As Bitmap, ByVal size As Integer)
         Me.CheckImage = img

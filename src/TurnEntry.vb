@@ -16,7 +16,4 @@ Public Class TurnEntry
     Public Property IsCasting As Boolean
     ''' <summary>敵の行動</summary>
     Public Property IsEnemy As Boolean
-
-    Public Sub New()
-    End Sub
 End Class

@@ -20,7 +20,7 @@ Namespace Global.App.Settings
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
         Private Shared Sub AutoSaveSettings(ByVal sender As Global.System.Object, ByVal e As Global.System.EventArgs)
             If My.Application.SaveMySettingsOnExit Then
-                AppSettings.[Default].Save()
+                SettingsHolder.Settings.Save()
             End If
         End Sub
 #End Region
