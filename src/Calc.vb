@@ -12,11 +12,12 @@ Public Module Calc
         Return New Random(seed)
     End Function
 
-    ''' <summary>min 以上 max 以下の乱数。max が min より小さいときは入れ替える。</summary>
+    ''' <summary>
+    ''' min 以上 max 以下の乱数。max が min より小さいときは min を返すので、(0, 件数 - 1) は件数が
+    ''' 0 でも 0 になる。
+    ''' </summary>
     Public Function RandomBetween(ByVal min As Integer, ByVal max As Integer) As Integer
-        If max < min Then
-            Dim t As Integer = min : min = max : max = t
-        End If
+        If max < min Then Return min
         Return shared乱数.Next(min, max + 1)
     End Function
 
