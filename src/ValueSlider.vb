@@ -51,7 +51,8 @@ Public Class ValueSlider
         Set(ByVal v As Integer)
             mMaximum = v
             If mMinimum > mMaximum Then mMinimum = mMaximum
-            If mValue > mMaximum Then mValue = mMaximum
+            ' 範囲の外に出た値は Value で動かす (ValueChanged と NumberChanged が起きる)
+            If mValue > mMaximum Then Value = mMaximum
             Redraw()
         End Set
     End Property
@@ -63,7 +64,7 @@ Public Class ValueSlider
         Set(ByVal v As Integer)
             mMinimum = v
             If mMaximum < mMinimum Then mMaximum = mMinimum
-            If mValue < mMinimum Then mValue = mMinimum
+            If mValue < mMinimum Then Value = mMinimum
             Redraw()
         End Set
     End Property

@@ -173,6 +173,10 @@ Public Class PortTradeTests
 
         Pick(yard, "cList", "ID", CStr(id))
         Dim food As ValueSlider = DirectCast(TestStart.Field(yard, "csFood"), ValueSlider)
+        ' The room labels follow the sliders that the ship's minimums moved.
+        Dim rooms As ActionButton() = DirectCast(TestStart.Field(yard, "CsNowHave"), ActionButton())
+        Assert.That(rooms(2).Caption, [Is].EqualTo(food.Value & "/").And.Not.EqualTo("0/"))
+        Assert.That(rooms(1).Caption, [Is].EqualTo(DirectCast(TestStart.Field(yard, "csSailor"), ValueSlider).Value & "/"))
         food.Value = 1
         Dim buy As ActionButton = DirectCast(TestStart.Field(yard, "cBuy"), ActionButton)
         Assert.That(buy.Active, [Is].True)
