@@ -10,6 +10,18 @@ Public Module Overlays
     End Function
 
     ''' <summary>
+    ''' c とその子のどれかが持つマウスのキャプチャを外す。クリックの中で待ち (ダイアログや文章) に
+    ''' 入るときに呼ぶ: Windows は画面を無効にすると外すが、Mono は外さず、次のクリックがクリックされた
+    ''' コントロールに戻ってしまう。
+    ''' </summary>
+    Public Sub ReleaseMouse(ByVal c As Control)
+        c.Capture = False
+        For Each child As Control In c.Controls
+            ReleaseMouse(child)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' はい/いいえ の確認、または表からの選択のダイアログ。owner の上に背景ごと重ねて表示し、
     ''' ボタンが押されたら結果を覚えて隠れ、Closed を一度だけ起こす。呼び出し側はそれを待って
     ''' IsAccepted と SelectValue を読み、CloseDialog で片付ける。
@@ -127,6 +139,7 @@ Public Module Overlays
         End Sub
 
         Private Sub Present()
+            ReleaseMouse(owner)
             owner.Controls.Add(view)
             view.Visible = True
             view.BringToFront()

@@ -219,6 +219,7 @@ Partial Public Class SeaMapPanel
             ' Picking the island the player is already on does nothing.
             If SelectID <> GameData.Text.CurrentIsland Then
                 Disp.Enabled = False
+                cMap.Capture = False
                 RaiseEvent IslandChosen(SelectID)
             End If
         End If

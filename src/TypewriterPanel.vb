@@ -41,6 +41,7 @@ Public Class TypewriterPanel
 
     ''' <summary>文章を interval ミリ秒に一文字ずつ出し、出し終えたら hold ミリ秒待って戻る。</summary>
     Public Sub AddStr(ByVal text As String, ByVal interval As Integer, ByVal hold As Integer)
+        Overlays.ReleaseMouse(Me.TopLevelControl)
         Layout(If(text, ""))
         shown = 0
         skipped = False

@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' The controls the screens draw with, driven as the screens drive them: a button click, a list's
@@ -34,6 +35,29 @@ Public Class ControlsTests
         t.GetMethod("OnMouseDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
         t.GetMethod("OnMouseUp", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
         Application.DoEvents()
+    End Sub
+
+    <DllImport("libX11.so.6")>
+    Private Shared Function XOpenDisplay(ByVal name As IntPtr) As IntPtr
+    End Function
+    <DllImport("libX11.so.6")>
+    Private Shared Function XCloseDisplay(ByVal display As IntPtr) As Integer
+    End Function
+    <DllImport("libXtst.so.6")>
+    Private Shared Function XTestFakeMotionEvent(ByVal display As IntPtr, ByVal screen As Integer, ByVal x As Integer, ByVal y As Integer, ByVal delay As ULong) As Integer
+    End Function
+    <DllImport("libXtst.so.6")>
+    Private Shared Function XTestFakeButtonEvent(ByVal display As IntPtr, ByVal button As UInteger, ByVal press As Boolean, ByVal delay As ULong) As Integer
+    End Function
+
+    ''' <summary>A real click of the X pointer at (x, y) inside the control: X and Mono route it as a player's.</summary>
+    Private Shared Sub RealClick(c As Control, x As Integer, y As Integer)
+        Dim p As Point = c.PointToScreen(New Point(x, y))
+        Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
+        XTestFakeMotionEvent(display, -1, p.X, p.Y, 0)
+        XTestFakeButtonEvent(display, 1, True, 0)
+        XTestFakeButtonEvent(display, 1, False, 0)
+        XCloseDisplay(display)
     End Sub
 
     <Test>
@@ -119,7 +143,7 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>Asks as GuildMenu.コマンド問合せ does; the player answers with the button captioned answer.</summary>
-    Private Function Ask(answer As String, ByRef closedCount As Integer) As Boolean
+    Private Function Ask(answer As String, ByRef closedCount As Integer, Optional real As Boolean = False) As Boolean
         Dim sz As New Size(480, 360)
         Dim pos As New Point(320 + (800 - sz.Width) \ 2, (600 - sz.Height) \ 2)
         Dim bg As Bitmap = Overlays.CaptureImage(Disp)
@@ -141,8 +165,12 @@ Public Class ControlsTests
                     For Each c As Control In view.Controls
                         Dim b As ActionButton = TryCast(c, ActionButton)
                         If b IsNot Nothing AndAlso b.Caption = answer Then
-                            Press(b, 10, 10)
-                            Press(b, 10, 10)      ' a second click on the hidden dialog changes nothing
+                            If real Then
+                                RealClick(b, 10, 10)  ' one click only: the first must be taken
+                            Else
+                                Press(b, 10, 10)
+                                Press(b, 10, 10)      ' a second click on the hidden dialog changes nothing
+                            End If
                         End If
                     Next
                 Next
@@ -174,5 +202,17 @@ Public Class ControlsTests
         Assert.That(Ask("はい", closedCount), [Is].True)
         Assert.That(closedCount, [Is].EqualTo(1))
         Assert.That(host.Controls.Count, [Is].EqualTo(1))     ' CloseDialog took the dialog off the form
+    End Sub
+
+    <Test>
+    Public Sub ConfirmDialogTakesTheFirstRealClickWhileTheClickedControlHoldsTheMouse()
+        ' The control whose click opened the dialog still holds the mouse, as Mono leaves it while
+        ' that click's handler waits for the answer.
+        Dim clicked As New PictureBox With {.Location = New Point(10, 10), .Size = New Size(50, 50)}
+        Disp.Controls.Add(clicked)
+        clicked.Capture = True
+        Dim closedCount As Integer
+        Assert.That(Ask("はい", closedCount, True), [Is].True)
+        Assert.That(closedCount, [Is].EqualTo(1))
     End Sub
 End Class
