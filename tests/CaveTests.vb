@@ -83,17 +83,17 @@ Public Class CaveTests
     End Sub
 
     ''' <summary>Town menu "洞窟探検", the first cave of the island, the captain and one crew member
-    ''' dragged into two slots, and <paramref name="meat"/> 肉 on the supply slider.</summary>
-    Private Function Prepare(meat As Integer) As CaveScreen2
+    ''' (<paramref name="crewId"/>, else the first) dragged into two slots, and <paramref name="meat"/> 肉
+    ''' on the supply slider.</summary>
+    Private Function Prepare(meat As Integer, Optional crewId As Integer = 0) As CaveScreen2
         TestStart.CallPrivate(TestStart.Field(port, "cPort"), "TownMenu_CmdClick", "洞窟探検")
         Dim prep As CaveScreen2 = DirectCast(TestStart.Field(port, "cAdventure"), CaveScreen2)
         Dim caves As ItemList = DirectCast(TestStart.Field(prep, "cList"), ItemList)
         caves.SetChecked(0, True)
         TestStart.CallPrivate(prep, "CaveList_SelectionChanged", 0, 1)
         ' one crew member joins the captain (id 100)
-        Dim crewId As Integer = 0
         For Each c As CrewEntry In DirectCast(TestStart.Field(GameData.Progress, "crew"), Collection)
-            crewId = c.CrewId : Exit For
+            If crewId = 0 Then crewId = c.CrewId
         Next
         GameData.Progress.MarkAsJoined(crewId)
         Dim slots() As PictureBox = DirectCast(TestStart.Field(prep, "clMemberSlot"), PictureBox())
@@ -231,6 +231,30 @@ Public Class CaveTests
         Assert.IsTrue(completed, "the loot was settled")
         Assert.AreEqual(expected, GameData.Text.Money)
         Assert.AreEqual(entries + 1, GameData.Player.GetEntryCount)
+    End Sub
+
+    <Test>
+    Public Sub J28_ANewGamesPartyWinsTheFirstCavesBattles()
+        ' the captain and ロイ (crew 17), the start island's bowman at 酒場, with 銅の弓 (26), the
+        ' cheapest bow at 武器屋
+        Dim prep As CaveScreen2 = Prepare(0, 17)
+        GameData.Player.AssignEquipOwner(17, GameData.Player.AddItemEntry(26))
+        Press(DirectCast(TestStart.Field(prep, "cCMD"), ActionButton))
+        Dim monsters As Collection = DirectCast(TestStart.Field(Cave(), "clFieldMonster"), Collection)
+        Dim groups As New List(Of Integer)
+        For Each mon As Unit In monsters
+            If Not groups.Contains(mon.Armor) Then groups.Add(mon.Armor)
+        Next
+        ' every group of the floor in turn, each battle with the whole party up and at full health
+        Dim wins As Integer = 0
+        For Each group As Integer In groups
+            For Each member As Colony In DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
+                member.ClearAlert() : member.ResetStock()
+            Next
+            TestStart.Raise(TestStart.Field(Cave(), "cCave"), "MonsterDefeated", group, True, False)
+            If Not monsters.Cast(Of Unit)().Any(Function(mon) mon.Armor = group AndAlso mon.Shield > 0) Then wins += 1
+        Next
+        Assert.That(wins * 4, [Is].GreaterThanOrEqualTo(groups.Count * 3), wins & " of " & groups.Count & " battles won")
     End Sub
 
     ''' <summary>The money after cCMD with every row checked, as ItemTradeScreen.cCMD_Click computes it.</summary>

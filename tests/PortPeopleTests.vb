@@ -448,6 +448,17 @@ Public Class PortPeopleTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
+    <Test>
+    Public Sub J18_GuildItemSearchNamesTheItemAndItsPlaceAndStoresTheRequest()
+        OpenFromTown("ギルド", "cGuild")
+        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
+        Press(menu(6))                                    ' アイテム捜索: "…の捜索をして欲しいそうです": はい
+        Dim rows As ArrayList = GameData.Text.BuildReport()
+        Dim request As Row = DirectCast(rows(rows.Count - 1), Row)
+        Assert.That(CStr(request.Cell(0)), [Does].Match("^.+の探索$"))               ' the item
+        Assert.That(GameData.Text.DescribeEntry(CInt(request.Cell(5))), [Does].Match("^.+島の.+"))   ' its island and cave
+    End Sub
+
     Private Shared Function FriendshipOf(island As Integer) As Integer
         For Each r As Row In GameData.Master.GetPartyRows()
             If CInt(r.Cell(8)) = island Then Return CInt(r.Cell(1))   ' 島リスト: 名前, 友好度, …, ID
