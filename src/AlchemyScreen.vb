@@ -73,6 +73,7 @@ Public Class AlchemyScreen
             End If
 
         End Using
+        fnt.Dispose()
 
         Disp.Refresh()
 
