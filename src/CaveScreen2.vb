@@ -153,7 +153,7 @@ Partial Public Class CaveScreen2
         Next
         '重量追加
         Dim pc() As String = {"薬", "肉", "果物", "薬草"}
-        Dim f As New Font("MS UI Gotic", 12)
+        Dim f As New Font("MS UI Gothic", 12)
         Using g As Graphics = Graphics.FromImage(Me.Disp.Image)
 
             For i As Integer = 0 To Me.memberSlot.Length - 1
@@ -239,7 +239,7 @@ Partial Public Class CaveScreen2
 
         '値を更新する
         Using Gr As Graphics = Graphics.FromImage(Me.Disp.Image)
-            Dim f As New Font("MS UI Gotic", 14)
+            Dim f As New Font("MS UI Gothic", 14)
             Dim Area As New Rectangle(500, 500, 150, 25)
             ' Area is given in the coordinates of the 洞窟探検 image. That image is drawn at x = 320
             ' on the screen, so 320 is added to place it. Redrawing the background first erases
@@ -448,6 +448,7 @@ Partial Public Class CaveScreen2
         kkIc = Me.IconFromImage(bm, 2, True)
         Dim kkCursor As New Cursor(kkIc.Handle)
         Cursor.Current = kkCursor
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(kkIc.Handle) ' user32 は Windows にだけある
     End Sub
 
     ''' <summary>ドロップ中の処理</summary>
@@ -623,6 +624,7 @@ Partial Public Class CaveScreen2
             kkIc = Me.IconFromImage(GameData.Images.GetImage(ist), 2, True)
             Dim kkCursor As New Cursor(kkIc.Handle)
             Cursor.Current = kkCursor
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(kkIc.Handle) ' user32 は Windows にだけある
         End If
     End Sub
 
