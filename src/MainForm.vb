@@ -30,8 +30,8 @@ Public Class MainForm
 
         GameData.Images = Nothing
         GameData.Thumbnails = Nothing
-        GameData.Sound("left") = CStr(Me.Left)
-        GameData.Sound("top") = CStr(Me.Top)
+        GameData.Sound("left") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Left, Me.RestoreBounds.Left))
+        GameData.Sound("top") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Top, Me.RestoreBounds.Top))
         GameData.Sound.write() ' end() を呼ぶ前に書き込み(大事)
         '------------------------------------------------------------
         ' ENGINEの終了処理
