@@ -233,6 +233,7 @@ Partial Public Class SeaMapPanel
 
     Private Sub cMap_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cMap.MouseMove
         Dim p As Color
+        If e.X < 0 OrElse e.Y < 0 OrElse e.X >= MapMemory.Width OrElse e.Y >= MapMemory.Height Then Exit Sub
         p = MapMemory.GetPixel(e.X, e.Y)
 
         Dim Area As Collection
