@@ -853,12 +853,12 @@ Partial Public Class VoyageView
         '一番近い島を求める
         Dim nearestId As Integer = 0
         Dim islands As Collection = GameData.Index.GetSection8Records()
-        Dim nearestDist As Integer = 0
+        Dim nearestDist As Integer = Integer.MaxValue
         For Each island As ExtendedRecord In islands
             Dim dist As Integer = Math.Sqrt(Math.Abs(pos.X - island.Attr17) ^ 2 + Math.Abs(pos.Y - island.Attr18) ^ 2)
             ' The strict < keeps the earlier island on a tie. The result is 0 when GetIslands
             ' yields nothing.
-            If dist < nearestDist OrElse nearestDist = 0 Then
+            If dist < nearestDist Then
                 nearestId = island.Id
                 nearestDist = dist
             End If
