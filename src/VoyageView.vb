@@ -13,7 +13,7 @@ Partial Public Class VoyageView
     Event VoyageCompleted As VoyageCompletedHandler
     Event VoyageStarting As VoyageStartingHandler
     Event VoyageEnding As VoyageEndingHandler
-    Private labelFont As New Drawing.Font("MS UI Gotic", 14)
+    Private labelFont As New Drawing.Font("MS UI Gothic", 14)
     Private shipImage As String = ""
     Private shipSize As New Size
     Private messages(9) As String
