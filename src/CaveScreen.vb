@@ -1990,6 +1990,7 @@ Public Class CaveScreen
             cCursor = New Cursor(csIcon.Handle)
 
             Cursor.Current = cCursor
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(csIcon.Handle) ' user32 は Windows にだけある
         End If
     End Sub
 
@@ -2063,6 +2064,7 @@ Public Class CaveScreen
             cCursor = New Cursor(csIcon.Handle)
 
             Cursor.Current = cCursor
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(csIcon.Handle) ' user32 は Windows にだけある
         End If
     End Sub
 
