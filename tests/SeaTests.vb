@@ -233,6 +233,9 @@ Public Class SeaTests
         Dim isl As ExtendedRecord = GameData.Index.GetSection8Record(target)
         TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, isl.Attr17 \ 10, isl.Attr18 \ 10, 0))
         Assert.That(TestStart.Field(Sea(), "SelectID"), [Is].EqualTo(target))
+        ' A press dragged off the chart's edge reads no colour outside it and keeps the pick.
+        TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, -5, map.Height + 5, 0))
+        Assert.That(TestStart.Field(Sea(), "SelectID"), [Is].EqualTo(target))
         Dice(True)
         TestStart.CallPrivate(map, "OnClick", EventArgs.Empty)
         Application.DoEvents()
@@ -275,6 +278,12 @@ Public Class SeaTests
         Assert.That(log, Has.Member(start.Name & "を出航しました"))
         Assert.That(log, Has.Member("モンスターと遭遇しました"))
         Assert.That(TownEnabled(), [Is].True)
+
+        ' A ship lost on the very spot of an island is placed at that island.
+        For Each isl As ExtendedRecord In GameData.Index.GetSection8Records()
+            Assert.That(TestStart.CallPrivate(voyage, "FindNearestIsland", New Point(isl.Attr17, isl.Attr18)), [Is].EqualTo(isl.Id))
+            Exit For
+        Next
     End Sub
 
     ' ---- J23 ----
