@@ -1052,9 +1052,9 @@ Public Class BattleScreen
                                 End If
 
 
-                                Dim sheet As Size = GameData.Images.GetImageSize(animation.Label) 'エフェクト全体
-                                Dim frameWidth As Integer = sheet.Width \ animation.Third '1回表示するエフェクトの幅
-                                Dim frameHeight As Integer = sheet.Height \ animation.Second '縦の幅
+                                Dim sheet As Size = GameData.Images.GetImageSize(animation.ImageKey) 'エフェクト全体
+                                Dim frameWidth As Integer = sheet.Width \ animation.FrameColumns '1回表示するエフェクトの幅
+                                Dim frameHeight As Integer = sheet.Height \ animation.FrameRows '縦の幅
                                 '－－－－－－－－－－－－－－－－－－－－－－－
                                 If selectedTarget < 6 Then 'プレイヤーに対して
                                     Using g As Graphics = Graphics.FromImage(Disp.Image)
@@ -1062,13 +1062,13 @@ Public Class BattleScreen
                                             If targets(l) AndAlso playerSlots(l) > 0 Then
                                                 Dim ally As Colony = partyMembers("ID" & playerSlots(l))
                                                 If Not ally.IsAlerted Then
-                                                    GameData.Books.Play(animation.Note)
-                                                    For frameRow As Integer = 0 To animation.Second - 1
-                                                        For frameColumn As Integer = 0 To animation.Third - 1
+                                                    GameData.Books.Play(animation.SoundKey)
+                                                    For frameRow As Integer = 0 To animation.FrameRows - 1
+                                                        For frameColumn As Integer = 0 To animation.FrameColumns - 1
                                                             DrawAllyStage(g, .ActorId)
                                                             DrawTargetAlly(g, playerSlots(l))
                                                             DrawMessage(g, message)
-                                                            g.DrawImage(GameData.Images.GetImage(animation.Label), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
+                                                            g.DrawImage(GameData.Images.GetImage(animation.ImageKey), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
                                                             Disp.Refresh()
                                                             System.Threading.Thread.Sleep(10)
                                                             System.Windows.Forms.Application.DoEvents()
@@ -1102,9 +1102,9 @@ Public Class BattleScreen
                                                             Dim item As StatsRecord
                                                             For Each item In effects
                                                                 With item
-                                                                    AddPlayerEffect(playerSlots(l), .Stat2, .Stat3, .Stat6)
+                                                                    AddPlayerEffect(playerSlots(l), .EffectKind, .Amount, .Turns)
 
-                                                                    message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                                    message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.EffectKind) & "が" & .Amount & "%になった")
                                                                 End With
                                                             Next
                                                         End If
@@ -1143,15 +1143,15 @@ Public Class BattleScreen
                                             If targets(l) AndAlso enemySlots(l) > 0 Then
                                                 Dim target As Unit = enemies("ID" & enemySlots(l))
                                                 If target.Shield > 0 Then
-                                                    GameData.Books.Play(animation.Note)
+                                                    GameData.Books.Play(animation.SoundKey)
 
-                                                    For frameRow As Integer = 0 To animation.Second - 1
-                                                        For frameColumn As Integer = 0 To animation.Third - 1
+                                                    For frameRow As Integer = 0 To animation.FrameRows - 1
+                                                        For frameColumn As Integer = 0 To animation.FrameColumns - 1
                                                             DrawAllyStage(g, .ActorId)
                                                             DrawEnemyStage(g, target.Name)
                                                             DrawMessage(g, message)
 
-                                                            g.DrawImage(GameData.Images.GetImage(animation.Label), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
+                                                            g.DrawImage(GameData.Images.GetImage(animation.ImageKey), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
                                                             Disp.Refresh()
                                                             System.Threading.Thread.Sleep(10)
                                                             System.Windows.Forms.Application.DoEvents()
@@ -1317,8 +1317,8 @@ Public Class BattleScreen
                                                                     Dim item As StatsRecord
                                                                     For Each item In effects
                                                                         With item
-                                                                            AddEnemyEffect(target.Health, .Stat2, .Stat3, .Stat6)
-                                                                            message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                                            AddEnemyEffect(target.Health, .EffectKind, .Amount, .Turns)
+                                                                            message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.EffectKind) & "が" & .Amount & "%になった")
                                                                         End With
                                                                     Next
                                                                 End If
@@ -1473,7 +1473,7 @@ Public Class BattleScreen
 
                                 message = foe.Label & "の" & enemySkill.Title
                                 '攻撃対象
-                                Select Case enemySkill.Bonus4
+                                Select Case enemySkill.TargetRange
                                     Case 0 '個人
                                         If enemySkill.Bonus5 = 0 Then
                                             targets(PickTarget(False)) = True
@@ -1503,32 +1503,32 @@ Public Class BattleScreen
                                 animation = GameData.Index.GetSection18Record(85)
                             Else
                                 Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(skillId)
-                                If enemySkill.Bonus6 = 0 Then
+                                If enemySkill.EffectId = 0 Then
                                     animation = GameData.Index.GetSection18Record(85)
                                 Else
-                                    animation = GameData.Index.GetSection18Record(enemySkill.Bonus6)
+                                    animation = GameData.Index.GetSection18Record(enemySkill.EffectId)
                                 End If
                             End If
 
-                            Dim sheet As Size = GameData.Images.GetImageSize(animation.Label) 'エフェクト全体
-                            Dim frameWidth As Integer = sheet.Width \ animation.Third '1回表示するエフェクトの幅
-                            Dim frameHeight As Integer = sheet.Height \ animation.Second '縦の幅
+                            Dim sheet As Size = GameData.Images.GetImageSize(animation.ImageKey) 'エフェクト全体
+                            Dim frameWidth As Integer = sheet.Width \ animation.FrameColumns '1回表示するエフェクトの幅
+                            Dim frameHeight As Integer = sheet.Height \ animation.FrameRows '縦の幅
                             '－－－－－－－－－－－－－－－－－－－－－－－－－－－
                             Using g As Graphics = Graphics.FromImage(Disp.Image)
                                 For i As Integer = 0 To 5
                                     If playerSlots(i) > 0 AndAlso targets(i) Then
                                         Dim target As Colony = partyMembers("ID" & playerSlots(i))
                                         If Not target.IsAlerted Then
-                                            GameData.Books.Play(animation.Note)
+                                            GameData.Books.Play(animation.SoundKey)
                                             Dim sailor As StatBlock = GameData.Progress.GetSailor(playerSlots(i))
 
-                                            For frameRow As Integer = 0 To animation.Second - 1
-                                                For frameColumn As Integer = 0 To animation.Third - 1
+                                            For frameRow As Integer = 0 To animation.FrameRows - 1
+                                                For frameColumn As Integer = 0 To animation.FrameColumns - 1
                                                     DrawAllyStage(g, sailor.Slot1)
                                                     DrawEnemyStage(g, foe.Name)
                                                     DrawMessage(g, message)
 
-                                                    g.DrawImage(GameData.Images.GetImage(animation.Label), 260 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
+                                                    g.DrawImage(GameData.Images.GetImage(animation.ImageKey), 260 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
                                                     Disp.Refresh()
                                                     System.Threading.Thread.Sleep(10)
                                                     System.Windows.Forms.Application.DoEvents()
@@ -1565,11 +1565,11 @@ Public Class BattleScreen
 
                                                 dam2 = foe(Unit.UnitStat.Power)
                                                 odr = (1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100))
-                                                odr = odr * (enemySkill.Bonus1 / 10)
+                                                odr = odr * (enemySkill.Power / 10)
 
                                                 dam2 = Fix(dam2 * odr)
 
-                                                If enemySkill.Bonus3 > 0 Then
+                                                If enemySkill.Category > 0 Then
                                                     dam3 = GetStat(playerSlots(i), StatKind.Luck)
                                                 Else
                                                     dam3 = GetStat(playerSlots(i), StatKind.Guard)
@@ -1577,14 +1577,14 @@ Public Class BattleScreen
 
                                                 dam = CalcDamage(foe.Bonus, dam2, dam3, turn)
 
-                                                If enemySkill.Bonus3 > 0 AndAlso GameData.Player.HasMatchingAffix(playerSlots(i), enemySkill.Bonus3) Then
+                                                If enemySkill.Category > 0 AndAlso GameData.Player.HasMatchingAffix(playerSlots(i), enemySkill.Category) Then
                                                     'メンタルウォーミング
 
                                                     dam = dam / 3
                                                 End If
 
 
-                                                hit = enemySkill.Bonus2
+                                                hit = enemySkill.Accuracy
                                                 odr = GetStat(playerSlots(i), StatKind.Agility)
                                                 If odr > 0 AndAlso hit > 0 Then
                                                     hit = Fix(hit * (1 - (odr / 100)))
@@ -1725,9 +1725,9 @@ Public Class BattleScreen
                         Dim animation As HeaderRecord = GameData.Index.GetSection18Record(spell.EffectId)
                         message = GameData.Progress.GetBaseName(.ActorId) & "の" & spell.Name
 
-                        Dim sheet As Size = GameData.Images.GetImageSize(animation.Label) 'エフェクト全体
-                        Dim frameWidth As Integer = sheet.Width \ animation.Third '1回表示するエフェクトの幅
-                        Dim frameHeight As Integer = sheet.Height \ animation.Second '縦の幅
+                        Dim sheet As Size = GameData.Images.GetImageSize(animation.ImageKey) 'エフェクト全体
+                        Dim frameWidth As Integer = sheet.Width \ animation.FrameColumns '1回表示するエフェクトの幅
+                        Dim frameHeight As Integer = sheet.Height \ animation.FrameRows '縦の幅
 
 
                         Dim caster As Colony = partyMembers("ID" & .ActorId)
@@ -1742,15 +1742,15 @@ Public Class BattleScreen
                                     If targets(l) AndAlso enemySlots(l) > 0 Then
                                         Dim target As Unit = enemies("ID" & enemySlots(l))
                                         If target.Shield > 0 Then
-                                            GameData.Books.Play(animation.Note)
+                                            GameData.Books.Play(animation.SoundKey)
 
-                                            For frameRow As Integer = 0 To animation.Second - 1
-                                                For frameColumn As Integer = 0 To animation.Third - 1
+                                            For frameRow As Integer = 0 To animation.FrameRows - 1
+                                                For frameColumn As Integer = 0 To animation.FrameColumns - 1
                                                     DrawAllyStage(g, .ActorId)
                                                     DrawEnemyStage(g, target.Name)
                                                     DrawMessage(g, message)
 
-                                                    g.DrawImage(GameData.Images.GetImage(animation.Label), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
+                                                    g.DrawImage(GameData.Images.GetImage(animation.ImageKey), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
                                                     Disp.Refresh()
                                                     System.Threading.Thread.Sleep(10)
                                                     System.Windows.Forms.Application.DoEvents()
@@ -1811,8 +1811,8 @@ Public Class BattleScreen
                                                 Dim item As StatsRecord
                                                 For Each item In effects
                                                     With item
-                                                        AddEnemyEffect(target.Health, .Stat2, .Stat3, .Stat6)
-                                                        message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                        AddEnemyEffect(target.Health, .EffectKind, .Amount, .Turns)
+                                                        message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.EffectKind) & "が" & .Amount & "%になった")
                                                     End With
                                                 Next
                                             End If
@@ -1841,15 +1841,15 @@ Public Class BattleScreen
                                         Dim ally As Colony = partyMembers("ID" & playerSlots(i))
                                         If Not ally.IsAlerted Then
 
-                                            GameData.Books.Play(animation.Note)
+                                            GameData.Books.Play(animation.SoundKey)
 
-                                            For frameRow As Integer = 0 To animation.Second - 1
-                                                For frameColumn As Integer = 0 To animation.Third - 1
+                                            For frameRow As Integer = 0 To animation.FrameRows - 1
+                                                For frameColumn As Integer = 0 To animation.FrameColumns - 1
                                                     DrawAllyStage(g, .ActorId)
                                                     DrawTargetAlly(g, playerSlots(i))
                                                     DrawMessage(g, message)
 
-                                                    g.DrawImage(GameData.Images.GetImage(animation.Label), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
+                                                    g.DrawImage(GameData.Images.GetImage(animation.ImageKey), 820 - frameWidth \ 2, 600 - frameHeight, New Rectangle(frameColumn * frameWidth, frameRow * frameHeight, frameWidth, frameHeight), GraphicsUnit.Pixel)
                                                     Disp.Refresh()
                                                     System.Threading.Thread.Sleep(10)
                                                     System.Windows.Forms.Application.DoEvents()
@@ -1884,9 +1884,9 @@ Public Class BattleScreen
                                                     Dim item As StatsRecord
                                                     For Each item In effects
                                                         With item
-                                                            AddPlayerEffect(playerSlots(i), .Stat2, .Stat3, .Stat6)
+                                                            AddPlayerEffect(playerSlots(i), .EffectKind, .Amount, .Turns)
 
-                                                            message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.Stat2) & "が" & .Stat3 & "%になった")
+                                                            message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.EffectKind) & "が" & .Amount & "%になった")
                                                         End With
                                                     Next
                                                 End If
@@ -1951,8 +1951,8 @@ Public Class BattleScreen
         Dim record As StatsRecord
         For Each record In records
             With record
-                If .Stat1 = skillId Then
-                    If .Stat2 = 16 Then '命中重視
+                If .SkillId = skillId Then
+                    If .EffectKind = 16 Then '命中重視
                         result = True
                         Exit For
                     End If
@@ -1971,8 +1971,8 @@ Public Class BattleScreen
         Dim record As StatsRecord
         For Each record In records
             With record
-                If .Stat1 = skillId Then
-                    Select Case .Stat2
+                If .SkillId = skillId Then
+                    Select Case .EffectKind
                         Case 11 'チャクラム
 
                             Select Case element
@@ -2016,10 +2016,10 @@ Public Class BattleScreen
         Dim record As StatsRecord
         For Each record In records
             With record
-                If .Stat1 = skillId AndAlso .Stat2 < 10 Then
-                    If Not forEnemy AndAlso .Stat4 = 0 Then
+                If .SkillId = skillId AndAlso .EffectKind < 10 Then
+                    If Not forEnemy AndAlso .TargetSide = 0 Then
                         result.Add(record)
-                    ElseIf forEnemy AndAlso .Stat4 = 1 Then
+                    ElseIf forEnemy AndAlso .TargetSide = 1 Then
                         result.Add(record)
                     End If
                 End If
@@ -2048,7 +2048,7 @@ Public Class BattleScreen
                     With member
                         If Not .IsAlerted AndAlso .Capacity <> actorId AndAlso .Capacity <> 100 Then
                             Dim island As IslandRecord = GameData.Index.GetSection9Record(.Capacity)
-                            If island.Rank = 2 Then
+                            If island.Gender = 2 Then
                                 count = count + 1
                             End If
                         End If
@@ -2061,7 +2061,7 @@ Public Class BattleScreen
                         If Not .IsAlerted AndAlso .Capacity <> actorId Then
                             If .Capacity <> 100 Then
                                 Dim island As IslandRecord = GameData.Index.GetSection9Record(.Capacity)
-                                If island.Rank = 2 Then
+                                If island.Gender = 2 Then
                                     count = count + 1
                                 End If
                             Else
@@ -2155,7 +2155,7 @@ Public Class BattleScreen
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
-                    If record.Speed = 8 Then '盾　防御力アップ
+                    If record.Category = 8 Then '盾　防御力アップ
                         itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                         result = Fix(result * (1 + (itemValue / 100)))
                     End If

@@ -46,21 +46,21 @@ Public Class CaveDefinition
     End Property
 
     ''' <summary>洞窟のランク (1～5)</summary>
-    ReadOnly Property CostId() As Integer
+    ReadOnly Property Rank() As Integer
         Get
             Return zランク
         End Get
     End Property
 
     ''' <summary>フロアの横幅</summary>
-    ReadOnly Property gkv() As Integer
+    ReadOnly Property Width() As Integer
         Get
             Return z横幅
         End Get
     End Property
 
     ''' <summary>フロアの縦幅</summary>
-    ReadOnly Property gkw() As Integer
+    ReadOnly Property Height() As Integer
         Get
             Return z縦幅
         End Get

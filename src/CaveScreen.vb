@@ -317,7 +317,7 @@ Public Class CaveScreen
                     For Each effect As CounterTrio In clItemEffects
                         With effect
                             If .Second = lngSerial Then
-                                strText = strText & "[" & GetAffixName(ship.Speed, .Third) & "]"
+                                strText = strText & "[" & GetAffixName(ship.Category, .Third) & "]"
                             End If
                         End With
                     Next
@@ -474,7 +474,7 @@ Public Class CaveScreen
                             lngLoad += .Energy
                         Case Else
                             ship = GameData.Index.GetSection11Record(.Health)
-                            intBonus = GetAffixBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Price)
+                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
                             lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)
                     End Select
                 End If
@@ -780,13 +780,13 @@ Public Class CaveScreen
                             rwEquip = New Row(6)
                             rwEquip.SetCell(0, CStr(0))
                             rwEquip.SetCell(1, GetCaveItemName(.Serial))
-                            rwEquip.SetCell(2, cCave.GetItemName(.Kind, ship.Speed))
+                            rwEquip.SetCell(2, cCave.GetItemName(.Kind, ship.Category))
                             If Not .IsPoisoned Then
                                 rwEquip.SetCell(3, "")
                             Else
                                 rwEquip.SetCell(3, GetAffixText(.Serial))
                             End If
-                            intBonus = GetAffixBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Price)
+                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
                             rwEquip.SetCell(4, CStr(GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)))
                             rwEquip.SetCell(5, .GetStatusText())
                             rwEquip.SetCell(6, CStr(.Serial))
@@ -863,37 +863,37 @@ Public Class CaveScreen
         Dim ship As ShipRecord
         Select Case kind
             Case TimeSlot.SlotCategory.Armor
-                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
                 ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 18)
             Case TimeSlot.SlotCategory.DiskStone
                 intEnergy = 5
                 lngItemID = Calc.RandomBetween(1, 29)
             Case TimeSlot.SlotCategory.Helmet
-                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
                 ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(4, 17)
             Case TimeSlot.SlotCategory.Shield
-                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
                 ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(8, 14)
             Case TimeSlot.SlotCategory.SecretBook
                 intEnergy = 1
             Case TimeSlot.SlotCategory.Weapon
-                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
                 ship = GameData.Index.GetSection11Record(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 15)
             Case TimeSlot.SlotCategory.KeyItem
                 ship = GameData.Index.GetSection11Record(lngItemID)
-                intEnergy = ship.Cannons
+                intEnergy = ship.Weight
             Case TimeSlot.SlotCategory.Treasure
-                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
                 ship = GameData.Index.GetSection11Record(lngItemID)
-                intEnergy = ship.Cannons
+                intEnergy = ship.Weight
             Case TimeSlot.SlotCategory.Material
-                lngItemID = GameData.Player.PickMatchingId(arrCave.CostId, kind)
+                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
                 ship = GameData.Index.GetSection11Record(lngItemID)
-                intEnergy = ship.Cannons
+                intEnergy = ship.Weight
         End Select
     End Sub
 
@@ -916,9 +916,9 @@ Public Class CaveScreen
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.Crew
+                    intCount = ship.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -947,9 +947,9 @@ Public Class CaveScreen
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.Crew
+                    intCount = ship.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -987,9 +987,9 @@ Public Class CaveScreen
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.Crew
+                    intCount = ship.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -1018,9 +1018,9 @@ Public Class CaveScreen
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.Crew
+                    intCount = ship.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.Crew)
+                    intCount = Calc.RandomBetween(1, ship.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -1128,7 +1128,7 @@ Public Class CaveScreen
         Dim intMonster() As Integer
         Dim intUsed() As Integer
         Dim mon As Unit
-        Dim intGroups As Integer = Calc.RandomBetween(arrCave.gkv \ 2, arrCave.gkv)
+        Dim intGroups As Integer = Calc.RandomBetween(arrCave.Width \ 2, arrCave.Width)
         Dim intSerial As Integer
         Dim intCount As Integer = 0
         Dim clMonsterList As Collection = GameData.Index.GetSection13Records()
@@ -1139,7 +1139,7 @@ Public Class CaveScreen
         Dim lngMonsterID As Integer
         For Each rec As WideRecord In clMonsterList
             With rec
-                If .Column10 = arrCave.CostId Then
+                If .Rank = arrCave.Rank Then
                     intCount += 1
                 End If
             End With
@@ -1149,7 +1149,7 @@ Public Class CaveScreen
         intSerial = 0
         For Each rec As WideRecord In clMonsterList
             With rec
-                If .Column10 = arrCave.CostId Then
+                If .Rank = arrCave.Rank Then
                     intMonster(intSerial) = .Id
                     intSerial += 1
                 End If
@@ -1160,7 +1160,7 @@ Public Class CaveScreen
         For intGroup As Integer = 1 To intGroups
             intPattern = Calc.Shuffle(Calc.Sequence(0, 5), Calc.RandomBetween(1, 10000000))
             intLast = Calc.RandomBetween(0, 5)
-            If arrCave.CostId = 5 Then
+            If arrCave.Rank = 5 Then
                 intLast = Calc.RandomBetween(0, 3)
             End If
             For IDX As Integer = 0 To intUsed.Length - 1
@@ -1171,7 +1171,7 @@ Public Class CaveScreen
                 lngMonsterID = intMonster(intPick)
                 intPos = intPattern(IDX)
                 intUsed(intPick) += 1
-                If arrCave.CostId = 5 AndAlso intLast = 0 Then
+                If arrCave.Rank = 5 AndAlso intLast = 0 Then
                     lngMonsterID = Calc.RandomBetween(8, 10)
                     intPos = 1
                 End If
@@ -1371,7 +1371,7 @@ Public Class CaveScreen
                 End With
             Next
             If intDefeated > 0 Then
-                Select Case arrCave.CostId
+                Select Case arrCave.Rank
                     Case 1
                         intDefeated = intDefeated * 1
                     Case 2
@@ -1477,7 +1477,7 @@ Public Class CaveScreen
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 35)
                             Case TimeSlot.SlotCategory.Weapon
                                 ship = GameData.Index.GetSection11Record(GetItemValue(lngSerial, Combatant.CombatValue.Health))
-                                Select Case ship.Speed
+                                Select Case ship.Category
                                     Case 3, 4
                                         FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 37)
                                     Case 1, 2
@@ -1521,11 +1521,11 @@ Public Class CaveScreen
                         Case TimeSlot.SlotCategory.Treasure
                             ship = GameData.Index.GetSection11Record(.Health)
                             If .IsCursed Then
-                                lngGold = CInt(lngGold + ship.Cargo * 0.75)
+                                lngGold = CInt(lngGold + ship.BasePrice * 0.75)
                             ElseIf .IsBroken Then
-                                lngGold = CInt(lngGold + ship.Cargo * 0.5)
+                                lngGold = CInt(lngGold + ship.BasePrice * 0.5)
                             Else
-                                lngGold += ship.Cargo
+                                lngGold += ship.BasePrice
                             End If
                         Case TimeSlot.SlotCategory.SecretBook
                             If Not .IsBroken AndAlso Not .IsCursed Then
@@ -1778,8 +1778,8 @@ Public Class CaveScreen
 
         arrCave = GameData.Index.GetSection10Record(CaveID)
 
-        lngDisplayX = arrCave.gkv
-        lngDisplayY = arrCave.gkw
+        lngDisplayX = arrCave.Width
+        lngDisplayY = arrCave.Height
         clMember = clPartyMember
 
         With cCave
@@ -2216,7 +2216,7 @@ Public Class CaveScreen
                     cCave.ShowMessage(stone.Text & "の円盤石を割った")
                 End If
 
-                If stone.Active Then
+                If stone.TargetsItem Then
                     Dim clListItem As ArrayList = GetItemList(CInt(strSelectCard))
                     If clListItem.Count > 0 Then
                         Dim strTargetItem As String = ShowSelect("アイテムを選択してください", clListItem, "洞窟アイテム", "ID", False, False)
@@ -2234,7 +2234,7 @@ Public Class CaveScreen
                     cCave.ShowMessage(unknownName.Text & "円盤石は" & stone.Text & "の円盤石だった")
                 End If
 
-                If stone.Active Then
+                If stone.TargetsItem Then
                     If intTarget = 0 Then
                         cCave.ShowMessage("何も起きなかった")
                     Else
@@ -2287,9 +2287,9 @@ Public Class CaveScreen
                             Next
                             cCave.ShowMessage("全員が癒された")
                         Case DiskStoneEffect.GainItem
-                            Dim lngItemID As Integer = GameData.Player.PickCandidateId(arrCave.CostId)
+                            Dim lngItemID As Integer = GameData.Player.PickCandidateId(arrCave.Rank)
                             Dim cfgItem As ShipRecord = GameData.Index.GetSection11Record(lngItemID)
-                            Dim lngNewItem As Integer = AddItem(TimeSlot.SlotCategory.Treasure, lngItemID, cfgItem.Cannons)
+                            Dim lngNewItem As Integer = AddItem(TimeSlot.SlotCategory.Treasure, lngItemID, cfgItem.Weight)
                             cCave.ShowMessage(GetCaveItemName(lngNewItem) & "を手に入れた")
                             TakeItem(lngNewItem)
                         Case DiskStoneEffect.Rewrite
@@ -2321,7 +2321,7 @@ Public Class CaveScreen
                             Dim lngItemID As Integer = Calc.RandomBetween(1, 325)
                             Dim cfgItem As ShipRecord = GameData.Index.GetSection11Record(lngItemID)
                             Dim newKind As TimeSlot.SlotCategory
-                            Select Case cfgItem.Speed
+                            Select Case cfgItem.Category
                                 Case 1, 2, 3, 4, 5, 6, 7, 8
                                     newKind = TimeSlot.SlotCategory.Weapon
                                 Case 9, 10, 11
@@ -2339,7 +2339,7 @@ Public Class CaveScreen
                                     newKind = TimeSlot.SlotCategory.Weapon
                             End Select
 
-                            lngNewItem = AddItem(newKind, lngItemID, cfgItem.Cannons)
+                            lngNewItem = AddItem(newKind, lngItemID, cfgItem.Weight)
 
                             For Each member As Colony In clMember
                                 With member
@@ -2361,7 +2361,7 @@ Public Class CaveScreen
                                                     Exit For
                                                 End If
                                             Case TimeSlot.SlotCategory.Weapon
-                                                Select Case cfgItem.Speed
+                                                Select Case cfgItem.Category
                                                     Case 3, 4
                                                         If GameData.Progress.HasLearnedSkill(.Capacity, 37) Then
                                                             IdentifyItem(lngNewItem)

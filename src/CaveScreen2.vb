@@ -229,7 +229,7 @@ Partial Public Class CaveScreen2
                 Dim iMem As CaveDefinition = GameData.Index.GetSection10Record(Me.Selected)
                 ' The cave's own cost is added to the supply cost only here, so the money check
                 ' below covers supplies plus cave cost.
-                MemberSpace += GameData.Master.GetRankCost(iMem.CostId)
+                MemberSpace += GameData.Master.GetRankCost(iMem.Rank)
                 '所持金が足りているかチェック
                 If MemberSpace <= GameData.Text.Money Then
                     CanStart = True
@@ -287,7 +287,7 @@ Partial Public Class CaveScreen2
         Next
         '持ち物と費用（CanStart と同じ計算）
         Dim HavingItem As New Row(3)
-        Dim MemberSpace As Integer = GameData.Master.GetRankCost(GameData.Index.GetSection10Record(Me.Selected).CostId)
+        Dim MemberSpace As Integer = GameData.Master.GetRankCost(GameData.Index.GetSection10Record(Me.Selected).Rank)
         For i As Integer = 0 To Me.memberSlot.Length - 1
             HavingItem.SetCell(i, Me.memberSlot(i).Value)
             MemberSpace += Me.memberSlot(i).Value * Me.clPerItemUseSpace(i)

@@ -48,8 +48,8 @@ Public Class CaveState
             If placement.Value2 = 0 Then
                 If IsChannelFlagged(ownerId, placement.Value1) = True Then Continue For
 
-                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
-                If item.Price = 0 AndAlso item.Weight = 0 Then
+                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                If item.FirstPrerequisiteId = 0 AndAlso item.SecondPrerequisiteId = 0 Then
                     available = True
                 Else
                     Select Case GameData.Text.PlayType
@@ -60,11 +60,11 @@ Public Class CaveState
                         Case 4 : threshold = 2500
                     End Select
                     Dim hasFirst, hasSecond As Boolean
-                    hasFirst = HasPlacement(ownerId, item.Price) : hasSecond = HasPlacement(ownerId, item.Weight)
+                    hasFirst = HasPlacement(ownerId, item.FirstPrerequisiteId) : hasSecond = HasPlacement(ownerId, item.SecondPrerequisiteId)
                     If hasFirst = False Then
                         For Each channel As ChannelSet In markCounts
                             With channel
-                                If .Value2 = ownerId AndAlso .Value3 = item.Price Then
+                                If .Value2 = ownerId AndAlso .Value3 = item.FirstPrerequisiteId Then
                                     If .Value4 >= threshold Then hasFirst = True
                                     Exit For
                                 End If
@@ -74,7 +74,7 @@ Public Class CaveState
                     If hasSecond = False Then
                         For Each channel As ChannelSet In markCounts
                             With channel
-                                If .Value2 = ownerId AndAlso .Value3 = item.Weight Then
+                                If .Value2 = ownerId AndAlso .Value3 = item.SecondPrerequisiteId Then
                                     If .Value4 >= threshold Then hasSecond = True
                                     Exit For
                                 End If
@@ -86,19 +86,19 @@ Public Class CaveState
                 End If
 
                 If available = True Then
-                    Select Case item.Attack
-                        Case 1 : If item.Defense > member.Defense Then available = False
-                        Case 2 : If item.Defense > member.Speed Then available = False
-                        Case 3 : If item.Defense > member.Range Then available = False
-                        Case 4 : If item.Defense > member.Morale Then available = False
-                        Case 5 : If item.Defense > member.Health Then available = False
+                    Select Case item.Category
+                        Case 1 : If item.RequiredTechLevel > member.Defense Then available = False
+                        Case 2 : If item.RequiredTechLevel > member.Speed Then available = False
+                        Case 3 : If item.RequiredTechLevel > member.Range Then available = False
+                        Case 4 : If item.RequiredTechLevel > member.Morale Then available = False
+                        Case 5 : If item.RequiredTechLevel > member.Health Then available = False
                     End Select
                 End If
 
                 If available = True Then 'リストに表示
                     Dim listRow As New Row(2)
                     listRow.SetCell(0, item.Name) '名前
-                    listRow.SetCell(1, item.Range)
+                    listRow.SetCell(1, item.BasePrice)
                     listRow.SetCell(2, placement.Value4)
 
                     result.Add(listRow)
@@ -119,11 +119,11 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 > 0 Then
-                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack)
+                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category)
                     listRow = New Row(8)
                     listRow.SetCell(0, item.Name) : If .Value2 > 0 Then listRow.SetCell(1, GetLocaleName(.Value2)) Else listRow.SetCell(1, "")
-                    listRow.SetCell(2, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(3, .Value6) : listRow.SetCell(4, item.Range) : listRow.SetCell(5, .Value5) : listRow.SetCell(6, category.Text)
-                    listRow.SetCell(7, item.Defense) : listRow.SetCell(8, .Value1)
+                    listRow.SetCell(2, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(3, .Value6) : listRow.SetCell(4, item.BasePrice) : listRow.SetCell(5, .Value5) : listRow.SetCell(6, category.Text)
+                    listRow.SetCell(7, item.RequiredTechLevel) : listRow.SetCell(8, .Value1)
                     result.Add(listRow)
                 End If
             End With
@@ -391,7 +391,7 @@ Public Class CaveState
             With placement
                 If .Value1 = placementId Then
                     Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
-                    result = item.Range * (.Value6 + 1) ^ 2 * 5000
+                    result = item.BasePrice * (.Value6 + 1) ^ 2 * 5000
                     Exit For
                 End If
             End With
@@ -417,7 +417,7 @@ Public Class CaveState
             With placement
                 If .Value1 = placementId Then
                     Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
-                    result = item.Range * 2500
+                    result = item.BasePrice * 2500
                     Exit For
                 End If
             End With
@@ -431,12 +431,12 @@ Public Class CaveState
             With member
                 If .Attack = ownerId Then
                     Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placementId)
-                    Select Case item.Attack
-                        Case 1 : If item.Defense <= .Defense Then result = True
-                        Case 2 : If item.Defense <= .Speed Then result = True
-                        Case 3 : If item.Defense <= .Range Then result = True
-                        Case 4 : If item.Defense <= .Morale Then result = True
-                        Case 5 : If item.Defense <= .Health Then result = True
+                    Select Case item.Category
+                        Case 1 : If item.RequiredTechLevel <= .Defense Then result = True
+                        Case 2 : If item.RequiredTechLevel <= .Speed Then result = True
+                        Case 3 : If item.RequiredTechLevel <= .Range Then result = True
+                        Case 4 : If item.RequiredTechLevel <= .Morale Then result = True
+                        Case 5 : If item.RequiredTechLevel <= .Health Then result = True
                     End Select
                     Exit For
                 End If
@@ -473,8 +473,8 @@ Public Class CaveState
 
         For Each placement As DeviceState In placements
             If placement.Value2 = 0 Then
-                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
-                If item.Price = 0 AndAlso item.Weight = 0 Then
+                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                If item.FirstPrerequisiteId = 0 AndAlso item.SecondPrerequisiteId = 0 Then
                     available = True
                 Else
                     Select Case GameData.Text.PlayType
@@ -485,11 +485,11 @@ Public Class CaveState
                         Case 4 : threshold = 2500
                     End Select
                     Dim hasFirst, hasSecond As Boolean
-                    hasFirst = HasPlacement(ownerId, item.Price) : hasSecond = HasPlacement(ownerId, item.Weight)
+                    hasFirst = HasPlacement(ownerId, item.FirstPrerequisiteId) : hasSecond = HasPlacement(ownerId, item.SecondPrerequisiteId)
                     If hasFirst = False Then
                         For Each channel As ChannelSet In markCounts
                             With channel
-                                If .Value2 = ownerId AndAlso .Value3 = item.Price Then
+                                If .Value2 = ownerId AndAlso .Value3 = item.FirstPrerequisiteId Then
                                     If .Value4 >= threshold Then hasFirst = True
                                     Exit For
                                 End If
@@ -499,7 +499,7 @@ Public Class CaveState
                     If hasSecond = False Then
                         For Each channel As ChannelSet In markCounts
                             With channel
-                                If .Value2 = ownerId AndAlso .Value3 = item.Weight Then
+                                If .Value2 = ownerId AndAlso .Value3 = item.SecondPrerequisiteId Then
                                     If .Value4 >= threshold Then hasSecond = True
                                     Exit For
                                 End If
@@ -511,12 +511,12 @@ Public Class CaveState
                 End If
 
                 If available = True Then
-                    Select Case item.Attack
-                        Case 1 : If item.Defense > member.Defense Then available = False
-                        Case 2 : If item.Defense > member.Speed Then available = False
-                        Case 3 : If item.Defense > member.Range Then available = False
-                        Case 4 : If item.Defense > member.Morale Then available = False
-                        Case 5 : If item.Defense > member.Health Then available = False
+                    Select Case item.Category
+                        Case 1 : If item.RequiredTechLevel > member.Defense Then available = False
+                        Case 2 : If item.RequiredTechLevel > member.Speed Then available = False
+                        Case 3 : If item.RequiredTechLevel > member.Range Then available = False
+                        Case 4 : If item.RequiredTechLevel > member.Morale Then available = False
+                        Case 5 : If item.RequiredTechLevel > member.Health Then available = False
                     End Select
                 End If
 
@@ -534,8 +534,8 @@ Public Class CaveState
         Dim result As New ArrayList, member As StatBlock2 = DirectCast(partyMembers("ID" & ownerId), StatBlock2), threshold As Integer
         For Each placement As DeviceState In placements
             If placement.Value2 = 0 Then
-                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Attack), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
-                If item.Price = 0 AndAlso item.Weight = 0 Then
+                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                If item.FirstPrerequisiteId = 0 AndAlso item.SecondPrerequisiteId = 0 Then
                     available = True
                 Else
                     Select Case GameData.Text.PlayType
@@ -546,11 +546,11 @@ Public Class CaveState
                         Case 4 : threshold = 2500
                     End Select
                     Dim hasFirst, hasSecond As Boolean
-                    hasFirst = HasPlacement(ownerId, item.Price) : hasSecond = HasPlacement(ownerId, item.Weight)
+                    hasFirst = HasPlacement(ownerId, item.FirstPrerequisiteId) : hasSecond = HasPlacement(ownerId, item.SecondPrerequisiteId)
                     If hasFirst = False Then
                         For Each channel As ChannelSet In markCounts
                             With channel
-                                If .Value2 = ownerId AndAlso .Value3 = item.Price Then
+                                If .Value2 = ownerId AndAlso .Value3 = item.FirstPrerequisiteId Then
                                     If .Value4 >= threshold Then hasFirst = True
                                     Exit For
                                 End If
@@ -560,7 +560,7 @@ Public Class CaveState
                     If hasSecond = False Then
                         For Each channel As ChannelSet In markCounts
                             With channel
-                                If .Value2 = ownerId AndAlso .Value3 = item.Weight Then
+                                If .Value2 = ownerId AndAlso .Value3 = item.SecondPrerequisiteId Then
                                     If .Value4 >= threshold Then hasSecond = True
                                     Exit For
                                 End If
@@ -572,18 +572,18 @@ Public Class CaveState
                 End If
 
                 If available = True Then
-                    Select Case item.Attack
-                        Case 1 : If item.Defense > member.Defense Then available = False
-                        Case 2 : If item.Defense > member.Speed Then available = False
-                        Case 3 : If item.Defense > member.Range Then available = False
-                        Case 4 : If item.Defense > member.Morale Then available = False
-                        Case 5 : If item.Defense > member.Health Then available = False
+                    Select Case item.Category
+                        Case 1 : If item.RequiredTechLevel > member.Defense Then available = False
+                        Case 2 : If item.RequiredTechLevel > member.Speed Then available = False
+                        Case 3 : If item.RequiredTechLevel > member.Range Then available = False
+                        Case 4 : If item.RequiredTechLevel > member.Morale Then available = False
+                        Case 5 : If item.RequiredTechLevel > member.Health Then available = False
                     End Select
                 End If
 
                 If available = True Then 'リストに表示
                     Dim listRow As New Row(7)
-                    listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, category.Text) : listRow.SetCell(3, item.Defense) : listRow.SetCell(4, item.Range) : listRow.SetCell(5, placement.Value4) : listRow.SetCell(6, basePrice)
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, category.Text) : listRow.SetCell(3, item.RequiredTechLevel) : listRow.SetCell(4, item.BasePrice) : listRow.SetCell(5, placement.Value4) : listRow.SetCell(6, basePrice)
                     If basePrice > GameData.Text.Money Then listRow.SetColor(6, "ff0000") '金額が超えれば赤い文字を表示する
                     listRow.SetCell(7, placement.Value1)
 
@@ -602,7 +602,7 @@ Public Class CaveState
                 If .Value2 = ownerId AndAlso .Value6 < 4 Then
                     item = GameData.Index.GetSection0Record(.Value1) : cost = GetPlacementValue(.Value1)
                     listRow = New Row(8)
-                    listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, item.Range) : listRow.SetCell(3, .Value6 + 1) : listRow.SetCell(4, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(5, ComputeScaledValue(.Value4, .Value6 + 1))
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, item.BasePrice) : listRow.SetCell(3, .Value6 + 1) : listRow.SetCell(4, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(5, ComputeScaledValue(.Value4, .Value6 + 1))
                     listRow.SetCell(6, .Value5) : listRow.SetCell(7, cost)
                     If cost > GameData.Text.Money Then listRow.SetColor(7, "ff0000")
                     listRow.SetCell(8, .Value1)
@@ -629,7 +629,7 @@ Public Class CaveState
             With placement
                 If .Value2 = ownerId Then
                     item = GameData.Index.GetSection0Record(.Value1) : listRow = New Row(2)
-                    listRow.SetCell(0, .Value1) : listRow.SetCell(1, .Value5) : listRow.SetCell(2, item.Range)
+                    listRow.SetCell(0, .Value1) : listRow.SetCell(1, .Value5) : listRow.SetCell(2, item.BasePrice)
                     result.Add(listRow)
                 End If
             End With
@@ -702,7 +702,7 @@ Public Class CaveState
         For Each channel As ChannelSet In markCounts
             With channel
                 If .Value2 = ownerId AndAlso .Value4 > 0 Then
-                    item = GameData.Index.GetSection0Record(.Value3) : category = GameData.Index.GetSection6Record(item.Attack) : listRow = New Row(5)
+                    item = GameData.Index.GetSection0Record(.Value3) : category = GameData.Index.GetSection6Record(item.Category) : listRow = New Row(5)
                     listRow.SetCell(0, GetPlacementName(.Value3)) : listRow.SetCell(1, GetLocaleName(GetPlacementState(.Value3))) : listRow.SetCell(2, .Value4) : listRow.SetCell(3, ComputeDistanceFactor(.Value3, ownerId)) : listRow.SetCell(4, category.Text) : listRow.SetCell(5, .Value3)
                     result.Add(listRow)
                 End If
@@ -755,7 +755,7 @@ Public Class CaveState
                         Case 3 : factor *= 1.2
                         Case Else : factor *= 0.9
                     End Select
-                    result = CInt(Fix(item.Range * factor))
+                    result = CInt(Fix(item.BasePrice * factor))
                     Exit For
                 End If
             End With
@@ -949,9 +949,9 @@ Public Class CaveState
 
         For Each caveDef As CaveDefinition In caves
             With caveDef
-                If .RegionId = regionId AndAlso .CostId = 1 Then
+                If .RegionId = regionId AndAlso .Rank = 1 Then
                     listRow = New Row(5)
-                    listRow.SetCell(0, 0) : listRow.SetCell(1, .Name) : listRow.SetCell(2, GetRankSlotCount(.CostId)) : listRow.SetCell(3, GetRankCost(.CostId))
+                    listRow.SetCell(0, 0) : listRow.SetCell(1, .Name) : listRow.SetCell(2, GetRankSlotCount(.Rank)) : listRow.SetCell(3, GetRankCost(.Rank))
                     If GameData.Text.ContainsTownTarget(.Id) = True Then
                         shipId = GameData.Text.GetTargetValue(.Id)
                         If shipId > 0 AndAlso GameData.Player.HasItemEntry(shipId) = False Then
@@ -1142,7 +1142,7 @@ Public Class CaveState
         For shipId As Integer = 326 To 415 'AからEタイプの洞窟データの初期化
             Dim ship As ShipRecord = GameData.Index.GetSection11Record(shipId) : tile = New SevenSlotState("ID" & shipId)
             With tile
-                .Value2 = shipId : .Value1 = shipId - 325 : .Value5 = ship.Durability
+                .Value2 = shipId : .Value1 = shipId - 325 : .Value5 = ship.Rank
                 Select Case .Value5
                     Case 1 : .Value6 = tileValues1(count1) : count1 += 1
                     Case 2 : .Value6 = tileValues2(count2) : .Value4 = levels(count2) : count2 += 1
@@ -1157,7 +1157,7 @@ Public Class CaveState
             placement = New DeviceState("ID" & itemId)
             Dim item As ItemRecord2 = GameData.Index.GetSection0Record(itemId)
             With placement
-                .Value1 = itemId : .Value2 = 0 : .Flag = False : .Value4 = item.Power
+                .Value1 = itemId : .Value2 = 0 : .Flag = False : .Value4 = item.BaseOutput
             End With
             placements.Add(placement, "ID" & itemId)
         Next

@@ -15,7 +15,7 @@ Public Class ElevenFieldRecord
     Private 雇用条件8 As Integer
     Private 雇用条件9 As Integer
     ''' <summary>
-    ''' Each value is its column's zero-based position plus one, so Column2 = 3 reads column 2. The
+    ''' Each value is its column's zero-based position plus one, so ShieldFactor = 3 reads column 2. The
     ''' text column has no entry.
     ''' </summary>
     Public Enum RecordField

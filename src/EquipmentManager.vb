@@ -132,8 +132,8 @@ Public Class EquipmentManager
         candidates = New Collection
         For Each item As ShipRecord In GameData.Index.GetSection11Records()
             With item
-                If .Speed = 15 Then
-                    If .Durability <= level Then
+                If .Category = 15 Then
+                    If .Rank <= level Then
                         candidateRow = New Row(0)
                         candidateRow.SetCell(0, .Id)
                         candidates.Add(candidateRow)
@@ -166,29 +166,29 @@ Public Class EquipmentManager
         For Each item As ShipRecord In GameData.Index.GetSection11Records()
             With item
                 matched = False
-                Select Case .Speed
+                Select Case .Category
                     Case 1, 2, 3, 4, 5, 6, 7, 8
-                        If category = TimeSlot.SlotCategory.Weapon AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Weapon AndAlso .Rank <= level AndAlso .Rank >= level - 2 Then
                             matched = True
                         End If
                     Case 9, 10, 11
-                        If category = TimeSlot.SlotCategory.Armor AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Armor AndAlso .Rank <= level AndAlso .Rank >= level - 2 Then
                             matched = True
                         End If
                     Case 12
-                        If category = TimeSlot.SlotCategory.Shield AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Shield AndAlso .Rank <= level AndAlso .Rank >= level - 2 Then
                             matched = True
                         End If
                     Case 13, 14
-                        If category = TimeSlot.SlotCategory.Helmet AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Helmet AndAlso .Rank <= level AndAlso .Rank >= level - 2 Then
                             matched = True
                         End If
                     Case 15
-                        If category = TimeSlot.SlotCategory.Treasure AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Treasure AndAlso .Rank <= level AndAlso .Rank >= level - 2 Then
                             matched = True
                         End If
                     Case 16
-                        If category = TimeSlot.SlotCategory.Material AndAlso .Durability <= level AndAlso .Durability >= level - 2 Then
+                        If category = TimeSlot.SlotCategory.Material AndAlso .Rank <= level AndAlso .Rank >= level - 2 Then
                             matched = True
                         End If
                 End Select
@@ -223,7 +223,7 @@ Public Class EquipmentManager
                 Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
 
                 isNew = True
-                If item.Speed = 16 Then
+                If item.Category = 16 Then
                     For Each existing As Row In rows
                         If CInt(existing.Cell(10)) = .gsp Then
                             existing.SetCell(7, CInt(existing.Cell(7)) + 1)
@@ -235,7 +235,7 @@ Public Class EquipmentManager
                 If isNew = True Then
                     newRow = New Row(10)
                     newRow.SetCell(0, item.Name)
-                    newRow.SetCell(1, GetCategoryName(item.Speed))
+                    newRow.SetCell(1, GetCategoryName(item.Category))
                     newRow.SetCell(2, ComputeStatValue(item, .gsn, StatKind.Attack))
                     newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Weight))
                     newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Price))
@@ -281,7 +281,7 @@ Public Class EquipmentManager
             With entry
                 If .gso = ownerId Then
                     item = GameData.Index.GetSection11Record(.gsp)
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
                         Case 9, 10, 11
@@ -309,7 +309,7 @@ Public Class EquipmentManager
             With entry
                 If .gso = ownerId Then
                     item = GameData.Index.GetSection11Record(.gsp)
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
                         Case 9, 10, 11
@@ -336,7 +336,7 @@ Public Class EquipmentManager
             With entry
                 If .gsn = entryId Then
                     item = GameData.Index.GetSection11Record(.gsp)
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             result = ""
                         Case 9, 10, 11
@@ -377,7 +377,7 @@ Public Class EquipmentManager
             With entry
                 If .gso = ownerId Then
                     item = GameData.Index.GetSection11Record(.gsp)
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
                         Case 9, 10, 11
@@ -452,7 +452,7 @@ Public Class EquipmentManager
             With entry
                 If .gso = ownerId Then
                     item = GameData.Index.GetSection11Record(.gsp)
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
                                 If affix.Second = .gsn Then
@@ -491,7 +491,7 @@ Public Class EquipmentManager
             With entry
                 If .gsn = entryId Then
                     item = GameData.Index.GetSection11Record(.gsp)
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
                                 If affix.Second = .gsn Then
@@ -597,7 +597,7 @@ Public Class EquipmentManager
                     Dim durability As Integer = ComputeStatValue(item, .gsn, StatKind.Durability)
                     Dim critical As Integer = ComputeStatValue(item, .gsn, StatKind.Critical)
 
-                    If item.Speed = wantedType Then
+                    If item.Category = wantedType Then
                         If CanEquipWithinBudget(ownerId, kind, .gsn) = True Then
                             Select Case kind
                                 Case PartyRoster.ResourceKind.Base
@@ -742,13 +742,13 @@ Public Class EquipmentManager
             Dim range As Integer = 0
             Dim chance As Integer = 0
             Dim picked As Boolean = False
-            Select Case item.Speed
+            Select Case item.Category
                 Case 1, 2, 3, 4, 5, 6, 7, 8
                     range = 8
-                    chance = item.Durability
+                    chance = item.Rank
                 Case 9, 10, 11
                     range = 6
-                    chance = item.Durability
+                    chance = item.Rank
                 Case 12, 13, 14
                     range = 6
             End Select
@@ -756,7 +756,7 @@ Public Class EquipmentManager
                 Dim rolls() As Integer = Calc.RandomInts(1, 1, 100, affixId)
                 If rolls(0) <= chance * 5 Then
                     Dim special As Integer = 0
-                    Select Case item.Speed
+                    Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             special = 9
                         Case 9, 10, 11
@@ -838,7 +838,7 @@ Public Class EquipmentManager
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
             Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
-            Select Case item.Speed
+            Select Case item.Category
                 Case 1, 2, 3, 4, 5, 6, 7, 8
                     Select Case affixId
                         Case AffixKind.Sharp
@@ -1029,69 +1029,69 @@ Public Class EquipmentManager
         Dim result As Integer = 0
         Select Case stat
             Case StatKind.Attack
-                If item.Speed = 12 Then
-                    result = item.Hull + level
+                If item.Category = 12 Then
+                    result = item.Power + level
                     If result < 0 Then
                         result = 0
                     End If
                 Else
                     Select Case level
                         Case Is <= -4
-                            result = item.Hull - Fix(item.Hull * 0.8)
+                            result = item.Power - Fix(item.Power * 0.8)
                         Case -3
-                            result = item.Hull - Fix(item.Hull * 0.4)
+                            result = item.Power - Fix(item.Power * 0.4)
                         Case -2
-                            result = item.Hull - Fix(item.Hull * 0.2)
+                            result = item.Power - Fix(item.Power * 0.2)
                         Case -1
-                            result = item.Hull - Fix(item.Hull * 0.1)
+                            result = item.Power - Fix(item.Power * 0.1)
                         Case 0
-                            result = item.Hull
+                            result = item.Power
                         Case 1
-                            result = item.Hull + Fix(item.Hull * 0.1)
+                            result = item.Power + Fix(item.Power * 0.1)
                         Case 2
-                            result = item.Hull + Fix(item.Hull * 0.4)
+                            result = item.Power + Fix(item.Power * 0.4)
                         Case 3
-                            result = item.Hull * 2
+                            result = item.Power * 2
                         Case Else
-                            result = item.Hull * 3
+                            result = item.Power * 3
                     End Select
                 End If
             Case StatKind.Weight
-                result = item.Sails + (level * 3)
+                result = item.Accuracy + (level * 3)
             Case StatKind.Hit
                 result = level
             Case StatKind.Critical
                 Select Case level
                     Case Is <= -4
-                        result = item.Cargo - Fix(item.Cargo * 0.8)
+                        result = item.BasePrice - Fix(item.BasePrice * 0.8)
                     Case -3
-                        result = item.Cargo - Fix(item.Cargo * 0.4)
+                        result = item.BasePrice - Fix(item.BasePrice * 0.4)
                     Case -2
-                        result = item.Cargo - Fix(item.Cargo * 0.2)
+                        result = item.BasePrice - Fix(item.BasePrice * 0.2)
                     Case -1
-                        result = item.Cargo - Fix(item.Cargo * 0.1)
+                        result = item.BasePrice - Fix(item.BasePrice * 0.1)
                     Case 0
-                        result = item.Cargo
+                        result = item.BasePrice
                     Case 1
-                        result = item.Cargo + Fix(item.Cargo * 0.1)
+                        result = item.BasePrice + Fix(item.BasePrice * 0.1)
                     Case 2
-                        result = item.Cargo + Fix(item.Cargo * 0.4)
+                        result = item.BasePrice + Fix(item.BasePrice * 0.4)
                     Case 3
-                        result = item.Cargo * 2
+                        result = item.BasePrice * 2
                     Case Else
-                        result = item.Cargo * 3
+                        result = item.BasePrice * 3
                 End Select
             Case StatKind.Durability
-                result = item.Crew - level
+                result = item.SlotCount - level
             Case StatKind.Price
-                result = Fix(item.Cannons * ((10 + level) / 10))
+                result = Fix(item.Weight * ((10 + level) / 10))
         End Select
         Return result
     End Function
 
     Public Function ComputeStatValue(ByVal item As ShipRecord, ByVal entryId As Integer, ByVal stat As StatKind) As Integer
         Dim result As Integer = 0
-        Dim level As Integer = SumAffixLevel(entryId, item.Speed, stat)
+        Dim level As Integer = SumAffixLevel(entryId, item.Category, stat)
         result = ComputeStatValue(item, stat, level)
         Return result
     End Function
@@ -1250,19 +1250,19 @@ Public Class EquipmentManager
             Dim canEquip As Boolean
             With job
                 canEquip = False
-                If .Attr9 = categoryId Then
+                If .WeaponCategory = categoryId Then
                     canEquip = True
-                ElseIf .Attr10 = categoryId Then
+                ElseIf .ArmorCategory = categoryId Then
                     canEquip = True
-                ElseIf .Attr12 = categoryId Then
+                ElseIf .ShieldCategory = categoryId Then
                     canEquip = True
-                ElseIf .Attr11 = categoryId Then
+                ElseIf .HelmetCategory = categoryId Then
                     canEquip = True
                 End If
                 If canEquip Then
                     Dim label As String = ""
                     label = .Name
-                    If .Attr2 = 1 Then
+                    If .Gender = 1 Then
                         label += "(男)"
                     Else
                         label += "(女)"
@@ -1295,7 +1295,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 item = GameData.Index.GetSection11Record(.gsp)
-                If .gso = 0 AndAlso item.Speed <> 17 Then
+                If .gso = 0 AndAlso item.Category <> 17 Then
                     result = ComputeStatValue(item, .gsn, StatKind.Critical)
                     Exit For
                 End If
@@ -1316,11 +1316,11 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 item = GameData.Index.GetSection11Record(.gsp)
-                If .gso = 0 AndAlso item.Speed <> 17 Then
+                If .gso = 0 AndAlso item.Category <> 17 Then
                     newRow = New Row(8)
                     newRow.SetCell(0, 0)
                     newRow.SetCell(1, item.Name)
-                    newRow.SetCell(2, GameData.Player.GetCategoryName(item.Speed))
+                    newRow.SetCell(2, GameData.Player.GetCategoryName(item.Category))
                     newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Attack))
                     newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Weight))
                     newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Price))
@@ -1345,7 +1345,7 @@ Public Class EquipmentManager
                     newRow = New Row(8)
                     newRow.SetCell(0, 0)
                     newRow.SetCell(1, item.Name)
-                    newRow.SetCell(2, GameData.Player.GetCategoryName(item.Speed))
+                    newRow.SetCell(2, GameData.Player.GetCategoryName(item.Category))
                     newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Attack))
                     newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Weight))
                     newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Price))
@@ -1365,7 +1365,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
-                If item.Speed = 16 Then
+                If item.Category = 16 Then
                     Dim found As Boolean = False
                     For Each existing As Row In rows
                         If CInt(existing.Cell(3)) = .gsp Then
@@ -1407,7 +1407,7 @@ Public Class EquipmentManager
         For Each current In items
             With current
                 item = GameData.Index.GetSection11Record(.gsp)
-                If item.Speed = itemType AndAlso .gsn <> excludeId Then
+                If item.Category = itemType AndAlso .gsn <> excludeId Then
                     newRow = New Row(6)
                     rows.Add(newRow)
                 End If

@@ -26,7 +26,7 @@ Public Class FlagRecord
             Return テキスト
         End Get
     End Property
-    Public ReadOnly Property Active() As Boolean
+    Public ReadOnly Property TargetsItem() As Boolean
         Get
             Return 追加可能
         End Get

@@ -405,7 +405,7 @@ Partial Public Class FormationScreen
                 If cpid = 100 Then
                     job = "プレイヤー"
                 Else
-                    job = si.Note
+                    job = si.ImageKey
                 End If
 
                 Dim bmpsize As Size = GameData.Images.GetImageSize("縮小" & job)
@@ -626,35 +626,35 @@ Partial Public Class FormationScreen
 
                         Dim cnt As Integer = 0
                         For Each y As StatsRecord In effects
-                            Dim msg As String = GameData.Progress.GetEffectName(y.Stat2)
-                            Select Case y.Stat2
+                            Dim msg As String = GameData.Progress.GetEffectName(y.EffectKind)
+                            Select Case y.EffectKind
                                 Case 17
-                                    If y.Stat1 = 44 Then
+                                    If y.SkillId = 44 Then
                                         msg = "全体に65％で命中"
-                                    ElseIf y.Stat1 = 81 Then
+                                    ElseIf y.SkillId = 81 Then
                                         msg = "何かが起こる"
                                     End If
                                 Case 16
-                                    msg = msg & "(成功率" & y.Stat3 & "％)"
+                                    msg = msg & "(成功率" & y.Amount & "％)"
                                 Case 1 To 9
-                                    If y.Stat4 = 0 Then
-                                        If y.Stat5 = 0 Then
-                                            msg = "単体" & msg & y.Stat3 & "％"
-                                        ElseIf y.Stat5 = 1 Then
-                                            msg = "味方全体" & msg & y.Stat3 & "％"
+                                    If y.TargetSide = 0 Then
+                                        If y.TargetRange = 0 Then
+                                            msg = "単体" & msg & y.Amount & "％"
+                                        ElseIf y.TargetRange = 1 Then
+                                            msg = "味方全体" & msg & y.Amount & "％"
                                         Else
-                                            msg = "味方同列" & msg & y.Stat3 & "％"
+                                            msg = "味方同列" & msg & y.Amount & "％"
                                         End If
                                     Else
-                                        If y.Stat5 = 0 Then
-                                            msg = "単体" & msg & y.Stat3 & "％"
-                                        ElseIf y.Stat5 = 1 Then
-                                            msg = "敵全体" & msg & y.Stat3 & "％"
+                                        If y.TargetRange = 0 Then
+                                            msg = "単体" & msg & y.Amount & "％"
+                                        ElseIf y.TargetRange = 1 Then
+                                            msg = "敵全体" & msg & y.Amount & "％"
                                         Else
-                                            msg = "敵同列" & msg & y.Stat3 & "％"
+                                            msg = "敵同列" & msg & y.Amount & "％"
                                         End If
                                     End If
-                                    msg = msg & "(" & y.Stat6 & "ターン継続)"
+                                    msg = msg & "(" & y.Turns & "ターン継続)"
                             End Select
                             Calc.DrawText(gr, msg, fmt, New RectangleF(1, 1 + cnt * 20, Me.cDetailImage.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             cnt += 1

@@ -458,10 +458,10 @@ Module GameData
             g.DrawImage(Images.GetImage("出航"), r3.Left, r3.Top, r3, GraphicsUnit.Pixel)
             g.DrawImage(Images.GetImage("船情報"), r3.Left, r3.Top, New Rectangle(0, 0, r3.Width, r3.Height), GraphicsUnit.Pixel)
             Dim ss As PlayerStats = CurrentVoyage.GetConfig
-            ' A Stat1 of zero or below means there is no ship. The panel then shows only the red
+            ' A SkillId of zero or below means there is no ship. The panel then shows only the red
             ' message, and no ship record is looked up.
             If ss.Stat1 > 0 Then
-                ' Ship figures below come from the record selected by Stat1, combined with
+                ' Ship figures below come from the record selected by SkillId, combined with
                 ' multipliers kept in the ship's PlayerStats.
                 Dim sss As ProfileRecord = Index.GetSection3Record(ss.Stat1)
                 Calc.DrawText(g, ss.Label & "(" & sss.Text & ")", d, New RectangleF(r3.Left + 20, r3.Top + 10, 240, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)      '船名
@@ -471,12 +471,12 @@ Module GameData
                 ' unlike the food, cargo, shot and consumption figures below.
                 Calc.DrawText(g, ss.Stat10 & "/" & sss.Value4, d, New RectangleF(r3.Left + 215, r3.Top + 50, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)        '船員
                 ' & binds looser than *, so the capacity is multiplied before the text is joined.
-                ' For example Stat7 = 40, Value11 = 100 and Stat4 = 2 show "40/200".
+                ' For example Stat7 = 40, Value11 = 100 and TargetSide = 2 show "40/200".
                 Calc.DrawText(g, ss.Stat7 & "/" & sss.Value11 * ss.Stat4, d, New RectangleF(r3.Left + 30, r3.Top + 80, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '食料
 
 
 
-                ' A Stat2 of zero or below draws "大砲なし" with a count of 0, but the cannon capacity
+                ' A EffectKind of zero or below draws "大砲なし" with a count of 0, but the cannon capacity
                 ' Value6 is still shown.
                 If ss.Stat2 > 0 Then
                     Dim ssss As Territory = Index.GetSection5Record(ss.Stat2)
@@ -485,8 +485,8 @@ Module GameData
                 Else
                     Calc.DrawText(g, "大砲なし 0/" & sss.Value6, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 End If
-                ' Cargo is TotalTroops over Value12 times Stat5. For example Value12 = 50 and
-                ' Stat5 = 3 give a limit of 150.
+                ' Cargo is TotalTroops over Value12 times TargetRange. For example Value12 = 50 and
+                ' TargetRange = 3 give a limit of 150.
                 Calc.DrawText(g, CurrentVoyage.TotalTroops & "/" & sss.Value12 * ss.Stat5, d, New RectangleF(r3.Left + 25, r3.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
                 ' Shot and food use (the next line) are drawn as the product alone, with no
                 ' current value in front.

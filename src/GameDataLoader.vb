@@ -280,7 +280,7 @@ Public Class GameDataLoader
         For マジックナンバー As Integer = 0 To TextOut.Count - 1
             If TextOut(マジックナンバー) <> "" Then
                 宣言用Class = New IslandRecord
-                宣言用Class.ParseIsland(TextOut(マジックナンバー))
+                宣言用Class.Parse(TextOut(マジックナンバー))
                 あいてむID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -314,7 +314,7 @@ Public Class GameDataLoader
         For マジックナンバー As Integer = 0 To TextOut.Count - 1
             If TextOut(マジックナンバー) <> "" Then
                 宣言用Class = New ShipRecord
-                宣言用Class.ParseShip(TextOut(マジックナンバー))
+                宣言用Class.Parse(TextOut(マジックナンバー))
                 鎧ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -436,7 +436,7 @@ Public Class GameDataLoader
             If TextOut(マジックナンバー) <> "" Then
                 宣言用Class = New ItemRecord
                 宣言用Class.Parse(TextOut(マジックナンバー))
-                戦闘効果ID.Add(宣言用Class, "ID" & 宣言用Class.Level, )
+                戦闘効果ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
         Next
@@ -453,7 +453,7 @@ Public Class GameDataLoader
             If TextOut(マジックナンバー) <> "" Then
                 宣言用Class = New HeaderRecord
                 宣言用Class.Parse(TextOut(マジックナンバー))
-                地域ID.Add(宣言用Class, "ID" & 宣言用Class.First, )
+                地域ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
         Next

@@ -5,7 +5,7 @@ Option Explicit On
 ''' </summary>
 Public Class IdLabelPair
 
-    Private disposal As Integer
+    Private idValue As Integer
     Private Name As String
 
     Public Sub Parse(s As String)
@@ -17,13 +17,13 @@ Public Class IdLabelPair
 
         ' CInt rounds a decimal string to the nearest even integer, so "2.5" becomes 2 and "3.5"
         ' becomes 4. An empty or non-numeric field throws.
-        Me.disposal = CInt(datas(0))
+        Me.idValue = CInt(datas(0))
         Me.Name = datas(1)
     End Sub
 
     Public ReadOnly Property Id As Integer
         Get
-            Return Me.disposal
+            Return Me.idValue
         End Get
     End Property
 
@@ -43,22 +43,22 @@ End Class
 ''' </summary>
 Public Class StatBlock3
     Private idValue As Integer
-    Private haka_name As String
-    Private foom As Integer
-    Private zikan As Integer
+    Private nameValue As String
+    Private genderValue As Integer
+    Private vitalityValue As Integer
 
-    Private Hankan_1 As Integer
-    Private Hankan_2 As Integer
-    Private Hankan_3 As Integer
-    Private Hankan_4 As Integer
-    Private setu_1 As Integer
-    Private setu_2 As Integer
-    Private setu_3 As Integer
-    Private setu_4 As Integer
+    Private strengthValue As Integer
+    Private agilityValue As Integer
+    Private intelligenceValue As Integer
+    Private spiritValue As Integer
+    Private charmValue As Integer
+    Private weaponCategoryValue As Integer
+    Private armorCategoryValue As Integer
+    Private helmetCategoryValue As Integer
 
-    Private Ought As Integer
+    Private shieldCategoryValue As Integer
 
-    Private hint As String
+    Private imageKeyValue As String
 
     Public Sub Parse(s As String)
         Dim data As String = s
@@ -68,23 +68,23 @@ Public Class StatBlock3
         datas = data.Split(","c)
 
         Me.idValue = CInt(datas(0))
-        Me.haka_name = datas(1)
+        Me.nameValue = datas(1)
 
-        Me.foom = CInt(datas(2))
-        Me.zikan = CInt(datas(3))
+        Me.genderValue = CInt(datas(2))
+        Me.vitalityValue = CInt(datas(3))
 
-        Me.Hankan_1 = CInt(datas(4))
-        Me.Hankan_2 = CInt(datas(5))
-        Me.Hankan_3 = CInt(datas(6))
-        Me.Hankan_4 = CInt(datas(7))
-        Me.setu_1 = CInt(datas(8))
-        Me.setu_2 = CInt(datas(9))
-        Me.setu_3 = CInt(datas(10))
-        Me.setu_4 = CInt(datas(11))
+        Me.strengthValue = CInt(datas(4))
+        Me.agilityValue = CInt(datas(5))
+        Me.intelligenceValue = CInt(datas(6))
+        Me.spiritValue = CInt(datas(7))
+        Me.charmValue = CInt(datas(8))
+        Me.weaponCategoryValue = CInt(datas(9))
+        Me.armorCategoryValue = CInt(datas(10))
+        Me.helmetCategoryValue = CInt(datas(11))
 
-        Me.Ought = CInt(datas(12))
+        Me.shieldCategoryValue = CInt(datas(12))
 
-        Me.hint = datas(13)
+        Me.imageKeyValue = datas(13)
     End Sub
 
     Public ReadOnly Property Id As Integer
@@ -95,79 +95,79 @@ Public Class StatBlock3
 
     Public ReadOnly Property Name As String
         Get
-            Return Me.haka_name
+            Return Me.nameValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr2 As Integer
+    Public ReadOnly Property Gender As Integer
         Get
-            Return Me.foom
+            Return Me.genderValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr3 As Integer
+    Public ReadOnly Property Vitality As Integer
         Get
-            Return zikan
+            Return vitalityValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr4 As Integer
+    Public ReadOnly Property Strength As Integer
         Get
-            Return Me.Hankan_1
+            Return Me.strengthValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr5 As Integer
+    Public ReadOnly Property Agility As Integer
         Get
-            Return Me.Hankan_2
+            Return Me.agilityValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr6 As Integer
+    Public ReadOnly Property Intelligence As Integer
         Get
-            Return Me.Hankan_3
+            Return Me.intelligenceValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr7 As Integer
+    Public ReadOnly Property Spirit As Integer
         Get
-            Return Me.Hankan_4
+            Return Me.spiritValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr8 As Integer
+    Public ReadOnly Property Charm As Integer
         Get
-            Return Me.setu_1
+            Return Me.charmValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr9 As Integer
+    Public ReadOnly Property WeaponCategory As Integer
         Get
-            Return Me.setu_2
+            Return Me.weaponCategoryValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr10 As Integer
+    Public ReadOnly Property ArmorCategory As Integer
         Get
-            Return Me.setu_3
+            Return Me.armorCategoryValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr11 As Integer
+    Public ReadOnly Property HelmetCategory As Integer
         Get
-            Return Me.setu_4
+            Return Me.helmetCategoryValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr12 As Integer
+    Public ReadOnly Property ShieldCategory As Integer
         Get
-            Return Me.Ought
+            Return Me.shieldCategoryValue
         End Get
     End Property
 
-    Public ReadOnly Property Note As String
+    Public ReadOnly Property ImageKey As String
         Get
-            Return Me.hint
+            Return Me.imageKeyValue
         End Get
     End Property
 
@@ -180,50 +180,50 @@ Public Class StatBlock3
         Select Case type
             Case StatKey.Id
                 rt = idValue
-            Case StatKey.Attr2
-                rt = Me.foom
-            Case StatKey.Attr3
-                rt = zikan
-            Case StatKey.Attr4
-                rt = Hankan_1
-            Case StatKey.Attr5
-                rt = Hankan_2
-            Case StatKey.Attr6
-                rt = Hankan_3
-            Case StatKey.Attr7
-                rt = Hankan_4
-            Case StatKey.Attr8
-                rt = Me.setu_1
-            Case StatKey.Attr9
-                rt = Me.setu_2
-            Case StatKey.Attr10
-                rt = Me.setu_3
-            Case StatKey.Attr11
-                rt = Me.setu_4
-            Case StatKey.Attr12
-                rt = Me.Ought
+            Case StatKey.Gender
+                rt = Me.genderValue
+            Case StatKey.Vitality
+                rt = vitalityValue
+            Case StatKey.Strength
+                rt = strengthValue
+            Case StatKey.Agility
+                rt = agilityValue
+            Case StatKey.Intelligence
+                rt = intelligenceValue
+            Case StatKey.Spirit
+                rt = spiritValue
+            Case StatKey.Charm
+                rt = Me.charmValue
+            Case StatKey.WeaponCategory
+                rt = Me.weaponCategoryValue
+            Case StatKey.ArmorCategory
+                rt = Me.armorCategoryValue
+            Case StatKey.HelmetCategory
+                rt = Me.helmetCategoryValue
+            Case StatKey.ShieldCategory
+                rt = Me.shieldCategoryValue
         End Select
 
         Return rt
     End Function
 
     ''' <summary>
-    ''' Each value is the column index plus one, e.g. Attr4 = 5 reads column 4. Value 2 is skipped
+    ''' Each value is the column index plus one, e.g. Strength = 5 reads column 4. Value 2 is skipped
     ''' because column 1 holds the name text.
     ''' </summary>
     Public Enum StatKey
         Id = 1
-        Attr2 = 3
-        Attr3 = 4
-        Attr4 = 5
-        Attr5 = 6
-        Attr6 = 7
-        Attr7 = 8
-        Attr8 = 9
-        Attr9 = 10
-        Attr10 = 11
-        Attr11 = 12
-        Attr12 = 13
+        Gender = 3
+        Vitality = 4
+        Strength = 5
+        Agility = 6
+        Intelligence = 7
+        Spirit = 8
+        Charm = 9
+        WeaponCategory = 10
+        ArmorCategory = 11
+        HelmetCategory = 12
+        ShieldCategory = 13
     End Enum
 End Class
 

@@ -1,14 +1,14 @@
 Public Class HeaderRecord
-    Private zint As Integer
-    Private zhp As Integer
-    Private zLV As Integer
+    Private zId As Integer
+    Private zFrameRows As Integer
+    Private zFrameColumns As Integer
     Private z攻撃用特性1 As String
     Private z攻撃用特性2 As String
 
     Enum HeaderKind
-        First = 1
-        Second
-        Third
+        Id = 1
+        FrameRows
+        FrameColumns
     End Enum
 
 
@@ -19,40 +19,40 @@ Public Class HeaderRecord
     Public Sub Parse(txの内容 As String)
 
         Dim mArr() As String = txの内容.Split(","c)
-        zint = CInt(mArr(0))
-        zhp = CInt(mArr(1))
-        zLV = CInt(mArr(2))
+        zId = CInt(mArr(0))
+        zFrameRows = CInt(mArr(1))
+        zFrameColumns = CInt(mArr(2))
         z攻撃用特性1 = mArr(3)
         z攻撃用特性2 = mArr(4)
 
     End Sub
 
-    ReadOnly Property First() As Integer
+    ReadOnly Property Id() As Integer
         Get
-            Return zint
+            Return zId
         End Get
     End Property
 
-    ReadOnly Property Second() As Integer
+    ReadOnly Property FrameRows() As Integer
         Get
-            Return zhp
+            Return zFrameRows
         End Get
     End Property
 
-    ReadOnly Property Third() As Integer
+    ReadOnly Property FrameColumns() As Integer
         Get
-            Return zLV
+            Return zFrameColumns
         End Get
     End Property
 
 
-    ReadOnly Property Label() As String
+    ReadOnly Property ImageKey() As String
         Get
             Return z攻撃用特性1
         End Get
     End Property
 
-    ReadOnly Property Note() As String
+    ReadOnly Property SoundKey() As String
         Get
             Return z攻撃用特性2
         End Get

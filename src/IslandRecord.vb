@@ -1,29 +1,29 @@
 ''' <summary>
-''' Holds one island row read from comma-separated text. Fields are set only by ParseIsland and
+''' Holds one island row read from comma-separated text. Fields are set only by Parse and
 ''' exposed read-only.
 ''' </summary>
 Public Class IslandRecord
     Private mId As Integer
     Private mName As String
-    Private mRank As Integer
-    Private mPopulation As Integer
+    Private mGender As Integer
+    Private mRaceId As Integer
     Private mWealth As Integer
-    Private mDefense As Integer
-    Private mMorale As Integer
-    Private mFame As Integer
-    Private mTax As Integer
-    Private mSupply As Integer
-    Private mDemand As Integer
-    Private mRations As Integer
-    Private mShipyards As Integer
-    Private mTaverns As Integer
-    Private mMarkets As Integer
-    Private mGuards As Integer
-    Private mDocks As Integer
-    Private mWharves As Integer
-    Private mWarehouses As Integer
-    Private mTemples As Integer
-    Private mForts As Integer
+    Private mGrowthBonus As Integer
+    Private mVitality As Integer
+    Private mStrength As Integer
+    Private mAgility As Integer
+    Private mIntelligence As Integer
+    Private mSpirit As Integer
+    Private mCharm As Integer
+    Private mFirstSkillId As Integer
+    Private mSecondSkillId As Integer
+    Private mLearnedSkillCount As Integer
+    Private mMaxSp As Integer
+    Private mRecruitConditionId As Integer
+    Private mHomeIslandId As Integer
+    Private mBodyTrait As Integer
+    Private mBattleTrait As Integer
+    Private mRoleTrait As Integer
 
 
     ''' <summary>
@@ -31,7 +31,7 @@ Public Class IslandRecord
     ''' IndexOutOfRangeException, and extra fields are ignored. A failure partway leaves the fields
     ''' before the bad column already overwritten with the new values.
     ''' </summary>
-    Public Sub ParseIsland(line As String)
+    Public Sub Parse(line As String)
         ' Quoting is not handled, so a comma inside the name shifts every later column by one.
         Dim items() As String = line.Split(","c)
 
@@ -39,53 +39,53 @@ Public Class IslandRecord
         ' even, so "2.5" becomes 2 and "3.5" becomes 4.
         mId = CInt(items(0))
         mName = items(1)
-        mRank = CInt(items(2))
-        mPopulation = CInt(items(3))
+        mGender = CInt(items(2))
+        mRaceId = CInt(items(3))
         mWealth = CInt(items(4))
-        mDefense = CInt(items(5))
-        mMorale = CInt(items(6))
-        mFame = CInt(items(7))
-        mTax = CInt(items(8))
-        mSupply = CInt(items(9))
-        mDemand = CInt(items(10))
-        mRations = CInt(items(11))
-        mShipyards = CInt(items(12))
-        mTaverns = CInt(items(13))
-        mMarkets = CInt(items(14))
-        mGuards = CInt(items(15))
-        mDocks = CInt(items(16))
-        mWharves = CInt(items(17))
-        mWarehouses = CInt(items(18))
-        mTemples = CInt(items(19))
-        mForts = CInt(items(20))
+        mGrowthBonus = CInt(items(5))
+        mVitality = CInt(items(6))
+        mStrength = CInt(items(7))
+        mAgility = CInt(items(8))
+        mIntelligence = CInt(items(9))
+        mSpirit = CInt(items(10))
+        mCharm = CInt(items(11))
+        mFirstSkillId = CInt(items(12))
+        mSecondSkillId = CInt(items(13))
+        mLearnedSkillCount = CInt(items(14))
+        mMaxSp = CInt(items(15))
+        mRecruitConditionId = CInt(items(16))
+        mHomeIslandId = CInt(items(17))
+        mBodyTrait = CInt(items(18))
+        mBattleTrait = CInt(items(19))
+        mRoleTrait = CInt(items(20))
     End Sub
 
 
     ''' <summary>
-    ''' Name through Forts equal the split index that ParseIsland reads each field from. Index 2,
+    ''' Name through Forts equal the split index that Parse reads each field from. Index 2,
     ''' Rank, has no member here.
     ''' </summary>
     Enum IslandField
         Name = 1
-        Population = 3
+        RaceId = 3
         Wealth = 4
-        Defense = 5
-        Morale = 6
-        Fame = 7
-        Tax = 8
-        Supply = 9
-        Demand = 10
+        GrowthBonus = 5
+        Vitality = 6
+        Strength = 7
+        Agility = 8
+        Intelligence = 9
+        Spirit = 10
 
-        Rations = 11
-        Shipyards = 12
-        Taverns = 13
-        Markets = 14
-        Guards = 15
-        Docks = 16
-        Wharves = 17
-        Warehouses = 18
-        Temples = 19
-        Forts = 20
+        Charm = 11
+        FirstSkillId = 12
+        SecondSkillId = 13
+        LearnedSkillCount = 14
+        MaxSp = 15
+        RecruitConditionId = 16
+        HomeIslandId = 17
+        BodyTrait = 18
+        BattleTrait = 19
+        RoleTrait = 20
         Reserve = 21
     End Enum
 
@@ -101,15 +101,15 @@ Public Class IslandRecord
         End Get
     End Property
 
-    Public ReadOnly Property Rank As Integer
+    Public ReadOnly Property Gender As Integer
         Get
-            Return mRank
+            Return mGender
         End Get
     End Property
 
-    Public ReadOnly Property Population As Integer
+    Public ReadOnly Property RaceId As Integer
         Get
-            Return mPopulation
+            Return mRaceId
         End Get
     End Property
 
@@ -119,99 +119,99 @@ Public Class IslandRecord
         End Get
     End Property
 
-    Public ReadOnly Property Defense As Integer
+    Public ReadOnly Property GrowthBonus As Integer
         Get
-            Return mDefense
+            Return mGrowthBonus
         End Get
     End Property
 
-    Public ReadOnly Property Morale As Integer
+    Public ReadOnly Property Vitality As Integer
         Get
-            Return mMorale
+            Return mVitality
         End Get
     End Property
 
-    Public ReadOnly Property Fame As Integer
+    Public ReadOnly Property Strength As Integer
         Get
-            Return mFame
+            Return mStrength
         End Get
     End Property
 
-    Public ReadOnly Property Tax As Integer
+    Public ReadOnly Property Agility As Integer
         Get
-            Return mTax
+            Return mAgility
         End Get
     End Property
 
-    Public ReadOnly Property Supply As Integer
+    Public ReadOnly Property Intelligence As Integer
         Get
-            Return mSupply
+            Return mIntelligence
         End Get
     End Property
 
-    Public ReadOnly Property Demand As Integer
+    Public ReadOnly Property Spirit As Integer
         Get
-            Return mDemand
+            Return mSpirit
         End Get
     End Property
 
-    Public ReadOnly Property Rations As Integer
+    Public ReadOnly Property Charm As Integer
         Get
-            Return mRations
+            Return mCharm
         End Get
     End Property
 
-    Public ReadOnly Property Shipyards As Integer
+    Public ReadOnly Property FirstSkillId As Integer
         Get
-            Return mShipyards
+            Return mFirstSkillId
         End Get
     End Property
 
-    Public ReadOnly Property Taverns As Integer
+    Public ReadOnly Property SecondSkillId As Integer
         Get
-            Return mTaverns
+            Return mSecondSkillId
         End Get
     End Property
 
-    Public ReadOnly Property Markets As Integer
+    Public ReadOnly Property LearnedSkillCount As Integer
         Get
-            Return mMarkets
+            Return mLearnedSkillCount
         End Get
     End Property
 
-    Public ReadOnly Property Guards As Integer
+    Public ReadOnly Property MaxSp As Integer
         Get
-            Return mGuards
+            Return mMaxSp
         End Get
     End Property
 
-    Public ReadOnly Property Docks As Integer
+    Public ReadOnly Property RecruitConditionId As Integer
         Get
-            Return mDocks
+            Return mRecruitConditionId
         End Get
     End Property
 
-    Public ReadOnly Property Wharves As Integer
+    Public ReadOnly Property HomeIslandId As Integer
         Get
-            Return mWharves
+            Return mHomeIslandId
         End Get
     End Property
 
-    Public ReadOnly Property Warehouses As Integer
+    Public ReadOnly Property BodyTrait As Integer
         Get
-            Return mWarehouses
+            Return mBodyTrait
         End Get
     End Property
 
-    Public ReadOnly Property Temples As Integer
+    Public ReadOnly Property BattleTrait As Integer
         Get
-            Return mTemples
+            Return mBattleTrait
         End Get
     End Property
 
-    Public ReadOnly Property Forts As Integer
+    Public ReadOnly Property RoleTrait As Integer
         Get
-            Return mForts
+            Return mRoleTrait
         End Get
     End Property
 End Class

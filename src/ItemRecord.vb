@@ -9,13 +9,13 @@ Public Class ItemRecord
     Private z手が良 As Integer
 
     Enum ItemKind
-        Level = 1
-        Bonus1 = 3
-        Bonus2
-        Bonus3
-        Bonus4
+        Id = 1
+        Power = 3
+        Accuracy
+        Category
+        TargetRange
         Bonus5
-        Bonus6
+        EffectId
     End Enum
 
     Sub New()
@@ -36,7 +36,7 @@ Public Class ItemRecord
 
     End Sub
 
-    ReadOnly Property Level() As Integer
+    ReadOnly Property Id() As Integer
         Get
             Return z科目
         End Get
@@ -48,25 +48,25 @@ Public Class ItemRecord
         End Get
     End Property
 
-    ReadOnly Property Bonus1() As Integer
+    ReadOnly Property Power() As Integer
         Get
             Return zいです
         End Get
     End Property
 
-    ReadOnly Property Bonus2() As Integer
+    ReadOnly Property Accuracy() As Integer
         Get
             Return zが納得
         End Get
     End Property
 
-    ReadOnly Property Bonus3() As Integer
+    ReadOnly Property Category() As Integer
         Get
             Return zに価値
         End Get
     End Property
 
-    ReadOnly Property Bonus4() As Integer
+    ReadOnly Property TargetRange() As Integer
         Get
             Return z頑張
         End Get
@@ -78,7 +78,7 @@ Public Class ItemRecord
         End Get
     End Property
 
-    ReadOnly Property Bonus6() As Integer
+    ReadOnly Property EffectId() As Integer
         Get
             Return z手が良
         End Get
@@ -87,19 +87,19 @@ Public Class ItemRecord
 
     Public Function GetValue(ByVal zリード As ItemKind) As Integer
         Select Case zリード
-            Case ItemKind.Level
+            Case ItemKind.Id
                 Return z科目
-            Case ItemKind.Bonus1
+            Case ItemKind.Power
                 Return zいです
-            Case ItemKind.Bonus2
+            Case ItemKind.Accuracy
                 Return zが納得
-            Case ItemKind.Bonus3
+            Case ItemKind.Category
                 Return zに価値
-            Case ItemKind.Bonus4
+            Case ItemKind.TargetRange
                 Return z頑張
             Case ItemKind.Bonus5
                 Return z頭が良
-            Case ItemKind.Bonus6
+            Case ItemKind.EffectId
                 Return z手が良
         End Select
         Return 0

@@ -7,12 +7,12 @@ Public Class ItemRecord2
     ''' </summary>
     Private mId As Integer  '//アイテムid
     Private mName As String   '//名前
-    Private mPrice As Integer  '// 建設費
-    Private mWeight As Integer  '//維持費
-    Private mPower As Integer  '//　食料費
-    Private mRange As Integer  '//　効果
-    Private mAttack As Integer  '// 特徴１
-    Private mDefense As Integer  '// 特徴２
+    Private mFirstPrerequisiteId As Integer  '// 建設費
+    Private mSecondPrerequisiteId As Integer  '//維持費
+    Private mBaseOutput As Integer  '//　食料費
+    Private mBasePrice As Integer  '//　効果
+    Private mCategory As Integer  '// 特徴１
+    Private mRequiredTechLevel As Integer  '// 特徴２
 
     ''' <summary>
     ''' 部位種類
@@ -25,42 +25,42 @@ Public Class ItemRecord2
         ''' <summary>
         ''' 漁業・農業
         ''' </summary>
-        Price = 3
+        FirstPrerequisiteId = 3
         ''' <summary>
         ''' その他
         ''' </summary>
-        Weight = 4
+        SecondPrerequisiteId = 4
         ''' <summary>
         ''' 教育
         ''' </summary>
-        Power = 5
+        BaseOutput = 5
         ''' <summary>
         ''' 迎賓館
         ''' </summary>
-        Range = 6
+        BasePrice = 6
         ''' <summary>
         ''' 娯楽
         ''' </summary>
-        Attack = 7
+        Category = 7
         ''' <summary>
         ''' 広場
         ''' </summary>
-        Defense = 8
+        RequiredTechLevel = 8
     End Enum
     ''' <summary>
     ''' The field order is id, name, price, weight, power, range, attack, defense. Fewer than eight
     ''' fields throw IndexOutOfRangeException, and a non-number throws InvalidCastException.
     ''' </summary>
-    Public Sub Parse(ByVal cmd As String)
-        Dim cmd2() As String = cmd.Split(","c)
-        Me.mId = CInt(cmd2(0))
-        Me.mName = cmd2(1)
-        Me.mPrice = CInt(cmd2(2))
-        Me.mWeight = CInt(cmd2(3))
-        Me.mPower = CInt(cmd2(4))
-        Me.mRange = CInt(cmd2(5))
-        Me.mAttack = CInt(cmd2(6))
-        Me.mDefense = CInt(cmd2(7))
+    Public Sub Parse(ByVal line As String)
+        Dim fields() As String = line.Split(","c)
+        Me.mId = CInt(fields(0))
+        Me.mName = fields(1)
+        Me.mFirstPrerequisiteId = CInt(fields(2))
+        Me.mSecondPrerequisiteId = CInt(fields(3))
+        Me.mBaseOutput = CInt(fields(4))
+        Me.mBasePrice = CInt(fields(5))
+        Me.mCategory = CInt(fields(6))
+        Me.mRequiredTechLevel = CInt(fields(7))
 
     End Sub
 
@@ -76,39 +76,39 @@ Public Class ItemRecord2
             Return j
         End Get
     End Property
-    Public ReadOnly Property Price() As Integer
+    Public ReadOnly Property FirstPrerequisiteId() As Integer
         Get
-            Dim j As Integer = Me.mPrice
+            Dim j As Integer = Me.mFirstPrerequisiteId
             Return j
         End Get
     End Property
-    Public ReadOnly Property Weight() As Integer
+    Public ReadOnly Property SecondPrerequisiteId() As Integer
         Get
-            Dim j As Integer = Me.mWeight
+            Dim j As Integer = Me.mSecondPrerequisiteId
             Return j
         End Get
     End Property
-    Public ReadOnly Property Power() As Integer
+    Public ReadOnly Property BaseOutput() As Integer
         Get
-            Dim j As Integer = Me.mPower
+            Dim j As Integer = Me.mBaseOutput
             Return j
         End Get
     End Property
-    Public ReadOnly Property Range() As Integer
+    Public ReadOnly Property BasePrice() As Integer
         Get
-            Dim j As Integer = Me.mRange
+            Dim j As Integer = Me.mBasePrice
             Return j
         End Get
     End Property
-    Public ReadOnly Property Attack() As Integer
+    Public ReadOnly Property Category() As Integer
         Get
-            Dim j As Integer = Me.mAttack
+            Dim j As Integer = Me.mCategory
             Return j
         End Get
     End Property
-    Public ReadOnly Property Defense() As Integer
+    Public ReadOnly Property RequiredTechLevel() As Integer
         Get
-            Dim j As Integer = Me.mDefense
+            Dim j As Integer = Me.mRequiredTechLevel
             Return j
         End Get
     End Property
@@ -118,23 +118,23 @@ Public Class ItemRecord2
     ''' Name has no key, and a key with no matching case, such as 2, returns 0.
     ''' </summary>
     Public Function GetField(ByVal key As ItemField) As Integer
-        Dim e As Integer = 0
+        Dim result As Integer = 0
         Select Case key
             Case ItemField.Id
-                e = Me.mId
-            Case ItemField.Price
-                e = Me.mPrice
-            Case ItemField.Weight
-                e = Me.mWeight
-            Case ItemField.Power
-                e = Me.mPower
-            Case ItemField.Range
-                e = Me.mRange
-            Case ItemField.Attack
-                e = Me.mAttack
-            Case ItemField.Defense
-                e = Me.mDefense
+                result = Me.mId
+            Case ItemField.FirstPrerequisiteId
+                result = Me.mFirstPrerequisiteId
+            Case ItemField.SecondPrerequisiteId
+                result = Me.mSecondPrerequisiteId
+            Case ItemField.BaseOutput
+                result = Me.mBaseOutput
+            Case ItemField.BasePrice
+                result = Me.mBasePrice
+            Case ItemField.Category
+                result = Me.mCategory
+            Case ItemField.RequiredTechLevel
+                result = Me.mRequiredTechLevel
         End Select
-        Return e
+        Return result
     End Function
 End Class

@@ -107,8 +107,8 @@ Public Class ItemTradeScreen
                 Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
                 row.SetCell(0, 0)
                 row.SetCell(1, ship.Name)
-                row.SetCell(2, GameData.Player.GetCategoryName(ship.Speed))
-                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Speed, EquipmentManager.StatKind.Critical)
+                row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
+                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Category, EquipmentManager.StatKind.Critical)
                 row.SetCell(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus))
                 row.SetCell(4, GetTraitText(.Serial))
                 row.SetCell(5, .Serial)
@@ -128,13 +128,13 @@ Public Class ItemTradeScreen
                     Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
                     row.SetCell(0, 0)
                     row.SetCell(1, ship.Name)
-                    row.SetCell(2, GameData.Player.GetCategoryName(ship.Speed))
+                    row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
                     If .IsBroken = True Then
-                        row.SetCell(3, ship.Cargo * brokenSellRate)
-                        row.SetCell(4, ship.Cargo * brokenRepairRate)
+                        row.SetCell(3, ship.BasePrice * brokenSellRate)
+                        row.SetCell(4, ship.BasePrice * brokenRepairRate)
                     Else
-                        row.SetCell(3, ship.Cargo * cursedSellRate)
-                        row.SetCell(4, ship.Cargo * cursedRepairRate)
+                        row.SetCell(3, ship.BasePrice * cursedSellRate)
+                        row.SetCell(4, ship.BasePrice * cursedRepairRate)
                     End If
                     row.SetCell(5, .GetStatusText)
                     If .IsPoisoned = True Then
@@ -162,9 +162,9 @@ Public Class ItemTradeScreen
                             row.SetCell(0, 0)
                             Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
                             row.SetCell(1, ship.Name)
-                            row.SetCell(2, GameData.Player.GetCategoryName(ship.Speed))
-                            row.SetCell(3, ship.Cargo)
-                            row.SetCell(4, ship.Cargo * identifyRate)
+                            row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
+                            row.SetCell(3, ship.BasePrice)
+                            row.SetCell(4, ship.BasePrice * identifyRate)
                             row.SetCell(5, .Serial)
                             list.Add(row)
                         End If
@@ -202,11 +202,11 @@ Public Class ItemTradeScreen
                 If .Kind = TimeSlot.SlotCategory.Treasure Then
                     Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
                     If .IsCursed = True Then
-                        experience += ship.Cargo * 0.75
+                        experience += ship.BasePrice * 0.75
                     ElseIf .IsBroken = True Then
-                        experience += ship.Cargo * 0.5
+                        experience += ship.BasePrice * 0.5
                     Else
-                        experience += ship.Cargo
+                        experience += ship.BasePrice
                     End If
                     '削除
                     items.Remove("ID" & .Serial)
@@ -299,7 +299,7 @@ Public Class ItemTradeScreen
 
                     Select Case mode
                         Case "識別"
-                            cost += ship.Cargo * identifyRate
+                            cost += ship.BasePrice * identifyRate
                             item.ApplyPoison()
                         Case "売却"
                             'リソースを得る
@@ -313,10 +313,10 @@ Public Class ItemTradeScreen
                             Next
                         Case "修理"
                             If item.IsBroken = True Then
-                                cost += ship.Cargo * brokenRepairRate
+                                cost += ship.BasePrice * brokenRepairRate
                                 item.ClearBroken()
                             Else
-                                cost += ship.Cargo * cursedRepairRate
+                                cost += ship.BasePrice * cursedRepairRate
                                 item.ClearCursed()
                             End If
                     End Select
@@ -324,15 +324,15 @@ Public Class ItemTradeScreen
                     '必要リソースと持ちリソース
                     Select Case mode
                         Case "識別"
-                            resource += ship.Cargo
+                            resource += ship.BasePrice
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.Critical)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Critical)
                             resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
-                                resource += ship.Cargo * brokenSellRate
+                                resource += ship.BasePrice * brokenSellRate
                             Else
-                                resource += ship.Cargo * cursedSellRate
+                                resource += ship.BasePrice * cursedSellRate
                             End If
                     End Select
                     items.Remove("ID" & item.Serial)
@@ -407,29 +407,29 @@ Public Class ItemTradeScreen
 
                     Select Case mode
                         Case "識別"
-                            cost += ship.Cargo * identifyRate
+                            cost += ship.BasePrice * identifyRate
                         Case "売却"
                             sellCount += 1
                         Case "修理"
                             If item.IsBroken = True Then
-                                cost += ship.Cargo * brokenRepairRate
+                                cost += ship.BasePrice * brokenRepairRate
                             Else
-                                cost += ship.Cargo * cursedRepairRate
+                                cost += ship.BasePrice * cursedRepairRate
                             End If
                     End Select
                 Else
                     '必要リソースと持ちリソース
                     Select Case mode
                         Case "識別"
-                            resource += ship.Cargo
+                            resource += ship.BasePrice
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Speed, EquipmentManager.StatKind.Critical)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Critical)
                             resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
-                                resource += ship.Cargo * brokenSellRate
+                                resource += ship.BasePrice * brokenSellRate
                             Else
-                                resource += ship.Cargo * cursedSellRate
+                                resource += ship.BasePrice * cursedSellRate
                             End If
                     End Select
                 End If
@@ -598,7 +598,7 @@ Public Class ItemTradeScreen
                 For Each trait As CounterTrio In traits
                     With trait
                         If .Second = serial Then
-                            result = result & "[" & GetTraitName(ship.Speed, .Third) & "]"
+                            result = result & "[" & GetTraitName(ship.Category, .Third) & "]"
                         End If
                     End With
                 Next

@@ -269,7 +269,7 @@ Public Class MapDetailPanel
 
                             ' ID 100 uses the player portrait. Other IDs use the note of their
                             ' job header.
-                            If mID = 100 Then gStr = "プレイヤー" Else gStr = hInfo.Note
+                            If mID = 100 Then gStr = "プレイヤー" Else gStr = hInfo.ImageKey
                             jSize = GameData.Images.GetImageSize("縮小" & gStr)
                             ' The portrait is bottom-aligned within the first 49 px.
                             g.DrawImage(GameData.Images.GetImage("縮小" & gStr), DrawBackRct.Left, DrawBackRct.Top + (49 - jSize.Height), New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)

@@ -317,7 +317,7 @@ Public Class PartyRoster
                 cls = New Row(13)
                 cls.SetCell(0, prt.Name)
                 cls.SetCell(1, riu.Name)
-                cls.SetCell(2, Me.GetGenderName(prt.Rank))
+                cls.SetCell(2, Me.GetGenderName(prt.Gender))
                 cls.SetCell(3, emp.Slot14)
                 cls.SetCell(4, emp.Slot15)
                 cls.SetCell(5, emp.Slot5)
@@ -428,7 +428,7 @@ Public Class PartyRoster
         Else
             Dim emp As StatBlock = Me.stats.Item("ID" & charaID)
             Dim prv As StatBlock3 = GameData.Index.GetSection4Record(emp.Slot2)
-            rtn = prv.Note
+            rtn = prv.ImageKey
         End If
         Return rtn
     End Function
@@ -843,7 +843,7 @@ Public Class PartyRoster
         Dim es As StatsRecord
         For Each es In effects
             With es
-                If .Stat1 = WazaID Then
+                If .SkillId = WazaID Then
                     rtn.Add(es,,,)
                 End If
             End With
@@ -1264,13 +1264,13 @@ Public Class PartyRoster
         End If
         Select Case r
             Case ResourceKind.Primary
-                rtn = f.Attr10
+                rtn = f.ArmorCategory
             Case ResourceKind.Secondary
-                rtn = f.Attr11
+                rtn = f.HelmetCategory
             Case ResourceKind.Tertiary
-                rtn = f.Attr12
+                rtn = f.ShieldCategory
             Case ResourceKind.Base
-                rtn = f.Attr9
+                rtn = f.WeaponCategory
         End Select
         Return rtn
     End Function
@@ -1569,7 +1569,7 @@ Public Class PartyRoster
                         cls.SetCell(1, prp.Name)
                         cls.SetCell(2, riu.Name)
                         cls.SetCell(3, Me.GetRoleName(fli.Role))
-                        cls.SetCell(4, Me.GetGenderName(prp.Rank))
+                        cls.SetCell(4, Me.GetGenderName(prp.Gender))
                         cls.SetCell(5, emp.Slot14)
                         cls.SetCell(6, emp.Slot15)
                         cls.SetCell(7, emp.Slot5)
@@ -1609,7 +1609,7 @@ Public Class PartyRoster
                         cls.SetCell(1, prp.Name)
                         cls.SetCell(2, riu.Name)
                         cls.SetCell(3, Me.GetRoleName(fli.Role))
-                        cls.SetCell(4, Me.GetGenderName(prp.Rank))
+                        cls.SetCell(4, Me.GetGenderName(prp.Gender))
                         cls.SetCell(5, emp.Slot14)
                         cls.SetCell(6, emp.Slot15)
                         cls.SetCell(7, emp.Slot5)
@@ -1754,7 +1754,7 @@ Public Class PartyRoster
                 cls.SetCell(1, prp.Name)
                 cls.SetCell(2, plu.Name)
                 cls.SetCell(3, Me.GetRoleName(f.Role))
-                cls.SetCell(4, Me.GetGenderName(prp.Rank))
+                cls.SetCell(4, Me.GetGenderName(prp.Gender))
                 cls.SetCell(5, emp2.Slot14)
                 cls.SetCell(6, emp2.Slot15)
                 cls.SetCell(7, emp2.Slot5)
@@ -1914,16 +1914,16 @@ Public Class PartyRoster
                         sousyoumae(5) = Me.captain.Slot10
                         riu = GameData.Index.GetSection4Record(Me.captain.Slot2)
                         For j = 1 To n
-                            .VitalityGrowth += (riu.Attr3 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .StrengthGrowth += (riu.Attr4 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .AgilityGrowth += (riu.Attr5 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .IntelligenceGrowth += (riu.Attr6 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .SpiritGrowth += (riu.Attr7 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .CharmGrowth += (riu.Attr8 * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .VitalityGrowth += (riu.Vitality * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .StrengthGrowth += (riu.Strength * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .AgilityGrowth += (riu.Agility * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .IntelligenceGrowth += (riu.Intelligence * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .SpiritGrowth += (riu.Spirit * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                            .CharmGrowth += (riu.Charm * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
                         Next
                         '-
                         Dim sousyoum(5) As Integer
-                        cri = 2 + (riu.Attr3 * 2 / 10)
+                        cri = 2 + (riu.Vitality * 2 / 10)
                         sousyoum(0) = CInt(Fix(.VitalityGrowth \ 11 * cri))
                         sousyoum(1) = .StrengthGrowth \ 11
                         sousyoum(2) = .AgilityGrowth \ 11
@@ -1992,16 +1992,16 @@ Public Class PartyRoster
                             sousyoumae(5) = emp.Slot10
                             riu = GameData.Index.GetSection4Record(emp.Slot2)
                             For j = 1 To n
-                                .VitalityGrowth += (riu.Attr3 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .StrengthGrowth += (riu.Attr4 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .AgilityGrowth += (riu.Attr5 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .IntelligenceGrowth += (riu.Attr6 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .SpiritGrowth += (riu.Attr7 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .CharmGrowth += (riu.Attr8 * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .VitalityGrowth += (riu.Vitality * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .StrengthGrowth += (riu.Strength * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .AgilityGrowth += (riu.Agility * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .IntelligenceGrowth += (riu.Intelligence * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .SpiritGrowth += (riu.Spirit * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                                .CharmGrowth += (riu.Charm * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
                             Next
                             '-
                             Dim sousyoum(5) As Integer
-                            cri = 2 + (riu.Attr3 * 2 / 10)
+                            cri = 2 + (riu.Vitality * 2 / 10)
                             sousyoum(0) = CInt(Fix(.VitalityGrowth \ 11 * cri))
                             sousyoum(1) = .StrengthGrowth \ 11
                             sousyoum(2) = .AgilityGrowth \ 11
@@ -2068,12 +2068,12 @@ Public Class PartyRoster
         saikoro = Calc.RandomInts(10, 1, 100000000, seed)
         indexNO = Calc.RandomInts(6, 6, 18, saikoro(0))
         With jyf
-            .Slot5 = (riu.Attr3 + indexNO(0) \ 2) * 4
-            .Slot6 = riu.Attr4 + indexNO(1)
-            .Slot7 = riu.Attr5 + indexNO(2)
-            .Slot8 = riu.Attr6 + indexNO(3)
-            .Slot9 = riu.Attr7 + indexNO(4)
-            .Slot10 = riu.Attr8 + indexNO(5)
+            .Slot5 = (riu.Vitality + indexNO(0) \ 2) * 4
+            .Slot6 = riu.Strength + indexNO(1)
+            .Slot7 = riu.Agility + indexNO(2)
+            .Slot8 = riu.Intelligence + indexNO(3)
+            .Slot9 = riu.Spirit + indexNO(4)
+            .Slot10 = riu.Charm + indexNO(5)
         End With
         If jyf.Slot15 <= 1 Then
             Exit Sub
@@ -2093,12 +2093,12 @@ Public Class PartyRoster
         tfo = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(6))
         Dim total(5) As Integer
         For i = 0 To jyf.Slot15 - 2
-            total(0) += (lzg.Attr3 * 3 + ltm(i) + jyf.Slot4)
-            total(1) += (lzg.Attr4 * 3 + tdk(i) + jyf.Slot4)
-            total(2) += (lzg.Attr5 * 3 + tfi(i) + jyf.Slot4)
-            total(3) += (lzg.Attr6 * 3 + tfk(i) + jyf.Slot4)
-            total(4) += (lzg.Attr7 * 3 + tfm(i) + jyf.Slot4)
-            total(5) += (lzg.Attr8 * 3 + tfo(i) + jyf.Slot4)
+            total(0) += (lzg.Vitality * 3 + ltm(i) + jyf.Slot4)
+            total(1) += (lzg.Strength * 3 + tdk(i) + jyf.Slot4)
+            total(2) += (lzg.Agility * 3 + tfi(i) + jyf.Slot4)
+            total(3) += (lzg.Intelligence * 3 + tfk(i) + jyf.Slot4)
+            total(4) += (lzg.Spirit * 3 + tfm(i) + jyf.Slot4)
+            total(5) += (lzg.Charm * 3 + tfo(i) + jyf.Slot4)
         Next
         With jyf
             .Slot5 += (1 + total(0) \ 11) * 4
@@ -2166,12 +2166,12 @@ Public Class PartyRoster
             race = GameData.Index.GetSection4Record(.Slot2)
             low = 6
             high = 16
-            .Slot5 = Calc.RandomBetween(race.Attr3 + 5, race.Attr3 + 10) * 4
-            .Slot6 = Calc.RandomBetween(race.Attr4 + low, race.Attr4 + high)
-            .Slot7 = Calc.RandomBetween(race.Attr5 + low, race.Attr5 + high)
-            .Slot8 = Calc.RandomBetween(race.Attr6 + low, race.Attr6 + high)
-            .Slot9 = Calc.RandomBetween(race.Attr7 + low, race.Attr7 + high)
-            .Slot10 = Calc.RandomBetween(race.Attr8 + low, race.Attr8 + high)
+            .Slot5 = Calc.RandomBetween(race.Vitality + 5, race.Vitality + 10) * 4
+            .Slot6 = Calc.RandomBetween(race.Strength + low, race.Strength + high)
+            .Slot7 = Calc.RandomBetween(race.Agility + low, race.Agility + high)
+            .Slot8 = Calc.RandomBetween(race.Intelligence + low, race.Intelligence + high)
+            .Slot9 = Calc.RandomBetween(race.Spirit + low, race.Spirit + high)
+            .Slot10 = Calc.RandomBetween(race.Charm + low, race.Charm + high)
             Me.captainEntry = New CrewEntry("ID" & .Slot1)
             Me.captainEntry.CrewId = .Slot1
             Me.captainEntry.Recruitable = True
@@ -2222,7 +2222,7 @@ Public Class PartyRoster
             statSeeds = Calc.RandomInts(52, 1, 10000000, seeds(0))
             levels = Calc.RandomInts(52, 1, 30, seeds(1))
             For Each r As StatBlock3 In GameData.Index.GetSection4Records()
-                If r.Attr2 = 1 Then
+                If r.Gender = 1 Then
                     malePool(maleCount) = r.Id
                     malePool(maleCount + 1) = r.Id
                     maleCount += 2
@@ -2303,7 +2303,7 @@ Public Class PartyRoster
                 member.Slot1 = idx + 1
                 profile = GameData.Index.GetSection9Record(member.Slot1)
                 member.Slot15 = levels(idx)
-                If profile.Rank = 1 Then
+                If profile.Gender = 1 Then
                     member.Slot2 = maleRaces(maleCount)
                     maleCount += 1
                 Else
@@ -2436,42 +2436,42 @@ Public Class PartyRoster
                 member = New StatBlock("ID" & bpu.Id)
                 member.Slot1 = bpu.Id
                 member.Slot3 = bpu.Wealth
-                member.Slot10 = bpu.Rations
-                member.Slot12 = bpu.Docks
-                member.Slot8 = bpu.Supply
-                member.Slot13 = bpu.Wharves
+                member.Slot10 = bpu.Charm
+                member.Slot12 = bpu.RecruitConditionId
+                member.Slot8 = bpu.Intelligence
+                member.Slot13 = bpu.HomeIslandId
                 member.Slot15 = bpu.Wealth - 14
                 If member.Slot15 <= 0 Then
                     member.Slot15 = 1
                 End If
-                member.Slot9 = bpu.Demand
-                member.Slot2 = bpu.Population
-                member.Slot5 = bpu.Morale * 4
-                member.Slot6 = bpu.Fame
-                member.Slot4 = bpu.Defense
-                member.Slot7 = bpu.Tax
-                member.Slot11 = bpu.Guards
-                member.Slot14 = Me.CalculateRating(member.Slot15, bpu.Morale, bpu.Fame)
-                member.Slot16 = bpu.Warehouses
-                member.Slot17 = bpu.Temples
-                member.Slot18 = bpu.Forts
+                member.Slot9 = bpu.Spirit
+                member.Slot2 = bpu.RaceId
+                member.Slot5 = bpu.Vitality * 4
+                member.Slot6 = bpu.Strength
+                member.Slot4 = bpu.GrowthBonus
+                member.Slot7 = bpu.Agility
+                member.Slot11 = bpu.MaxSp
+                member.Slot14 = Me.CalculateRating(member.Slot15, bpu.Vitality, bpu.Strength)
+                member.Slot16 = bpu.BodyTrait
+                member.Slot17 = bpu.BattleTrait
+                member.Slot18 = bpu.RoleTrait
                 Dim skl1 As New LearnedSkill("ID" & bpu.Id)
                 skl1.OwnerId = bpu.Id
-                skl1.SkillId = bpu.Shipyards
-                If bpu.Markets > 0 Then
+                skl1.SkillId = bpu.FirstSkillId
+                If bpu.LearnedSkillCount > 0 Then
                     skl1.Learned = True
                 End If
                 Me.skills.Add(skl1,,,)
                 Dim skl2 As New LearnedSkill("ID" & bpu.Id)
                 skl2.OwnerId = bpu.Id
-                skl2.SkillId = bpu.Taverns
-                If bpu.Markets > 1 Then
+                skl2.SkillId = bpu.SecondSkillId
+                If bpu.LearnedSkillCount > 1 Then
                     skl2.Learned = True
                 End If
                 Me.skills.Add(skl2,,,)
                 entry = New CrewEntry("ID" & bpu.Id)
                 entry.CrewId = bpu.Id
-                If bpu.Docks = 0 Then
+                If bpu.RecruitConditionId = 0 Then
                     entry.Recruitable = True
                 End If
                 Me.crew.Add(entry, "ID" & bpu.Id,)
@@ -2572,38 +2572,38 @@ Public Class PartyRoster
             If mgh.Count > 0 Then
                 For Each ces2 As StatsRecord In mgh
                     Dim oir As StatsRecord = ces2
-                    wza = GameData.Progress.GetEffectName(oir.Stat2)
-                    Select Case oir.Stat2
+                    wza = GameData.Progress.GetEffectName(oir.EffectKind)
+                    Select Case oir.EffectKind
                         Case 17
-                            If oir.Stat1 = 44 Then
+                            If oir.SkillId = 44 Then
                                 wza = "全体に65％で命中"
-                            ElseIf oir.Stat1 = 81 Then
+                            ElseIf oir.SkillId = 81 Then
                                 wza = "何かが起こる"
                             End If
                         Case 16
-                            wza &= "(成功率" & oir.Stat3 & "％)"
+                            wza &= "(成功率" & oir.Amount & "％)"
                         Case 1 To 9
                             '効果範囲
-                            If oir.Stat4 = 0 Then
+                            If oir.TargetSide = 0 Then
                                 '味方
-                                If oir.Stat5 = 0 Then
-                                    wza = "単体" & wza & oir.Stat3 & "％"
-                                ElseIf oir.Stat5 = 1 Then
-                                    wza = "味方全体" & wza & oir.Stat3 & "％"
+                                If oir.TargetRange = 0 Then
+                                    wza = "単体" & wza & oir.Amount & "％"
+                                ElseIf oir.TargetRange = 1 Then
+                                    wza = "味方全体" & wza & oir.Amount & "％"
                                 Else
-                                    wza = "味方同列" & wza & oir.Stat3 & "％"
+                                    wza = "味方同列" & wza & oir.Amount & "％"
                                 End If
                             Else
                                 '敵
-                                If oir.Stat5 = 0 Then
-                                    wza = "単体" & wza & oir.Stat3 & "％"
-                                ElseIf oir.Stat5 = 1 Then
-                                    wza = "敵全体" & wza & oir.Stat3 & "％"
+                                If oir.TargetRange = 0 Then
+                                    wza = "単体" & wza & oir.Amount & "％"
+                                ElseIf oir.TargetRange = 1 Then
+                                    wza = "敵全体" & wza & oir.Amount & "％"
                                 Else
-                                    wza = "敵同列" & wza & oir.Stat3 & "％"
+                                    wza = "敵同列" & wza & oir.Amount & "％"
                                 End If
                             End If
-                            wza &= "(" & oir.Stat6 & "ターン継続)"
+                            wza &= "(" & oir.Turns & "ターン継続)"
                     End Select
                 Next
             End If

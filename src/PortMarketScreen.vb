@@ -351,14 +351,14 @@ Partial Public Class PortMarketScreen
                 If Me.cAddItem(i).Visible Then
                     If cAddItem(i).Value > 0 Then
                         Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(Me.bArrow(i))
-                        MonChange += (CItem.Range * Me.cAddItem(i).Value)
+                        MonChange += (CItem.BasePrice * Me.cAddItem(i).Value)
 
                         GameData.CurrentVoyage.AddTroops(Me.bArrow(i), Me.cAddItem(i).Value)
                         GameData.Master.SetPlacementValue(Me.bArrow(i), Me.cAddItem(i).Value)
 
                         ' CItem.Attack picks the stat group and must lie in 0 to 5, the bounds of
                         ' SelList.
-                        SelList(CItem.Attack) += Me.cAddItem(i).Value
+                        SelList(CItem.Category) += Me.cAddItem(i).Value
                     End If
                 End If
             Next
@@ -375,7 +375,7 @@ Partial Public Class PortMarketScreen
                     GameData.Master.AddMarkCount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
 
                     Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(mData.Cell(0))
-                    SelList(CItem.Attack) += Me.cAddItem(YY).Value
+                    SelList(CItem.Category) += Me.cAddItem(YY).Value
 
                     ' Sell amounts are cleared here. Buy amounts are cleared later, when cShow
                     ' runs at the end.
@@ -652,7 +652,7 @@ Partial Public Class PortMarketScreen
             If CopyVal > GameData.Master.GetPlacementOffset(Me.bArrow(Index)) Then CopyVal = GameData.Master.GetPlacementOffset(Me.bArrow(Index))
             Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(Me.bArrow(Index))
             ' CItem.Range is the same unit price that cBuy_Click charges on a purchase.
-            If CItem.Range * CopyVal > GameData.Text.Money Then CopyVal = GameData.Text.Money \ CItem.Range
+            If CItem.BasePrice * CopyVal > GameData.Text.Money Then CopyVal = GameData.Text.Money \ CItem.BasePrice
             If CopyVal > 0 Then Me.cAddItem(Index).Value = CopyVal
         End If
     End Sub

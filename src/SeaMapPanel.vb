@@ -81,7 +81,7 @@ Partial Public Class SeaMapPanel
     Private Sub SetShowCMDList()
         Dim data As PlayerStats
         data = GameData.CurrentVoyage.GetConfig()
-        ' With no current island (Stat1 = 0), both port commands are disabled.
+        ' With no current island (SkillId = 0), both port commands are disabled.
         If data.Stat1 = 0 Then
             Port(0).Active = False
             Port(1).Active = False
@@ -332,7 +332,7 @@ Partial Public Class SeaMapPanel
                 '速度計算
                 Dim PorokSoku As Integer
                 Dim iSoku As ProfileRecord
-                ' Speed and crew factors come from the current island (Stat1), not the hovered
+                ' Speed and crew factors come from the current island (SkillId), not the hovered
                 ' one.
                 iSoku = GameData.Index.GetSection3Record(DH.Stat1)
                 ' The tests run from the highest tier down, so their order matters. With bonus B

@@ -2,7 +2,7 @@
 ''' スキル (データ第12部)。行は "Id,Name,Level,Group,Category,TargetSide,TargetRange,Ranged,Reach,SpCost,Cost,CastTime,ChargeTurns,Power,EffectId" の順。
 ''' </summary>
 Public Class Section12Record
-    Private zint As Integer
+    Private zId As Integer
     Private z名前 As String
     Private zレベル As Integer
     Private z系統 As Integer
@@ -25,7 +25,7 @@ Public Class Section12Record
     Public Sub Parse(txの内容 As String)
 
         Dim mArr() As String = txの内容.Split(","c)
-        zint = CInt(mArr(0))
+        zId = CInt(mArr(0))
         z名前 = mArr(1)
         zレベル = CInt(mArr(2))
         z系統 = CInt(mArr(3))
@@ -46,7 +46,7 @@ Public Class Section12Record
     ''' <summary>スキルID</summary>
     ReadOnly Property Id() As Integer
         Get
-            Return zint
+            Return zId
         End Get
     End Property
 

@@ -2,7 +2,7 @@
 ''' データ第17部の行。行は "ID,文字列"。
 ''' </summary>
 Public Class Section17Record
-    Private zint As Integer
+    Private zId As Integer
 
     Sub New()
 
@@ -11,13 +11,13 @@ Public Class Section17Record
     Public Sub Parse(txの内容 As String)
 
         Dim mArr() As String = txの内容.Split(","c)
-        zint = CInt(mArr(0))
+        zId = CInt(mArr(0))
 
     End Sub
 
     ReadOnly Property Id() As Integer
         Get
-            Return zint
+            Return zId
         End Get
     End Property
 

@@ -2,7 +2,7 @@
 ''' 船員の加入条件 (データ第20部)。行は "ID,条件の種類,条件の値"。
 ''' </summary>
 Public Class Section20Record
-    Private zint As Integer
+    Private zId As Integer
     Private z種類 As Integer
     Private z値 As Integer
 
@@ -13,7 +13,7 @@ Public Class Section20Record
     Public Sub Parse(txの内容 As String)
 
         Dim mArr() As String = txの内容.Split(","c)
-        zint = CInt(mArr(0))
+        zId = CInt(mArr(0))
         z種類 = CInt(mArr(1))
         z値 = CInt(mArr(2))
 
@@ -21,7 +21,7 @@ Public Class Section20Record
 
     ReadOnly Property Id() As Integer
         Get
-            Return zint
+            Return zId
         End Get
     End Property
 

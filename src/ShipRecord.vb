@@ -1,37 +1,37 @@
 ''' <summary>
-''' Holds one ship row read from comma-separated text. Fields are set only by ParseShip and exposed
+''' Holds one ship row read from comma-separated text. Fields are set only by Parse and exposed
 ''' read-only.
 ''' </summary>
 Public Class ShipRecord
     Private mId As Integer
     Private mName As String
-    Private mHull As Integer
-    Private mSails As Integer
-    Private mCannons As Integer
-    Private mCrew As Integer
-    Private mCargo As Integer
-    Private mSpeed As Integer
-    Private mDurability As Integer
+    Private mPower As Integer
+    Private mAccuracy As Integer
+    Private mWeight As Integer
+    Private mSlotCount As Integer
+    Private mBasePrice As Integer
+    Private mCategory As Integer
+    Private mRank As Integer
     Private mFuel As Integer
     Private mReserve As Integer
 
     ''' <summary>
-    ''' Expects at least 11 fields, index 0 to 10, and is read as ParseIsland is. Too few fields
+    ''' Expects at least 11 fields, index 0 to 10, and is read as Parse is. Too few fields
     ''' throw IndexOutOfRangeException, and non-numeric text throws InvalidCastException. Fields
     ''' assigned before a failure keep their new values.
     ''' </summary>
-    Public Sub ParseShip(line As String)
+    Public Sub Parse(line As String)
         Dim items() As String = line.Split(","c)
 
         mId = CInt(items(0))
         mName = items(1)
-        mHull = CInt(items(2))
-        mSails = CInt(items(3))
-        mCannons = CInt(items(4))
-        mCrew = CInt(items(5))
-        mCargo = CInt(items(6))
-        mSpeed = CInt(items(7))
-        mDurability = CInt(items(8))
+        mPower = CInt(items(2))
+        mAccuracy = CInt(items(3))
+        mWeight = CInt(items(4))
+        mSlotCount = CInt(items(5))
+        mBasePrice = CInt(items(6))
+        mCategory = CInt(items(7))
+        mRank = CInt(items(8))
         mFuel = CInt(items(9))
         mReserve = CInt(items(10))
     End Sub
@@ -39,13 +39,13 @@ Public Class ShipRecord
 
     Enum ShipField
         Name = 1
-        Hull = 3
-        Sails = 4
-        Cannons = 5
-        Crew = 6
-        Cargo = 7
-        Speed = 8
-        Durability = 9
+        Power = 3
+        Accuracy = 4
+        Weight = 5
+        SlotCount = 6
+        BasePrice = 7
+        Category = 8
+        Rank = 9
         Fuel = 10
         Reserve = 11
     End Enum
@@ -63,45 +63,45 @@ Public Class ShipRecord
         End Get
     End Property
 
-    Public ReadOnly Property Hull As Integer
+    Public ReadOnly Property Power As Integer
         Get
-            Return mHull
+            Return mPower
         End Get
     End Property
 
-    Public ReadOnly Property Sails As Integer
+    Public ReadOnly Property Accuracy As Integer
         Get
-            Return mSails
+            Return mAccuracy
         End Get
     End Property
 
-    Public ReadOnly Property Cannons As Integer
+    Public ReadOnly Property Weight As Integer
         Get
-            Return mCannons
+            Return mWeight
         End Get
     End Property
 
-    Public ReadOnly Property Crew As Integer
+    Public ReadOnly Property SlotCount As Integer
         Get
-            Return mCrew
+            Return mSlotCount
         End Get
     End Property
 
-    Public ReadOnly Property Cargo As Integer
+    Public ReadOnly Property BasePrice As Integer
         Get
-            Return mCargo
+            Return mBasePrice
         End Get
     End Property
 
-    Public ReadOnly Property Speed As Integer
+    Public ReadOnly Property Category As Integer
         Get
-            Return mSpeed
+            Return mCategory
         End Get
     End Property
 
-    Public ReadOnly Property Durability As Integer
+    Public ReadOnly Property Rank As Integer
         Get
-            Return mDurability
+            Return mRank
         End Get
     End Property
 

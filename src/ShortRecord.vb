@@ -2,7 +2,7 @@ Public Class ShortRecord
     Private 設定対象タグ As Integer
     Private 発生条件タグ As String
     Public Enum Flag
-        Enabled = 1
+        Number = 1
     End Enum
     ''' <summary>
     ''' Reads two columns, an integer then text. Fewer columns throw, and a non-numeric first column
@@ -31,7 +31,7 @@ Public Class ShortRecord
         Dim 結果値 As Integer = 0
 
         Select Case タグ
-            Case Flag.Enabled
+            Case Flag.Number
                 結果値 = 設定対象タグ
         End Select
 

@@ -237,7 +237,7 @@ Public Class Squad
                     If c = r Then
                         id = .TroopId
                         ' The amount is drawn from 1 up to the slot's amount, then capped by
-                        ' Value2 of the Stat1 profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
+                        ' Value2 of the SkillId profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
                         ' any other value leaves it uncapped. For example, 40 held with Value2 of
                         ' 2 gives at most 25.
                         su = Calc.RandomBetween(1, .Amount)
@@ -320,8 +320,8 @@ Public Class Squad
     ''' HPを設定する（マックスで）
     ''' </summary>
     Public Sub RecalculateLimit()
-        ' Stat12 becomes Value13 of the Stat1 profile times Stat6, for example 8 × 3 = 24. When
-        ' Stat1 is 0, Stat12 keeps its value.
+        ' Stat12 becomes Value13 of the SkillId profile times Turns, for example 8 × 3 = 24. When
+        ' SkillId is 0, Stat12 keeps its value.
         If Me.config.Stat1 > 0 Then
             Dim h As ProfileRecord = GameData.Index.GetSection3Record(Me.config.Stat1)
             Me.config.Stat12 = h.Value13 * Me.config.Stat6
@@ -418,7 +418,7 @@ Public Class Squad
     End Function
 
     ''' <summary>
-    ''' After this, with Stat1 at 0, CalculateUpkeep and CalculateProduction return 0 and
+    ''' After this, with SkillId at 0, CalculateUpkeep and CalculateProduction return 0 and
     ''' RecalculateLimit changes nothing.
     ''' </summary>
     Public Sub ResetConfig()
@@ -447,7 +447,7 @@ Public Class Squad
     ''' </summary>
     Public Function CalculateUpkeep() As Integer
         ' Upkeep is half of Value3, rounded down by integer division, plus the territory
-        ' Multiplier times Stat11 when Stat2 is set. For example, Value3 15, Multiplier 4 and
+        ' Multiplier times Stat11 when EffectKind is set. For example, Value3 15, Multiplier 4 and
         ' Stat11 2 give 7 + 8 = 15.
         Dim euro As Integer = 0
         If Me.config.Stat1 > 0 Then
@@ -469,8 +469,8 @@ Public Class Squad
     ''' HP（数値）
     ''' </summary>
     Public Function CalculateProduction() As Integer
-        ' Production is Stat5 times Value12 of the Stat1 profile, or 0 when Stat1 is 0. For
-        ' example, a new game's Stat5 of 3 with Value12 of 5 gives 15.
+        ' Production is TargetRange times Value12 of the SkillId profile, or 0 when SkillId is 0. For
+        ' example, a new game's TargetRange of 3 with Value12 of 5 gives 15.
         Dim hp As Integer
         If Me.config.Stat1 > 0 Then
             Dim myo As ProfileRecord

@@ -73,7 +73,7 @@ Partial Public Class Unit
 
 
     Public Function GetLevel() As Integer
-        Return base_.Column11
+        Return base_.SkillId
 
     End Function
 
@@ -90,18 +90,18 @@ Partial Public Class Unit
                     result = imrate_.GetValue()
                 Case UnitStat.Power
                     ' The Double product is narrowed to Integer by rounding to the nearest
-                    ' value, with ties going to even, not by truncation. Column3 = 4 and rate
+                    ' value, with ties going to even, not by truncation. Attack = 4 and rate
                     ' 1.3 give 26.
-                    result = base_.Column3 * 5 * StatRate(e)
+                    result = base_.Attack * 5 * StatRate(e)
                 Case UnitStat.Agility
-                    result = base_.Column4 * 5 * StatRate(e)
+                    result = base_.Speed * 5 * StatRate(e)
                 Case UnitStat.Wisdom
-                    result = base_.Column5 * 5 * StatRate(e)
+                    result = base_.MagicDefense * 5 * StatRate(e)
                 Case UnitStat.Vigor
                     ' Vigor alone scales with rank. The "/" is floating division, so rank 1
-                    ' gives a factor of 1.5, not 1. Column6 = 3, rank 2 and rate 1.0 give 3 *
+                    ' gives a factor of 1.5, not 1. Defense = 3, rank 2 and rate 1.0 give 3 *
                     ' 5 * 2 * 1 = 30.
-                    result = base_.Column6 * 5 * (1 + base_.Column10 * 50 / 100) * StatRate(e)
+                    result = base_.Defense * 5 * (1 + base_.Rank * 50 / 100) * StatRate(e)
                 Case UnitStat.Fortune
                     result = base_.Column7 * 5 * StatRate(e)
                 Case UnitStat.Focus
@@ -171,7 +171,7 @@ Partial Public Class Unit
 
     ReadOnly Property Level() As Integer
         Get
-            Return base_.Column11
+            Return base_.SkillId
         End Get
     End Property
 
@@ -188,7 +188,7 @@ Partial Public Class Unit
     End Property
     ReadOnly Property Weight() As Integer
         Get
-            Return base_.Column8
+            Return base_.ResistedCategory
         End Get
     End Property
     Public Function GetData() As WideRecord
@@ -204,26 +204,26 @@ Partial Public Class Unit
     Public Sub New(ByRef key As String, recordId As Integer)
         InitializeCounters(key)
         base_ = GameData.Index.GetSection13Record(recordId)
-        Select Case base_.Column10
+        Select Case base_.Rank
             Case 1
                 tax.SetValue(Calc.RandomBetween(3, 8))
-                ' Shield is 20 plus Column2 times 10 times a rank roll times the shield rate;
-                ' rank 1 has no roll. With Column2 = 2, a roll of 4 and a rate of 1.0, rank 2
+                ' Shield is 20 plus ShieldFactor times 10 times a rank roll times the shield rate;
+                ' rank 1 has no roll. With ShieldFactor = 2, a roll of 4 and a rate of 1.0, rank 2
                 ' gives 20 + 2 * 10 * 4 * 1 = 100.
-                imrate_.SetValue(CInt(20 + base_.Column2 * 10 * StatRate(UnitStat.Shield)))
+                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * StatRate(UnitStat.Shield)))
             Case 2
                 tax.SetValue(Calc.RandomBetween(10, 20))
-                imrate_.SetValue(CInt(20 + base_.Column2 * 10 * Calc.RandomBetween(3, 5) * StatRate(UnitStat.Shield)))
+                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(3, 5) * StatRate(UnitStat.Shield)))
             Case 3
                 tax.SetValue(Calc.RandomBetween(20, 30))
-                imrate_.SetValue(CInt(20 + base_.Column2 * 10 * Calc.RandomBetween(7, 11) * StatRate(UnitStat.Shield)))
+                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(7, 11) * StatRate(UnitStat.Shield)))
             Case 4
                 tax.SetValue(Calc.RandomBetween(25, 35))
-                imrate_.SetValue(CInt(20 + base_.Column2 * 10 * Calc.RandomBetween(14, 18) * StatRate(UnitStat.Shield)))
+                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(14, 18) * StatRate(UnitStat.Shield)))
             ' Ranks 5 and 6 share the same bonus and shield ranges.
             Case 5, 6
                 tax.SetValue(Calc.RandomBetween(30, 40))
-                imrate_.SetValue(CInt(20 + base_.Column2 * 10 * Calc.RandomBetween(18, 22) * StatRate(UnitStat.Shield)))
+                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(18, 22) * StatRate(UnitStat.Shield)))
 
 
         End Select

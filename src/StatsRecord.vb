@@ -3,16 +3,16 @@ Public Class StatsRecord
     Private z集中力 As Integer
     Private z気力 As Integer
     Private zさ As Integer
-    Private zSTR As Integer
-    Private zAGI As Integer
+    Private zTargetRange As Integer
+    Private zTurns As Integer
 
     Enum StatsKind
-        First = 1
-        Second
-        Third
-        Fourth
-        Fifth
-        Sixth
+        SkillId = 1
+        EffectKind
+        Amount
+        TargetSide
+        TargetRange
+        Turns
     End Enum
 
     Sub New()
@@ -26,44 +26,44 @@ Public Class StatsRecord
         z集中力 = CInt(mArr(1))
         z気力 = CInt(mArr(2))
         zさ = CInt(mArr(3))
-        zSTR = CInt(mArr(4))
-        zAGI = CInt(mArr(5))
+        zTargetRange = CInt(mArr(4))
+        zTurns = CInt(mArr(5))
 
     End Sub
 
-    ReadOnly Property Stat1() As Integer
+    ReadOnly Property SkillId() As Integer
         Get
             Return z精神力
         End Get
     End Property
 
-    ReadOnly Property Stat2() As Integer
+    ReadOnly Property EffectKind() As Integer
         Get
             Return z集中力
         End Get
     End Property
 
-    ReadOnly Property Stat3() As Integer
+    ReadOnly Property Amount() As Integer
         Get
             Return z気力
         End Get
     End Property
 
-    ReadOnly Property Stat4() As Integer
+    ReadOnly Property TargetSide() As Integer
         Get
             Return zさ
         End Get
     End Property
 
-    ReadOnly Property Stat5() As Integer
+    ReadOnly Property TargetRange() As Integer
         Get
-            Return zSTR
+            Return zTargetRange
         End Get
     End Property
 
-    ReadOnly Property Stat6() As Integer
+    ReadOnly Property Turns() As Integer
         Get
-            Return zAGI
+            Return zTurns
         End Get
     End Property
 

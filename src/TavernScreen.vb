@@ -75,7 +75,7 @@ Public Class TavernScreen
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig
         If stats.Stat1 > 0 Then
             Dim t_Life As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
-            ' The remaining room is Value11 * Stat4 - Stat7. Hiring adds to Stat7, so the slider
+            ' The remaining room is Value11 * TargetSide - Stat7. Hiring adds to Stat7, so the slider
             ' can never go past that room. Example: 10 * 3 - 25 gives a maximum of 5.
             If t_Life.Value11 * stats.Stat4 > stats.Stat7 Then
                 menuButtons(3).Active = True
@@ -400,7 +400,7 @@ Public Class TavernScreen
                 If memberId = 100 Then
                     temp = "プレイヤー"
                 Else
-                    temp = job.Note
+                    temp = job.ImageKey
                 End If
 
                 Dim thumbSize As Size = GameData.Images.GetImageSize(String.Concat("縮小", temp))

@@ -2,7 +2,7 @@ Public Class TextRecord
     Private 上級職ID As Integer
     Private 上級職ParamID As String
     Public Enum Toggle
-        Enabled = 1
+        Number = 1
     End Enum
     ''' <summary>
     ''' Two columns: an integer, then text kept as a string. Fewer columns throw, and a non-numeric
@@ -31,7 +31,7 @@ Public Class TextRecord
         Dim 結果値 As Integer = 0
 
         Select Case タグ
-            Case Toggle.Enabled
+            Case Toggle.Number
                 結果値 = 上級職ID
         End Select
 

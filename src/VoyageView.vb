@@ -177,7 +177,7 @@ Partial Public Class VoyageView
         Calc.DrawText(g, stats.Stat9, textFont, New RectangleF(40, 60, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, stats.Stat8, textFont, New RectangleF(40, 90, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, CStr(food) & "/" & CStr(foodMax), textFont, New RectangleF(30, 120, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
-        ' Shot capacity is shown as Stat6 × ship.Value13.
+        ' Shot capacity is shown as Turns × ship.Value13.
         Calc.DrawText(g, CStr(stats.Stat12) & "/" & CStr(stats.Stat6 * ship.Value13), textFont, New RectangleF(30, 150, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, CStr(stats.Stat10) & "/" & CStr(ship.Value4), textFont, New RectangleF(30, 180, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         textFont.Dispose()
@@ -199,7 +199,7 @@ Partial Public Class VoyageView
         Dim shipLost As Boolean = False
         stats = GameData.CurrentVoyage.GetConfig()
         ship = GameData.Index.GetSection3Record(stats.Stat1)
-        ' The voyage starts with full stores of Stat3 × ship.Value10.
+        ' The voyage starts with full stores of Amount × ship.Value10.
         foodMax = stats.Stat3 * ship.Value10
         food = foodMax
         shipImage = ship.Text

@@ -15,21 +15,21 @@ Public Class WideRecord
     Private 雇用可能数 As Integer
     Private 魔人レベル上昇量 As Integer
     ''' <summary>
-    ''' Each value is its column's zero-based position plus one, so Column2 = 3 while the Column2
+    ''' Each value is its column's zero-based position plus one, so ShieldFactor = 3 while the ShieldFactor
     ''' property reads column 2. The title column has no entry.
     ''' </summary>
     Public Enum WideField
         Id = 1
-        Column2 = 3
-        Column3 = 4
-        Column4 = 5
-        Column5 = 6
-        Column6 = 7
+        ShieldFactor = 3
+        Attack = 4
+        Speed = 5
+        MagicDefense = 6
+        Defense = 7
         Column7 = 8
-        Column8 = 9
+        ResistedCategory = 9
         Column9 = 10
-        Column10 = 11
-        Column11 = 12
+        Rank = 11
+        SkillId = 12
     End Enum
     ''' <summary>
     ''' Needs at least twelve fields or indexing throws, and later fields are ignored. A comma in
@@ -66,27 +66,27 @@ Public Class WideRecord
     ''' Each ColumnN property reads zero-based column N, which is why numbering starts at 2, after
     ''' the ID and the title.
     ''' </summary>
-    Public ReadOnly Property Column2() As Integer
+    Public ReadOnly Property ShieldFactor() As Integer
         Get
             Return LP増加量
         End Get
     End Property
-    Public ReadOnly Property Column3() As Integer
+    Public ReadOnly Property Attack() As Integer
         Get
             Return MP増加量
         End Get
     End Property
-    Public ReadOnly Property Column4() As Integer
+    Public ReadOnly Property Speed() As Integer
         Get
             Return 力増加量
         End Get
     End Property
-    Public ReadOnly Property Column5() As Integer
+    Public ReadOnly Property MagicDefense() As Integer
         Get
             Return 知恵増加量
         End Get
     End Property
-    Public ReadOnly Property Column6() As Integer
+    Public ReadOnly Property Defense() As Integer
         Get
             Return 素早さ増加量
         End Get
@@ -96,7 +96,7 @@ Public Class WideRecord
             Return 器用さ増加量
         End Get
     End Property
-    Public ReadOnly Property Column8() As Integer
+    Public ReadOnly Property ResistedCategory() As Integer
         Get
             Return 幸運増加量
         End Get
@@ -106,12 +106,12 @@ Public Class WideRecord
             Return LV上昇量
         End Get
     End Property
-    Public ReadOnly Property Column10() As Integer
+    Public ReadOnly Property Rank() As Integer
         Get
             Return 雇用可能数
         End Get
     End Property
-    Public ReadOnly Property Column11() As Integer
+    Public ReadOnly Property SkillId() As Integer
         Get
             Return 魔人レベル上昇量
         End Get

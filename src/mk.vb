@@ -199,7 +199,7 @@ Public Class TitleScreen
         Next
         For Each rec As HeaderRecord In GameData.Index.GetSection19Records()
             ' エフェクトは Second 行 × Third 列のコマ割り
-            AddBlank(rec.Label, Math.Max(1, rec.Third) * 96, Math.Max(1, rec.Second) * 96, Color.Empty)
+            AddBlank(rec.ImageKey, Math.Max(1, rec.FrameColumns) * 96, Math.Max(1, rec.FrameRows) * 96, Color.Empty)
         Next
 
         Return True

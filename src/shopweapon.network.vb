@@ -31,19 +31,19 @@ Partial Public Class ShopView
 		For Each item As ShipRecord In ship_list
 			With item
 				' Only records with Durability 1 and Speed of 14 or less are listed.
-				If .Durability = 1 AndAlso .Speed <= 14 Then
+				If .Rank = 1 AndAlso .Category <= 14 Then
 					data = New Row(8)
 					data.SetCell(0, 0)
 					data.SetCell(1, .Name)
-					data.SetCell(2, GameData.Player.GetCategoryName(.Speed))
-					data.SetCell(3, .Hull)
-					data.SetCell(4, .Sails)
-					data.SetCell(5, .Cannons)
-					data.SetCell(6, .Crew)
-					data.SetCell(7, .Cargo * 2)										'購入価格
+					data.SetCell(2, GameData.Player.GetCategoryName(.Category))
+					data.SetCell(3, .Power)
+					data.SetCell(4, .Accuracy)
+					data.SetCell(5, .Weight)
+					data.SetCell(6, .SlotCount)
+					data.SetCell(7, .BasePrice * 2)										'購入価格
 					' Column 7 is coloured red when GameData.Text.gkx is below the price. The row
 					' still stays in the list.
-					If GameData.Text.Money < .Cargo * 2 Then data.SetColor(7, "ff0000")			'買えないカラー
+					If GameData.Text.Money < .BasePrice * 2 Then data.SetColor(7, "ff0000")			'買えないカラー
 					data.SetCell(8, .Id)
 					tmp_list.Add(data)
 				End If
@@ -67,7 +67,7 @@ Partial Public Class ShopView
 					Dim list_text_font As New Drawing.Font("MS UI Gothic", 14)
 
 					'<描画------------------------------------------------------------------------------------------------------------------>
-					Calc.DrawText(outbuf, GameData.Player.GetEquipableJobs(.Speed), list_text_font, New Drawing.RectangleF(320 + Me.detailArea.Left, 0 + Me.detailArea.Top, detailArea.Width, detailArea.Height), Drawing.Color.White, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
+					Calc.DrawText(outbuf, GameData.Player.GetEquipableJobs(.Category), list_text_font, New Drawing.RectangleF(320 + Me.detailArea.Left, 0 + Me.detailArea.Top, detailArea.Width, detailArea.Height), Drawing.Color.White, Drawing.StringAlignment.Near, Drawing.StringAlignment.Near, False)
 					'<dispose--------------------------------------------------------------------------------------------------------------->
 					list_text_font.Dispose()
 				End With
@@ -168,7 +168,7 @@ Partial Public Class ShopView
 			Me.cBuy.Active = True
 			' Buy is enabled only when the held count is below the maximum and the price does not
 			' exceed gkx.
-			If GameData.Player.GetEntryCount() < GameData.Player.MaxEntryCount() AndAlso temp__.Cargo * 2 <= GameData.Text.Money Then
+			If GameData.Player.GetEntryCount() < GameData.Player.MaxEntryCount() AndAlso temp__.BasePrice * 2 <= GameData.Text.Money Then
 				Me.cBuy.Active = True
 			Else
 				Me.cBuy.Active = False
@@ -184,7 +184,7 @@ Partial Public Class ShopView
 		Dim pp As Integer
 		With GameData.Index.GetSection11Record(Me.selectedId)
 			pp = GameData.Player.AddItemEntry(.Id)
-			GameData.Text.SubtractMoney(.Cargo * 2)
+			GameData.Text.SubtractMoney(.BasePrice * 2)
 		End With
 		' The selection is cleared and Buy disabled because the list is reloaded; the next grid
 		' change re-enables it.

@@ -267,8 +267,8 @@ Public Class CaveTests
             Dim item As Combatant = items("ID" & list.GetValue(i, "ID"))
             Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
             Select Case mode
-                Case "識別" : cost += ship.Cargo * CDbl(TestStart.Field(trade, "identifyRate"))
-                Case "修理" : cost += ship.Cargo * CDbl(TestStart.Field(trade, If(item.IsBroken, "brokenRepairRate", "cursedRepairRate")))
+                Case "識別" : cost += ship.BasePrice * CDbl(TestStart.Field(trade, "identifyRate"))
+                Case "修理" : cost += ship.BasePrice * CDbl(TestStart.Field(trade, If(item.IsBroken, "brokenRepairRate", "cursedRepairRate")))
             End Select
         Next
         Return money - cost

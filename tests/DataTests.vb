@@ -19,13 +19,13 @@ Public Class DataTests
 
         Assert.That(loader.GetSection8Record(17).Name, [Is].Not.Empty)            '開始の島
         For Each animationId As Integer In {31, 85, 86}
-            Assert.That(loader.GetSection18Record(animationId).Label, [Is].Not.Null)
+            Assert.That(loader.GetSection18Record(animationId).ImageKey, [Is].Not.Null)
         Next
         For rank As Integer = 1 To 5                                               '各ランクの洞窟にモンスター
             Dim r As Integer = rank
-            Assert.That(sections(13).Cast(Of WideRecord).Any(Function(m) m.Column10 = r), [Is].True, "rank " & r)
+            Assert.That(sections(13).Cast(Of WideRecord).Any(Function(m) m.Rank = r), [Is].True, "rank " & r)
         Next
-        Assert.That(loader.GetSection11Record(415).Durability, [Is].EqualTo(5))   '洞窟の宝 326..415
+        Assert.That(loader.GetSection11Record(415).Rank, [Is].EqualTo(5))   '洞窟の宝 326..415
     End Sub
 
 End Class

@@ -293,7 +293,7 @@ Public Class PortPeopleTests
         ' a weapon the captain's job can hold
         Dim entry As Integer = 0
         For Each item As ShipRecord In GameData.Index.GetSection11Records()
-            If item.Speed <= 8 Then
+            If item.Category <= 8 Then
                 entry = GameData.Player.AddItemEntry(item.Id)
                 If GameData.Player.BuildUpgradeRows(100, PartyRoster.ResourceKind.Base).Count > 0 Then Exit For
                 GameData.Player.RemoveEntry(entry) : entry = 0
@@ -391,8 +391,8 @@ Public Class PortPeopleTests
     Public Sub J17_AlchemyPutsAStoneOnAnItem()
         Dim entry As Integer = 0, stone As Integer = 0
         For Each item As ShipRecord In GameData.Index.GetSection11Records()
-            If item.Speed = 16 AndAlso stone = 0 Then stone = item.Id
-            If item.Speed <= 8 AndAlso item.Durability > 0 AndAlso entry = 0 Then entry = GameData.Player.AddItemEntry(item.Id)
+            If item.Category = 16 AndAlso stone = 0 Then stone = item.Id
+            If item.Category <= 8 AndAlso item.Rank > 0 AndAlso entry = 0 Then entry = GameData.Player.AddItemEntry(item.Id)
         Next
         GameData.Player.AddItemEntry(stone)
         OpenFromTown("錬金", "cCharge")

@@ -74,7 +74,7 @@ Public Class PortTradeTests
         Dim shop As Object = OpenFromTown("武器屋", "cShop")
         Dim list As ItemListBox = DirectCast(TestStart.Field(shop, "cList"), ItemListBox)
         Dim id As String = list.GetValue(0, "ID")
-        Dim price As Integer = GameData.Index.GetSection11Record(CInt(id)).Cargo * 2
+        Dim price As Integer = GameData.Index.GetSection11Record(CInt(id)).BasePrice * 2
         Dim money As Integer = GameData.Text.Money, count As Integer = GameData.Player.GetEntryCount()
 
         Pick(shop, "cList", "ID", id)
@@ -106,7 +106,7 @@ Public Class PortTradeTests
     Public Sub J9_BuyerPaysForTheCheckedItem()
         Dim entry As Integer = 0
         For Each item As ShipRecord In GameData.Index.GetSection11Records()
-            If item.Speed <> 17 Then entry = GameData.Player.AddItemEntry(item.Id) : Exit For
+            If item.Category <> 17 Then entry = GameData.Player.AddItemEntry(item.Id) : Exit For
         Next
         Dim buyer As Object = OpenFromTown("買い取り屋", "cPurchase")
         Dim list As ItemListBox = DirectCast(TestStart.Field(buyer, "cList"), ItemListBox)
@@ -208,7 +208,7 @@ Public Class PortTradeTests
         Dim market As Object = OpenFromTown("交易所", "cTrade")
         Dim sliders As ValueSlider() = DirectCast(TestStart.Field(market, "cAddItem"), ValueSlider())
         Dim goodId As Integer = DirectCast(TestStart.Field(market, "bArrow"), Integer())(0)
-        Dim price As Integer = GameData.Index.GetSection0Record(goodId).Range
+        Dim price As Integer = GameData.Index.GetSection0Record(goodId).BasePrice
         Dim money As Integer = GameData.Text.Money, cargo As Integer = GameData.CurrentVoyage.TotalTroops()
         Dim buy As ActionButton = DirectCast(TestStart.Field(market, "cBuy"), ActionButton)
         ' A trade may open the "new goods" dialog; the player answers it.
