@@ -486,7 +486,7 @@ Public Class BattleScreen
                     Calc.DrawText(allyG, "待機", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     If actorSkills(column) > 0 Then
-                        Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
+                        Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
                         Calc.DrawText(allyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, allyArrows(j).Width, allyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
                 End If
@@ -501,7 +501,7 @@ Public Class BattleScreen
                     Calc.DrawText(enemyG, "通常攻撃", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     If actorSkills(column) > 0 Then
-                        Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
+                        Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
                         Calc.DrawText(enemyG, skill.Name & "(SP" & skill.SpCost & ")", labelFont, New RectangleF(0, 0, enemyArrows(j).Width, enemyArrows(j).Height), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
                 End If
@@ -589,7 +589,7 @@ Public Class BattleScreen
                     Dim row As New Row(2)
                     row.SetCell(0, .Id)
                     If .Initiative < 100 Then
-                        Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
+                        Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
                         Dim speed As Double = (50 - spell.CastTime) / 5
                         Dim turnsLeft As Integer = CInt(((100 - .Initiative) / speed))
                         row.SetCell(1, turnsLeft)
@@ -636,7 +636,7 @@ Public Class BattleScreen
                             tint = Color.Yellow
                         End If
                     Else
-                        Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
+                        Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
                         label = spell.Name & "(" & GameData.Progress.GetBaseName(.ActorId) & ")"
                         tint = Color.Aqua
                     End If
@@ -692,7 +692,7 @@ Public Class BattleScreen
                                 End If
                             End If
                         Else
-                            Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
+                            Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
                             .Initiative = .Initiative + ((50 - spell.CastTime) / 5)
                         End If
                     End With
@@ -951,7 +951,7 @@ Public Class BattleScreen
 
                             Dim startsCasting As Boolean = False
                             If selectedSkill > 0 Then
-                                Dim chosen As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
+                                Dim chosen As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                 If chosen.CastTime > 0 Then
                                     Select Case sailor.Slot2
                                         Case 24, 25 'パイレル
@@ -981,16 +981,16 @@ Public Class BattleScreen
                                     '通常攻撃の場合
                                     Select Case sailor.Slot2
                                         Case 2, 11, 12 '射撃,弓
-                                            animation = GameData.Index.GetSection18Record(31)
+                                            animation = GameData.Index.GetAnimation(31)
                                         Case Else
-                                            animation = GameData.Index.GetSection18Record(86)
+                                            animation = GameData.Index.GetAnimation(86)
                                     End Select
 
                                     targets(selectedTarget - 6) = True
                                     message = GameData.Progress.GetBaseName(.ActorId) & "の通常攻撃"
                                 Else
-                                    Dim chosen As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
-                                    animation = GameData.Index.GetSection18Record(chosen.EffectId)
+                                    Dim chosen As Section12Record = GameData.Index.GetSkill(selectedSkill)
+                                    animation = GameData.Index.GetAnimation(chosen.EffectId)
                                     message = GameData.Progress.GetBaseName(.ActorId) & "の" & chosen.Name
                                     Select Case chosen.TargetSide
                                         Case 0 '個人
@@ -1076,7 +1076,7 @@ Public Class BattleScreen
                                                     Next
 
                                                     '効果
-                                                    Dim used As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
+                                                    Dim used As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                                     If used.Category = 5 Then '蘇生である場合
                                                         Dim dam As Integer
                                                         If used.CastTime = 0 Then '自分のHPＭＡＸ
@@ -1201,7 +1201,7 @@ Public Class BattleScreen
 
 
                                                     Else
-                                                        Dim used As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
+                                                        Dim used As Section12Record = GameData.Index.GetSkill(selectedSkill)
 
                                                         hit = 100
                                                         odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Magic) / 100)
@@ -1287,7 +1287,7 @@ Public Class BattleScreen
                                                     End If
 
                                                     If selectedSkill > 0 Then
-                                                        Dim resisted As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
+                                                        Dim resisted As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                                         If resisted.Category = target.Weight Then
                                                             dam = dam / 3
                                                         End If
@@ -1395,7 +1395,7 @@ Public Class BattleScreen
                                     End If
                                     .Id = NextTurnId()
                                 End With
-                                Dim spell As Section12Record = GameData.Index.GetSection12Record(selectedSkill)
+                                Dim spell As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                 turnQueue.Add(casting, "ID" & casting.Id)
 
                                 message = GameData.Progress.GetBaseName(current.ActorId) & "は" & spell.Name & "の準備に入った"
@@ -1453,7 +1453,7 @@ Public Class BattleScreen
                         Else
                             '再詠唱中断中
                             If foe.Level > 0 Then '詠唱中
-                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(foe.Level)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.Level)
                                 If enemySkill.Bonus5 = 1 Then '再詠唱中断
                                     acts = True
                                     skillId = foe.Level
@@ -1469,7 +1469,7 @@ Public Class BattleScreen
                                 message = foe.Label & "の攻撃"
                                 targets(PickTarget(False)) = True
                             Else
-                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(foe.Level)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.Level)
 
                                 message = foe.Label & "の" & enemySkill.Title
                                 '攻撃対象
@@ -1500,13 +1500,13 @@ Public Class BattleScreen
                         Dim animation As HeaderRecord
                         If showsAttack Then
                             If skillId = 0 Then
-                                animation = GameData.Index.GetSection18Record(85)
+                                animation = GameData.Index.GetAnimation(85)
                             Else
-                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(skillId)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(skillId)
                                 If enemySkill.EffectId = 0 Then
-                                    animation = GameData.Index.GetSection18Record(85)
+                                    animation = GameData.Index.GetAnimation(85)
                                 Else
-                                    animation = GameData.Index.GetSection18Record(enemySkill.EffectId)
+                                    animation = GameData.Index.GetAnimation(enemySkill.EffectId)
                                 End If
                             End If
 
@@ -1561,7 +1561,7 @@ Public Class BattleScreen
                                                 End If
 
                                             Else 'スキル
-                                                Dim enemySkill As ItemRecord = GameData.Index.GetSection17Record(skillId)
+                                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(skillId)
 
                                                 dam2 = foe(Unit.UnitStat.Power)
                                                 odr = (1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100))
@@ -1675,7 +1675,7 @@ Public Class BattleScreen
                         targets(i) = False
                     Next
 
-                    Dim spell As Section12Record = GameData.Index.GetSection12Record(.SkillId)
+                    Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
                     Using g As Graphics = Graphics.FromImage(Disp.Image)
                         DrawAllyStage(g, .ActorId)
                         DrawEnemyStage(g, "")
@@ -1722,7 +1722,7 @@ Public Class BattleScreen
                     End If
 
                     If found Then
-                        Dim animation As HeaderRecord = GameData.Index.GetSection18Record(spell.EffectId)
+                        Dim animation As HeaderRecord = GameData.Index.GetAnimation(spell.EffectId)
                         message = GameData.Progress.GetBaseName(.ActorId) & "の" & spell.Name
 
                         Dim sheet As Size = GameData.Images.GetImageSize(animation.ImageKey) 'エフェクト全体
@@ -1946,7 +1946,7 @@ Public Class BattleScreen
     Private Function IsInstantKill(ByVal skillId As Integer) As Boolean
         Dim result As Boolean = False
 
-        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSection21Records()
+        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSkillEffects()
 
         Dim record As StatsRecord
         For Each record In records
@@ -1966,7 +1966,7 @@ Public Class BattleScreen
     Private Function IsWeakness(ByVal skillId As Integer, ByVal element As Integer) As Boolean
         Dim result As Boolean = False
 
-        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSection21Records()
+        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSkillEffects()
 
         Dim record As StatsRecord
         For Each record In records
@@ -2011,7 +2011,7 @@ Public Class BattleScreen
     Private Function CollectStatusEffects(ByVal skillId As Integer, ByVal forEnemy As Boolean) As Microsoft.VisualBasic.Collection
         Dim result As New Microsoft.VisualBasic.Collection
 
-        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSection21Records()
+        Dim records As Microsoft.VisualBasic.Collection = GameData.Index.GetSkillEffects()
 
         Dim record As StatsRecord
         For Each record In records
@@ -2047,7 +2047,7 @@ Public Class BattleScreen
                 For Each member In partyMembers
                     With member
                         If Not .IsAlerted AndAlso .Capacity <> actorId AndAlso .Capacity <> 100 Then
-                            Dim island As IslandRecord = GameData.Index.GetSection9Record(.Capacity)
+                            Dim island As IslandRecord = GameData.Index.GetCrewProfile(.Capacity)
                             If island.Gender = 2 Then
                                 count = count + 1
                             End If
@@ -2060,7 +2060,7 @@ Public Class BattleScreen
                     With member
                         If Not .IsAlerted AndAlso .Capacity <> actorId Then
                             If .Capacity <> 100 Then
-                                Dim island As IslandRecord = GameData.Index.GetSection9Record(.Capacity)
+                                Dim island As IslandRecord = GameData.Index.GetCrewProfile(.Capacity)
                                 If island.Gender = 2 Then
                                     count = count + 1
                                 End If
@@ -2085,7 +2085,7 @@ Public Class BattleScreen
             Case StatKind.Power
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
 
                     Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Attack) / 100)
@@ -2097,7 +2097,7 @@ Public Class BattleScreen
             Case StatKind.Insight
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Hit)
 
                     Dim bonus As Double = GetPlayerEffectTotal(actorId, EffectKind.Critical)
@@ -2117,7 +2117,7 @@ Public Class BattleScreen
             Case StatKind.Guard
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Primary)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                     result = itemValue
                 Else
@@ -2125,7 +2125,7 @@ Public Class BattleScreen
                 End If
                 itemId = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Secondary)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                     result = result + itemValue
                 Else
@@ -2137,7 +2137,7 @@ Public Class BattleScreen
             Case StatKind.Focus
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Weight)
 
                     Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Magic) / 100)
@@ -2154,7 +2154,7 @@ Public Class BattleScreen
 
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     If record.Category = 8 Then '盾　防御力アップ
                         itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                         result = Fix(result * (1 + (itemValue / 100)))
@@ -2175,7 +2175,7 @@ Public Class BattleScreen
             Case StatKind.Agility
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Tertiary)
                 If itemId > 0 Then
-                    Dim record As ShipRecord = GameData.Index.GetSection11Record(itemId)
+                    Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     result = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                 End If
                 If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Dodge) Then
@@ -2296,7 +2296,7 @@ Public Class BattleScreen
 
         If slot < 6 Then
             If actorSkills(column) > 0 Then
-                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
+                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
                 Select Case skill.TargetSide
                     Case 0 '個人
                     Case 1 '味方
@@ -2331,7 +2331,7 @@ Public Class BattleScreen
             End If
         Else
             If actorSkills(column) > 0 Then
-                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(column))
+                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(column))
                 If skill.TargetSide = 2 Then
                     Select Case skill.TargetRange
                         Case 0 '個人
@@ -2421,7 +2421,7 @@ Public Class BattleScreen
                         End If
                         For j As Integer = 1 To 2
                             If actorSkills(j) > 0 Then
-                                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(j))
+                                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(j))
                                 Dim usable As Boolean = False
                                 If skill.TargetSide = 0 Then
                                     If playerSlots(hovered) = currentActor Then
@@ -2452,7 +2452,7 @@ Public Class BattleScreen
 
                         For j As Integer = 1 To 2
                             If actorSkills(j) > 0 Then
-                                Dim skill As Section12Record = GameData.Index.GetSection12Record(actorSkills(j))
+                                Dim skill As Section12Record = GameData.Index.GetSkill(actorSkills(j))
                                 Dim usable As Boolean = False
                                 If skill.TargetSide = 2 Then
                                     If skill.Reach = 0 Then

@@ -265,7 +265,7 @@ Public Class CaveScreen
                     For intSlot As Integer = 0 To 3
                         lngEquipID = GameData.Progress.GetResourceValue(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
                         If lngEquipID > 0 Then
-                            pair = GameData.Index.GetSection7Record(lngEquipID)
+                            pair = GameData.Index.GetEquipmentCategory(lngEquipID)
                             strName = ""
                             lngEntryID = GameData.Player.FindEquippedEntryId(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
                             If lngEntryID > 0 Then
@@ -313,7 +313,7 @@ Public Class CaveScreen
                     End With
                 Next
                 If FLGIdentified Then
-                    ship = GameData.Index.GetSection11Record(GetItemValue(lngSerial, Combatant.CombatValue.Health))
+                    ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.Health))
                     For Each effect As CounterTrio In clItemEffects
                         With effect
                             If .Second = lngSerial Then
@@ -473,7 +473,7 @@ Public Class CaveScreen
                         Case TimeSlot.SlotCategory.SecretBook, TimeSlot.SlotCategory.DiskStone
                             lngLoad += .Energy
                         Case Else
-                            ship = GameData.Index.GetSection11Record(.Health)
+                            ship = GameData.Index.GetItem(.Health)
                             intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
                             lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)
                     End Select
@@ -735,16 +735,16 @@ Public Class CaveScreen
                 Select Case .Kind
                     Case TimeSlot.SlotCategory.DiskStone
                         If Not GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
-                            rec = GameData.Index.GetSection2Record(GameData.Master.GetMarkValue(arrCave.Id, .Health))
+                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetMarkValue(arrCave.Id, .Health))
                             strName = rec.Text & "円盤石"
                         Else
-                            stone = GameData.Index.GetSection1Record(.Health)
+                            stone = GameData.Index.GetDiskStoneEffect(.Health)
                             strName = stone.Text & "の円盤石"
                         End If
                     Case TimeSlot.SlotCategory.SecretBook
                         strName = "秘技書"
                     Case Else
-                        ship = GameData.Index.GetSection11Record(.Health)
+                        ship = GameData.Index.GetItem(.Health)
                         strName = ship.Name
                 End Select
                 strResult = strName
@@ -776,7 +776,7 @@ Public Class CaveScreen
                             clList.Add(rwOther)
                             rwOther = Nothing
                         Case Else
-                            ship = GameData.Index.GetSection11Record(.Health)
+                            ship = GameData.Index.GetItem(.Health)
                             rwEquip = New Row(6)
                             rwEquip.SetCell(0, CStr(0))
                             rwEquip.SetCell(1, GetCaveItemName(.Serial))
@@ -864,35 +864,35 @@ Public Class CaveScreen
         Select Case kind
             Case TimeSlot.SlotCategory.Armor
                 lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 18)
             Case TimeSlot.SlotCategory.DiskStone
                 intEnergy = 5
                 lngItemID = Calc.RandomBetween(1, 29)
             Case TimeSlot.SlotCategory.Helmet
                 lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(4, 17)
             Case TimeSlot.SlotCategory.Shield
                 lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(8, 14)
             Case TimeSlot.SlotCategory.SecretBook
                 intEnergy = 1
             Case TimeSlot.SlotCategory.Weapon
                 lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 15)
             Case TimeSlot.SlotCategory.KeyItem
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = ship.Weight
             Case TimeSlot.SlotCategory.Treasure
                 lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = ship.Weight
             Case TimeSlot.SlotCategory.Material
                 lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intEnergy = ship.Weight
         End Select
     End Sub
@@ -911,7 +911,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Weapon
                 intGood = New Integer() {1, 3, 4, 7, 9}
                 intBad = New Integer() {2, 5, 6, 8}
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -942,7 +942,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Armor
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -982,7 +982,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Helmet
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -1013,7 +1013,7 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Shield
                 intGood = New Integer() {2, 3, 5}
                 intBad = New Integer() {1, 4, 6}
-                ship = GameData.Index.GetSection11Record(lngItemID)
+                ship = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
@@ -1131,7 +1131,7 @@ Public Class CaveScreen
         Dim intGroups As Integer = Calc.RandomBetween(arrCave.Width \ 2, arrCave.Width)
         Dim intSerial As Integer
         Dim intCount As Integer = 0
-        Dim clMonsterList As Collection = GameData.Index.GetSection13Records()
+        Dim clMonsterList As Collection = GameData.Index.GetCaveMonsters()
         Dim intPattern() As Integer
         Dim intLast As Integer
         Dim intPick As Integer
@@ -1476,7 +1476,7 @@ Public Class CaveScreen
                             Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 35)
                             Case TimeSlot.SlotCategory.Weapon
-                                ship = GameData.Index.GetSection11Record(GetItemValue(lngSerial, Combatant.CombatValue.Health))
+                                ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.Health))
                                 Select Case ship.Category
                                     Case 3, 4
                                         FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 37)
@@ -1519,7 +1519,7 @@ Public Class CaveScreen
                 If .IsBlinded AndAlso .Kind <> TimeSlot.SlotCategory.DiskStone Then
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.Treasure
-                            ship = GameData.Index.GetSection11Record(.Health)
+                            ship = GameData.Index.GetItem(.Health)
                             If .IsCursed Then
                                 lngGold = CInt(lngGold + ship.BasePrice * 0.75)
                             ElseIf .IsBroken Then
@@ -1776,7 +1776,7 @@ Public Class CaveScreen
 
         GameData.Books.Play("探検")
 
-        arrCave = GameData.Index.GetSection10Record(CaveID)
+        arrCave = GameData.Index.GetCave(CaveID)
 
         lngDisplayX = arrCave.Width
         lngDisplayY = arrCave.Height
@@ -2208,9 +2208,9 @@ Public Class CaveScreen
             Dim strSelectCard As String = ShowSelect("使用する円盤石を選択してください", clList, "円盤石使用", "ID", False, True)
             If strSelectCard <> "" Then
                 Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.Health), DiskStoneEffect)
-                Dim stone As FlagRecord = GameData.Index.GetSection1Record(CInt(effect))
+                Dim stone As FlagRecord = GameData.Index.GetDiskStoneEffect(CInt(effect))
                 If Not GameData.Master.IsMarkFlagged(arrCave.Id, CInt(effect)) Then
-                    Dim cardName As ShortRecord = GameData.Index.GetSection2Record(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
+                    Dim cardName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
                     cCave.ShowMessage(cardName.Text & "円盤石を割った")
                 Else
                     cCave.ShowMessage(stone.Text & "の円盤石を割った")
@@ -2229,7 +2229,7 @@ Public Class CaveScreen
                 End If
 
                 If Not GameData.Master.IsMarkFlagged(arrCave.Id, CInt(effect)) Then
-                    Dim unknownName As ShortRecord = GameData.Index.GetSection2Record(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
+                    Dim unknownName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
                     GameData.Master.SetMarkFlag(arrCave.Id, CInt(effect))
                     cCave.ShowMessage(unknownName.Text & "円盤石は" & stone.Text & "の円盤石だった")
                 End If
@@ -2288,7 +2288,7 @@ Public Class CaveScreen
                             cCave.ShowMessage("全員が癒された")
                         Case DiskStoneEffect.GainItem
                             Dim lngItemID As Integer = GameData.Player.PickCandidateId(arrCave.Rank)
-                            Dim cfgItem As ShipRecord = GameData.Index.GetSection11Record(lngItemID)
+                            Dim cfgItem As ShipRecord = GameData.Index.GetItem(lngItemID)
                             Dim lngNewItem As Integer = AddItem(TimeSlot.SlotCategory.Treasure, lngItemID, cfgItem.Weight)
                             cCave.ShowMessage(GetCaveItemName(lngNewItem) & "を手に入れた")
                             TakeItem(lngNewItem)
@@ -2319,7 +2319,7 @@ Public Class CaveScreen
                         Case DiskStoneEffect.Transform
                             Dim lngNewItem As Integer
                             Dim lngItemID As Integer = Calc.RandomBetween(1, 325)
-                            Dim cfgItem As ShipRecord = GameData.Index.GetSection11Record(lngItemID)
+                            Dim cfgItem As ShipRecord = GameData.Index.GetItem(lngItemID)
                             Dim newKind As TimeSlot.SlotCategory
                             Select Case cfgItem.Category
                                 Case 1, 2, 3, 4, 5, 6, 7, 8

@@ -208,7 +208,7 @@ Partial Public Class CaveScreen2
         For i As Integer = 0 To Me.clMemberID.Length - 1
             If Me.clMemberID(i) > 0 Then
                 Dim PerData As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(i))
-                ' Carrying capacity is the sum of each member's Slot6, which the detail panel
+                ' Carrying capacity is the sum of each member's ShotRooms, which the detail panel
                 ' shows as 筋力. It is compared against member weight plus supply weight.
                 cpMember += PerData.Slot6
                 MemberWeight += GameData.Player.SumEquippedValue(Me.clMemberID(i))
@@ -226,7 +226,7 @@ Partial Public Class CaveScreen2
         If Me.Selected > 0 AndAlso MemberWeight <= cpMember Then
             ' adIt is set only when at least one slot holds a member.
             If adIt Then
-                Dim iMem As CaveDefinition = GameData.Index.GetSection10Record(Me.Selected)
+                Dim iMem As CaveDefinition = GameData.Index.GetCave(Me.Selected)
                 ' The cave's own cost is added to the supply cost only here, so the money check
                 ' below covers supplies plus cave cost.
                 MemberSpace += GameData.Master.GetRankCost(iMem.Rank)
@@ -287,7 +287,7 @@ Partial Public Class CaveScreen2
         Next
         '持ち物と費用（CanStart と同じ計算）
         Dim HavingItem As New Row(3)
-        Dim MemberSpace As Integer = GameData.Master.GetRankCost(GameData.Index.GetSection10Record(Me.Selected).Rank)
+        Dim MemberSpace As Integer = GameData.Master.GetRankCost(GameData.Index.GetCave(Me.Selected).Rank)
         For i As Integer = 0 To Me.memberSlot.Length - 1
             HavingItem.SetCell(i, Me.memberSlot(i).Value)
             MemberSpace += Me.memberSlot(i).Value * Me.clPerItemUseSpace(i)
@@ -354,7 +354,7 @@ Partial Public Class CaveScreen2
                     ' A resource value of 0 marks a slot this person cannot equip. Otherwise the
                     ' equipped item's name is shown when an equip ID exists.
                     If ItemID > 0 Then
-                        Dim sst As IdLabelPair = GameData.Index.GetSection7Record(ItemID)
+                        Dim sst As IdLabelPair = GameData.Index.GetEquipmentCategory(ItemID)
                         Dim st As String = ""
                         Dim sID As Integer = GameData.Player.FindEquippedEntryId(PerID, CType(i, PartyRoster.ResourceKind))
                         If sID > 0 Then

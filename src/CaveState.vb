@@ -48,7 +48,7 @@ Public Class CaveState
             If placement.Value2 = 0 Then
                 If IsChannelFlagged(ownerId, placement.Value1) = True Then Continue For
 
-                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                Dim item As ItemRecord2 = GameData.Index.GetTradeGood(placement.Value1), category As TextRecord = GameData.Index.GetTradeGoodCategory(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
                 If item.FirstPrerequisiteId = 0 AndAlso item.SecondPrerequisiteId = 0 Then
                     available = True
                 Else
@@ -119,7 +119,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 > 0 Then
-                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category)
+                    Dim item As ItemRecord2 = GameData.Index.GetTradeGood(.Value1), category As TextRecord = GameData.Index.GetTradeGoodCategory(item.Category)
                     listRow = New Row(8)
                     listRow.SetCell(0, item.Name) : If .Value2 > 0 Then listRow.SetCell(1, GetLocaleName(.Value2)) Else listRow.SetCell(1, "")
                     listRow.SetCell(2, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(3, .Value6) : listRow.SetCell(4, item.BasePrice) : listRow.SetCell(5, .Value5) : listRow.SetCell(6, category.Text)
@@ -135,7 +135,7 @@ Public Class CaveState
         Dim result As New ArrayList, listRow As Row
         For Each member As StatBlock2 In partyMembers
             With member
-                Dim record As ExtendedRecord = GameData.Index.GetSection8Record(.Attack)
+                Dim record As ExtendedRecord = GameData.Index.GetIsland(.Attack)
                 listRow = New Row(8)
                 listRow.SetCell(0, record.Name) : listRow.SetCell(1, .Stamina) : listRow.SetCell(2, GetRankBonus(.Luck))
                 listRow.SetCell(3, .Defense) : listRow.SetCell(4, .Speed) : listRow.SetCell(5, .Range) : listRow.SetCell(6, .Morale) : listRow.SetCell(7, .Health)
@@ -181,7 +181,7 @@ Public Class CaveState
         For Each stone As SixSlotState In stones
             With stone
                 If .Value1 = region AndAlso .Value2 = slot Then
-                    stoneId = .Value4 : Dim line As RecordLine = GameData.Index.GetSection15Record(.Value3) : result = line.Label : Exit For
+                    stoneId = .Value4 : Dim line As RecordLine = GameData.Index.GetSeaMonster(.Value3) : result = line.Name : Exit For
                 End If
             End With
         Next
@@ -193,7 +193,7 @@ Public Class CaveState
         For Each talisman As SixSlotStore In talismans
             With talisman
                 If .Value1 = region AndAlso .Value2 = slot Then
-                    talismanId = .Value3 : Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(.Value5) : result = record.Title : Exit For
+                    talismanId = .Value3 : Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(.Value5) : result = record.Name : Exit For
                 End If
             End With
         Next
@@ -205,7 +205,7 @@ Public Class CaveState
         For Each tile As SevenSlotState In tiles
             With tile
                 If .Value4 = level AndAlso .Value5 = grade Then
-                    tileId = .Value1 : Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Value2), caveDef As CaveDefinition = GameData.Index.GetSection10Record(.Value6), record As ExtendedRecord = GameData.Index.GetSection8Record(caveDef.RegionId) : shipId = .Value2
+                    tileId = .Value1 : Dim ship As ShipRecord = GameData.Index.GetItem(.Value2), caveDef As CaveDefinition = GameData.Index.GetCave(.Value6), record As ExtendedRecord = GameData.Index.GetIsland(caveDef.RegionId) : shipId = .Value2
                     result = record.Name & "の" & caveDef.Name & "にあるという" & vbCrLf & ship.Name
                     Exit For
                 End If
@@ -390,7 +390,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value1 = placementId Then
-                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
+                    Dim item As ItemRecord2 = GameData.Index.GetTradeGood(.Value1)
                     result = item.BasePrice * (.Value6 + 1) ^ 2 * 5000
                     Exit For
                 End If
@@ -416,7 +416,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value1 = placementId Then
-                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
+                    Dim item As ItemRecord2 = GameData.Index.GetTradeGood(.Value1)
                     result = item.BasePrice * 2500
                     Exit For
                 End If
@@ -430,7 +430,7 @@ Public Class CaveState
         For Each member As StatBlock2 In partyMembers
             With member
                 If .Attack = ownerId Then
-                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placementId)
+                    Dim item As ItemRecord2 = GameData.Index.GetTradeGood(placementId)
                     Select Case item.Category
                         Case 1 : If item.RequiredTechLevel <= .Defense Then result = True
                         Case 2 : If item.RequiredTechLevel <= .Speed Then result = True
@@ -473,7 +473,7 @@ Public Class CaveState
 
         For Each placement As DeviceState In placements
             If placement.Value2 = 0 Then
-                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                Dim item As ItemRecord2 = GameData.Index.GetTradeGood(placement.Value1), category As TextRecord = GameData.Index.GetTradeGoodCategory(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
                 If item.FirstPrerequisiteId = 0 AndAlso item.SecondPrerequisiteId = 0 Then
                     available = True
                 Else
@@ -534,7 +534,7 @@ Public Class CaveState
         Dim result As New ArrayList, member As StatBlock2 = DirectCast(partyMembers("ID" & ownerId), StatBlock2), threshold As Integer
         For Each placement As DeviceState In placements
             If placement.Value2 = 0 Then
-                Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placement.Value1), category As TextRecord = GameData.Index.GetSection6Record(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
+                Dim item As ItemRecord2 = GameData.Index.GetTradeGood(placement.Value1), category As TextRecord = GameData.Index.GetTradeGoodCategory(item.Category), basePrice As Integer = GetBasePrice(placement.Value1), available As Boolean = False
                 If item.FirstPrerequisiteId = 0 AndAlso item.SecondPrerequisiteId = 0 Then
                     available = True
                 Else
@@ -600,7 +600,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 = ownerId AndAlso .Value6 < 4 Then
-                    item = GameData.Index.GetSection0Record(.Value1) : cost = GetPlacementValue(.Value1)
+                    item = GameData.Index.GetTradeGood(.Value1) : cost = GetPlacementValue(.Value1)
                     listRow = New Row(8)
                     listRow.SetCell(0, 0) : listRow.SetCell(1, item.Name) : listRow.SetCell(2, item.BasePrice) : listRow.SetCell(3, .Value6 + 1) : listRow.SetCell(4, ComputeScaledValue(.Value4, .Value6)) : listRow.SetCell(5, ComputeScaledValue(.Value4, .Value6 + 1))
                     listRow.SetCell(6, .Value5) : listRow.SetCell(7, cost)
@@ -628,7 +628,7 @@ Public Class CaveState
         For Each placement As DeviceState In placements
             With placement
                 If .Value2 = ownerId Then
-                    item = GameData.Index.GetSection0Record(.Value1) : listRow = New Row(2)
+                    item = GameData.Index.GetTradeGood(.Value1) : listRow = New Row(2)
                     listRow.SetCell(0, .Value1) : listRow.SetCell(1, .Value5) : listRow.SetCell(2, item.BasePrice)
                     result.Add(listRow)
                 End If
@@ -702,7 +702,7 @@ Public Class CaveState
         For Each channel As ChannelSet In markCounts
             With channel
                 If .Value2 = ownerId AndAlso .Value4 > 0 Then
-                    item = GameData.Index.GetSection0Record(.Value3) : category = GameData.Index.GetSection6Record(item.Category) : listRow = New Row(5)
+                    item = GameData.Index.GetTradeGood(.Value3) : category = GameData.Index.GetTradeGoodCategory(item.Category) : listRow = New Row(5)
                     listRow.SetCell(0, GetPlacementName(.Value3)) : listRow.SetCell(1, GetLocaleName(GetPlacementState(.Value3))) : listRow.SetCell(2, .Value4) : listRow.SetCell(3, ComputeDistanceFactor(.Value3, ownerId)) : listRow.SetCell(4, category.Text) : listRow.SetCell(5, .Value3)
                     result.Add(listRow)
                 End If
@@ -723,7 +723,7 @@ Public Class CaveState
     Public Function GetPlacementName(ByVal placementId As Integer) As String
         Dim result As String
         Try
-            Dim item As ItemRecord2 = GameData.Index.GetSection0Record(placementId)
+            Dim item As ItemRecord2 = GameData.Index.GetTradeGood(placementId)
             result = item.Name
         Catch ex As Exception
             result = ""
@@ -739,15 +739,15 @@ Public Class CaveState
     End Function
 
     Public Function ComputeDistanceFactor(ByVal placementId As Integer, ByVal targetId As Integer) As Integer
-        Dim result As Integer = 0, distance As Long, target As ExtendedRecord = GameData.Index.GetSection8Record(targetId)
+        Dim result As Integer = 0, distance As Long, target As ExtendedRecord = GameData.Index.GetIsland(targetId)
         For Each placement As DeviceState In placements
             With placement
                 If .Value1 = placementId Then
-                    Dim owner As ExtendedRecord = GameData.Index.GetSection8Record(.Value2)
-                    Dim dx As Long = Math.Abs(target.Attr17 - owner.Attr17), dy As Long = Math.Abs(target.Attr18 - owner.Attr18)
+                    Dim owner As ExtendedRecord = GameData.Index.GetIsland(.Value2)
+                    Dim dx As Long = Math.Abs(target.MapX - owner.MapX), dy As Long = Math.Abs(target.MapY - owner.MapY)
                     distance = System.Math.Sqrt(System.Math.Pow(dx, 2) + System.Math.Pow(dy, 2))
                     Dim squared As Long = System.Math.Pow(distance, 2), spread As Double = squared / 100000, factor As Double = distance / 350 * (1 + spread / 100)
-                    Dim item As ItemRecord2 = GameData.Index.GetSection0Record(.Value1)
+                    Dim item As ItemRecord2 = GameData.Index.GetTradeGood(.Value1)
                     Select Case GameData.Text.PlayType
                         Case 0 : factor *= 3
                         Case 1 : factor *= 2
@@ -908,7 +908,7 @@ Public Class CaveState
     End Function
 
     Public Function GetLocaleName(ByVal ownerId As Integer) As String
-        Dim result As String, record As ExtendedRecord = GameData.Index.GetSection8Record(ownerId)
+        Dim result As String, record As ExtendedRecord = GameData.Index.GetIsland(ownerId)
         result = record.Name
         Return result
     End Function
@@ -945,7 +945,7 @@ Public Class CaveState
 
     Public Function GetRegionMarks(ByVal regionId As Integer) As ArrayList
         Dim result As New ArrayList, listRow As Row, shipId As Integer, ship As ShipRecord
-        Dim caves As Collection = GameData.Index.GetSection10Records()
+        Dim caves As Collection = GameData.Index.GetCaves()
 
         For Each caveDef As CaveDefinition In caves
             With caveDef
@@ -955,7 +955,7 @@ Public Class CaveState
                     If GameData.Text.ContainsTownTarget(.Id) = True Then
                         shipId = GameData.Text.GetTargetValue(.Id)
                         If shipId > 0 AndAlso GameData.Player.HasItemEntry(shipId) = False Then
-                            ship = GameData.Index.GetSection11Record(shipId) : listRow.SetCell(4, ship.Name)
+                            ship = GameData.Index.GetItem(shipId) : listRow.SetCell(4, ship.Name)
                         Else
                             listRow.SetCell(4, "")
                         End If
@@ -1140,7 +1140,7 @@ Public Class CaveState
         Dim levels() As Integer = Calc.Shuffle(Calc.Sequence(1, 20), seeds(5))
 
         For shipId As Integer = 326 To 415 'AからEタイプの洞窟データの初期化
-            Dim ship As ShipRecord = GameData.Index.GetSection11Record(shipId) : tile = New SevenSlotState("ID" & shipId)
+            Dim ship As ShipRecord = GameData.Index.GetItem(shipId) : tile = New SevenSlotState("ID" & shipId)
             With tile
                 .Value2 = shipId : .Value1 = shipId - 325 : .Value5 = ship.Rank
                 Select Case .Value5
@@ -1155,7 +1155,7 @@ Public Class CaveState
 
         For itemId As Integer = 1 To 100
             placement = New DeviceState("ID" & itemId)
-            Dim item As ItemRecord2 = GameData.Index.GetSection0Record(itemId)
+            Dim item As ItemRecord2 = GameData.Index.GetTradeGood(itemId)
             With placement
                 .Value1 = itemId : .Value2 = 0 : .Flag = False : .Value4 = item.BaseOutput
             End With
@@ -1172,13 +1172,13 @@ Public Class CaveState
         Next
 
         If seed = 0 Then
-            Dim records As Collection = GameData.Index.GetSection8Records()
+            Dim records As Collection = GameData.Index.GetIslands()
             For Each record As ExtendedRecord In records
                 With record
-                    member = New StatBlock2("ID" & .Id) : member.Attack = .Id : member.Defense = .Attr3 : member.Speed = .Attr4 : member.Range = .Attr5
-                    member.Morale = .Attr6 : member.Health = .Attr7 : member.Armor = .Attr8 : member.Accuracy = .Attr9 : member.Evasion = .Attr10 : member.Training = .Attr11 : member.Supply = .Attr12
+                    member = New StatBlock2("ID" & .Id) : member.Attack = .Id : member.Defense = .FloraFaunaTechnology : member.Speed = .FoodProcessingTechnology : member.Range = .MineralTechnology
+                    member.Morale = .JewelryTechnology : member.Health = .MetalworkingTechnology : member.Armor = .FloraFaunaAptitude : member.Accuracy = .FoodProcessingAptitude : member.Evasion = .MineralAptitude : member.Training = .JewelryAptitude : member.Supply = .MetalworkingAptitude
                     member.Stamina = 0
-                    partyMembers.Add(member, "ID" & member.Attack) : SetPlacementState(.Attr2, .Id) : RaisePlacementCap(.Attr2, 100)
+                    partyMembers.Add(member, "ID" & member.Attack) : SetPlacementState(.SpecialtyGoodId, .Id) : RaisePlacementCap(.SpecialtyGoodId, 100)
                 End With
             Next
             GameData.CurrentVoyage.InitializeSquad(0, voyageName)
@@ -1200,7 +1200,7 @@ Public Class CaveState
         End If
 
         Dim markSeeds() As Integer = Calc.RandomInts(100, 1, 10000000, If(seed = 0, 10000001, seed)) '円盤石の初期化
-        Dim caves As Collection = GameData.Index.GetSection10Records() : Dim effects() As Integer, values() As Integer
+        Dim caves As Collection = GameData.Index.GetCaves() : Dim effects() As Integer, values() As Integer
 
         For Each caveDef As CaveDefinition In caves
             With caveDef
@@ -1232,7 +1232,7 @@ Public Class CaveState
         Dim levels() As Integer = Calc.Shuffle(Calc.Sequence(1, 20), seeds(5))
 
         For shipId As Integer = 336 To 415
-            Dim ship As ShipRecord = GameData.Index.GetSection11Record(shipId) : tile = DirectCast(tiles("ID" & (shipId - 325)), SevenSlotState)
+            Dim ship As ShipRecord = GameData.Index.GetItem(shipId) : tile = DirectCast(tiles("ID" & (shipId - 325)), SevenSlotState)
             With tile
                 Select Case .Value5
                     Case 1
@@ -1278,7 +1278,7 @@ Public Class CaveState
         For Each entry As Mark In marks
             With entry
                 If .gsj = caveId AndAlso .gsk <> 13 AndAlso .gsm = True Then
-                    flag = GameData.Index.GetSection1Record(.gsk) : listRow = New Row(3)
+                    flag = GameData.Index.GetDiskStoneEffect(.gsk) : listRow = New Row(3)
                     listRow.SetCell(0, 0) : listRow.SetCell(1, flag.Text & "の円盤石") : listRow.SetCell(2, GetTalismanEffectText(.gsk))
                     listRow.SetCell(3, .gsk)
                     result.Add(listRow)

@@ -21,14 +21,14 @@ Public Class ElevenFieldRecord
     Public Enum RecordField
         Id = 1
         Column2 = 3
-        Column3 = 4
-        Column4 = 5
-        Column5 = 6
-        Column6 = 7
-        Column7 = 8
-        Column8 = 9
-        Column9 = 10
-        Column10 = 11
+        Level = 4
+        ShipTypeId = 5
+        CannonId = 6
+        Cannons = 7
+        CrewRooms = 8
+        ShotRooms = 9
+        GunnerySkill = 10
+        BoardingSkill = 11
     End Enum
     ''' <summary>
     ''' Needs at least eleven fields or indexing throws, and later ones are ignored. A comma in the
@@ -54,7 +54,7 @@ Public Class ElevenFieldRecord
             Return 素材Index
         End Get
     End Property
-    Public ReadOnly Property Title() As String
+    Public ReadOnly Property Name() As String
         Get
             Return 個数
         End Get
@@ -64,42 +64,42 @@ Public Class ElevenFieldRecord
             Return 雇用条件1
         End Get
     End Property
-    Public ReadOnly Property Column3() As Integer
+    Public ReadOnly Property Level() As Integer
         Get
             Return 雇用条件2
         End Get
     End Property
-    Public ReadOnly Property Column4() As Integer
+    Public ReadOnly Property ShipTypeId() As Integer
         Get
             Return 雇用条件3
         End Get
     End Property
-    Public ReadOnly Property Column5() As Integer
+    Public ReadOnly Property CannonId() As Integer
         Get
             Return 雇用条件4
         End Get
     End Property
-    Public ReadOnly Property Column6() As Integer
+    Public ReadOnly Property Cannons() As Integer
         Get
             Return 雇用条件5
         End Get
     End Property
-    Public ReadOnly Property Column7() As Integer
+    Public ReadOnly Property CrewRooms() As Integer
         Get
             Return 雇用条件6
         End Get
     End Property
-    Public ReadOnly Property Column8() As Integer
+    Public ReadOnly Property ShotRooms() As Integer
         Get
             Return 雇用条件7
         End Get
     End Property
-    Public ReadOnly Property Column9() As Integer
+    Public ReadOnly Property GunnerySkill() As Integer
         Get
             Return 雇用条件8
         End Get
     End Property
-    Public ReadOnly Property Column10() As Integer
+    Public ReadOnly Property BoardingSkill() As Integer
         Get
             Return 雇用条件9
         End Get
@@ -115,21 +115,21 @@ Public Class ElevenFieldRecord
                 結果値 = 素材Index
             Case RecordField.Column2
                 結果値 = 雇用条件1
-            Case RecordField.Column3
+            Case RecordField.Level
                 結果値 = 雇用条件2
-            Case RecordField.Column4
+            Case RecordField.ShipTypeId
                 結果値 = 雇用条件3
-            Case RecordField.Column5
+            Case RecordField.CannonId
                 結果値 = 雇用条件4
-            Case RecordField.Column6
+            Case RecordField.Cannons
                 結果値 = 雇用条件5
-            Case RecordField.Column7
+            Case RecordField.CrewRooms
                 結果値 = 雇用条件6
-            Case RecordField.Column8
+            Case RecordField.ShotRooms
                 結果値 = 雇用条件7
-            Case RecordField.Column9
+            Case RecordField.GunnerySkill
                 結果値 = 雇用条件8
-            Case RecordField.Column10
+            Case RecordField.BoardingSkill
                 結果値 = 雇用条件9
         End Select
 

@@ -3,32 +3,32 @@
 ''' </summary>
 Public Class EnemyFleet
     ''' <summary>海賊ID</summary>
-    Public Property gtw As Integer
+    Public Property Id As Integer
     ''' <summary>大砲ID</summary>
-    Public Property gtx As Integer
+    Public Property CannonId As Integer
     ''' <summary>一斉射撃の門数</summary>
-    Public Property gty As Integer
+    Public Property Cannons As Integer
     ''' <summary>船員数</summary>
-    Public Property gtz As Integer
+    Public Property Crew As Integer
     ''' <summary>砲弾数</summary>
-    Public Property gua As Integer
-    Public Property gub As Integer
+    Public Property Shots As Integer
+    Public Property GunnerySkill As Integer
     ''' <summary>白兵戦の強さ</summary>
-    Public Property guc As Integer
+    Public Property BoardingSkill As Integer
     ''' <summary>船体の耐久</summary>
-    Public Property gud As Integer
+    Public Property Durability As Integer
     ''' <summary>大砲のレベル</summary>
-    Public Property gue As Integer
+    Public Property CannonPower As Integer
     ''' <summary>船体の最大耐久</summary>
-    Public Property guf As Integer
-    Public Property gug As Integer
+    Public Property Handling As Integer
+    Public Property Level As Integer
     ''' <summary>船種ID</summary>
-    Public Property guh As Integer
-    Public Property gui As Integer
+    Public Property ShipTypeId As Integer
+    Public Property InjuredCrew As Integer
     ''' <summary>船名</summary>
-    Public Property guj As String
+    Public Property Name As String
 
     Public Sub New(ByVal キー As String, ByVal 船名 As String)
-        guj = 船名
+        Name = 船名
     End Sub
 End Class

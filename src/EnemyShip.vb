@@ -3,19 +3,19 @@
 ''' </summary>
 Public Class EnemyShip
     ''' <summary>魔物ID</summary>
-    Public Property guk As Integer
+    Public Property Id As Integer
     ''' <summary>HP</summary>
-    Public Property gul As Integer
+    Public Property HitPoints As Integer
     ''' <summary>攻撃力</summary>
-    Public Property gum As Integer
+    Public Property Attack As Integer
     ''' <summary>回避</summary>
-    Public Property gun As Integer
+    Public Property Evasion As Integer
     ''' <summary>名前 (画像のキー)</summary>
-    Public Property guo As String
+    Public Property Name As String
     ''' <summary>攻撃の型</summary>
-    Public Property gup As Integer
+    Public Property SizeClass As Integer
 
     Public Sub New(ByVal 名前 As String)
-        guo = 名前
+        Name = 名前
     End Sub
 End Class

@@ -130,7 +130,7 @@ Public Class EquipmentManager
         Dim result As Integer = 0
 
         candidates = New Collection
-        For Each item As ShipRecord In GameData.Index.GetSection11Records()
+        For Each item As ShipRecord In GameData.Index.GetItems()
             With item
                 If .Category = 15 Then
                     If .Rank <= level Then
@@ -163,7 +163,7 @@ Public Class EquipmentManager
         Dim matched As Boolean
 
         candidates = New Collection
-        For Each item As ShipRecord In GameData.Index.GetSection11Records()
+        For Each item As ShipRecord In GameData.Index.GetItems()
             With item
                 matched = False
                 Select Case .Category
@@ -220,7 +220,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 Dim isNew As Boolean
-                Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
+                Dim item As ShipRecord = GameData.Index.GetItem(.gsp)
 
                 isNew = True
                 If item.Category = 16 Then
@@ -264,7 +264,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     total += ComputeStatValue(item, .gsn, StatKind.Price)
                 End If
             End With
@@ -280,7 +280,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
@@ -308,7 +308,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
@@ -335,7 +335,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gsn = entryId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             result = ""
@@ -376,7 +376,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
@@ -417,7 +417,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If entry.gsn = entryId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     result = ComputeStatValue(item, .gsn, stat)
 
                     Exit For
@@ -434,7 +434,7 @@ Public Class EquipmentManager
         For Each entry In items
             With entry
                 If .gsn = entryId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     name = item.Name
                     attack = ComputeStatValue(item, .gsn, StatKind.Attack)
                     price = ComputeStatValue(item, .gsn, StatKind.Price)
@@ -451,7 +451,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = ownerId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     Select Case item.Category
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
@@ -490,7 +490,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gsn = entryId Then
-                    item = GameData.Index.GetSection11Record(.gsp)
+                    item = GameData.Index.GetItem(.gsp)
                     Select Case item.Category
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
@@ -542,7 +542,7 @@ Public Class EquipmentManager
             With other
                 If .gso = ownerId Then
                     If .gsn <> currentId Then
-                        Dim otherItem As ShipRecord = GameData.Index.GetSection11Record(.gsp)
+                        Dim otherItem As ShipRecord = GameData.Index.GetItem(.gsp)
                         total = total + ComputeStatValue(otherItem, .gsn, StatKind.Price)
                     End If
                 End If
@@ -552,7 +552,7 @@ Public Class EquipmentManager
         For Each candidate As ItemEntry In items
             With candidate
                 If .gsn = entryId Then
-                    Dim candidateItem As ShipRecord = GameData.Index.GetSection11Record(.gsp)
+                    Dim candidateItem As ShipRecord = GameData.Index.GetItem(.gsp)
                     '残りの魔力が足りているかどうかを見る
                     If budget >= total + ComputeStatValue(candidateItem, .gsn, StatKind.Price) Then
                         result = True
@@ -589,7 +589,7 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 If .gso = 0 Then
-                    Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
+                    Dim item As ShipRecord = GameData.Index.GetItem(.gsp)
                     Dim attack As Integer = ComputeStatValue(item, .gsn, StatKind.Attack)
                     Dim price As Integer = ComputeStatValue(item, .gsn, StatKind.Price)
                     Dim weight As Integer = 0
@@ -736,8 +736,8 @@ Public Class EquipmentManager
         Dim result As String = ""
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
-            Dim material As ShipRecord = GameData.Index.GetSection11Record(materialId)
+            Dim item As ShipRecord = GameData.Index.GetItem(entry.gsp)
+            Dim material As ShipRecord = GameData.Index.GetItem(materialId)
             Dim affixId As Integer = material.Id + GameData.Text.CurrentIsland + GameData.Text.Seed + FindEntryIdByItem(materialId)
             Dim range As Integer = 0
             Dim chance As Integer = 0
@@ -837,7 +837,7 @@ Public Class EquipmentManager
         Dim result As String = ""
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetItem(entry.gsp)
             Select Case item.Category
                 Case 1, 2, 3, 4, 5, 6, 7, 8
                     Select Case affixId
@@ -911,7 +911,7 @@ Public Class EquipmentManager
         index = 0
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.GetSection11Record(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetItem(entry.gsp)
             For Each affix As CounterTrio In affixes
                 With affix
                     If .Second = entryId Then
@@ -1230,7 +1230,7 @@ Public Class EquipmentManager
     Public Function GetCategoryName(ByVal categoryId As Integer) As String
         Dim result As String = ""
         Dim categories As Collection
-        categories = GameData.Index.GetSection7Records()
+        categories = GameData.Index.GetEquipmentCategories()
         For Each pair As IdLabelPair In categories
             With pair
                 If .Id = categoryId Then
@@ -1245,7 +1245,7 @@ Public Class EquipmentManager
     Public Function GetEquipableJobs(ByVal categoryId As Integer) As String
         Dim jobs As Collection
         Dim result As String = "装備可能職種"
-        jobs = GameData.Index.GetSection4Records()
+        jobs = GameData.Index.GetJobs()
         For Each job As StatBlock3 In jobs
             Dim canEquip As Boolean
             With job
@@ -1294,7 +1294,7 @@ Public Class EquipmentManager
 
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.GetSection11Record(.gsp)
+                item = GameData.Index.GetItem(.gsp)
                 If .gso = 0 AndAlso item.Category <> 17 Then
                     result = ComputeStatValue(item, .gsn, StatKind.Critical)
                     Exit For
@@ -1315,7 +1315,7 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.GetSection11Record(.gsp)
+                item = GameData.Index.GetItem(.gsp)
                 If .gso = 0 AndAlso item.Category <> 17 Then
                     newRow = New Row(8)
                     newRow.SetCell(0, 0)
@@ -1340,7 +1340,7 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.GetSection11Record(.gsp)
+                item = GameData.Index.GetItem(.gsp)
                 If .gso = 0 AndAlso ComputeStatValue(item, .gsn, StatKind.Durability) > 0 Then
                     newRow = New Row(8)
                     newRow.SetCell(0, 0)
@@ -1364,7 +1364,7 @@ Public Class EquipmentManager
         Dim newRow As Row
         For Each entry As ItemEntry In items
             With entry
-                Dim item As ShipRecord = GameData.Index.GetSection11Record(.gsp)
+                Dim item As ShipRecord = GameData.Index.GetItem(.gsp)
                 If item.Category = 16 Then
                     Dim found As Boolean = False
                     For Each existing As Row In rows
@@ -1406,7 +1406,7 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each current In items
             With current
-                item = GameData.Index.GetSection11Record(.gsp)
+                item = GameData.Index.GetItem(.gsp)
                 If item.Category = itemType AndAlso .gsn <> excludeId Then
                     newRow = New Row(6)
                     rows.Add(newRow)

@@ -110,7 +110,7 @@ Partial Public Class FormationScreen
 
     Private Sub checkcanchangeFighter()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        If GameData.Progress.CountJoined() = 0 OrElse stats.Stat1 = 0 Then
+        If GameData.Progress.CountJoined() = 0 OrElse stats.ShipTypeId = 0 Then
             Me.cSubList2(2).Active = False
         Else
             Me.cSubList2(2).Active = True
@@ -344,7 +344,7 @@ Partial Public Class FormationScreen
                 itd = GameData.Progress.GetResourceValue(cpid, CType(cpart, PartyRoster.ResourceKind))
 
                 If itd > 0 Then
-                    Dim ird As IdLabelPair = GameData.Index.GetSection7Record(itd)
+                    Dim ird As IdLabelPair = GameData.Index.GetEquipmentCategory(itd)
                     Calc.DrawText(gr, buki(cpart) & "(" & ird.Label & ")", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                     name = ""
@@ -360,7 +360,7 @@ Partial Public Class FormationScreen
 
                         Select Case cpart
                             Case 0 '武器
-                                Dim itda As ShipRecord = GameData.Index.GetSection11Record(GameData.Player.GetItemIdOfEntry(weight))
+                                Dim itda As ShipRecord = GameData.Index.GetItem(GameData.Player.GetItemIdOfEntry(weight))
                                 Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Hit)
 
                                 If tmp9 = 0 Then tmp9 = 2 Else tmp9 = 2 + tmp9 * 3
@@ -399,7 +399,7 @@ Partial Public Class FormationScreen
 
                 Dim ci As StatBlock = GameData.Progress.GetSailor(cpid)
 
-                Dim si As StatBlock3 = GameData.Index.GetSection4Record(ci.Slot2)
+                Dim si As StatBlock3 = GameData.Index.GetJob(ci.Slot2)
 
                 Dim job As String = ""
                 If cpid = 100 Then

@@ -444,7 +444,7 @@ Module GameData
                     ' text that is not a number.
                     If .Cell(i) = "" Then Continue For
                     If IsNumeric(.Cell(i)) = False Then Continue For
-                    With Index.GetSection0Record(CInt(.Cell(i)))
+                    With Index.GetTradeGood(CInt(.Cell(i)))
                         ' The icon is looked up by the record's Name, so every such name needs a
                         ' matching key in Images.
                         g.DrawImage(Images.GetImage(.Name), r2.Left + 6 + (i - 7) * 60, r2.Top + 98, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
@@ -460,38 +460,38 @@ Module GameData
             Dim ss As PlayerStats = CurrentVoyage.GetConfig
             ' A SkillId of zero or below means there is no ship. The panel then shows only the red
             ' message, and no ship record is looked up.
-            If ss.Stat1 > 0 Then
+            If ss.ShipTypeId > 0 Then
                 ' Ship figures below come from the record selected by SkillId, combined with
                 ' multipliers kept in the ship's PlayerStats.
-                Dim sss As ProfileRecord = Index.GetSection3Record(ss.Stat1)
-                Calc.DrawText(g, ss.Label & "(" & sss.Text & ")", d, New RectangleF(r3.Left + 20, r3.Top + 10, 240, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)      '船名
-                Calc.DrawText(g, CStr(sss.Value8), d, New RectangleF(r3.Left + 45, r3.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '価格
-                Calc.DrawText(g, CStr(sss.Value7), d, New RectangleF(r3.Left + 135, r3.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '耐久
-                ' Crew is shown as current over required, Stat10 over Value4, with no multiplier,
+                Dim sss As ProfileRecord = Index.GetShipType(ss.ShipTypeId)
+                Calc.DrawText(g, ss.ShipName & "(" & sss.Name & ")", d, New RectangleF(r3.Left + 20, r3.Top + 10, 240, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)      '船名
+                Calc.DrawText(g, CStr(sss.Speed), d, New RectangleF(r3.Left + 45, r3.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '価格
+                Calc.DrawText(g, CStr(sss.Handling), d, New RectangleF(r3.Left + 135, r3.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '耐久
+                ' Crew is shown as current over required, Durability over MaxDurability, with no multiplier,
                 ' unlike the food, cargo, shot and consumption figures below.
-                Calc.DrawText(g, ss.Stat10 & "/" & sss.Value4, d, New RectangleF(r3.Left + 215, r3.Top + 50, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)        '船員
+                Calc.DrawText(g, ss.Durability & "/" & sss.MaxDurability, d, New RectangleF(r3.Left + 215, r3.Top + 50, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)        '船員
                 ' & binds looser than *, so the capacity is multiplied before the text is joined.
-                ' For example Stat7 = 40, Value11 = 100 and TargetSide = 2 show "40/200".
-                Calc.DrawText(g, ss.Stat7 & "/" & sss.Value11 * ss.Stat4, d, New RectangleF(r3.Left + 30, r3.Top + 80, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '食料
+                ' For example Crew = 40, CrewPerRoom = 100 and TargetSide = 2 show "40/200".
+                Calc.DrawText(g, ss.Crew & "/" & sss.CrewPerRoom * ss.CrewRooms, d, New RectangleF(r3.Left + 30, r3.Top + 80, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '食料
 
 
 
                 ' A EffectKind of zero or below draws "大砲なし" with a count of 0, but the cannon capacity
-                ' Value6 is still shown.
-                If ss.Stat2 > 0 Then
-                    Dim ssss As Territory = Index.GetSection5Record(ss.Stat2)
+                ' MaxCannons is still shown.
+                If ss.CannonId > 0 Then
+                    Dim ssss As Territory = Index.GetCannon(ss.CannonId)
 
-                    Calc.DrawText(g, ssss.Name & " " & ss.Stat11 & "/" & sss.Value6, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
+                    Calc.DrawText(g, ssss.Name & " " & ss.Cannons & "/" & sss.MaxCannons, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 Else
-                    Calc.DrawText(g, "大砲なし 0/" & sss.Value6, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
+                    Calc.DrawText(g, "大砲なし 0/" & sss.MaxCannons, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 End If
-                ' Cargo is TotalTroops over Value12 times TargetRange. For example Value12 = 50 and
+                ' Cargo is TotalTroops over CargoPerRoom times TargetRange. For example CargoPerRoom = 50 and
                 ' TargetRange = 3 give a limit of 150.
-                Calc.DrawText(g, CurrentVoyage.TotalTroops & "/" & sss.Value12 * ss.Stat5, d, New RectangleF(r3.Left + 25, r3.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
+                Calc.DrawText(g, CurrentVoyage.TotalTroops & "/" & sss.CargoPerRoom * ss.CargoRooms, d, New RectangleF(r3.Left + 25, r3.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
                 ' Shot and food use (the next line) are drawn as the product alone, with no
                 ' current value in front.
-                Calc.DrawText(g, CStr(sss.Value13 * ss.Stat6), d, New RectangleF(r3.Left + 135, r3.Top + 108, 60, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '弾数
-                Calc.DrawText(g, CStr(sss.Value10 * ss.Stat3), d, New RectangleF(r3.Left + 215, r3.Top + 108, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '消費食料
+                Calc.DrawText(g, CStr(sss.ShotsPerRoom * ss.ShotRooms), d, New RectangleF(r3.Left + 135, r3.Top + 108, 60, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '弾数
+                Calc.DrawText(g, CStr(sss.FoodPerRoom * ss.FoodRooms), d, New RectangleF(r3.Left + 215, r3.Top + 108, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '消費食料
             Else
                 Calc.DrawText(g, "船がありません", d, New RectangleF(r3.Left + 20, r3.Top + 10, 240, 30), Color.Red, StringAlignment.Center, StringAlignment.Center, False)
             End If

@@ -116,18 +116,18 @@ Public Class GameDataLoader
         ' CRLF is turned into CR first, so both CRLF and bare CR breaks give one line each. A bare
         ' LF is not a separator and stays inside the line passed to Parse.
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ItemRecord2
 
         ' Two lines with the same key value make Collection.Add throw ArgumentException, which
         ' stops the load at this section.
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
+        For マジックナンバー As Integer = 0 To lines.Count - 1
             ' Empty lines, such as the one after a trailing line break, make no record. Lines
             ' holding only spaces are still parsed.
-            If TextOut(マジックナンバー) <> "" Then
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ItemRecord2
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 冒険者ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -137,14 +137,14 @@ Public Class GameDataLoader
     Private Sub 職業ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As FlagRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New FlagRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 職業ID.Add(宣言用Class, "ID" & 宣言用Class.Number, )
                 宣言用Class = Nothing
             End If
@@ -154,14 +154,14 @@ Public Class GameDataLoader
     Private Sub 戦闘スキルID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ShortRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ShortRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 戦闘スキルID.Add(宣言用Class, "ID" & 宣言用Class.Number, )
                 宣言用Class = Nothing
             End If
@@ -171,15 +171,15 @@ Public Class GameDataLoader
     Private Sub 補助スキルID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ProfileRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ProfileRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
-                補助スキルID.Add(宣言用Class, "ID" & 宣言用Class.Value1, )
+                宣言用Class.Parse(lines(マジックナンバー))
+                補助スキルID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
         Next
@@ -188,14 +188,14 @@ Public Class GameDataLoader
     Private Sub 特質ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As StatBlock3
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New StatBlock3
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 特質ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -205,14 +205,14 @@ Public Class GameDataLoader
     Private Sub エンブレムID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As Territory
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New Territory
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 エンブレムID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -222,14 +222,14 @@ Public Class GameDataLoader
     Private Sub 武器カテゴリID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As TextRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New TextRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 武器カテゴリID.Add(宣言用Class, "ID" & 宣言用Class.Number, )
                 宣言用Class = Nothing
             End If
@@ -239,14 +239,14 @@ Public Class GameDataLoader
     Private Sub 防具カテゴリID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As IdLabelPair
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New IdLabelPair
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 防具カテゴリID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -256,14 +256,14 @@ Public Class GameDataLoader
     Private Sub 消耗品カテゴリID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ExtendedRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ExtendedRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 消耗品カテゴリID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -273,14 +273,14 @@ Public Class GameDataLoader
     Private Sub あいてむID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As IslandRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New IslandRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 あいてむID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -290,14 +290,14 @@ Public Class GameDataLoader
     Private Sub 武器ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As CaveDefinition
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New CaveDefinition
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 武器ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -307,14 +307,14 @@ Public Class GameDataLoader
     Private Sub 鎧ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ShipRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ShipRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 鎧ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -324,14 +324,14 @@ Public Class GameDataLoader
     Private Sub 盾ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As Section12Record
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New Section12Record
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 盾ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -341,14 +341,14 @@ Public Class GameDataLoader
     Private Sub 頭ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As WideRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New WideRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 頭ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -358,14 +358,14 @@ Public Class GameDataLoader
     Private Sub 腕ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ElevenFieldRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ElevenFieldRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 腕ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -375,16 +375,16 @@ Public Class GameDataLoader
     Private Sub 足ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As MetricSet
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
+        For マジックナンバー As Integer = 0 To lines.Count - 1
             ' These records are added without a key, so they can only be reached by 1-based
             ' position or For Each. An "ID" & n lookup on this collection throws.
-            If TextOut(マジックナンバー) <> "" Then
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New MetricSet
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 足ID.Add(宣言用Class, , , )
                 宣言用Class = Nothing
             End If
@@ -394,15 +394,15 @@ Public Class GameDataLoader
     Private Sub 指ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As RecordLine
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New RecordLine
-                宣言用Class.Parse(TextOut(マジックナンバー))
-                指ID.Add(宣言用Class, "ID" & 宣言用Class.Index, )
+                宣言用Class.Parse(lines(マジックナンバー))
+                指ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
         Next
@@ -411,14 +411,14 @@ Public Class GameDataLoader
     Private Sub 消耗品ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As Section17Record
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New Section17Record
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 消耗品ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -428,14 +428,14 @@ Public Class GameDataLoader
     Private Sub 戦闘効果ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As ItemRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New ItemRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 戦闘効果ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -445,14 +445,14 @@ Public Class GameDataLoader
     Private Sub 地域ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As HeaderRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New HeaderRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 地域ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -462,14 +462,14 @@ Public Class GameDataLoader
     Private Sub 国ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As Section20Record
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
-            If TextOut(マジックナンバー) <> "" Then
+        For マジックナンバー As Integer = 0 To lines.Count - 1
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New Section20Record
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 国ID.Add(宣言用Class, "ID" & 宣言用Class.Id, )
                 宣言用Class = Nothing
             End If
@@ -479,16 +479,16 @@ Public Class GameDataLoader
     Private Sub 場所ID時の文字列読み込み(ByVal 読み込む文字列 As String)
 
         Dim CrText As String = 読み込む文字列.Replace(vbCrLf, vbCr)
-        Dim TextOut() As String = CrText.Split(vbCr)
+        Dim lines() As String = CrText.Split(vbCr)
 
         Dim 宣言用Class As StatsRecord
 
-        For マジックナンバー As Integer = 0 To TextOut.Count - 1
+        For マジックナンバー As Integer = 0 To lines.Count - 1
             ' Added without a key, like the 足ID section. These records can only be reached by
             ' position or For Each, never by an "ID" key.
-            If TextOut(マジックナンバー) <> "" Then
+            If lines(マジックナンバー) <> "" Then
                 宣言用Class = New StatsRecord
-                宣言用Class.Parse(TextOut(マジックナンバー))
+                宣言用Class.Parse(lines(マジックナンバー))
                 場所ID.Add(宣言用Class, , , )
                 宣言用Class = Nothing
             End If
@@ -500,79 +500,79 @@ Public Class GameDataLoader
     ''' Each getter returns the live collection itself. Anything a caller adds or removes changes
     ''' what later lookups and getters see.
     ''' </summary>
-    Public Function GetSection0Records() As Collection
+    Public Function GetTradeGoods() As Collection
         Return Me.冒険者ID
     End Function
-    Public Function GetSection1Records() As Collection
+    Public Function GetDiskStoneEffects() As Collection
         Return Me.職業ID
     End Function
-    Public Function GetSection2Records() As Collection
+    Public Function GetDiskStoneNames() As Collection
         Return Me.戦闘スキルID
     End Function
-    Public Function GetSection3Records() As Collection
+    Public Function GetShipTypes() As Collection
         Return Me.補助スキルID
     End Function
-    Public Function GetSection4Records() As Collection
+    Public Function GetJobs() As Collection
         Return Me.特質ID
     End Function
-    Public Function GetSection5Records() As Collection
+    Public Function GetCannons() As Collection
         Return Me.エンブレムID
     End Function
-    Public Function GetSection6Records() As Collection
+    Public Function GetTradeGoodCategories() As Collection
         Return Me.武器カテゴリID
     End Function
-    Public Function GetSection7Records() As Collection
+    Public Function GetEquipmentCategories() As Collection
         Return Me.防具カテゴリID
     End Function
-    Public Function GetSection8Records() As Collection
+    Public Function GetIslands() As Collection
         Return Me.消耗品カテゴリID
     End Function
-    Public Function GetSection9Records() As Collection
+    Public Function GetCrewProfiles() As Collection
         Return Me.あいてむID
     End Function
-    Public Function GetSection10Records() As Collection
+    Public Function GetCaves() As Collection
         Return Me.武器ID
     End Function
-    Public Function GetSection11Records() As Collection
+    Public Function GetItems() As Collection
         Return Me.鎧ID
     End Function
-    Public Function GetSection12Records() As Collection
+    Public Function GetSkills() As Collection
         Return Me.盾ID
     End Function
-    Public Function GetSection13Records() As Collection
+    Public Function GetCaveMonsters() As Collection
         Return Me.頭ID
     End Function
-    Public Function GetSection14Records() As Collection
+    Public Function GetPirateShips() As Collection
         Return Me.腕ID
     End Function
-    Public Function GetSection15Records() As Collection
+    Public Function GetRouteWaypoints() As Collection
         Return Me.足ID
     End Function
-    Public Function GetSection16Records() As Collection
+    Public Function GetSeaMonsters() As Collection
         Return Me.指ID
     End Function
     Public Function GetSection17Records() As Collection
         Return Me.消耗品ID
     End Function
-    Public Function GetSection18Records() As Collection
+    Public Function GetEnemySkills() As Collection
         Return Me.戦闘効果ID
     End Function
-    Public Function GetSection19Records() As Collection
+    Public Function GetAnimations() As Collection
         Return Me.地域ID
     End Function
-    Public Function GetSection20Records() As Collection
+    Public Function GetRecruitConditions() As Collection
         Return Me.国ID
     End Function
-    Public Function GetSection21Records() As Collection
+    Public Function GetSkillEffects() As Collection
         Return Me.場所ID
     End Function
 
     ''' <summary>
-    ''' Builds the key the same way the loader does, so GetSection0Record(7) looks up "ID7". Any
+    ''' Builds the key the same way the loader does, so GetTradeGood(7) looks up "ID7". Any
     ''' exception, such as a missing key or a stored object that cannot be converted, gives a new
     ''' blank record instead. That blank record is not stored, so changes to it are lost.
     ''' </summary>
-    Public Function GetSection0Record(ByVal ID番号 As Integer) As ItemRecord2
+    Public Function GetTradeGood(ByVal ID番号 As Integer) As ItemRecord2
 
         Dim 所持アイテム As ItemRecord2
         Try
@@ -588,7 +588,7 @@ Public Class GameDataLoader
     ''' Looks up a record by its Number value, which the loader used as the key. An unknown id gives
     ''' a new, unstored blank record.
     ''' </summary>
-    Public Function GetSection1Record(ByVal ID番号 As Integer) As FlagRecord
+    Public Function GetDiskStoneEffect(ByVal ID番号 As Integer) As FlagRecord
 
         Dim 所持アイテム As FlagRecord
         Try
@@ -600,7 +600,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection2Record(ByVal ID番号 As Integer) As ShortRecord
+    Public Function GetDiskStoneName(ByVal ID番号 As Integer) As ShortRecord
 
         Dim 所持アイテム As ShortRecord
         Try
@@ -613,9 +613,9 @@ Public Class GameDataLoader
 
     End Function
     ''' <summary>
-    ''' Keys here come from Value1, not Id. An unknown id gives a new, unstored blank record.
+    ''' Keys here come from Id, not Id. An unknown id gives a new, unstored blank record.
     ''' </summary>
-    Public Function GetSection3Record(ByVal ID番号 As Integer) As ProfileRecord
+    Public Function GetShipType(ByVal ID番号 As Integer) As ProfileRecord
 
         Dim 所持アイテム As ProfileRecord
         Try
@@ -627,7 +627,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection4Record(ByVal ID番号 As Integer) As StatBlock3
+    Public Function GetJob(ByVal ID番号 As Integer) As StatBlock3
 
         Dim 所持アイテム As StatBlock3
         Try
@@ -639,7 +639,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection5Record(ByVal ID番号 As Integer) As Territory
+    Public Function GetCannon(ByVal ID番号 As Integer) As Territory
 
         Dim 所持アイテム As Territory
         Try
@@ -651,7 +651,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection6Record(ByVal ID番号 As Integer) As TextRecord
+    Public Function GetTradeGoodCategory(ByVal ID番号 As Integer) As TextRecord
 
         Dim 所持アイテム As TextRecord
         Try
@@ -663,7 +663,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection7Record(ByVal ID番号 As Integer) As IdLabelPair
+    Public Function GetEquipmentCategory(ByVal ID番号 As Integer) As IdLabelPair
 
         Dim 所持アイテム As IdLabelPair
         Try
@@ -675,7 +675,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection8Record(ByVal ID番号 As Integer) As ExtendedRecord
+    Public Function GetIsland(ByVal ID番号 As Integer) As ExtendedRecord
 
         Dim 所持アイテム As ExtendedRecord
         Try
@@ -687,7 +687,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection9Record(ByVal ID番号 As Integer) As IslandRecord
+    Public Function GetCrewProfile(ByVal ID番号 As Integer) As IslandRecord
 
         Dim 所持アイテム As IslandRecord
         Try
@@ -699,7 +699,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection10Record(ByVal ID番号 As Integer) As CaveDefinition
+    Public Function GetCave(ByVal ID番号 As Integer) As CaveDefinition
 
         Dim 所持アイテム As CaveDefinition
         Try
@@ -711,7 +711,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection11Record(ByVal ID番号 As Integer) As ShipRecord
+    Public Function GetItem(ByVal ID番号 As Integer) As ShipRecord
 
         Dim 所持アイテム As ShipRecord
         Try
@@ -723,7 +723,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection12Record(ByVal ID番号 As Integer) As Section12Record
+    Public Function GetSkill(ByVal ID番号 As Integer) As Section12Record
 
         Dim 所持アイテム As Section12Record
         Try
@@ -735,7 +735,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection13Record(ByVal ID番号 As Integer) As WideRecord
+    Public Function GetCaveMonster(ByVal ID番号 As Integer) As WideRecord
 
         Dim 所持アイテム As WideRecord
         Try
@@ -747,7 +747,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection14Record(ByVal ID番号 As Integer) As ElevenFieldRecord
+    Public Function GetPirateShip(ByVal ID番号 As Integer) As ElevenFieldRecord
 
         Dim 所持アイテム As ElevenFieldRecord
         Try
@@ -763,7 +763,7 @@ Public Class GameDataLoader
     ''' This collection was keyed by the record's Index value. An unknown id gives a new, unstored
     ''' blank record.
     ''' </summary>
-    Public Function GetSection15Record(ByVal ID番号 As Integer) As RecordLine
+    Public Function GetSeaMonster(ByVal ID番号 As Integer) As RecordLine
 
         Dim 所持アイテム As RecordLine
         Try
@@ -775,7 +775,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection16Record(ByVal ID番号 As Integer) As Section17Record
+    Public Function GetSection17Record(ByVal ID番号 As Integer) As Section17Record
 
         Dim 所持アイテム As Section17Record
         Try
@@ -791,7 +791,7 @@ Public Class GameDataLoader
     ''' Keys here come from the record's Level value. An unknown level gives a new, unstored blank
     ''' record.
     ''' </summary>
-    Public Function GetSection17Record(ByVal ID番号 As Integer) As ItemRecord
+    Public Function GetEnemySkill(ByVal ID番号 As Integer) As ItemRecord
 
         Dim 所持アイテム As ItemRecord
         Try
@@ -807,7 +807,7 @@ Public Class GameDataLoader
     ''' Keys here come from the record's First value. An unknown value gives a new, unstored blank
     ''' record.
     ''' </summary>
-    Public Function GetSection18Record(ByVal ID番号 As Integer) As HeaderRecord
+    Public Function GetAnimation(ByVal ID番号 As Integer) As HeaderRecord
 
         Dim 所持アイテム As HeaderRecord
         Try
@@ -819,7 +819,7 @@ Public Class GameDataLoader
         Return 所持アイテム
 
     End Function
-    Public Function GetSection19Record(ByVal ID番号 As Integer) As Section20Record
+    Public Function GetRecruitCondition(ByVal ID番号 As Integer) As Section20Record
 
         Dim 所持アイテム As Section20Record
         Try

@@ -47,25 +47,25 @@ Public Class GameState
 
                     '討伐
                     Case QuestKind.MonsterHunt
-                        Dim record As RecordLine = GameData.Index.GetSection15Record(quest.gtp)
-                        reportRow.SetCell(0, record.Label & "の討伐")
+                        Dim record As RecordLine = GameData.Index.GetSeaMonster(quest.gtp)
+                        reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                     Case QuestKind.Subjugation
-                        Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(quest.gtp)
-                        reportRow.SetCell(0, record.Title & "の討伐")
+                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(quest.gtp)
+                        reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                         '依頼
                     Case QuestKind.GuildSubjugation
-                        Dim record As RecordLine = GameData.Index.GetSection15Record(GameData.Master.GetStoneSlot(quest.gts))
-                        reportRow.SetCell(0, record.Label & "の討伐")
+                        Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetStoneSlot(quest.gts))
+                        reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                     Case QuestKind.GuildMonsterHunt
-                        Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(GameData.Master.GetTalismanSlot(quest.gts))
-                        reportRow.SetCell(0, record.Title & "の討伐")
+                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetTalismanSlot(quest.gts))
+                        reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                         '救助
                     Case QuestKind.Exploration, QuestKind.GuildExploration
-                        Dim record As ShipRecord = GameData.Index.GetSection11Record(tmp)
+                        Dim record As ShipRecord = GameData.Index.GetItem(tmp)
                         reportRow.SetCell(0, record.Name & "の探索")
                         Exit Select
 
@@ -136,17 +136,17 @@ Public Class GameState
                     If kind = QuestKind.Exploration Then
                         '施設のID
                         targetId = GameData.Progress.GetShipValue(.gts)
-                        record = GameData.Index.GetSection11Record(targetId)
+                        record = GameData.Index.GetItem(targetId)
                         areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
                         targetId = GameData.Master.GetTileValue(.gts)
-                        record = GameData.Index.GetSection11Record(targetId)
+                        record = GameData.Index.GetItem(targetId)
                         'エリアのID
                         areaId = GameData.Master.GetTileSlot(targetId)
                     End If
                     If targetId <= 0 Then Exit For
-                    Dim cave As CaveDefinition = GameData.Index.GetSection10Record(areaId)
+                    Dim cave As CaveDefinition = GameData.Index.GetCave(areaId)
 
                     Dim place As String = ""
                     'エリアの場所
@@ -404,21 +404,21 @@ Public Class GameState
                         reportRow.SetCell(0, 0)
                         Select Case kind
                             Case QuestKind.MonsterHunt
-                                Dim record As RecordLine = GameData.Index.GetSection15Record(.gtp)
-                                reportRow.SetCell(1, record.Label & "の討伐")
+                                Dim record As RecordLine = GameData.Index.GetSeaMonster(.gtp)
+                                reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
                             Case QuestKind.Subjugation
-                                Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(.gtp)
-                                reportRow.SetCell(1, record.Title & "の討伐")
+                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(.gtp)
+                                reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
 
                             Case QuestKind.GuildSubjugation
-                                Dim record As RecordLine = GameData.Index.GetSection15Record(GameData.Master.GetStoneSlot(.gts))
-                                reportRow.SetCell(1, record.Label & "の討伐")
+                                Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetStoneSlot(.gts))
+                                reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
                             Case QuestKind.GuildMonsterHunt
-                                Dim record As ElevenFieldRecord = GameData.Index.GetSection14Record(GameData.Master.GetTalismanSlot(.gts))
-                                reportRow.SetCell(1, record.Title & "の討伐")
+                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetTalismanSlot(.gts))
+                                reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
                         End Select
 
@@ -578,7 +578,7 @@ Public Class GameState
                 '動物救助,指名手配
                 Select Case kind
                     Case QuestKind.GuildExploration
-                        Dim record As ShipRecord = GameData.Index.GetSection11Record(targetId)
+                        Dim record As ShipRecord = GameData.Index.GetItem(targetId)
 
                         '前の部屋のキーが表示されている場合救助は終了している
                         If record.Id = 342 Then

@@ -306,7 +306,7 @@ Partial Public Class GuildMenu
 
                 If Accepted = True Then
                     If GameData.Player.HasItemEntry(ItemID) = True Then
-                        Item = GameData.Index.GetSection11Record(ItemID)
+                        Item = GameData.Index.GetItem(ItemID)
                         コマンド問合せ(Item.Name & "を渡しました(友好度+" & Level * 3 & ")", False)
                         GameData.Player.RemoveEntryByItem(ItemID)
                         GameData.Master.AddPartyCounter(GameData.Text.CurrentIsland, Level * 3)

@@ -27,7 +27,7 @@ Public Class Combatant
     Private control As Counter
 
     ''' <summary>
-    ''' Kind gives the SlotCategory's numeric value. Any key without a case, such as Slot3, falls
+    ''' Kind gives the SlotCategory's numeric value. Any key without a case, such as FoodRooms, falls
     ''' through and returns 0.
     ''' </summary>
     Public Function GetValue(type As CombatValue) As Integer

@@ -231,29 +231,29 @@ End Class
 ''' A 19-column row: id, name, fourteen integers, a note in column 16, then two more integers.
 ''' </summary>
 Public Class ExtendedRecord
-    Private namae As Integer
-    Private setumei As String
-    Private syouhi As Integer
-    Private zikan As Integer
+    Private idValue As Integer
+    Private nameValue As String
+    Private specialtyGoodIdValue As Integer
+    Private floraFaunaTechnologyValue As Integer
 
-    Private Hankan_1 As Integer
-    Private Hankan_2 As Integer
-    Private Hankan_3 As Integer
-    Private Hankan_4 As Integer
-    Private Hankan_5 As Integer
-    Private Hankan_6 As Integer
+    Private foodProcessingTechnologyValue As Integer
+    Private mineralTechnologyValue As Integer
+    Private jewelryTechnologyValue As Integer
+    Private metalworkingTechnologyValue As Integer
+    Private floraFaunaAptitudeValue As Integer
+    Private foodProcessingAptitudeValue As Integer
 
-    Private setu_1 As Integer
-    Private setu_2 As Integer
-    Private setu_3 As Integer
-    Private setu_4 As Integer
-    Private setu_5 As Integer
-    Private setu_6 As Integer
+    Private mineralAptitudeValue As Integer
+    Private jewelryAptitudeValue As Integer
+    Private metalworkingAptitudeValue As Integer
+    Private smallShipTypeIdValue As Integer
+    Private mediumShipTypeIdValue As Integer
+    Private largeShipTypeIdValue As Integer
 
-    Private zyouken As String
+    Private mapColorValue As String
 
-    Private hikae As Integer
-    Private kai As Integer
+    Private mapXValue As Integer
+    Private mapYValue As Integer
 
     Public Sub Parse(s As String)
         Dim data As String = s
@@ -261,125 +261,125 @@ Public Class ExtendedRecord
         ' Needs at least 19 fields. The note sits before the last two integers, so a comma inside
         ' it moves them one column on and CInt reads the wrong text.
         datas = data.Split(","c)
-        Me.namae = CInt(datas(0))
-        Me.setumei = datas(1)
-        Me.syouhi = CInt(datas(2))
-        Me.zikan = CInt(datas(3))
-        Me.Hankan_1 = CInt(datas(4))
-        Me.Hankan_2 = CInt(datas(5))
-        Me.Hankan_3 = CInt(datas(6))
-        Me.Hankan_4 = CInt(datas(7))
-        Me.Hankan_5 = CInt(datas(8))
-        Me.Hankan_6 = CInt(datas(9))
+        Me.idValue = CInt(datas(0))
+        Me.nameValue = datas(1)
+        Me.specialtyGoodIdValue = CInt(datas(2))
+        Me.floraFaunaTechnologyValue = CInt(datas(3))
+        Me.foodProcessingTechnologyValue = CInt(datas(4))
+        Me.mineralTechnologyValue = CInt(datas(5))
+        Me.jewelryTechnologyValue = CInt(datas(6))
+        Me.metalworkingTechnologyValue = CInt(datas(7))
+        Me.floraFaunaAptitudeValue = CInt(datas(8))
+        Me.foodProcessingAptitudeValue = CInt(datas(9))
 
-        Me.setu_1 = CInt(datas(10))
-        Me.setu_2 = CInt(datas(11))
-        Me.setu_3 = CInt(datas(12))
-        Me.setu_4 = CInt(datas(13))
-        Me.setu_5 = CInt(datas(14))
-        Me.setu_6 = CInt(datas(15))
+        Me.mineralAptitudeValue = CInt(datas(10))
+        Me.jewelryAptitudeValue = CInt(datas(11))
+        Me.metalworkingAptitudeValue = CInt(datas(12))
+        Me.smallShipTypeIdValue = CInt(datas(13))
+        Me.mediumShipTypeIdValue = CInt(datas(14))
+        Me.largeShipTypeIdValue = CInt(datas(15))
 
-        Me.zyouken = datas(16)
-        Me.hikae = CInt(datas(17))
-        Me.kai = CInt(datas(18))
+        Me.mapColorValue = datas(16)
+        Me.mapXValue = CInt(datas(17))
+        Me.mapYValue = CInt(datas(18))
     End Sub
 
     Public ReadOnly Property Id As Integer
         Get
-            Return Me.namae
+            Return Me.idValue
         End Get
     End Property
     Public ReadOnly Property Name As String
         Get
-            Return Me.setumei
+            Return Me.nameValue
         End Get
     End Property
-    Public ReadOnly Property Attr2 As Integer
+    Public ReadOnly Property SpecialtyGoodId As Integer
         Get
-            Return Me.syouhi
+            Return Me.specialtyGoodIdValue
         End Get
     End Property
-    Public ReadOnly Property Attr3 As Integer
+    Public ReadOnly Property FloraFaunaTechnology As Integer
         Get
-            Return Me.zikan
+            Return Me.floraFaunaTechnologyValue
         End Get
     End Property
-    Public ReadOnly Property Attr4 As Integer
+    Public ReadOnly Property FoodProcessingTechnology As Integer
         Get
-            Return Me.Hankan_1
+            Return Me.foodProcessingTechnologyValue
         End Get
     End Property
-    Public ReadOnly Property Attr5 As Integer
+    Public ReadOnly Property MineralTechnology As Integer
         Get
-            Return Me.Hankan_2
+            Return Me.mineralTechnologyValue
         End Get
     End Property
-    Public ReadOnly Property Attr6 As Integer
+    Public ReadOnly Property JewelryTechnology As Integer
         Get
-            Return Me.Hankan_3
+            Return Me.jewelryTechnologyValue
         End Get
     End Property
-    Public ReadOnly Property Attr7 As Integer
+    Public ReadOnly Property MetalworkingTechnology As Integer
         Get
-            Return Me.Hankan_4
+            Return Me.metalworkingTechnologyValue
         End Get
     End Property
-    Public ReadOnly Property Attr8 As Integer
+    Public ReadOnly Property FloraFaunaAptitude As Integer
         Get
-            Return Me.Hankan_5
+            Return Me.floraFaunaAptitudeValue
         End Get
     End Property
-    Public ReadOnly Property Attr9 As Integer
+    Public ReadOnly Property FoodProcessingAptitude As Integer
         Get
-            Return Me.Hankan_6
+            Return Me.foodProcessingAptitudeValue
         End Get
     End Property
-    Public ReadOnly Property Attr10 As Integer
+    Public ReadOnly Property MineralAptitude As Integer
         Get
-            Return Me.setu_1
+            Return Me.mineralAptitudeValue
         End Get
     End Property
-    Public ReadOnly Property Attr11 As Integer
+    Public ReadOnly Property JewelryAptitude As Integer
         Get
-            Return Me.setu_2
+            Return Me.jewelryAptitudeValue
         End Get
     End Property
-    Public ReadOnly Property Attr12 As Integer
+    Public ReadOnly Property MetalworkingAptitude As Integer
         Get
-            Return Me.setu_3
+            Return Me.metalworkingAptitudeValue
         End Get
     End Property
-    Public ReadOnly Property Attr13 As Integer
+    Public ReadOnly Property SmallShipTypeId As Integer
         Get
-            Return Me.setu_4
+            Return Me.smallShipTypeIdValue
         End Get
     End Property
-    Public ReadOnly Property Attr14 As Integer
+    Public ReadOnly Property MediumShipTypeId As Integer
         Get
-            Return Me.setu_5
+            Return Me.mediumShipTypeIdValue
         End Get
     End Property
-    Public ReadOnly Property Attr15 As Integer
+    Public ReadOnly Property LargeShipTypeId As Integer
         Get
-            Return Me.setu_6
-        End Get
-    End Property
-
-    Public ReadOnly Property Note As String
-        Get
-            Return Me.zyouken
+            Return Me.largeShipTypeIdValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr17 As Integer
+    Public ReadOnly Property MapColor As String
         Get
-            Return Me.hikae
+            Return Me.mapColorValue
         End Get
     End Property
 
-    Public ReadOnly Property Attr18 As Integer
+    Public ReadOnly Property MapX As Integer
         Get
-            Return Me.kai
+            Return Me.mapXValue
+        End Get
+    End Property
+
+    Public ReadOnly Property MapY As Integer
+        Get
+            Return Me.mapYValue
         End Get
     End Property
 
@@ -387,83 +387,83 @@ Public Class ExtendedRecord
     ''' Name and Note cannot be reached through this lookup. A value matching no case returns 0.
     ''' </summary>
     Public Function GetAttribute(type As ExtendedKey) As Integer
-        Dim rt As Integer = 0
+        Dim result As Integer = 0
         Select Case type
             Case ExtendedKey.Id
-                rt = Me.namae
-            Case ExtendedKey.Attr2
-                rt = Me.syouhi
-            Case ExtendedKey.Attr3
-                rt = Me.zikan
-            Case ExtendedKey.Attr4
-                rt = Me.Hankan_1
-            Case ExtendedKey.Attr5
-                rt = Me.Hankan_2
-            Case ExtendedKey.Attr6
-                rt = Me.Hankan_3
-            Case ExtendedKey.Attr7
-                rt = Me.Hankan_4
-            Case ExtendedKey.Attr8
-                rt = Me.Hankan_5
-            Case ExtendedKey.Attr9
-                rt = Me.Hankan_6
-            Case ExtendedKey.Attr10
-                rt = Me.setu_1
-            Case ExtendedKey.Attr11
-                rt = Me.setu_2
-            Case ExtendedKey.Attr12
-                rt = Me.setu_3
-            Case ExtendedKey.Attr13
-                rt = Me.setu_4
-            Case ExtendedKey.Attr14
-                rt = Me.setu_5
-            Case ExtendedKey.Attr15
-                rt = Me.setu_6
-            Case ExtendedKey.Attr17
-                rt = Me.hikae
-            Case ExtendedKey.Attr18
-                rt = Me.kai
+                result = Me.idValue
+            Case ExtendedKey.SpecialtyGoodId
+                result = Me.specialtyGoodIdValue
+            Case ExtendedKey.FloraFaunaTechnology
+                result = Me.floraFaunaTechnologyValue
+            Case ExtendedKey.FoodProcessingTechnology
+                result = Me.foodProcessingTechnologyValue
+            Case ExtendedKey.MineralTechnology
+                result = Me.mineralTechnologyValue
+            Case ExtendedKey.JewelryTechnology
+                result = Me.jewelryTechnologyValue
+            Case ExtendedKey.MetalworkingTechnology
+                result = Me.metalworkingTechnologyValue
+            Case ExtendedKey.FloraFaunaAptitude
+                result = Me.floraFaunaAptitudeValue
+            Case ExtendedKey.FoodProcessingAptitude
+                result = Me.foodProcessingAptitudeValue
+            Case ExtendedKey.MineralAptitude
+                result = Me.mineralAptitudeValue
+            Case ExtendedKey.JewelryAptitude
+                result = Me.jewelryAptitudeValue
+            Case ExtendedKey.MetalworkingAptitude
+                result = Me.metalworkingAptitudeValue
+            Case ExtendedKey.SmallShipTypeId
+                result = Me.smallShipTypeIdValue
+            Case ExtendedKey.MediumShipTypeId
+                result = Me.mediumShipTypeIdValue
+            Case ExtendedKey.LargeShipTypeId
+                result = Me.largeShipTypeIdValue
+            Case ExtendedKey.MapX
+                result = Me.mapXValue
+            Case ExtendedKey.MapY
+                result = Me.mapYValue
         End Select
 
-        Return rt
+        Return result
 
     End Function
 
     ''' <summary>
-    ''' Values are the column index plus one, e.g. Attr17 = 18 reads column 17. Values 2 and 17 are
+    ''' Values are the column index plus one, e.g. MapX = 18 reads column 17. Values 2 and 17 are
     ''' skipped because columns 1 and 16 hold text.
     ''' </summary>
     Public Enum ExtendedKey
         Id = 1
-        Attr2 = 3
-        Attr3 = 4
-        Attr4 = 5
-        Attr5 = 6
-        Attr6 = 7
-        Attr7 = 8
-        Attr8 = 9
-        Attr9 = 10
-        Attr10 = 11
-        Attr11 = 12
-        Attr12 = 13
-        Attr13 = 14
-        Attr14 = 15
-        Attr15 = 16
-        Attr17 = 18
-        Attr18 = 19
+        SpecialtyGoodId = 3
+        FloraFaunaTechnology = 4
+        FoodProcessingTechnology = 5
+        MineralTechnology = 6
+        JewelryTechnology = 7
+        MetalworkingTechnology = 8
+        FloraFaunaAptitude = 9
+        FoodProcessingAptitude = 10
+        MineralAptitude = 11
+        JewelryAptitude = 12
+        MetalworkingAptitude = 13
+        SmallShipTypeId = 14
+        MediumShipTypeId = 15
+        LargeShipTypeId = 16
+        MapX = 18
+        MapY = 19
     End Enum
 End Class
 
 ''' <summary>
-''' Five integers read in order from one row, e.g. "4,9,0,2,7" gives Metric1 as 4 through Metric5 as
+''' Five integers read in order from one row, e.g. "4,9,0,2,7" gives LowerIslandId as 4 through MapY as
 ''' 7.
 ''' </summary>
 Public Class MetricSet
-    Private heroID_1 As Integer
-    Private heroID_2 As Integer
-    Private heroID_3 As Integer
-    Private heroID_4 As Integer
-    Private heroID_5 As Integer
+    Private lowerIslandIdValue As Integer
+    Private higherIslandIdValue As Integer
+    Private waypointNumberValue As Integer
+    Private mapXValue As Integer
+    Private mapYValue As Integer
 
     Public Sub Parse(s As String)
         Dim data As String = s
@@ -472,46 +472,46 @@ Public Class MetricSet
         ' CInt throw.
         datas = data.Split(","c)
 
-        Me.heroID_1 = CInt(datas(0))
-        Me.heroID_2 = CInt(datas(1))
-        Me.heroID_3 = CInt(datas(2))
-        Me.heroID_4 = CInt(datas(3))
-        Me.heroID_5 = CInt(datas(4))
+        Me.lowerIslandIdValue = CInt(datas(0))
+        Me.higherIslandIdValue = CInt(datas(1))
+        Me.waypointNumberValue = CInt(datas(2))
+        Me.mapXValue = CInt(datas(3))
+        Me.mapYValue = CInt(datas(4))
     End Sub
 
-    Public ReadOnly Property Metric1 As Integer
+    Public ReadOnly Property LowerIslandId As Integer
         Get
-            Return Me.heroID_1
+            Return Me.lowerIslandIdValue
         End Get
     End Property
-    Public ReadOnly Property Metric2 As Integer
+    Public ReadOnly Property HigherIslandId As Integer
         Get
-            Return Me.heroID_2
+            Return Me.higherIslandIdValue
         End Get
     End Property
-    Public ReadOnly Property Metric3 As Integer
+    Public ReadOnly Property WaypointNumber As Integer
         Get
-            Return Me.heroID_3
-        End Get
-    End Property
-
-    Public ReadOnly Property Metric4 As Integer
-        Get
-            Return Me.heroID_4
+            Return Me.waypointNumberValue
         End Get
     End Property
 
-    Public ReadOnly Property Metric5 As Integer
+    Public ReadOnly Property MapX As Integer
         Get
-            Return Me.heroID_5
+            Return Me.mapXValue
+        End Get
+    End Property
+
+    Public ReadOnly Property MapY As Integer
+        Get
+            Return Me.mapYValue
         End Get
     End Property
 
     Public Enum MetricKind
-        Metric1 = 1
-        Metric2 = 2
-        Metric3 = 3
-        Metric4 = 4
-        Metric5 = 5
+        LowerIslandId = 1
+        HigherIslandId = 2
+        WaypointNumber = 3
+        MapX = 4
+        MapY = 5
     End Enum
 End Class

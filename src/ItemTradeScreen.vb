@@ -104,7 +104,7 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 Dim row As New Row(5)
-                Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
                 row.SetCell(0, 0)
                 row.SetCell(1, ship.Name)
                 row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
@@ -125,7 +125,7 @@ Public Class ItemTradeScreen
             With item
                 If .IsBroken = True OrElse .IsCursed = True Then
                     Dim row As New Row(7)
-                    Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                    Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
                     row.SetCell(0, 0)
                     row.SetCell(1, ship.Name)
                     row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
@@ -160,7 +160,7 @@ Public Class ItemTradeScreen
                         If .IsPoisoned = False Then
                             Dim row As New Row(5)
                             row.SetCell(0, 0)
-                            Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                            Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
                             row.SetCell(1, ship.Name)
                             row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
                             row.SetCell(3, ship.BasePrice)
@@ -200,7 +200,7 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 If .Kind = TimeSlot.SlotCategory.Treasure Then
-                    Dim ship As ShipRecord = GameData.Index.GetSection11Record(.Health)
+                    Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
                     If .IsCursed = True Then
                         experience += ship.BasePrice * 0.75
                     ElseIf .IsBroken = True Then
@@ -292,7 +292,7 @@ Public Class ItemTradeScreen
                 'データ
                 Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
 
                 If cList.IsChecked(i) = True Then
                     '選択まま
@@ -400,7 +400,7 @@ Public Class ItemTradeScreen
                 'データ
                 Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
 
                 If cList.IsChecked(i) = True Then
                     '選択まま
@@ -594,7 +594,7 @@ Public Class ItemTradeScreen
             Case TimeSlot.SlotCategory.KeyItem
             Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                 '性格
-                Dim ship As ShipRecord = GameData.Index.GetSection11Record(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
                 For Each trait As CounterTrio In traits
                     With trait
                         If .Second = serial Then

@@ -351,7 +351,7 @@ Public Class MainForm
         ' savedNumber is no greater than either. CBool expects the "True"/"False" text written
         ' by CStr. The island is shown either way.
         If CBool(GameData.Sound("autosave1")) = True Then
-            If stats.Stat1 > 0 Then
+            If stats.ShipTypeId > 0 Then
                 If GameData.Save.GetValue() = GameData.Index.GetStoredCount() Then
                     If GameData.Text.Turn <= GameData.Save.GetValue() Then
                         If GameData.Text.Turn <= GameData.Index.GetStoredCount() Then

@@ -217,23 +217,23 @@ Public Class MapDetailPanel
                     Select Case StrList
                         Case "島"
                             Dim PBInfo As Row = GameData.Master.BuildEquipmentRecord(mID)
-                            Dim MriInfo As ExtendedRecord = GameData.Index.GetSection8Record(mID)
+                            Dim MriInfo As ExtendedRecord = GameData.Index.GetIsland(mID)
                             Dim ArrowStr As String = "矢印"
                             Dim DrawArrowPos As Point
 
                             ' The map position is divided by 20 to fit the 250x150 mini-map,
                             ' so 2500 and 1500 are its centre lines. The arrow image is picked
                             ' by quadrant, and on the right or lower side it is shifted back
-                            ' by its 25 px size. Example: Attr17 = 3000, Attr18 = 400 gives
+                            ' by its 25 px size. Example: MapX = 3000, MapY = 400 gives
                             ' the upper-right arrow at (125, 20).
-                            If MriInfo.Attr17 <= 2500 AndAlso MriInfo.Attr18 <= 1500 Then
-                                ArrowStr &= "左上" : DrawArrowPos = New Point(MriInfo.Attr17 \ 20, MriInfo.Attr18 \ 20)
-                            ElseIf MriInfo.Attr17 > 2500 AndAlso MriInfo.Attr18 <= 1500 Then
-                                ArrowStr &= "右上" : DrawArrowPos = New Point(MriInfo.Attr17 \ 20 - 25, MriInfo.Attr18 \ 20)
-                            ElseIf MriInfo.Attr17 <= 2500 AndAlso MriInfo.Attr18 > 1500 Then
-                                ArrowStr &= "左下" : DrawArrowPos = New Point(MriInfo.Attr17 \ 20, MriInfo.Attr18 \ 20 - 25)
+                            If MriInfo.MapX <= 2500 AndAlso MriInfo.MapY <= 1500 Then
+                                ArrowStr &= "左上" : DrawArrowPos = New Point(MriInfo.MapX \ 20, MriInfo.MapY \ 20)
+                            ElseIf MriInfo.MapX > 2500 AndAlso MriInfo.MapY <= 1500 Then
+                                ArrowStr &= "右上" : DrawArrowPos = New Point(MriInfo.MapX \ 20 - 25, MriInfo.MapY \ 20)
+                            ElseIf MriInfo.MapX <= 2500 AndAlso MriInfo.MapY > 1500 Then
+                                ArrowStr &= "左下" : DrawArrowPos = New Point(MriInfo.MapX \ 20, MriInfo.MapY \ 20 - 25)
                             Else
-                                ArrowStr &= "右下" : DrawArrowPos = New Point(MriInfo.Attr17 \ 20 - 25, MriInfo.Attr18 \ 20 - 25)
+                                ArrowStr &= "右下" : DrawArrowPos = New Point(MriInfo.MapX \ 20 - 25, MriInfo.MapY \ 20 - 25)
                             End If
                             g.DrawImage(GameData.Images.GetImage("ミニマップ"), DrawPos.X, DrawPos.Y, New Rectangle(0, 0, 250, 150), GraphicsUnit.Pixel)
                             g.DrawImage(GameData.Images.GetImage(ArrowStr), DrawPos.X + DrawArrowPos.X, DrawPos.Y + DrawArrowPos.Y, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
@@ -264,7 +264,7 @@ Public Class MapDetailPanel
                             Next i
                         Case "仲間"
                             Dim PiInfo As StatBlock = GameData.Progress.GetSailor(mID)
-                            Dim hInfo As StatBlock3 = GameData.Index.GetSection4Record(PiInfo.Slot2)
+                            Dim hInfo As StatBlock3 = GameData.Index.GetJob(PiInfo.Slot2)
                             Dim gStr As String = "", jSize As Size
 
                             ' ID 100 uses the player portrait. Other IDs use the note of their
@@ -295,7 +295,7 @@ Public Class MapDetailPanel
                                 ' the slot is allowed but nothing is equipped, the entry stays
                                 ' Nothing and only the title is drawn.
                                 If 0 < ArmorID Then
-                                    Dim aInfo As IdLabelPair = GameData.Index.GetSection7Record(ArmorID)
+                                    Dim aInfo As IdLabelPair = GameData.Index.GetEquipmentCategory(ArmorID)
                                     Dim StateStr As String = "", rAtk As Integer, rDef As Integer, rAgl As Integer
                                     Dim pwID As Integer = GameData.Player.FindEquippedEntryId(mID, CType(i, PartyRoster.ResourceKind))
                                     If 0 < pwID Then

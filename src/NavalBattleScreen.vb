@@ -144,7 +144,7 @@ Public Class NavalBattleScreen
                     Case Tactic.Taunt, Tactic.PowerStrike, Tactic.Truce
                         If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                             If i = Tactic.PowerStrike Then
-                                If myPersonnel.Stat7 > 0 Then Flag = True
+                                If myPersonnel.Crew > 0 Then Flag = True
                             ElseIf i = Tactic.Truce Then
                                 If GameData.Text.Money > 0 Then Flag = True
                             Else
@@ -154,9 +154,9 @@ Public Class NavalBattleScreen
                             limit = "無制限"
                         End If
                     Case Tactic.ShortRest
-                        If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
+                        If myPersonnel.HasInfirmary = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
                             If myTacticUses(i - 5).GetValue = 1 Then
-                                If myPersonnel.Stat8 > 0 Then
+                                If myPersonnel.InjuredCrew > 0 Then
                                     Flag = True
                                     limit = "1"
                                     rate = 100
@@ -164,14 +164,14 @@ Public Class NavalBattleScreen
                             End If
                         End If
                     Case Tactic.Smokescreen, Tactic.FalseSurrender, Tactic.FalseBombardment, Tactic.Decoy
-                        If myPersonnel.Flag5 Then
+                        If myPersonnel.HasWorkshop Then
                             If myTacticUses(i - 5).GetValue = 1 Then
                                 If i = Tactic.FalseSurrender Then
-                                    If myPersonnel.Stat12 > 0 Then
+                                    If myPersonnel.Shots > 0 Then
                                         Flag = True
                                     End If
                                 ElseIf i = Tactic.FalseBombardment Then
-                                    If myPersonnel.Stat7 > 0 Then
+                                    If myPersonnel.Crew > 0 Then
                                         Flag = True
                                     End If
                                 Else
@@ -192,9 +192,9 @@ Public Class NavalBattleScreen
                 End If
             Next i
         Else
-            If myPersonnel.Flag2 = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
+            If myPersonnel.HasInfirmary = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
                 If myTacticUses(0).GetValue = 1 Then
-                    If myPersonnel.Stat8 > 0 Then
+                    If myPersonnel.InjuredCrew > 0 Then
                         limit = "1"
                         rate = 100
                         Call GetTacticDescription(Tactic.ShortRest, desc(0), desc(1))
@@ -212,21 +212,21 @@ Public Class NavalBattleScreen
                 Flag = False
                 Select Case i
                     Case Tactic.FalseBait
-                        If myPersonnel.Flag5 AndAlso myBaitUses(i - 10).GetValue > 0 Then
-                            If i = Tactic.FalseBait AndAlso myPersonnel.Stat12 > 0 Then
+                        If myPersonnel.HasWorkshop AndAlso myBaitUses(i - 10).GetValue > 0 Then
+                            If i = Tactic.FalseBait AndAlso myPersonnel.Shots > 0 Then
                                 Flag = True
                             End If
                             rate = GetSuccessRate(CType(i, Tactic))
                             limit = CStr(myBaitUses(i - 10).GetValue)
                         End If
                     Case Tactic.ScatterBait
-                        If myPersonnel.Flag1 AndAlso myBaitUses(i - 10).GetValue > 0 Then
+                        If myPersonnel.HasGalley AndAlso myBaitUses(i - 10).GetValue > 0 Then
                             Flag = True
                             rate = GetSuccessRate(CType(i, Tactic))
                             limit = CStr(myBaitUses(i - 10).GetValue)
                         End If
                     Case Tactic.Intimidate
-                        If myPersonnel.Flag5 AndAlso myPersonnel.Stat7 > 0 Then
+                        If myPersonnel.HasWorkshop AndAlso myPersonnel.Crew > 0 Then
                             Flag = True
                         End If
                         rate = GetSuccessRate(CType(i, Tactic))
@@ -247,7 +247,7 @@ Public Class NavalBattleScreen
 
     Private Function GetTruceCost() As Integer
         Dim retv As Integer
-        retv = 5000 * Calc.RandomBetween(CInt(myEnemySeatype.Value2 ^ 2), CInt(myEnemySeatype.Value2 ^ 3)) + myEnemyShip.gud * 1000 + myEnemyShip.gtz * 100
+        retv = 5000 * Calc.RandomBetween(CInt(myEnemySeatype.SizeClass ^ 2), CInt(myEnemySeatype.SizeClass ^ 3)) + myEnemyShip.Durability * 1000 + myEnemyShip.Crew * 100
         Return retv
     End Function
 
@@ -258,7 +258,7 @@ Public Class NavalBattleScreen
             Case Tactic.Flee
                 retv = 20
                 If myIsWar = True Then
-                    Select Case myEnemySeatype.Value2
+                    Select Case myEnemySeatype.SizeClass
                         Case 1
                             Select Case cf
                                 Case Is <= 20 : retv = retv + 5
@@ -285,7 +285,7 @@ Public Class NavalBattleScreen
                             End Select
                     End Select
                 Else
-                    Select Case myEnemy.gup
+                    Select Case myEnemy.SizeClass
                         Case 1
                             Select Case cf
                                 Case Is <= 10 : retv = retv + 5
@@ -327,9 +327,9 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                     End Select
-                    If myEnemyBase.Low > myEnemy.gul Then
+                    If myEnemyBase.HitPoints > myEnemy.HitPoints Then
                         Dim ratio As Double
-                        ratio = myEnemy.gul / myEnemyBase.Low
+                        ratio = myEnemy.HitPoints / myEnemyBase.HitPoints
                         If ratio <= 0.5 Then
                             retv = retv + 30
                         ElseIf ratio <= 0.7 Then
@@ -343,7 +343,7 @@ Public Class NavalBattleScreen
                 End If
             Case Tactic.Taunt
                 retv = 40
-                Select Case myEnemySeatype.Value2
+                Select Case myEnemySeatype.SizeClass
                     Case 1
                         Select Case cf
                             Case Is <= 35 : retv = retv + 5
@@ -371,7 +371,7 @@ Public Class NavalBattleScreen
                 End Select
             Case Tactic.PowerStrike
                 retv = 30
-                Select Case myEnemySeatype.Value2
+                Select Case myEnemySeatype.SizeClass
                     Case 1
                         Select Case cf
                             Case Is <= 30 : retv = retv + 5
@@ -399,7 +399,7 @@ Public Class NavalBattleScreen
                 End Select
             Case Tactic.Truce
                 retv = 50
-                Select Case myEnemySeatype.Value2
+                Select Case myEnemySeatype.SizeClass
                     Case 1
                         Select Case cf
                             Case Is <= 25 : retv = retv + 5
@@ -437,7 +437,7 @@ Public Class NavalBattleScreen
                 retv = 100
             Case Tactic.FalseBait
                 retv = 65
-                Select Case myEnemy.gup
+                Select Case myEnemy.SizeClass
                     Case 1
                         Select Case cf
                             Case Is <= 10 : retv = retv + 5
@@ -481,7 +481,7 @@ Public Class NavalBattleScreen
                 End Select
             Case Tactic.ScatterBait
                 retv = 40
-                Select Case myEnemy.gup
+                Select Case myEnemy.SizeClass
                     Case 1
                         Select Case cf
                             Case Is <= 10 : retv = retv + 5
@@ -523,9 +523,9 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                 End Select
-                If myEnemyBase.Low > myEnemy.gul Then
+                If myEnemyBase.HitPoints > myEnemy.HitPoints Then
                     Dim ratio As Double
-                    ratio = myEnemy.gul / myEnemyBase.Low
+                    ratio = myEnemy.HitPoints / myEnemyBase.HitPoints
                     If ratio <= 0.5 Then
                         retv = retv + 30
                     ElseIf ratio <= 0.7 Then
@@ -538,7 +538,7 @@ Public Class NavalBattleScreen
                 End If
             Case Tactic.Intimidate
                 retv = 50
-                Select Case myEnemy.gup
+                Select Case myEnemy.SizeClass
                     Case 1
                         Select Case cf
                             Case Is <= 10 : retv = retv + 5
@@ -606,7 +606,7 @@ Public Class NavalBattleScreen
 
     Private Sub SetupShipTurn()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(mySeaship.Text & "東")
+        shipSize = GameData.Images.GetImageSize(mySeaship.Name & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = 40 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 180 : myShipArc.ArcHeight = 80
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -615,7 +615,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyTurn()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Text & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Name & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = -40 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 180 : myEnemyArc.ArcHeight = 80
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -624,7 +624,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupShipBoarding()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(mySeaship.Text & "東")
+        shipSize = GameData.Images.GetImageSize(mySeaship.Name & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = -120 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 300 : myShipArc.ArcHeight = 40
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -633,7 +633,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyBoarding()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Text & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Name & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = 120 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 300 : myEnemyArc.ArcHeight = 40
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -642,7 +642,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupShipGunnery()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(mySeaship.Text & "東")
+        shipSize = GameData.Images.GetImageSize(mySeaship.Name & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = 0 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 60 : myShipArc.ArcHeight = 100
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -651,7 +651,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyGunnery()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Text & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Name & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = 0 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 60 : myEnemyArc.ArcHeight = 100
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -660,13 +660,13 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupMonsterCharge()
         Dim monsterSize As Size
-        monsterSize = GameData.Images.GetImageSize(myEnemy.guo)
+        monsterSize = GameData.Images.GetImageSize(myEnemy.Name)
         myMonsterArc.Step = 30 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
         myMonsterArc.Range = 360 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
     End Sub
     Private Sub SetupMonsterDive()
         Dim monsterSize As Size
-        monsterSize = GameData.Images.GetImageSize(myEnemy.guo)
+        monsterSize = GameData.Images.GetImageSize(myEnemy.Name)
         myMonsterArc.Step = 0 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
         myMonsterArc.Range = 0 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
     End Sub
@@ -679,24 +679,24 @@ Public Class NavalBattleScreen
         arms = 0
         Dim repi As Integer
         Dim sr As Territory
-        sr = GameData.Index.GetSection5Record(myPersonnel.Stat2)
-        Damage = Calc.RandomBetween(sr.Level \ 2, sr.Level)
+        sr = GameData.Index.GetCannon(myPersonnel.CannonId)
+        Damage = Calc.RandomBetween(sr.Power \ 2, sr.Power)
         If Damage = 0 Then Damage = 1
-        If myPersonnel.Stat11 > myPersonnel.Stat12 Then
-            arms = myPersonnel.Stat12
+        If myPersonnel.Cannons > myPersonnel.Shots Then
+            arms = myPersonnel.Shots
         Else
-            arms = myPersonnel.Stat11
+            arms = myPersonnel.Cannons
         End If
         repi = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
-        Dim rst As Integer = myEnemySeatype.Value7 * mySeaship.Value14
+        Dim rst As Integer = myEnemySeatype.Handling * mySeaship.RequiredSkill
 
         Dim i As Integer
         For i = 1 To arms
             If Calc.RandomBetween(repi \ 5, repi) >= Calc.RandomBetween(rst \ 5, CInt(rst * 1.5)) Then
-                If myPersonnel.Flag4 = True Then
-                    Damage = Damage + Calc.RandomBetween(2, CInt(Fix(sr.Level * 1.5)))
+                If myPersonnel.HasPowderRoom = True Then
+                    Damage = Damage + Calc.RandomBetween(2, CInt(Fix(sr.Power * 1.5)))
                 Else
-                    Damage = Damage + Calc.RandomBetween(1, sr.Level)
+                    Damage = Damage + Calc.RandomBetween(1, sr.Power)
                 End If
             End If
         Next i
@@ -711,22 +711,22 @@ Public Class NavalBattleScreen
         arms = 0
         Dim repi As Integer
         Dim sr As Territory
-        sr = GameData.Index.GetSection5Record(myEnemyShip.gtx)
-        Damage = Calc.RandomBetween(sr.Level \ 2, sr.Level)
+        sr = GameData.Index.GetCannon(myEnemyShip.CannonId)
+        Damage = Calc.RandomBetween(sr.Power \ 2, sr.Power)
         If Damage = 0 Then Damage = 1
 
-        If myEnemyShip.gua < myEnemyShip.gty Then
-            arms = myEnemyShip.gua
+        If myEnemyShip.Shots < myEnemyShip.Cannons Then
+            arms = myEnemyShip.Shots
         Else
-            arms = myEnemyShip.gty
+            arms = myEnemyShip.Cannons
         End If
-        repi = myEnemyShip.gub
-        Dim rst As Integer = mySeaship.Value7 * myEnemySeatype.Value14
+        repi = myEnemyShip.GunnerySkill
+        Dim rst As Integer = mySeaship.Handling * myEnemySeatype.RequiredSkill
 
         Dim i As Integer
         For i = 1 To arms
             If Calc.RandomBetween(repi \ 5, repi) >= Calc.RandomBetween(rst \ 5, CInt(rst * 1.5)) Then
-                Damage = Damage + Calc.RandomBetween(1, sr.Level)
+                Damage = Damage + Calc.RandomBetween(1, sr.Power)
             End If
         Next i
         retv = Damage
@@ -736,7 +736,7 @@ Public Class NavalBattleScreen
         Dim retv As Integer
         Dim Damage As Integer
         Damage = 0
-        Dim repi As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) / myEnemyShip.guc
+        Dim repi As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) / myEnemyShip.BoardingSkill
         If repi > 3 Then
             repi = 3
         ElseIf repi < 0.3 Then
@@ -745,15 +745,15 @@ Public Class NavalBattleScreen
 
         Damage = 0
         Dim i As Integer
-        For i = 1 To myPersonnel.Stat7
+        For i = 1 To myPersonnel.Crew
             If Calc.RandomBetween(1, 100) <= 10 * repi Then
                 Damage = Damage + 1
             End If
         Next i
         If Damage = 0 Then
             Damage = 1
-        ElseIf Damage > myEnemyShip.gtz Then
-            Damage = myEnemyShip.gtz
+        ElseIf Damage > myEnemyShip.Crew Then
+            Damage = myEnemyShip.Crew
         End If
         retv = Damage
         Return retv
@@ -763,7 +763,7 @@ Public Class NavalBattleScreen
         Dim Damage As Integer
         Damage = 0
 
-        Dim repi As Double = myEnemyShip.guc / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
+        Dim repi As Double = myEnemyShip.BoardingSkill / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
         If repi > 3 Then
             repi = 3
         ElseIf repi < 0.3 Then
@@ -772,15 +772,15 @@ Public Class NavalBattleScreen
 
         Damage = 0
         Dim i As Integer
-        For i = 1 To myEnemyShip.gtz
+        For i = 1 To myEnemyShip.Crew
             If Calc.RandomBetween(1, 100) <= 10 * repi Then
                 Damage = Damage + 1
             End If
         Next i
         If Damage = 0 Then
             Damage = 1
-        ElseIf Damage > myPersonnel.Stat7 Then
-            Damage = myPersonnel.Stat7
+        ElseIf Damage > myPersonnel.Crew Then
+            Damage = myPersonnel.Crew
         End If
         retv = Damage
         Return retv
@@ -822,52 +822,52 @@ Public Class NavalBattleScreen
             Case 0
                 Select Case enemyAction
                     Case 0
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemyShip.guc Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemyShip.BoardingSkill Then
                             amount = GetEnemyCrewLoss()
-                            myEnemyShip.gtz = myEnemyShip.gtz - amount
-                            msg = myEnemyShip.guj & "の" & CStr(amount) & "人が怪我しました"
-                            If myEnemyShip.gtz > 0 Then
+                            myEnemyShip.Crew = myEnemyShip.Crew - amount
+                            msg = myEnemyShip.Name & "の" & CStr(amount) & "人が怪我しました"
+                            If myEnemyShip.Crew > 0 Then
                                 amount = GetShipCrewLoss()
-                                myPersonnel.Stat7 = myPersonnel.Stat7 - amount
-                                myPersonnel.Stat8 = myPersonnel.Stat8 + amount
-                                msg = msg & vbCrLf & myPersonnel.Label & "の" & CStr(amount) & "人が怪我しました"
+                                myPersonnel.Crew = myPersonnel.Crew - amount
+                                myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
+                                msg = msg & vbCrLf & myPersonnel.ShipName & "の" & CStr(amount) & "人が怪我しました"
                             End If
                         Else
                             amount = GetShipCrewLoss()
-                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount
-                            myPersonnel.Stat8 = myPersonnel.Stat8 + amount
-                            msg = myPersonnel.Label & "の" & CStr(amount) & "人が怪我しました"
-                            If myPersonnel.Stat7 > 0 Then
+                            myPersonnel.Crew = myPersonnel.Crew - amount
+                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
+                            msg = myPersonnel.ShipName & "の" & CStr(amount) & "人が怪我しました"
+                            If myPersonnel.Crew > 0 Then
                                 amount = GetEnemyCrewLoss()
-                                myEnemyShip.gtz = myEnemyShip.gtz - amount
-                                msg = msg & vbCrLf & myEnemyShip.guj & "の" & CStr(amount) & "人が怪我しました"
+                                myEnemyShip.Crew = myEnemyShip.Crew - amount
+                                msg = msg & vbCrLf & myEnemyShip.Name & "の" & CStr(amount) & "人が怪我しました"
                             End If
                         End If
                     Case 1
-                        If myEnemyShip.gua > 0 Then
+                        If myEnemyShip.Shots > 0 Then
                             amount = GetEnemyGunDamage()
-                            myPersonnel.Stat10 = myPersonnel.Stat10 - amount
-                            msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                            myPersonnel.Durability = myPersonnel.Durability - amount
+                            msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
                         Else
-                            msg = myEnemyShip.guj & "は砲弾がない"
+                            msg = myEnemyShip.Name & "は砲弾がない"
                         End If
                     Case 2
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 10 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 10 * mySeaship.Handling))
                         Dim f1 As Boolean = False
-                        Select Case myEnemySeatype.Value2
+                        Select Case myEnemySeatype.SizeClass
                             Case 1
-                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.RandomBetween(2, 4) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Handling * Calc.RandomBetween(2, 4) Then f1 = True
                             Case 2
-                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.RandomBetween(3, 7) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Handling * Calc.RandomBetween(3, 7) Then f1 = True
                             Case 3
-                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Value7 * Calc.RandomBetween(5, 12) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Handling * Calc.RandomBetween(5, 12) Then f1 = True
                         End Select
                         If f1 = False Then
                             amount = GetEnemyCrewLoss()
-                            myEnemyShip.gtz = myEnemyShip.gtz - amount
-                            msg = myEnemyShip.guj & "の船員" & CStr(amount) & "人が怪我しました"
+                            myEnemyShip.Crew = myEnemyShip.Crew - amount
+                            msg = myEnemyShip.Name & "の船員" & CStr(amount) & "人が怪我しました"
                         Else
-                            msg = myPersonnel.Label & "の攻撃は避けられた"
+                            msg = myPersonnel.ShipName & "の攻撃は避けられた"
                         End If
                 End Select
 
@@ -875,64 +875,64 @@ Public Class NavalBattleScreen
                 Select Case enemyAction
                     Case 0
                         amount = GetShipGunDamage()
-                        myEnemyShip.gud = myEnemyShip.gud - amount
-                        msg = myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
+                        myEnemyShip.Durability = myEnemyShip.Durability - amount
+                        msg = myEnemyShip.Name & "の船体に" & CStr(amount) & "のダメージ"
                     Case 1
                         Dim sr As Territory
-                        sr = GameData.Index.GetSection5Record(myPersonnel.Stat2)
-                        If sr.Level >= myEnemyShip.gue Then
+                        sr = GameData.Index.GetCannon(myPersonnel.CannonId)
+                        If sr.Power >= myEnemyShip.CannonPower Then
                             amount = GetShipGunDamage()
-                            myEnemyShip.gud = myEnemyShip.gud - amount
-                            msg = myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
-                            If myEnemyShip.gud > 0 AndAlso myEnemyShip.gua > 0 Then
+                            myEnemyShip.Durability = myEnemyShip.Durability - amount
+                            msg = myEnemyShip.Name & "の船体に" & CStr(amount) & "のダメージ"
+                            If myEnemyShip.Durability > 0 AndAlso myEnemyShip.Shots > 0 Then
                                 amount = GetEnemyGunDamage()
-                                myPersonnel.Stat10 = myPersonnel.Stat10 - amount
-                                msg = msg & vbCrLf & myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
-                            ElseIf myEnemyShip.gua <= 0 AndAlso myEnemyShip.gud > 0 Then
-                                msg = msg & vbCrLf & myEnemyShip.guj & "は砲弾がない"
+                                myPersonnel.Durability = myPersonnel.Durability - amount
+                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                            ElseIf myEnemyShip.Shots <= 0 AndAlso myEnemyShip.Durability > 0 Then
+                                msg = msg & vbCrLf & myEnemyShip.Name & "は砲弾がない"
                             End If
                         Else
-                            If myEnemyShip.gua > 0 Then
+                            If myEnemyShip.Shots > 0 Then
                                 amount = GetEnemyGunDamage()
-                                myPersonnel.Stat10 = myPersonnel.Stat10 - amount
-                                msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                                myPersonnel.Durability = myPersonnel.Durability - amount
+                                msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
                             Else
-                                msg = myEnemyShip.guj & "は砲弾がない"
+                                msg = myEnemyShip.Name & "は砲弾がない"
                             End If
-                            If myPersonnel.Stat7 > 0 AndAlso myPersonnel.Stat10 > 0 Then
+                            If myPersonnel.Crew > 0 AndAlso myPersonnel.Durability > 0 Then
                                 amount = GetShipGunDamage()
-                                myEnemyShip.gud = myEnemyShip.gud - amount
-                                msg = msg & vbCrLf & myEnemyShip.guj & "の船体に" & CStr(amount) & "のダメージ"
+                                myEnemyShip.Durability = myEnemyShip.Durability - amount
+                                msg = msg & vbCrLf & myEnemyShip.Name & "の船体に" & CStr(amount) & "のダメージ"
                             End If
                         End If
                     Case 2
-                        msg = myEnemyShip.guj & "に当たらなかった"
+                        msg = myEnemyShip.Name & "に当たらなかった"
                 End Select
 
             Case 2
                 Select Case enemyAction
                     Case 0
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * mySeaship.Handling))
                         Dim f1 As Boolean = False
-                        Select Case myEnemySeatype.Value2
+                        Select Case myEnemySeatype.SizeClass
                             Case 1
-                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.RandomBetween(2, 10) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Handling * Calc.RandomBetween(2, 10) Then f1 = True
                             Case 2
-                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.RandomBetween(10, 25) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Handling * Calc.RandomBetween(10, 25) Then f1 = True
                             Case 3
-                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Value7 * Calc.RandomBetween(15, 40) Then f1 = True
+                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Handling * Calc.RandomBetween(15, 40) Then f1 = True
                         End Select
 
                         If f1 = False Then
                             amount = GetShipCrewLoss()
-                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount
-                            myPersonnel.Stat8 = myPersonnel.Stat8 + amount
-                            msg = myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我した"
+                            myPersonnel.Crew = myPersonnel.Crew - amount
+                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
+                            msg = myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我した"
                         Else
-                            msg = myPersonnel.Label & "は攻撃を避けた"
+                            msg = myPersonnel.ShipName & "は攻撃を避けた"
                         End If
                     Case 1
-                        msg = myPersonnel.Label & "は避けた"
+                        msg = myPersonnel.ShipName & "は避けた"
                     Case 2
                         msg = "お互いに旋回した"
                 End Select
@@ -996,7 +996,7 @@ Public Class NavalBattleScreen
                             Dim shotB As Point
                             shotB.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 55
                             shotB.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y
-                            If myEnemyShip.gua > 0 Then
+                            If myEnemyShip.Shots > 0 Then
                                 g.DrawImage(GameData.Images.GetImage("砲弾1"), shotB.X, shotB.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                             End If
                         ElseIf i < myEnemyArc.Range \ myEnemyArc.Step + 5 Then
@@ -1007,7 +1007,7 @@ Public Class NavalBattleScreen
                             Dim shotD As Point
                             shotD.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 40
                             shotD.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y + (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 15
-                            If myEnemyShip.gua > 0 Then
+                            If myEnemyShip.Shots > 0 Then
                                 g.DrawImage(GameData.Images.GetImage("砲弾1"), shotD.X, shotD.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                             End If
                         Else
@@ -1024,16 +1024,16 @@ Public Class NavalBattleScreen
             Next i
 
             If myAction = 1 Then
-                myPersonnel.Stat12 = myPersonnel.Stat12 - myPersonnel.Stat11
-                If myPersonnel.Stat12 <= 0 Then myPart(1).Active = False
+                myPersonnel.Shots = myPersonnel.Shots - myPersonnel.Cannons
+                If myPersonnel.Shots <= 0 Then myPart(1).Active = False
             End If
 
-            If myPersonnel.Stat7 = 0 Then
+            If myPersonnel.Crew = 0 Then
                 myPart(0).Active = False
             End If
 
             If enemyAction = 1 Then
-                myEnemyShip.gua = myEnemyShip.gua - myEnemyShip.gty
+                myEnemyShip.Shots = myEnemyShip.Shots - myEnemyShip.Cannons
             End If
             g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
@@ -1054,7 +1054,7 @@ Public Class NavalBattleScreen
         If myEnemyArc.IsReversed = True Then myEnemyArc.Position.Y = -myEnemyArc.Position.Y
         myEnemyArc.Angle = Math.Atan2(myEnemyArc.Position.Y, myEnemyArc.Position.X)
 
-        Dim p As String = myEnemySeatype.Text & GetEnemyDirection(myEnemyArc.Angle)
+        Dim p As String = myEnemySeatype.Name & GetEnemyDirection(myEnemyArc.Angle)
         Dim imageSize As Size
         imageSize = GameData.Images.GetImageSize(p)
         If myEnemyArc.PreviousPosition.X = myEnemyArc.Position.X AndAlso myEnemyArc.PreviousPosition.Y = myEnemyArc.Position.Y Then
@@ -1110,7 +1110,7 @@ Public Class NavalBattleScreen
             frames = shipFrames
         End If
 
-        cz = (myEnemy.gum * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
+        cz = (myEnemy.Attack * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
         If cz > 3 Then
             cz = 3
         ElseIf cz < 0.3 Then
@@ -1122,10 +1122,10 @@ Public Class NavalBattleScreen
             Case 0
                 Select Case enemyAction
                     Case 1
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemy.gum * 2 Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemy.Attack * 2 Then
                             amount = 0
-                            For i = 1 To myPersonnel.Stat7
-                                If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                            For i = 1 To myPersonnel.Crew
+                                If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.Evasion * cz / 3)), CInt(Fix(myEnemy.Evasion * cz * 2))) Then
                                     amount = amount + 1
                                     If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
                                         amount = amount + 1
@@ -1133,62 +1133,62 @@ Public Class NavalBattleScreen
                                 End If
                             Next i
                             If amount = 0 Then amount = 1
-                            myEnemy.gul = myEnemy.gul - amount
-                            msg = myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                            myEnemy.HitPoints = myEnemy.HitPoints - amount
+                            msg = myEnemy.Name & "に" & CStr(amount) & "のダメージ"
 
-                            If myEnemy.gul > 0 Then
+                            If myEnemy.HitPoints > 0 Then
                                 '反撃
-                                amount = 1 + myEnemy.gum \ 6
+                                amount = 1 + myEnemy.Attack \ 6
                                 Dim i2 As Integer
-                                For i2 = 1 To 2 + myEnemy.gum \ 8
-                                    If Calc.RandomBetween(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                For i2 = 1 To 2 + myEnemy.Attack \ 8
+                                    If Calc.RandomBetween(mySeaship.MaxDurability \ 4, mySeaship.MaxDurability \ 2) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
                                         amount = amount + 1
                                     End If
                                 Next i2
-                                myPersonnel.Stat10 = myPersonnel.Stat10 - amount
-                                msg = msg & vbCrLf & myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                                myPersonnel.Durability = myPersonnel.Durability - amount
+                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
 
-                                crew = myPersonnel.Stat7
+                                crew = myPersonnel.Crew
                                 amount = 1
                                 For i = 1 To crew
-                                    If Calc.RandomBetween(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                    If Calc.RandomBetween(mySeaship.RequiredSkill, mySeaship.RequiredSkill + myPersonnel.Crew) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
                                         amount = amount + 1
                                     End If
                                 Next i
-                                If myPersonnel.Stat7 < amount Then amount = myPersonnel.Stat7
-                                myPersonnel.Stat7 = myPersonnel.Stat7 - amount : myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                                If myPersonnel.Crew < amount Then amount = myPersonnel.Crew
+                                myPersonnel.Crew = myPersonnel.Crew - amount : myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
                                 If amount > 0 Then
-                                    msg = msg & vbCrLf & myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我をしました"
+                                    msg = msg & vbCrLf & myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
                                 End If
                             End If
                         Else
-                            amount = 1 + myEnemy.gum \ 6
+                            amount = 1 + myEnemy.Attack \ 6
                             Dim i2 As Integer
-                            For i2 = 1 To 2 + myEnemy.gum \ 8
-                                If Calc.RandomBetween(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                            For i2 = 1 To 2 + myEnemy.Attack \ 8
+                                If Calc.RandomBetween(mySeaship.MaxDurability \ 4, mySeaship.MaxDurability \ 2) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i2
-                            myPersonnel.Stat10 = myPersonnel.Stat10 - amount
-                            msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
+                            myPersonnel.Durability = myPersonnel.Durability - amount
+                            msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
 
-                            crew = myPersonnel.Stat7
+                            crew = myPersonnel.Crew
                             amount = 1
                             For i = 1 To crew
-                                If Calc.RandomBetween(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                If Calc.RandomBetween(mySeaship.RequiredSkill, mySeaship.RequiredSkill + myPersonnel.Crew) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i
-                            If myPersonnel.Stat7 < amount Then amount = myPersonnel.Stat7
-                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount : myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                            If myPersonnel.Crew < amount Then amount = myPersonnel.Crew
+                            myPersonnel.Crew = myPersonnel.Crew - amount : myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
                             If amount > 0 Then
-                                msg = msg & vbCrLf & myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我をしました"
+                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
                             End If
 
-                            If myPersonnel.Stat10 > 0 AndAlso myPersonnel.Stat7 > 0 Then
+                            If myPersonnel.Durability > 0 AndAlso myPersonnel.Crew > 0 Then
                                 amount = 0
-                                For i = 1 To myPersonnel.Stat7
-                                    If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                                For i = 1 To myPersonnel.Crew
+                                    If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.Evasion * cz / 3)), CInt(Fix(myEnemy.Evasion * cz * 2))) Then
                                         amount = amount + 1
                                         If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
                                             amount = amount + 1
@@ -1196,24 +1196,24 @@ Public Class NavalBattleScreen
                                     End If
                                 Next i
                                 If amount = 0 Then amount = 1
-                                myEnemy.gul = myEnemy.gul - amount
-                                msg = msg & vbCrLf & myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                                myEnemy.HitPoints = myEnemy.HitPoints - amount
+                                msg = msg & vbCrLf & myEnemy.Name & "に" & CStr(amount) & "のダメージ"
                             End If
                         End If
                     Case 0
                         Dim Hit As Boolean = False
                         If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Handling))
                         If Hit = True Then
-                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
+                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Id * 5, myEnemyBase.Id * 25) Then
                                 Hit = False
                             End If
                         End If
 
                         If Hit = False Then
                             amount = 0
-                            For i = 1 To myPersonnel.Stat7
-                                If Calc.RandomBetween(5, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.gun * cz / 3)), CInt(Fix(myEnemy.gun * cz * 2))) Then
+                            For i = 1 To myPersonnel.Crew
+                                If Calc.RandomBetween(5, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.Evasion * cz / 3)), CInt(Fix(myEnemy.Evasion * cz * 2))) Then
                                     amount = amount + 1
                                     If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
                                         amount = amount + 1
@@ -1221,10 +1221,10 @@ Public Class NavalBattleScreen
                                 End If
                             Next i
                             If amount = 0 Then amount = 1
-                            myEnemy.gul = myEnemy.gul - amount
-                            msg = myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                            myEnemy.HitPoints = myEnemy.HitPoints - amount
+                            msg = myEnemy.Name & "に" & CStr(amount) & "のダメージ"
                         Else
-                            msg = myEnemy.guo & "に避けられた"
+                            msg = myEnemy.Name & "に避けられた"
                         End If
                 End Select
 
@@ -1232,68 +1232,68 @@ Public Class NavalBattleScreen
                 Select Case enemyAction
                     Case 1
                         Dim sr As Territory
-                        sr = GameData.Index.GetSection5Record(myPersonnel.Stat2)
-                        amount = Calc.RandomBetween(sr.Level \ 2, sr.Level)
+                        sr = GameData.Index.GetCannon(myPersonnel.CannonId)
+                        amount = Calc.RandomBetween(sr.Power \ 2, sr.Power)
                         If amount = 0 Then amount = 1
                         Dim shots As Integer
-                        If myPersonnel.Stat11 > myPersonnel.Stat12 Then
-                            shots = myPersonnel.Stat12
+                        If myPersonnel.Cannons > myPersonnel.Shots Then
+                            shots = myPersonnel.Shots
                         Else
-                            shots = myPersonnel.Stat11
+                            shots = myPersonnel.Cannons
                         End If
                         Dim i2 As Integer
                         For i2 = 1 To shots
                             Dim skill As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
-                            If Calc.RandomBetween(skill \ 3, skill) >= Calc.RandomBetween(myEnemy.guk * 2, myEnemy.guk * 12) Then
-                                If myPersonnel.Flag4 = True Then
-                                    amount = amount + Calc.RandomBetween(2, CInt(Fix(sr.Level * 1.5)))
+                            If Calc.RandomBetween(skill \ 3, skill) >= Calc.RandomBetween(myEnemy.Id * 2, myEnemy.Id * 12) Then
+                                If myPersonnel.HasPowderRoom = True Then
+                                    amount = amount + Calc.RandomBetween(2, CInt(Fix(sr.Power * 1.5)))
                                 Else
-                                    amount = amount + Calc.RandomBetween(1, sr.Level)
+                                    amount = amount + Calc.RandomBetween(1, sr.Power)
                                 End If
                             End If
                         Next i2
-                        myEnemy.gul = myEnemy.gul - amount
-                        msg = myEnemy.guo & "に" & CStr(amount) & "のダメージ"
+                        myEnemy.HitPoints = myEnemy.HitPoints - amount
+                        msg = myEnemy.Name & "に" & CStr(amount) & "のダメージ"
                     Case 0
-                        msg = myEnemy.guo & "に砲弾は当たらなかった"
+                        msg = myEnemy.Name & "に砲弾は当たらなかった"
                 End Select
 
             Case 2
                 Select Case enemyAction
                     Case 1
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Value7))
+                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Handling))
                         Dim Hit As Boolean = False
                         If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
                         If Hit = True Then
-                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Index * 5, myEnemyBase.Index * 25) Then
+                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Id * 5, myEnemyBase.Id * 25) Then
                                 Hit = False
                             End If
                         End If
                         If Hit = False Then
-                            amount = 1 + myEnemy.gum \ 6
+                            amount = 1 + myEnemy.Attack \ 6
                             Dim i2 As Integer
-                            For i2 = 1 To 2 + myEnemy.gum \ 8
-                                If Calc.RandomBetween(mySeaship.Value4 \ 4, mySeaship.Value4 \ 2) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                            For i2 = 1 To 2 + myEnemy.Attack \ 8
+                                If Calc.RandomBetween(mySeaship.MaxDurability \ 4, mySeaship.MaxDurability \ 2) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i2
-                            myPersonnel.Stat10 = myPersonnel.Stat10 - amount
-                            msg = myPersonnel.Label & "の船体に" & CStr(amount) & "のダメージ"
-                            crew = myPersonnel.Stat7
+                            myPersonnel.Durability = myPersonnel.Durability - amount
+                            msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                            crew = myPersonnel.Crew
                             amount = 1
                             For i = 1 To crew
-                                If Calc.RandomBetween(mySeaship.Value14, mySeaship.Value14 + myPersonnel.Stat7) <= Calc.RandomBetween(myEnemy.gum \ 4, myEnemy.gum \ 2) Then
+                                If Calc.RandomBetween(mySeaship.RequiredSkill, mySeaship.RequiredSkill + myPersonnel.Crew) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i
-                            If myPersonnel.Stat7 < amount Then amount = myPersonnel.Stat7
-                            myPersonnel.Stat7 = myPersonnel.Stat7 - amount : myPersonnel.Stat8 = myPersonnel.Stat8 + amount
+                            If myPersonnel.Crew < amount Then amount = myPersonnel.Crew
+                            myPersonnel.Crew = myPersonnel.Crew - amount : myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
 
                             If amount > 0 Then
-                                msg = msg & vbCrLf & myPersonnel.Label & "の船員" & CStr(amount) & "人が怪我をしました"
+                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
                             End If
                         Else
-                            msg = myEnemy.guo & "の突進を避けました"
+                            msg = myEnemy.Name & "の突進を避けました"
                         End If
                     Case 0
                         msg = "お互いに警戒しています"
@@ -1348,7 +1348,7 @@ Public Class NavalBattleScreen
                             DrawMonster(g)
                         ElseIf frame <= 10 Then
                             DrawMonsterDive(g, frame - 7)
-                        ElseIf frame > 22 AndAlso myEnemy.gul > 0 Then
+                        ElseIf frame > 22 AndAlso myEnemy.HitPoints > 0 Then
                             DrawMonsterSurface(g, frame - 23)
                         End If
                     Case 1
@@ -1356,7 +1356,7 @@ Public Class NavalBattleScreen
                             DrawMonsterCharge(g, frame)
                         ElseIf frame <= myMonsterArc.Range \ myMonsterArc.Step + 5 Then
                             DrawMonsterDive(g, frame - myMonsterArc.Range \ myMonsterArc.Step)
-                        ElseIf frame > (myMonsterArc.Range \ myMonsterArc.Step) * 2 + 5 AndAlso myEnemy.gul > 0 Then
+                        ElseIf frame > (myMonsterArc.Range \ myMonsterArc.Step) * 2 + 5 AndAlso myEnemy.HitPoints > 0 Then
                             DrawMonsterSurface(g, frame - ((myMonsterArc.Range \ myMonsterArc.Step) * 2 + 2))
                         End If
                         If myAction = 2 AndAlso frame = myMonsterArc.Range \ myMonsterArc.Step Then
@@ -1370,17 +1370,17 @@ Public Class NavalBattleScreen
                 Application.DoEvents()
             Next frame
             If myAction = 1 Then
-                myPersonnel.Stat12 = myPersonnel.Stat12 - myPersonnel.Stat11
-                If myPersonnel.Stat12 <= 0 Then
+                myPersonnel.Shots = myPersonnel.Shots - myPersonnel.Cannons
+                If myPersonnel.Shots <= 0 Then
                     myPart(1).Active = False
                 End If
             End If
-            If myPersonnel.Stat7 = 0 Then
+            If myPersonnel.Crew = 0 Then
                 myPart(0).Active = False
             End If
             g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
-            If myEnemy.gul > 0 Then
+            If myEnemy.HitPoints > 0 Then
                 DrawMonster(g)
             End If
             DrawShipInfo(g)
@@ -1393,8 +1393,8 @@ Public Class NavalBattleScreen
 
     Private Sub DrawMonsterCharge(ByRef e As Graphics, frame As Integer)
         myMonsterArc.Position.X = myMonsterArc.Progress
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
-        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
         myMonsterArc.Progress = myMonsterArc.Progress - myMonsterArc.Step
         If myMonsterArc.Progress = myMonsterArc.Range Then
             myMonsterArc.IsMovingForward = True
@@ -1402,14 +1402,14 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub DrawMonsterSurface(ByRef e As Graphics, frame As Integer)
         myMonsterArc.Position.X = 0
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
         If frame <= 5 Then
             Dim rowHeight As Integer = sr.Height \ 5
             If sr.Height Mod 5 <> 0 Then
                 rowHeight = rowHeight + 1
             End If
             Dim shown As Integer = rowHeight * frame
-            e.DrawImage(GameData.Images.GetImage(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + sr.Height - shown, New Rectangle(0, 0, sr.Width, shown), GraphicsUnit.Pixel)
+            e.DrawImage(GameData.Images.GetImage(myEnemy.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + sr.Height - shown, New Rectangle(0, 0, sr.Width, shown), GraphicsUnit.Pixel)
         Else
             DrawMonster(e)
         End If
@@ -1418,13 +1418,13 @@ Public Class NavalBattleScreen
         myMonsterArc.Position.X = myMonsterArc.Progress
         Dim rowHeight As Integer
         Dim hidden As Integer
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
         rowHeight = sr.Height \ 5
         If sr.Height Mod 5 <> 0 Then
             rowHeight = rowHeight + 1
         End If
         hidden = rowHeight * frame
-        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + hidden, New Rectangle(0, 0, sr.Width, sr.Height - hidden), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + hidden, New Rectangle(0, 0, sr.Width, sr.Height - hidden), GraphicsUnit.Pixel)
         If frame = 5 Then
             myMonsterArc.IsReversed = True
         End If
@@ -1438,7 +1438,7 @@ Public Class NavalBattleScreen
         If myShipArc.IsReversed = True Then myShipArc.Position.Y = -myShipArc.Position.Y
         myShipArc.Angle = Math.Atan2(myShipArc.Position.Y, myShipArc.Position.X)
 
-        Dim p As String = mySeaship.Text & GetShipDirection(myShipArc.Angle)
+        Dim p As String = mySeaship.Name & GetShipDirection(myShipArc.Angle)
         Dim imageSize As Size
         imageSize = GameData.Images.GetImageSize(p)
         If myShipArc.PreviousPosition.X = myShipArc.Position.X AndAlso myShipArc.PreviousPosition.Y = myShipArc.Position.Y Then
@@ -1470,39 +1470,39 @@ Public Class NavalBattleScreen
         e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
         Dim weapon As Territory
         e.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
-        Calc.DrawText(e, myPersonnel.Label, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-        If myPersonnel.Stat2 > 0 Then
-            weapon = GameData.Index.GetSection5Record(myPersonnel.Stat2)
-            Calc.DrawText(e, weapon.Name & " " & CStr(myPersonnel.Stat11) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.ShipName, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        If myPersonnel.CannonId > 0 Then
+            weapon = GameData.Index.GetCannon(myPersonnel.CannonId)
+            Calc.DrawText(e, weapon.Name & " " & CStr(myPersonnel.Cannons) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         Else
             Calc.DrawText(e, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         End If
-        Calc.DrawText(e, myPersonnel.Stat10, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, CStr(mySeaship.Value7), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, myPersonnel.Stat12, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, myPersonnel.Stat7, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, myPersonnel.Stat8, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Durability, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, CStr(mySeaship.Handling), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Shots, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.Crew, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myPersonnel.InjuredCrew, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
     End Sub
 
     Private Sub DrawShip(ByRef e As Graphics)
         Dim area As Rectangle = New Rectangle(230, 400, 100, 100)
-        Dim p As String = mySeaship.Text & "東"
+        Dim p As String = mySeaship.Name & "東"
         Dim imageSize As Size = GameData.Images.GetImageSize(p)
         e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
         e.DrawImage(GameData.Images.GetImage(p), PlayerX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
     Private Sub DrawEnemyShip(ByRef e As Graphics)
         Dim area As Rectangle = New Rectangle(750, 400, 100, 100)
-        Dim p As String = myEnemySeatype.Text & "西"
+        Dim p As String = myEnemySeatype.Name & "西"
         Dim imageSize As Size = GameData.Images.GetImageSize(p)
         e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
         e.DrawImage(GameData.Images.GetImage(p), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
     Private Sub DrawMonster(ByRef e As Graphics)
         Dim area As Rectangle = New Rectangle(700, 300, 200, 200)
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
         e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), EnemyX - sr.Width \ 2, BaseY - sr.Height, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), EnemyX - sr.Width \ 2, BaseY - sr.Height, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
     End Sub
 
     Private Sub DrawEnemyShipInfo(ByRef e As Graphics)
@@ -1512,27 +1512,27 @@ Public Class NavalBattleScreen
         Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
         e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
         e.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
-        Calc.DrawText(e, myEnemyShip.guj, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        Calc.DrawText(e, myEnemyShip.Name, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
-        weapon = GameData.Index.GetSection5Record(myEnemyShip.gtx)
-        Calc.DrawText(e, weapon.Name & " " & CStr(myEnemyShip.gty) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        weapon = GameData.Index.GetCannon(myEnemyShip.CannonId)
+        Calc.DrawText(e, weapon.Name & " " & CStr(myEnemyShip.Cannons) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
 
         If myIntel(0).GetValue = 1 Then
-            Calc.DrawText(e, myEnemyShip.gud, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, myEnemyShip.Durability, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
             Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
-        Calc.DrawText(e, myEnemyShip.guf, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(e, myEnemyShip.Handling, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
 
         If myIntel(1).GetValue = 1 Then
-            Calc.DrawText(e, myEnemyShip.gua, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, myEnemyShip.Shots, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
             Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
 
         If myIntel(2).GetValue = 1 Then
-            Calc.DrawText(e, myEnemyShip.gtz, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Calc.DrawText(e, CStr(myEnemyShip.gui), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, myEnemyShip.Crew, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(e, CStr(myEnemyShip.InjuredCrew), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
             Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
@@ -1543,9 +1543,9 @@ Public Class NavalBattleScreen
         Dim left As Integer = 620
         Dim top As Integer = 40
         Dim panel As Rectangle = New Rectangle(left, top, 250, 140)
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.guo)
+        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
         e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage(myEnemy.guo), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
         If myIntel(0).GetValue = 1 Then
             Dim bar As Bitmap = New Bitmap(100, 10)
             Using barGraphics = Graphics.FromImage(bar)
@@ -1553,8 +1553,8 @@ Public Class NavalBattleScreen
                 barGraphics.FillRectangle(brush, barGraphics.VisibleClipBounds)
                 brush.Dispose()
             End Using
-            Dim barWidth As Integer = CInt(Fix(myEnemy.gul / myEnemyBase.Low * bar.Width))
-            If barWidth = 0 AndAlso myEnemy.gul > 0 Then
+            Dim barWidth As Integer = CInt(Fix(myEnemy.HitPoints / myEnemyBase.HitPoints * bar.Width))
+            If barWidth = 0 AndAlso myEnemy.HitPoints > 0 Then
                 barWidth = 1
             ElseIf barWidth > bar.Width Then
                 barWidth = bar.Width
@@ -1564,7 +1564,7 @@ Public Class NavalBattleScreen
             bar.Dispose()
         End If
         If myIntel(1).GetValue = 1 Then
-            Calc.DrawText(e, myEnemy.gul, myInfoFont1, New RectangleF(left, top + panel.Height - 30, sr.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+            Calc.DrawText(e, myEnemy.HitPoints, myInfoFont1, New RectangleF(left, top + panel.Height - 30, sr.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         End If
     End Sub
 
@@ -1595,34 +1595,34 @@ Public Class NavalBattleScreen
         For i = 0 To myIntel.Length - 1
             myIntel(i).SetValue(0)
         Next i
-        If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
+        If myPersonnel.CannonId = 0 OrElse myPersonnel.Shots = 0 Then
             myPart(1).Active = False
         End If
-        If myPersonnel.Stat7 = 0 Then
+        If myPersonnel.Crew = 0 Then
             myPart(0).Active = False
         End If
         myReturnFLG = returnFLG
-        record = GameData.Index.GetSection14Record(enemyId)
+        record = GameData.Index.GetPirateShip(enemyId)
         myEnemyShip = Nothing
-        myEnemyShip = New EnemyFleet("ID" & CStr(enemyId), record.Title)
-        myEnemySeatype = GameData.Index.GetSection3Record(record.Column4)
-        weapon = GameData.Index.GetSection5Record(record.Column5)
+        myEnemyShip = New EnemyFleet("ID" & CStr(enemyId), record.Name)
+        myEnemySeatype = GameData.Index.GetShipType(record.ShipTypeId)
+        weapon = GameData.Index.GetCannon(record.CannonId)
         With myEnemyShip
-            .gtx = record.Column5
-            .gty = record.Column6
-            .gub = record.Column9
-            .guc = record.Column10
-            .gua = record.Column8 * myEnemySeatype.Value13
-            .gtz = record.Column7 * myEnemySeatype.Value11
-            .gud = myEnemySeatype.Value4
-            .gue = weapon.Level
-            .guf = myEnemySeatype.Value7
-            .gtw = enemyId
-            .gug = record.Column3
-            .guh = record.Column4
+            .CannonId = record.CannonId
+            .Cannons = record.Cannons
+            .GunnerySkill = record.GunnerySkill
+            .BoardingSkill = record.BoardingSkill
+            .Shots = record.ShotRooms * myEnemySeatype.ShotsPerRoom
+            .Crew = record.CrewRooms * myEnemySeatype.CrewPerRoom
+            .Durability = myEnemySeatype.MaxDurability
+            .CannonPower = weapon.Power
+            .Handling = myEnemySeatype.Handling
+            .Id = enemyId
+            .Level = record.Level
+            .ShipTypeId = record.ShipTypeId
         End With
         rank = 0
-        Select Case myEnemySeatype.Value2
+        Select Case myEnemySeatype.SizeClass
             Case 1
                 Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist)
                     Case Is >= 200 : rank = 3
@@ -1646,7 +1646,7 @@ Public Class NavalBattleScreen
         For i = 0 To rank - 1
             myIntel(order(i)).SetValue(1)
         Next i
-        mySeaship = GameData.Index.GetSection3Record(myPersonnel.Stat1)
+        mySeaship = GameData.Index.GetShipType(myPersonnel.ShipTypeId)
         Using g = Graphics.FromImage(Disp.Image)
             DrawBackground(g)
             DrawShipInfo(g)
@@ -1674,30 +1674,30 @@ Public Class NavalBattleScreen
         myBaitUses(1).SetValue(3)
         myTacticUses(0).SetValue(1)
         myPersonnel = player
-        If myPersonnel.Stat2 = 0 OrElse myPersonnel.Stat12 = 0 Then
+        If myPersonnel.CannonId = 0 OrElse myPersonnel.Shots = 0 Then
             myPart(1).Active = False
         End If
-        If myPersonnel.Stat7 = 0 Then
+        If myPersonnel.Crew = 0 Then
             myPart(0).Active = False
         End If
         myReturnFLG = returnFLG
         myPersonnel = player
-        mySeaship = GameData.Index.GetSection3Record(myPersonnel.Stat1)
-        myEnemyBase = GameData.Index.GetSection15Record(enemyId)
+        mySeaship = GameData.Index.GetShipType(myPersonnel.ShipTypeId)
+        myEnemyBase = GameData.Index.GetSeaMonster(enemyId)
         myEnemy = Nothing
-        myEnemy = New EnemyShip(myEnemyBase.Label)
+        myEnemy = New EnemyShip(myEnemyBase.Name)
         With myEnemy
-            .guk = enemyId
-            .gum = myEnemyBase.High
-            .gun = myEnemyBase.Min
-            .gul = myEnemyBase.Low
-            .guo = myEnemyBase.Label
-            .gup = myEnemyBase.Step
+            .Id = enemyId
+            .Attack = myEnemyBase.Attack
+            .Evasion = myEnemyBase.Evasion
+            .HitPoints = myEnemyBase.HitPoints
+            .Name = myEnemyBase.Name
+            .SizeClass = myEnemyBase.SizeClass
         End With
         For i = 0 To myIntel.Length - 1
             myIntel(i).SetValue(0)
         Next i
-        threshold = CInt(myEnemyBase.Index * Calc.RandomBetween(7, 10) + myEnemyBase.Index ^ 2 \ Calc.RandomBetween(4, 7))
+        threshold = CInt(myEnemyBase.Id * Calc.RandomBetween(7, 10) + myEnemyBase.Id ^ 2 \ Calc.RandomBetween(4, 7))
         If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= threshold Then
             myIntel(0).SetValue(1)
         End If
@@ -1765,7 +1765,7 @@ Public Class NavalBattleScreen
     End Sub
 
     Private Sub ChooseFleetAction()
-        If myEnemyShip.gua > 0 Then
+        If myEnemyShip.Shots > 0 Then
             myFleetAction.SetValue(Calc.RandomBetween(0, 2))
         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
             myFleetAction.SetValue(0)
@@ -1862,7 +1862,7 @@ Public Class NavalBattleScreen
                                 ChooseFleetAction()
                                 If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                     Dim isSure As Boolean = False
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.Level ^ 2 * 10), CInt(myEnemyShip.Level ^ 2 * 30)) Then
                                         isSure = True
                                     ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                         isSure = True
@@ -1870,40 +1870,40 @@ Public Class NavalBattleScreen
                                     If isSure = False Then
                                         Select Case myFleetAction.GetValue
                                             Case 0
-                                                If myEnemyShip.gua > 0 Then
+                                                If myEnemyShip.Shots > 0 Then
                                                     If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                                     Else
-                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                                     End If
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                                 End If
                                             Case 1
                                                 If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                                 End If
                                             Case 2
-                                                If myEnemyShip.gua > 0 Then
+                                                If myEnemyShip.Shots > 0 Then
                                                     If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                                     Else
-                                                        msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                                     End If
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                                 End If
                                         End Select
                                     Else
                                         Select Case myFleetAction.GetValue
                                             Case 0
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                             Case 1
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                             Case 2
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                         End Select
                                     End If
                                 Else
@@ -1923,18 +1923,18 @@ Public Class NavalBattleScreen
                                 Exit Sub
                             End If
                         Case Tactic.ShortRest
-                            For i = 1 To myPersonnel.Stat8
+                            For i = 1 To myPersonnel.InjuredCrew
                                 If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
                             If healed = 0 Then healed = 1
-                            If healed > myPersonnel.Stat8 Then healed = myPersonnel.Stat8
-                            myPersonnel.Stat7 = myPersonnel.Stat7 + healed
-                            myPersonnel.Stat8 = myPersonnel.Stat8 - healed
+                            If healed > myPersonnel.InjuredCrew Then healed = myPersonnel.InjuredCrew
+                            myPersonnel.Crew = myPersonnel.Crew + healed
+                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew - healed
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
-                            If myPersonnel.Stat7 = 0 Then
+                            If myPersonnel.Crew = 0 Then
                                 myPart(0).Active = False
                             Else
                                 myPart(0).Active = True
@@ -1951,7 +1951,7 @@ Public Class NavalBattleScreen
                             ChooseFleetAction()
                             If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.Level ^ 2 * 10), CInt(myEnemyShip.Level ^ 2 * 30)) Then
                                     isSure = True
                                 ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
@@ -1959,40 +1959,40 @@ Public Class NavalBattleScreen
                                 If isSure = False Then
                                     Select Case myFleetAction.GetValue
                                         Case 0
-                                            If myEnemyShip.gua > 0 Then
+                                            If myEnemyShip.Shots > 0 Then
                                                 If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                                 End If
                                             Else
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                             End If
                                         Case 1
                                             If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                             Else
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                             End If
                                         Case 2
-                                            If myEnemyShip.gua > 0 Then
+                                            If myEnemyShip.Shots > 0 Then
                                                 If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                                 End If
                                             Else
-                                                msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                                msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                             End If
                                     End Select
                                 Else
                                     Select Case myFleetAction.GetValue
                                         Case 0
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                         Case 1
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                         Case 2
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                     End Select
                                 End If
                             Else
@@ -2050,27 +2050,27 @@ Public Class NavalBattleScreen
                 For i = 0 To myPart.Length - 1
                     myPart(i).Visible = True
                 Next i
-                If myPersonnel.Stat10 <= 0 OrElse myPersonnel.Stat7 = 0 Then
-                    myPersonnel.Stat10 = 0
-                    ShowMessage(myEnemyShip.guj & "に敗北した", False)
+                If myPersonnel.Durability <= 0 OrElse myPersonnel.Crew = 0 Then
+                    myPersonnel.Durability = 0
+                    ShowMessage(myEnemyShip.Name & "に敗北した", False)
                     RaiseEvent BattleEnded(myReturnFLG, False)
-                ElseIf myEnemyShip.gud <= 0 OrElse myEnemyShip.gtz = 0 Then
-                    If myEnemyShip.gtz = 0 Then
-                        Dim seatype As ProfileRecord = GameData.Index.GetSection3Record(myEnemyShip.guh)
-                        Dim reward As Integer = seatype.Value3 \ 2
-                        Dim weapon As Territory = GameData.Index.GetSection5Record(myEnemyShip.gtx)
-                        reward = reward + weapon.Multiplier * myEnemyShip.gty
+                ElseIf myEnemyShip.Durability <= 0 OrElse myEnemyShip.Crew = 0 Then
+                    If myEnemyShip.Crew = 0 Then
+                        Dim seatype As ProfileRecord = GameData.Index.GetShipType(myEnemyShip.ShipTypeId)
+                        Dim reward As Integer = seatype.Price \ 2
+                        Dim weapon As Territory = GameData.Index.GetCannon(myEnemyShip.CannonId)
+                        reward = reward + weapon.Price * myEnemyShip.Cannons
                         GameData.Text.AddMoney(reward)
-                        ShowMessage(myEnemyShip.guj & "に勝利した" & vbCrLf & "海賊船を売って" & CStr(reward) & "エニスを入手", False)
+                        ShowMessage(myEnemyShip.Name & "に勝利した" & vbCrLf & "海賊船を売って" & CStr(reward) & "エニスを入手", False)
                     Else
-                        ShowMessage(myEnemyShip.guj & "に勝利した", False)
+                        ShowMessage(myEnemyShip.Name & "に勝利した", False)
                     End If
                     RaiseEvent BattleEnded(myReturnFLG, True)
                 Else
                     ChooseFleetAction()
                     If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.gug ^ 2 * 10), CInt(myEnemyShip.gug ^ 2 * 30)) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.Level ^ 2 * 10), CInt(myEnemyShip.Level ^ 2 * 30)) Then
                             isSure = True
                         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
@@ -2078,40 +2078,40 @@ Public Class NavalBattleScreen
                         If isSure = False Then
                             Select Case myFleetAction.GetValue
                                 Case 0
-                                    If myEnemyShip.gua > 0 Then
+                                    If myEnemyShip.Shots > 0 Then
                                         If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                         Else
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                         End If
                                     Else
-                                        msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                        msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                     End If
                                 Case 1
                                     If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                        msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                        msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                     Else
-                                        msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                        msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                                     End If
                                 Case 2
-                                    If myEnemyShip.gua > 0 Then
+                                    If myEnemyShip.Shots > 0 Then
                                         If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                         Else
-                                            msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                            msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                         End If
                                     Else
-                                        msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                        msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                     End If
                             End Select
                         Else
                             Select Case myFleetAction.GetValue
                                 Case 0
-                                    msg = "参謀の提言 " & myEnemyShip.guj & "は白兵と予想"
+                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
                                 Case 1
-                                    msg = "参謀の提言 " & myEnemyShip.guj & "は砲撃と予想"
+                                    msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
                                 Case 2
-                                    msg = "参謀の提言 " & myEnemyShip.guj & "は旋回と予想"
+                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
                             End Select
                         End If
                     Else
@@ -2181,18 +2181,18 @@ Public Class NavalBattleScreen
                             End If
                             myBaitUses(1).Subtract(1)
                         Case Tactic.ShortRest
-                            For i = 1 To myPersonnel.Stat8
+                            For i = 1 To myPersonnel.InjuredCrew
                                 If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
                             If healed = 0 Then healed = 1
-                            If healed > myPersonnel.Stat8 Then healed = myPersonnel.Stat8
-                            myPersonnel.Stat7 = myPersonnel.Stat7 + healed
-                            myPersonnel.Stat8 = myPersonnel.Stat8 - healed
+                            If healed > myPersonnel.InjuredCrew Then healed = myPersonnel.InjuredCrew
+                            myPersonnel.Crew = myPersonnel.Crew + healed
+                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew - healed
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
-                            If myPersonnel.Stat7 = 0 Then
+                            If myPersonnel.Crew = 0 Then
                                 myPart(0).Active = False
                             Else
                                 myPart(0).Active = True
@@ -2209,7 +2209,7 @@ Public Class NavalBattleScreen
                             ChooseMonsterAction()
                             If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.Id * 10, myEnemy.Id * 30) Then
                                     isSure = True
                                 ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
@@ -2217,16 +2217,16 @@ Public Class NavalBattleScreen
                                 If isSure = False Then
                                     Select Case myMonsterAction.GetValue
                                         Case 1
-                                            msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                            msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
                                         Case 0
-                                            msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                                            msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
                                     End Select
                                 Else
                                     Select Case myMonsterAction.GetValue
                                         Case 0
-                                            msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                            msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
                                         Case 1
-                                            msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                                            msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
                                     End Select
                                 End If
                             Else
@@ -2266,23 +2266,23 @@ Public Class NavalBattleScreen
                     myPart(i).Visible = True
                 Next i
                 If myReturnFLG = 1 Then
-                    If myPersonnel.Stat10 <= 0 OrElse myPersonnel.Stat7 <= 0 Then
-                        ShowMessage(myEnemy.guo & "に敗北した", False)
+                    If myPersonnel.Durability <= 0 OrElse myPersonnel.Crew <= 0 Then
+                        ShowMessage(myEnemy.Name & "に敗北した", False)
                         RaiseEvent BattleEnded(myReturnFLG, False)
                         Exit Sub
                     End If
                 End If
-                If myReturnFLG = 2 AndAlso myPersonnel.Stat10 <= 0 Then
-                    ShowMessage(myEnemy.guo & "に敗北した", False)
+                If myReturnFLG = 2 AndAlso myPersonnel.Durability <= 0 Then
+                    ShowMessage(myEnemy.Name & "に敗北した", False)
                     RaiseEvent BattleEnded(myReturnFLG, False)
-                ElseIf myEnemy.gul <= 0 Then
-                    ShowMessage(myEnemy.guo & "に勝利した", False)
+                ElseIf myEnemy.HitPoints <= 0 Then
+                    ShowMessage(myEnemy.Name & "に勝利した", False)
                     RaiseEvent BattleEnded(myReturnFLG, True)
                 Else
                     ChooseMonsterAction()
                     If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.guk * 10, myEnemy.guk * 30) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.Id * 10, myEnemy.Id * 30) Then
                             isSure = True
                         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
@@ -2290,16 +2290,16 @@ Public Class NavalBattleScreen
                         If isSure = False Then
                             Select Case myMonsterAction.GetValue
                                 Case 1
-                                    msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                    msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
                                 Case 0
-                                    msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                                    msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
                             End Select
                         Else
                             Select Case myMonsterAction.GetValue
                                 Case 0
-                                    msg = "参謀の提言 " & myEnemy.guo & "は潜ると予想"
+                                    msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
                                 Case 1
-                                    msg = "参謀の提言 " & myEnemy.guo & "は突撃と予想"
+                                    msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
                             End Select
                         End If
                     Else

@@ -289,7 +289,7 @@ Public Class PartyRoster
         cls = New Row(13)
         Dim e As StatBlock = Me.captain
         cls.SetCell(0, GameData.Text.CurrentIslandName)
-        cls.SetCell(1, GameData.Index.GetSection4Record(e.Slot2).Name)
+        cls.SetCell(1, GameData.Index.GetJob(e.Slot2).Name)
         cls.SetCell(2, "男")
         cls.SetCell(3, "0")
         cls.SetCell(4, e.Slot15)
@@ -311,9 +311,9 @@ Public Class PartyRoster
             Dim f As CrewEntry = flt
             If f.Recruitable = True Then
                 emp = Me.stats.Item("ID" & f.CrewId)
-                prt = GameData.Index.GetSection9Record(f.CrewId)
+                prt = GameData.Index.GetCrewProfile(f.CrewId)
                 Dim riu As StatBlock3
-                riu = GameData.Index.GetSection4Record(emp.Slot2)
+                riu = GameData.Index.GetJob(emp.Slot2)
                 cls = New Row(13)
                 cls.SetCell(0, prt.Name)
                 cls.SetCell(1, riu.Name)
@@ -427,7 +427,7 @@ Public Class PartyRoster
             rtn = "プレイヤー"
         Else
             Dim emp As StatBlock = Me.stats.Item("ID" & charaID)
-            Dim prv As StatBlock3 = GameData.Index.GetSection4Record(emp.Slot2)
+            Dim prv As StatBlock3 = GameData.Index.GetJob(emp.Slot2)
             rtn = prv.ImageKey
         End If
         Return rtn
@@ -439,7 +439,7 @@ Public Class PartyRoster
         Dim rtn As String = ""
         If charaId = 100 Then
             If shortName = False Then
-                Dim prd As StatBlock3 = GameData.Index.GetSection4Record(Me.captain.Slot2)
+                Dim prd As StatBlock3 = GameData.Index.GetJob(Me.captain.Slot2)
                 rtn = prd.Name
             Else
                 rtn = "プレイヤー"
@@ -447,7 +447,7 @@ Public Class PartyRoster
             Return rtn
         End If
         Dim emp As StatBlock = Me.stats.Item("ID" & charaId)
-        Dim plu As StatBlock3 = GameData.Index.GetSection4Record(emp.Slot2)
+        Dim plu As StatBlock3 = GameData.Index.GetJob(emp.Slot2)
         rtn = plu.Name
         Return rtn
     End Function
@@ -458,7 +458,7 @@ Public Class PartyRoster
         If num = 100 Then
             rtn = GameData.Text.CurrentIslandName
         Else
-            Dim rsv As IslandRecord = GameData.Index.GetSection9Record(num)
+            Dim rsv As IslandRecord = GameData.Index.GetCrewProfile(num)
             rtn = rsv.Name
         End If
         Return rtn
@@ -530,7 +530,7 @@ Public Class PartyRoster
             For i = 0 To 1
                 If Me.captainSkills(i).GetValue() > 0 Then
                     Dim rsv As Section12Record
-                    rsv = GameData.Index.GetSection12Record(CInt(Me.captainSkills(i).GetValue()))
+                    rsv = GameData.Index.GetSkill(CInt(Me.captainSkills(i).GetValue()))
                     If horumonNM = "" Then
                         horumonNM = rsv.Name
                     Else
@@ -549,7 +549,7 @@ Public Class PartyRoster
         For Each rsv2 In Me.skills
             Dim rsv4 As LearnedSkill = rsv2
             If rsv4.OwnerId = number Then
-                rsv3 = GameData.Index.GetSection12Record(rsv4.SkillId)
+                rsv3 = GameData.Index.GetSkill(rsv4.SkillId)
                 If horumonNM = "" Then
                     horumonNM = rsv3.Name
                     If rsv4.Learned = True Then
@@ -579,7 +579,7 @@ Public Class PartyRoster
                 rtn = Me.GetPerkCost(skillNUMBER - 1000)
             Else
                 Dim riu As Section12Record
-                riu = GameData.Index.GetSection12Record(skillNUMBER)
+                riu = GameData.Index.GetSkill(skillNUMBER)
                 rtn = riu.Cost
             End If
         End If
@@ -761,7 +761,7 @@ Public Class PartyRoster
     ''' <param name="skill">技能</param>
     Private Function DescribeSkill(ByVal skill As Section12Record) As String
         Dim rtn As String = ""
-        Dim skn As Collection = GameData.Index.GetSection21Records()
+        Dim skn As Collection = GameData.Index.GetSkillEffects()
         Dim sk2 As Section12Record = skill
 
         '-タイプ
@@ -839,7 +839,7 @@ Public Class PartyRoster
     Public Function GetSkillEffects(ByVal WazaID As Integer) As Collection
         Dim rtn As New Collection
         Dim effects As Collection
-        effects = GameData.Index.GetSection21Records()
+        effects = GameData.Index.GetSkillEffects()
         Dim es As StatsRecord
         For Each es In effects
             With es
@@ -873,7 +873,7 @@ Public Class PartyRoster
         '-船長
         If number = 100 Then
             If Me.captainSkills(0).GetValue() = 0 OrElse Me.captainSkills(1).GetValue() = 0 Then
-                slw = GameData.Index.GetSection12Records()
+                slw = GameData.Index.GetSkills()
                 For Each skn In slw
                     skr = skn
                     If skr.Group = Me.captain.Slot2 Then
@@ -890,7 +890,7 @@ Public Class PartyRoster
                                     f = True
                                 End If
                             Else
-                                Dim rsa As Section12Record = GameData.Index.GetSection12Record(CInt(Me.captainSkills(0).GetValue()))
+                                Dim rsa As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(0).GetValue()))
                                 If skr.Category <> rsa.Category Then
                                     f = True
                                 End If
@@ -916,7 +916,7 @@ Public Class PartyRoster
             For Each slw2 In Me.skills
                 slw5 = slw2
                 If slw5.OwnerId = number AndAlso slw5.Learned = False Then
-                    slw4 = GameData.Index.GetSection12Record(slw5.SkillId)
+                    slw4 = GameData.Index.GetSkill(slw5.SkillId)
                     cls = New Row(4)
                     cls.SetCell(0, 0)
                     cls.SetCell(1, slw4.Name)
@@ -941,7 +941,7 @@ Public Class PartyRoster
                         If number = 100 Then
                             For j = 0 To 1
                                 If Me.captainSkills(j).GetValue() > 0 Then
-                                    Dim riu As Section12Record = GameData.Index.GetSection12Record(CInt(Me.captainSkills(j).GetValue()))
+                                    Dim riu As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(j).GetValue()))
                                     If riu.ChargeTurns > 0 Then
                                         f = True
                                     End If
@@ -951,7 +951,7 @@ Public Class PartyRoster
                             For Each slw2 In Me.skills
                                 slw5 = slw2
                                 If slw5.OwnerId = number AndAlso slw5.Learned = True Then
-                                    Dim rsa As Section12Record = GameData.Index.GetSection12Record(slw5.SkillId)
+                                    Dim rsa As Section12Record = GameData.Index.GetSkill(slw5.SkillId)
                                     If rsa.ChargeTurns > 0 AndAlso rsa.Group <> 24 AndAlso rsa.Group <> 25 Then
                                         f = True
                                     End If
@@ -962,7 +962,7 @@ Public Class PartyRoster
                         For Each slw3 In Me.skills
                             slw6 = slw3
                             If slw6.OwnerId = number AndAlso slw6.Learned = True Then
-                                Dim rsa As Section12Record = GameData.Index.GetSection12Record(slw6.SkillId)
+                                Dim rsa As Section12Record = GameData.Index.GetSkill(slw6.SkillId)
                                 If rsa.ChargeTurns > 0 Then
                                     If rsa.Group = 24 OrElse rsa.Group = 25 Then
                                         f = True
@@ -1076,7 +1076,7 @@ Public Class PartyRoster
             Dim f As CrewEntry = flt
             Dim rsv As IslandRecord
             If f.Role = n Then
-                rsv = GameData.Index.GetSection9Record(f.CrewId)
+                rsv = GameData.Index.GetCrewProfile(f.CrewId)
                 rtn = rsv.Name
                 Exit For
             End If
@@ -1206,7 +1206,7 @@ Public Class PartyRoster
         For Each flt In Me.crew '加入状況
             Dim f As CrewEntry = flt
             If f.Joined = True Then
-                prp = GameData.Index.GetSection9Record(f.CrewId)
+                prp = GameData.Index.GetCrewProfile(f.CrewId)
                 emp = Me.stats.Item("ID" & f.CrewId)
                 cls = New Row(5)
                 With cls
@@ -1257,10 +1257,10 @@ Public Class PartyRoster
         Dim rtn As Integer = 0
         Dim f As StatBlock3
         If charaID = 100 Then '船長
-            f = GameData.Index.GetSection4Record(captain.Slot2)
+            f = GameData.Index.GetJob(captain.Slot2)
         Else
             Dim emp As StatBlock = stats.Item("ID" & charaID)
-            f = GameData.Index.GetSection4Record(emp.Slot2)
+            f = GameData.Index.GetJob(emp.Slot2)
         End If
         Select Case r
             Case ResourceKind.Primary
@@ -1397,7 +1397,7 @@ Public Class PartyRoster
             With emp
                 If .Slot1 = ID Then
                     Dim rcu As Section20Record
-                    rcu = GameData.Index.GetSection19Record(.Slot12)
+                    rcu = GameData.Index.GetRecruitCondition(.Slot12)
                     rtn = rcu.Value
                     Exit For
                 End If
@@ -1415,7 +1415,7 @@ Public Class PartyRoster
             With emp
                 If .Slot1 = IDX Then
                     Dim lst As Section20Record
-                    lst = GameData.Index.GetSection19Record(.Slot12)
+                    lst = GameData.Index.GetRecruitCondition(.Slot12)
                     rtn = lst.Value
                     Exit For
                 End If
@@ -1431,7 +1431,7 @@ Public Class PartyRoster
         Dim emp As StatBlock
         emp = Me.stats.Item("ID" & IDX)
         Dim col As Section20Record
-        col = GameData.Index.GetSection19Record(emp.Slot12)
+        col = GameData.Index.GetRecruitCondition(emp.Slot12)
         If col.Kind = 2 Then
             rtn = GameData.Master.GetTileSlot(col.Value)
         End If
@@ -1447,9 +1447,9 @@ Public Class PartyRoster
         Dim dsd As ShipRecord
         For Each emp In Me.stats
             With emp
-                ds3 = GameData.Index.GetSection19Record(.Slot12)
+                ds3 = GameData.Index.GetRecruitCondition(.Slot12)
                 If ds3.Kind = 2 Then
-                    dsd = GameData.Index.GetSection11Record(ds3.Value)
+                    dsd = GameData.Index.GetItem(ds3.Value)
                     If GameData.Master.GetTileSlot(dsd.Id) = IDX Then
                         rtn = dsd.Id
                         Exit For
@@ -1478,14 +1478,14 @@ Public Class PartyRoster
             With emp
                 If .Slot1 = charaID Then
                     If .Slot12 > 0 Then
-                        nuu = GameData.Index.GetSection19Record(.Slot12)
+                        nuu = GameData.Index.GetRecruitCondition(.Slot12)
                         questKind = nuu.Kind
                         canAccept = True
                         Select Case questKind
                             Case GameState.QuestKind.Exploration
-                                dsc = GameData.Index.GetSection11Record(nuu.Value)
-                                pis = GameData.Index.GetSection10Record(GameData.Master.GetTileSlot(dsc.Id))
-                                nia = GameData.Index.GetSection8Record(pis.RegionId)
+                                dsc = GameData.Index.GetItem(nuu.Value)
+                                pis = GameData.Index.GetCave(GameData.Master.GetTileSlot(dsc.Id))
+                                nia = GameData.Index.GetIsland(pis.RegionId)
                                 value = dsc.Id
                                 If GameData.Text.HasPendingEntry(questKind, charaID, dsc.Id) = False Then
                                     message = nia.Name & "の" & pis.Name & "にあるという" & vbCrLf
@@ -1510,33 +1510,33 @@ Public Class PartyRoster
                                     message = message & vbCrLf & "お金が足りません(" & GameData.Text.Money & "エニス所持)"
                                 End If
                             Case GameState.QuestKind.MonsterHunt
-                                utu = GameData.Index.GetSection15Record(nuu.Value)
-                                value = utu.Index
-                                If GameData.Text.HasActiveEntry(questKind, charaID, utu.Index) = True Then
+                                utu = GameData.Index.GetSeaMonster(nuu.Value)
+                                value = utu.Id
+                                If GameData.Text.HasActiveEntry(questKind, charaID, utu.Id) = True Then
                                     canAccept = False
-                                    message = utu.Label & "を倒したことを報告しました"
+                                    message = utu.Name & "を倒したことを報告しました"
                                     Call Me.SetInParty(charaID)
                                 Else
-                                    If GameData.Text.HasPendingEntry(questKind, charaID, utu.Index) = False Then
-                                        message = utu.Label & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
+                                    If GameData.Text.HasPendingEntry(questKind, charaID, utu.Id) = False Then
+                                        message = utu.Name & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
                                     Else
                                         canAccept = False
-                                        message = utu.Label & "を倒す依頼を請けています"
+                                        message = utu.Name & "を倒す依頼を請けています"
                                     End If
                                 End If
                             Case GameState.QuestKind.Subjugation
-                                lrs = GameData.Index.GetSection14Record(nuu.Value)
+                                lrs = GameData.Index.GetPirateShip(nuu.Value)
                                 value = lrs.Id
                                 If GameData.Text.HasActiveEntry(questKind, charaID, lrs.Id) = True Then
                                     canAccept = False
-                                    message = lrs.Title & "を倒したことを報告しました"
+                                    message = lrs.Name & "を倒したことを報告しました"
                                     Call Me.SetInParty(charaID)
                                 Else
                                     If GameData.Text.HasPendingEntry(questKind, charaID, lrs.Id) = False Then
-                                        message = lrs.Title & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
+                                        message = lrs.Name & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
                                     Else
                                         canAccept = False
-                                        message = lrs.Title & "を倒す依頼を請けています"
+                                        message = lrs.Name & "を倒す依頼を請けています"
                                     End If
                                 End If
                         End Select
@@ -1562,8 +1562,8 @@ Public Class PartyRoster
                 If .Joined = False AndAlso .Recruitable = False Then
                     emp = Me.stats.Item("ID" & .CrewId)
                     If emp.Slot13 = ID Then
-                        prp = GameData.Index.GetSection9Record(.CrewId)
-                        riu = GameData.Index.GetSection4Record(emp.Slot2)
+                        prp = GameData.Index.GetCrewProfile(.CrewId)
+                        riu = GameData.Index.GetJob(emp.Slot2)
                         cls = New Row(13)
                         cls.SetCell(0, 0)
                         cls.SetCell(1, prp.Name)
@@ -1602,8 +1602,8 @@ Public Class PartyRoster
                 If .Joined = False AndAlso .Recruitable = True Then
                     emp = Me.stats.Item("ID" & .CrewId)
                     If emp.Slot13 = ID Then
-                        prp = GameData.Index.GetSection9Record(.CrewId)
-                        riu = GameData.Index.GetSection4Record(emp.Slot2)
+                        prp = GameData.Index.GetCrewProfile(.CrewId)
+                        riu = GameData.Index.GetJob(emp.Slot2)
                         cls = New Row(13)
                         cls.SetCell(0, 0)
                         cls.SetCell(1, prp.Name)
@@ -1660,7 +1660,7 @@ Public Class PartyRoster
                 End If
                 If b = True Then
                     emp = Me.stats.Item("ID" & .CrewId)
-                    prp = GameData.Index.GetSection9Record(.CrewId)
+                    prp = GameData.Index.GetCrewProfile(.CrewId)
                     cls = New Row(10)
                     With emp
                         cls.SetCell(0, 0)
@@ -1720,7 +1720,7 @@ Public Class PartyRoster
         Dim riu As StatBlock3
         If mune = False Then
             emp = Me.captain
-            riu = GameData.Index.GetSection4Record(Me.captain.Slot2)
+            riu = GameData.Index.GetJob(Me.captain.Slot2)
             cls = New Row(13)
             cls.SetCell(0, 0)
             cls.SetCell(1, GameData.Text.CurrentIslandName)
@@ -1747,8 +1747,8 @@ Public Class PartyRoster
             Dim f As CrewEntry = flt       '加入状況
             If f.Joined = True Then '同行中
                 emp2 = Me.stats.Item("ID" & f.CrewId)
-                prp = GameData.Index.GetSection9Record(f.CrewId)
-                plu = GameData.Index.GetSection4Record(emp2.Slot2)
+                prp = GameData.Index.GetCrewProfile(f.CrewId)
+                plu = GameData.Index.GetJob(emp2.Slot2)
                 cls = New Row(13)
                 cls.SetCell(0, 0)
                 cls.SetCell(1, prp.Name)
@@ -1912,7 +1912,7 @@ Public Class PartyRoster
                         sousyoumae(3) = Me.captain.Slot8
                         sousyoumae(4) = Me.captain.Slot9
                         sousyoumae(5) = Me.captain.Slot10
-                        riu = GameData.Index.GetSection4Record(Me.captain.Slot2)
+                        riu = GameData.Index.GetJob(Me.captain.Slot2)
                         For j = 1 To n
                             .VitalityGrowth += (riu.Vitality * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
                             .StrengthGrowth += (riu.Strength * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
@@ -1975,7 +1975,7 @@ Public Class PartyRoster
                         If .Experience >= 100 Then
                             n = .Experience \ 100
                             .Experience -= (100 * n)
-                            Dim rsv As IslandRecord = GameData.Index.GetSection9Record(.CrewId)
+                            Dim rsv As IslandRecord = GameData.Index.GetCrewProfile(.CrewId)
                             If emp.Slot15 + n > 99 Then
                                 n = 99 - emp.Slot15
                             End If
@@ -1990,7 +1990,7 @@ Public Class PartyRoster
                             sousyoumae(3) = emp.Slot8
                             sousyoumae(4) = emp.Slot9
                             sousyoumae(5) = emp.Slot10
-                            riu = GameData.Index.GetSection4Record(emp.Slot2)
+                            riu = GameData.Index.GetJob(emp.Slot2)
                             For j = 1 To n
                                 .VitalityGrowth += (riu.Vitality * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
                                 .StrengthGrowth += (riu.Strength * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
@@ -2059,7 +2059,7 @@ Public Class PartyRoster
 
     ''' <summary>レベルに応じた能力値を算出する</summary>
     Private Sub RollStatsForLevel(ByRef jyf As StatBlock, ByVal seed As Integer)
-        Dim riu As StatBlock3 = GameData.Index.GetSection4Record(jyf.Slot2)
+        Dim riu As StatBlock3 = GameData.Index.GetJob(jyf.Slot2)
         Dim i As Integer
         Dim saikoro As Integer()
 
@@ -2116,7 +2116,7 @@ Public Class PartyRoster
     ''' <param name="number">船長の種族の番号</param>
     Public Sub BuildRoster(ByVal strength_total As Integer, ByVal number As Integer)
         Dim l As Collection
-        l = GameData.Index.GetSection9Records()
+        l = GameData.Index.GetCrewProfiles()
         Me.ClearAll()
         Dim entry As CrewEntry
         Dim member As StatBlock
@@ -2163,7 +2163,7 @@ Public Class PartyRoster
             .Slot17 = Calc.RandomBetween(8, 17)
             .Slot18 = Calc.RandomBetween(18, 27)
             .Slot4 = Calc.RandomBetween(8, 10)
-            race = GameData.Index.GetSection4Record(.Slot2)
+            race = GameData.Index.GetJob(.Slot2)
             low = 6
             high = 16
             .Slot5 = Calc.RandomBetween(race.Vitality + 5, race.Vitality + 10) * 4
@@ -2221,7 +2221,7 @@ Public Class PartyRoster
             seeds = Calc.RandomInts(21, 1, 10000000, strength_total)
             statSeeds = Calc.RandomInts(52, 1, 10000000, seeds(0))
             levels = Calc.RandomInts(52, 1, 30, seeds(1))
-            For Each r As StatBlock3 In GameData.Index.GetSection4Records()
+            For Each r As StatBlock3 In GameData.Index.GetJobs()
                 If r.Gender = 1 Then
                     malePool(maleCount) = r.Id
                     malePool(maleCount + 1) = r.Id
@@ -2257,7 +2257,7 @@ Public Class PartyRoster
             ReDim skillTable(26, 8)
             ReDim skillCount(26)
             shuffleSeeds = Calc.RandomInts(26, 1, 10000000, seeds(20))
-            For Each sk As Section12Record In GameData.Index.GetSection12Records()
+            For Each sk As Section12Record In GameData.Index.GetSkills()
                 Dim skillId As Integer = sk.Id
                 If skillId < 61 OrElse skillId > 65 Then
                     If skillId < 82 OrElse skillId > 89 Then
@@ -2301,7 +2301,7 @@ Public Class PartyRoster
                 member = New StatBlock("ID" & idx + 1)
                 '-IDの代入
                 member.Slot1 = idx + 1
-                profile = GameData.Index.GetSection9Record(member.Slot1)
+                profile = GameData.Index.GetCrewProfile(member.Slot1)
                 member.Slot15 = levels(idx)
                 If profile.Gender = 1 Then
                     member.Slot2 = maleRaces(maleCount)
@@ -2501,7 +2501,7 @@ Public Class PartyRoster
 
     ''' <summary>スキルの説明文を組み立てる</summary>
     Private Sub BuildSkillDescriptions()
-        Dim col As Collection = GameData.Index.GetSection12Records()
+        Dim col As Collection = GameData.Index.GetSkills()
         Dim mgh As Collection
         Dim wza As String
         For Each itm As Section12Record In col

@@ -89,7 +89,7 @@ Partial Public Class PortController
     End Sub
 
     Public Sub EnterIsland(caveId As Integer, members As Collection, items As Collection)
-        Dim cave As CaveDefinition = GameData.Index.GetSection10Record(caveId)
+        Dim cave As CaveDefinition = GameData.Index.GetCave(caveId)
         Dim IslandIndex As Integer = GameData.Master.GetRankSlotCount(cave.Rank)
         ' GameData.Text.dno runs before the check below reads GameData.Text.gky.
         GameData.Text.AdvanceTurns(IslandIndex)
@@ -124,7 +124,7 @@ Partial Public Class PortController
     ''' before the port opens, and "島" is announced after cPort.Open rather than before it.
     ''' </summary>
     Public Sub ReturnToIsland(caveId As Integer)
-        Dim cave As CaveDefinition = GameData.Index.GetSection10Record(caveId)
+        Dim cave As CaveDefinition = GameData.Index.GetCave(caveId)
         Dim IslandIndex As Integer = GameData.Master.GetRankSlotCount(cave.Rank)
         GameData.Text.AdvanceTurns(IslandIndex)
 

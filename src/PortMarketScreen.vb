@@ -350,7 +350,7 @@ Partial Public Class PortMarketScreen
                 ' Only the five buy slots are read, and bArrow maps each one to its item id.
                 If Me.cAddItem(i).Visible Then
                     If cAddItem(i).Value > 0 Then
-                        Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(Me.bArrow(i))
+                        Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(i))
                         MonChange += (CItem.BasePrice * Me.cAddItem(i).Value)
 
                         GameData.CurrentVoyage.AddTroops(Me.bArrow(i), Me.cAddItem(i).Value)
@@ -374,7 +374,7 @@ Partial Public Class PortMarketScreen
                     GameData.CurrentVoyage.RemoveTroops(mData.Cell(0), Me.cAddItem(YY).Value)
                     GameData.Master.AddMarkCount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
 
-                    Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(mData.Cell(0))
+                    Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(mData.Cell(0))
                     SelList(CItem.Category) += Me.cAddItem(YY).Value
 
                     ' Sell amounts are cleared here. Buy amounts are cleared later, when cShow
@@ -650,7 +650,7 @@ Partial Public Class PortMarketScreen
             ' much, so 1000 \ 50 = 20. A result of 0 or less leaves the slider as it was.
             CopyVal = Mana - mNum
             If CopyVal > GameData.Master.GetPlacementOffset(Me.bArrow(Index)) Then CopyVal = GameData.Master.GetPlacementOffset(Me.bArrow(Index))
-            Dim CItem As ItemRecord2 = GameData.Index.GetSection0Record(Me.bArrow(Index))
+            Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(Index))
             ' CItem.Range is the same unit price that cBuy_Click charges on a purchase.
             If CItem.BasePrice * CopyVal > GameData.Text.Money Then CopyVal = GameData.Text.Money \ CItem.BasePrice
             If CopyVal > 0 Then Me.cAddItem(Index).Value = CopyVal

@@ -7,21 +7,21 @@ Public Class ProfileRecord
 
     Private pId As Integer
 
-    Private pStr As String
+    Private pName As String
 
-    Private pValue2 As Integer
-    Private pValue3 As Integer
-    Private pValue4 As Integer
-    Private pValue5 As Integer
-    Private pValue6 As Integer
-    Private pValue7 As Integer
-    Private pValue8 As Integer
-    Private pValue9 As Integer
-    Private pValue10 As Integer
-    Private pValue11 As Integer
-    Private pValue12 As Integer
-    Private pValue13 As Integer
-    Private pValue14 As Integer
+    Private pSizeClass As Integer
+    Private pPrice As Integer
+    Private pMaxDurability As Integer
+    Private pRequiredCrew As Integer
+    Private pMaxCannons As Integer
+    Private pHandling As Integer
+    Private pSpeed As Integer
+    Private pMaxRooms As Integer
+    Private pFoodPerRoom As Integer
+    Private pCrewPerRoom As Integer
+    Private pCargoPerRoom As Integer
+    Private pShotsPerRoom As Integer
+    Private pRequiredSkill As Integer
 
 #End Region
 
@@ -38,112 +38,112 @@ Public Class ProfileRecord
         pId = CInt(parts(0))
         ' Field 1 is taken as is. A comma inside the text would move every later number by one
         ' field.
-        pStr = parts(1)
-        pValue2 = CInt(parts(2))
-        pValue3 = CInt(parts(3))
-        pValue4 = CInt(parts(4))
-        pValue5 = CInt(parts(5))
-        pValue6 = CInt(parts(6))
-        pValue7 = CInt(parts(7))
-        pValue8 = CInt(parts(8))
-        pValue9 = CInt(parts(9))
-        pValue10 = CInt(parts(10))
-        pValue11 = CInt(parts(11))
-        pValue12 = CInt(parts(12))
-        pValue13 = CInt(parts(13))
-        pValue14 = CInt(parts(14))
+        pName = parts(1)
+        pSizeClass = CInt(parts(2))
+        pPrice = CInt(parts(3))
+        pMaxDurability = CInt(parts(4))
+        pRequiredCrew = CInt(parts(5))
+        pMaxCannons = CInt(parts(6))
+        pHandling = CInt(parts(7))
+        pSpeed = CInt(parts(8))
+        pMaxRooms = CInt(parts(9))
+        pFoodPerRoom = CInt(parts(10))
+        pCrewPerRoom = CInt(parts(11))
+        pCargoPerRoom = CInt(parts(12))
+        pShotsPerRoom = CInt(parts(13))
+        pRequiredSkill = CInt(parts(14))
     End Sub
 
     ''' <summary>
     ''' Returns field 0, the value stored in pId.
     ''' </summary>
-    Public ReadOnly Property Value1() As Integer
+    Public ReadOnly Property Id() As Integer
         Get
             Return pId
         End Get
     End Property
 
-    Public ReadOnly Property Text() As String
+    Public ReadOnly Property Name() As String
         Get
-            Return pStr
+            Return pName
         End Get
     End Property
 
-    Public ReadOnly Property Value2() As Integer
+    Public ReadOnly Property SizeClass() As Integer
         Get
-            Return pValue2
+            Return pSizeClass
         End Get
     End Property
 
-    Public ReadOnly Property Value3() As Integer
+    Public ReadOnly Property Price() As Integer
         Get
-            Return pValue3
+            Return pPrice
         End Get
     End Property
 
-    Public ReadOnly Property Value4() As Integer
+    Public ReadOnly Property MaxDurability() As Integer
         Get
-            Return pValue4
+            Return pMaxDurability
         End Get
     End Property
 
-    Public ReadOnly Property Value5() As Integer
+    Public ReadOnly Property RequiredCrew() As Integer
         Get
-            Return pValue5
+            Return pRequiredCrew
         End Get
     End Property
 
-    Public ReadOnly Property Value6() As Integer
+    Public ReadOnly Property MaxCannons() As Integer
         Get
-            Return pValue6
+            Return pMaxCannons
         End Get
     End Property
 
-    Public ReadOnly Property Value7() As Integer
+    Public ReadOnly Property Handling() As Integer
         Get
-            Return pValue7
+            Return pHandling
         End Get
     End Property
 
-    Public ReadOnly Property Value8() As Integer
+    Public ReadOnly Property Speed() As Integer
         Get
-            Return pValue8
+            Return pSpeed
         End Get
     End Property
 
-    Public ReadOnly Property Value9() As Integer
+    Public ReadOnly Property MaxRooms() As Integer
         Get
-            Return pValue9
+            Return pMaxRooms
         End Get
     End Property
 
-    Public ReadOnly Property Value10() As Integer
+    Public ReadOnly Property FoodPerRoom() As Integer
         Get
-            Return pValue10
+            Return pFoodPerRoom
         End Get
     End Property
 
-    Public ReadOnly Property Value11() As Integer
+    Public ReadOnly Property CrewPerRoom() As Integer
         Get
-            Return pValue11
+            Return pCrewPerRoom
         End Get
     End Property
 
-    Public ReadOnly Property Value12() As Integer
+    Public ReadOnly Property CargoPerRoom() As Integer
         Get
-            Return pValue12
+            Return pCargoPerRoom
         End Get
     End Property
 
-    Public ReadOnly Property Value13() As Integer
+    Public ReadOnly Property ShotsPerRoom() As Integer
         Get
-            Return pValue13
+            Return pShotsPerRoom
         End Get
     End Property
 
-    Public ReadOnly Property Value14() As Integer
+    Public ReadOnly Property RequiredSkill() As Integer
         Get
-            Return pValue14
+            Return pRequiredSkill
         End Get
     End Property
 
@@ -151,20 +151,20 @@ Public Class ProfileRecord
     ''' There is no member with value 2, so casting 2 to this enum gives an unnamed value.
     ''' </summary>
     Public Enum RecordTag As Integer
-        Tag1 = 1
-        Tag3 = 3
-        Tag4 = 4
-        Tag5 = 5
-        Tag6 = 6
-        Tag7 = 7
-        Tag8 = 8
-        Tag9 = 9
-        Tag10 = 10
-        Tag11 = 11
-        Tag12 = 12
-        Tag13 = 13
-        Tag14 = 14
-        Tag15 = 15
+        Id = 1
+        SizeClass = 3
+        Price = 4
+        MaxDurability = 5
+        RequiredCrew = 6
+        MaxCannons = 7
+        Handling = 8
+        Speed = 9
+        MaxRooms = 10
+        FoodPerRoom = 11
+        CrewPerRoom = 12
+        CargoPerRoom = 13
+        ShotsPerRoom = 14
+        RequiredSkill = 15
     End Enum
 
 End Class

@@ -15,12 +15,12 @@ Public Class RecordLine
     ''' column has no entry.
     ''' </summary>
     Public Enum LineField
-        Index = 1
-        Low = 3
-        High = 4
-        Min = 5
+        Id = 1
+        HitPoints = 3
+        Attack = 4
+        Evasion = 5
         Max = 6
-        [Step] = 7
+        SizeClass = 7
     End Enum
     ''' <summary>
     ''' Needs at least seven fields or indexing throws, and extra fields are ignored. A comma inside
@@ -39,27 +39,27 @@ Public Class RecordLine
         対象別ID = 分解済みデータ(5)
         対象スキルID = 分解済みデータ(6)
     End Sub
-    Public ReadOnly Property Index() As Integer
+    Public ReadOnly Property Id() As Integer
         Get
             Return 設定対象タグ
         End Get
     End Property
-    Public ReadOnly Property Label() As String
+    Public ReadOnly Property Name() As String
         Get
             Return テキスト
         End Get
     End Property
-    Public ReadOnly Property Low() As Integer
+    Public ReadOnly Property HitPoints() As Integer
         Get
             Return 発生条件タグ
         End Get
     End Property
-    Public ReadOnly Property High() As Integer
+    Public ReadOnly Property Attack() As Integer
         Get
             Return アイテムタグ
         End Get
     End Property
-    Public ReadOnly Property Min() As Integer
+    Public ReadOnly Property Evasion() As Integer
         Get
             Return スキルタグ
         End Get
@@ -69,7 +69,7 @@ Public Class RecordLine
             Return 対象別ID
         End Get
     End Property
-    Public ReadOnly Property [Step]() As Integer
+    Public ReadOnly Property SizeClass() As Integer
         Get
             Return 対象スキルID
         End Get
@@ -81,17 +81,17 @@ Public Class RecordLine
         Dim 結果値 As Integer = 0
 
         Select Case タグ
-            Case LineField.Index
+            Case LineField.Id
                 結果値 = 設定対象タグ
-            Case LineField.Low
+            Case LineField.HitPoints
                 結果値 = 発生条件タグ
-            Case LineField.High
+            Case LineField.Attack
                 結果値 = アイテムタグ
-            Case LineField.Min
+            Case LineField.Evasion
                 結果値 = スキルタグ
             Case LineField.Max
                 結果値 = 対象別ID
-            Case LineField.[Step]
+            Case LineField.SizeClass
                 結果値 = 対象スキルID
         End Select
 

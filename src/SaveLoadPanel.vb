@@ -134,7 +134,7 @@ Public Class SaveLoadPanel
                     r.SetCell(3, GameInitializer.PolicyName(CInt(head(1))))
                     r.SetCell(4, head(2) & "日")
                     r.SetCell(5, head(3))
-                    r.SetCell(6, GameData.Index.GetSection8Record(CInt(head(4))).Name)
+                    r.SetCell(6, GameData.Index.GetIsland(CInt(head(4))).Name)
                     r.SetCell(7, head(5))
                     r.SetCell(8, head(6))
                     r.SetCell(9, head(7))

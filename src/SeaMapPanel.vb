@@ -35,14 +35,14 @@ Partial Public Class SeaMapPanel
             ' MeetingID still holds the request chosen in cCMD_Pressed. SailingView zeroes it, so
             ' this must run before SailingView.
             GameData.Text.CompleteEntry(MeetingID)
-            data.Stat8 = 0
+            data.InjuredCrew = 0
             GameData.CurrentVoyage.SetConfig(data)
             GameData.CurrentVoyage.RecalculateLimit()
-        ElseIf data.Stat10 = 0 Then
+        ElseIf data.Durability = 0 Then
             GameData.CurrentVoyage.ResetConfig()
             GameData.CurrentVoyage.ClearTroops()
         Else
-            data.Stat8 = 0
+            data.InjuredCrew = 0
             GameData.CurrentVoyage.SetConfig(data)
             GameData.CurrentVoyage.RecalculateLimit()
         End If
@@ -51,7 +51,7 @@ Partial Public Class SeaMapPanel
 
         ' Autosave runs only while still inside the turn limit, and before the trial-end branch
         ' below can show its dialog.
-        If CBool(GameData.Sound("autosave1")) AndAlso data.Stat1 > 0 Then
+        If CBool(GameData.Sound("autosave1")) AndAlso data.ShipTypeId > 0 Then
             If GameData.Save.GetValue() = GameData.Index.GetStoredCount() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount() Then
                 RaiseEvent AutoSaveRequested()
             End If
@@ -82,16 +82,16 @@ Partial Public Class SeaMapPanel
         Dim data As PlayerStats
         data = GameData.CurrentVoyage.GetConfig()
         ' With no current island (SkillId = 0), both port commands are disabled.
-        If data.Stat1 = 0 Then
+        If data.ShipTypeId = 0 Then
             Port(0).Active = False
             Port(1).Active = False
             Exit Sub
         End If
         Dim island As ProfileRecord
-        island = GameData.Index.GetSection3Record(data.Stat1)
-        ' Both commands need Stat7 of at least the island's Value5. Port(0) also needs Money of at
+        island = GameData.Index.GetShipType(data.ShipTypeId)
+        ' Both commands need Crew of at least the island's RequiredCrew. Port(0) also needs Money of at
         ' least SumJoinedPower, and Port(1) needs at least one guild request.
-        If data.Stat7 < island.Value5 Then
+        If data.Crew < island.RequiredCrew Then
             Port(0).Active = False
             Port(1).Active = False
         Else
@@ -181,7 +181,7 @@ Partial Public Class SeaMapPanel
                         fnt = New Font("MS UI Gothic", 14)
                         For Each card In SosikiPos
                             With card
-                                ItemType = GameData.Index.GetSection0Record(CInt(.Cell(0)))
+                                ItemType = GameData.Index.GetTradeGood(CInt(.Cell(0)))
                                 ' Cargo is laid out in columns of five. Item i goes to column i \
                                 ' 5 and row i Mod 5, so i = 7 sits at x 920, y 260.
                                 g.DrawImage(GameData.Images.GetImage(ItemType.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
@@ -237,7 +237,7 @@ Partial Public Class SeaMapPanel
         p = MapMemory.GetPixel(e.X, e.Y)
 
         Dim Area As Collection
-        Area = GameData.Index.GetSection8Records()
+        Area = GameData.Index.GetIslands()
 
         Dim key As String
         ' The island is found by pixel colour. MapMemory's colour at the cursor, as six hex
@@ -249,7 +249,7 @@ Partial Public Class SeaMapPanel
         Dim Tmp As ExtendedRecord
         For Each Tmp In Area
             With Tmp
-                If .Note = key Then
+                If .MapColor = key Then
                     ' Re-hovering the selected island or hovering the current one leaves flg
                     ' False, so the route already drawn is not redrawn.
                     If SelectID = .Id OrElse .Id = GameData.Text.CurrentIsland Then Exit For
@@ -265,7 +265,7 @@ Partial Public Class SeaMapPanel
             Dim ii_w As Integer
             ii_h = SelectID
             ii_w = GameData.Text.CurrentIsland
-            ' Link records match only as Metric1 = smaller id and Metric2 = larger id. The pair is
+            ' Link records match only as LowerIslandId = smaller id and HigherIslandId = larger id. The pair is
             ' sorted so the route is found in either direction.
             If ii_h > ii_w Then
                 ii_h = GameData.Text.CurrentIsland
@@ -273,7 +273,7 @@ Partial Public Class SeaMapPanel
             End If
 
             Dim List As Collection
-            List = GameData.Index.GetSection15Records()
+            List = GameData.Index.GetRouteWaypoints()
             Dim p1 As Point
             p1 = New Point(-1, -1)
             Dim p2 As Point
@@ -289,7 +289,7 @@ Partial Public Class SeaMapPanel
 
                     For Each Obj In List
                         With Obj
-                            If .Metric1 = ii_h AndAlso .Metric2 = ii_w Then
+                            If .LowerIslandId = ii_h AndAlso .HigherIslandId = ii_w Then
                                 ' p1.X = -1 marks that no waypoint has been read yet. The first
                                 ' matching link only sets the start point. Each later one adds the
                                 ' full-scale segment length and draws it at one tenth scale. For
@@ -298,22 +298,22 @@ Partial Public Class SeaMapPanel
                                 If p1.X >= 0 Then
                                     ' JyoreiNum is an Integer, so the running total is rounded
                                     ' after each segment is added.
-                                    JyoreiNum += Math.Sqrt((Math.Pow(Math.Abs(NowLoc.X - (.Metric4)), 2)) + (Math.Pow(Math.Abs(NowLoc.Y - (.Metric5)), 2)))
+                                    JyoreiNum += Math.Sqrt((Math.Pow(Math.Abs(NowLoc.X - (.MapX)), 2)) + (Math.Pow(Math.Abs(NowLoc.Y - (.MapY)), 2)))
 
-                                    NowLoc.X = .Metric4
-                                    NowLoc.Y = .Metric5
-                                    p2.X = .Metric4 \ 10
-                                    p2.Y = .Metric5 \ 10
+                                    NowLoc.X = .MapX
+                                    NowLoc.Y = .MapY
+                                    p2.X = .MapX \ 10
+                                    p2.Y = .MapY \ 10
 
                                     g.DrawLine(Pens.Red, p1, p2)
 
                                     p1 = p2
                                 Else
-                                    p1.X = .Metric4 \ 10
-                                    p1.Y = .Metric5 \ 10
+                                    p1.X = .MapX \ 10
+                                    p1.Y = .MapY \ 10
 
-                                    NowLoc.X = .Metric4
-                                    NowLoc.Y = .Metric5
+                                    NowLoc.X = .MapX
+                                    NowLoc.Y = .MapY
                                 End If
                             End If
                         End With
@@ -334,34 +334,34 @@ Partial Public Class SeaMapPanel
                 Dim iSoku As ProfileRecord
                 ' Speed and crew factors come from the current island (SkillId), not the hovered
                 ' one.
-                iSoku = GameData.Index.GetSection3Record(DH.Stat1)
+                iSoku = GameData.Index.GetShipType(DH.ShipTypeId)
                 ' The tests run from the highest tier down, so their order matters. With bonus B
-                ' and threshold V = Value14: B >= 4V gives x1.25, B >= 3V gives x1.1, B < V gives
+                ' and threshold V = RequiredSkill: B >= 4V gives x1.25, B >= 3V gives x1.1, B < V gives
                 ' x0.75, B < 2V gives x0.9, and otherwise x1. The result is rounded into an
-                ' Integer: Value8 10 gives 12.5, which rounds to 12.
-                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Value8 * 1.25
-                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Value8 * 1.1
-                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Value8 * 0.75
-                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Value8 * 0.9
+                ' Integer: Speed 10 gives 12.5, which rounds to 12.
+                If iSoku.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    PorokSoku = iSoku.Speed * 1.25
+                ElseIf iSoku.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    PorokSoku = iSoku.Speed * 1.1
+                ElseIf iSoku.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    PorokSoku = iSoku.Speed * 0.75
+                ElseIf iSoku.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    PorokSoku = iSoku.Speed * 0.9
                 Else
-                    PorokSoku = iSoku.Value8
+                    PorokSoku = iSoku.Speed
                 End If
                 Dim BaseTick As Integer
 
                 Dim Kion As Integer
                 ' These are the same tiers as speed, but for sailors. They give 15, 12, 5, 8 or 10
                 ' as the divisor factor.
-                If iSoku.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                If iSoku.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 15
-                ElseIf iSoku.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                ElseIf iSoku.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 12
-                ElseIf iSoku.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                ElseIf iSoku.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 5
-                ElseIf iSoku.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                ElseIf iSoku.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     Kion = 8
                 Else
                     Kion = 10
@@ -375,12 +375,12 @@ Partial Public Class SeaMapPanel
                 Dim DayNum As Integer
                 Dim tmh As ExtendedRecord
 
-                DayNum = DH.Stat7
-                ' Food is days at sea times a per-day ration that grows with Stat7. For Stat7 = 25
-                ' and 6 days: 25 \ 20 gives (1+1)*6 = 12 with Flag1 set and a cook bonus of at
-                ' least 25. It gives (2+1)*6 = 18 with Flag1 and a smaller bonus, and (2+1)*6 = 18
-                ' without Flag1.
-                If DH.Flag1 Then
+                DayNum = DH.Crew
+                ' Food is days at sea times a per-day ration that grows with Crew. For Crew = 25
+                ' and 6 days: 25 \ 20 gives (1+1)*6 = 12 with HasGalley set and a cook bonus of at
+                ' least 25. It gives (2+1)*6 = 18 with HasGalley and a smaller bonus, and (2+1)*6 = 18
+                ' without HasGalley.
+                If DH.HasGalley Then
                     If DayNum <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Cook) Then
                         Syokuryo = (DayNum \ 20 + 1) * BaseTick
                     Else
@@ -390,12 +390,12 @@ Partial Public Class SeaMapPanel
                     Syokuryo = (DayNum \ 10 + 1) * BaseTick
                 End If
 
-                tmh = GameData.Index.GetSection8Record(SelectID)
+                tmh = GameData.Index.GetIsland(SelectID)
                 Dim IP2 As StatBlock2
                 IP2 = GameData.Master.FindPartyById(SelectID)
 
                 Calc.DrawText(g, tmh.Name & " 友好度 = " & IP2.Stamina & " 距離 = " & JyoreiNum, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                Calc.DrawText(g, "予想航海日数 = " & BaseTick & " 必要食料 = " & Syokuryo & "(" & (DH.Stat3 * iSoku.Value10) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, "予想航海日数 = " & BaseTick & " 必要食料 = " & Syokuryo & "(" & (DH.FoodRooms * iSoku.FoodPerRoom) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                 g.DrawImage(GameData.Images.GetImage("島技術"), SelectRect.Left, SelectRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
                 Calc.DrawText(g, IP2.Defense, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
@@ -413,7 +413,7 @@ Partial Public Class SeaMapPanel
 
                 i = 0
                 For Each item In TmpS
-                    ItemType = GameData.Index.GetSection0Record(CInt(item.Cell(0)))
+                    ItemType = GameData.Index.GetTradeGood(CInt(item.Cell(0)))
                     ' Goods go in a single row 60 pixels apart with no wrapping.
                     g.DrawImage(GameData.Images.GetImage(ItemType.Name), 310 + i * 60, 520, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
 

@@ -35,16 +35,16 @@ Public Class ShipyardPanel2
             If (port > 0) Then
                 Calc.FillShade(gr, New Point(950, 110), New Size(125, 100), Color.Black, 50)
                 Dim myfont As New Font("MS UI Gothic", 14)
-                Dim city As ProfileRecord = GameData.Index.GetSection3Record(port)
-                Dim s As Size = GameData.Images.GetImageSize(city.Text & "東")
+                Dim city As ProfileRecord = GameData.Index.GetShipType(port)
+                Dim s As Size = GameData.Images.GetImageSize(city.Name & "東")
                 ' The name image is placed so that its bottom edge sits at y = 105, just above the
                 ' panel.
-                gr.DrawImage(GameData.Images.getImage(city.Text & "東"), 950, 105 - s.Height, New Rectangle(0, 0, s.Width, s.Height), GraphicsUnit.Pixel)
+                gr.DrawImage(GameData.Images.getImage(city.Name & "東"), 950, 105 - s.Height, New Rectangle(0, 0, s.Width, s.Height), GraphicsUnit.Pixel)
 
                 Dim bname() As String = {"船員数", "食料数", "貨物数", "砲弾数"}
                 ' These are the per-room capacities for crew, food, cargo and shells. The same
                 ' values are used to work out the need column.
-                Dim bvalue() As String = {city.Value11, city.Value10, city.Value12, city.Value13}
+                Dim bvalue() As String = {city.CrewPerRoom, city.FoodPerRoom, city.CargoPerRoom, city.ShotsPerRoom}
                 Dim i As Integer
                 For i = 0 To bname.Length - 1
                     Calc.DrawText(gr, bname(i), myfont, New RectangleF(950, 110 + 25 * i, 80, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
@@ -325,19 +325,19 @@ Public Class ShipyardPanel2
             portList = cList.GetValue(page, "ID")
             ' BuySp is set only here. The slider handlers read it, and the sliders are only
             ' visible after this branch has run.
-            BuySp = GameData.Index.GetSection3Record(portList)
+            BuySp = GameData.Index.GetShipType(portList)
             For i As Integer = 1 To 5
-                ' Picks the smallest sailor room count from 1 to 5 whose crew capacity (Value11
-                ' per room) reaches Value5. For example, Value11 = 10 and Value5 = 25 gives 3
+                ' Picks the smallest sailor room count from 1 to 5 whose crew capacity (CrewPerRoom
+                ' per room) reaches RequiredCrew. For example, CrewPerRoom = 10 and RequiredCrew = 25 gives 3
                 ' rooms, because 30 >= 25. If no count up to 5 is enough, the sailor bounds stay
                 ' as they were and MaxSailor stays 0.
-                If (BuySp.Value11 * i >= BuySp.Value5) Then
+                If (BuySp.CrewPerRoom * i >= BuySp.RequiredCrew) Then
                     csSailor.Minimum = i
-                    csSailor.Maximum = BuySp.Value9 - 1
+                    csSailor.Maximum = BuySp.MaxRooms - 1
                     ' This is the room left for the other kinds once the minimum sailor rooms are
-                    ' placed, minus one. For example, Value9 = 12 and i = 3 gives 12 - 3 - 1 = 8,
+                    ' placed, minus one. For example, MaxRooms = 12 and i = 3 gives 12 - 3 - 1 = 8,
                     ' so cargo and shells go up to 8 and food up to 9.
-                    MaxSailor = BuySp.Value9 - i - 1
+                    MaxSailor = BuySp.MaxRooms - i - 1
                     Exit For
                 End If
             Next
@@ -359,10 +359,10 @@ Public Class ShipyardPanel2
             csShell.Maximum = MaxSailor
             ' The need column starts from the sliders' current values, because food and sailor are
             ' not reset between ships.
-            CsNeedHave(1).Caption = csSailor.Value * BuySp.Value11
-            CsNeedHave(2).Caption = csFood.Value * BuySp.Value10
-            CsNeedHave(3).Caption = csCargo.Value * BuySp.Value12
-            CsNeedHave(4).Caption = csShell.Value * BuySp.Value13
+            CsNeedHave(1).Caption = csSailor.Value * BuySp.CrewPerRoom
+            CsNeedHave(2).Caption = csFood.Value * BuySp.FoodPerRoom
+            CsNeedHave(3).Caption = csCargo.Value * BuySp.CargoPerRoom
+            CsNeedHave(4).Caption = csShell.Value * BuySp.ShotsPerRoom
 
             For i As Integer = 0 To 5
                 cCheck(i).Visible = True
@@ -370,8 +370,8 @@ Public Class ShipyardPanel2
             Next
             cGunList.Visible = True
 
-            ' The gun count is limited by the ship's Value6.
-            csGun.Maximum = BuySp.Value6
+            ' The gun count is limited by the ship's MaxCannons.
+            csGun.Maximum = BuySp.MaxCannons
 
             ' A gun chosen for an earlier ship stays selected, so its row is shown again here.
             If (cGunList.SelectedRow >= 0) Then
@@ -409,12 +409,12 @@ Public Class ShipyardPanel2
     Private Function BuyCheck() As Boolean
         Dim result As Boolean = False
         Dim havepage, pnum, charterpage, gunpage As Integer
-        Dim BP As ProfileRecord = GameData.Index.GetSection3Record(portList)
+        Dim BP As ProfileRecord = GameData.Index.GetShipType(portList)
         havepage = 0
-        pnum = BP.Value3
+        pnum = BP.Price
         Dim sellValue As Integer = GameData.CurrentVoyage.CalculateUpkeep()
         ' Room usage is the four slider counts plus one room for each checked special room. It is
-        ' compared against the ship's room capacity, Value9.
+        ' compared against the ship's room capacity, MaxRooms.
         havepage = havepage + csFood.Value
         havepage = havepage + csSailor.Value
         havepage = havepage + csShell.Value
@@ -432,10 +432,10 @@ Public Class ShipyardPanel2
         gunpage = cGunList.SelectedRow
         If (gunpage >= 0) Then
             Dim gp As Territory
-            gp = GameData.Index.GetSection5Record(cGunList.GetValue(gunpage, "ID"))
+            gp = GameData.Index.GetCannon(cGunList.GetValue(gunpage, "ID"))
             ' The gun cost is the per-gun Multiplier times the gun count. A selected gun with a
             ' count of 0 costs nothing.
-            charterpage = gp.Multiplier * csGun.Value
+            charterpage = gp.Price * csGun.Value
         End If
         bRect = New Rectangle(580, 330, 210, 200)
 
@@ -445,13 +445,13 @@ Public Class ShipyardPanel2
             Calc.FillShade(gr, New Point(320 + bRect.Left, 0 + bRect.Top), New Size(bRect.Width, bRect.Height), Color.Black, 50)
             Calc.DrawText(gr, "船室", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
-            If (BuySp.Value9 < havepage) Then
+            If (BuySp.MaxRooms < havepage) Then
                 Calc.DrawText(gr, havepage, myfont, New RectangleF(320 + bRect.Left + 80, 0 + bRect.Top, 50, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
             Else
                 Calc.DrawText(gr, havepage, myfont, New RectangleF(320 + bRect.Left + 80, 0 + bRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
 
-            Calc.DrawText(gr, "/ " & BuySp.Value9, myfont, New RectangleF(320 + bRect.Left + 130, 0 + bRect.Top, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            Calc.DrawText(gr, "/ " & BuySp.MaxRooms, myfont, New RectangleF(320 + bRect.Left + 130, 0 + bRect.Top, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
             Calc.DrawText(gr, "船代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 25, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             Calc.DrawText(gr, "大砲代", myfont, New RectangleF(320 + bRect.Left, 0 + bRect.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
@@ -480,7 +480,7 @@ Public Class ShipyardPanel2
         ' more than the money held. A trade-in larger than the cost gives a negative value, which
         ' always passes.
         pnum = pnum + shellpage + charterpage - sellValue
-        If (pnum <= GameData.Text.Money AndAlso havepage <= BuySp.Value9) Then
+        If (pnum <= GameData.Text.Money AndAlso havepage <= BuySp.MaxRooms) Then
             result = True
         End If
         Return result
@@ -492,8 +492,8 @@ Public Class ShipyardPanel2
     Private Sub cBuyEnd() Handles cBuy.Clicked
         Dim sp As PlayerStats
         Dim sPort, gvalue, gnum, gunpage As Integer
-        Dim BestPort As ProfileRecord = GameData.Index.GetSection3Record(portList)
-        sPort = BestPort.Value3
+        Dim BestPort As ProfileRecord = GameData.Index.GetShipType(portList)
+        sPort = BestPort.Price
         Dim sellValue As Integer = GameData.CurrentVoyage.CalculateUpkeep()
         gvalue = 0
         gnum = 0
@@ -505,8 +505,8 @@ Public Class ShipyardPanel2
         ' which is stored as "no gun" with a gun count of 0.
         If (gunpage >= 0 AndAlso csGun.Value > 0) Then
             gnum = cGunList.GetValue(gunpage, "ID")
-            sGun = GameData.Index.GetSection5Record(gnum)
-            gvalue = sGun.Multiplier * csGun.Value
+            sGun = GameData.Index.GetCannon(gnum)
+            gvalue = sGun.Price * csGun.Value
         End If
 
         cval = 0
@@ -526,39 +526,39 @@ Public Class ShipyardPanel2
 
         Dim rli As Integer
         With sp
-            .Stat1 = portList
-            .Stat2 = gnum
+            .ShipTypeId = portList
+            .CannonId = gnum
             If (gnum = 0) Then
-                .Stat11 = 0
+                .Cannons = 0
             Else
-                .Stat11 = csGun.Value
+                .Cannons = csGun.Value
             End If
-            .Stat3 = csFood.Value
-            .Stat6 = csShell.Value
-            .Stat5 = csCargo.Value
-            .Stat4 = csSailor.Value
-            ' The check boxes do not map to flags in order: check 1 goes to Flag3 and check 2 goes
-            ' to Flag2. Keep this mapping if bname2 or cCharterLost is reordered.
-            .Flag1 = cCheck(0).Checked
-            .Flag3 = cCheck(1).Checked
-            .Flag2 = cCheck(2).Checked
-            .Flag4 = cCheck(3).Checked
-            .Flag5 = cCheck(4).Checked
-            .Flag6 = cCheck(5).Checked
+            .FoodRooms = csFood.Value
+            .ShotRooms = csShell.Value
+            .CargoRooms = csCargo.Value
+            .CrewRooms = csSailor.Value
+            ' The check boxes do not map to flags in order: check 1 goes to HasRecreationRoom and check 2 goes
+            ' to HasInfirmary. Keep this mapping if bname2 or cCharterLost is reordered.
+            .HasGalley = cCheck(0).Checked
+            .HasRecreationRoom = cCheck(1).Checked
+            .HasInfirmary = cCheck(2).Checked
+            .HasPowderRoom = cCheck(3).Checked
+            .HasWorkshop = cCheck(4).Checked
+            .HasMaterialRoom = cCheck(5).Checked
 
 
-            .Stat10 = BuySp.Value4
-            .Stat12 = .Stat6 * BuySp.Value13
+            .Durability = BuySp.MaxDurability
+            .Shots = .ShotRooms * BuySp.ShotsPerRoom
             ' Crew already on board above the new sailor-room capacity is cut down to that
             ' capacity.
-            If (.Stat7 > .Stat4 * BuySp.Value11) Then
-                .Stat7 = .Stat4 * BuySp.Value11
+            If (.Crew > .CrewRooms * BuySp.CrewPerRoom) Then
+                .Crew = .CrewRooms * BuySp.CrewPerRoom
             End If
 
-            ' Cargo above the new cargo capacity (Value12 per cargo room) is passed to
+            ' Cargo above the new cargo capacity (CargoPerRoom per cargo room) is passed to
             ' reliefAPPLY. For example, 450 held with 3 rooms of 100 gives 150.
-            If (GameData.CurrentVoyage.TotalTroops() > BuySp.Value12 * .Stat5) Then
-                rli = GameData.CurrentVoyage.TotalTroops() - BuySp.Value12 * .Stat5
+            If (GameData.CurrentVoyage.TotalTroops() > BuySp.CargoPerRoom * .CargoRooms) Then
+                rli = GameData.CurrentVoyage.TotalTroops() - BuySp.CargoPerRoom * .CargoRooms
                 GameData.CurrentVoyage.ConsumeTroops(rli)
             End If
         End With
@@ -652,27 +652,27 @@ Public Class ShipyardPanel2
         CsNowHave(1).Caption = page & "/"
         ' The need value is this kind's capacity per room times the room count. For example, 10
         ' per room times 4 rooms is 40.
-        CsNeedHave(1).Caption = BuySp.Value11 * page
+        CsNeedHave(1).Caption = BuySp.CrewPerRoom * page
         cBuy.active = BuyCheck()
     End Sub
     Private Sub csFoodChange(ByRef page As Integer, ByRef same As Boolean) Handles csFood.ValueChanged
 
         CsNowHave(2).Caption = page & "/"
-        CsNeedHave(2).Caption = BuySp.Value10 * page
+        CsNeedHave(2).Caption = BuySp.FoodPerRoom * page
         cBuy.active = BuyCheck()
 
     End Sub
     Private Sub csCargoChange(ByRef page As Integer, ByRef same As Boolean) Handles csCargo.ValueChanged
 
         CsNowHave(3).Caption = page & "/"
-        CsNeedHave(3).Caption = BuySp.Value12 * page
+        CsNeedHave(3).Caption = BuySp.CargoPerRoom * page
         cBuy.active = BuyCheck()
 
     End Sub
     Private Sub csShellChange(ByRef page As Integer, ByRef same As Boolean) Handles csShell.ValueChanged
 
         CsNowHave(4).Caption = page & "/"
-        CsNeedHave(4).Caption = BuySp.Value13 * page
+        CsNeedHave(4).Caption = BuySp.ShotsPerRoom * page
         cBuy.active = BuyCheck()
 
     End Sub

@@ -45,28 +45,28 @@ Partial Public Class ShipyardPanel
             Dim textFont As New Font("MS UI Gothic", 14)
             Dim shipType As ProfileRecord
 
-            shipType = GameData.Index.GetSection3Record(ship.Stat1)   'デフォルトの船の情報
-            Dim iconSize As Size = GameData.Images.GetImageSize(shipType.Text & "東")
+            shipType = GameData.Index.GetShipType(ship.ShipTypeId)   'デフォルトの船の情報
+            Dim iconSize As Size = GameData.Images.GetImageSize(shipType.Name & "東")
             g.DrawImage(GameData.Images.GetImage("ドック"), 980, 200, New Rectangle(660, 200, 100, 100), GraphicsUnit.Pixel)
             Dim iconArea As New Rectangle(270, 450, 100, 100)
             g.DrawImage(GameData.Images.GetImage("ドック"), 320 + iconArea.Left, 0 + iconArea.Top, iconArea, GraphicsUnit.Pixel)
             Calc.FillShade(g, New Point(320 + iconArea.Left, 0 + iconArea.Top), New Size(iconArea.Width, iconArea.Height), Color.Black, 50)
-            g.DrawImage(GameData.Images.GetImage(shipType.Text & "東"), _
+            g.DrawImage(GameData.Images.GetImage(shipType.Name & "東"), _
                           320 + iconArea.Left + (iconArea.Width - iconSize.Width) \ 2, _
                           0 + iconArea.Top + (iconArea.Height - iconSize.Height) \ 2, _
                           New Rectangle(0, 0, iconSize.Width, iconSize.Height), GraphicsUnit.Pixel)
             Dim labels() As String = New String() {"耐久", "大砲", "船員数", "食料数", "貨物数", "砲弾数"}
             Dim values() As String = New String(labels.Length - 1) {}
-            values(0) = ship.Stat10 & "/" & shipType.Value4
-            If ship.Stat2 > 0 Then
-                values(1) = GameData.CurrentVoyage.GetRegionName(ship.Stat2) & " " & ship.Stat11 & "門"
+            values(0) = ship.Durability & "/" & shipType.MaxDurability
+            If ship.CannonId > 0 Then
+                values(1) = GameData.CurrentVoyage.GetRegionName(ship.CannonId) & " " & ship.Cannons & "門"
             Else
                 values(1) = "大砲なし"
             End If
-            values(2) = shipType.Value11 & " * " & ship.Stat4 & " = " & ship.Stat4 * shipType.Value11
-            values(3) = shipType.Value10 & " * " & ship.Stat3 & " = " & ship.Stat3 * shipType.Value10
-            values(4) = shipType.Value12 & " * " & ship.Stat5 & " = " & ship.Stat5 * shipType.Value12
-            values(5) = shipType.Value13 & " * " & ship.Stat6 & " = " & ship.Stat6 * shipType.Value13
+            values(2) = shipType.CrewPerRoom & " * " & ship.CrewRooms & " = " & ship.CrewRooms * shipType.CrewPerRoom
+            values(3) = shipType.FoodPerRoom & " * " & ship.FoodRooms & " = " & ship.FoodRooms * shipType.FoodPerRoom
+            values(4) = shipType.CargoPerRoom & " * " & ship.CargoRooms & " = " & ship.CargoRooms * shipType.CargoPerRoom
+            values(5) = shipType.ShotsPerRoom & " * " & ship.ShotRooms & " = " & ship.ShotRooms * shipType.ShotsPerRoom
             Dim i As Integer
             For i = 0 To labels.Length - 1
                 Calc.DrawText(g, labels(i), textFont, New RectangleF(320 + statusArea.Left, 0 + statusArea.Top + 25 * i, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
@@ -74,24 +74,24 @@ Partial Public Class ShipyardPanel
             Next
             Dim hasRoom() As Boolean = New Boolean(5) {}
             With ship
-                If .Flag1 Then
+                If .HasGalley Then
                     hasRoom(0) = True
                 End If
                 'とりあえず増設防衛室
-                If .Flag3 Then
+                If .HasRecreationRoom Then
                     hasRoom(1) = True
                 End If
                 'とりあえず増設作業室
-                If .Flag2 Then
+                If .HasInfirmary Then
                     hasRoom(2) = True
                 End If
-                If .Flag4 Then
+                If .HasPowderRoom Then
                     hasRoom(3) = True
                 End If
-                If .Flag5 Then
+                If .HasWorkshop Then
                     hasRoom(4) = True
                 End If
-                If .Flag6 Then
+                If .HasMaterialRoom Then
                     hasRoom(5) = True
                 End If
             End With
@@ -111,9 +111,9 @@ Partial Public Class ShipyardPanel
 
         Dim current As PlayerStats
         current = GameData.CurrentVoyage.GetConfig()
-        If current.Stat1 > 0 Then
+        If current.ShipTypeId > 0 Then
             Dim shipType As ProfileRecord
-            shipType = GameData.Index.GetSection3Record(current.Stat1)
+            shipType = GameData.Index.GetShipType(current.ShipTypeId)
             Dim i As Integer
             Dim used As Integer = 0
             Dim canRemove(3) As Boolean
@@ -128,85 +128,85 @@ Partial Public Class ShipyardPanel
             item.SetCell(2, "")
             item.SetCell(3, 25)
             rows.Add(item)
-            used += stats.Stat4
+            used += stats.CrewRooms
 
             For i = 1 To 5
-                If shipType.Value5 <= shipType.Value11 * i Then
-                    If (i) < stats.Stat4 Then
+                If shipType.RequiredCrew <= shipType.CrewPerRoom * i Then
+                    If (i) < stats.CrewRooms Then
                         canRemove(0) = True
                     End If
                     Exit For
                 End If
             Next
 
-            used += stats.Stat3
-            If stats.Stat3 > 1 Then
+            used += stats.FoodRooms
+            If stats.FoodRooms > 1 Then
                 canRemove(1) = True
             End If
 
-            used += stats.Stat5
-            If stats.Stat5 > 0 AndAlso shipType.Value12 * current.Stat5 - GameData.CurrentVoyage.TotalTroops() >= shipType.Value12 Then
+            used += stats.CargoRooms
+            If stats.CargoRooms > 0 AndAlso shipType.CargoPerRoom * current.CargoRooms - GameData.CurrentVoyage.TotalTroops() >= shipType.CargoPerRoom Then
                 canRemove(2) = True
             End If
 
-            used += stats.Stat6
-            If stats.Stat6 > 0 Then
+            used += stats.ShotRooms
+            If stats.ShotRooms > 0 Then
                 canRemove(3) = True
             End If
 
-            If stats.Flag1 = True Then
+            If stats.HasGalley = True Then
                 used += 1
                 hasRoom(0) = True
             End If
-            ' Flag3 is the 娯楽室 (index 1) and Flag2 the 診察室 (index 2), as in DrawStatus and the
+            ' HasRecreationRoom is the 娯楽室 (index 1) and HasInfirmary the 診察室 (index 2), as in DrawStatus and the
             ' shipyard.
-            If stats.Flag2 = True Then
+            If stats.HasInfirmary = True Then
                 used += 1
                 hasRoom(2) = True
             End If
-            If stats.Flag3 = True Then
+            If stats.HasRecreationRoom = True Then
                 used += 1
                 hasRoom(1) = True
             End If
-            If stats.Flag4 = True Then
+            If stats.HasPowderRoom = True Then
                 used += 1
                 hasRoom(3) = True
             End If
-            If stats.Flag5 = True Then
+            If stats.HasWorkshop = True Then
                 used += 1
                 hasRoom(4) = True
             End If
-            If stats.Flag6 = True Then
+            If stats.HasMaterialRoom = True Then
                 used += 1
                 hasRoom(5) = True
             End If
-            If stats.Stat10 < shipType.Value4 Then
-                Select Case shipType.Value2
+            If stats.Durability < shipType.MaxDurability Then
+                Select Case shipType.SizeClass
                     Case 1
                         item = New Row(3)
                         item.SetCell(0, 0)
                         item.SetCell(1, "")
-                        item.SetCell(2, (shipType.Value4 - stats.Stat10) * 100)
+                        item.SetCell(2, (shipType.MaxDurability - stats.Durability) * 100)
                         item.SetCell(3, 1)
                         rows.Add(item)
                     Case 2
                         item = New Row(3)
                         item.SetCell(0, 0)
                         item.SetCell(1, "")
-                        item.SetCell(2, (shipType.Value4 - stats.Stat10) * 250)
+                        item.SetCell(2, (shipType.MaxDurability - stats.Durability) * 250)
                         item.SetCell(3, 1)
                         rows.Add(item)
                     Case 3
                         item = New Row(3)
                         item.SetCell(0, 0)
                         item.SetCell(1, "")
-                        item.SetCell(2, (shipType.Value4 - stats.Stat10) * 500)
+                        item.SetCell(2, (shipType.MaxDurability - stats.Durability) * 500)
                         item.SetCell(3, 1)
                         rows.Add(item)
                 End Select
             End If
 
-            If shipType.Value9 > used Then
+            If shipType.MaxRooms > used Then
                 For i = 0 To 3
                     item = New Row(3)
                     item.SetCell(0, 0)
@@ -246,7 +246,7 @@ Partial Public Class ShipyardPanel
                     rows.Add(item)
                 End If
             Next
-            If stats.Stat2 = 0 Then
+            If stats.CannonId = 0 Then
                 item = New Row(3)
                 item.SetCell(0, 0)
                 item.SetCell(1, "")
@@ -254,20 +254,20 @@ Partial Public Class ShipyardPanel
                 item.SetCell(3, 22)
                 rows.Add(item)
             Else
-                Dim cannon As Territory = GameData.Index.GetSection5Record(stats.Stat2)
-                If stats.Stat11 < shipType.Value6 Then
+                Dim cannon As Territory = GameData.Index.GetCannon(stats.CannonId)
+                If stats.Cannons < shipType.MaxCannons Then
                     item = New Row(3)
                     item.SetCell(0, 0)
                     item.SetCell(1, "")
-                    item.SetCell(2, cannon.Multiplier)
+                    item.SetCell(2, cannon.Price)
                     item.SetCell(3, 23)
                     rows.Add(item)
                 End If
-                If stats.Stat11 > 0 Then
+                If stats.Cannons > 0 Then
                     item = New Row(3)
                     item.SetCell(0, 0)
                     item.SetCell(1, "")
-                    item.SetCell(2, cannon.Multiplier)
+                    item.SetCell(2, cannon.Price)
                     item.SetCell(3, 24)
                     rows.Add(item)
                 End If
@@ -420,7 +420,7 @@ Partial Public Class ShipyardPanel
 
         '船の情報を取得　→　ステータス　＆　建設手段の表示
         ship = GameData.CurrentVoyage.GetConfig()
-        If ship.Stat1 > 0 Then
+        If ship.ShipTypeId > 0 Then
             'ステータスを表示
             DrawStatus(0)
         End If
@@ -476,7 +476,7 @@ Partial Public Class ShipyardPanel
 
             Dim cost As Integer = 0
             'とりあえず0
-            Dim shipType As ProfileRecord = GameData.Index.GetSection3Record(ship.Stat1)
+            Dim shipType As ProfileRecord = GameData.Index.GetShipType(ship.ShipTypeId)
             Select Case selectedWork
                 Case 1
                     'IDが１のもの
@@ -484,13 +484,13 @@ Partial Public Class ShipyardPanel
                     Dim current As PlayerStats = GameData.CurrentVoyage.GetConfig()
                     With current
                         '工事に基づく費用を保管
-                        Select Case shipType.Value2
+                        Select Case shipType.SizeClass
                             Case 1
-                                cost = (shipType.Value4 - .Stat10) * 100
+                                cost = (shipType.MaxDurability - .Durability) * 100
                             Case 2
-                                cost = (shipType.Value4 - .Stat10) * 250
+                                cost = (shipType.MaxDurability - .Durability) * 250
                             Case 3
-                                cost = (shipType.Value4 - .Stat10) * 500
+                                cost = (shipType.MaxDurability - .Durability) * 500
                         End Select
                     End With
                 Case 2, 3, 4, 5
@@ -509,7 +509,7 @@ Partial Public Class ShipyardPanel
                     cost = 500
                 Case 22
                     '大砲の設置
-                    csNum.Maximum = shipType.Value6
+                    csNum.Maximum = shipType.MaxCannons
                     If cSubList.SelectedRow >= 0 Then
                         cSubList.SetChecked(cSubList.SelectedRow, False)
                     End If
@@ -519,13 +519,13 @@ Partial Public Class ShipyardPanel
                     costButton.Visible = False
                 Case 23
                     '大砲の増設
-                    csNum.Maximum = shipType.Value6 - ship.Stat11
+                    csNum.Maximum = shipType.MaxCannons - ship.Cannons
                     csNum.Visible = True
                     countButton.Visible = True
                     costButton.Visible = True
                 Case 24
                     '大砲の解体
-                    csNum.Maximum = ship.Stat11
+                    csNum.Maximum = ship.Cannons
                     csNum.Visible = True
                     countButton.Visible = True
                     costButton.Visible = True
@@ -575,19 +575,19 @@ Partial Public Class ShipyardPanel
                 '大砲の設置
                 If cSubList.SelectedRow >= 0 Then
                     cannonId = CInt(cSubList.GetValue(cSubList.SelectedRow, "ID"))
-                    Dim cannon As Territory = GameData.Index.GetSection5Record(cannonId)
-                    cost = cannon.Multiplier * count
+                    Dim cannon As Territory = GameData.Index.GetCannon(cannonId)
+                    cost = cannon.Price * count
                 End If
             Case 23
                 '大砲の増設
-                Dim cannon As Territory = GameData.Index.GetSection5Record(ship.Stat2)
-                cost = cannon.Multiplier * count
-                cannonId = ship.Stat2
+                Dim cannon As Territory = GameData.Index.GetCannon(ship.CannonId)
+                cost = cannon.Price * count
+                cannonId = ship.CannonId
             Case 24
                 '大砲の解体
-                Dim cannon As Territory = GameData.Index.GetSection5Record(ship.Stat2)
-                cannonId = ship.Stat2
-                cost = cannon.Multiplier * count
+                Dim cannon As Territory = GameData.Index.GetCannon(ship.CannonId)
+                cannonId = ship.CannonId
+                cost = cannon.Price * count
                 checkMoney = False
         End Select
         If count > 0 AndAlso cannonId > 0 Then
@@ -620,7 +620,7 @@ Partial Public Class ShipyardPanel
     Private Sub cCMD_Pressed() Handles cCMD.Clicked
         If selectedWork = 0 Then Exit Sub
         Dim current As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Dim shipType As ProfileRecord = GameData.Index.GetSection3Record(current.Stat1)
+        Dim shipType As ProfileRecord = GameData.Index.GetShipType(current.ShipTypeId)
         Dim cost As Integer = 0
         Dim count As Integer = csNum.Value
         Dim cannon As Territory
@@ -628,72 +628,72 @@ Partial Public Class ShipyardPanel
             Select Case selectedWork
                 Case 1
                     '船体の修理(費用は一覧と同じ)
-                    Select Case shipType.Value2
+                    Select Case shipType.SizeClass
                         Case 1
-                            cost = (shipType.Value4 - .Stat10) * 100
+                            cost = (shipType.MaxDurability - .Durability) * 100
                         Case 2
-                            cost = (shipType.Value4 - .Stat10) * 250
+                            cost = (shipType.MaxDurability - .Durability) * 250
                         Case 3
-                            cost = (shipType.Value4 - .Stat10) * 500
+                            cost = (shipType.MaxDurability - .Durability) * 500
                     End Select
-                    .Stat10 = shipType.Value4
+                    .Durability = shipType.MaxDurability
                 Case 2
                     cost = 500
-                    .Stat4 += 1
+                    .CrewRooms += 1
                 Case 3
                     cost = 500
-                    .Stat3 += 1
+                    .FoodRooms += 1
                 Case 4
                     cost = 500
-                    .Stat5 += 1
+                    .CargoRooms += 1
                 Case 5
                     cost = 500
-                    .Stat6 += 1
+                    .ShotRooms += 1
                 Case 6, 7, 8, 9, 10, 11
-                    '設置(造船所と同じ対応: 1→Flag3, 2→Flag2)
+                    '設置(造船所と同じ対応: 1→HasRecreationRoom, 2→HasInfirmary)
                     cost = roomCosts(selectedWork - 6)
                     SetRoom(current, selectedWork - 6, True)
                 Case 12
                     cost = 500
-                    .Stat4 -= 1
+                    .CrewRooms -= 1
                 Case 13
                     cost = 500
-                    .Stat3 -= 1
+                    .FoodRooms -= 1
                 Case 14
                     cost = 500
-                    .Stat5 -= 1
+                    .CargoRooms -= 1
                 Case 15
                     cost = 500
-                    .Stat6 -= 1
+                    .ShotRooms -= 1
                 Case 16, 17, 18, 19, 20, 21
                     cost = 500
                     SetRoom(current, selectedWork - 16, False)
                 Case 22
                     '大砲の設置
                     If selectedCannon = 0 OrElse count = 0 Then Exit Sub
-                    cannon = GameData.Index.GetSection5Record(selectedCannon)
-                    cost = cannon.Multiplier * count
-                    .Stat2 = selectedCannon
-                    .Stat11 = count
+                    cannon = GameData.Index.GetCannon(selectedCannon)
+                    cost = cannon.Price * count
+                    .CannonId = selectedCannon
+                    .Cannons = count
                 Case 23
                     '大砲の増設
-                    cannon = GameData.Index.GetSection5Record(.Stat2)
-                    cost = cannon.Multiplier * count
-                    .Stat11 += count
+                    cannon = GameData.Index.GetCannon(.CannonId)
+                    cost = cannon.Price * count
+                    .Cannons += count
                 Case 24
                     '大砲の解体(費用の制限なし: 大砲代が戻る)
-                    cannon = GameData.Index.GetSection5Record(.Stat2)
-                    cost = -cannon.Multiplier * count
-                    .Stat11 -= count
-                    If .Stat11 <= 0 Then
-                        .Stat11 = 0
-                        .Stat2 = 0
+                    cannon = GameData.Index.GetCannon(.CannonId)
+                    cost = -cannon.Price * count
+                    .Cannons -= count
+                    If .Cannons <= 0 Then
+                        .Cannons = 0
+                        .CannonId = 0
                     End If
                 Case 25
                     '改称
                     If txtShipName.Text = "" OrElse txtShipName.Text.Length > 8 Then Exit Sub
                     cost = 100
-                    .Label = txtShipName.Text
+                    .ShipName = txtShipName.Text
             End Select
         End With
         If cost > 0 Then
@@ -719,12 +719,12 @@ Partial Public Class ShipyardPanel
     '特殊室の有無(roomNames の並び)
     Private Sub SetRoom(ByVal stats As PlayerStats, ByVal index As Integer, ByVal value As Boolean)
         Select Case index
-            Case 0 : stats.Flag1 = value
-            Case 1 : stats.Flag3 = value
-            Case 2 : stats.Flag2 = value
-            Case 3 : stats.Flag4 = value
-            Case 4 : stats.Flag5 = value
-            Case 5 : stats.Flag6 = value
+            Case 0 : stats.HasGalley = value
+            Case 1 : stats.HasRecreationRoom = value
+            Case 2 : stats.HasInfirmary = value
+            Case 3 : stats.HasPowderRoom = value
+            Case 4 : stats.HasWorkshop = value
+            Case 5 : stats.HasMaterialRoom = value
         End Select
     End Sub
 

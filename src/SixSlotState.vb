@@ -18,7 +18,7 @@ Public Class SixSlotState
     End Enum
 
     ''' <summary>
-    ''' Lane5 returns 成功確率 raw, so it can exceed 1 after a restore while Flag5 reads False. 失敗回数増加
+    ''' Lane5 returns 成功確率 raw, so it can exceed 1 after a restore while HasWorkshop reads False. 失敗回数増加
     ''' has no lane. Unknown tags return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Lane) As Integer
@@ -129,7 +129,7 @@ Public Class SixSlotState
         初期設定(引数)
     End Sub
     ''' <summary>
-    ''' Values 1, 3, 0 and 7 with Flag5 set and Flag6 clear give "1;3;0;7;1;0".
+    ''' Values 1, 3, 0 and 7 with HasWorkshop set and HasMaterialRoom clear give "1;3;0;7;1;0".
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(5) As String

@@ -17,7 +17,7 @@ Partial Public Class SixSlotStore
     End Enum
 
     ''' <summary>
-    ''' Bank4 returns 判定条件4 raw, the same counter Flag4 reads. 失敗回数増加 has no bank. Unknown tags
+    ''' Bank4 returns 判定条件4 raw, the same counter HasPowderRoom reads. 失敗回数増加 has no bank. Unknown tags
     ''' return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Bank) As Integer
@@ -128,7 +128,7 @@ Partial Public Class SixSlotStore
         初期設定(引数)
     End Sub
     ''' <summary>
-    ''' Values 2, 0 and 5, Flag4 set, 30 and Flag6 clear give "2;0;5;1;30;0".
+    ''' Values 2, 0 and 5, HasPowderRoom set, 30 and HasMaterialRoom clear give "2;0;5;1;30;0".
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(5) As String

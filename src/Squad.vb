@@ -83,28 +83,28 @@ Public Class Squad
 
     ''' <summary>
     ''' Builds one row per profile, with columns 0 to 12. The column order does not follow the Value
-    ''' numbering: Value6 comes before Value5, Value8 before Value7, Value11 before Value10, and
-    ''' Value1 is last.
+    ''' numbering: MaxCannons comes before RequiredCrew, Speed before Handling, CrewPerRoom before FoodPerRoom, and
+    ''' Id is last.
     ''' </summary>
     Public Function BuildCityList() As ArrayList
         Dim l As New ArrayList
-        Dim hosList As Collection = GameData.Index.GetSection3Records
+        Dim hosList As Collection = GameData.Index.GetShipTypes
         For Each hos As ProfileRecord In hosList
             With hos '//冒険者の宿
                 Dim c As New Row(12)
-                c.SetCell(0, .Text)
-                c.SetCell(1, .Value3)
-                c.SetCell(2, .Value4)
-                c.SetCell(3, .Value6)
-                c.SetCell(4, .Value5)
-                c.SetCell(5, .Value8)
-                c.SetCell(6, .Value7)
-                c.SetCell(7, .Value9)
-                c.SetCell(8, .Value11)
-                c.SetCell(9, .Value10)
-                c.SetCell(10, .Value12)
-                c.SetCell(11, .Value13)
-                c.SetCell(12, .Value1)
+                c.SetCell(0, .Name)
+                c.SetCell(1, .Price)
+                c.SetCell(2, .MaxDurability)
+                c.SetCell(3, .MaxCannons)
+                c.SetCell(4, .RequiredCrew)
+                c.SetCell(5, .Speed)
+                c.SetCell(6, .Handling)
+                c.SetCell(7, .MaxRooms)
+                c.SetCell(8, .CrewPerRoom)
+                c.SetCell(9, .FoodPerRoom)
+                c.SetCell(10, .CargoPerRoom)
+                c.SetCell(11, .ShotsPerRoom)
+                c.SetCell(12, .Id)
 
                 l.Add(c)
             End With
@@ -117,8 +117,8 @@ Public Class Squad
     ''' </summary>
     Public Function BuildBuildingRows() As ArrayList
         Dim list As New ArrayList
-        ' Roles 1 to 7 are always listed. Roles 8, 9 and 10 follow only when Flag1, Flag6 and
-        ' Flag2 are set, in that order. Column 0 is always 0 and column 4 holds the role number.
+        ' Roles 1 to 7 are always listed. Roles 8, 9 and 10 follow only when HasGalley, HasMaterialRoom and
+        ' HasInfirmary are set, in that order. Column 0 is always 0 and column 4 holds the role number.
         For i As Integer = 1 To 7
             Dim c As New Row(4)
             c.SetCell(0, 0)
@@ -131,7 +131,7 @@ Public Class Squad
         Next
 
         With Me.config
-            If .Flag1 Then
+            If .HasGalley Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
                 c.SetCell(1, GameData.Progress.GetRoleName(8))
@@ -140,7 +140,7 @@ Public Class Squad
                 c.SetCell(4, 8)
                 list.Add(c)
             End If
-            If .Flag6 Then
+            If .HasMaterialRoom Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
                 c.SetCell(1, GameData.Progress.GetRoleName(9))
@@ -149,7 +149,7 @@ Public Class Squad
                 c.SetCell(4, 9)
                 list.Add(c)
             End If
-            If .Flag2 Then
+            If .HasInfirmary Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
                 c.SetCell(1, GameData.Progress.GetRoleName(10))
@@ -237,12 +237,12 @@ Public Class Squad
                     If c = r Then
                         id = .TroopId
                         ' The amount is drawn from 1 up to the slot's amount, then capped by
-                        ' Value2 of the SkillId profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
-                        ' any other value leaves it uncapped. For example, 40 held with Value2 of
+                        ' SizeClass of the SkillId profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
+                        ' any other value leaves it uncapped. For example, 40 held with SizeClass of
                         ' 2 gives at most 25.
                         su = Calc.RandomBetween(1, .Amount)
-                        Dim item As ProfileRecord = GameData.Index.GetSection3Record(Me.config.Stat1)
-                        Select Case item.Value2
+                        Dim item As ProfileRecord = GameData.Index.GetShipType(Me.config.ShipTypeId)
+                        Select Case item.SizeClass
                             Case 1
                                 If su > 5 Then su = 5
                             Case 2
@@ -320,11 +320,11 @@ Public Class Squad
     ''' HPを設定する（マックスで）
     ''' </summary>
     Public Sub RecalculateLimit()
-        ' Stat12 becomes Value13 of the SkillId profile times Turns, for example 8 × 3 = 24. When
-        ' SkillId is 0, Stat12 keeps its value.
-        If Me.config.Stat1 > 0 Then
-            Dim h As ProfileRecord = GameData.Index.GetSection3Record(Me.config.Stat1)
-            Me.config.Stat12 = h.Value13 * Me.config.Stat6
+        ' Shots becomes ShotsPerRoom of the SkillId profile times Turns, for example 8 × 3 = 24. When
+        ' SkillId is 0, Shots keeps its value.
+        If Me.config.ShipTypeId > 0 Then
+            Dim h As ProfileRecord = GameData.Index.GetShipType(Me.config.ShipTypeId)
+            Me.config.Shots = h.ShotsPerRoom * Me.config.ShotRooms
         End If
     End Sub
     ''' <summary>
@@ -335,8 +335,8 @@ Public Class Squad
         ' Any exception from the lookup yields "不明" instead of propagating. GetRegionName has no
         ' such guard.
         Try
-            Dim hos As ProfileRecord = GameData.Index.GetSection3Record(id)
-            s = hos.Text
+            Dim hos As ProfileRecord = GameData.Index.GetShipType(id)
+            s = hos.Name
         Catch ex As Exception
             s = "不明"
         End Try
@@ -347,20 +347,20 @@ Public Class Squad
     ''' </summary>
     Public Function GetRegionName(ByVal id As Integer) As String
         Dim s As String = ""
-        Dim bui As Territory = GameData.Index.GetSection5Record(id)
+        Dim bui As Territory = GameData.Index.GetCannon(id)
         s = bui.Name
         Return s
     End Function
     Public Function GetRegions() As ArrayList
-        Dim buiList As Collection = GameData.Index.GetSection5Records
+        Dim buiList As Collection = GameData.Index.GetCannons
         Dim l As New ArrayList
         For Each bui As Territory In buiList
             With bui '//部位リスト
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
                 c.SetCell(1, .Name)
-                c.SetCell(2, .Multiplier)
-                c.SetCell(3, .Level)
+                c.SetCell(2, .Price)
+                c.SetCell(3, .Power)
                 c.SetCell(4, .Id)
 
                 l.Add(c)
@@ -394,22 +394,22 @@ Public Class Squad
         For Each k As UnitSlot In Me.unitList
             With k
                 If .GroupId = cid Then
-                    Dim g As ProfileRecord = GameData.Index.GetSection3Record(.ProfileId)
+                    Dim g As ProfileRecord = GameData.Index.GetShipType(.ProfileId)
                     Dim c As New Row(9)
                     c.SetCell(0, 0)
-                    c.SetCell(1, g.Text)
-                    c.SetCell(2, g.Value3)
+                    c.SetCell(1, g.Name)
+                    c.SetCell(2, g.Price)
                     ' The level column turns red when the current level is below it.
-                    If GameData.Text.Money < g.Value3 Then
+                    If GameData.Text.Money < g.Price Then
                         c.SetColor(2, "ff0000")
                     End If
-                    c.SetCell(3, g.Value4)
-                    c.SetCell(4, g.Value6)
-                    c.SetCell(5, g.Value5)
-                    c.SetCell(6, g.Value8)
-                    c.SetCell(7, g.Value7)
-                    c.SetCell(8, g.Value9)
-                    c.SetCell(9, g.Value1)
+                    c.SetCell(3, g.MaxDurability)
+                    c.SetCell(4, g.MaxCannons)
+                    c.SetCell(5, g.RequiredCrew)
+                    c.SetCell(6, g.Speed)
+                    c.SetCell(7, g.Handling)
+                    c.SetCell(8, g.MaxRooms)
+                    c.SetCell(9, g.Id)
                     l.Add(c)
                 End If
             End With
@@ -423,12 +423,12 @@ Public Class Squad
     ''' </summary>
     Public Sub ResetConfig()
         With Me.config
-            .Stat1 = 0
-            .Stat2 = 0
-            .Stat11 = 0
-            .Stat7 = 0
-            .Stat8 = 0
-            .Stat9 = 0
+            .ShipTypeId = 0
+            .CannonId = 0
+            .Cannons = 0
+            .Crew = 0
+            .InjuredCrew = 0
+            .Discontent = 0
         End With
     End Sub
     ''' <summary>
@@ -446,19 +446,19 @@ Public Class Squad
     ''' 所持金の計算
     ''' </summary>
     Public Function CalculateUpkeep() As Integer
-        ' Upkeep is half of Value3, rounded down by integer division, plus the territory
-        ' Multiplier times Stat11 when EffectKind is set. For example, Value3 15, Multiplier 4 and
-        ' Stat11 2 give 7 + 8 = 15.
+        ' Upkeep is half of Price, rounded down by integer division, plus the territory
+        ' Multiplier times Cannons when EffectKind is set. For example, Price 15, Multiplier 4 and
+        ' Cannons 2 give 7 + 8 = 15.
         Dim euro As Integer = 0
-        If Me.config.Stat1 > 0 Then
+        If Me.config.ShipTypeId > 0 Then
             Dim myo As ProfileRecord
             Dim hin As Territory
             With Me.config
-                myo = GameData.Index.GetSection3Record(.Stat1)
-                euro = myo.Value3 \ 2
-                If .Stat2 > 0 Then
-                    hin = GameData.Index.GetSection5Record(.Stat2)
-                    euro += hin.Multiplier * .Stat11
+                myo = GameData.Index.GetShipType(.ShipTypeId)
+                euro = myo.Price \ 2
+                If .CannonId > 0 Then
+                    hin = GameData.Index.GetCannon(.CannonId)
+                    euro += hin.Price * .Cannons
                 End If
             End With
 
@@ -469,13 +469,13 @@ Public Class Squad
     ''' HP（数値）
     ''' </summary>
     Public Function CalculateProduction() As Integer
-        ' Production is TargetRange times Value12 of the SkillId profile, or 0 when SkillId is 0. For
-        ' example, a new game's TargetRange of 3 with Value12 of 5 gives 15.
+        ' Production is TargetRange times CargoPerRoom of the SkillId profile, or 0 when SkillId is 0. For
+        ' example, a new game's TargetRange of 3 with CargoPerRoom of 5 gives 15.
         Dim hp As Integer
-        If Me.config.Stat1 > 0 Then
+        If Me.config.ShipTypeId > 0 Then
             Dim myo As ProfileRecord
-            myo = GameData.Index.GetSection3Record(Me.config.Stat1)
-            hp = Me.config.Stat5 * myo.Value12
+            myo = GameData.Index.GetShipType(Me.config.ShipTypeId)
+            hp = Me.config.CargoRooms * myo.CargoPerRoom
         Else
             hp = 0
         End If
@@ -492,42 +492,42 @@ Public Class Squad
         Me.config = New PlayerStats("王国見聞録")
         ' These starting values are the same for every new game, whatever cid is.
         With Me.config
-            .Stat1 = 1
-            .Stat3 = 1
-            .Stat4 = 1
-            .Stat5 = 3
-            .Stat6 = 1
-            .Stat2 = 1
-            .Stat11 = 2
-            .Stat12 = 24
-            .Stat10 = 20
-            .Stat7 = 6
-            .Label = pass
+            .ShipTypeId = 1
+            .FoodRooms = 1
+            .CrewRooms = 1
+            .CargoRooms = 3
+            .ShotRooms = 1
+            .CannonId = 1
+            .Cannons = 2
+            .Shots = 24
+            .Durability = 20
+            .Crew = 6
+            .ShipName = pass
         End With
 
         '冒険者データの生成
         If cid = 0 Then
             '//選択なし　初期冒険者を登録
-            Dim cardList As Collection = GameData.Index.GetSection8Records
-            ' When cid is 0, each extended record gives three units, taken from Attr13, Attr14 and
-            ' Attr15 and grouped by the record id.
+            Dim cardList As Collection = GameData.Index.GetIslands
+            ' When cid is 0, each extended record gives three units, taken from SmallShipTypeId, MediumShipTypeId and
+            ' LargeShipTypeId and grouped by the record id.
             For Each card As ExtendedRecord In cardList
                 With card
                     ' The three slots share one "ID" string, which does no harm because
                     ' unitList.Add is given no key.
                     Dim c As New UnitSlot("ID" & .Id)
                     c.GroupId = .Id
-                    c.ProfileId = .Attr13
+                    c.ProfileId = .SmallShipTypeId
                     Me.unitList.Add(c)
                     c = Nothing
                     c = New UnitSlot("ID" & .Id)
                     c.GroupId = .Id
-                    c.ProfileId = .Attr14
+                    c.ProfileId = .MediumShipTypeId
                     Me.unitList.Add(c)
                     c = Nothing
                     c = New UnitSlot("ID" & .Id)
                     c.GroupId = .Id
-                    c.ProfileId = .Attr15
+                    c.ProfileId = .LargeShipTypeId
                     Me.unitList.Add(c)
                     c = Nothing
 

@@ -203,7 +203,7 @@ Partial Public Class Unit
     ''' </summary>
     Public Sub New(ByRef key As String, recordId As Integer)
         InitializeCounters(key)
-        base_ = GameData.Index.GetSection13Record(recordId)
+        base_ = GameData.Index.GetCaveMonster(recordId)
         Select Case base_.Rank
             Case 1
                 tax.SetValue(Calc.RandomBetween(3, 8))

@@ -73,13 +73,13 @@ Public Class TavernScreen
         End If
 
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig
-        If stats.Stat1 > 0 Then
-            Dim t_Life As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
-            ' The remaining room is Value11 * TargetSide - Stat7. Hiring adds to Stat7, so the slider
+        If stats.ShipTypeId > 0 Then
+            Dim t_Life As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
+            ' The remaining room is CrewPerRoom * TargetSide - Crew. Hiring adds to Crew, so the slider
             ' can never go past that room. Example: 10 * 3 - 25 gives a maximum of 5.
-            If t_Life.Value11 * stats.Stat4 > stats.Stat7 Then
+            If t_Life.CrewPerRoom * stats.CrewRooms > stats.Crew Then
                 menuButtons(3).Active = True
-                csNum.Maximum = t_Life.Value11 * stats.Stat4 - stats.Stat7
+                csNum.Maximum = t_Life.CrewPerRoom * stats.CrewRooms - stats.Crew
             Else
                 menuButtons(3).Active = False
             End If
@@ -270,7 +270,7 @@ Public Class TavernScreen
                 ResetMenu()
             Case PartyAction.HireCrew
                 Dim t_Party As PlayerStats = GameData.CurrentVoyage.GetConfig()
-                t_Party.Stat7 += Me.csNum.Value
+                t_Party.Crew += Me.csNum.Value
                 GameData.CurrentVoyage.SetConfig(t_Party)
 
                 ' The cost of 10 per head must match costLabel's text and the check in
@@ -393,7 +393,7 @@ Public Class TavernScreen
             If memberId > 0 Then
                 Calc.FillShade(g, New System.Drawing.Point(320 + infoArea.Left, 0 + infoArea.Top), New System.Drawing.Size(infoArea.Width, infoArea.Height), Color.Black, 50)
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
-                Dim job As StatBlock3 = GameData.Index.GetSection4Record(sailor.Slot2)
+                Dim job As StatBlock3 = GameData.Index.GetJob(sailor.Slot2)
 
                 Dim temp As String = ""
                 ' Id 100 uses the player thumbnail instead of a job thumbnail.

@@ -8,10 +8,10 @@ Public Class Territory
     ''' </summary>
     Private mId As Integer  '//アイテムid
     Private mName As String   '//名前
-    Private mLevel As Integer  '// 建設費
+    Private mPower As Integer  '// 建設費
     Private mCost As Integer  '//維持費
     Private mCapacity As Integer  '//　食料費
-    Private mMultiplier As Integer  '//　効果
+    Private mPrice As Integer  '//　効果
 
     ''' <summary>
     ''' 部位種類
@@ -20,36 +20,36 @@ Public Class Territory
         ''' <summary>
         ''' 住居
         ''' </summary>
-        Wood = 1
+        Id = 1
         ''' <summary>
         ''' 漁業・農業
         ''' </summary>
-        Stone = 3
+        Power = 3
         ''' <summary>
         ''' その他
         ''' </summary>
-        Iron = 4
+        Cost = 4
         ''' <summary>
         ''' 教育
         ''' </summary>
-        Gold = 5
+        Capacity = 5
         ''' <summary>
         ''' 迎賓館
         ''' </summary>
-        Food = 6
+        Price = 6
     End Enum
     ''' <summary>
     ''' Needs at least six fields, in the order id, name, level, cost, capacity, multiplier. A
     ''' missing field throws IndexOutOfRangeException and a non-number throws InvalidCastException.
     ''' </summary>
-    Public Sub Parse(ByVal cmd As String)
-        Dim cmd2() As String = cmd.Split(","c)
-        Me.mId = CInt(cmd2(0))
-        Me.mName = cmd2(1)
-        Me.mLevel = CInt(cmd2(2))
-        Me.mCost = CInt(cmd2(3))
-        Me.mCapacity = CInt(cmd2(4))
-        Me.mMultiplier = CInt(cmd2(5))
+    Public Sub Parse(ByVal line As String)
+        Dim fields() As String = line.Split(","c)
+        Me.mId = CInt(fields(0))
+        Me.mName = fields(1)
+        Me.mPower = CInt(fields(2))
+        Me.mCost = CInt(fields(3))
+        Me.mCapacity = CInt(fields(4))
+        Me.mPrice = CInt(fields(5))
     End Sub
 
     Public ReadOnly Property Id() As Integer
@@ -64,9 +64,9 @@ Public Class Territory
             Return j
         End Get
     End Property
-    Public ReadOnly Property Level() As Integer
+    Public ReadOnly Property Power() As Integer
         Get
-            Dim j As Integer = Me.mLevel
+            Dim j As Integer = Me.mPower
             Return j
         End Get
     End Property
@@ -82,9 +82,9 @@ Public Class Territory
             Return j
         End Get
     End Property
-    Public ReadOnly Property Multiplier() As Integer
+    Public ReadOnly Property Price() As Integer
         Get
-            Dim j As Integer = Me.mMultiplier
+            Dim j As Integer = Me.mPrice
             Return j
         End Get
     End Property

@@ -173,13 +173,13 @@ Partial Public Class VoyageView
         g.DrawImage(GameData.Images.GetImage("肉"), 10, 125, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         g.DrawImage(GameData.Images.GetImage("砲弾"), 10, 155, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
         g.DrawImage(GameData.Images.GetImage("船耐久"), 10, 180, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
-        Calc.DrawText(g, stats.Stat7, textFont, New RectangleF(40, 30, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
-        Calc.DrawText(g, stats.Stat9, textFont, New RectangleF(40, 60, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
-        Calc.DrawText(g, stats.Stat8, textFont, New RectangleF(40, 90, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
+        Calc.DrawText(g, stats.Crew, textFont, New RectangleF(40, 30, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
+        Calc.DrawText(g, stats.Discontent, textFont, New RectangleF(40, 60, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
+        Calc.DrawText(g, stats.InjuredCrew, textFont, New RectangleF(40, 90, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, CStr(food) & "/" & CStr(foodMax), textFont, New RectangleF(30, 120, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
-        ' Shot capacity is shown as Turns × ship.Value13.
-        Calc.DrawText(g, CStr(stats.Stat12) & "/" & CStr(stats.Stat6 * ship.Value13), textFont, New RectangleF(30, 150, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
-        Calc.DrawText(g, CStr(stats.Stat10) & "/" & CStr(ship.Value4), textFont, New RectangleF(30, 180, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
+        ' Shot capacity is shown as Turns × ship.ShotsPerRoom.
+        Calc.DrawText(g, CStr(stats.Shots) & "/" & CStr(stats.ShotRooms * ship.ShotsPerRoom), textFont, New RectangleF(30, 150, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
+        Calc.DrawText(g, CStr(stats.Durability) & "/" & CStr(ship.MaxDurability), textFont, New RectangleF(30, 180, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         textFont.Dispose()
     End Sub
 
@@ -188,21 +188,21 @@ Partial Public Class VoyageView
 
         '現在いる島をスタートにする
         Dim pos As Point
-        Dim startIsland As ExtendedRecord = GameData.Index.GetSection8Record(GameData.Text.CurrentIsland)
-        pos = New Point(startIsland.Attr17, startIsland.Attr18)
+        Dim startIsland As ExtendedRecord = GameData.Index.GetIsland(GameData.Text.CurrentIsland)
+        pos = New Point(startIsland.MapX, startIsland.MapY)
 
         '航路探す
         Dim routeCount As Integer = 0
-        Dim routeList As Collection = GameData.Index.GetSection15Records()
+        Dim routeList As Collection = GameData.Index.GetRouteWaypoints()
         Dim reversed As Boolean = False
         Dim stepDir As Integer = 1
         Dim shipLost As Boolean = False
         stats = GameData.CurrentVoyage.GetConfig()
-        ship = GameData.Index.GetSection3Record(stats.Stat1)
-        ' The voyage starts with full stores of Amount × ship.Value10.
-        foodMax = stats.Stat3 * ship.Value10
+        ship = GameData.Index.GetShipType(stats.ShipTypeId)
+        ' The voyage starts with full stores of Amount × ship.FoodPerRoom.
+        foodMax = stats.FoodRooms * ship.FoodPerRoom
         food = foodMax
-        shipImage = ship.Text
+        shipImage = ship.Name
         ' Every direction sprite is drawn at the east sprite's size, so the four images must match
         ' it.
         shipSize = GameData.Images.GetImageSize(shipImage & "東")
@@ -220,7 +220,7 @@ Partial Public Class VoyageView
         End If
         For Each route As MetricSet In routeList
             With route
-                If route.Metric1 = fromId AndAlso route.Metric2 = toId Then
+                If route.LowerIslandId = fromId AndAlso route.HigherIslandId = toId Then
                     routeCount += 1
                 End If
             End With
@@ -237,9 +237,9 @@ Partial Public Class VoyageView
         ' filling differs.
         For Each route As MetricSet In routeList
             With route
-                If route.Metric1 = fromId AndAlso route.Metric2 = toId Then
-                    routes(routeCount).X = route.Metric4
-                    routes(routeCount).Y = route.Metric5
+                If route.LowerIslandId = fromId AndAlso route.HigherIslandId = toId Then
+                    routes(routeCount).X = route.MapX
+                    routes(routeCount).Y = route.MapY
                     routeCount += stepDir
                 End If
             End With
@@ -263,23 +263,23 @@ Partial Public Class VoyageView
             ' Sailing begins toward waypoint 1 and skips index 0, so a route needs at least two
             ' entries.
             Dim routeIndex As Integer = 1 '到着判断変数
-            Dim speed As Integer = ship.Value8
+            Dim speed As Integer = ship.Speed
             Dim dayLength As Integer = 0
             Dim dayTicks As Integer = 0
             Dim totalTicks As Integer = 0
-            ' A higher 整備士 bonus relative to ship.Value14 gives longer days, so food is eaten less
-            ' often. With Value14 = 10: a bonus of 40 or more gives 15, 30-39 gives 12, 20-29
+            ' A higher 整備士 bonus relative to ship.RequiredSkill gives longer days, so food is eaten less
+            ' often. With RequiredSkill = 10: a bonus of 40 or more gives 15, 30-39 gives 12, 20-29
             ' gives 10, 10-19 gives 8, and under 10 gives 5.
-            If ship.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+            If ship.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                 dayLength = 15
             Else
-                If ship.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                If ship.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                     dayLength = 12
                 Else
-                    If ship.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                    If ship.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                         dayLength = 5
                     Else
-                        If ship.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                        If ship.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
                             dayLength = 8
                         Else
                             dayLength = 10
@@ -300,41 +300,41 @@ Partial Public Class VoyageView
                 Dim dist As Integer = Math.Sqrt(dx ^ 2 + dy ^ 2)
                 heading = Math.Atan2(routes(routeIndex).Y - pos.Y, routes(routeIndex).X - pos.X)
                 totalTicks += 1
-                Dim crew As Integer = stats.Stat7 + stats.Stat8
-                ' Below the crew count in ship.Value5, the ship sails at half speed with no
-                ' captain modifier. Otherwise the 船長 bonus against Value14 scales speed by 1.25,
+                Dim crew As Integer = stats.Crew + stats.InjuredCrew
+                ' Below the crew count in ship.RequiredCrew, the ship sails at half speed with no
+                ' captain modifier. Otherwise the 船長 bonus against RequiredSkill scales speed by 1.25,
                 ' 1.1, 1, 0.9 or 0.75, using the same tiers as dayLength.
-                If stats.Stat7 >= ship.Value5 Then
-                    If ship.Value14 * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                        ' Assigning a Double to an Integer rounds to even: Value8 = 10 gives 12.5,
+                If stats.Crew >= ship.RequiredCrew Then
+                    If ship.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                        ' Assigning a Double to an Integer rounds to even: Speed = 10 gives 12.5,
                         ' which is stored as 12.
-                        speed = ship.Value8 * 1.25
+                        speed = ship.Speed * 1.25
                     Else
-                        If ship.Value14 * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                            speed = ship.Value8 * 1.1
+                        If ship.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                            speed = ship.Speed * 1.1
                         Else
-                            If ship.Value14 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                                speed = ship.Value8 * 0.75
+                            If ship.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                                speed = ship.Speed * 0.75
                             Else
-                                If ship.Value14 * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                                    speed = ship.Value8 * 0.9
+                                If ship.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                                    speed = ship.Speed * 0.9
                                 Else
-                                    speed = ship.Value8
+                                    speed = ship.Speed
                                 End If
                             End If
                         End If
                     End If
                 Else
-                    ' Integer division, so Value8 = 5 gives 2.
-                    speed = ship.Value8 \ 2
+                    ' Integer division, so Speed = 5 gives 2.
+                    speed = ship.Speed \ 2
                 End If
                 ' Days fall every dayLength + 1 passes, the first after dayLength + 2. The counter
                 ' restarts at 0 here and is only bumped at the end of each pass.
                 If dayTicks > dayLength Then
-                    ' Crew counts healthy plus injured. With crew 45, Flag1 set gives 3 a day when
-                    ' the 支配人 bonus is at least 45, otherwise 4; without Flag1 it is 5. Every day
+                    ' Crew counts healthy plus injured. With crew 45, HasGalley set gives 3 a day when
+                    ' the 支配人 bonus is at least 45, otherwise 4; without HasGalley it is 5. Every day
                     ' costs at least 1.
-                    If stats.Flag1 Then
+                    If stats.HasGalley Then
                         If crew <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Cook) Then
                             food -= crew \ 20 + 1 '食料消費
                         Else
@@ -343,23 +343,23 @@ Partial Public Class VoyageView
                     Else
                         food -= crew \ 10 + 1 '食料消費
                     End If
-                    ' Starving days raise Stat9 by 7; fed days lower it by 1.
+                    ' Starving days raise Discontent by 7; fed days lower it by 1.
                     If food <= 0 Then
                         food = 0
-                        stats.Stat9 += 7
+                        stats.Discontent += 7
                     Else
-                        stats.Stat9 -= 1
+                        stats.Discontent -= 1
                     End If
 
                     dayTicks = 0
                     GameData.Text.AdvanceTurns(1)
                     ' The level counter advances only on days with food and a full crew.
-                    If food > 0 AndAlso stats.Stat7 >= ship.Value5 Then
+                    If food > 0 AndAlso stats.Crew >= ship.RequiredCrew Then
                         'レベルアップ
                         levelCounter.AddValue(1)
-                        ' Value2 of 1, 2 or 3 wraps the counter every 9, 6 or 3 counted days. The
+                        ' SizeClass of 1, 2 or 3 wraps the counter every 9, 6 or 3 counted days. The
                         ' experience step below fires on the wrap day.
-                        Select Case ship.Value2
+                        Select Case ship.SizeClass
                             Case 1
                                 If levelCounter.GetValue() >= 9 Then
                                     levelCounter.SetValue(0)
@@ -391,17 +391,17 @@ Partial Public Class VoyageView
                             End If
                         End If
                     End If
-                    ' A successful persuasion only halves Stat9; the mutiny roll below still
+                    ' A successful persuasion only halves Discontent; the mutiny roll below still
                     ' happens.
-                    If stats.Stat9 >= 30 Then
+                    If stats.Discontent >= 30 Then
                         AddMessage("船員の不満が高まっています")
                         Redraw(gfx, pos, heading, 0)
                         ' Persuasion is tried only when the role holder name is not "なし". It
-                        ' succeeds when Stat7 does not exceed a roll between 0.75 and 1.25 times
+                        ' succeeds when Crew does not exceed a roll between 0.75 and 1.25 times
                         ' that role's bonus.
                         If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Deputy) <> "なし" Then
-                            If stats.Stat7 <= Calc.RandomBetween(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) * 0.75, GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) * 1.25) Then
-                                stats.Stat9 /= 2
+                            If stats.Crew <= Calc.RandomBetween(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) * 0.75, GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) * 1.25) Then
+                                stats.Discontent /= 2
                                 AddMessage(GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Deputy) & "が説得に成功しました")
                                 Redraw(gfx, pos, heading, 500)
                             Else
@@ -410,21 +410,21 @@ Partial Public Class VoyageView
                             End If
                         End If
                         Dim mutiny As Boolean = False
-                        ' A mutiny fires when the roll comes in under Stat9 minus 20, 15 or 10,
-                        ' chosen by ship.Value2. With Stat9 at 40 and Value2 = 1, only rolls below
+                        ' A mutiny fires when the roll comes in under Discontent minus 20, 15 or 10,
+                        ' chosen by ship.SizeClass. With Discontent at 40 and SizeClass = 1, only rolls below
                         ' 20 out of up to 250 count.
-                        If ship.Value2 = 1 Then
-                            If Calc.RandomBetween(1, 250) < stats.Stat9 - 20 Then mutiny = True
-                        ElseIf ship.Value2 = 2 Then
-                            If Calc.RandomBetween(1, 175) < stats.Stat9 - 15 Then mutiny = True
+                        If ship.SizeClass = 1 Then
+                            If Calc.RandomBetween(1, 250) < stats.Discontent - 20 Then mutiny = True
+                        ElseIf ship.SizeClass = 2 Then
+                            If Calc.RandomBetween(1, 175) < stats.Discontent - 15 Then mutiny = True
                         Else
-                            If Calc.RandomBetween(1, 100) < stats.Stat9 - 10 Then mutiny = True
+                            If Calc.RandomBetween(1, 100) < stats.Discontent - 10 Then mutiny = True
                         End If
 
                         If mutiny Then
                             ' A mutiny can still be put down when the 交友係 bonus meets a roll whose
-                            ' ceiling grows with Value2: 150, 300 or 700.
-                            Select Case ship.Value2
+                            ' ceiling grows with SizeClass: 150, 300 or 700.
+                            Select Case ship.SizeClass
                                 Case 1
                                     If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 150) Then
                                         mutiny = False
@@ -439,19 +439,19 @@ Partial Public Class VoyageView
                                     End If
                             End Select
                             If Not mutiny Then
-                                stats.Stat9 /= 1.5
+                                stats.Discontent /= 1.5
                                 AddMessage("船員の反乱が発生しましたが、鎮めました")
                                 Redraw(gfx, pos, heading, 500)
                             Else
                                 Dim bonus As Integer
-                                ' The payoff is per head, injured included: 40 crew on a Value2 =
+                                ' The payoff is per head, injured included: 40 crew on a SizeClass =
                                 ' 2 ship cost 12000.
-                                If ship.Value2 = 1 Then
-                                    bonus = (stats.Stat7 + stats.Stat8) * 100
-                                ElseIf ship.Value2 = 2 Then
-                                    bonus = (stats.Stat7 + stats.Stat8) * 300
+                                If ship.SizeClass = 1 Then
+                                    bonus = (stats.Crew + stats.InjuredCrew) * 100
+                                ElseIf ship.SizeClass = 2 Then
+                                    bonus = (stats.Crew + stats.InjuredCrew) * 300
                                 Else
-                                    bonus = (stats.Stat7 + stats.Stat8) * 1500
+                                    bonus = (stats.Crew + stats.InjuredCrew) * 1500
                                 End If
                                 AddMessage("船員の反乱が発生しました")
                                 Redraw(gfx, pos, heading, 500)
@@ -460,7 +460,7 @@ Partial Public Class VoyageView
                                 ' below. The Finally block still disposes gfx.
                                 If GameData.Text.Money >= bonus Then
                                     GameData.Text.SubtractMoney(bonus)
-                                    stats.Stat9 /= 3
+                                    stats.Discontent /= 3
                                     AddMessage(CStr(bonus) & "エニスのボーナスを支払うことで落ち着きました")
                                     Redraw(gfx, pos, heading, 500)
                                 Else
@@ -475,24 +475,24 @@ Partial Public Class VoyageView
                     End If
                     ' At most one injured crew member recovers per day, on a roll against the 医者
                     ' bonus.
-                    If stats.Stat8 > 0 AndAlso GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) >= Calc.RandomBetween(1, 250) Then
-                        stats.Stat7 += 1
-                        stats.Stat8 -= 1
+                    If stats.InjuredCrew > 0 AndAlso GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) >= Calc.RandomBetween(1, 250) Then
+                        stats.Crew += 1
+                        stats.InjuredCrew -= 1
                         AddMessage("怪我人が回復しました")
                         Redraw(gfx, pos, heading, 0)
                     End If
-                    ' Repairs need Flag6, missing durability and a named 鍛冶師.
-                    If stats.Stat10 < ship.Value4 AndAlso stats.Flag6 Then
+                    ' Repairs need HasMaterialRoom, missing durability and a named 鍛冶師.
+                    If stats.Durability < ship.MaxDurability AndAlso stats.HasMaterialRoom Then
                         If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Shipwright) <> "なし" Then
-                            Dim repairBase As Integer = ship.Value14 * 3
+                            Dim repairBase As Integer = ship.RequiredSkill * 3
                             If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Shipwright) >= Calc.RandomBetween(repairBase \ 2, repairBase) Then
-                                ' Repairs are capped at 5 points a day: Value4 = 50 with Stat10 =
+                                ' Repairs are capped at 5 points a day: MaxDurability = 50 with Durability =
                                 ' 47 gives a random 1 to 3. The outer check keeps this at 1 or
                                 ' more, so the range is never empty.
-                                Dim repair As Integer = ship.Value4 - stats.Stat10
+                                Dim repair As Integer = ship.MaxDurability - stats.Durability
                                 If repair > 5 Then repair = 5
                                 repair = Calc.RandomBetween(1, repair)
-                                stats.Stat10 += repair
+                                stats.Durability += repair
                                 AddMessage("船の耐久が回復+" & CStr(repair))
                                 Redraw(gfx, pos, heading, 0)
                             End If
@@ -510,23 +510,23 @@ Partial Public Class VoyageView
                     Redraw(gfx, pos, heading, 0)
                 Else
                     ' Larger crews grumble more often: crew 50 gives sqrt(100) = 10, so only rolls
-                    ' under 10 raise Stat9.
+                    ' under 10 raise Discontent.
                     If Math.Sqrt((crew * 2)) > Calc.RandomBetween(1, 100) Then
-                        stats.Stat9 += Calc.RandomBetween(1, 5)
+                        stats.Discontent += Calc.RandomBetween(1, 5)
                     End If
-                    If stats.Flag3 Then
-                        stats.Stat9 -= Calc.RandomBetween(1, 2)
-                        If stats.Stat9 < 0 Then
-                            stats.Stat9 = 0
+                    If stats.HasRecreationRoom Then
+                        stats.Discontent -= Calc.RandomBetween(1, 2)
+                        If stats.Discontent < 0 Then
+                            stats.Discontent = 0
                         End If
                     End If
                     Dim monster As Boolean = False
                     ' This counts fed passes only and is reset only when a fight starts, so after
                     ' an avoidance the very next pass may roll again.
                     monsterSteps += 1
-                    If ship.Value2 = 1 Then
+                    If ship.SizeClass = 1 Then
                         ' Each pass, 3 rolls in 250, 175 or 100 start a fight, but only once at
-                        ' least 20, 15 or 10 passes have gone by. A Value2 outside 1 to 3 never
+                        ' least 20, 15 or 10 passes have gone by. A SizeClass outside 1 to 3 never
                         ' meets a monster.
                         If Calc.RandomBetween(1, 250) <= 3 AndAlso monsterSteps >= 20 Then
                             monster = True
@@ -536,7 +536,7 @@ Partial Public Class VoyageView
                                 Redraw(gfx, pos, heading, 0)
                             End If
                         End If
-                    ElseIf ship.Value2 = 2 Then
+                    ElseIf ship.SizeClass = 2 Then
                         If Calc.RandomBetween(1, 175) <= 3 AndAlso monsterSteps >= 15 Then
                             monster = True
                             If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) >= Calc.RandomBetween(1, 500) Then
@@ -545,7 +545,7 @@ Partial Public Class VoyageView
                                 Redraw(gfx, pos, heading, 0)
                             End If
                         End If
-                    ElseIf ship.Value2 = 3 Then
+                    ElseIf ship.SizeClass = 3 Then
                         If Calc.RandomBetween(1, 100) <= 3 AndAlso monsterSteps >= 10 Then
                             monster = True
                             If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) >= Calc.RandomBetween(1, 1000) Then
@@ -558,16 +558,16 @@ Partial Public Class VoyageView
                     If monster Then
                         monsterSteps = 0
                         Dim rank As Integer
-                        ' Value2 = 1 gives rank 1 or 2. Value2 = 2 gives ranks 1 to 4, with cut
+                        ' SizeClass = 1 gives rank 1 or 2. SizeClass = 2 gives ranks 1 to 4, with cut
                         ' points at 20, 50 and 85. Any other value gives ranks 3 to 5, with cut
                         ' points at 25 and 60.
-                        If ship.Value2 = 1 Then
+                        If ship.SizeClass = 1 Then
                             If Calc.RandomBetween(1, 100) < 80 Then
                                 rank = 1
                             Else
                                 rank = 2
                             End If
-                        ElseIf ship.Value2 = 2 Then
+                        ElseIf ship.SizeClass = 2 Then
                             Dim roll As Integer = Calc.RandomBetween(1, 100)
                             If roll <= 20 Then
                                 rank = 1
@@ -624,15 +624,15 @@ Partial Public Class VoyageView
                         mapBox.BringToFront()
                         GameData.Books.Play("航海")
                         ' A fight that leaves durability at 0 or below ends the voyage as a loss.
-                        If stats.Stat10 <= 0 Then
+                        If stats.Durability <= 0 Then
                             voyageOver = True
                             shipLost = True
                             AddMessage("船を失いました")
                             Redraw(gfx, pos, heading, 1000)
                         Else
                             If battleWon Then
-                                Dim monsterData As RecordLine = GameData.Index.GetSection15Record(monsterId)
-                                Dim gained As Integer = Calc.RandomBetween(monsterData.Step * 2, monsterData.Step * 4)
+                                Dim monsterData As RecordLine = GameData.Index.GetSeaMonster(monsterId)
+                                Dim gained As Integer = Calc.RandomBetween(monsterData.SizeClass * 2, monsterData.SizeClass * 4)
                                 ' The reward is capped so food never passes foodMax. Step 5 yields
                                 ' 10 to 20, but with 95 of 100 food only 5 is added.
                                 If food + gained > foodMax Then gained = foodMax - food
@@ -669,8 +669,8 @@ Partial Public Class VoyageView
                             Select Case Calc.RandomBetween(1, 4)
                                 Case 1
                                     ' The wave hits unless the 測量士 bonus reaches a roll from 10 to
-                                    ' Value14 × 25. With no cargo picked, nothing is lost.
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) < Calc.RandomBetween(10, ship.Value14 * 25) Then
+                                    ' RequiredSkill × 25. With no cargo picked, nothing is lost.
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) < Calc.RandomBetween(10, ship.RequiredSkill * 25) Then
                                         Dim itemId As Integer
                                         Dim itemCount As Integer
                                         If GameData.CurrentVoyage.TryPickRandomTroop(itemId, itemCount) Then
@@ -687,7 +687,7 @@ Partial Public Class VoyageView
                                     ' left so food never goes negative.
                                     If food > 0 Then
                                         Dim ratsCome As Boolean = True
-                                        Select Case ship.Value2
+                                        Select Case ship.SizeClass
                                             Case 1
                                                 If Calc.RandomBetween(1, 100) Mod 4 = 0 OrElse GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Deputy) >= Calc.RandomBetween(1, 150) Then
                                                     ratsCome = False
@@ -705,7 +705,7 @@ Partial Public Class VoyageView
                                         If ratsCome Then
 
                                             Dim lost As Integer
-                                            Select Case ship.Value2
+                                            Select Case ship.SizeClass
                                                 Case 1
                                                     lost = 1
                                                 Case 2
@@ -724,9 +724,9 @@ Partial Public Class VoyageView
                                     End If
                                 Case 3
                                     '怪我人の発生
-                                    If stats.Stat7 > 0 Then
+                                    If stats.Crew > 0 Then
                                         Dim hurt As Boolean = True
-                                        Select Case ship.Value2
+                                        Select Case ship.SizeClass
                                             Case 1
                                                 If Calc.RandomBetween(1, 100) Mod 3 = 0 Then hurt = False
                                             Case 2
@@ -736,9 +736,9 @@ Partial Public Class VoyageView
                                         End Select
                                         If hurt Then
                                             Dim hurtCount As Integer
-                                            Select Case ship.Value2
+                                            Select Case ship.SizeClass
                                                 Case 1
-                                                    If stats.Stat7 >= 10 Then
+                                                    If stats.Crew >= 10 Then
                                                         hurtCount = Calc.RandomBetween(1, 2)
                                                     Else
                                                         hurtCount = 1
@@ -748,10 +748,10 @@ Partial Public Class VoyageView
                                                 Case 3
                                                     hurtCount = Calc.RandomBetween(3, 10)
                                             End Select
-                                            If hurtCount > stats.Stat7 Then hurtCount = stats.Stat7
+                                            If hurtCount > stats.Crew Then hurtCount = stats.Crew
                                             If hurtCount > 0 Then
-                                                stats.Stat7 -= hurtCount
-                                                stats.Stat8 += hurtCount
+                                                stats.Crew -= hurtCount
+                                                stats.InjuredCrew += hurtCount
                                                 AddMessage("怪我人が" & CStr(hurtCount) & "人出ています")
                                                 happened = True
                                             End If
@@ -759,9 +759,9 @@ Partial Public Class VoyageView
                                     End If
                                 Case 4
                                     '岩礁との衝突
-                                    Dim safety As Integer = Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * ship.Value7)
+                                    Dim safety As Integer = Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * ship.Handling)
                                     Dim damage As Integer = 0
-                                    Select Case ship.Value2
+                                    Select Case ship.SizeClass
                                         Case 1
                                             If safety <= Calc.RandomBetween(1, 200) Then
                                                 damage = 1
@@ -776,9 +776,9 @@ Partial Public Class VoyageView
                                             End If
                                     End Select
                                     If damage > 0 Then
-                                        stats.Stat10 -= damage
+                                        stats.Durability -= damage
                                         AddMessage("岩礁にぶつかり、船体に" & CStr(damage) & "のダメージ")
-                                        If stats.Stat10 <= 0 Then
+                                        If stats.Durability <= 0 Then
                                             AddMessage("船が沈没しています")
                                         End If
                                         happened = True
@@ -787,12 +787,12 @@ Partial Public Class VoyageView
 
                             ' A sinking holds the message for 1000 ms before the voyage ends.
                             If happened Then
-                                If stats.Stat10 > 0 Then
+                                If stats.Durability > 0 Then
                                     Redraw(gfx, pos, heading, 0)
                                 Else
                                     Redraw(gfx, pos, heading, 1000)
                                 End If
-                                If stats.Stat10 <= 0 Then
+                                If stats.Durability <= 0 Then
                                     voyageOver = True
                                     shipLost = True
                                 End If
@@ -824,10 +824,10 @@ Partial Public Class VoyageView
             GameData.Text.SubtractMoney(GameData.Progress.SumJoinedPower())
             GameData.Text.CurrentIsland = ToIslandID
 
-            ' On arrival Stat9 and Stat8 are zeroed, and the stats are written back before
+            ' On arrival Discontent and InjuredCrew are zeroed, and the stats are written back before
             ' FinishVoyage.
-            stats.Stat9 = 0
-            stats.Stat8 = 0
+            stats.Discontent = 0
+            stats.InjuredCrew = 0
 
             GameData.CurrentVoyage.SetConfig(stats)
             GameData.CurrentVoyage.RecalculateLimit()
@@ -852,10 +852,10 @@ Partial Public Class VoyageView
     Private Function FindNearestIsland(ByVal pos As Point) As Integer
         '一番近い島を求める
         Dim nearestId As Integer = 0
-        Dim islands As Collection = GameData.Index.GetSection8Records()
+        Dim islands As Collection = GameData.Index.GetIslands()
         Dim nearestDist As Integer = Integer.MaxValue
         For Each island As ExtendedRecord In islands
-            Dim dist As Integer = Math.Sqrt(Math.Abs(pos.X - island.Attr17) ^ 2 + Math.Abs(pos.Y - island.Attr18) ^ 2)
+            Dim dist As Integer = Math.Sqrt(Math.Abs(pos.X - island.MapX) ^ 2 + Math.Abs(pos.Y - island.MapY) ^ 2)
             ' The strict < keeps the earlier island on a tie. The result is 0 when GetIslands
             ' yields nothing.
             If dist < nearestDist Then

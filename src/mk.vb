@@ -184,20 +184,20 @@ Public Class TitleScreen
         Next
 
         'データで決まる名前
-        For Each rec As ProfileRecord In GameData.Index.GetSection3Records()
+        For Each rec As ProfileRecord In GameData.Index.GetShipTypes()
             ' 船: 4 方向とも同じ大きさ
             For Each dir As String In New String() {"東", "西", "南", "北"}
-                AddBlank(rec.Text & dir, 64, 48, Color.Empty)
+                AddBlank(rec.Name & dir, 64, 48, Color.Empty)
             Next
         Next
-        For Each rec As RecordLine In GameData.Index.GetSection16Records()
+        For Each rec As RecordLine In GameData.Index.GetSeaMonsters()
             ' 海の魔物 (5 段に分けて描かれる)
-            AddBlank(rec.Label, 100, 100, Color.Empty)
+            AddBlank(rec.Name, 100, 100, Color.Empty)
         Next
-        For Each rec As WideRecord In GameData.Index.GetSection13Records()
+        For Each rec As WideRecord In GameData.Index.GetCaveMonsters()
             AddBlank(rec.Title, 64, 64, Color.Empty)
         Next
-        For Each rec As HeaderRecord In GameData.Index.GetSection19Records()
+        For Each rec As HeaderRecord In GameData.Index.GetAnimations()
             ' エフェクトは Second 行 × Third 列のコマ割り
             AddBlank(rec.ImageKey, Math.Max(1, rec.FrameColumns) * 96, Math.Max(1, rec.FrameRows) * 96, Color.Empty)
         Next
@@ -218,18 +218,18 @@ Public Class TitleScreen
 
     ''' <summary>
     ''' 海図 (500×300): 海は (0,0,0,0) のまま (SeaMapPanel は "000000" を海とみなす)、
-    ''' 島は (Attr17\10, Attr18\10) を中心に半径 8 の円を Note の色で塗る。
+    ''' 島は (MapX\10, MapY\10) を中心に半径 8 の円を Note の色で塗る。
     ''' </summary>
     Private Sub AddSeaChart()
         Dim bm As New Bitmap(500, 300, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bm)
             g.SmoothingMode = Drawing2D.SmoothingMode.None
-            For Each island As ExtendedRecord In GameData.Index.GetSection8Records()
-                Dim note As String = island.Note
+            For Each island As ExtendedRecord In GameData.Index.GetIslands()
+                Dim note As String = island.MapColor
                 If note Is Nothing OrElse note.Length <> 6 Then Continue For
                 Dim col As Color = Color.FromArgb(255, Convert.ToInt32(note.Substring(0, 2), 16), Convert.ToInt32(note.Substring(2, 2), 16), Convert.ToInt32(note.Substring(4, 2), 16))
                 Using b As New SolidBrush(col)
-                    g.FillEllipse(b, island.Attr17 \ 10 - 8, island.Attr18 \ 10 - 8, 16, 16)
+                    g.FillEllipse(b, island.MapX \ 10 - 8, island.MapY \ 10 - 8, 16, 16)
                 End Using
             Next
         End Using

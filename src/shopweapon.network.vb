@@ -24,7 +24,7 @@ Partial Public Class ShopView
 
 	''' <summary>アイテムリスト展開</summary>
 	Private Sub LoadItems()
-		Dim ship_list As Collection = GameData.Index.GetSection11Records()
+		Dim ship_list As Collection = GameData.Index.GetItems()
 		Dim data As Row
 		Dim tmp_list As New ArrayList
 
@@ -62,7 +62,7 @@ Partial Public Class ShopView
 			outbuf.DrawImage(GameData.Images.GetImage("武器屋"), 320 + detailArea.Left, 0 + Me.detailArea.Top, New Drawing.Rectangle(Me.detailArea.Left, Me.detailArea.Top, Me.detailArea.Width, Me.detailArea.Height), Drawing.GraphicsUnit.Pixel)
 
 			If ary_id > 0 Then
-				With GameData.Index.GetSection11Record(ary_id)
+				With GameData.Index.GetItem(ary_id)
 					'<font style------------------------------------------------------------------------------------------------------------->
 					Dim list_text_font As New Drawing.Font("MS UI Gothic", 14)
 
@@ -164,7 +164,7 @@ Partial Public Class ShopView
 	Private Sub OnGridChanged(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.SelectionChanged
 		If Me.cList.IsChecked(obj_id) Then
 			Me.selectedId = cList.GetValue(obj_id, "ID")
-			Dim temp__ As ShipRecord = GameData.Index.GetSection11Record(Me.selectedId)
+			Dim temp__ As ShipRecord = GameData.Index.GetItem(Me.selectedId)
 			Me.cBuy.Active = True
 			' Buy is enabled only when the held count is below the maximum and the price does not
 			' exceed gkx.
@@ -182,7 +182,7 @@ Partial Public Class ShopView
 	''' <summary>買うイベント</summary>
 	Private Sub OnBuy() Handles cBuy.Clicked
 		Dim pp As Integer
-		With GameData.Index.GetSection11Record(Me.selectedId)
+		With GameData.Index.GetItem(Me.selectedId)
 			pp = GameData.Player.AddItemEntry(.Id)
 			GameData.Text.SubtractMoney(.BasePrice * 2)
 		End With

@@ -160,7 +160,7 @@ Public Class PortPeopleTests
     ' ---- J13 ----
     ''' <summary>An island with a crew member who joins for money (QuestKind.Idle); the player goes there.</summary>
     Private Function MoveToPayingRecruit(ByRef memberId As Integer, ByRef amount As Integer) As Boolean
-        For Each isl As ExtendedRecord In GameData.Index.GetSection8Records()
+        For Each isl As ExtendedRecord In GameData.Index.GetIslands()
             For Each r As Row In GameData.Progress.BuildAvailableRows(isl.Id)
                 Dim ok As Boolean, msg As String = "", kind As GameState.QuestKind, value As Integer
                 GameData.Progress.GetRecruitDialog(CInt(r.Cell(13)), ok, msg, kind, value)
@@ -205,13 +205,13 @@ Public Class PortPeopleTests
 
         ' 船員募集: 10 each, up to the free crew room
         Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Dim crew As Integer = ship.Stat7
+        Dim crew As Integer = ship.Crew
         money = GameData.Text.Money
         Press(menu(3))
         Dim slider As ValueSlider = DirectCast(TestStart.Field(screen, "csNum"), ValueSlider)
         slider.Value = 3
         Press(Btn("cCMD"))
-        Assert.That(GameData.CurrentVoyage.GetConfig().Stat7, [Is].EqualTo(crew + 3))
+        Assert.That(GameData.CurrentVoyage.GetConfig().Crew, [Is].EqualTo(crew + 3))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - 30))
 
         Press(Btn("cPort"))
@@ -243,7 +243,7 @@ Public Class PortPeopleTests
     Public Sub J13_TavernAcceptsARecruitsRequest()
         ' a member who asks for an item, a monster or a pirate: accepting records the request
         Dim id As Integer = 0
-        For Each isl As ExtendedRecord In GameData.Index.GetSection8Records()
+        For Each isl As ExtendedRecord In GameData.Index.GetIslands()
             For Each r As Row In GameData.Progress.BuildAvailableRows(isl.Id)
                 Dim ok As Boolean, msg As String = "", kind As GameState.QuestKind, value As Integer
                 GameData.Progress.GetRecruitDialog(CInt(r.Cell(13)), ok, msg, kind, value)
@@ -292,7 +292,7 @@ Public Class PortPeopleTests
     Public Sub J14_FormationEquipsTheCaptainAndTakesItOff()
         ' a weapon the captain's job can hold
         Dim entry As Integer = 0
-        For Each item As ShipRecord In GameData.Index.GetSection11Records()
+        For Each item As ShipRecord In GameData.Index.GetItems()
             If item.Category <= 8 Then
                 entry = GameData.Player.AddItemEntry(item.Id)
                 If GameData.Player.BuildUpgradeRows(100, PartyRoster.ResourceKind.Base).Count > 0 Then Exit For
@@ -364,12 +364,12 @@ Public Class PortPeopleTests
         GameData.Progress.MarkAsJoined(id)
         ' no ship: still refused
         Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Dim kind As Integer = ship.Stat1
-        ship.Stat1 = 0
+        Dim kind As Integer = ship.ShipTypeId
+        ship.ShipTypeId = 0
         OpenFromTown("編成", "cFormation")
         Assert.That(modes(2).Active, [Is].False)
         Press(Btn("cPort"))
-        ship.Stat1 = kind
+        ship.ShipTypeId = kind
         OpenFromTown("編成", "cFormation")
         Assert.That(modes(2).Active, [Is].True)
         Press(modes(2))
@@ -390,7 +390,7 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J17_AlchemyPutsAStoneOnAnItem()
         Dim entry As Integer = 0, stone As Integer = 0
-        For Each item As ShipRecord In GameData.Index.GetSection11Records()
+        For Each item As ShipRecord In GameData.Index.GetItems()
             If item.Category = 16 AndAlso stone = 0 Then stone = item.Id
             If item.Category <= 8 AndAlso item.Rank > 0 AndAlso entry = 0 Then entry = GameData.Player.AddItemEntry(item.Id)
         Next
@@ -497,7 +497,7 @@ Public Class PortPeopleTests
     Public Sub J19_ANewSpecialtyThatCompletesTheStoryPlaysTheEnding()
         Dim island As Integer = GameData.Text.CurrentIsland
         ' every island a friend, every good produced somewhere, except one the guild here can develop
-        For Each isl As ExtendedRecord In GameData.Index.GetSection8Records()
+        For Each isl As ExtendedRecord In GameData.Index.GetIslands()
             GameData.Master.AddPartyCounter(isl.Id, 100)
         Next
         Dim lastGood As Integer = 0

@@ -74,7 +74,7 @@ Public Class PortTradeTests
         Dim shop As Object = OpenFromTown("武器屋", "cShop")
         Dim list As ItemListBox = DirectCast(TestStart.Field(shop, "cList"), ItemListBox)
         Dim id As String = list.GetValue(0, "ID")
-        Dim price As Integer = GameData.Index.GetSection11Record(CInt(id)).BasePrice * 2
+        Dim price As Integer = GameData.Index.GetItem(CInt(id)).BasePrice * 2
         Dim money As Integer = GameData.Text.Money, count As Integer = GameData.Player.GetEntryCount()
 
         Pick(shop, "cList", "ID", id)
@@ -105,7 +105,7 @@ Public Class PortTradeTests
     <Test>
     Public Sub J9_BuyerPaysForTheCheckedItem()
         Dim entry As Integer = 0
-        For Each item As ShipRecord In GameData.Index.GetSection11Records()
+        For Each item As ShipRecord In GameData.Index.GetItems()
             If item.Category <> 17 Then entry = GameData.Player.AddItemEntry(item.Id) : Exit For
         Next
         Dim buyer As Object = OpenFromTown("買い取り屋", "cPurchase")
@@ -127,26 +127,26 @@ Public Class PortTradeTests
     <Test>
     Public Sub J10_DockRepairsDismantlesAndAddsARoom()
         Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Dim type As ProfileRecord = GameData.Index.GetSection3Record(ship.Stat1)
-        ship.Stat10 = type.Value4 - 4
-        Dim rate As Integer = {0, 100, 250, 500}(type.Value2)
+        Dim type As ProfileRecord = GameData.Index.GetShipType(ship.ShipTypeId)
+        ship.Durability = type.MaxDurability - 4
+        Dim rate As Integer = {0, 100, 250, 500}(type.SizeClass)
         Dim dock As Object = OpenFromTown("ドック", "cDock")
         Dim money As Integer = GameData.Text.Money
         Dim run As ActionButton = DirectCast(TestStart.Field(dock, "cCMD"), ActionButton)
 
         Pick(dock, "cList", "ID", "1")            ' 船体の修理
         Press(run)
-        Assert.That(ship.Stat10, [Is].EqualTo(type.Value4))
+        Assert.That(ship.Durability, [Is].EqualTo(type.MaxDurability))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - 4 * rate))
 
         ' The starting ship's rooms are full: a cargo room is dismantled, then built again.
-        Dim rooms As Integer = ship.Stat5
+        Dim rooms As Integer = ship.CargoRooms
         Pick(dock, "cList", "ID", "14")           ' 貨物室の解体
         Press(run)
-        Assert.That(ship.Stat5, [Is].EqualTo(rooms - 1))
+        Assert.That(ship.CargoRooms, [Is].EqualTo(rooms - 1))
         Pick(dock, "cList", "ID", "4")            ' 貨物室の増設
         Press(run)
-        Assert.That(ship.Stat5, [Is].EqualTo(rooms))
+        Assert.That(ship.CargoRooms, [Is].EqualTo(rooms))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - 4 * rate - 1000))
 
         ' Refused: the work costs 500 and 499 is held.
@@ -166,9 +166,9 @@ Public Class PortTradeTests
         Dim yard As Object = OpenFromTown("造船所", "cShipyard")
         Dim list As ItemListBox = DirectCast(TestStart.Field(yard, "cList"), ItemListBox)
         Dim id As Integer = CInt(list.GetValue(0, "ID"))
-        Dim type As ProfileRecord = GameData.Index.GetSection3Record(id)
+        Dim type As ProfileRecord = GameData.Index.GetShipType(id)
         Dim tradeIn As Integer = GameData.CurrentVoyage.CalculateUpkeep()
-        GameData.Text.AddMoney(type.Value3)
+        GameData.Text.AddMoney(type.Price)
         Dim money As Integer = GameData.Text.Money
 
         Pick(yard, "cList", "ID", CStr(id))
@@ -182,9 +182,9 @@ Public Class PortTradeTests
         Assert.That(buy.Active, [Is].True)
         Press(buy)
         Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Assert.That(ship.Stat1, [Is].EqualTo(id))
-        Assert.That(ship.Stat10, [Is].EqualTo(type.Value4))
-        Assert.That(GameData.Text.Money, [Is].EqualTo(money - (type.Value3 - tradeIn)))
+        Assert.That(ship.ShipTypeId, [Is].EqualTo(id))
+        Assert.That(ship.Durability, [Is].EqualTo(type.MaxDurability))
+        Assert.That(GameData.Text.Money, [Is].EqualTo(money - (type.Price - tradeIn)))
         ' 購入 closes the shipyard and returns to the town.
         Assert.That(TownEnabled(), [Is].True)
     End Sub
@@ -194,9 +194,9 @@ Public Class PortTradeTests
         Dim yard As Object = OpenFromTown("造船所", "cShipyard")
         Dim list As ItemListBox = DirectCast(TestStart.Field(yard, "cList"), ItemListBox)
         Dim id As Integer = CInt(list.GetValue(0, "ID"))
-        Dim type As ProfileRecord = GameData.Index.GetSection3Record(id)
+        Dim type As ProfileRecord = GameData.Index.GetShipType(id)
         GameData.Text.SubtractMoney(GameData.Text.Money)
-        GameData.Text.AddMoney(type.Value3 - GameData.CurrentVoyage.CalculateUpkeep() - 1)
+        GameData.Text.AddMoney(type.Price - GameData.CurrentVoyage.CalculateUpkeep() - 1)
         Pick(yard, "cList", "ID", CStr(id))
         DirectCast(TestStart.Field(yard, "csFood"), ValueSlider).Value = 1
         Assert.That(DirectCast(TestStart.Field(yard, "cBuy"), ActionButton).Active, [Is].False)
@@ -208,7 +208,7 @@ Public Class PortTradeTests
         Dim market As Object = OpenFromTown("交易所", "cTrade")
         Dim sliders As ValueSlider() = DirectCast(TestStart.Field(market, "cAddItem"), ValueSlider())
         Dim goodId As Integer = DirectCast(TestStart.Field(market, "bArrow"), Integer())(0)
-        Dim price As Integer = GameData.Index.GetSection0Record(goodId).BasePrice
+        Dim price As Integer = GameData.Index.GetTradeGood(goodId).BasePrice
         Dim money As Integer = GameData.Text.Money, cargo As Integer = GameData.CurrentVoyage.TotalTroops()
         Dim buy As ActionButton = DirectCast(TestStart.Field(market, "cBuy"), ActionButton)
         ' A trade may open the "new goods" dialog; the player answers it.

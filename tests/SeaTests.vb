@@ -129,14 +129,14 @@ Public Class SeaTests
     Private Shared Function NearestIsland() As Integer
         Dim here As Integer = GameData.Text.CurrentIsland
         Dim best As Integer = 0, bestLength As Double = Double.MaxValue
-        For Each isl As ExtendedRecord In GameData.Index.GetSection8Records()
+        For Each isl As ExtendedRecord In GameData.Index.GetIslands()
             If isl.Id = here Then Continue For
             Dim a As Integer = Math.Min(here, isl.Id), b As Integer = Math.Max(here, isl.Id)
             Dim length As Double = 0, last As Point = Nothing, first As Boolean = True
-            For Each m As MetricSet In GameData.Index.GetSection15Records()
-                If m.Metric1 = a AndAlso m.Metric2 = b Then
-                    If Not first Then length += Math.Sqrt((m.Metric4 - last.X) ^ 2 + (m.Metric5 - last.Y) ^ 2)
-                    last = New Point(m.Metric4, m.Metric5) : first = False
+            For Each m As MetricSet In GameData.Index.GetRouteWaypoints()
+                If m.LowerIslandId = a AndAlso m.HigherIslandId = b Then
+                    If Not first Then length += Math.Sqrt((m.MapX - last.X) ^ 2 + (m.MapY - last.Y) ^ 2)
+                    last = New Point(m.MapX, m.MapY) : first = False
                 End If
             Next
             If Not first AndAlso length < bestLength Then best = isl.Id : bestLength = length
@@ -195,13 +195,13 @@ Public Class SeaTests
     <Test>
     Public Sub J21_SailRefusedWithoutCrewOrWagesThenHoverAndClickSailToTheIsland()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Dim ship As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
-        Dim crew As Integer = stats.Stat7
+        Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
+        Dim crew As Integer = stats.Crew
         Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())
         Dim map As PictureBox = DirectCast(TestStart.Field(Sea(), "cMap"), PictureBox)
 
         ' Fewer sailors than the ship needs: 出航 stays a label and its click does nothing.
-        stats.Stat7 = ship.Value5 - 1
+        stats.Crew = ship.RequiredCrew - 1
         OpenSeaMap()
         Assert.That(ports(0).Active, [Is].False)
         Press(ports(0))
@@ -210,7 +210,7 @@ Public Class SeaTests
         Assert.That(TownEnabled(), [Is].True)
 
         ' Enough sailors but one エニス short of the wages: refused the same way.
-        stats.Stat7 = crew
+        stats.Crew = crew
         JoinPaidMember()
         Dim wages As Integer = GameData.Progress.SumJoinedPower()
         GameData.Text.SubtractMoney(GameData.Text.Money - wages + 1)
@@ -230,8 +230,8 @@ Public Class SeaTests
 
         ' Hovering an island (its colour on the chart) picks it; the click sails there.
         Dim target As Integer = NearestIsland()
-        Dim isl As ExtendedRecord = GameData.Index.GetSection8Record(target)
-        TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, isl.Attr17 \ 10, isl.Attr18 \ 10, 0))
+        Dim isl As ExtendedRecord = GameData.Index.GetIsland(target)
+        TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, isl.MapX \ 10, isl.MapY \ 10, 0))
         Assert.That(TestStart.Field(Sea(), "SelectID"), [Is].EqualTo(target))
         ' A press dragged off the chart's edge reads no colour outside it and keeps the pick.
         TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, -5, map.Height + 5, 0))
@@ -250,8 +250,8 @@ Public Class SeaTests
         Dim wages As Integer = GameData.Progress.SumJoinedPower()
         Assert.That(wages, [Is].GreaterThan(0))
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        Dim ship As ProfileRecord = GameData.Index.GetSection3Record(stats.Stat1)
-        Dim start As ExtendedRecord = GameData.Index.GetSection8Record(GameData.Text.CurrentIsland)
+        Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
+        Dim start As ExtendedRecord = GameData.Index.GetIsland(GameData.Text.CurrentIsland)
         Dim money As Integer = GameData.Text.Money, turn As Integer = GameData.Text.Turn
         Dim target As Integer = NearestIsland()
         Dim voyage As VoyageView = DirectCast(TestStart.Field(form, "cJouney"), VoyageView)
@@ -270,9 +270,9 @@ Public Class SeaTests
         Dim days As Integer = GameData.Text.Turn - turn
         Assert.That(days, [Is].GreaterThan(0))
         ' food: full stores less a day's ration (crew \ 10 + 1 without the galley) for each day
-        Assert.That(stats.Flag1, [Is].False)
-        Dim perDay As Integer = (stats.Stat7 + stats.Stat8) \ 10 + 1
-        Assert.That(TestStart.Field(voyage, "food"), [Is].EqualTo(stats.Stat3 * ship.Value10 - days * perDay))
+        Assert.That(stats.HasGalley, [Is].False)
+        Dim perDay As Integer = (stats.Crew + stats.InjuredCrew) \ 10 + 1
+        Assert.That(TestStart.Field(voyage, "food"), [Is].EqualTo(stats.FoodRooms * ship.FoodPerRoom - days * perDay))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - wages))
         Dim log() As String = DirectCast(TestStart.Field(voyage, "messages"), String())
         Assert.That(log, Has.Member(start.Name & "を出航しました"))
@@ -280,8 +280,8 @@ Public Class SeaTests
         Assert.That(TownEnabled(), [Is].True)
 
         ' A ship lost on the very spot of an island is placed at that island.
-        For Each isl As ExtendedRecord In GameData.Index.GetSection8Records()
-            Assert.That(TestStart.CallPrivate(voyage, "FindNearestIsland", New Point(isl.Attr17, isl.Attr18)), [Is].EqualTo(isl.Id))
+        For Each isl As ExtendedRecord In GameData.Index.GetIslands()
+            Assert.That(TestStart.CallPrivate(voyage, "FindNearestIsland", New Point(isl.MapX, isl.MapY)), [Is].EqualTo(isl.Id))
             Exit For
         Next
     End Sub
@@ -315,7 +315,7 @@ Public Class SeaTests
         Dim requests As Integer = TakeMonsterRequest()
         Assert.That(requests, [Is].GreaterThan(0))
         ' A big crew wins by boarding once the monster comes close.
-        GameData.CurrentVoyage.GetConfig().Stat7 = 200
+        GameData.CurrentVoyage.GetConfig().Crew = 200
         Dim turn As Integer = GameData.Text.Turn
 
         Dice(True)
@@ -347,9 +347,9 @@ Public Class SeaTests
     <Test>
     Public Sub J24_PirateBattleFalseSurrenderFiresOnceAndWithoutSailorsIsLost()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
-        stats.Flag5 = True      ' the room that allows the one-use stratagems
-        stats.Stat7 = 0         ' no able sailors: no boarding, and the battle is lost
-        Dim shells As Integer = stats.Stat12
+        stats.HasWorkshop = True      ' the room that allows the one-use stratagems
+        stats.Crew = 0         ' no able sailors: no boarding, and the battle is lost
+        Dim shells As Integer = stats.Shots
         Dim turn As Integer = GameData.Text.Turn
 
         TestStart.Raise(port, "PirateEncountered", 1)
@@ -366,11 +366,11 @@ Public Class SeaTests
         WaitForBattles(1)
 
         Assert.That(ended, [Is].EqualTo({"1:False"}))
-        Assert.That(stats.Stat12, [Is].LessThan(shells))
+        Assert.That(stats.Shots, [Is].LessThan(shells))
         Dim uses() As Counter = DirectCast(TestStart.Field(Naval(), "myTacticUses"), Counter())
         Assert.That(uses(2).GetValue(), [Is].EqualTo(0))
         ' the ship is lost with the battle, and the day advances
-        Assert.That(GameData.CurrentVoyage.GetConfig().Stat1, [Is].EqualTo(0))
+        Assert.That(GameData.CurrentVoyage.GetConfig().ShipTypeId, [Is].EqualTo(0))
         Assert.That(GameData.Text.Turn, [Is].EqualTo(turn + 1))
     End Sub
 

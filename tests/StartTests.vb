@@ -117,9 +117,9 @@ Public Class StartTests
         form = TestStart.Begin()
         Dim chart As Bitmap = GameData.Images.GetImage("海図")
         Assert.AreEqual(New Size(500, 300), chart.Size)
-        For Each island As ExtendedRecord In GameData.Index.GetSection8Records()
-            Dim p As Color = chart.GetPixel(island.Attr17 \ 10, island.Attr18 \ 10)
-            Assert.AreEqual(island.Note, String.Format("{0:X2}{1:X2}{2:X2}", p.R, p.G, p.B), island.Name)
+        For Each island As ExtendedRecord In GameData.Index.GetIslands()
+            Dim p As Color = chart.GetPixel(island.MapX \ 10, island.MapY \ 10)
+            Assert.AreEqual(island.MapColor, String.Format("{0:X2}{1:X2}{2:X2}", p.R, p.G, p.B), island.Name)
         Next
     End Sub
 
@@ -263,7 +263,7 @@ Public Class StartTests
     Public Sub Autosave_OnLeavingCave_FollowsSetting()
         form = TestStart.Begin()
         TestStart.NewGame(form, "アラン")
-        Dim caveId As Integer = CType(GameData.Index.GetSection10Records()(1), CaveDefinition).Id
+        Dim caveId As Integer = CType(GameData.Index.GetCaves()(1), CaveDefinition).Id
         GameData.Sound("autosave2") = CStr(True)
         ' The party is wiped out: PortController.ReturnToIsland autosaves, within the trial gate
         TestStart.Raise(TestStart.Field(form, "cMngCave"), "PartyWiped", caveId)
