@@ -707,8 +707,8 @@ Public Class CaveScreen
                     rw = New Row(3)
                     rw.SetCell(0, CStr(0))
                     rw.SetCell(1, GetCaveItemName(.Serial))
-                    If GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
-                        rw.SetCell(2, GameData.Master.GetTalismanEffectText(.Health))
+                    If GameData.Master.IsDiskStoneIdentified(arrCave.Id, .Health) Then
+                        rw.SetCell(2, GameData.Master.GetDiskStoneEffectText(.Health))
                     Else
                         rw.SetCell(2, "")
                     End If
@@ -734,8 +734,8 @@ Public Class CaveScreen
                 strName = ""
                 Select Case .Kind
                     Case TimeSlot.SlotCategory.DiskStone
-                        If Not GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
-                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetMarkValue(arrCave.Id, .Health))
+                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .Health) Then
+                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, .Health))
                             strName = rec.Text & "円盤石"
                         Else
                             stone = GameData.Index.GetDiskStoneEffect(.Health)
@@ -1235,8 +1235,8 @@ Public Class CaveScreen
                 If .Serial = lngSerial Then
                     .ApplyPoison()
                     If .Kind = TimeSlot.SlotCategory.DiskStone Then
-                        If Not GameData.Master.IsMarkFlagged(arrCave.Id, .Health) Then
-                            GameData.Master.SetMarkFlag(arrCave.Id, .Health)
+                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .Health) Then
+                            GameData.Master.IdentifyDiskStone(arrCave.Id, .Health)
                         End If
                     End If
                     Exit For
@@ -2209,8 +2209,8 @@ Public Class CaveScreen
             If strSelectCard <> "" Then
                 Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.Health), DiskStoneEffect)
                 Dim stone As FlagRecord = GameData.Index.GetDiskStoneEffect(CInt(effect))
-                If Not GameData.Master.IsMarkFlagged(arrCave.Id, CInt(effect)) Then
-                    Dim cardName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
+                If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, CInt(effect)) Then
+                    Dim cardName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, CInt(effect)))
                     cCave.ShowMessage(cardName.Text & "円盤石を割った")
                 Else
                     cCave.ShowMessage(stone.Text & "の円盤石を割った")
@@ -2228,9 +2228,9 @@ Public Class CaveScreen
                     End If
                 End If
 
-                If Not GameData.Master.IsMarkFlagged(arrCave.Id, CInt(effect)) Then
-                    Dim unknownName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetMarkValue(arrCave.Id, CInt(effect)))
-                    GameData.Master.SetMarkFlag(arrCave.Id, CInt(effect))
+                If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, CInt(effect)) Then
+                    Dim unknownName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, CInt(effect)))
+                    GameData.Master.IdentifyDiskStone(arrCave.Id, CInt(effect))
                     cCave.ShowMessage(unknownName.Text & "円盤石は" & stone.Text & "の円盤石だった")
                 End If
 
@@ -2293,7 +2293,7 @@ Public Class CaveScreen
                             cCave.ShowMessage(GetCaveItemName(lngNewItem) & "を手に入れた")
                             TakeItem(lngNewItem)
                         Case DiskStoneEffect.Rewrite
-                            Dim clListCard As ArrayList = GameData.Master.GetMarkRowsForCave(arrCave.Id)
+                            Dim clListCard As ArrayList = GameData.Master.GetIdentifiedDiskStoneRows(arrCave.Id)
                             If clListCard.Count > 0 Then
                                 Dim CardTarget As String = ShowSelect("書き換える円盤石を選択してください", clListCard, "円盤石使用", "ID", False, False)
                                 If CardTarget <> "" Then

@@ -229,7 +229,7 @@ Partial Public Class CaveScreen2
                 Dim iMem As CaveDefinition = GameData.Index.GetCave(Me.Selected)
                 ' The cave's own cost is added to the supply cost only here, so the money check
                 ' below covers supplies plus cave cost.
-                MemberSpace += GameData.Master.GetRankCost(iMem.Rank)
+                MemberSpace += GameData.Master.GetCaveCost(iMem.Rank)
                 '所持金が足りているかチェック
                 If MemberSpace <= GameData.Text.Money Then
                     CanStart = True
@@ -287,7 +287,7 @@ Partial Public Class CaveScreen2
         Next
         '持ち物と費用（CanStart と同じ計算）
         Dim HavingItem As New Row(3)
-        Dim MemberSpace As Integer = GameData.Master.GetRankCost(GameData.Index.GetCave(Me.Selected).Rank)
+        Dim MemberSpace As Integer = GameData.Master.GetCaveCost(GameData.Index.GetCave(Me.Selected).Rank)
         For i As Integer = 0 To Me.memberSlot.Length - 1
             HavingItem.SetCell(i, Me.memberSlot(i).Value)
             MemberSpace += Me.memberSlot(i).Value * Me.clPerItemUseSpace(i)
@@ -673,7 +673,7 @@ Partial Public Class CaveScreen2
     ''' <summary>洞窟一覧・人物一覧の更新をする</summary>
     Private Sub RefreshLists()
         ' Only the caves for the current port are listed.
-        Dim cList As ArrayList = GameData.Master.GetRegionMarks(GameData.Text.CurrentIsland)
+        Dim cList As ArrayList = GameData.Master.GetCaveRows(GameData.Text.CurrentIsland)
         Me.cList.SetItems(GameData.Table.GetColumns("洞窟"), cList)
         Dim cPersonList As ArrayList = GameData.Progress.BuildTargetRows()
         Me.cPersonList.SetItems(GameData.Table.GetColumns("洞窟探索メンバー"), cPersonList)

@@ -11,10 +11,10 @@ Partial Public Class ChannelSet
     ''' 消滅不可能 has no slot and is reached only through Flag.
     ''' </summary>
     Public Enum Slot
-        Slot1 = 1
-        Slot2 = 2
-        Slot3 = 3
-        Slot4 = 4
+        Id = 1
+        IslandId = 2
+        GoodId = 3
+        AmountSold = 4
 
     End Enum
     ''' <summary>
@@ -24,13 +24,13 @@ Partial Public Class ChannelSet
         Dim 結果値 As Integer
 
         Select Case タグ
-            Case Slot.Slot1
+            Case Slot.Id
                 結果値 = アイテム数.GetValue()
-            Case Slot.Slot2
+            Case Slot.IslandId
                 結果値 = 授与可能数.GetValue()
-            Case Slot.Slot3
+            Case Slot.GoodId
                 結果値 = ロック数.GetValue()
-            Case Slot.Slot4
+            Case Slot.AmountSold
                 結果値 = 限界数.GetValue()
             Case Else
                 結果値 = 0
@@ -38,7 +38,7 @@ Partial Public Class ChannelSet
 
         Return 結果値
     End Function
-    Public Property Value1() As Integer
+    Public Property Id() As Integer
         Get
             Return アイテム数.GetValue()
         End Get
@@ -47,7 +47,7 @@ Partial Public Class ChannelSet
 
         End Set
     End Property
-    Public Property Value2() As Integer
+    Public Property IslandId() As Integer
         Get
             Return 授与可能数.GetValue()
         End Get
@@ -55,7 +55,7 @@ Partial Public Class ChannelSet
             授与可能数.SetValue(value)
         End Set
     End Property
-    Public Property Value3() As Integer
+    Public Property GoodId() As Integer
         Get
             Return ロック数.GetValue()
         End Get
@@ -63,7 +63,7 @@ Partial Public Class ChannelSet
             ロック数.SetValue(value)
         End Set
     End Property
-    Public Property Value4() As Integer
+    Public Property AmountSold() As Integer
         Get
             Return 限界数.GetValue()
         End Get
@@ -75,7 +75,7 @@ Partial Public Class ChannelSet
     ''' True only when the stored value is exactly 1. The setter writes only 1 or 0, but a restored
     ''' string can hold other values.
     ''' </summary>
-    Public Property Flag() As Boolean
+    Public Property Announced() As Boolean
         Get
             Dim 結果値 As Boolean
             If 消滅不可能.GetValue() = 1 Then

@@ -3,8 +3,8 @@
 ''' must use the same order.
 ''' </summary>
 Public Class DeviceState
-    Private LP As Counter
-    Private MP As Counter
+    Private goodIdCounter As Counter
+    Private islandIdCounter As Counter
     Private 増強 As Counter
     Private 魔化 As Counter
     Private 血統点数 As Counter
@@ -15,29 +15,29 @@ Public Class DeviceState
     ''' Only five counters are reachable here, because 血統点数 and 魔人レベル have no channel.
     ''' </summary>
     Public Enum Channel
-        Channel1 = 1
-        Channel2 = 2
+        GoodId = 1
+        IslandId = 2
         Channel3 = 3
-        Channel4 = 4
-        Channel5 = 5
+        BaseOutput = 4
+        InvestmentCount = 5
     End Enum
     ''' <summary>
-    ''' Channel3 reads 魔化 and Channel4 reads 増強, the reverse of declaration order but matching the
+    ''' Channel3 reads 魔化 and BaseOutput reads 増強, the reverse of declaration order but matching the
     ''' saved order. Unknown tags return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Channel) As Integer
         Dim 結果値 As Integer
 
         Select Case タグ
-            Case Channel.Channel1
-                結果値 = LP.GetValue()
-            Case Channel.Channel2
-                結果値 = MP.GetValue()
+            Case Channel.GoodId
+                結果値 = goodIdCounter.GetValue()
+            Case Channel.IslandId
+                結果値 = islandIdCounter.GetValue()
             Case Channel.Channel3
                 結果値 = 魔化.GetValue()
-            Case Channel.Channel4
+            Case Channel.BaseOutput
                 結果値 = 増強.GetValue()
-            Case Channel.Channel5
+            Case Channel.InvestmentCount
                 結果値 = 血統.GetValue()
             Case Else
                 結果値 = 0
@@ -46,20 +46,20 @@ Public Class DeviceState
         Return 結果値
     End Function
 
-    Public Property Value1() As Integer
+    Public Property GoodId() As Integer
         Get
-            Return LP.GetValue()
+            Return goodIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            LP.SetValue(value)
+            goodIdCounter.SetValue(value)
         End Set
     End Property
-    Public Property Value2() As Integer
+    Public Property IslandId() As Integer
         Get
-            Return MP.GetValue()
+            Return islandIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            MP.SetValue(value)
+            islandIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -84,7 +84,7 @@ Public Class DeviceState
             End If
         End Set
     End Property
-    Public Property Value4() As Integer
+    Public Property BaseOutput() As Integer
         Get
             Return 増強.GetValue()
         End Get
@@ -92,7 +92,7 @@ Public Class DeviceState
             増強.SetValue(value)
         End Set
     End Property
-    Public Property Value5() As Integer
+    Public Property Stock() As Integer
         Get
             Return 血統点数.GetValue()
         End Get
@@ -100,7 +100,7 @@ Public Class DeviceState
             血統点数.SetValue(value)
         End Set
     End Property
-    Public Property Value6() As Integer
+    Public Property InvestmentCount() As Integer
         Get
             Return 血統.GetValue()
         End Get
@@ -108,7 +108,7 @@ Public Class DeviceState
             血統.SetValue(value)
         End Set
     End Property
-    Public Property Value7() As Integer
+    Public Property ProductionRemainder() As Integer
         Get
             Return 魔人レベル.GetValue()
         End Get
@@ -116,19 +116,19 @@ Public Class DeviceState
             魔人レベル.SetValue(value)
         End Set
     End Property
-    Public Sub Increase5(加算値 As Integer)
+    Public Sub AddStock(加算値 As Integer)
         血統点数.AddValue(加算値)
     End Sub
-    Public Sub Decrease5(減算値 As Integer)
+    Public Sub RemoveStock(減算値 As Integer)
         血統点数.Subtract(減算値)
     End Sub
 
-    Public Sub Increment6()
+    Public Sub IncrementInvestmentCount()
         血統.AddValue(1)
     End Sub
     Private Sub 初期設定(ByRef 引数 As String)
-        LP = New Counter(引数, 0, "")
-        MP = New Counter(引数, 0, "")
+        goodIdCounter = New Counter(引数, 0, "")
+        islandIdCounter = New Counter(引数, 0, "")
         増強 = New Counter(引数, 0, "")
         魔化 = New Counter(引数, 0, "")
         血統点数 = New Counter(引数, 0, "")
@@ -140,14 +140,14 @@ Public Class DeviceState
     End Sub
 
     ''' <summary>
-    ''' The order is LP, MP, 魔化, 増強, 血統点数, 血統, 魔人レベル. With LP 5, MP 3, the flag set and the rest 0,
+    ''' The order is goodIdCounter, islandIdCounter, 魔化, 増強, 血統点数, 血統, 魔人レベル. With goodIdCounter 5, islandIdCounter 3, the flag set and the rest 0,
     ''' the result is "5;3;1;0;0;0;0".
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(6) As String
 
-        結合データ(0) = LP.GetValue()
-        結合データ(1) = MP.GetValue()
+        結合データ(0) = goodIdCounter.GetValue()
+        結合データ(1) = islandIdCounter.GetValue()
         結合データ(2) = 魔化.GetValue()
         結合データ(3) = 増強.GetValue()
         結合データ(4) = 血統点数.GetValue()
@@ -167,8 +167,8 @@ Public Class DeviceState
 
         初期設定("ID" + 分解済みデータ(0))
 
-        LP.SetValue(CInt(分解済みデータ(0)))
-        MP.SetValue(CInt(分解済みデータ(1)))
+        goodIdCounter.SetValue(CInt(分解済みデータ(0)))
+        islandIdCounter.SetValue(CInt(分解済みデータ(1)))
         魔化.SetValue(CInt(分解済みデータ(2)))
         増強.SetValue(CInt(分解済みデータ(3)))
         血統点数.SetValue(CInt(分解済みデータ(4)))

@@ -424,8 +424,8 @@ Module GameData
             '島リスト
             g.DrawImage(Images.GetImage("出航"), r2.Left, r2.Top, r2, GraphicsUnit.Pixel)
             g.DrawImage(Images.GetImage("島情報"), r2.Left, r2.Top, New Rectangle(0, 0, r2.Width, r2.Height), GraphicsUnit.Pixel)
-            Calc.DrawText(g, Master.GetLocaleName(Text.CurrentIsland), d, New RectangleF(r2.Left + 20, r2.Top + 10, 180, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)            '島名
-            With Master.BuildPartyRecord(Text.CurrentIsland)
+            Calc.DrawText(g, Master.GetIslandName(Text.CurrentIsland), d, New RectangleF(r2.Left + 20, r2.Top + 10, 180, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)            '島名
+            With Master.BuildIslandInfoRow(Text.CurrentIsland)
                 ' Cell(0) to Cell(6) are drawn under the same headings, in the same order, as the
                 ' 島リスト columns from 友好度 to 金属加工.
                 Calc.DrawText(g, .Cell(0), d, New RectangleF(r2.Left + 220, r2.Top + 10, 50, 30), Color.White, StringAlignment.Near, StringAlignment.Far, False)    '友好度
@@ -448,7 +448,7 @@ Module GameData
                         ' The icon is looked up by the record's Name, so every such name needs a
                         ' matching key in Images.
                         g.DrawImage(Images.GetImage(.Name), r2.Left + 6 + (i - 7) * 60, r2.Top + 98, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                        Calc.DrawText(g, CStr(Master.GetPlacementOffset(.Id)), d, New RectangleF(r2.Left + 6 + (i - 7) * 60, r2.Top + 98, 48, 48), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+                        Calc.DrawText(g, CStr(Master.GetStock(.Id)), d, New RectangleF(r2.Left + 6 + (i - 7) * 60, r2.Top + 98, 48, 48), Color.White, StringAlignment.Center, StringAlignment.Far, False)
                     End With
                 Next
             End With

@@ -163,7 +163,7 @@ Public Class GameInitializer
         GameData.Progress.BuildRoster(0, 0)
         GameData.Player.Reset()
         ' 島と洞窟の生成。船 (Squad) もここで船の名前で作られる
-        GameData.Master.GenerateCave(0, 0, txtShip.Text.Trim)
+        GameData.Master.GenerateWorld(0, 0, txtShip.Text.Trim)
         RaiseEvent eventMakeDataEnd()
 
         Disp.Visible = False

@@ -37,9 +37,9 @@ Public Class GameState
                 Select Case kind
                     Case QuestKind.MonsterHunt : tmp = GameData.Progress.GetSailorGroup(quest.gts)
                     Case QuestKind.Subjugation : tmp = GameData.Progress.GetSailorGroup(quest.gts)
-                    Case QuestKind.GuildSubjugation : tmp = GameData.Master.GetStoneLevel(quest.gts)
-                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.GetTalismanLevel(quest.gts)
-                    Case QuestKind.GuildExploration : tmp = GameData.Master.GetTileValue(quest.gts)
+                    Case QuestKind.GuildSubjugation : tmp = GameData.Master.GetMonsterHuntIslandId(quest.gts)
+                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.GetPirateHuntIslandId(quest.gts)
+                    Case QuestKind.GuildExploration : tmp = GameData.Master.GetItemSearchItemId(quest.gts)
                     Case QuestKind.Exploration : tmp = GameData.Progress.GetShipValue(quest.gts)
                 End Select
 
@@ -56,11 +56,11 @@ Public Class GameState
                         Exit Select
                         '依頼
                     Case QuestKind.GuildSubjugation
-                        Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetStoneSlot(quest.gts))
+                        Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetMonsterHuntMonsterId(quest.gts))
                         reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                     Case QuestKind.GuildMonsterHunt
-                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetTalismanSlot(quest.gts))
+                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetPirateHuntFleetId(quest.gts))
                         reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                         '救助
@@ -77,10 +77,10 @@ Public Class GameState
                     Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
 
                         'ギルドの名前を表示
-                        reportRow.SetCell(1, GameData.Master.GetLocaleName(tmp) & "ギルド")
+                        reportRow.SetCell(1, GameData.Master.GetIslandName(tmp) & "ギルド")
 
                         '目的地がギルドだけの場合表示したいので
-                        reportRow.SetCell(4, GameData.Master.GetLocaleName(tmp))
+                        reportRow.SetCell(4, GameData.Master.GetIslandName(tmp))
 
                         '大まかな場所を表示
 
@@ -96,12 +96,12 @@ Public Class GameState
                         Else
 
                             Dim stats As StatBlock = GameData.Progress.GetSailor(quest.gts)
-                            reportRow.SetCell(4, GameData.Master.GetLocaleName(stats.Slot13))
+                            reportRow.SetCell(4, GameData.Master.GetIslandName(stats.Slot13))
                         End If
 
                     Case QuestKind.GuildExploration
-                        reportRow.SetCell(1, GameData.Master.GetLocaleName(GameData.Master.GetTileLevel(quest.gts)) & "ギルド")
-                        reportRow.SetCell(4, GameData.Master.GetLocaleName(GameData.Master.GetTileLevel(quest.gts)))
+                        reportRow.SetCell(1, GameData.Master.GetIslandName(GameData.Master.GetItemSearchIslandId(quest.gts)) & "ギルド")
+                        reportRow.SetCell(4, GameData.Master.GetIslandName(GameData.Master.GetItemSearchIslandId(quest.gts)))
 
                 End Select
                 '期日
@@ -140,17 +140,17 @@ Public Class GameState
                         areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.GetTileValue(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.gts)
                         record = GameData.Index.GetItem(targetId)
                         'エリアのID
-                        areaId = GameData.Master.GetTileSlot(targetId)
+                        areaId = GameData.Master.GetItemCaveId(targetId)
                     End If
                     If targetId <= 0 Then Exit For
                     Dim cave As CaveDefinition = GameData.Index.GetCave(areaId)
 
                     Dim place As String = ""
                     'エリアの場所
-                    place = GameData.Master.GetLocaleName(cave.RegionId) & "の" & cave.Name
+                    place = GameData.Master.GetIslandName(cave.RegionId) & "の" & cave.Name
 
                     If .gtr = 0 Then
                         If GameData.Player.HasItemEntry(targetId) Then
@@ -174,7 +174,7 @@ Public Class GameState
         For i As Integer = 1 To turns
 
             '各ギルドのターン
-            GameData.Master.AdvancePlacementWear()
+            GameData.Master.ProduceGoods()
         Next
     End Sub
 
@@ -274,9 +274,9 @@ Public Class GameState
                         areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.GetTileValue(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.gts)
                         'エリアのID
-                        areaId = GameData.Master.GetTileSlot(targetId)
+                        areaId = GameData.Master.GetItemCaveId(targetId)
                     End If
                     If areaId = areaToFind Then
                         found = True
@@ -307,16 +307,16 @@ Public Class GameState
                         areaId = GameData.Progress.GetShipIncome(.gts)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.GetTileValue(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.gts)
                         'エリアのID
-                        areaId = GameData.Master.GetTileSlot(targetId)
+                        areaId = GameData.Master.GetItemCaveId(targetId)
                     End If
                     If areaId = areaToFind Then
                         If kind = QuestKind.Exploration Then
                             result = GameData.Progress.GetShipValue(.gts)
                             Exit For
                         ElseIf kind = QuestKind.GuildExploration Then
-                            result = GameData.Master.GetTileValue(.gts)
+                            result = GameData.Master.GetItemSearchItemId(.gts)
                             Exit For
                         End If
                         Exit For
@@ -367,10 +367,10 @@ Public Class GameState
                     Case QuestKind.Subjugation
                         location = .gtp
                     Case QuestKind.GuildSubjugation
-                        location = GameData.Master.GetStoneSlot(.gts)
+                        location = GameData.Master.GetMonsterHuntMonsterId(.gts)
 
                     Case QuestKind.GuildMonsterHunt
-                        location = GameData.Master.GetTalismanSlot(.gts)
+                        location = GameData.Master.GetPirateHuntFleetId(.gts)
                 End Select
 
             End With
@@ -395,9 +395,9 @@ Public Class GameState
                         Case QuestKind.Subjugation
                             ownerGuild = GameData.Progress.GetSailorGroup(.gts)
                         Case QuestKind.GuildSubjugation
-                            ownerGuild = GameData.Master.GetStoneLevel(.gts)
+                            ownerGuild = GameData.Master.GetMonsterHuntIslandId(.gts)
                         Case QuestKind.GuildMonsterHunt
-                            ownerGuild = GameData.Master.GetTalismanLevel(.gts)
+                            ownerGuild = GameData.Master.GetPirateHuntIslandId(.gts)
                     End Select
                     If ownerGuild = guildId Then
                         Dim reportRow As New Row(3)
@@ -413,11 +413,11 @@ Public Class GameState
                                 Exit Select
 
                             Case QuestKind.GuildSubjugation
-                                Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetStoneSlot(.gts))
+                                Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetMonsterHuntMonsterId(.gts))
                                 reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
                             Case QuestKind.GuildMonsterHunt
-                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetTalismanSlot(.gts))
+                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetPirateHuntFleetId(.gts))
                                 reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
                         End Select
@@ -427,7 +427,7 @@ Public Class GameState
                             Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
 
 
-                                reportRow.SetCell(2, GameData.Master.GetLocaleName(guildId) & "ギルド")
+                                reportRow.SetCell(2, GameData.Master.GetIslandName(guildId) & "ギルド")
 
                                 reportRow.SetCell(3, .gtn)
 
@@ -573,7 +573,7 @@ Public Class GameState
 
                 Select Case kind
                     Case QuestKind.GuildExploration
-                        targetId = GameData.Master.GetTileValue(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.gts)
                 End Select
                 '動物救助,指名手配
                 Select Case kind

@@ -25,14 +25,14 @@ Partial Public Class GuildMenu
         Dim BtlKnd As Boolean
 
         '港湾投資が可能かチェック
-        TotalValue = GameData.Master.GetPartyRank(GameData.Text.CurrentIsland)
+        TotalValue = GameData.Master.GetPortLevel(GameData.Text.CurrentIsland)
         If TotalValue < 4 Then
             cLi(0).Active = True
         Else
             cLi(0).Active = False
         End If
 
-        Lst = GameData.Master.GetPlacementRows(GameData.Text.CurrentIsland)
+        Lst = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
         If Lst.Count > 0 Then
             cLi(1).Active = True
         Else
@@ -40,13 +40,13 @@ Partial Public Class GuildMenu
         End If
 
         '新しい特産品が登録可能かチェック
-        If GameData.Master.CountPlacementsOf(GameData.Text.CurrentIsland) < 2 Then
-            cLi(2).Active = GameData.Master.CanAfford(GameData.Text.CurrentIsland)
+        If GameData.Master.CountSpecialties(GameData.Text.CurrentIsland) < 2 Then
+            cLi(2).Active = GameData.Master.CanDevelopSpecialty(GameData.Text.CurrentIsland)
         Else
             cLi(2).Active = False
         End If
 
-        TotalValue = GameData.Master.GetPartyCounter(GameData.Text.CurrentIsland)
+        TotalValue = GameData.Master.GetDonationCount(GameData.Text.CurrentIsland)
         If TotalValue < 8 Then
             cLi(3).Active = True
         Else
@@ -56,21 +56,21 @@ Partial Public Class GuildMenu
         BtlKnd = False
         BtlValue = 0
 
-        BtlValue = GameData.Master.FindFreeStoneIndex(GameData.Text.CurrentIsland, BtlKnd)
+        BtlValue = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, BtlKnd)
         If BtlValue > 0 Then
             cLi(4).Active = True
         Else
             cLi(4).Active = False
         End If
 
-        BtlValue = GameData.Master.FindFreeTalismanIndex(GameData.Text.CurrentIsland, BtlKnd)
+        BtlValue = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, BtlKnd)
         If BtlValue > 0 Then
             cLi(5).Active = True
         Else
             cLi(5).Active = False
         End If
 
-        BtlValue = GameData.Master.FindFreeTileIndex(GameData.Text.CurrentIsland, BtlKnd)
+        BtlValue = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, BtlKnd)
         If BtlValue > 0 Then
             cLi(6).Active = True
         Else
@@ -229,10 +229,10 @@ Partial Public Class GuildMenu
                 Dim 次の倉庫数 As Integer
                 Dim 現在の倉庫数 As Integer
 
-                投資済み数 = GameData.Master.GetPartyRank(GameData.Text.CurrentIsland)
-                次の投資費用 = GameData.Master.GetTierThreshold(投資済み数)
-                現在の倉庫数 = GameData.Master.GetRankBonus(投資済み数)
-                次の倉庫数 = GameData.Master.GetRankBonus(投資済み数 + 1)
+                投資済み数 = GameData.Master.GetPortLevel(GameData.Text.CurrentIsland)
+                次の投資費用 = GameData.Master.GetPortInvestmentCost(投資済み数)
+                現在の倉庫数 = GameData.Master.GetWarehouseCapacity(投資済み数)
+                次の倉庫数 = GameData.Master.GetWarehouseCapacity(投資済み数 + 1)
 
                 Msg = "倉庫の数量を" & 現在の倉庫数 & "から" & 次の倉庫数 & "にします" & vbCrLf &
                       "費用は" & 次の投資費用 & "エニスです" & vbCrLf
@@ -247,7 +247,7 @@ Partial Public Class GuildMenu
                 If コマンド問合せ(Msg, Flg) = True Then
                     If Flg = True Then
                         GameData.Text.SubtractMoney(次の投資費用)
-                        GameData.Master.IncrementPartyRank(GameData.Text.CurrentIsland)
+                        GameData.Master.InvestPort(GameData.Text.CurrentIsland)
 
                         GameData.DrawVoyageReport(Disp)
                     End If
@@ -258,14 +258,14 @@ Partial Public Class GuildMenu
             Case MenuAction.CommerceInvestment
                 cLi_SetVisible(False)
 
-                Lst = GameData.Master.GetPlacementRows(GameData.Text.CurrentIsland)
+                Lst = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
                 cList.SetItems(GameData.Table.GetColumns("商業投資"), Lst)
                 cList.Visible = True
 
             Case MenuAction.SpecialtyDevelopment
                 cLi_SetVisible(False)
 
-                Lst = GameData.Master.GetAvailableRows(GameData.Text.CurrentIsland)
+                Lst = GameData.Master.GetSpecialtyCandidateRows(GameData.Text.CurrentIsland)
                 cList.SetItems(GameData.Table.GetColumns("新特産品"), Lst)
                 cList.Visible = True
 
@@ -275,10 +275,10 @@ Partial Public Class GuildMenu
                 Dim Value As Integer
                 Dim Msg As String
 
-                FriendshipLevel = GameData.Master.GetPartyCounter(GameData.Text.CurrentIsland)
-                Value = GameData.Master.GetTierLimits(FriendshipLevel, kind)
+                FriendshipLevel = GameData.Master.GetDonationCount(GameData.Text.CurrentIsland)
+                Value = GameData.Master.GetDonationCost(FriendshipLevel, kind)
 
-                Msg = GameData.Master.GetLocaleName(GameData.Text.CurrentIsland) & "に" & Value & "エニスを寄付します(友好度+" & kind & ")" & vbCrLf
+                Msg = GameData.Master.GetIslandName(GameData.Text.CurrentIsland) & "に" & Value & "エニスを寄付します(友好度+" & kind & ")" & vbCrLf
                 If Value > GameData.Text.Money Then
                     Msg &= "お金がありません(所持金" & GameData.Text.Money & "エニス)"
                 Else
@@ -289,9 +289,9 @@ Partial Public Class GuildMenu
                 If コマンド問合せ(Msg, Flg) = True Then
                     If Flg = True Then
                         GameData.Text.SubtractMoney(Value)
-                        GameData.Master.IncrementPartyTally(GameData.Text.CurrentIsland, kind)
+                        GameData.Master.Donate(GameData.Text.CurrentIsland, kind)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.CanEnterCave()
+                        Flg2 = GameData.Master.IsEndingConditionMet()
                     End If
                 End If
 
@@ -301,73 +301,73 @@ Partial Public Class GuildMenu
                 Dim ItemID As Integer = 0
                 Dim Item As ShipRecord
 
-                Level = GameData.Master.FindFreeTileIndex(GameData.Text.CurrentIsland, Accepted)
-                依頼地 = GameData.Master.GetTileDescription(GameData.Text.CurrentIsland, Level, KindKind, ItemID)
+                Level = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, Accepted)
+                依頼地 = GameData.Master.GetItemSearchTarget(GameData.Text.CurrentIsland, Level, KindKind, ItemID)
 
                 If Accepted = True Then
                     If GameData.Player.HasItemEntry(ItemID) = True Then
                         Item = GameData.Index.GetItem(ItemID)
                         コマンド問合せ(Item.Name & "を渡しました(友好度+" & Level * 3 & ")", False)
                         GameData.Player.RemoveEntryByItem(ItemID)
-                        GameData.Master.AddPartyCounter(GameData.Text.CurrentIsland, Level * 3)
-                        GameData.Master.LockTile(KindKind)
+                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 3)
+                        GameData.Master.CompleteItemSearch(KindKind)
                         GameData.Text.CompleteEntry(GameState.QuestKind.GuildExploration, KindKind, 0)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.CanEnterCave()
+                        Flg2 = GameData.Master.IsEndingConditionMet()
                     Else
                         コマンド問合せ(依頼地 & "の捜索依頼を請けています", False)
                     End If
                 ElseIf コマンド問合せ(依頼地 & "の捜索をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 3 & ")", True) = True Then
                     GameData.Text.AddEntry(GameState.QuestKind.GuildExploration, KindKind, 0)
-                    GameData.Master.MarkTileUsed(KindKind)
+                    GameData.Master.AcceptItemSearch(KindKind)
                 End If
 
                 Call ShowGuildDispValue()
 
             Case MenuAction.MonsterHunt
-                Level = GameData.Master.FindFreeStoneIndex(GameData.Text.CurrentIsland, Accepted)
-                依頼地 = GameData.Master.GetStoneLabel(GameData.Text.CurrentIsland, Level, KindKind)
+                Level = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, Accepted)
+                依頼地 = GameData.Master.GetMonsterHuntTarget(GameData.Text.CurrentIsland, Level, KindKind)
 
                 If Accepted = True Then
                     If GameData.Text.HasActiveEntry(GameState.QuestKind.GuildSubjugation, KindKind, 0) = True Then
                         コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & Level * 2 & ")", False)
-                        GameData.Master.LockStone(KindKind)
-                        GameData.Master.AddPartyCounter(GameData.Text.CurrentIsland, Level * 2)
+                        GameData.Master.CompleteMonsterHunt(KindKind)
+                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 2)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.CanEnterCave()
+                        Flg2 = GameData.Master.IsEndingConditionMet()
                     Else
                         コマンド問合せ(依頼地 & "の討伐依頼を請けています", False)
                     End If
                 ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 2 & ")", True) = True Then
                     GameData.Text.AddEntry(GameState.QuestKind.GuildSubjugation, KindKind, 0)
-                    GameData.Master.MarkStoneUsed(KindKind)
+                    GameData.Master.AcceptMonsterHunt(KindKind)
                 End If
 
                 Call ShowGuildDispValue()
 
             Case MenuAction.PirateHunt
-                Level = GameData.Master.FindFreeTalismanIndex(GameData.Text.CurrentIsland, Accepted)
-                依頼地 = GameData.Master.GetVariantText(GameData.Text.CurrentIsland, Level, KindKind)
+                Level = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, Accepted)
+                依頼地 = GameData.Master.GetPirateHuntTarget(GameData.Text.CurrentIsland, Level, KindKind)
 
                 If Accepted = True Then
                     If GameData.Text.HasActiveEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0) = True Then
                         コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & Level * 3 & ")", False)
-                        GameData.Master.LockTalisman(KindKind)
-                        GameData.Master.AddPartyCounter(GameData.Text.CurrentIsland, Level * 3)
+                        GameData.Master.CompletePirateHunt(KindKind)
+                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 3)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.CanEnterCave()
+                        Flg2 = GameData.Master.IsEndingConditionMet()
                     Else
                         コマンド問合せ(依頼地 & "の討伐依頼を請けています", False)
                     End If
                 ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 3 & ")", True) = True Then
                     GameData.Text.AddEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0)
-                    GameData.Master.MarkTalismanUsed(KindKind)
+                    GameData.Master.AcceptPirateHunt(KindKind)
                 End If
 
                 Call ShowGuildDispValue()
 
             Case MenuAction.TradeLog
-                Lst = GameData.Master.GetMarkRows(GameData.Text.CurrentIsland)
+                Lst = GameData.Master.GetTradeLogRows(GameData.Text.CurrentIsland)
                 If Lst.Count > 0 Then
                     cLi_SetVisible(False)
                     cList.SetItems(GameData.Table.GetColumns("交易ログ"), Lst)
@@ -389,18 +389,18 @@ Partial Public Class GuildMenu
 
             Case MenuAction.CommerceInvestment
                 Dim KND As Integer
-                KND = GameData.Master.GetPlacementValue(cClickedCur)
+                KND = GameData.Master.GetCommerceInvestmentCost(cClickedCur)
                 GameData.Text.SubtractMoney(KND)
 
-                GameData.Master.ResetPlacement(cClickedCur)
+                GameData.Master.InvestCommerce(cClickedCur)
 
             Case MenuAction.SpecialtyDevelopment
                 Dim KND As Integer
-                KND = GameData.Master.GetBasePrice(cClickedCur)
+                KND = GameData.Master.GetDevelopmentCost(cClickedCur)
                 GameData.Text.SubtractMoney(KND)
 
-                GameData.Master.SetPlacementState(cClickedCur, GameData.Text.CurrentIsland)
-                Flg = GameData.Master.CanEnterCave()
+                GameData.Master.SetProducingIsland(cClickedCur, GameData.Text.CurrentIsland)
+                Flg = GameData.Master.IsEndingConditionMet()
 
             Case MenuAction.Donation
 
@@ -480,11 +480,11 @@ Partial Public Class GuildMenu
 
             Select Case cClicked_Kind
                 Case MenuAction.CommerceInvestment
-                    KND = GameData.Master.GetPlacementValue(cClickedCur)
+                    KND = GameData.Master.GetCommerceInvestmentCost(cClickedCur)
                     ReadyFlg = True
                 Case MenuAction.SpecialtyDevelopment
-                    KND = GameData.Master.GetBasePrice(cClickedCur)
-                    ReadyFlg = GameData.Master.HasMatchingPlacement(GameData.Text.CurrentIsland, cClickedCur)
+                    KND = GameData.Master.GetDevelopmentCost(cClickedCur)
+                    ReadyFlg = GameData.Master.MeetsTechnologyRequirement(GameData.Text.CurrentIsland, cClickedCur)
 
             End Select
 

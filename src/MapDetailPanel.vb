@@ -152,12 +152,12 @@ Public Class MapDetailPanel
 
             Dim dList As ArrayList
             Select Case TypeName
-                Case "島" : dList = GameData.Master.GetPartyRows()
+                Case "島" : dList = GameData.Master.GetIslandListRows()
                 Case "船" : dList = GameData.CurrentVoyage.BuildCityList()
                 Case "仲間" : dList = GameData.Progress.BuildPartyRows()
                 Case "アイテム" : dList = GameData.Player.BuildItemRows()
                 Case "依頼" : dList = GameData.Text.BuildReport()
-                Case "特産品" : dList = GameData.Master.GetPlacedRows()
+                Case "特産品" : dList = GameData.Master.GetSpecialtyListRows()
                 Case Else : dList = New ArrayList
             End Select
 
@@ -216,7 +216,7 @@ Public Class MapDetailPanel
                     Calc.FillShade(g, DrawBackRct.Location, DrawBackRct.Size, Color.Black, 50)
                     Select Case StrList
                         Case "島"
-                            Dim PBInfo As Row = GameData.Master.BuildEquipmentRecord(mID)
+                            Dim PBInfo As Row = GameData.Master.BuildIslandDetailRow(mID)
                             Dim MriInfo As ExtendedRecord = GameData.Index.GetIsland(mID)
                             Dim ArrowStr As String = "矢印"
                             Dim DrawArrowPos As Point
@@ -333,7 +333,7 @@ Public Class MapDetailPanel
                             ' The ship image is centred in the area by its own size.
                             g.DrawImage(GameData.Images.GetImage(ustr), DrawBackRct.Left + (DrawBackRct.Width - jSize.Width) \ 2, DrawBackRct.Top + (DrawBackRct.Height - jSize.Height) \ 2, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
                         Case "特産品"
-                            g.DrawImage(GameData.Images.GetImage(GameData.Master.GetPlacementName(mID)), DrawBackRct.Left + 1, DrawBackRct.Top + 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage(GameData.Master.GetGoodName(mID)), DrawBackRct.Left + 1, DrawBackRct.Top + 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         Case "アイテム"
                             If mID > 0 Then
                                 Dim ArmList As ArrayList = GameData.Player.BuildAffixRows(mID)

@@ -3,53 +3,53 @@
 ''' </summary>
 Public Class Mark
 
-    Private gsjCounter As Counter
-    Private gskCounter As Counter
-    Private gslCounter As Counter
-    Private gsmCounter As Counter
+    Private caveIdCounter As Counter
+    Private effectIdCounter As Counter
+    Private nameIdCounter As Counter
+    Private identifiedCounter As Counter
 
     ''' <summary>洞窟ID</summary>
-    Public Property gsj As Integer
+    Public Property CaveId As Integer
         Get
-            Return gsjCounter.GetValue()
+            Return caveIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gsjCounter.SetValue(value)
+            caveIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>効果ID</summary>
-    Public Property gsk As Integer
+    Public Property EffectId As Integer
         Get
-            Return gskCounter.GetValue()
+            Return effectIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gskCounter.SetValue(value)
+            effectIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>未識別のときの名前ID</summary>
-    Public Property gsl As Integer
+    Public Property NameId As Integer
         Get
-            Return gslCounter.GetValue()
+            Return nameIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gslCounter.SetValue(value)
+            nameIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>識別済み</summary>
-    Public Property gsm As Boolean
+    Public Property Identified As Boolean
         Get
-            Return gsmCounter.GetValue() = 1
+            Return identifiedCounter.GetValue() = 1
         End Get
         Set(ByVal value As Boolean)
-            gsmCounter.SetValue(If(value, 1, 0))
+            identifiedCounter.SetValue(If(value, 1, 0))
         End Set
     End Property
 
     Private Sub CreateCounters(ByVal key As String)
-        gsjCounter = New Counter(key, 0, "")
-        gskCounter = New Counter(key, 0, "")
-        gslCounter = New Counter(key, 0, "")
-        gsmCounter = New Counter(key, 0, "")
+        caveIdCounter = New Counter(key, 0, "")
+        effectIdCounter = New Counter(key, 0, "")
+        nameIdCounter = New Counter(key, 0, "")
+        identifiedCounter = New Counter(key, 0, "")
     End Sub
 
     Public Sub New(ByVal key As String)
@@ -60,20 +60,20 @@ Public Class Mark
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)
-        gsjCounter.SetValue(CInt(values(0)))
-        gskCounter.SetValue(CInt(values(1)))
-        gslCounter.SetValue(CInt(values(2)))
-        gsmCounter.SetValue(CInt(values(3)))
+        caveIdCounter.SetValue(CInt(values(0)))
+        effectIdCounter.SetValue(CInt(values(1)))
+        nameIdCounter.SetValue(CInt(values(2)))
+        identifiedCounter.SetValue(CInt(values(3)))
     End Sub
 
     ''' <summary>保存用の文字列</summary>
-    Public ReadOnly Property epg As String
+    Public ReadOnly Property Serialize As String
         Get
             Dim values(3) As String
-            values(0) = CStr(gsjCounter.GetValue())
-            values(1) = CStr(gskCounter.GetValue())
-            values(2) = CStr(gslCounter.GetValue())
-            values(3) = CStr(gsmCounter.GetValue())
+            values(0) = CStr(caveIdCounter.GetValue())
+            values(1) = CStr(effectIdCounter.GetValue())
+            values(2) = CStr(nameIdCounter.GetValue())
+            values(3) = CStr(identifiedCounter.GetValue())
             Return String.Join(";", values)
         End Get
     End Property

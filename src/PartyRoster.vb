@@ -326,7 +326,7 @@ Public Class PartyRoster
                 cls.SetCell(8, emp.Slot8)
                 cls.SetCell(9, emp.Slot9)
                 cls.SetCell(10, emp.Slot10)
-                cls.SetCell(11, GameData.Master.GetLocaleName(emp.Slot13))
+                cls.SetCell(11, GameData.Master.GetIslandName(emp.Slot13))
                 If f.Joined = True Then
                     cls.SetCell(12, "○")
                 Else
@@ -1433,7 +1433,7 @@ Public Class PartyRoster
         Dim col As Section20Record
         col = GameData.Index.GetRecruitCondition(emp.Slot12)
         If col.Kind = 2 Then
-            rtn = GameData.Master.GetTileSlot(col.Value)
+            rtn = GameData.Master.GetItemCaveId(col.Value)
         End If
         Return rtn
     End Function
@@ -1450,7 +1450,7 @@ Public Class PartyRoster
                 ds3 = GameData.Index.GetRecruitCondition(.Slot12)
                 If ds3.Kind = 2 Then
                     dsd = GameData.Index.GetItem(ds3.Value)
-                    If GameData.Master.GetTileSlot(dsd.Id) = IDX Then
+                    If GameData.Master.GetItemCaveId(dsd.Id) = IDX Then
                         rtn = dsd.Id
                         Exit For
                     End If
@@ -1484,7 +1484,7 @@ Public Class PartyRoster
                         Select Case questKind
                             Case GameState.QuestKind.Exploration
                                 dsc = GameData.Index.GetItem(nuu.Value)
-                                pis = GameData.Index.GetCave(GameData.Master.GetTileSlot(dsc.Id))
+                                pis = GameData.Index.GetCave(GameData.Master.GetItemCaveId(dsc.Id))
                                 nia = GameData.Index.GetIsland(pis.RegionId)
                                 value = dsc.Id
                                 If GameData.Text.HasPendingEntry(questKind, charaID, dsc.Id) = False Then

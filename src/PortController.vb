@@ -90,7 +90,7 @@ Partial Public Class PortController
 
     Public Sub EnterIsland(caveId As Integer, members As Collection, items As Collection)
         Dim cave As CaveDefinition = GameData.Index.GetCave(caveId)
-        Dim IslandIndex As Integer = GameData.Master.GetRankSlotCount(cave.Rank)
+        Dim IslandIndex As Integer = GameData.Master.GetCaveDays(cave.Rank)
         ' GameData.Text.dno runs before the check below reads GameData.Text.gky.
         GameData.Text.AdvanceTurns(IslandIndex)
 
@@ -125,7 +125,7 @@ Partial Public Class PortController
     ''' </summary>
     Public Sub ReturnToIsland(caveId As Integer)
         Dim cave As CaveDefinition = GameData.Index.GetCave(caveId)
-        Dim IslandIndex As Integer = GameData.Master.GetRankSlotCount(cave.Rank)
+        Dim IslandIndex As Integer = GameData.Master.GetCaveDays(cave.Rank)
         GameData.Text.AdvanceTurns(IslandIndex)
 
         If GameData.Sound("autosave2") Then

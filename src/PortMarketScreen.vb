@@ -235,7 +235,7 @@ Partial Public Class PortMarketScreen
             ItemList = GameData.CurrentVoyage.GetTroopRows(False)
             Me.cAllSell.Visible = True
         Else
-            ItemList = GameData.Master.GetPlacementDetails(GameData.Text.CurrentIsland)
+            ItemList = GameData.Master.GetIslandGoodRows(GameData.Text.CurrentIsland)
             Me.cAllSell.Visible = False
         End If
         For i As Integer = 0 To 4
@@ -249,7 +249,7 @@ Partial Public Class PortMarketScreen
                     Dim Path As String
                     If ItemList.Count > XX Then
                         Me.cAddItem(XX).Visible = True
-                        Path = GameData.Master.GetPlacementName(mData.Cell(0))
+                        Path = GameData.Master.GetGoodName(mData.Cell(0))
                         Calc.FillShade(G, New Point(342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70), New Size(48, 48), Color.Black, 50)
                         ' The price is set first: setting the slider raises Scrolled, which reads it.
                         Me.cStockPrice(XX).Caption = mData.Cell(2)
@@ -354,7 +354,7 @@ Partial Public Class PortMarketScreen
                         MonChange += (CItem.BasePrice * Me.cAddItem(i).Value)
 
                         GameData.CurrentVoyage.AddTroops(Me.bArrow(i), Me.cAddItem(i).Value)
-                        GameData.Master.SetPlacementValue(Me.bArrow(i), Me.cAddItem(i).Value)
+                        GameData.Master.RemoveStock(Me.bArrow(i), Me.cAddItem(i).Value)
 
                         ' CItem.Attack picks the stat group and must lie in 0 to 5, the bounds of
                         ' SelList.
@@ -369,10 +369,10 @@ Partial Public Class PortMarketScreen
             ' Slider YY is paired with row YY of the list cShow gave the sliders, dsn(False).
             For Each mData As Row In GameData.CurrentVoyage.GetTroopRows(False)
                 If Me.cAddItem(YY).Value > 0 Then
-                    MonChange += (GameData.Master.ComputeDistanceFactor(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(YY).Value)
+                    MonChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(YY).Value)
 
                     GameData.CurrentVoyage.RemoveTroops(mData.Cell(0), Me.cAddItem(YY).Value)
-                    GameData.Master.AddMarkCount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
+                    GameData.Master.AddSoldAmount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
 
                     Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(mData.Cell(0))
                     SelList(CItem.Category) += Me.cAddItem(YY).Value
@@ -386,15 +386,15 @@ Partial Public Class PortMarketScreen
             GameData.Text.AddMoney(MonChange)
         End If
 
-        Dim CList As StatBlock2 = GameData.Master.FindPartyById(GameData.Text.CurrentIsland)
+        Dim CList As StatBlock2 = GameData.Master.GetIsland(GameData.Text.CurrentIsland)
         ' Slot 0 stays unused so the indices match SelList and the 1 to 5 loop below. Goods whose
         ' Attack is 0 land in SelList(0) and never raise a stat.
         Dim OldList(5) As Integer
-        OldList(1) = CList.Armor
-        OldList(2) = CList.Accuracy
-        OldList(3) = CList.Evasion
-        OldList(4) = CList.Training
-        OldList(5) = CList.Supply
+        OldList(1) = CList.FloraFaunaAptitude
+        OldList(2) = CList.FoodProcessingAptitude
+        OldList(3) = CList.MineralAptitude
+        OldList(4) = CList.JewelryAptitude
+        OldList(5) = CList.MetalworkingAptitude
 
         For i As Integer = 1 To 5
             If SelList(i) > 0 Then
@@ -411,11 +411,11 @@ Partial Public Class PortMarketScreen
                     ' drives Defense, Accuracy drives Speed, Evasion drives Range, Training drives
                     ' Morale and Supply drives Health.
                     Select Case i
-                        Case 1 : CList.Defense += Ari
-                        Case 2 : CList.Speed += Ari
-                        Case 3 : CList.Range += Ari
-                        Case 4 : CList.Morale += Ari
-                        Case 5 : CList.Health += Ari
+                        Case 1 : CList.FloraFaunaTechnology += Ari
+                        Case 2 : CList.FoodProcessingTechnology += Ari
+                        Case 3 : CList.MineralTechnology += Ari
+                        Case 4 : CList.JewelryTechnology += Ari
+                        Case 5 : CList.MetalworkingTechnology += Ari
                         Case Else : Continue For
                     End Select
                 End If
@@ -425,7 +425,7 @@ Partial Public Class PortMarketScreen
 
         ' The dialog appears only when the town can now produce new goods. Otherwise the screen
         ' refreshes straight away.
-        Dim strList As Collection = GameData.Master.GetAvailableActions(GameData.Text.CurrentIsland)
+        Dim strList As Collection = GameData.Master.GetNewlyProducibleGoods(GameData.Text.CurrentIsland)
         If strList.Count > 0 Then
             Me.Disp.Enabled = False
             Dim FmSize As New Size(900, 480)
@@ -441,7 +441,7 @@ Partial Public Class PortMarketScreen
             Using G As Graphics = Graphics.FromImage(Bmp)
                 Dim Font As New Font("MS UI Gothic", 14)
                 Dim Font2 As New Font("MS UI Gothic", 12)
-                Calc.DrawText(G, GameData.Master.GetLocaleName(GameData.Text.CurrentIsland) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(G, GameData.Master.GetIslandName(GameData.Text.CurrentIsland) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
                 ' Entries run down columns of eight, 250 pixels apart. For example, entry 9 sits
                 ' in column 1, row 1.
@@ -649,7 +649,7 @@ Partial Public Class PortMarketScreen
             ' dlk cap of 25 lowers that to 25. At unit price Range 50 and 1000 money, 1250 is too
             ' much, so 1000 \ 50 = 20. A result of 0 or less leaves the slider as it was.
             CopyVal = Mana - mNum
-            If CopyVal > GameData.Master.GetPlacementOffset(Me.bArrow(Index)) Then CopyVal = GameData.Master.GetPlacementOffset(Me.bArrow(Index))
+            If CopyVal > GameData.Master.GetStock(Me.bArrow(Index)) Then CopyVal = GameData.Master.GetStock(Me.bArrow(Index))
             Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(Index))
             ' CItem.Range is the same unit price that cBuy_Click charges on a purchase.
             If CItem.BasePrice * CopyVal > GameData.Text.Money Then CopyVal = GameData.Text.Money \ CItem.BasePrice

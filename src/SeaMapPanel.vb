@@ -392,24 +392,24 @@ Partial Public Class SeaMapPanel
 
                 tmh = GameData.Index.GetIsland(SelectID)
                 Dim IP2 As StatBlock2
-                IP2 = GameData.Master.FindPartyById(SelectID)
+                IP2 = GameData.Master.GetIsland(SelectID)
 
-                Calc.DrawText(g, tmh.Name & " 友好度 = " & IP2.Stamina & " 距離 = " & JyoreiNum, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, tmh.Name & " 友好度 = " & IP2.Friendship & " 距離 = " & JyoreiNum, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 Calc.DrawText(g, "予想航海日数 = " & BaseTick & " 必要食料 = " & Syokuryo & "(" & (DH.FoodRooms * iSoku.FoodPerRoom) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                 g.DrawImage(GameData.Images.GetImage("島技術"), SelectRect.Left, SelectRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
-                Calc.DrawText(g, IP2.Defense, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.Speed, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.Range, fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.Morale, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.Health, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, CStr(GameData.Master.GetRankBonus(IP2.Luck)), fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.FloraFaunaTechnology, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.FoodProcessingTechnology, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.MineralTechnology, fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.JewelryTechnology, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, IP2.MetalworkingTechnology, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, CStr(GameData.Master.GetWarehouseCapacity(IP2.PortLevel)), fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
 
                 Dim item As Row
                 Dim ItemType As ItemRecord2
                 Dim i As Integer
                 Dim TmpS As Collections.ArrayList
-                TmpS = GameData.Master.GetPlacementDetails(SelectID)
+                TmpS = GameData.Master.GetIslandGoodRows(SelectID)
 
                 i = 0
                 For Each item In TmpS

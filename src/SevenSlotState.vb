@@ -14,18 +14,18 @@ Partial Public Class SevenSlotState
     ''' Eight ports cover seven counters; ReadValue shows which ports are mapped.
     ''' </summary>
     Public Enum Port
-        Port1 = 1
-        Port2 = 2
-        Port3 = 3
+        RequestId = 1
+        ItemId = 2
+        Accepted = 3
         Port4 = 4
         Port5 = 5
-        Port6 = 6
-        Port7 = 7
-        Port8 = 8
+        IslandId = 6
+        Level = 7
+        CaveId = 8
     End Enum
 
 
-    Public Property Value1() As Integer
+    Public Property RequestId() As Integer
         Get
             Return 条件.GetValue()
         End Get
@@ -33,7 +33,7 @@ Partial Public Class SevenSlotState
             条件.SetValue(value)
         End Set
     End Property
-    Public Property Value2() As Integer
+    Public Property ItemId() As Integer
         Get
             Return 条件変数1.GetValue()
         End Get
@@ -44,7 +44,7 @@ Partial Public Class SevenSlotState
     ''' <summary>
     ''' True only for exactly 1. The setter stores 1 or 0.
     ''' </summary>
-    Public Property Flag3() As Boolean
+    Public Property Accepted() As Boolean
         Get
             Dim 結果値 As Boolean
             If 条件否定フラグ.GetValue() = 1 Then
@@ -63,7 +63,7 @@ Partial Public Class SevenSlotState
 
         End Set
     End Property
-    Public Property Value4() As Integer
+    Public Property IslandId() As Integer
         Get
             Return 条件変数2.GetValue()
         End Get
@@ -71,7 +71,7 @@ Partial Public Class SevenSlotState
             条件変数2.SetValue(value)
         End Set
     End Property
-    Public Property Value5() As Integer
+    Public Property Level() As Integer
         Get
             Return 成功確率.GetValue()
         End Get
@@ -79,7 +79,7 @@ Partial Public Class SevenSlotState
             成功確率.SetValue(value)
         End Set
     End Property
-    Public Property Value6() As Integer
+    Public Property CaveId() As Integer
         Get
             Return 失敗回数増加.GetValue()
         End Get
@@ -87,7 +87,7 @@ Partial Public Class SevenSlotState
             失敗回数増加.SetValue(value)
         End Set
     End Property
-    Public Property Flag7() As Boolean
+    Public Property Completed() As Boolean
         Get
             Dim 結果値 As Boolean
             If 成功.GetValue() = 1 Then
@@ -108,23 +108,23 @@ Partial Public Class SevenSlotState
 
 
     ''' <summary>
-    ''' Port4 and Port5 fall to Case Else and return 0, while Port6 to Port8 read the fourth to
-    ''' sixth counters. 成功 has no port and is reached only through Flag7.
+    ''' Port4 and Port5 fall to Case Else and return 0, while IslandId to CaveId read the fourth to
+    ''' sixth counters. 成功 has no port and is reached only through Completed.
     ''' </summary>
     Public Function ReadValue(タグ As Port) As Integer
         Dim 結果値 As Integer = 0
         Select Case タグ
-            Case Port.Port1
+            Case Port.RequestId
                 結果値 = 条件.GetValue()
-            Case Port.Port2
+            Case Port.ItemId
                 結果値 = 条件変数1.GetValue()
-            Case Port.Port3
+            Case Port.Accepted
                 結果値 = 条件否定フラグ.GetValue()
-            Case Port.Port6
+            Case Port.IslandId
                 結果値 = 条件変数2.GetValue()
-            Case Port.Port7
+            Case Port.Level
                 結果値 = 成功確率.GetValue()
-            Case Port.Port8
+            Case Port.CaveId
                 結果値 = 失敗回数増加.GetValue()
             Case Else
                 結果値 = 0

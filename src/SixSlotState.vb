@@ -10,30 +10,30 @@ Public Class SixSlotState
     Private 成功確率 As Counter
     Private 失敗回数増加 As Counter
     Public Enum Lane
-        Lane1 = 1
-        Lane2 = 2
-        Lane3 = 3
-        Lane4 = 4
-        Lane5 = 5
+        IslandId = 1
+        Level = 2
+        MonsterId = 3
+        RequestId = 4
+        Completed = 5
     End Enum
 
     ''' <summary>
-    ''' Lane5 returns 成功確率 raw, so it can exceed 1 after a restore while HasWorkshop reads False. 失敗回数増加
+    ''' Completed returns 成功確率 raw, so it can exceed 1 after a restore while HasWorkshop reads False. 失敗回数増加
     ''' has no lane. Unknown tags return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Lane) As Integer
         Dim 結果値 As Integer
 
         Select Case タグ
-            Case Lane.Lane1
+            Case Lane.IslandId
                 結果値 = 判定条件.GetValue()
-            Case Lane.Lane2
+            Case Lane.Level
                 結果値 = ステータス.GetValue()
-            Case Lane.Lane3
+            Case Lane.MonsterId
                 結果値 = 判定条件2.GetValue()
-            Case Lane.Lane4
+            Case Lane.RequestId
                 結果値 = 判定条件4.GetValue()
-            Case Lane.Lane5
+            Case Lane.Completed
                 結果値 = 成功確率.GetValue()
             Case Else
                 結果値 = 0
@@ -42,7 +42,7 @@ Public Class SixSlotState
         Return 結果値
     End Function
 
-    Public Property Value1() As Integer
+    Public Property IslandId() As Integer
         Get
             Return 判定条件.GetValue()
         End Get
@@ -50,7 +50,7 @@ Public Class SixSlotState
             判定条件.SetValue(value)
         End Set
     End Property
-    Public Property Value2() As Integer
+    Public Property Level() As Integer
         Get
             Return ステータス.GetValue()
         End Get
@@ -58,7 +58,7 @@ Public Class SixSlotState
             ステータス.SetValue(value)
         End Set
     End Property
-    Public Property Value3() As Integer
+    Public Property MonsterId() As Integer
         Get
             Return 判定条件2.GetValue()
         End Get
@@ -66,7 +66,7 @@ Public Class SixSlotState
             判定条件2.SetValue(value)
         End Set
     End Property
-    Public Property Value4() As Integer
+    Public Property RequestId() As Integer
         Get
             Return 判定条件4.GetValue()
         End Get
@@ -77,7 +77,7 @@ Public Class SixSlotState
     ''' <summary>
     ''' True only for exactly 1. The setter stores 1 or 0.
     ''' </summary>
-    Public Property Flag6() As Boolean
+    Public Property Accepted() As Boolean
         Get
             Dim 結果値 As Boolean
             If 失敗回数増加.GetValue() = 1 Then
@@ -99,7 +99,7 @@ Public Class SixSlotState
     ''' <summary>
     ''' The same 1-or-0 rule applies to 成功確率, which ReadValue also returns as a number.
     ''' </summary>
-    Public Property Flag5() As Boolean
+    Public Property Completed() As Boolean
         Get
             Dim 結果値 As Boolean
             If 成功確率.GetValue() = 1 Then

@@ -9,30 +9,30 @@ Partial Public Class SixSlotStore
     Private 成功確率 As Counter
     Private 失敗回数増加 As Counter
     Public Enum Bank
-        Bank1 = 1
-        Bank2 = 2
-        Bank3 = 3
-        Bank4 = 4
-        Bank5 = 5
+        IslandId = 1
+        Level = 2
+        RequestId = 3
+        Completed = 4
+        FleetId = 5
     End Enum
 
     ''' <summary>
-    ''' Bank4 returns 判定条件4 raw, the same counter HasPowderRoom reads. 失敗回数増加 has no bank. Unknown tags
+    ''' Completed returns 判定条件4 raw, the same counter HasPowderRoom reads. 失敗回数増加 has no bank. Unknown tags
     ''' return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Bank) As Integer
         Dim 結果値 As Integer
 
         Select Case タグ
-            Case Bank.Bank1
+            Case Bank.IslandId
                 結果値 = 判定条件.GetValue()
-            Case Bank.Bank2
+            Case Bank.Level
                 結果値 = 判定条件2.GetValue()
-            Case Bank.Bank3
+            Case Bank.RequestId
                 結果値 = 判定条件3.GetValue()
-            Case Bank.Bank4
+            Case Bank.Completed
                 結果値 = 判定条件4.GetValue()
-            Case Bank.Bank5
+            Case Bank.FleetId
                 結果値 = 成功確率.GetValue()
             Case Else
                 結果値 = 0
@@ -41,7 +41,7 @@ Partial Public Class SixSlotStore
         Return 結果値
     End Function
 
-    Public Property Value1() As Integer
+    Public Property IslandId() As Integer
         Get
             Return 判定条件.GetValue()
         End Get
@@ -49,7 +49,7 @@ Partial Public Class SixSlotStore
             判定条件.SetValue(value)
         End Set
     End Property
-    Public Property Value2() As Integer
+    Public Property Level() As Integer
         Get
             Return 判定条件2.GetValue()
         End Get
@@ -57,7 +57,7 @@ Partial Public Class SixSlotStore
             判定条件2.SetValue(value)
         End Set
     End Property
-    Public Property Value3() As Integer
+    Public Property RequestId() As Integer
         Get
             Return 判定条件3.GetValue()
         End Get
@@ -66,9 +66,9 @@ Partial Public Class SixSlotStore
         End Set
     End Property
     ''' <summary>
-    ''' True only for exactly 1. A restored 2 reads False here although ReadValue(Bank4) returns 2.
+    ''' True only for exactly 1. A restored 2 reads False here although ReadValue(Completed) returns 2.
     ''' </summary>
-    Public Property Flag4() As Boolean
+    Public Property Completed() As Boolean
         Get
             Dim 結果値 As Boolean
             If 判定条件4.GetValue() = 1 Then
@@ -86,7 +86,7 @@ Partial Public Class SixSlotStore
             End If
         End Set
     End Property
-    Public Property Value5() As Integer
+    Public Property FleetId() As Integer
         Get
             Return 成功確率.GetValue()
         End Get
@@ -97,7 +97,7 @@ Partial Public Class SixSlotStore
     ''' <summary>
     ''' The same 1-or-0 rule applies to 失敗回数増加.
     ''' </summary>
-    Public Property Flag6() As Boolean
+    Public Property Accepted() As Boolean
         Get
             Dim 結果値 As Boolean
             If 失敗回数増加.GetValue() = 1 Then

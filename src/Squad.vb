@@ -175,7 +175,7 @@ Public Class Squad
             With c
                 Dim flg As Boolean = False
                 If e = False Then
-                    If GameData.Master.GetPlacementState(.TroopId) <> GameData.Text.CurrentIsland Then
+                    If GameData.Master.GetProducingIsland(.TroopId) <> GameData.Text.CurrentIsland Then
                         flg = True
                     End If
                 Else
@@ -185,7 +185,7 @@ Public Class Squad
                     Dim l As New Row(2)
                     l.SetCell(0, .TroopId)
                     l.SetCell(1, .Amount)
-                    l.SetCell(2, GameData.Master.ComputeDistanceFactor(.TroopId, GameData.Text.CurrentIsland))
+                    l.SetCell(2, GameData.Master.GetSalePrice(.TroopId, GameData.Text.CurrentIsland))
                     n.Add(l)
                 End If
             End With

@@ -6,20 +6,20 @@ Partial Public Class StatBlock2
     ''' Holds fourteen counters, one per StatKind. Serialize and the parsing constructor both handle
     ''' them in StatKind order.
     ''' </summary>
-    Private attackCounter As Counter
-    Private defenseCounter As Counter
-    Private speedCounter As Counter
-    Private rangeCounter As Counter
-    Private moraleCounter As Counter
-    Private healthCounter As Counter
-    Private armorCounter As Counter
-    Private accuracyCounter As Counter
-    Private evasionCounter As Counter
-    Private trainingCounter As Counter
-    Private supplyCounter As Counter
-    Private staminaCounter As Counter
-    Private luckCounter As Counter
-    Private charismaCounter As Counter
+    Private islandIdCounter As Counter
+    Private floraFaunaTechnologyCounter As Counter
+    Private foodProcessingTechnologyCounter As Counter
+    Private mineralTechnologyCounter As Counter
+    Private jewelryTechnologyCounter As Counter
+    Private metalworkingTechnologyCounter As Counter
+    Private floraFaunaAptitudeCounter As Counter
+    Private foodProcessingAptitudeCounter As Counter
+    Private mineralAptitudeCounter As Counter
+    Private jewelryAptitudeCounter As Counter
+    Private metalworkingAptitudeCounter As Counter
+    Private friendshipCounter As Counter
+    Private portLevelCounter As Counter
+    Private donationCountCounter As Counter
 
     ''' <summary>
     ''' 項目
@@ -28,249 +28,249 @@ Partial Public Class StatBlock2
         ''' <summary>
         ''' 生命力
         ''' </summary>
-        Attack = 1
+        IslandId = 1
         ''' <summary>
         ''' 筋力
         ''' </summary>
-        Defense = 2
+        FloraFaunaTechnology = 2
         ''' <summary>
         ''' 耐久力
         ''' </summary>
-        Speed = 3
+        FoodProcessingTechnology = 3
         ''' <summary>
         ''' 素早さ
         ''' </summary>
-        Range = 4
+        MineralTechnology = 4
         ''' <summary>
         ''' 知性
         ''' </summary>
-        Morale = 5
+        JewelryTechnology = 5
         ''' <summary>
         ''' 魔力
         ''' </summary>
-        Health = 6
+        MetalworkingTechnology = 6
         ''' <summary>
         ''' 魔法抵抗
         ''' </summary>
-        Armor = 7
+        FloraFaunaAptitude = 7
         ''' <summary>
         ''' 精神力
         ''' </summary>
-        Accuracy = 8
+        FoodProcessingAptitude = 8
         ''' <summary>
         ''' 命中
         ''' </summary>
-        Evasion = 9
+        MineralAptitude = 9
         ''' <summary>
         ''' 必殺
         ''' </summary>
-        Training = 10
+        JewelryAptitude = 10
         ''' <summary>
         ''' 身体抵抗
         ''' </summary>
-        Supply = 11
+        MetalworkingAptitude = 11
         ''' <summary>
         ''' 発見
         ''' </summary>
-        Stamina = 12
+        Friendship = 12
         ''' <summary>
         ''' 個性
         ''' </summary>
-        Luck = 13
+        PortLevel = 13
         ''' <summary>
         ''' 経験値倍率
         ''' </summary>
-        Charisma = 14
+        DonationCount = 14
     End Enum
 
     ''' <summary>
     ''' 能力関数
     ''' </summary>
-    Public Function GetStat(ByVal e As StatKind) As Integer
+    Public Function GetStat(ByVal kind As StatKind) As Integer
         ' Values outside 1 to 14 return 0 rather than throwing.
-        Dim as1 As Integer
-        Select Case e
-            Case StatKind.Attack
-                as1 = Me.attackCounter.GetValue()
-            Case StatKind.Defense
-                as1 = Me.defenseCounter.GetValue()
-            Case StatKind.Speed
-                as1 = Me.speedCounter.GetValue()
-            Case StatKind.Range
-                as1 = Me.rangeCounter.GetValue()
-            Case StatKind.Morale
-                as1 = Me.moraleCounter.GetValue()
-            Case StatKind.Health
-                as1 = Me.healthCounter.GetValue()
-            Case StatKind.Armor
-                as1 = Me.armorCounter.GetValue()
-            Case StatKind.Accuracy
-                as1 = Me.accuracyCounter.GetValue()
-            Case StatKind.Evasion
-                as1 = Me.evasionCounter.GetValue()
-            Case StatKind.Training
-                as1 = Me.trainingCounter.GetValue()
-            Case StatKind.Supply
-                as1 = Me.supplyCounter.GetValue()
-            Case StatKind.Stamina
-                as1 = Me.staminaCounter.GetValue()
-            Case StatKind.Luck
-                as1 = Me.luckCounter.GetValue()
-            Case StatKind.Charisma
-                as1 = Me.charismaCounter.GetValue()
+        Dim result As Integer
+        Select Case kind
+            Case StatKind.IslandId
+                result = Me.islandIdCounter.GetValue()
+            Case StatKind.FloraFaunaTechnology
+                result = Me.floraFaunaTechnologyCounter.GetValue()
+            Case StatKind.FoodProcessingTechnology
+                result = Me.foodProcessingTechnologyCounter.GetValue()
+            Case StatKind.MineralTechnology
+                result = Me.mineralTechnologyCounter.GetValue()
+            Case StatKind.JewelryTechnology
+                result = Me.jewelryTechnologyCounter.GetValue()
+            Case StatKind.MetalworkingTechnology
+                result = Me.metalworkingTechnologyCounter.GetValue()
+            Case StatKind.FloraFaunaAptitude
+                result = Me.floraFaunaAptitudeCounter.GetValue()
+            Case StatKind.FoodProcessingAptitude
+                result = Me.foodProcessingAptitudeCounter.GetValue()
+            Case StatKind.MineralAptitude
+                result = Me.mineralAptitudeCounter.GetValue()
+            Case StatKind.JewelryAptitude
+                result = Me.jewelryAptitudeCounter.GetValue()
+            Case StatKind.MetalworkingAptitude
+                result = Me.metalworkingAptitudeCounter.GetValue()
+            Case StatKind.Friendship
+                result = Me.friendshipCounter.GetValue()
+            Case StatKind.PortLevel
+                result = Me.portLevelCounter.GetValue()
+            Case StatKind.DonationCount
+                result = Me.donationCountCounter.GetValue()
             Case Else
-                as1 = 0
+                result = 0
         End Select
 
-        Return as1
+        Return result
     End Function
 
     ''' <summary>
     ''' Each property below reads and writes the same counter that GetStat returns for the matching
     ''' StatKind.
     ''' </summary>
-    Public Property Attack() As Integer
+    Public Property IslandId() As Integer
         Get
-            Dim as1 As Integer = Me.attackCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.islandIdCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.attackCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.islandIdCounter.SetValue(value)
         End Set
     End Property
-    Public Property Defense() As Integer
+    Public Property FloraFaunaTechnology() As Integer
         Get
-            Dim as1 As Integer = Me.defenseCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.floraFaunaTechnologyCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.defenseCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.floraFaunaTechnologyCounter.SetValue(value)
         End Set
     End Property
-    Public Property Speed() As Integer
+    Public Property FoodProcessingTechnology() As Integer
         Get
-            Dim as1 As Integer = Me.speedCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.foodProcessingTechnologyCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.speedCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.foodProcessingTechnologyCounter.SetValue(value)
         End Set
     End Property
-    Public Property Range() As Integer
+    Public Property MineralTechnology() As Integer
         Get
-            Dim as1 As Integer = Me.rangeCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.mineralTechnologyCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.rangeCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.mineralTechnologyCounter.SetValue(value)
         End Set
     End Property
-    Public Property Morale() As Integer
+    Public Property JewelryTechnology() As Integer
         Get
-            Dim as1 As Integer = Me.moraleCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.jewelryTechnologyCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.moraleCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.jewelryTechnologyCounter.SetValue(value)
         End Set
     End Property
-    Public Property Health() As Integer
+    Public Property MetalworkingTechnology() As Integer
         Get
-            Dim as1 As Integer = Me.healthCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.metalworkingTechnologyCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.healthCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.metalworkingTechnologyCounter.SetValue(value)
         End Set
     End Property
-    Public Property Armor() As Integer
+    Public Property FloraFaunaAptitude() As Integer
         Get
-            Dim as1 As Integer = Me.armorCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.floraFaunaAptitudeCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.armorCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.floraFaunaAptitudeCounter.SetValue(value)
         End Set
     End Property
-    Public Property Accuracy() As Integer
+    Public Property FoodProcessingAptitude() As Integer
         Get
-            Dim as1 As Integer = Me.accuracyCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.foodProcessingAptitudeCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.accuracyCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.foodProcessingAptitudeCounter.SetValue(value)
         End Set
     End Property
-    Public Property Evasion() As Integer
+    Public Property MineralAptitude() As Integer
         Get
-            Dim as1 As Integer = Me.evasionCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.mineralAptitudeCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.evasionCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.mineralAptitudeCounter.SetValue(value)
         End Set
     End Property
-    Public Property Training() As Integer
+    Public Property JewelryAptitude() As Integer
         Get
-            Dim as1 As Integer = Me.trainingCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.jewelryAptitudeCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.trainingCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.jewelryAptitudeCounter.SetValue(value)
         End Set
     End Property
-    Public Property Supply() As Integer
+    Public Property MetalworkingAptitude() As Integer
         Get
-            Dim as1 As Integer = Me.supplyCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.metalworkingAptitudeCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.supplyCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.metalworkingAptitudeCounter.SetValue(value)
         End Set
     End Property
-    Public Property Stamina() As Integer
+    Public Property Friendship() As Integer
         Get
-            Dim as1 As Integer = Me.staminaCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.friendshipCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.staminaCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.friendshipCounter.SetValue(value)
         End Set
     End Property
-    Public Property Luck() As Integer
+    Public Property PortLevel() As Integer
         Get
-            Dim as1 As Integer = Me.luckCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.portLevelCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.luckCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.portLevelCounter.SetValue(value)
         End Set
     End Property
-    Public Property Charisma() As Integer
+    Public Property DonationCount() As Integer
         Get
-            Dim as1 As Integer = Me.charismaCounter.GetValue()
-            Return as1
+            Dim result As Integer = Me.donationCountCounter.GetValue()
+            Return result
         End Get
-        Set(ByVal e As Integer)
-            Me.charismaCounter.SetValue(e)
+        Set(ByVal value As Integer)
+            Me.donationCountCounter.SetValue(value)
         End Set
     End Property
 
     Private Sub Initialize(ByRef id As String)
-        Me.attackCounter = New Counter(id, 0, "")
-        Me.defenseCounter = New Counter(id, 0, "")
-        Me.speedCounter = New Counter(id, 0, "")
-        Me.rangeCounter = New Counter(id, 0, "")
-        Me.moraleCounter = New Counter(id, 0, "")
-        Me.healthCounter = New Counter(id, 0, "")
-        Me.armorCounter = New Counter(id, 0, "")
-        Me.accuracyCounter = New Counter(id, 0, "")
-        Me.evasionCounter = New Counter(id, 0, "")
-        Me.trainingCounter = New Counter(id, 0, "")
-        Me.supplyCounter = New Counter(id, 0, "")
-        Me.staminaCounter = New Counter(id, 0, "")
-        Me.luckCounter = New Counter(id, 0, "")
-        Me.charismaCounter = New Counter(id, 0, "")
+        Me.islandIdCounter = New Counter(id, 0, "")
+        Me.floraFaunaTechnologyCounter = New Counter(id, 0, "")
+        Me.foodProcessingTechnologyCounter = New Counter(id, 0, "")
+        Me.mineralTechnologyCounter = New Counter(id, 0, "")
+        Me.jewelryTechnologyCounter = New Counter(id, 0, "")
+        Me.metalworkingTechnologyCounter = New Counter(id, 0, "")
+        Me.floraFaunaAptitudeCounter = New Counter(id, 0, "")
+        Me.foodProcessingAptitudeCounter = New Counter(id, 0, "")
+        Me.mineralAptitudeCounter = New Counter(id, 0, "")
+        Me.jewelryAptitudeCounter = New Counter(id, 0, "")
+        Me.metalworkingAptitudeCounter = New Counter(id, 0, "")
+        Me.friendshipCounter = New Counter(id, 0, "")
+        Me.portLevelCounter = New Counter(id, 0, "")
+        Me.donationCountCounter = New Counter(id, 0, "")
     End Sub
 
     Public Sub New(ByRef id As String)
@@ -281,45 +281,45 @@ Partial Public Class StatBlock2
     Public Function Serialize() As String
         ' Holds fourteen values at index StatKind - 1, so Charisma (14) sits at index 13. They are
         ' joined by ";".
-        Dim ary(13) As String
-        ary(0) = Me.attackCounter.GetValue()
-        ary(1) = Me.defenseCounter.GetValue()
-        ary(2) = Me.speedCounter.GetValue()
-        ary(3) = Me.rangeCounter.GetValue()
-        ary(4) = Me.moraleCounter.GetValue()
-        ary(5) = Me.healthCounter.GetValue()
-        ary(6) = Me.armorCounter.GetValue()
-        ary(7) = Me.accuracyCounter.GetValue()
-        ary(8) = Me.evasionCounter.GetValue()
-        ary(9) = Me.trainingCounter.GetValue()
-        ary(10) = Me.supplyCounter.GetValue()
-        ary(11) = Me.staminaCounter.GetValue()
-        ary(12) = Me.luckCounter.GetValue()
-        ary(13) = Me.charismaCounter.GetValue()
-        Dim cmd As String = Join(ary, ";")
-        Return cmd
+        Dim values(13) As String
+        values(0) = Me.islandIdCounter.GetValue()
+        values(1) = Me.floraFaunaTechnologyCounter.GetValue()
+        values(2) = Me.foodProcessingTechnologyCounter.GetValue()
+        values(3) = Me.mineralTechnologyCounter.GetValue()
+        values(4) = Me.jewelryTechnologyCounter.GetValue()
+        values(5) = Me.metalworkingTechnologyCounter.GetValue()
+        values(6) = Me.floraFaunaAptitudeCounter.GetValue()
+        values(7) = Me.foodProcessingAptitudeCounter.GetValue()
+        values(8) = Me.mineralAptitudeCounter.GetValue()
+        values(9) = Me.jewelryAptitudeCounter.GetValue()
+        values(10) = Me.metalworkingAptitudeCounter.GetValue()
+        values(11) = Me.friendshipCounter.GetValue()
+        values(12) = Me.portLevelCounter.GetValue()
+        values(13) = Me.donationCountCounter.GetValue()
+        Dim result As String = Join(values, ";")
+        Return result
 
     End Function
-    Public Sub New(ByRef id As String, ByVal cmd As String)
+    Public Sub New(ByRef id As String, ByVal data As String)
         ' Needs fourteen ";"-separated integers in the order Serialize writes. Fewer fields throw
         ' IndexOutOfRangeException, and a non-number throws InvalidCastException.
-        Dim ary() As String = cmd.Split(";"c)
+        Dim values() As String = data.Split(";"c)
         ' The id given to Initialize is built from the first field, which is the attack value.
-        Me.Initialize("ID" & ary(0))
-        Me.attackCounter.SetValue(CInt(ary(0)))
-        Me.defenseCounter.SetValue(CInt(ary(1)))
-        Me.speedCounter.SetValue(CInt(ary(2)))
-        Me.rangeCounter.SetValue(CInt(ary(3)))
-        Me.moraleCounter.SetValue(CInt(ary(4)))
-        Me.healthCounter.SetValue(CInt(ary(5)))
-        Me.armorCounter.SetValue(CInt(ary(6)))
-        Me.accuracyCounter.SetValue(CInt(ary(7)))
-        Me.evasionCounter.SetValue(CInt(ary(8)))
-        Me.trainingCounter.SetValue(CInt(ary(9)))
-        Me.supplyCounter.SetValue(CInt(ary(10)))
-        Me.staminaCounter.SetValue(CInt(ary(11)))
-        Me.luckCounter.SetValue(CInt(ary(12)))
-        Me.charismaCounter.SetValue(CInt(ary(13)))
+        Me.Initialize("ID" & values(0))
+        Me.islandIdCounter.SetValue(CInt(values(0)))
+        Me.floraFaunaTechnologyCounter.SetValue(CInt(values(1)))
+        Me.foodProcessingTechnologyCounter.SetValue(CInt(values(2)))
+        Me.mineralTechnologyCounter.SetValue(CInt(values(3)))
+        Me.jewelryTechnologyCounter.SetValue(CInt(values(4)))
+        Me.metalworkingTechnologyCounter.SetValue(CInt(values(5)))
+        Me.floraFaunaAptitudeCounter.SetValue(CInt(values(6)))
+        Me.foodProcessingAptitudeCounter.SetValue(CInt(values(7)))
+        Me.mineralAptitudeCounter.SetValue(CInt(values(8)))
+        Me.jewelryAptitudeCounter.SetValue(CInt(values(9)))
+        Me.metalworkingAptitudeCounter.SetValue(CInt(values(10)))
+        Me.friendshipCounter.SetValue(CInt(values(11)))
+        Me.portLevelCounter.SetValue(CInt(values(12)))
+        Me.donationCountCounter.SetValue(CInt(values(13)))
     End Sub
 
 

@@ -675,7 +675,7 @@ Partial Public Class VoyageView
                                         Dim itemCount As Integer
                                         If GameData.CurrentVoyage.TryPickRandomTroop(itemId, itemCount) Then
                                             GameData.CurrentVoyage.RemoveTroops(itemId, itemCount)
-                                            AddMessage("大波で" & GameData.Master.GetPlacementName(itemId) & "を" & itemCount & "個失いました")
+                                            AddMessage("大波で" & GameData.Master.GetGoodName(itemId) & "を" & itemCount & "個失いました")
                                             happened = True
                                         End If
                                     Else

@@ -22,7 +22,7 @@ Public Class ModelTests
         GameData.Text.StartNewGame("テスト", 1, 0, 0)
         GameData.Progress.BuildRoster(0, 0)
         GameData.Player.Reset()
-        GameData.Master.GenerateCave(0, 0, "テスト号")
+        GameData.Master.GenerateWorld(0, 0, "テスト号")
     End Sub
 
     <Test>

@@ -413,8 +413,8 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J18_GuildPortInvestmentIsRefusedWithoutMoneyThenMade()
         Dim island As Integer = GameData.Text.CurrentIsland
-        Dim level As Integer = GameData.Master.GetPartyRank(island)
-        Dim cost As Integer = GameData.Master.GetTierThreshold(level)
+        Dim level As Integer = GameData.Master.GetPortLevel(island)
+        Dim cost As Integer = GameData.Master.GetPortInvestmentCost(level)
         Assert.That(GameData.Text.Money, [Is].LessThan(cost))
         OpenFromTown("ギルド", "cGuild")
         Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
@@ -423,16 +423,16 @@ Public Class PortPeopleTests
         Press(menu(0))                                    ' "お金がありません": OK only, nothing changes
         Assert.That(lastDialogHadNo, [Is].False)
         Assert.That(GameData.Text.Money, [Is].EqualTo(money))
-        Assert.That(GameData.Master.GetPartyRank(island), [Is].EqualTo(level))
+        Assert.That(GameData.Master.GetPortLevel(island), [Is].EqualTo(level))
 
         GameData.Text.AddMoney(cost)
         Press(menu(0))                                    ' "実行しますか？": はい
         Assert.That(lastDialogHadNo, [Is].True)
         Assert.That(GameData.Text.Money, [Is].EqualTo(money))
-        Assert.That(GameData.Master.GetPartyRank(island), [Is].EqualTo(level + 1))
+        Assert.That(GameData.Master.GetPortLevel(island), [Is].EqualTo(level + 1))
 
         ' 寄付: friendship up by the code's amount
-        Dim gain As Integer, price As Integer = GameData.Master.GetTierLimits(GameData.Master.GetPartyCounter(island), gain)
+        Dim gain As Integer, price As Integer = GameData.Master.GetDonationCost(GameData.Master.GetDonationCount(island), gain)
         GameData.Text.AddMoney(price)
         Dim friend0 As Integer = FriendshipOf(island)
         Press(menu(3))
@@ -460,7 +460,7 @@ Public Class PortPeopleTests
     End Sub
 
     Private Shared Function FriendshipOf(island As Integer) As Integer
-        For Each r As Row In GameData.Master.GetPartyRows()
+        For Each r As Row In GameData.Master.GetIslandListRows()
             If CInt(r.Cell(8)) = island Then Return CInt(r.Cell(1))   ' 島リスト: 名前, 友好度, …, ID
         Next
         Return -1
@@ -475,7 +475,7 @@ Public Class PortPeopleTests
         Dim lst As ItemListBox = List("cList")
         Assert.That(lst.Visible, [Is].True)
         Dim id As Integer = CInt(lst.GetValue(0, "ID"))
-        Dim cost As Integer = GameData.Master.GetPlacementValue(id)
+        Dim cost As Integer = GameData.Master.GetCommerceInvestmentCost(id)
         GameData.Text.AddMoney(cost)
         Dim money As Integer = GameData.Text.Money
         PickRow(lst, 0)
@@ -498,18 +498,18 @@ Public Class PortPeopleTests
         Dim island As Integer = GameData.Text.CurrentIsland
         ' every island a friend, every good produced somewhere, except one the guild here can develop
         For Each isl As ExtendedRecord In GameData.Index.GetIslands()
-            GameData.Master.AddPartyCounter(isl.Id, 100)
+            GameData.Master.AddFriendship(isl.Id, 100)
         Next
         Dim lastGood As Integer = 0
-        For Each r As Row In GameData.Master.GetAvailableRows(island)
-            If GameData.Master.HasMatchingPlacement(island, CInt(r.Cell(7))) Then lastGood = CInt(r.Cell(7)) : Exit For   ' 新特産品: ID in cell 7
+        For Each r As Row In GameData.Master.GetSpecialtyCandidateRows(island)
+            If GameData.Master.MeetsTechnologyRequirement(island, CInt(r.Cell(7))) Then lastGood = CInt(r.Cell(7)) : Exit For   ' 新特産品: ID in cell 7
         Next
         Assert.That(lastGood, [Is].GreaterThan(0))
         Dim other As Integer = If(island = 1, 2, 1)
-        For Each p As DeviceState In DirectCast(TestStart.Field(GameData.Master, "placements"), Collection)
-            If p.Value2 = 0 AndAlso p.Value1 <> lastGood Then GameData.Master.SetPlacementState(p.Value1, other)
+        For Each p As DeviceState In DirectCast(TestStart.Field(GameData.Master, "specialtyGoods"), Collection)
+            If p.IslandId = 0 AndAlso p.GoodId <> lastGood Then GameData.Master.SetProducingIsland(p.GoodId, other)
         Next
-        GameData.Text.AddMoney(GameData.Master.GetBasePrice(lastGood))
+        GameData.Text.AddMoney(GameData.Master.GetDevelopmentCost(lastGood))
 
         OpenFromTown("ギルド", "cGuild")
         Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
@@ -517,7 +517,7 @@ Public Class PortPeopleTests
         Pick(List("cList"), "ID", CStr(lastGood))
         Press(Btn("cCMD"))                                ' → TradeCompleted → EndingReached → PlayStage(1) → port
         Assert.That(GameData.Text.EndingFlag, [Is].True)
-        Assert.That(GameData.Master.GetPlacementState(lastGood), [Is].EqualTo(island))
+        Assert.That(GameData.Master.GetProducingIsland(lastGood), [Is].EqualTo(island))
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 

@@ -232,12 +232,12 @@ Public Class PortTradeTests
         ' Goods made on another island are sold by 全売却 at this island's price.
         Dim foreign As Integer = 0
         For g As Integer = 1 To 200
-            Dim home As Integer = GameData.Master.GetPlacementState(g)
+            Dim home As Integer = GameData.Master.GetProducingIsland(g)
             If home > 0 AndAlso home <> GameData.Text.CurrentIsland Then foreign = g : Exit For
         Next
         Assert.That(foreign, [Is].GreaterThan(0))
         GameData.CurrentVoyage.AddTroops(foreign, 3)
-        Dim worth As Integer = GameData.Master.ComputeDistanceFactor(foreign, GameData.Text.CurrentIsland) * 3
+        Dim worth As Integer = GameData.Master.GetSalePrice(foreign, GameData.Text.CurrentIsland) * 3
         money = GameData.Text.Money
         Press(DirectCast(TestStart.Field(market, "cChange"), ActionButton))
         Press(DirectCast(TestStart.Field(market, "cAllSell"), ActionButton))

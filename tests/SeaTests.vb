@@ -290,10 +290,10 @@ Public Class SeaTests
     ''' <summary>Takes a guild monster request as the guild does; returns the port's request count.</summary>
     Private Shared Function TakeMonsterRequest() As Integer
         Dim open As Boolean, stone As Integer
-        Dim level As Integer = GameData.Master.FindFreeStoneIndex(GameData.Text.CurrentIsland, open)
-        GameData.Master.GetStoneLabel(GameData.Text.CurrentIsland, level, stone)
+        Dim level As Integer = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, open)
+        GameData.Master.GetMonsterHuntTarget(GameData.Text.CurrentIsland, level, stone)
         GameData.Text.AddEntry(GameState.QuestKind.GuildSubjugation, stone, 0)
-        GameData.Master.MarkStoneUsed(stone)
+        GameData.Master.AcceptMonsterHunt(stone)
         Return GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland).Count
     End Function
 
