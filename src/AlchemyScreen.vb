@@ -23,7 +23,7 @@ Public Class AlchemyScreen
     ''' Rebuilds both lists. A list with no entries is hidden and a message is drawn in its place.
     ''' </summary>
     Private Sub ListUpdate()
-        Dim alist1 As ArrayList = GameData.Player.BuildUsableRows
+        Dim alist1 As ArrayList = GameData.Player.BuildEnhanceableRows
         Dim alist2 As ArrayList = GameData.Player.BuildMaterialRows
 
 
@@ -79,7 +79,7 @@ Public Class AlchemyScreen
 
     End Sub
     ''' <summary>
-    ''' An ID of zero only restores the background, which clears the preview.
+    ''' An idCounter of zero only restores the background, which clears the preview.
     ''' </summary>
     Private Sub Drawing(ByVal 錬金ID As Integer)
 
@@ -112,7 +112,7 @@ Public Class AlchemyScreen
 
                 End If
 
-                ' Disposed here because the font is created only when an ID is given.
+                ' Disposed here because the font is created only when an idCounter is given.
                 fnt.Dispose()
             End If
 

@@ -1577,7 +1577,7 @@ Public Class BattleScreen
 
                                                 dam = CalcDamage(foe.Bonus, dam2, dam3, turn)
 
-                                                If enemySkill.Category > 0 AndAlso GameData.Player.HasMatchingAffix(playerSlots(i), enemySkill.Category) Then
+                                                If enemySkill.Category > 0 AndAlso GameData.Player.OwnerHasResistance(playerSlots(i), enemySkill.Category) Then
                                                     'メンタルウォーミング
 
                                                     dam = dam / 3
@@ -2098,7 +2098,7 @@ Public Class BattleScreen
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Hit)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Critical)
 
                     Dim bonus As Double = GetPlayerEffectTotal(actorId, EffectKind.Critical)
 
@@ -2138,7 +2138,7 @@ Public Class BattleScreen
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
-                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Weight)
+                    itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Accuracy)
 
                     Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Magic) / 100)
 

@@ -307,17 +307,17 @@ Public Class CaveScreen
                 For Each item As Combatant In clHavingItems
                     With item
                         If .Serial = lngSerial Then
-                            FLGIdentified = .IsPoisoned
+                            FLGIdentified = .IsIdentified
                             Exit For
                         End If
                     End With
                 Next
                 If FLGIdentified Then
-                    ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.Health))
+                    ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
                     For Each effect As CounterTrio In clItemEffects
                         With effect
-                            If .Second = lngSerial Then
-                                strText = strText & "[" & GetAffixName(ship.Category, .Third) & "]"
+                            If .ItemSerial = lngSerial Then
+                                strText = strText & "[" & GetAffixName(ship.Category, .Kind) & "]"
                             End If
                         End With
                     Next
@@ -333,7 +333,7 @@ Public Class CaveScreen
             FLGFound = False
             For Each effect As CounterTrio In clItemEffects
                 With effect
-                    If .First = IDX Then
+                    If .Id = IDX Then
                         FLGFound = True
                         Exit For
                     End If
@@ -351,85 +351,85 @@ Public Class CaveScreen
         Dim intBonus As Integer = 0
         For Each effect As CounterTrio In clItemEffects
             With effect
-                If .Second = lngSerial Then
+                If .ItemSerial = lngSerial Then
                     Select Case intType
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             If stat = EquipmentManager.StatKind.Attack Then
-                                If .Third = 1 Then
+                                If .Kind = 1 Then
                                     intBonus += 1
-                                ElseIf .Third = 5 Then
-                                    intBonus -= 1
-                                End If
-                            ElseIf stat = EquipmentManager.StatKind.Price Then
-                                If .Third = 2 Then
-                                    intBonus += 1
-                                ElseIf .Third = 4 Then
-                                    intBonus -= 1
-                                End If
-                            ElseIf stat = EquipmentManager.StatKind.Critical Then
-                                If .Third = 3 Then
-                                    intBonus += 1
-                                ElseIf .Third = 6 Then
+                                ElseIf .Kind = 5 Then
                                     intBonus -= 1
                                 End If
                             ElseIf stat = EquipmentManager.StatKind.Weight Then
-                                If .Third = 7 Then
+                                If .Kind = 2 Then
                                     intBonus += 1
-                                ElseIf .Third = 8 Then
+                                ElseIf .Kind = 4 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Durability Then
+                            ElseIf stat = EquipmentManager.StatKind.Price Then
+                                If .Kind = 3 Then
+                                    intBonus += 1
+                                ElseIf .Kind = 6 Then
+                                    intBonus -= 1
+                                End If
+                            ElseIf stat = EquipmentManager.StatKind.Accuracy Then
+                                If .Kind = 7 Then
+                                    intBonus += 1
+                                ElseIf .Kind = 8 Then
+                                    intBonus -= 1
+                                End If
+                            ElseIf stat = EquipmentManager.StatKind.FreeSlots Then
                                 intBonus += 1
                             End If
                         Case 9, 10, 11, 13, 14
                             If stat = EquipmentManager.StatKind.Attack Then
-                                If .Third = 1 Then
+                                If .Kind = 1 Then
                                     intBonus += 1
-                                ElseIf .Third = 2 Then
+                                ElseIf .Kind = 2 Then
+                                    intBonus -= 1
+                                End If
+                            ElseIf stat = EquipmentManager.StatKind.Weight Then
+                                If .Kind = 3 Then
+                                    intBonus += 1
+                                ElseIf .Kind = 4 Then
                                     intBonus -= 1
                                 End If
                             ElseIf stat = EquipmentManager.StatKind.Price Then
-                                If .Third = 3 Then
+                                If .Kind = 5 Then
                                     intBonus += 1
-                                ElseIf .Third = 4 Then
+                                ElseIf .Kind = 6 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Critical Then
-                                If .Third = 5 Then
-                                    intBonus += 1
-                                ElseIf .Third = 6 Then
-                                    intBonus -= 1
-                                End If
-                            ElseIf stat = EquipmentManager.StatKind.Durability Then
+                            ElseIf stat = EquipmentManager.StatKind.FreeSlots Then
                                 intBonus += 1
                             End If
                         Case 12
                             If stat = EquipmentManager.StatKind.Attack Then
-                                If .Third = 5 Then
+                                If .Kind = 5 Then
                                     intBonus += 1
-                                ElseIf .Third = 6 Then
+                                ElseIf .Kind = 6 Then
+                                    intBonus -= 1
+                                End If
+                            ElseIf stat = EquipmentManager.StatKind.Weight Then
+                                If .Kind = 1 Then
+                                    intBonus += 1
+                                ElseIf .Kind = 2 Then
                                     intBonus -= 1
                                 End If
                             ElseIf stat = EquipmentManager.StatKind.Price Then
-                                If .Third = 1 Then
+                                If .Kind = 3 Then
                                     intBonus += 1
-                                ElseIf .Third = 2 Then
+                                ElseIf .Kind = 4 Then
                                     intBonus -= 1
                                 End If
-                            ElseIf stat = EquipmentManager.StatKind.Critical Then
-                                If .Third = 3 Then
-                                    intBonus += 1
-                                ElseIf .Third = 4 Then
-                                    intBonus -= 1
-                                End If
-                            ElseIf stat = EquipmentManager.StatKind.Durability Then
+                            ElseIf stat = EquipmentManager.StatKind.FreeSlots Then
                                 intBonus += 1
                             End If
                     End Select
                 End If
             End With
         Next
-        If stat <> EquipmentManager.StatKind.Durability Then
+        If stat <> EquipmentManager.StatKind.FreeSlots Then
             If intBonus < -4 Then
                 intBonus = -4
             ElseIf intBonus > 4 Then
@@ -444,9 +444,9 @@ Public Class CaveScreen
         Dim lngID As Integer = NewEffectID()
         effect = New CounterTrio("ID" & CStr(lngID))
         With effect
-            .First = lngID
-            .Second = lngSerial
-            .Third = intAffix
+            .Id = lngID
+            .ItemSerial = lngSerial
+            .Kind = intAffix
         End With
         clItemEffects.Add(effect, "ID" & CStr(lngID))
     End Sub
@@ -468,14 +468,14 @@ Public Class CaveScreen
         Dim ship As ShipRecord
         For Each item As Combatant In clHavingItems
             With item
-                If .IsBlinded Then
+                If .IsTaken Then
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.SecretBook, TimeSlot.SlotCategory.DiskStone
-                            lngLoad += .Energy
+                            lngLoad += .Weight
                         Case Else
-                            ship = GameData.Index.GetItem(.Health)
-                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
-                            lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)
+                            ship = GameData.Index.GetItem(.ItemId)
+                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Weight)
+                            lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Weight, intBonus)
                     End Select
                 End If
             End With
@@ -483,7 +483,7 @@ Public Class CaveScreen
         For Each member As Colony In clMember
             With member
                 If Not .IsAlerted Then
-                    lngEquip += GameData.Player.SumEquippedValue(.Capacity)
+                    lngEquip += GameData.Player.SumEquippedWeight(.Capacity)
                 End If
             End With
         Next
@@ -678,7 +678,7 @@ Public Class CaveScreen
         Dim intCount As Integer = 0
         For Each item As Combatant In clHavingItems
             With item
-                If .IsBlinded AndAlso .Kind = TimeSlot.SlotCategory.DiskStone Then
+                If .IsTaken AndAlso .Kind = TimeSlot.SlotCategory.DiskStone Then
                     intCount += 1
                 End If
             End With
@@ -703,12 +703,12 @@ Public Class CaveScreen
         Dim rw As Row
         For Each item As Combatant In clHavingItems
             With item
-                If .IsBlinded AndAlso .Kind = TimeSlot.SlotCategory.DiskStone AndAlso Not .IsBroken AndAlso Not .IsCursed Then
+                If .IsTaken AndAlso .Kind = TimeSlot.SlotCategory.DiskStone AndAlso Not .IsBroken AndAlso Not .IsCursed Then
                     rw = New Row(3)
                     rw.SetCell(0, CStr(0))
                     rw.SetCell(1, GetCaveItemName(.Serial))
-                    If GameData.Master.IsDiskStoneIdentified(arrCave.Id, .Health) Then
-                        rw.SetCell(2, GameData.Master.GetDiskStoneEffectText(.Health))
+                    If GameData.Master.IsDiskStoneIdentified(arrCave.Id, .ItemId) Then
+                        rw.SetCell(2, GameData.Master.GetDiskStoneEffectText(.ItemId))
                     Else
                         rw.SetCell(2, "")
                     End If
@@ -734,17 +734,17 @@ Public Class CaveScreen
                 strName = ""
                 Select Case .Kind
                     Case TimeSlot.SlotCategory.DiskStone
-                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .Health) Then
-                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, .Health))
+                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .ItemId) Then
+                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, .ItemId))
                             strName = rec.Text & "円盤石"
                         Else
-                            stone = GameData.Index.GetDiskStoneEffect(.Health)
+                            stone = GameData.Index.GetDiskStoneEffect(.ItemId)
                             strName = stone.Text & "の円盤石"
                         End If
                     Case TimeSlot.SlotCategory.SecretBook
                         strName = "秘技書"
                     Case Else
-                        ship = GameData.Index.GetItem(.Health)
+                        ship = GameData.Index.GetItem(.ItemId)
                         strName = ship.Name
                 End Select
                 strResult = strName
@@ -762,7 +762,7 @@ Public Class CaveScreen
             Dim rwEquip As Row
             Dim ship As ShipRecord
             With item
-                If .IsBlinded AndAlso .Serial <> lngExcept Then
+                If .IsTaken AndAlso .Serial <> lngExcept Then
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.SecretBook, TimeSlot.SlotCategory.DiskStone
                             rwOther = New Row(6)
@@ -770,24 +770,24 @@ Public Class CaveScreen
                             rwOther.SetCell(1, GetCaveItemName(.Serial))
                             rwOther.SetCell(2, cCave.GetItemName(.Kind))
                             rwOther.SetCell(3, "")
-                            rwOther.SetCell(4, CStr(.Energy))
+                            rwOther.SetCell(4, CStr(.Weight))
                             rwOther.SetCell(5, .GetStatusText())
                             rwOther.SetCell(6, CStr(.Serial))
                             clList.Add(rwOther)
                             rwOther = Nothing
                         Case Else
-                            ship = GameData.Index.GetItem(.Health)
+                            ship = GameData.Index.GetItem(.ItemId)
                             rwEquip = New Row(6)
                             rwEquip.SetCell(0, CStr(0))
                             rwEquip.SetCell(1, GetCaveItemName(.Serial))
                             rwEquip.SetCell(2, cCave.GetItemName(.Kind, ship.Category))
-                            If Not .IsPoisoned Then
+                            If Not .IsIdentified Then
                                 rwEquip.SetCell(3, "")
                             Else
                                 rwEquip.SetCell(3, GetAffixText(.Serial))
                             End If
-                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
-                            rwEquip.SetCell(4, CStr(GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, intBonus)))
+                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Weight)
+                            rwEquip.SetCell(4, CStr(GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Weight, intBonus)))
                             rwEquip.SetCell(5, .GetStatusText())
                             rwEquip.SetCell(6, CStr(.Serial))
                             clList.Add(rwEquip)
@@ -807,7 +807,7 @@ Public Class CaveScreen
         intCount = 0
         For Each item As Combatant In clHavingItems
             With item
-                If .IsBlinded AndAlso Not .IsCursed AndAlso Not .IsBroken AndAlso .Kind <> TimeSlot.SlotCategory.KeyItem Then
+                If .IsTaken AndAlso Not .IsCursed AndAlso Not .IsBroken AndAlso .Kind <> TimeSlot.SlotCategory.KeyItem Then
                     intCount += 1
                 End If
             End With
@@ -817,7 +817,7 @@ Public Class CaveScreen
             intIndex = 1
             For Each item As Combatant In clHavingItems
                 With item
-                    If .IsBlinded AndAlso Not .IsCursed AndAlso Not .IsBroken AndAlso .Kind <> TimeSlot.SlotCategory.KeyItem Then
+                    If .IsTaken AndAlso Not .IsCursed AndAlso Not .IsBroken AndAlso .Kind <> TimeSlot.SlotCategory.KeyItem Then
                         If intTarget = intIndex Then
                             lngSerial = .Serial
                             Exit For
@@ -1080,8 +1080,8 @@ Public Class CaveScreen
                         kind = TimeSlot.SlotCategory.DiskStone
                 End Select
             ElseIf mode = TimeSlot.SlotMode.宝箱 Then
-                If IDX = 0 AndAlso GameData.Text.ContainsTownTarget(arrCave.Id) Then
-                    lngKeyItem = GameData.Text.GetTargetValue(arrCave.Id)
+                If IDX = 0 AndAlso GameData.Text.HasTargetInArea(arrCave.Id) Then
+                    lngKeyItem = GameData.Text.GetTargetItemInArea(arrCave.Id)
                     If lngKeyItem > 0 AndAlso Not GameData.Player.HasItemEntry(lngKeyItem) Then
                         kind = TimeSlot.SlotCategory.KeyItem
                         lngItemID = lngKeyItem
@@ -1211,7 +1211,7 @@ Public Class CaveScreen
         For Each item As Combatant In clHavingItems
             With item
                 If .Serial = lngSerial Then
-                    .ApplyBlind()
+                    .MarkTaken()
                     Exit For
                 End If
             End With
@@ -1222,8 +1222,8 @@ Public Class CaveScreen
         clHavingItems.Remove("ID" & CStr(lngSerial))
         For Each effect As CounterTrio In clItemEffects
             With effect
-                If .Second = lngSerial Then
-                    clItemEffects.Remove("ID" & CStr(.First))
+                If .ItemSerial = lngSerial Then
+                    clItemEffects.Remove("ID" & CStr(.Id))
                 End If
             End With
         Next
@@ -1233,10 +1233,10 @@ Public Class CaveScreen
         For Each item As Combatant In clHavingItems
             With item
                 If .Serial = lngSerial Then
-                    .ApplyPoison()
+                    .MarkIdentified()
                     If .Kind = TimeSlot.SlotCategory.DiskStone Then
-                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .Health) Then
-                            GameData.Master.IdentifyDiskStone(arrCave.Id, .Health)
+                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .ItemId) Then
+                            GameData.Master.IdentifyDiskStone(arrCave.Id, .ItemId)
                         End If
                     End If
                     Exit For
@@ -1476,7 +1476,7 @@ Public Class CaveScreen
                             Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 35)
                             Case TimeSlot.SlotCategory.Weapon
-                                ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.Health))
+                                ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
                                 Select Case ship.Category
                                     Case 3, 4
                                         FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 37)
@@ -1516,10 +1516,10 @@ Public Class CaveScreen
         lngGold = 0
         For Each item As Combatant In clHavingItems
             With item
-                If .IsBlinded AndAlso .Kind <> TimeSlot.SlotCategory.DiskStone Then
+                If .IsTaken AndAlso .Kind <> TimeSlot.SlotCategory.DiskStone Then
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.Treasure
-                            ship = GameData.Index.GetItem(.Health)
+                            ship = GameData.Index.GetItem(.ItemId)
                             If .IsCursed Then
                                 lngGold = CInt(lngGold + ship.BasePrice * 0.75)
                             ElseIf .IsBroken Then
@@ -1534,8 +1534,8 @@ Public Class CaveScreen
                         Case Else
                             clItem.Add(item, "ID" & CStr(.Serial))
                             For Each effect As CounterTrio In clItemEffects
-                                If effect.Second = .Serial Then
-                                    clEffect.Add(effect, "ID" & CStr(effect.First))
+                                If effect.ItemSerial = .Serial Then
+                                    clEffect.Add(effect, "ID" & CStr(effect.Id))
                                 End If
                             Next
                     End Select
@@ -1544,7 +1544,7 @@ Public Class CaveScreen
         Next
         Me.ShowConfirm("洞窟から脱出しました" & vbCrLf & vbCrLf & "秘技書" & CStr(intBooks) & "冊入手" & vbCrLf & vbCrLf & "売却アイテム" & CStr(lngGold) & "エニス", False, False)
         GameData.Text.AddMoney(lngGold)
-        GameData.Player.AddGold(intBooks)
+        GameData.Player.AddSecretBooks(intBooks)
         RaiseEvent CaveCleared(arrCave.Id, clItem, clEffect)
     End Sub
 
@@ -1601,7 +1601,7 @@ Public Class CaveScreen
                                 ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
-                                If GameData.Player.HasMatchingAffix(.Capacity, 1) Then
+                                If GameData.Player.OwnerHasResistance(.Capacity, 1) Then
                                     strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
                                 ElseIf intHit <= Calc.RandomBetween(1, 100) Then
                                     intDamage = Calc.RandomBetween(.MaxStock \ 6, .MaxStock \ 3)
@@ -1626,7 +1626,7 @@ Public Class CaveScreen
                                     intHit += 10
                                 End If
                                 intDamage = CInt(Fix(.Stock * (intHit / 100)))
-                                If GameData.Player.HasMatchingAffix(.Capacity, 4) Then
+                                If GameData.Player.OwnerHasResistance(.Capacity, 4) Then
                                     strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
                                 Else
                                     .Consume(intDamage)
@@ -1668,7 +1668,7 @@ Public Class CaveScreen
                                 ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
-                                If GameData.Player.HasMatchingAffix(.Capacity, 3) Then
+                                If GameData.Player.OwnerHasResistance(.Capacity, 3) Then
                                     strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
                                 ElseIf intHit >= Calc.RandomBetween(1, 100) Then
                                     intDamage = Calc.RandomBetween(30, 50)
@@ -1691,7 +1691,7 @@ Public Class CaveScreen
                                 ElseIf .Kind = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
-                                If GameData.Player.HasMatchingAffix(.Capacity, 2) Then
+                                If GameData.Player.OwnerHasResistance(.Capacity, 2) Then
                                     strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
                                 ElseIf intHit >= Calc.RandomBetween(1, 100) Then
                                     intDamage = Calc.RandomBetween(5, 20)
@@ -2207,7 +2207,7 @@ Public Class CaveScreen
         If clList.Count > 0 Then
             Dim strSelectCard As String = ShowSelect("使用する円盤石を選択してください", clList, "円盤石使用", "ID", False, True)
             If strSelectCard <> "" Then
-                Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.Health), DiskStoneEffect)
+                Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.ItemId), DiskStoneEffect)
                 Dim stone As FlagRecord = GameData.Index.GetDiskStoneEffect(CInt(effect))
                 If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, CInt(effect)) Then
                     Dim cardName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, CInt(effect)))
@@ -2256,7 +2256,7 @@ Public Class CaveScreen
                             Case DiskStoneEffect.Duplicate
                                 Dim targetItem As Combatant = CType(clHavingItems("ID" & CStr(intTarget)), Combatant)
                                 If targetItem.Kind <> TimeSlot.SlotCategory.KeyItem Then
-                                    Dim lngNewItem As Integer = AddItem(targetItem.Kind, targetItem.Health, targetItem.Energy)
+                                    Dim lngNewItem As Integer = AddItem(targetItem.Kind, targetItem.ItemId, targetItem.Weight)
                                     cCave.ShowMessage(GetCaveItemName(lngNewItem) & "に変わった")
                                     TakeItem(lngNewItem)
                                 Else
@@ -2287,7 +2287,7 @@ Public Class CaveScreen
                             Next
                             cCave.ShowMessage("全員が癒された")
                         Case DiskStoneEffect.GainItem
-                            Dim lngItemID As Integer = GameData.Player.PickCandidateId(arrCave.Rank)
+                            Dim lngItemID As Integer = GameData.Player.PickTreasureId(arrCave.Rank)
                             Dim cfgItem As ShipRecord = GameData.Index.GetItem(lngItemID)
                             Dim lngNewItem As Integer = AddItem(TimeSlot.SlotCategory.Treasure, lngItemID, cfgItem.Weight)
                             cCave.ShowMessage(GetCaveItemName(lngNewItem) & "を手に入れた")
@@ -2395,7 +2395,7 @@ Public Class CaveScreen
                             Dim intIndex As Integer
                             For Each item As Combatant In clHavingItems
                                 With item
-                                    If .IsBlinded AndAlso .Serial <> CInt(strSelectCard) Then
+                                    If .IsTaken AndAlso .Serial <> CInt(strSelectCard) Then
                                         intCount += 1
                                     End If
                                 End With
@@ -2405,7 +2405,7 @@ Public Class CaveScreen
                                 intIndex = 0
                                 For Each item As Combatant In clHavingItems
                                     With item
-                                        If .IsBlinded AndAlso .Serial <> CInt(strSelectCard) Then
+                                        If .IsTaken AndAlso .Serial <> CInt(strSelectCard) Then
                                             If intIndex = intPick Then
                                                 cCave.ShowMessage(GetCaveItemName(.Serial) & "を失った")
                                                 RemoveItem(.Serial)

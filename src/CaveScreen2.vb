@@ -211,7 +211,7 @@ Partial Public Class CaveScreen2
                 ' Carrying capacity is the sum of each member's ShotRooms, which the detail panel
                 ' shows as 筋力. It is compared against member weight plus supply weight.
                 cpMember += PerData.Slot6
-                MemberWeight += GameData.Player.SumEquippedValue(Me.clMemberID(i))
+                MemberWeight += GameData.Player.SumEquippedWeight(Me.clMemberID(i))
                 adIt = True
             End If
         Next
@@ -352,7 +352,7 @@ Partial Public Class CaveScreen2
                 For i As Integer = 0 To 3
                     Dim ItemID As Integer = GameData.Progress.GetResourceValue(PerID, CType(i, PartyRoster.ResourceKind))
                     ' A resource value of 0 marks a slot this person cannot equip. Otherwise the
-                    ' equipped item's name is shown when an equip ID exists.
+                    ' equipped item's name is shown when an equip idCounter exists.
                     If ItemID > 0 Then
                         Dim sst As IdLabelPair = GameData.Index.GetEquipmentCategory(ItemID)
                         Dim st As String = ""
@@ -409,7 +409,7 @@ Partial Public Class CaveScreen2
                 Calc.FillShade(Gr, New Point(0, 0), .Size, Color.Black, 50)
                 Calc.DrawFrame(Gr, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
 
-                ' An ID of 0 means an empty slot, which keeps only the shaded frame.
+                ' An idCounter of 0 means an empty slot, which keeps only the shaded frame.
                 If Me.clMemberID(Index) > 0 Then
                     Dim ist As String = "縮小" & GameData.Progress.GetSailorName(Me.clMemberID(Index))
                     Dim scPers As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(Index))
@@ -520,14 +520,14 @@ Partial Public Class CaveScreen2
         Dim DropIndex As Integer = CInt(CType(sender, PictureBox).Tag)
         If e.Data.GetDataPresent(GetType(String)) Then
             Dim tmp As String = CStr(e.Data.GetData(GetType(String)))
-            ' Both payloads carry the same form: "人物:" followed by an ID from the person list, or
-            ' "移動:" followed by an ID from a member slot. Only the part after the colon is used.
+            ' Both payloads carry the same form: "人物:" followed by an idCounter from the person list, or
+            ' "移動:" followed by an idCounter from a member slot. Only the part after the colon is used.
             If tmp.StartsWith("人物:") OrElse tmp.StartsWith("移動:") Then
                 Dim sd() As String = tmp.Split(New Char() {CChar(":")})
                 If IsNumeric(sd(1)) Then
                     Dim id As Integer = CInt(sd(1))
 
-                    ' Before the new ID is stored, any other slot already holding the dropped
+                    ' Before the new idCounter is stored, any other slot already holding the dropped
                     ' person gets this slot's previous occupant, or 0 if it was empty. A person is
                     ' never listed twice, and dragging between filled slots swaps them. This loop
                     ' must run before the assignment below, while clMemberID(DropIndex) still
@@ -553,7 +553,7 @@ Partial Public Class CaveScreen2
     ''' <summary>人物Drag＆Drop中の処理</summary>
     Private Sub MemberSlot_DragOver(ByVal sender As Object, ByVal e As DragEventArgs)
         Dim DropIndex As Integer = CInt(CType(sender, PictureBox).Tag)
-        ' Only string payloads with a numeric ID are accepted, as a move. Non-string data leaves
+        ' Only string payloads with a numeric idCounter are accepted, as a move. Non-string data leaves
         ' the effect unchanged.
         If e.Data.GetDataPresent(GetType(String)) Then
             Dim tmp As String = CStr(e.Data.GetData(GetType(String)))

@@ -902,7 +902,7 @@ Public Class CaveState
                 End If
             End With
         Next
-        index = 15 : shipNames = GameData.CurrentVoyage.GetUnitNames(islandId)
+        index = 15 : shipNames = GameData.CurrentVoyage.GetShipyardShipNames(islandId)
         result.SetCell(index, shipNames.Cell(0)) : result.SetCell(index + 1, shipNames.Cell(1)) : result.SetCell(index + 2, shipNames.Cell(2))
         Return result
     End Function
@@ -952,8 +952,8 @@ Public Class CaveState
                 If .RegionId = islandId AndAlso .Rank = 1 Then
                     listRow = New Row(5)
                     listRow.SetCell(0, 0) : listRow.SetCell(1, .Name) : listRow.SetCell(2, GetCaveDays(.Rank)) : listRow.SetCell(3, GetCaveCost(.Rank))
-                    If GameData.Text.ContainsTownTarget(.Id) = True Then
-                        requestedItemId = GameData.Text.GetTargetValue(.Id)
+                    If GameData.Text.HasTargetInArea(.Id) = True Then
+                        requestedItemId = GameData.Text.GetTargetItemInArea(.Id)
                         If requestedItemId > 0 AndAlso GameData.Player.HasItemEntry(requestedItemId) = False Then
                             requestedItem = GameData.Index.GetItem(requestedItemId) : listRow.SetCell(4, requestedItem.Name)
                         Else

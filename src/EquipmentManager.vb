@@ -2,7 +2,7 @@ Public Class EquipmentManager
     Private Const MaxEntries As Integer = 255
     Private items As Collection = New Collection
     Private affixes As Collection = New Collection
-    Private goldCounter As Counter = New Counter("王国見聞録", 0, "")
+    Private secretBookCounter As Counter = New Counter("王国見聞録", 0, "")
 
     Enum EquipCategory
         Sword = 1
@@ -40,11 +40,11 @@ Public Class EquipmentManager
 
     Enum StatKind
         Attack = 1
-        Weight = 2
-        Price = 3
-        Durability = 4
-        Critical = 5
-        Hit = 6
+        Accuracy = 2
+        Weight = 3
+        FreeSlots = 4
+        Price = 5
+        Critical = 6
     End Enum
 
     Enum RarityTier
@@ -59,7 +59,7 @@ Public Class EquipmentManager
     Public Sub ClearAll()
         items.Clear()
         affixes.Clear()
-        Call goldCounter.SetValue(0)
+        Call secretBookCounter.SetValue(0)
     End Sub
 
     Public Sub LoadState(ByVal data As String)
@@ -72,7 +72,7 @@ Public Class EquipmentManager
         parts = text.Split("/")
         Call ClearAll()
 
-        Call goldCounter.SetValue(CInt(parts(0)))
+        Call secretBookCounter.SetValue(CInt(parts(0)))
 
         If parts.Length >= 1 Then
             fields = parts(1).Split(":")
@@ -80,7 +80,7 @@ Public Class EquipmentManager
             For i = 0 To fields.Length - 1
                 If fields(i) <> "" Then
                     entry = New ItemEntry("", fields(i))
-                    Call items.Add(entry, "ID" + entry.gsn.ToString)
+                    Call items.Add(entry, "ID" + entry.EntryId.ToString)
                 End If
             Next
         End If
@@ -91,7 +91,7 @@ Public Class EquipmentManager
             For j = 0 To fields.Length - 1
                 If fields(j) <> "" Then
                     affix = New CounterTrio("", fields(j))
-                    Call affixes.Add(affix, "ID" + affix.First.ToString)
+                    Call affixes.Add(affix, "ID" + affix.Id.ToString)
                 End If
             Next
         End If
@@ -103,10 +103,10 @@ Public Class EquipmentManager
         Dim entry As ItemEntry
         Dim affix As CounterTrio
 
-        parts(0) = goldCounter.GetValue
+        parts(0) = secretBookCounter.GetValue
 
         For Each entry In items
-            parts(1) = parts(1) + entry.esq() + ":"
+            parts(1) = parts(1) + entry.Serialize() + ":"
         Next
         parts(1) = Calc.TrimLastChar(parts(1))
 
@@ -124,7 +124,7 @@ Public Class EquipmentManager
         Call ClearAll()
     End Sub
 
-    Public Function PickCandidateId(ByVal level As Integer) As Integer
+    Public Function PickTreasureId(ByVal level As Integer) As Integer
         Dim candidateRow As Row
         Dim candidates As Collection
         Dim result As Integer = 0
@@ -220,12 +220,12 @@ Public Class EquipmentManager
         For Each entry As ItemEntry In items
             With entry
                 Dim isNew As Boolean
-                Dim item As ShipRecord = GameData.Index.GetItem(.gsp)
+                Dim item As ShipRecord = GameData.Index.GetItem(.ItemId)
 
                 isNew = True
                 If item.Category = 16 Then
                     For Each existing As Row In rows
-                        If CInt(existing.Cell(10)) = .gsp Then
+                        If CInt(existing.Cell(10)) = .ItemId Then
                             existing.SetCell(7, CInt(existing.Cell(7)) + 1)
                             isNew = False
                             Exit For
@@ -236,19 +236,19 @@ Public Class EquipmentManager
                     newRow = New Row(10)
                     newRow.SetCell(0, item.Name)
                     newRow.SetCell(1, GetCategoryName(item.Category))
-                    newRow.SetCell(2, ComputeStatValue(item, .gsn, StatKind.Attack))
-                    newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Weight))
-                    newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Price))
-                    newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Durability))
-                    newRow.SetCell(6, ComputeStatValue(item, .gsn, StatKind.Critical))
+                    newRow.SetCell(2, ComputeStatValue(item, .EntryId, StatKind.Attack))
+                    newRow.SetCell(3, ComputeStatValue(item, .EntryId, StatKind.Accuracy))
+                    newRow.SetCell(4, ComputeStatValue(item, .EntryId, StatKind.Weight))
+                    newRow.SetCell(5, ComputeStatValue(item, .EntryId, StatKind.FreeSlots))
+                    newRow.SetCell(6, ComputeStatValue(item, .EntryId, StatKind.Price))
                     newRow.SetCell(7, "")
-                    If .gso > 0 Then
-                        newRow.SetCell(8, GameData.Progress.GetBaseName(.gso))
+                    If .OwnerId > 0 Then
+                        newRow.SetCell(8, GameData.Progress.GetBaseName(.OwnerId))
                     Else
                         newRow.SetCell(8, "")
                     End If
-                    newRow.SetCell(9, .gsn)
-                    newRow.SetCell(10, .gsp)
+                    newRow.SetCell(9, .EntryId)
+                    newRow.SetCell(10, .ItemId)
                     rows.Add(newRow)
                 End If
             End With
@@ -257,15 +257,15 @@ Public Class EquipmentManager
         Return rows
     End Function
 
-    Public Function SumEquippedValue(ByVal ownerId As Integer) As Integer
+    Public Function SumEquippedWeight(ByVal ownerId As Integer) As Integer
         Dim total As Integer = 0
         Dim item As ShipRecord
 
         For Each entry As ItemEntry In items
             With entry
-                If .gso = ownerId Then
-                    item = GameData.Index.GetItem(.gsp)
-                    total += ComputeStatValue(item, .gsn, StatKind.Price)
+                If .OwnerId = ownerId Then
+                    item = GameData.Index.GetItem(.ItemId)
+                    total += ComputeStatValue(item, .EntryId, StatKind.Weight)
                 End If
             End With
         Next
@@ -279,8 +279,8 @@ Public Class EquipmentManager
 
         For Each entry As ItemEntry In items
             With entry
-                If .gso = ownerId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .OwnerId = ownerId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
@@ -292,7 +292,7 @@ Public Class EquipmentManager
                             itemKind = PartyRoster.ResourceKind.Secondary
                     End Select
                     If itemKind = kind Then
-                        .gso = 0
+                        .OwnerId = 0
                         Exit For
                     End If
                 End If
@@ -307,8 +307,8 @@ Public Class EquipmentManager
 
         For Each entry As ItemEntry In items
             With entry
-                If .gso = ownerId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .OwnerId = ownerId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
@@ -320,7 +320,7 @@ Public Class EquipmentManager
                             itemKind = PartyRoster.ResourceKind.Secondary
                     End Select
                     If itemKind = kind Then
-                        result = .gsp
+                        result = .ItemId
                         Exit For
                     End If
                 End If
@@ -329,13 +329,13 @@ Public Class EquipmentManager
         Return result
     End Function
 
-    Public Function DescribeSetBonus(ByVal entryId As Integer) As String
+    Public Function DescribeResistances(ByVal entryId As Integer) As String
         Dim result As String = ""
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                If .gsn = entryId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .EntryId = entryId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             result = ""
@@ -344,7 +344,7 @@ Public Class EquipmentManager
                             Dim found As String = ""
                             Dim index As Integer
                             For index = 1 To 4
-                                If HasAffixAtLevel(entryId, index) = True Then
+                                If EntryHasResistance(entryId, index) = True Then
                                     If found = "" Then
                                         found = names(index - 1)
                                     Else
@@ -375,8 +375,8 @@ Public Class EquipmentManager
         Dim itemKind As PartyRoster.ResourceKind
         For Each entry As ItemEntry In items
             With entry
-                If .gso = ownerId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .OwnerId = ownerId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             itemKind = PartyRoster.ResourceKind.Base
@@ -388,7 +388,7 @@ Public Class EquipmentManager
                             itemKind = PartyRoster.ResourceKind.Secondary
                     End Select
                     If itemKind = kind Then
-                        result = .gsn
+                        result = .EntryId
                         Exit For
                     End If
                 End If
@@ -401,8 +401,8 @@ Public Class EquipmentManager
         Dim result As Integer = 0
         For Each entry As ItemEntry In items
             With entry
-                If entry.gsn = entryId Then
-                    result = .gsp
+                If entry.EntryId = entryId Then
+                    result = .ItemId
                     Exit For
                 End If
             End With
@@ -416,9 +416,9 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                If entry.gsn = entryId Then
-                    item = GameData.Index.GetItem(.gsp)
-                    result = ComputeStatValue(item, .gsn, stat)
+                If entry.EntryId = entryId Then
+                    item = GameData.Index.GetItem(.ItemId)
+                    result = ComputeStatValue(item, .EntryId, stat)
 
                     Exit For
                 End If
@@ -428,35 +428,35 @@ Public Class EquipmentManager
         Return result
     End Function
 
-    Public Sub ReadEntryStats(ByVal entryId As Integer, ByRef name As String, ByRef attack As Integer, ByRef price As Integer, ByRef weight As Integer)
+    Public Sub ReadEntryStats(ByVal entryId As Integer, ByRef name As String, ByRef attack As Integer, ByRef weight As Integer, ByRef accuracy As Integer)
         Dim entry As ItemEntry
         Dim item As ShipRecord
         For Each entry In items
             With entry
-                If .gsn = entryId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .EntryId = entryId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     name = item.Name
-                    attack = ComputeStatValue(item, .gsn, StatKind.Attack)
-                    price = ComputeStatValue(item, .gsn, StatKind.Price)
-                    weight = ComputeStatValue(item, .gsn, StatKind.Weight)
+                    attack = ComputeStatValue(item, .EntryId, StatKind.Attack)
+                    weight = ComputeStatValue(item, .EntryId, StatKind.Weight)
+                    accuracy = ComputeStatValue(item, .EntryId, StatKind.Accuracy)
                     Exit For
                 End If
             End With
         Next
     End Sub
 
-    Public Function HasMatchingAffix(ByVal ownerId As Integer, ByVal resistance As Integer) As Boolean
+    Public Function OwnerHasResistance(ByVal ownerId As Integer, ByVal resistance As Integer) As Boolean
         Dim result As Boolean = False
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                If .gso = ownerId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .OwnerId = ownerId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
-                                If affix.Second = .gsn Then
-                                    Select Case affix.Third
+                                If affix.ItemSerial = .EntryId Then
+                                    Select Case affix.Kind
                                         Case AffixKind.Sturdy
                                             If resistance = 4 Then
                                                 result = True
@@ -484,18 +484,18 @@ Public Class EquipmentManager
         Return result
     End Function
 
-    Public Function HasAffixAtLevel(ByVal entryId As Integer, ByVal resistance As Integer) As Boolean
+    Public Function EntryHasResistance(ByVal entryId As Integer, ByVal resistance As Integer) As Boolean
         Dim result As Boolean = False
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                If .gsn = entryId Then
-                    item = GameData.Index.GetItem(.gsp)
+                If .EntryId = entryId Then
+                    item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 9, 10, 11
                             For Each affix As CounterTrio In affixes
-                                If affix.Second = .gsn Then
-                                    Select Case affix.Third
+                                If affix.ItemSerial = .EntryId Then
+                                    Select Case affix.Kind
                                         Case AffixKind.Sturdy
                                             If resistance = 4 Then
                                                 result = True
@@ -528,22 +528,22 @@ Public Class EquipmentManager
         Dim budget As Integer = GameData.Progress.GetStatValue(ownerId, StatBlock.SlotKey.Key6)
         Dim currentId As Integer = FindEquippedEntryId(ownerId, kind)
         Dim currentAttack As Integer = 0
-        Dim currentPrice As Integer = 0
         Dim currentWeight As Integer = 0
+        Dim currentAccuracy As Integer = 0
         Dim currentName As String = ""
 
         If currentId > 0 Then
-            Call ReadEntryStats(currentId, currentName, currentAttack, currentPrice, currentWeight)
+            Call ReadEntryStats(currentId, currentName, currentAttack, currentWeight, currentAccuracy)
         End If
 
         '装備している武器や防具は消費ポイントに含める
         Dim total As Integer = 0
         For Each other As ItemEntry In items
             With other
-                If .gso = ownerId Then
-                    If .gsn <> currentId Then
-                        Dim otherItem As ShipRecord = GameData.Index.GetItem(.gsp)
-                        total = total + ComputeStatValue(otherItem, .gsn, StatKind.Price)
+                If .OwnerId = ownerId Then
+                    If .EntryId <> currentId Then
+                        Dim otherItem As ShipRecord = GameData.Index.GetItem(.ItemId)
+                        total = total + ComputeStatValue(otherItem, .EntryId, StatKind.Weight)
                     End If
                 End If
             End With
@@ -551,10 +551,10 @@ Public Class EquipmentManager
 
         For Each candidate As ItemEntry In items
             With candidate
-                If .gsn = entryId Then
-                    Dim candidateItem As ShipRecord = GameData.Index.GetItem(.gsp)
+                If .EntryId = entryId Then
+                    Dim candidateItem As ShipRecord = GameData.Index.GetItem(.ItemId)
                     '残りの魔力が足りているかどうかを見る
-                    If budget >= total + ComputeStatValue(candidateItem, .gsn, StatKind.Price) Then
+                    If budget >= total + ComputeStatValue(candidateItem, .EntryId, StatKind.Weight) Then
                         result = True
                     End If
                     Exit For
@@ -567,11 +567,11 @@ Public Class EquipmentManager
 
     Public Function BuildUpgradeRows(ByVal ownerId As Integer, ByVal kind As PartyRoster.ResourceKind) As ArrayList
         Dim newRow As Row
-        Dim currentWeight As Integer
+        Dim currentAccuracy As Integer
         Dim currentId As Integer
         Dim currentName As String
         Dim currentAttack As Integer
-        Dim currentPrice As Integer
+        Dim currentWeight As Integer
         Dim rows As New ArrayList
         Dim wantedType As Integer = GameData.Progress.GetResourceValue(ownerId, kind)
 
@@ -579,26 +579,26 @@ Public Class EquipmentManager
 
         'デフォルト能力値
         currentAttack = 0
-        currentPrice = 0
         currentWeight = 0
+        currentAccuracy = 0
         currentName = ""
         If currentId > 0 Then
-            Call ReadEntryStats(currentId, currentName, currentAttack, currentPrice, currentWeight)
+            Call ReadEntryStats(currentId, currentName, currentAttack, currentWeight, currentAccuracy)
         End If
 
         For Each entry As ItemEntry In items
             With entry
-                If .gso = 0 Then
-                    Dim item As ShipRecord = GameData.Index.GetItem(.gsp)
-                    Dim attack As Integer = ComputeStatValue(item, .gsn, StatKind.Attack)
-                    Dim price As Integer = ComputeStatValue(item, .gsn, StatKind.Price)
-                    Dim weight As Integer = 0
-                    Dim hit As Integer = 0
-                    Dim durability As Integer = ComputeStatValue(item, .gsn, StatKind.Durability)
-                    Dim critical As Integer = ComputeStatValue(item, .gsn, StatKind.Critical)
+                If .OwnerId = 0 Then
+                    Dim item As ShipRecord = GameData.Index.GetItem(.ItemId)
+                    Dim attack As Integer = ComputeStatValue(item, .EntryId, StatKind.Attack)
+                    Dim weight As Integer = ComputeStatValue(item, .EntryId, StatKind.Weight)
+                    Dim accuracy As Integer = 0
+                    Dim critical As Integer = 0
+                    Dim freeSlots As Integer = ComputeStatValue(item, .EntryId, StatKind.FreeSlots)
+                    Dim price As Integer = ComputeStatValue(item, .EntryId, StatKind.Price)
 
                     If item.Category = wantedType Then
-                        If CanEquipWithinBudget(ownerId, kind, .gsn) = True Then
+                        If CanEquipWithinBudget(ownerId, kind, .EntryId) = True Then
                             Select Case kind
                                 Case PartyRoster.ResourceKind.Base
                                     newRow = New Row(8)
@@ -620,74 +620,74 @@ Public Class EquipmentManager
                             End If
                             Select Case kind
                                 Case PartyRoster.ResourceKind.Base
-                                    weight = ComputeStatValue(item, .gsn, StatKind.Weight)
-                                    If weight > currentWeight Then
-                                        newRow.SetCell(3, weight & "(+" & weight - currentWeight & ")")
+                                    accuracy = ComputeStatValue(item, .EntryId, StatKind.Accuracy)
+                                    If accuracy > currentAccuracy Then
+                                        newRow.SetCell(3, accuracy & "(+" & accuracy - currentAccuracy & ")")
                                         newRow.SetColor(3, "")
-                                    ElseIf weight < currentWeight Then
-                                        newRow.SetCell(3, weight & "(" & weight - currentWeight & ")")
+                                    ElseIf accuracy < currentAccuracy Then
+                                        newRow.SetCell(3, accuracy & "(" & accuracy - currentAccuracy & ")")
                                         newRow.SetColor(3, "")
                                     Else
-                                        newRow.SetCell(3, weight & "(" & weight - currentWeight & ")")
+                                        newRow.SetCell(3, accuracy & "(" & accuracy - currentAccuracy & ")")
                                     End If
-                                    hit = ComputeStatValue(item, .gsn, StatKind.Hit)
-                                    If hit = 0 Then
+                                    critical = ComputeStatValue(item, .EntryId, StatKind.Critical)
+                                    If critical = 0 Then
                                         newRow.SetCell(4, 2)
                                     Else
-                                        newRow.SetCell(4, hit * 3 + 2)
+                                        newRow.SetCell(4, critical * 3 + 2)
                                     End If
-                                    If price > currentPrice Then
-                                        newRow.SetCell(5, price & "(+" & price - currentPrice & ")")
+                                    If weight > currentWeight Then
+                                        newRow.SetCell(5, weight & "(+" & weight - currentWeight & ")")
                                         newRow.SetColor(5, "")
                                     Else
-                                        newRow.SetCell(5, price & "(" & price - currentPrice & ")")
+                                        newRow.SetCell(5, weight & "(" & weight - currentWeight & ")")
                                         newRow.SetColor(5, "")
                                     End If
-                                    newRow.SetCell(6, durability)
-                                    newRow.SetCell(7, critical)
-                                    newRow.SetCell(8, .gsn)
+                                    newRow.SetCell(6, freeSlots)
+                                    newRow.SetCell(7, price)
+                                    newRow.SetCell(8, .EntryId)
                                 Case PartyRoster.ResourceKind.Primary
-                                    If HasAffixAtLevel(.gsn, 1) = True Then
+                                    If EntryHasResistance(.EntryId, 1) = True Then
                                         newRow.SetCell(3, "○")
                                     Else
                                         newRow.SetCell(3, "×")
                                     End If
-                                    If HasAffixAtLevel(.gsn, 2) = True Then
+                                    If EntryHasResistance(.EntryId, 2) = True Then
                                         newRow.SetCell(4, "○")
                                     Else
                                         newRow.SetCell(4, "×")
                                     End If
-                                    If HasAffixAtLevel(.gsn, 3) = True Then
+                                    If EntryHasResistance(.EntryId, 3) = True Then
                                         newRow.SetCell(5, "○")
                                     Else
                                         newRow.SetCell(5, "×")
                                     End If
-                                    If HasAffixAtLevel(.gsn, 4) = True Then
+                                    If EntryHasResistance(.EntryId, 4) = True Then
                                         newRow.SetCell(6, "○")
                                     Else
                                         newRow.SetCell(6, "×")
                                     End If
-                                    If price > currentPrice Then
-                                        newRow.SetCell(7, price & "(+" & price - currentPrice & ")")
+                                    If weight > currentWeight Then
+                                        newRow.SetCell(7, weight & "(+" & weight - currentWeight & ")")
                                         newRow.SetColor(7, "")
                                     Else
-                                        newRow.SetCell(7, price & "(" & price - currentPrice & ")")
+                                        newRow.SetCell(7, weight & "(" & weight - currentWeight & ")")
                                         newRow.SetColor(7, "")
                                     End If
-                                    newRow.SetCell(8, durability)
-                                    newRow.SetCell(9, critical)
-                                    newRow.SetCell(10, .gsn)
+                                    newRow.SetCell(8, freeSlots)
+                                    newRow.SetCell(9, price)
+                                    newRow.SetCell(10, .EntryId)
                                 Case Else
-                                    If price > currentPrice Then
-                                        newRow.SetCell(3, price & "(+" & price - currentPrice & ")")
+                                    If weight > currentWeight Then
+                                        newRow.SetCell(3, weight & "(+" & weight - currentWeight & ")")
                                         newRow.SetColor(3, "")
                                     Else
-                                        newRow.SetCell(3, price & "(" & price - currentPrice & ")")
+                                        newRow.SetCell(3, weight & "(" & weight - currentWeight & ")")
                                         newRow.SetColor(3, "")
                                     End If
-                                    newRow.SetCell(4, durability)
-                                    newRow.SetCell(5, critical)
-                                    newRow.SetCell(6, .gsn)
+                                    newRow.SetCell(4, freeSlots)
+                                    newRow.SetCell(5, price)
+                                    newRow.SetCell(6, .EntryId)
                             End Select
                             rows.Add(newRow)
                         End If
@@ -701,8 +701,8 @@ Public Class EquipmentManager
     Public Sub AssignEquipOwner(ByVal ownerId As Integer, ByVal entryId As Integer)
         For Each entry As ItemEntry In items
             With entry
-                If .gsn = entryId Then
-                    .gso = ownerId
+                If .EntryId = entryId Then
+                    .OwnerId = ownerId
                     Exit For
                 End If
             End With
@@ -712,8 +712,8 @@ Public Class EquipmentManager
     Public Sub ClearOwner(ByVal ownerId As Integer)
         For Each entry As ItemEntry In items
             With entry
-                If .gso = ownerId Then
-                    .gso = 0
+                If .OwnerId = ownerId Then
+                    .OwnerId = 0
                 End If
             End With
         Next
@@ -723,8 +723,8 @@ Public Class EquipmentManager
         Dim result As Integer = 0
         For Each entry As ItemEntry In items
             With entry
-                If .gsp = itemId Then
-                    result = .gsn
+                If .ItemId = itemId Then
+                    result = .EntryId
                     Exit For
                 End If
             End With
@@ -736,7 +736,7 @@ Public Class EquipmentManager
         Dim result As String = ""
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.GetItem(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetItem(entry.ItemId)
             Dim material As ShipRecord = GameData.Index.GetItem(materialId)
             Dim affixId As Integer = material.Id + GameData.Text.CurrentIsland + GameData.Text.Seed + FindEntryIdByItem(materialId)
             Dim range As Integer = 0
@@ -765,7 +765,7 @@ Public Class EquipmentManager
                     'すでに所持している特技は使用できない
                     For Each owned As CounterTrio In affixes
                         With owned
-                            If .Second = entryId AndAlso .Third = special Then
+                            If .ItemSerial = entryId AndAlso .Kind = special Then
                                 special = 0
                                 Exit For
                             End If
@@ -837,7 +837,7 @@ Public Class EquipmentManager
         Dim result As String = ""
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.GetItem(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetItem(entry.ItemId)
             Select Case item.Category
                 Case 1, 2, 3, 4, 5, 6, 7, 8
                     Select Case affixId
@@ -911,13 +911,13 @@ Public Class EquipmentManager
         index = 0
         Try
             Dim entry As ItemEntry = items("ID" + entryId.ToString)
-            Dim item As ShipRecord = GameData.Index.GetItem(entry.gsp)
+            Dim item As ShipRecord = GameData.Index.GetItem(entry.ItemId)
             For Each affix As CounterTrio In affixes
                 With affix
-                    If .Second = entryId Then
+                    If .ItemSerial = entryId Then
                         newRow = New Row(1)
                         newRow.SetCell(0, index)
-                        newRow.SetCell(1, AffixName(entryId, .Third))
+                        newRow.SetCell(1, AffixName(entryId, .Kind))
                         rows.Add(newRow)
                         index += 1
                     End If
@@ -933,89 +933,89 @@ Public Class EquipmentManager
         Dim level As Integer = 0
         For Each affix As CounterTrio In affixes
             With affix
-                If .Second = entryId Then
+                If .ItemSerial = entryId Then
                     Select Case itemType
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             If stat = StatKind.Attack Then
-                                If .Third = AffixKind.Sharp Then
+                                If .Kind = AffixKind.Sharp Then
                                     level += 1
-                                ElseIf .Third = AffixKind.Dull Then
-                                    level -= 1
-                                End If
-                            ElseIf stat = StatKind.Price Then
-                                If .Third = AffixKind.Heavy Then
-                                    level += 1
-                                ElseIf .Third = AffixKind.Light Then
-                                    level -= 1
-                                End If
-                            ElseIf stat = StatKind.Critical Then
-                                If .Third = AffixKind.Beautiful Then
-                                    level += 1
-                                ElseIf .Third = AffixKind.Dirty Then
+                                ElseIf .Kind = AffixKind.Dull Then
                                     level -= 1
                                 End If
                             ElseIf stat = StatKind.Weight Then
-                                If .Third = AffixKind.HighQuality Then
+                                If .Kind = AffixKind.Heavy Then
                                     level += 1
-                                ElseIf .Third = AffixKind.LowQuality Then
+                                ElseIf .Kind = AffixKind.Light Then
                                     level -= 1
                                 End If
-                            ElseIf stat = StatKind.Durability Then
+                            ElseIf stat = StatKind.Price Then
+                                If .Kind = AffixKind.Beautiful Then
+                                    level += 1
+                                ElseIf .Kind = AffixKind.Dirty Then
+                                    level -= 1
+                                End If
+                            ElseIf stat = StatKind.Accuracy Then
+                                If .Kind = AffixKind.HighQuality Then
+                                    level += 1
+                                ElseIf .Kind = AffixKind.LowQuality Then
+                                    level -= 1
+                                End If
+                            ElseIf stat = StatKind.FreeSlots Then
                                 level += 1
-                            ElseIf stat = StatKind.Hit Then
-                                If .Third = AffixKind.Stable Then
+                            ElseIf stat = StatKind.Critical Then
+                                If .Kind = AffixKind.Stable Then
                                     level += 1
                                 End If
                             End If
                         Case 9, 10, 11, 13, 14
                             If stat = StatKind.Attack Then
-                                If .Third = 1 Then
+                                If .Kind = 1 Then
                                     level += 1
-                                ElseIf .Third = 2 Then
+                                ElseIf .Kind = 2 Then
+                                    level -= 1
+                                End If
+                            ElseIf stat = StatKind.Weight Then
+                                If .Kind = 3 Then
+                                    level += 1
+                                ElseIf .Kind = 4 Then
                                     level -= 1
                                 End If
                             ElseIf stat = StatKind.Price Then
-                                If .Third = 3 Then
+                                If .Kind = 5 Then
                                     level += 1
-                                ElseIf .Third = 4 Then
+                                ElseIf .Kind = 6 Then
                                     level -= 1
                                 End If
-                            ElseIf stat = StatKind.Critical Then
-                                If .Third = 5 Then
-                                    level += 1
-                                ElseIf .Third = 6 Then
-                                    level -= 1
-                                End If
-                            ElseIf stat = StatKind.Durability Then
+                            ElseIf stat = StatKind.FreeSlots Then
                                 level += 1
                             End If
                         Case 12
                             If stat = StatKind.Attack Then
-                                If .Third = 5 Then
+                                If .Kind = 5 Then
                                     level += 1
-                                ElseIf .Third = 6 Then
+                                ElseIf .Kind = 6 Then
+                                    level -= 1
+                                End If
+                            ElseIf stat = StatKind.Weight Then
+                                If .Kind = 1 Then
+                                    level += 1
+                                ElseIf .Kind = 2 Then
                                     level -= 1
                                 End If
                             ElseIf stat = StatKind.Price Then
-                                If .Third = 1 Then
+                                If .Kind = 3 Then
                                     level += 1
-                                ElseIf .Third = 2 Then
+                                ElseIf .Kind = 4 Then
                                     level -= 1
                                 End If
-                            ElseIf stat = StatKind.Critical Then
-                                If .Third = 3 Then
-                                    level += 1
-                                ElseIf .Third = 4 Then
-                                    level -= 1
-                                End If
-                            ElseIf stat = StatKind.Durability Then
+                            ElseIf stat = StatKind.FreeSlots Then
                                 level += 1
                             End If
                     End Select
                 End If
             End With
         Next
-        If stat <> StatKind.Durability Then
+        If stat <> StatKind.FreeSlots Then
             If level < -4 Then
                 level = -4
             ElseIf level > 4 Then
@@ -1056,11 +1056,11 @@ Public Class EquipmentManager
                             result = item.Power * 3
                     End Select
                 End If
-            Case StatKind.Weight
+            Case StatKind.Accuracy
                 result = item.Accuracy + (level * 3)
-            Case StatKind.Hit
-                result = level
             Case StatKind.Critical
+                result = level
+            Case StatKind.Price
                 Select Case level
                     Case Is <= -4
                         result = item.BasePrice - Fix(item.BasePrice * 0.8)
@@ -1081,9 +1081,9 @@ Public Class EquipmentManager
                     Case Else
                         result = item.BasePrice * 3
                 End Select
-            Case StatKind.Durability
+            Case StatKind.FreeSlots
                 result = item.SlotCount - level
-            Case StatKind.Price
+            Case StatKind.Weight
                 result = Fix(item.Weight * ((10 + level) / 10))
         End Select
         Return result
@@ -1111,7 +1111,7 @@ Public Class EquipmentManager
             found = False
             For Each entry As ItemEntry In items
                 With entry
-                    If .gsn = candidate Then
+                    If .EntryId = candidate Then
                         found = True
                         Exit For
                     End If
@@ -1136,7 +1136,7 @@ Public Class EquipmentManager
             found = False
             For Each affix As CounterTrio In affixes
                 With affix
-                    If .First = candidate Then
+                    If .Id = candidate Then
                         found = True
                         Exit For
                     End If
@@ -1161,9 +1161,9 @@ Public Class EquipmentManager
         Dim entry As ItemEntry
         entry = New ItemEntry("ID" + entryId.ToString)
         With entry
-            .gsn = entryId
-            .gsp = itemId
-            .gso = 0
+            .EntryId = entryId
+            .ItemId = itemId
+            .OwnerId = 0
         End With
         items.Add(entry, "ID" + entryId.ToString)
 
@@ -1181,8 +1181,8 @@ Public Class EquipmentManager
     Public Sub RemoveEntryByItem(ByVal itemId As Integer)
         For Each entry As ItemEntry In items
             With entry
-                If .gsp = itemId Then
-                    items.Remove("ID" + .gsn.ToString)
+                If .ItemId = itemId Then
+                    items.Remove("ID" + .EntryId.ToString)
                     Exit For
                 End If
             End With
@@ -1194,9 +1194,9 @@ Public Class EquipmentManager
         Dim newId As Integer = FindFreeAffixId()
         affix = New CounterTrio("ID" + newId.ToString)
         With affix
-            .First = newId
-            .Second = entryId
-            .Third = affixId
+            .Id = newId
+            .ItemSerial = entryId
+            .Kind = affixId
         End With
         affixes.Add(affix, "ID" + newId.ToString)
     End Sub
@@ -1204,8 +1204,8 @@ Public Class EquipmentManager
     Public Sub RemoveAffixesOf(ByVal entryId As Integer)
         For Each affix As CounterTrio In affixes
             With affix
-                If .Second = entryId Then
-                    affixes.Remove("ID" + .First.ToString)
+                If .ItemSerial = entryId Then
+                    affixes.Remove("ID" + .Id.ToString)
                 End If
             End With
         Next
@@ -1217,7 +1217,7 @@ Public Class EquipmentManager
 
         For Each affix As CounterTrio In affixes
             With affix
-                If .Second = entryId Then
+                If .ItemSerial = entryId Then
                     count += 1
                 End If
             End With
@@ -1279,7 +1279,7 @@ Public Class EquipmentManager
         Dim result As Boolean = False
         For Each entry As ItemEntry In items
             With entry
-                If .gsp = itemId Then
+                If .ItemId = itemId Then
                     result = True
                     Exit For
                 End If
@@ -1294,9 +1294,9 @@ Public Class EquipmentManager
 
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.GetItem(.gsp)
-                If .gso = 0 AndAlso item.Category <> 17 Then
-                    result = ComputeStatValue(item, .gsn, StatKind.Critical)
+                item = GameData.Index.GetItem(.ItemId)
+                If .OwnerId = 0 AndAlso item.Category <> 17 Then
+                    result = ComputeStatValue(item, .EntryId, StatKind.Price)
                     Exit For
                 End If
             End With
@@ -1315,18 +1315,18 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.GetItem(.gsp)
-                If .gso = 0 AndAlso item.Category <> 17 Then
+                item = GameData.Index.GetItem(.ItemId)
+                If .OwnerId = 0 AndAlso item.Category <> 17 Then
                     newRow = New Row(8)
                     newRow.SetCell(0, 0)
                     newRow.SetCell(1, item.Name)
                     newRow.SetCell(2, GameData.Player.GetCategoryName(item.Category))
-                    newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Attack))
-                    newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Weight))
-                    newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Price))
-                    newRow.SetCell(6, ComputeStatValue(item, .gsn, StatKind.Durability))
-                    newRow.SetCell(7, ComputeStatValue(item, .gsn, StatKind.Critical))
-                    newRow.SetCell(8, .gsn)
+                    newRow.SetCell(3, ComputeStatValue(item, .EntryId, StatKind.Attack))
+                    newRow.SetCell(4, ComputeStatValue(item, .EntryId, StatKind.Accuracy))
+                    newRow.SetCell(5, ComputeStatValue(item, .EntryId, StatKind.Weight))
+                    newRow.SetCell(6, ComputeStatValue(item, .EntryId, StatKind.FreeSlots))
+                    newRow.SetCell(7, ComputeStatValue(item, .EntryId, StatKind.Price))
+                    newRow.SetCell(8, .EntryId)
                     rows.Add(newRow)
                 End If
             End With
@@ -1334,24 +1334,24 @@ Public Class EquipmentManager
         Return rows
     End Function
 
-    Public Function BuildUsableRows() As ArrayList
+    Public Function BuildEnhanceableRows() As ArrayList
         Dim rows As New ArrayList
         Dim newRow As Row
         Dim item As ShipRecord
         For Each entry As ItemEntry In items
             With entry
-                item = GameData.Index.GetItem(.gsp)
-                If .gso = 0 AndAlso ComputeStatValue(item, .gsn, StatKind.Durability) > 0 Then
+                item = GameData.Index.GetItem(.ItemId)
+                If .OwnerId = 0 AndAlso ComputeStatValue(item, .EntryId, StatKind.FreeSlots) > 0 Then
                     newRow = New Row(8)
                     newRow.SetCell(0, 0)
                     newRow.SetCell(1, item.Name)
                     newRow.SetCell(2, GameData.Player.GetCategoryName(item.Category))
-                    newRow.SetCell(3, ComputeStatValue(item, .gsn, StatKind.Attack))
-                    newRow.SetCell(4, ComputeStatValue(item, .gsn, StatKind.Weight))
-                    newRow.SetCell(5, ComputeStatValue(item, .gsn, StatKind.Price))
-                    newRow.SetCell(6, ComputeStatValue(item, .gsn, StatKind.Durability))
-                    newRow.SetCell(7, ComputeStatValue(item, .gsn, StatKind.Critical))
-                    newRow.SetCell(8, .gsn)
+                    newRow.SetCell(3, ComputeStatValue(item, .EntryId, StatKind.Attack))
+                    newRow.SetCell(4, ComputeStatValue(item, .EntryId, StatKind.Accuracy))
+                    newRow.SetCell(5, ComputeStatValue(item, .EntryId, StatKind.Weight))
+                    newRow.SetCell(6, ComputeStatValue(item, .EntryId, StatKind.FreeSlots))
+                    newRow.SetCell(7, ComputeStatValue(item, .EntryId, StatKind.Price))
+                    newRow.SetCell(8, .EntryId)
                     rows.Add(newRow)
                 End If
             End With
@@ -1364,11 +1364,11 @@ Public Class EquipmentManager
         Dim newRow As Row
         For Each entry As ItemEntry In items
             With entry
-                Dim item As ShipRecord = GameData.Index.GetItem(.gsp)
+                Dim item As ShipRecord = GameData.Index.GetItem(.ItemId)
                 If item.Category = 16 Then
                     Dim found As Boolean = False
                     For Each existing As Row In rows
-                        If CInt(existing.Cell(3)) = .gsp Then
+                        If CInt(existing.Cell(3)) = .ItemId Then
                             found = True
                             existing.SetCell(2, CInt(existing.Cell(2)) + 1)
                             Exit For
@@ -1379,7 +1379,7 @@ Public Class EquipmentManager
                         newRow.SetCell(0, 0)
                         newRow.SetCell(1, item.Name)
                         newRow.SetCell(2, 1)
-                        newRow.SetCell(3, .gsp)
+                        newRow.SetCell(3, .ItemId)
                         rows.Add(newRow)
                     End If
                 End If
@@ -1391,8 +1391,8 @@ Public Class EquipmentManager
     Public Sub EquipItem(ByVal ownerId As Integer, ByVal entryId As Integer)
         For Each entry As ItemEntry In items
             With entry
-                If .gsn = entryId Then
-                    .gso = ownerId
+                If .EntryId = entryId Then
+                    .OwnerId = ownerId
                     Exit For
                 End If
             End With
@@ -1406,8 +1406,8 @@ Public Class EquipmentManager
         Dim item As ShipRecord
         For Each current In items
             With current
-                item = GameData.Index.GetItem(.gsp)
-                If item.Category = itemType AndAlso .gsn <> excludeId Then
+                item = GameData.Index.GetItem(.ItemId)
+                If item.Category = itemType AndAlso .EntryId <> excludeId Then
                     newRow = New Row(6)
                     rows.Add(newRow)
                 End If
@@ -1416,17 +1416,17 @@ Public Class EquipmentManager
         Return rows
     End Function
 
-    Public Sub AddGold(ByVal amount As Integer)
-        goldCounter.AddValue(amount)
+    Public Sub AddSecretBooks(ByVal amount As Integer)
+        secretBookCounter.AddValue(amount)
     End Sub
 
-    Public Sub SpendGold(ByVal amount As Integer)
-        goldCounter.Subtract(amount)
+    Public Sub SpendSecretBooks(ByVal amount As Integer)
+        secretBookCounter.Subtract(amount)
     End Sub
 
-    Public Function GetGold() As Integer
-        Dim gold As Integer = CInt(goldCounter.GetValue())
-        Return gold
+    Public Function GetSecretBooks() As Integer
+        Dim books As Integer = CInt(secretBookCounter.GetValue())
+        Return books
     End Function
 
 End Class

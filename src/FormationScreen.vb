@@ -109,7 +109,7 @@ Partial Public Class FormationScreen
     End Function
 
     Private Sub checkcanchangeFighter()
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         If GameData.Progress.CountJoined() = 0 OrElse stats.ShipTypeId = 0 Then
             Me.cSubList2(2).Active = False
         Else
@@ -278,7 +278,7 @@ Partial Public Class FormationScreen
                 Next
             Case ScreenMode.Crew
                 Me.cList.VisibleRows = 11
-                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildBuildingRows()
+                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
                 Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
                 Me.cList.Visible = True
             Case ScreenMode.Formation
@@ -300,7 +300,7 @@ Partial Public Class FormationScreen
                 Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), rec.Size, Color.Black, 50)
 
                 Dim ship As StatBlock = GameData.Progress.GetSailor(cpid)
-                Dim weight As Integer = GameData.Player.SumEquippedValue(cpid)
+                Dim weight As Integer = GameData.Player.SumEquippedWeight(cpid)
                 Calc.DrawText(gr, "重量", fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Calc.DrawText(gr, weight, fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 100, 25), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(gr, "/", fmt, New RectangleF(320 + rec.Left + 100, 0 + rec.Top + 0, 20, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
@@ -350,8 +350,8 @@ Partial Public Class FormationScreen
                     name = ""
                     weight = GameData.Player.FindEquippedEntryId(cpid, CType(cpart, PartyRoster.ResourceKind))
                     If weight > 0 Then
-                        Dim tmp4 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Critical)
-                        Dim tmp3 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Durability)
+                        Dim tmp4 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Price)
+                        Dim tmp3 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.FreeSlots)
                         Dim tmp5 As Integer
                         Dim tmp_hit As Integer
                         Dim tmp_weight As Integer
@@ -361,12 +361,12 @@ Partial Public Class FormationScreen
                         Select Case cpart
                             Case 0 '武器
                                 Dim itda As ShipRecord = GameData.Index.GetItem(GameData.Player.GetItemIdOfEntry(weight))
-                                Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Hit)
+                                Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Critical)
 
                                 If tmp9 = 0 Then tmp9 = 2 Else tmp9 = 2 + tmp9 * 3
                                 Calc.DrawText(gr, "攻撃=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & " 命中=" & CStr(tmp_hit) & " 会心=" & CStr(tmp9), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 1 '防具
-                                Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & GameData.Player.DescribeSetBonus(weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & GameData.Player.DescribeResistances(weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 2 '兜
                                 Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 3 '盾
@@ -690,7 +690,7 @@ Partial Public Class FormationScreen
                     Me.cPart = CInt(Me.cSubList1.GetValue(value, "ID"))
                 Case ScreenMode.Formation
                     Me.SelectThink = CInt(Me.cSubList1.GetValue(value, "ID"))
-                    If GameData.Player.GetGold() >= GameData.Progress.GetSkillPower(Me.SelectThink) Then
+                    If GameData.Player.GetSecretBooks() >= GameData.Progress.GetSkillPower(Me.SelectThink) Then
                         Me.cCMD.Active = True
                     Else
                         Me.cCMD.Active = False
@@ -720,12 +720,12 @@ Partial Public Class FormationScreen
                 GameData.Progress.ClearCrewRole(Me.cPart)
                 GameData.Progress.AssignRole(Me.cPart, Me.TargetEquipmentKind)
 
-                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildBuildingRows()
+                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
                 Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
                 Me.cSubList1.Visible = False
             Case ScreenMode.Formation
                 Dim price As Integer = GameData.Progress.GetSkillPower(Me.SelectThink)
-                GameData.Player.SpendGold(price)
+                GameData.Player.SpendSecretBooks(price)
                 If Me.SelectThink = 10000 Then
                     GameData.Progress.IncrementBattleCount(Me.cPart)
                 ElseIf Me.SelectThink > 1000 Then

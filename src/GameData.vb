@@ -303,7 +303,7 @@ Module GameData
             .AddColumn("数量", 50, StringAlignment.Far)
             .AddColumn("装備者", 140, StringAlignment.Center)
             .AddKeyColumn("ID")
-            ' This table has a second key column, ItemID, after ID.
+            ' This table has a second key column, ItemID, after idCounter.
             .AddKeyColumn("ItemID")
 
             .AddTable("仲間リスト")
@@ -410,7 +410,7 @@ Module GameData
             'プレイヤー情報
             g.DrawImage(Images.GetImage("出航"), r1.Left, r1.Top, r1, GraphicsUnit.Pixel)
             g.DrawImage(Images.GetImage("プレイヤー情報"), r1.Left, r1.Top, New Rectangle(0, 0, r1.Width, r1.Height), GraphicsUnit.Pixel)
-            Calc.DrawText(g, Text.CurrentIslandName, d, New RectangleF(r1.Left + 30, r1.Top + 10, 150, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(g, Text.PlayerName, d, New RectangleF(r1.Left + 30, r1.Top + 10, 150, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             Calc.DrawText(g, CStr(Text.Turn), d, New RectangleF(r1.Left + 120, r1.Top + 10, 120, 30), Color.White, StringAlignment.Far, StringAlignment.Far, False)
             Calc.DrawText(g, CStr(Text.Money), d, New RectangleF(r1.Left + 20, r1.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             ' The count drawn is one more than CountJoined.
@@ -418,7 +418,7 @@ Module GameData
             Calc.DrawText(g, CStr(Progress.SumJoinedPower), d, New RectangleF(r1.Left + 210, r1.Top + 50, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             ' Drawn as "entries/maximum".
             Calc.DrawText(g, Player.GetEntryCount & "/" & Player.MaxEntryCount, d, New RectangleF(r1.Left + 20, r1.Top + 75, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.DrawText(g, CStr(Player.GetGold), d, New RectangleF(r1.Left + 130, r1.Top + 75, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(Player.GetSecretBooks), d, New RectangleF(r1.Left + 130, r1.Top + 75, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
             '----------------------------------------------
             '島リスト
@@ -457,7 +457,7 @@ Module GameData
             '船リスト
             g.DrawImage(Images.GetImage("出航"), r3.Left, r3.Top, r3, GraphicsUnit.Pixel)
             g.DrawImage(Images.GetImage("船情報"), r3.Left, r3.Top, New Rectangle(0, 0, r3.Width, r3.Height), GraphicsUnit.Pixel)
-            Dim ss As PlayerStats = CurrentVoyage.GetConfig
+            Dim ss As PlayerStats = CurrentVoyage.GetShipStats
             ' A SkillId of zero or below means there is no ship. The panel then shows only the red
             ' message, and no ship record is looked up.
             If ss.ShipTypeId > 0 Then
@@ -485,9 +485,9 @@ Module GameData
                 Else
                     Calc.DrawText(g, "大砲なし 0/" & sss.MaxCannons, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 End If
-                ' Cargo is TotalTroops over CargoPerRoom times TargetRange. For example CargoPerRoom = 50 and
+                ' Cargo is TotalCargo over CargoPerRoom times TargetRange. For example CargoPerRoom = 50 and
                 ' TargetRange = 3 give a limit of 150.
-                Calc.DrawText(g, CurrentVoyage.TotalTroops & "/" & sss.CargoPerRoom * ss.CargoRooms, d, New RectangleF(r3.Left + 25, r3.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
+                Calc.DrawText(g, CurrentVoyage.TotalCargo & "/" & sss.CargoPerRoom * ss.CargoRooms, d, New RectangleF(r3.Left + 25, r3.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
                 ' Shot and food use (the next line) are drawn as the product alone, with no
                 ' current value in front.
                 Calc.DrawText(g, CStr(sss.ShotsPerRoom * ss.ShotRooms), d, New RectangleF(r3.Left + 135, r3.Top + 108, 60, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '弾数

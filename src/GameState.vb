@@ -3,7 +3,7 @@ Public Class GameState
     Private moneyCounter As Counter
     Private turnCounter As Counter
     Private playTypeCounter As Counter
-    Private currentIslandNameText As String
+    Private playerNameText As String
 
     Private currentIslandCounter As Counter
     Private seedCounter As Counter
@@ -30,37 +30,37 @@ Public Class GameState
                 Dim reportRow As New Row(5)
 
 
-                Dim kind As QuestKind = quest.gto
+                Dim kind As QuestKind = quest.Kind
 
                 Dim tmp As Integer
 
                 Select Case kind
-                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.GetSailorGroup(quest.gts)
-                    Case QuestKind.Subjugation : tmp = GameData.Progress.GetSailorGroup(quest.gts)
-                    Case QuestKind.GuildSubjugation : tmp = GameData.Master.GetMonsterHuntIslandId(quest.gts)
-                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.GetPirateHuntIslandId(quest.gts)
-                    Case QuestKind.GuildExploration : tmp = GameData.Master.GetItemSearchItemId(quest.gts)
-                    Case QuestKind.Exploration : tmp = GameData.Progress.GetShipValue(quest.gts)
+                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.GetSailorGroup(quest.SourceId)
+                    Case QuestKind.PirateHunt : tmp = GameData.Progress.GetSailorGroup(quest.SourceId)
+                    Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.GetMonsterHuntIslandId(quest.SourceId)
+                    Case QuestKind.GuildPirateHunt : tmp = GameData.Master.GetPirateHuntIslandId(quest.SourceId)
+                    Case QuestKind.GuildExploration : tmp = GameData.Master.GetItemSearchItemId(quest.SourceId)
+                    Case QuestKind.Exploration : tmp = GameData.Progress.GetShipValue(quest.SourceId)
                 End Select
 
                 Select Case kind
 
                     '討伐
                     Case QuestKind.MonsterHunt
-                        Dim record As RecordLine = GameData.Index.GetSeaMonster(quest.gtp)
+                        Dim record As RecordLine = GameData.Index.GetSeaMonster(quest.TargetId)
                         reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
-                    Case QuestKind.Subjugation
-                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(quest.gtp)
+                    Case QuestKind.PirateHunt
+                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(quest.TargetId)
                         reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                         '依頼
-                    Case QuestKind.GuildSubjugation
-                        Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetMonsterHuntMonsterId(quest.gts))
+                    Case QuestKind.GuildMonsterHunt
+                        Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetMonsterHuntMonsterId(quest.SourceId))
                         reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
-                    Case QuestKind.GuildMonsterHunt
-                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetPirateHuntFleetId(quest.gts))
+                    Case QuestKind.GuildPirateHunt
+                        Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetPirateHuntFleetId(quest.SourceId))
                         reportRow.SetCell(0, record.Name & "の討伐")
                         Exit Select
                         '救助
@@ -74,7 +74,7 @@ Public Class GameState
                 Select Case kind
 
                     '討伐目的地表示
-                    Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
+                    Case QuestKind.GuildMonsterHunt, QuestKind.GuildPirateHunt
 
                         'ギルドの名前を表示
                         reportRow.SetCell(1, GameData.Master.GetIslandName(tmp) & "ギルド")
@@ -84,35 +84,35 @@ Public Class GameState
 
                         '大まかな場所を表示
 
-                    Case QuestKind.Exploration, QuestKind.Subjugation, QuestKind.MonsterHunt
+                    Case QuestKind.Exploration, QuestKind.PirateHunt, QuestKind.MonsterHunt
 
 
-                        reportRow.SetCell(1, GameData.Progress.GetBaseName(quest.gts))
+                        reportRow.SetCell(1, GameData.Progress.GetBaseName(quest.SourceId))
                         '目的地を省略している場合の処理
-                        If quest.gts = 100 Then
+                        If quest.SourceId = 100 Then
                             reportRow.SetCell(4, "")
 
                             'ギルドを表示
                         Else
 
-                            Dim stats As StatBlock = GameData.Progress.GetSailor(quest.gts)
+                            Dim stats As StatBlock = GameData.Progress.GetSailor(quest.SourceId)
                             reportRow.SetCell(4, GameData.Master.GetIslandName(stats.Slot13))
                         End If
 
                     Case QuestKind.GuildExploration
-                        reportRow.SetCell(1, GameData.Master.GetIslandName(GameData.Master.GetItemSearchIslandId(quest.gts)) & "ギルド")
-                        reportRow.SetCell(4, GameData.Master.GetIslandName(GameData.Master.GetItemSearchIslandId(quest.gts)))
+                        reportRow.SetCell(1, GameData.Master.GetIslandName(GameData.Master.GetItemSearchIslandId(quest.SourceId)) & "ギルド")
+                        reportRow.SetCell(4, GameData.Master.GetIslandName(GameData.Master.GetItemSearchIslandId(quest.SourceId)))
 
                 End Select
                 '期日
-                reportRow.SetCell(2, quest.gtq & "日")
+                reportRow.SetCell(2, quest.AcceptedTurn & "日")
                 '期限
-                If quest.gtr = 0 Then
+                If quest.CompletedTurn = 0 Then
                     reportRow.SetCell(3, "")
                 Else
-                    reportRow.SetCell(3, quest.gtr & "日")
+                    reportRow.SetCell(3, quest.CompletedTurn & "日")
                 End If
-                reportRow.SetCell(5, quest.gtn)
+                reportRow.SetCell(5, quest.Id)
                 rows.Add(reportRow)
             End With
         Next
@@ -123,9 +123,9 @@ Public Class GameState
         Dim description As String = ""
         For Each quest As QuestEntry In quests
             With quest
-                If .gtn = entryId Then
+                If .Id = entryId Then
 
-                    Dim kind As QuestKind = .gto
+                    Dim kind As QuestKind = .Kind
 
                     '領域名
                     Dim targetId As Integer = 0
@@ -135,12 +135,12 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        targetId = GameData.Progress.GetShipValue(.gts)
+                        targetId = GameData.Progress.GetShipValue(.SourceId)
                         record = GameData.Index.GetItem(targetId)
-                        areaId = GameData.Progress.GetShipIncome(.gts)
+                        areaId = GameData.Progress.GetShipIncome(.SourceId)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.GetItemSearchItemId(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.SourceId)
                         record = GameData.Index.GetItem(targetId)
                         'エリアのID
                         areaId = GameData.Master.GetItemCaveId(targetId)
@@ -152,7 +152,7 @@ Public Class GameState
                     'エリアの場所
                     place = GameData.Master.GetIslandName(cave.RegionId) & "の" & cave.Name
 
-                    If .gtr = 0 Then
+                    If .CompletedTurn = 0 Then
                         If GameData.Player.HasItemEntry(targetId) Then
                             place = Calc.AppendLine(place, "　(残)")
                         Else
@@ -208,9 +208,9 @@ Public Class GameState
             Return result
         End Get
     End Property
-    Public ReadOnly Property CurrentIslandName As String
+    Public ReadOnly Property PlayerName As String
         Get
-            Dim result As String = currentIslandNameText
+            Dim result As String = playerNameText
             Return result
         End Get
     End Property
@@ -256,13 +256,13 @@ Public Class GameState
     End Property
 
     ''' <summary>指定したエリアで進行中のクエストがあればTrueを返します</summary>
-    Public Function ContainsTownTarget(ByVal areaToFind As Integer) As Boolean
+    Public Function HasTargetInArea(ByVal areaToFind As Integer) As Boolean
         Dim found As Boolean = False
         For Each quest As QuestEntry In quests
             With quest
-                If .gtr = 0 Then
+                If .CompletedTurn = 0 Then
 
-                    Dim kind As QuestKind = .gto
+                    Dim kind As QuestKind = .Kind
 
                     '領域名
                     Dim targetId As Integer = 0
@@ -271,10 +271,10 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        areaId = GameData.Progress.GetShipIncome(.gts)
+                        areaId = GameData.Progress.GetShipIncome(.SourceId)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.GetItemSearchItemId(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.SourceId)
                         'エリアのID
                         areaId = GameData.Master.GetItemCaveId(targetId)
                     End If
@@ -289,13 +289,13 @@ Public Class GameState
     End Function
 
     ''' <summary>指定したエリアの討伐or救助クエストのIDを返します > 無ければ0を返します</summary>
-    Public Function GetTargetValue(ByVal areaToFind As Integer) As Integer
+    Public Function GetTargetItemInArea(ByVal areaToFind As Integer) As Integer
         Dim result As Integer = 0
         For Each quest As QuestEntry In quests
             With quest
-                If .gtr = 0 Then
+                If .CompletedTurn = 0 Then
 
-                    Dim kind As QuestKind = .gto
+                    Dim kind As QuestKind = .Kind
 
                     '領域名
                     Dim targetId As Integer = 0
@@ -304,19 +304,19 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        areaId = GameData.Progress.GetShipIncome(.gts)
+                        areaId = GameData.Progress.GetShipIncome(.SourceId)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
-                        targetId = GameData.Master.GetItemSearchItemId(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.SourceId)
                         'エリアのID
                         areaId = GameData.Master.GetItemCaveId(targetId)
                     End If
                     If areaId = areaToFind Then
                         If kind = QuestKind.Exploration Then
-                            result = GameData.Progress.GetShipValue(.gts)
+                            result = GameData.Progress.GetShipValue(.SourceId)
                             Exit For
                         ElseIf kind = QuestKind.GuildExploration Then
-                            result = GameData.Master.GetItemSearchItemId(.gts)
+                            result = GameData.Master.GetItemSearchItemId(.SourceId)
                             Exit For
                         End If
                         Exit For
@@ -332,8 +332,8 @@ Public Class GameState
         Dim result As QuestKind = Nothing
         For Each quest As QuestEntry In quests
             With quest
-                If .gtn = entryId Then
-                    result = .gto
+                If .Id = entryId Then
+                    result = .Kind
                     Exit For
                 End If
             End With
@@ -341,12 +341,12 @@ Public Class GameState
         Return result
     End Function
 
-    Public Function GetEntryTarget(ByVal entryId As Integer) As Integer
+    Public Function GetEntrySourceId(ByVal entryId As Integer) As Integer
         Dim result As Integer
         For Each quest As QuestEntry In quests
             With quest
-                If .gtn = entryId Then
-                    result = .gts
+                If .Id = entryId Then
+                    result = .SourceId
                     Exit For
                 End If
             End With
@@ -354,30 +354,30 @@ Public Class GameState
         Return result
     End Function
 
-    Public Function GetEntryLocation(ByVal entryId As Integer) As Integer
-        Dim location As Integer = 0
+    Public Function GetEntryEnemyId(ByVal entryId As Integer) As Integer
+        Dim enemyId As Integer = 0
         Try
             Dim quest As QuestEntry = quests("ID" & entryId)
             With quest
-                Dim kind As QuestKind = .gto
+                Dim kind As QuestKind = .Kind
 
                 Select Case kind
                     Case QuestKind.MonsterHunt
-                        location = .gtp
-                    Case QuestKind.Subjugation
-                        location = .gtp
-                    Case QuestKind.GuildSubjugation
-                        location = GameData.Master.GetMonsterHuntMonsterId(.gts)
-
+                        enemyId = .TargetId
+                    Case QuestKind.PirateHunt
+                        enemyId = .TargetId
                     Case QuestKind.GuildMonsterHunt
-                        location = GameData.Master.GetPirateHuntFleetId(.gts)
+                        enemyId = GameData.Master.GetMonsterHuntMonsterId(.SourceId)
+
+                    Case QuestKind.GuildPirateHunt
+                        enemyId = GameData.Master.GetPirateHuntFleetId(.SourceId)
                 End Select
 
             End With
             '存在しないIDはnothingだからエラーになる
         Catch ex As Exception
         End Try
-        Return location
+        Return enemyId
     End Function
 
 
@@ -386,58 +386,58 @@ Public Class GameState
 
         For Each quest As QuestEntry In quests
             With quest
-                If .gtr = 0 Then
-                    Dim kind As QuestKind = .gto
+                If .CompletedTurn = 0 Then
+                    Dim kind As QuestKind = .Kind
                     Dim ownerGuild As Integer
                     Select Case kind
                         Case QuestKind.MonsterHunt
-                            ownerGuild = GameData.Progress.GetSailorGroup(.gts)
-                        Case QuestKind.Subjugation
-                            ownerGuild = GameData.Progress.GetSailorGroup(.gts)
-                        Case QuestKind.GuildSubjugation
-                            ownerGuild = GameData.Master.GetMonsterHuntIslandId(.gts)
+                            ownerGuild = GameData.Progress.GetSailorGroup(.SourceId)
+                        Case QuestKind.PirateHunt
+                            ownerGuild = GameData.Progress.GetSailorGroup(.SourceId)
                         Case QuestKind.GuildMonsterHunt
-                            ownerGuild = GameData.Master.GetPirateHuntIslandId(.gts)
+                            ownerGuild = GameData.Master.GetMonsterHuntIslandId(.SourceId)
+                        Case QuestKind.GuildPirateHunt
+                            ownerGuild = GameData.Master.GetPirateHuntIslandId(.SourceId)
                     End Select
                     If ownerGuild = guildId Then
                         Dim reportRow As New Row(3)
                         reportRow.SetCell(0, 0)
                         Select Case kind
                             Case QuestKind.MonsterHunt
-                                Dim record As RecordLine = GameData.Index.GetSeaMonster(.gtp)
+                                Dim record As RecordLine = GameData.Index.GetSeaMonster(.TargetId)
                                 reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
-                            Case QuestKind.Subjugation
-                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(.gtp)
+                            Case QuestKind.PirateHunt
+                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(.TargetId)
                                 reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
 
-                            Case QuestKind.GuildSubjugation
-                                Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetMonsterHuntMonsterId(.gts))
+                            Case QuestKind.GuildMonsterHunt
+                                Dim record As RecordLine = GameData.Index.GetSeaMonster(GameData.Master.GetMonsterHuntMonsterId(.SourceId))
                                 reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
-                            Case QuestKind.GuildMonsterHunt
-                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetPirateHuntFleetId(.gts))
+                            Case QuestKind.GuildPirateHunt
+                                Dim record As ElevenFieldRecord = GameData.Index.GetPirateShip(GameData.Master.GetPirateHuntFleetId(.SourceId))
                                 reportRow.SetCell(1, record.Name & "の討伐")
                                 Exit Select
                         End Select
 
                         Select Case kind
                             '目的地がギルドの場合ギルドの情報を渡す
-                            Case QuestKind.GuildSubjugation, QuestKind.GuildMonsterHunt
+                            Case QuestKind.GuildMonsterHunt, QuestKind.GuildPirateHunt
 
 
                                 reportRow.SetCell(2, GameData.Master.GetIslandName(guildId) & "ギルド")
 
-                                reportRow.SetCell(3, .gtn)
+                                reportRow.SetCell(3, .Id)
 
                                 result.Add(reportRow)
 
-                            Case QuestKind.Subjugation, QuestKind.MonsterHunt
+                            Case QuestKind.PirateHunt, QuestKind.MonsterHunt
 
-                                reportRow.SetCell(2, GameData.Progress.GetBaseName(.gts))
+                                reportRow.SetCell(2, GameData.Progress.GetBaseName(.SourceId))
 
-                                reportRow.SetCell(3, .gtn)
+                                reportRow.SetCell(3, .Id)
 
                                 result.Add(reportRow)
 
@@ -452,13 +452,13 @@ Public Class GameState
         Return result
     End Function
 
-    Public Function IsTargetOpen(ByVal targetId As Integer) As Boolean
+    Public Function HasEntryFromSource(ByVal sourceId As Integer) As Boolean
         Dim found As Boolean = False
         For Each quest As QuestEntry In quests
             With quest
-                Select Case .gto
-                    Case QuestKind.Exploration, QuestKind.Subjugation, QuestKind.MonsterHunt
-                        If .gts = targetId Then
+                Select Case .Kind
+                    Case QuestKind.Exploration, QuestKind.PirateHunt, QuestKind.MonsterHunt
+                        If .SourceId = sourceId Then
                             found = True
                             Exit For
                         End If
@@ -471,11 +471,11 @@ Public Class GameState
     End Function
 
     ''' <summary>指定した情報が進行中のクエストにあればTrueを返します</summary>
-    Public Function HasPendingEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer) As Boolean
+    Public Function HasPendingEntry(ByVal kind As QuestKind, ByVal sourceId As Integer, ByVal targetId As Integer) As Boolean
         Dim found As Boolean = False
         For Each quest As QuestEntry In quests
             With quest
-                If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId AndAlso .gtr = 0 Then
+                If .Kind = kind AndAlso .SourceId = sourceId AndAlso .TargetId = targetId AndAlso .CompletedTurn = 0 Then
                     found = True
                     Exit For
                 End If
@@ -485,13 +485,13 @@ Public Class GameState
         Return found
     End Function
 
-    Public Function HasActiveEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer) As Boolean
+    Public Function HasCompletedEntry(ByVal kind As QuestKind, ByVal sourceId As Integer, ByVal targetId As Integer) As Boolean
         Dim found As Boolean = False
         For Each quest As QuestEntry In quests
             With quest
 
-                If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId Then
-                    If .gtr > 0 Then
+                If .Kind = kind AndAlso .SourceId = sourceId AndAlso .TargetId = targetId Then
+                    If .CompletedTurn > 0 Then
                         found = True
                         Exit For
                     Else
@@ -505,28 +505,28 @@ Public Class GameState
     End Function
 
 
-    Public Sub AddEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer)
+    Public Sub AddEntry(ByVal kind As QuestKind, ByVal sourceId As Integer, ByVal targetId As Integer)
         Dim newEntry As QuestEntry = New QuestEntry("ID" & quests.Count + 1)
 
         With newEntry
 
-            .gtn = quests.Count + 1
-            .gto = kind
-            .gts = targetId
-            .gtp = locationId
-            .gtq = turnCounter.GetValue
+            .Id = quests.Count + 1
+            .Kind = kind
+            .SourceId = sourceId
+            .TargetId = targetId
+            .AcceptedTurn = turnCounter.GetValue
         End With
 
-        quests.Add(newEntry, "ID" & newEntry.gtn)
+        quests.Add(newEntry, "ID" & newEntry.Id)
     End Sub
 
     ''' <summary>iD指定</summary>
-    Public Sub CompleteEntry(ByVal kind As QuestKind, ByVal targetId As Integer, ByVal locationId As Integer)
+    Public Sub CompleteEntry(ByVal kind As QuestKind, ByVal sourceId As Integer, ByVal targetId As Integer)
         For Each quest As QuestEntry In quests
             With quest
 
-                If .gto = kind AndAlso .gts = targetId AndAlso .gtp = locationId Then
-                    .gtr = turnCounter.GetValue
+                If .Kind = kind AndAlso .SourceId = sourceId AndAlso .TargetId = targetId Then
+                    .CompletedTurn = turnCounter.GetValue
                     Exit For
                 End If
             End With
@@ -539,8 +539,8 @@ Public Class GameState
     Public Sub CompleteEntry(ByVal entryId As Integer)
         For Each quest As QuestEntry In quests
             With quest
-                If .gtn = entryId Then
-                    .gtr = turnCounter.GetValue
+                If .Id = entryId Then
+                    .CompletedTurn = turnCounter.GetValue
                     Exit For
                 End If
             End With
@@ -548,9 +548,9 @@ Public Class GameState
 
     End Sub
 
-    Public Sub StartNewGame(ByVal islandName As String, ByVal playMode As Integer, ByVal option1 As Integer, ByVal option2 As Integer)
+    Public Sub StartNewGame(ByVal name As String, ByVal playMode As Integer, ByVal option1 As Integer, ByVal option2 As Integer)
         ResetState()
-        currentIslandNameText = islandName
+        playerNameText = name
         moneyCounter.SetValue(3000)
         turnCounter.SetValue(1)
         playTypeCounter.SetValue(playMode)
@@ -566,14 +566,14 @@ Public Class GameState
     Public Sub CompleteGuildEntries()
         For Each quest As QuestEntry In quests
             With quest
-                Dim kind As QuestKind = .gto
+                Dim kind As QuestKind = .Kind
                 Dim targetId As Integer
 
                 '領域名
 
                 Select Case kind
                     Case QuestKind.GuildExploration
-                        targetId = GameData.Master.GetItemSearchItemId(.gts)
+                        targetId = GameData.Master.GetItemSearchItemId(.SourceId)
                 End Select
                 '動物救助,指名手配
                 Select Case kind
@@ -583,7 +583,7 @@ Public Class GameState
                         '前の部屋のキーが表示されている場合救助は終了している
                         If record.Id = 342 Then
                             '救助が終了している場合
-                            .gtr = turnCounter.GetValue
+                            .CompletedTurn = turnCounter.GetValue
                             Continue For
 
                         End If
@@ -601,7 +601,7 @@ Public Class GameState
         moneyCounter.SetValue(CInt(parts(0)))
         turnCounter.SetValue(CInt(parts(1)))
         playTypeCounter.SetValue(CInt(parts(2)))
-        currentIslandNameText = parts(3)
+        playerNameText = parts(3)
         currentIslandCounter.SetValue(CInt(parts(4)))
         seedCounter.SetValue(CInt(parts(5)))
         playClock.Restore(parts(6))
@@ -615,7 +615,7 @@ Public Class GameState
                 Dim handle As String = ""
                 Dim loadedEntry As QuestEntry = New QuestEntry(handle, entries(i))
 
-                quests.Add(loadedEntry, "ID" & loadedEntry.gtn)
+                quests.Add(loadedEntry, "ID" & loadedEntry.Id)
             Next
 
 
@@ -635,7 +635,7 @@ Public Class GameState
         '「aaa.exe」が生成されたバージョンを表示する
         Dim assemblyVersion As System.Version = executingAssembly.GetName().Version
 
-        fields(0) = currentIslandNameText
+        fields(0) = playerNameText
         fields(1) = playTypeCounter.GetValue
         fields(2) = turnCounter.GetValue
         fields(3) = moneyCounter.GetValue
@@ -657,13 +657,13 @@ Public Class GameState
         fields(0) = moneyCounter.GetValue
         fields(1) = turnCounter.GetValue
         fields(2) = playTypeCounter.GetValue
-        fields(3) = currentIslandNameText
+        fields(3) = playerNameText
         fields(4) = currentIslandCounter.GetValue
         fields(5) = seedCounter.GetValue
         fields(6) = playClock.SaveText
         fields(7) = endingFlagCounter.GetValue
         For Each quest As QuestEntry In quests
-            fields(8) = fields(8) & quest.eyi & ":"
+            fields(8) = fields(8) & quest.Serialize & ":"
         Next
         fields(8) = Calc.TrimLastChar(fields(8))
 
@@ -687,12 +687,12 @@ Public Class GameState
 
     Public Enum QuestKind As Integer
         None = 0
-        Idle = 1
+        Payment = 1
         Exploration = 2
-        Subjugation = 3
+        PirateHunt = 3
         MonsterHunt = 4
         GuildExploration = 5
-        GuildSubjugation = 6
-        GuildMonsterHunt = 7
+        GuildMonsterHunt = 6
+        GuildPirateHunt = 7
     End Enum
 End Class

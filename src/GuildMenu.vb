@@ -329,7 +329,7 @@ Partial Public Class GuildMenu
                 依頼地 = GameData.Master.GetMonsterHuntTarget(GameData.Text.CurrentIsland, Level, KindKind)
 
                 If Accepted = True Then
-                    If GameData.Text.HasActiveEntry(GameState.QuestKind.GuildSubjugation, KindKind, 0) = True Then
+                    If GameData.Text.HasCompletedEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0) = True Then
                         コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & Level * 2 & ")", False)
                         GameData.Master.CompleteMonsterHunt(KindKind)
                         GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 2)
@@ -339,7 +339,7 @@ Partial Public Class GuildMenu
                         コマンド問合せ(依頼地 & "の討伐依頼を請けています", False)
                     End If
                 ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 2 & ")", True) = True Then
-                    GameData.Text.AddEntry(GameState.QuestKind.GuildSubjugation, KindKind, 0)
+                    GameData.Text.AddEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0)
                     GameData.Master.AcceptMonsterHunt(KindKind)
                 End If
 
@@ -350,7 +350,7 @@ Partial Public Class GuildMenu
                 依頼地 = GameData.Master.GetPirateHuntTarget(GameData.Text.CurrentIsland, Level, KindKind)
 
                 If Accepted = True Then
-                    If GameData.Text.HasActiveEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0) = True Then
+                    If GameData.Text.HasCompletedEntry(GameState.QuestKind.GuildPirateHunt, KindKind, 0) = True Then
                         コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & Level * 3 & ")", False)
                         GameData.Master.CompletePirateHunt(KindKind)
                         GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 3)
@@ -360,7 +360,7 @@ Partial Public Class GuildMenu
                         コマンド問合せ(依頼地 & "の討伐依頼を請けています", False)
                     End If
                 ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 3 & ")", True) = True Then
-                    GameData.Text.AddEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0)
+                    GameData.Text.AddEntry(GameState.QuestKind.GuildPirateHunt, KindKind, 0)
                     GameData.Master.AcceptPirateHunt(KindKind)
                 End If
 

@@ -8,23 +8,23 @@ Public Class Combatant
 
     Private serialNo As Integer
 
-    Private rank As TimeSlot.SlotCategory
+    Private category As TimeSlot.SlotCategory
 
-    Private kouka As Counter
+    Private itemIdCounter As Counter
 
-    Private finalnum As Counter
+    Private identifiedCounter As Counter
 
-    Private suki As Counter
+    Private takenCounter As Counter
 
-    Private watasunuki As Counter
+    Private weightCounter As Counter
 
     ''' <summary>
     ''' 破壊
     ''' </summary>
     ''' <remarks></remarks>
-    Private break As Counter
+    Private brokenCounter As Counter
 
-    Private control As Counter
+    Private cursedCounter As Counter
 
     ''' <summary>
     ''' Kind gives the SlotCategory's numeric value. Any key without a case, such as FoodRooms, falls
@@ -33,19 +33,19 @@ Public Class Combatant
     Public Function GetValue(type As CombatValue) As Integer
         Select Case type
             Case CombatValue.Kind
-                Return CInt(Me.rank)
-            Case CombatValue.Health
-                Return CInt(Me.kouka.GetValue())
-            Case CombatValue.Poison
-                Return CInt(Me.finalnum.GetValue())
-            Case CombatValue.Blind
-                Return CInt(Me.suki.GetValue())
-            Case CombatValue.Energy
-                Return CInt(Me.watasunuki.GetValue())
+                Return CInt(Me.category)
+            Case CombatValue.ItemId
+                Return CInt(Me.itemIdCounter.GetValue())
+            Case CombatValue.Identified
+                Return CInt(Me.identifiedCounter.GetValue())
+            Case CombatValue.Taken
+                Return CInt(Me.takenCounter.GetValue())
+            Case CombatValue.Weight
+                Return CInt(Me.weightCounter.GetValue())
             Case CombatValue.Broken
-                Return CInt(Me.break.GetValue())
+                Return CInt(Me.brokenCounter.GetValue())
             Case CombatValue.Cursed
-                Return CInt(Me.control.GetValue())
+                Return CInt(Me.cursedCounter.GetValue())
         End Select
         Return 0
     End Function
@@ -64,45 +64,45 @@ Public Class Combatant
 
     End Function
     Public Sub ClearBroken()
-        Me.break.SetValue(0)
+        Me.brokenCounter.SetValue(0)
     End Sub
     Public Sub ClearCursed()
-        Me.control.SetValue(0)
+        Me.cursedCounter.SetValue(0)
     End Sub
-    Public Sub ApplyBlind()
-        Me.suki.SetValue(1)
+    Public Sub MarkTaken()
+        Me.takenCounter.SetValue(1)
     End Sub
     Public Sub ApplyBreak()
-        Me.break.SetValue(1)
+        Me.brokenCounter.SetValue(1)
     End Sub
     Public Sub ApplyCurse()
-        Me.control.SetValue(1)
+        Me.cursedCounter.SetValue(1)
     End Sub
-    Public Sub ApplyPoison()
-        Me.finalnum.SetValue(1)
+    Public Sub MarkIdentified()
+        Me.identifiedCounter.SetValue(1)
     End Sub
     Public ReadOnly Property Serial As Integer
         Get
             Return Me.serialNo
         End Get
     End Property
-    Public ReadOnly Property Health As Integer
+    Public ReadOnly Property ItemId As Integer
         Get
-            Return CInt(Me.kouka.GetValue())
+            Return CInt(Me.itemIdCounter.GetValue())
         End Get
     End Property
-    Public ReadOnly Property IsPoisoned As Boolean
+    Public ReadOnly Property IsIdentified As Boolean
         Get
             ' Only exactly 1 reads as true; any other stored value reads as false.
-            If Me.finalnum.GetValue() = 1 Then
+            If Me.identifiedCounter.GetValue() = 1 Then
                 Return True
             End If
             Return False
         End Get
     End Property
-    Public ReadOnly Property IsBlinded As Boolean
+    Public ReadOnly Property IsTaken As Boolean
         Get
-            If Me.suki.GetValue() = 1 Then
+            If Me.takenCounter.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -111,7 +111,7 @@ Public Class Combatant
 
     Public ReadOnly Property IsBroken As Boolean
         Get
-            If Me.break.GetValue() = 1 Then
+            If Me.brokenCounter.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -119,7 +119,7 @@ Public Class Combatant
     End Property
     Public ReadOnly Property IsCursed As Boolean
         Get
-            If Me.control.GetValue() = 1 Then
+            If Me.cursedCounter.GetValue() = 1 Then
                 Return True
             End If
             Return False
@@ -128,42 +128,42 @@ Public Class Combatant
 
     Public ReadOnly Property Kind As TimeSlot.SlotCategory
         Get
-            Return Me.rank
+            Return Me.category
         End Get
     End Property
-    Public ReadOnly Property Energy As Integer
+    Public ReadOnly Property Weight As Integer
         Get
-            Return CInt(Me.watasunuki.GetValue())
+            Return CInt(Me.weightCounter.GetValue())
         End Get
     End Property
     ''' <summary>
-    ''' All six counters share one key built from ID and stock, e.g. ID 7 with stock 30 gives
+    ''' All six counters share one key built from idCounter and stock, e.g. idCounter 7 with stock 30 gives
     ''' "7:30".
     ''' </summary>
-    Public Sub New(ID As Integer, ranks As TimeSlot.SlotCategory, stock As Integer, udon As Integer)
-        Dim ID_1 As String = CStr(ID) + ":" + CStr(stock)
+    Public Sub New(ID As Integer, initialKind As TimeSlot.SlotCategory, initialItemId As Integer, initialWeight As Integer)
+        Dim counterKey As String = CStr(ID) + ":" + CStr(initialItemId)
 
         Me.serialNo = ID
-        Me.rank = ranks
+        Me.category = initialKind
 
-        Me.kouka = New Counter(ID_1, 0, "")
+        Me.itemIdCounter = New Counter(counterKey, 0, "")
         ' Health is written through setInt after the counter is built, whereas energy is passed as
         ' the second constructor argument.
-        Me.kouka.SetValue(stock)
-        Me.finalnum = New Counter(ID_1, 0, "")
-        Me.suki = New Counter(ID_1, 0, "")
-        Me.watasunuki = New Counter(ID_1, udon, "")
-        Me.break = New Counter(ID_1, 0, "")
-        Me.control = New Counter(ID_1, 0, "")
+        Me.itemIdCounter.SetValue(initialItemId)
+        Me.identifiedCounter = New Counter(counterKey, 0, "")
+        Me.takenCounter = New Counter(counterKey, 0, "")
+        Me.weightCounter = New Counter(counterKey, initialWeight, "")
+        Me.brokenCounter = New Counter(counterKey, 0, "")
+        Me.cursedCounter = New Counter(counterKey, 0, "")
 
     End Sub
     Public Enum CombatValue
         Kind = 1
-        Health = 2
+        ItemId = 2
         Slot3 = 3
-        Poison = 4
-        Blind = 5
-        Energy = 6
+        Identified = 4
+        Taken = 5
+        Weight = 6
         Broken = 7
         Cursed = 8
     End Enum
@@ -171,95 +171,95 @@ End Class
 
 Public Class CounterTrio
 
-    Private ID As Counter
-    Private Sitei As Counter
-    Private nokori_kai As Counter
+    Private idCounter As Counter
+    Private itemSerialCounter As Counter
+    Private kindCounter As Counter
     ''' <summary>
     ''' Any key other than First, Second or Third ends in the empty Case Else and returns 0.
     ''' </summary>
     Public Function GetCounter(type As CounterKey) As Integer
         Select Case type
-            Case CounterKey.First
-                Return CInt(ID.GetValue())
-            Case CounterKey.Second
-                Return CInt(Sitei.GetValue())
-            Case CounterKey.Third
-                Return CInt(nokori_kai.GetValue())
+            Case CounterKey.Id
+                Return CInt(idCounter.GetValue())
+            Case CounterKey.ItemSerial
+                Return CInt(itemSerialCounter.GetValue())
+            Case CounterKey.Kind
+                Return CInt(kindCounter.GetValue())
             Case Else
         End Select
         Return 0
     End Function
-    Public Property First As Integer
+    Public Property Id As Integer
         Get
-            Return CInt(Me.ID.GetValue())
+            Return CInt(Me.idCounter.GetValue())
         End Get
         Set(value As Integer)
-            Me.ID.SetValue(value)
+            Me.idCounter.SetValue(value)
         End Set
     End Property
 
-    Public Property Second As Integer
+    Public Property ItemSerial As Integer
         Get
-            Return CInt(Me.Sitei.GetValue())
+            Return CInt(Me.itemSerialCounter.GetValue())
         End Get
         Set(value As Integer)
-            Me.Sitei.SetValue(value)
+            Me.itemSerialCounter.SetValue(value)
         End Set
     End Property
-    Public Property Third As Integer
+    Public Property Kind As Integer
         Get
-            Return CInt(Me.nokori_kai.GetValue())
+            Return CInt(Me.kindCounter.GetValue())
         End Get
         Set(value As Integer)
-            Me.nokori_kai.SetValue(value)
+            Me.kindCounter.SetValue(value)
         End Set
     End Property
 
-    Private Sub newe(ByRef obj As String)
+    Private Sub CreateCounters(ByRef key As String)
 
-        Me.ID = New Counter(obj, 0, "")
-        Me.Sitei = New Counter(obj, 0, "")
-        Me.nokori_kai = New Counter(obj, 0, "")
+        Me.idCounter = New Counter(key, 0, "")
+        Me.itemSerialCounter = New Counter(key, 0, "")
+        Me.kindCounter = New Counter(key, 0, "")
 
     End Sub
 
-    Public Sub New(ByRef obj As String)
-        newe(obj)
+    Public Sub New(ByRef key As String)
+        CreateCounters(key)
     End Sub
     ''' <summary>
     ''' Writes the values in First, Second, Third order joined by ";", e.g. "3;5;2". This is the
     ''' layout the two-argument constructor reads back, so the order must stay the same in both.
     ''' </summary>
     Public Function ToText() As String
-        Dim buffs(2) As String
-        buffs(0) = CStr(Me.ID.GetValue())
-        buffs(1) = CStr(Me.Sitei.GetValue())
-        buffs(2) = CStr(Me.nokori_kai.GetValue())
+        Dim values(2) As String
+        values(0) = CStr(Me.idCounter.GetValue())
+        values(1) = CStr(Me.itemSerialCounter.GetValue())
+        values(2) = CStr(Me.kindCounter.GetValue())
 
-        Dim al As String = Join(buffs, ";")
+        Dim al As String = Join(values, ";")
         Return al
     End Function
     ''' <summary>
     ''' data needs at least three ";"-separated integer fields. Fewer raises
     ''' IndexOutOfRangeException, and a non-numeric field makes CInt throw.
     ''' </summary>
-    Public Sub New(ByRef obj As String, data As String)
+    Public Sub New(ByRef key As String, data As String)
         Dim buff As String = data
-        Dim buffs As String()
-        buffs = buff.Split(";"c)
+        Dim values As String()
+        values = buff.Split(";"c)
 
         ' The counter key comes from the first saved field, so "3;5;2" gives "ID3".
-        Dim key As String = "ID" + buffs(0)
-        newe(key)
+        Dim counterKey As String = "ID" + values(0)
+        CreateCounters(counterKey)
 
-        Me.ID.SetValue(CInt(buffs(0)))
-        Me.Sitei.SetValue(CInt(buffs(1)))
-        Me.nokori_kai.SetValue(CInt(buffs(2)))
+        Me.idCounter.SetValue(CInt(values(0)))
+        Me.itemSerialCounter.SetValue(CInt(values(1)))
+        Me.kindCounter.SetValue(CInt(values(2)))
 
     End Sub
     Public Enum CounterKey
-        First = 1
-        Second = 2
-        Third = 3
+        Id = 1
+        ItemSerial = 2
+        Kind = 3
     End Enum
 End Class

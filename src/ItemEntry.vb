@@ -3,42 +3,42 @@
 ''' </summary>
 Public Class ItemEntry
 
-    Private gsnCounter As Counter
-    Private gspCounter As Counter
-    Private gsoCounter As Counter
+    Private entryIdCounter As Counter
+    Private itemIdCounter As Counter
+    Private ownerIdCounter As Counter
 
     ''' <summary>アイテム番号（通し番号）</summary>
-    Public Property gsn As Integer
+    Public Property EntryId As Integer
         Get
-            Return gsnCounter.GetValue()
+            Return entryIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gsnCounter.SetValue(value)
+            entryIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>アイテムID</summary>
-    Public Property gsp As Integer
+    Public Property ItemId As Integer
         Get
-            Return gspCounter.GetValue()
+            Return itemIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gspCounter.SetValue(value)
+            itemIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>装備しているキャラクターID（0 = 装備なし）</summary>
-    Public Property gso As Integer
+    Public Property OwnerId As Integer
         Get
-            Return gsoCounter.GetValue()
+            Return ownerIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gsoCounter.SetValue(value)
+            ownerIdCounter.SetValue(value)
         End Set
     End Property
 
     Private Sub CreateCounters(ByVal key As String)
-        gsnCounter = New Counter(key, 0, "")
-        gspCounter = New Counter(key, 0, "")
-        gsoCounter = New Counter(key, 0, "")
+        entryIdCounter = New Counter(key, 0, "")
+        itemIdCounter = New Counter(key, 0, "")
+        ownerIdCounter = New Counter(key, 0, "")
     End Sub
 
     Public Sub New(ByVal key As String)
@@ -49,17 +49,17 @@ Public Class ItemEntry
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)
-        gsnCounter.SetValue(CInt(values(0)))
-        gspCounter.SetValue(CInt(values(1)))
-        gsoCounter.SetValue(CInt(values(2)))
+        entryIdCounter.SetValue(CInt(values(0)))
+        itemIdCounter.SetValue(CInt(values(1)))
+        ownerIdCounter.SetValue(CInt(values(2)))
     End Sub
 
     ''' <summary>保存用の文字列</summary>
-    Public Function esq() As String
+    Public Function Serialize() As String
         Dim values(2) As String
-        values(0) = CStr(gsnCounter.GetValue())
-        values(1) = CStr(gspCounter.GetValue())
-        values(2) = CStr(gsoCounter.GetValue())
+        values(0) = CStr(entryIdCounter.GetValue())
+        values(1) = CStr(itemIdCounter.GetValue())
+        values(2) = CStr(ownerIdCounter.GetValue())
         Return String.Join(";", values)
     End Function
 End Class

@@ -104,12 +104,12 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 Dim row As New Row(5)
-                Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
                 row.SetCell(0, 0)
                 row.SetCell(1, ship.Name)
                 row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
-                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Category, EquipmentManager.StatKind.Critical)
-                row.SetCell(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus))
+                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
+                row.SetCell(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, bonus))
                 row.SetCell(4, GetTraitText(.Serial))
                 row.SetCell(5, .Serial)
                 list.Add(row)
@@ -125,7 +125,7 @@ Public Class ItemTradeScreen
             With item
                 If .IsBroken = True OrElse .IsCursed = True Then
                     Dim row As New Row(7)
-                    Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
+                    Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
                     row.SetCell(0, 0)
                     row.SetCell(1, ship.Name)
                     row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
@@ -137,7 +137,7 @@ Public Class ItemTradeScreen
                         row.SetCell(4, ship.BasePrice * cursedRepairRate)
                     End If
                     row.SetCell(5, .GetStatusText)
-                    If .IsPoisoned = True Then
+                    If .IsIdentified = True Then
                         row.SetCell(6, GetTraitText(.Serial))
                     Else
                         row.SetCell(6, "")
@@ -157,10 +157,10 @@ Public Class ItemTradeScreen
             With item
                 Select Case .Kind
                     Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
-                        If .IsPoisoned = False Then
+                        If .IsIdentified = False Then
                             Dim row As New Row(5)
                             row.SetCell(0, 0)
-                            Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
+                            Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
                             row.SetCell(1, ship.Name)
                             row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
                             row.SetCell(3, ship.BasePrice)
@@ -200,7 +200,7 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 If .Kind = TimeSlot.SlotCategory.Treasure Then
-                    Dim ship As ShipRecord = GameData.Index.GetItem(.Health)
+                    Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
                     If .IsCursed = True Then
                         experience += ship.BasePrice * 0.75
                     ElseIf .IsBroken = True Then
@@ -292,7 +292,7 @@ Public Class ItemTradeScreen
                 'データ
                 Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
 
                 If cList.IsChecked(i) = True Then
                     '選択まま
@@ -300,14 +300,14 @@ Public Class ItemTradeScreen
                     Select Case mode
                         Case "識別"
                             cost += ship.BasePrice * identifyRate
-                            item.ApplyPoison()
+                            item.MarkIdentified()
                         Case "売却"
                             'リソースを得る
-                            Dim entry As Integer = GameData.Player.AddItemEntry(item.Health)
+                            Dim entry As Integer = GameData.Player.AddItemEntry(item.ItemId)
                             For Each trait As CounterTrio In traits
                                 With trait
-                                    If .Second = item.Serial Then
-                                        GameData.Player.AddAffix(entry, .Third)
+                                    If .ItemSerial = item.Serial Then
+                                        GameData.Player.AddAffix(entry, .Kind)
                                     End If
                                 End With
                             Next
@@ -326,8 +326,8 @@ Public Class ItemTradeScreen
                         Case "識別"
                             resource += ship.BasePrice
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Critical)
-                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Price)
+                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
                                 resource += ship.BasePrice * brokenSellRate
@@ -400,7 +400,7 @@ Public Class ItemTradeScreen
                 'データ
                 Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
 
                 If cList.IsChecked(i) = True Then
                     '選択まま
@@ -423,8 +423,8 @@ Public Class ItemTradeScreen
                         Case "識別"
                             resource += ship.BasePrice
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Critical)
-                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Critical, bonus)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Price)
+                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
                                 resource += ship.BasePrice * brokenSellRate
@@ -492,81 +492,81 @@ Public Class ItemTradeScreen
 
         For Each trait As CounterTrio In traits
             With trait
-                If .Second = serial Then
+                If .ItemSerial = serial Then
                     Select Case category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
                             '武器
                             If kind = EquipmentManager.StatKind.Attack Then
-                                If .Third = 1 Then
+                                If .Kind = 1 Then
                                     bonus = bonus + 1
-                                ElseIf .Third = 5 Then
-                                    bonus = bonus - 1
-                                End If
-                            ElseIf kind = EquipmentManager.StatKind.Price Then
-                                If .Third = 2 Then
-                                    bonus = bonus + 1
-                                ElseIf .Third = 4 Then
-                                    bonus = bonus - 1
-                                End If
-                            ElseIf kind = EquipmentManager.StatKind.Critical Then
-                                If .Third = 3 Then
-                                    bonus = bonus + 1
-                                ElseIf .Third = 6 Then
+                                ElseIf .Kind = 5 Then
                                     bonus = bonus - 1
                                 End If
                             ElseIf kind = EquipmentManager.StatKind.Weight Then
-                                If .Third = 7 Then
+                                If .Kind = 2 Then
                                     bonus = bonus + 1
-                                ElseIf .Third = 8 Then
+                                ElseIf .Kind = 4 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.Durability Then
+                            ElseIf kind = EquipmentManager.StatKind.Price Then
+                                If .Kind = 3 Then
+                                    bonus = bonus + 1
+                                ElseIf .Kind = 6 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.Accuracy Then
+                                If .Kind = 7 Then
+                                    bonus = bonus + 1
+                                ElseIf .Kind = 8 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.FreeSlots Then
                                 bonus = bonus + 1
                             End If
                         Case 9, 10, 11, 13, 14
                             '盾
                             If kind = EquipmentManager.StatKind.Attack Then
-                                If .Third = 1 Then
+                                If .Kind = 1 Then
                                     bonus = bonus + 1
-                                ElseIf .Third = 2 Then
+                                ElseIf .Kind = 2 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.Weight Then
+                                If .Kind = 3 Then
+                                    bonus = bonus + 1
+                                ElseIf .Kind = 4 Then
                                     bonus = bonus - 1
                                 End If
                             ElseIf kind = EquipmentManager.StatKind.Price Then
-                                If .Third = 3 Then
+                                If .Kind = 5 Then
                                     bonus = bonus + 1
-                                ElseIf .Third = 4 Then
+                                ElseIf .Kind = 6 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.Critical Then
-                                If .Third = 5 Then
-                                    bonus = bonus + 1
-                                ElseIf .Third = 6 Then
-                                    bonus = bonus - 1
-                                End If
-                            ElseIf kind = EquipmentManager.StatKind.Durability Then
+                            ElseIf kind = EquipmentManager.StatKind.FreeSlots Then
                                 bonus = bonus + 1
                             End If
                         Case 12
                             '指輪
                             If kind = EquipmentManager.StatKind.Attack Then
-                                If .Third = 5 Then
+                                If .Kind = 5 Then
                                     bonus = bonus + 1
-                                ElseIf .Third = 6 Then
+                                ElseIf .Kind = 6 Then
+                                    bonus = bonus - 1
+                                End If
+                            ElseIf kind = EquipmentManager.StatKind.Weight Then
+                                If .Kind = 1 Then
+                                    bonus = bonus + 1
+                                ElseIf .Kind = 2 Then
                                     bonus = bonus - 1
                                 End If
                             ElseIf kind = EquipmentManager.StatKind.Price Then
-                                If .Third = 1 Then
+                                If .Kind = 3 Then
                                     bonus = bonus + 1
-                                ElseIf .Third = 2 Then
+                                ElseIf .Kind = 4 Then
                                     bonus = bonus - 1
                                 End If
-                            ElseIf kind = EquipmentManager.StatKind.Critical Then
-                                If .Third = 3 Then
-                                    bonus = bonus + 1
-                                ElseIf .Third = 4 Then
-                                    bonus = bonus - 1
-                                End If
-                            ElseIf kind = EquipmentManager.StatKind.Durability Then
+                            ElseIf kind = EquipmentManager.StatKind.FreeSlots Then
                                 bonus = bonus + 1
                             End If
 
@@ -575,7 +575,7 @@ Public Class ItemTradeScreen
             End With
         Next
 
-        If kind <> EquipmentManager.StatKind.Durability Then
+        If kind <> EquipmentManager.StatKind.FreeSlots Then
             If bonus < -4 Then
                 bonus = -4
             ElseIf bonus > 4 Then
@@ -594,11 +594,11 @@ Public Class ItemTradeScreen
             Case TimeSlot.SlotCategory.KeyItem
             Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                 '性格
-                Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
+                Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
                 For Each trait As CounterTrio In traits
                     With trait
-                        If .Second = serial Then
-                            result = result & "[" & GetTraitName(ship.Category, .Third) & "]"
+                        If .ItemSerial = serial Then
+                            result = result & "[" & GetTraitName(ship.Category, .Kind) & "]"
                         End If
                     End With
                 Next

@@ -328,10 +328,10 @@ Public Class MainForm
     Private Sub cCityMonsterEncountered(ByVal code As Integer) Handles cCity.MonsterEncountered
         ' Mode 1 marks battles started from the port. BattleEnded passes it back so the result
         ' returns to the port controller.
-        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetConfig(), code, 1)
+        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetShipStats(), code, 1)
     End Sub
     Private Sub cCityPirateEncountered(ByVal code As Integer) Handles cCity.PirateEncountered
-        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetConfig(), code, 1)
+        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetShipStats(), code, 1)
     End Sub
     Private Sub cCitySeaDeparted() Handles cCity.SeaDeparted
         fDisableForm = False ' フォームを操作できるようにする
@@ -340,13 +340,13 @@ Public Class MainForm
     Private Sub cJouneyMonsterEncountered(ByVal code As Integer) Handles cJouney.MonsterEncountered
         ' Mode 2 marks battles started during a voyage, so the result returns to the voyage
         ' view.
-        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetConfig(), code, 2)
+        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetShipStats(), code, 2)
     End Sub
     Private Sub cJouneyPirateEncountered(ByVal code As Integer) Handles cJouney.PirateEncountered
-        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetConfig(), code, 2)
+        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetShipStats(), code, 2)
     End Sub
     Private Sub cJouneyVoyageCompleted() Handles cJouney.VoyageCompleted
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         ' Autosave runs only if autosave1 is on, SkillId is above 0, the data numbers match, and
         ' savedNumber is no greater than either. CBool expects the "True"/"False" text written
         ' by CStr. The island is shown either way.

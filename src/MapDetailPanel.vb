@@ -153,7 +153,7 @@ Public Class MapDetailPanel
             Dim dList As ArrayList
             Select Case TypeName
                 Case "島" : dList = GameData.Master.GetIslandListRows()
-                Case "船" : dList = GameData.CurrentVoyage.BuildCityList()
+                Case "船" : dList = GameData.CurrentVoyage.BuildShipTypeRows()
                 Case "仲間" : dList = GameData.Progress.BuildPartyRows()
                 Case "アイテム" : dList = GameData.Player.BuildItemRows()
                 Case "依頼" : dList = GameData.Text.BuildReport()
@@ -177,7 +177,7 @@ Public Class MapDetailPanel
     ''' 要素選択時のリストの更新
     ''' </summary>
     Private Sub ListChange(ByVal id As Integer, ByVal OptInt As Integer) Handles cList.ItemPointed
-        ' The event gives a row index. The record ID is read from that row's "ID" column, and
+        ' The event gives a row index. The record idCounter is read from that row's "idCounter" column, and
         ' CInt throws if the value is not numeric.
         Dim mID As Integer = CInt(cList.GetValue(id, "ID"))
         LisMakeDraw(mID)
@@ -210,7 +210,7 @@ Public Class MapDetailPanel
                 ' Islands also use the mini-map area, so that area is wiped too.
                 If StrList = "島" Then g.DrawImage(GameData.Images.GetImage("出航"), DrawPos.X, DrawPos.Y, New Rectangle(DrawPos.X, DrawPos.Y, 250, 150), GraphicsUnit.Pixel)
 
-                ' An ID of 0, sent when an item is selected, only clears the area.
+                ' An idCounter of 0, sent when an item is selected, only clears the area.
                 If mID > 0 Then
                     Dim mFont As New Font("MS UI Gothic", 14)
                     Calc.FillShade(g, DrawBackRct.Location, DrawBackRct.Size, Color.Black, 50)
@@ -267,7 +267,7 @@ Public Class MapDetailPanel
                             Dim hInfo As StatBlock3 = GameData.Index.GetJob(PiInfo.Slot2)
                             Dim gStr As String = "", jSize As Size
 
-                            ' ID 100 uses the player portrait. Other IDs use the note of their
+                            ' idCounter 100 uses the player portrait. Other IDs use the note of their
                             ' job header.
                             If mID = 100 Then gStr = "プレイヤー" Else gStr = hInfo.ImageKey
                             jSize = GameData.Images.GetImageSize("縮小" & gStr)
@@ -291,7 +291,7 @@ Public Class MapDetailPanel
                             Dim ArmorID As Integer
                             For i = 0 To 3
                                 ArmorID = GameData.Progress.GetResourceValue(mID, CType(i, PartyRoster.ResourceKind))
-                                ' A non-positive ID marks a slot that cannot be equipped. If
+                                ' A non-positive idCounter marks a slot that cannot be equipped. If
                                 ' the slot is allowed but nothing is equipped, the entry stays
                                 ' Nothing and only the title is drawn.
                                 If 0 < ArmorID Then
@@ -328,7 +328,7 @@ Public Class MapDetailPanel
                                 End If
                             Next
                         Case "船"
-                            Dim ustr As String = GameData.CurrentVoyage.GetCityName(mID) & "東"
+                            Dim ustr As String = GameData.CurrentVoyage.GetShipTypeName(mID) & "東"
                             Dim jSize As Size = GameData.Images.GetImageSize(ustr)
                             ' The ship image is centred in the area by its own size.
                             g.DrawImage(GameData.Images.GetImage(ustr), DrawBackRct.Left + (DrawBackRct.Width - jSize.Width) \ 2, DrawBackRct.Top + (DrawBackRct.Height - jSize.Height) \ 2, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)

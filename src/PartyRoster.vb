@@ -138,12 +138,12 @@ Public Class PartyRoster
         Dim m As Integer
         Call Me.ClearAll()
         '-船長情報
-        Me.captain = New StatBlock(GameData.Text.CurrentIslandName, strs(0))
+        Me.captain = New StatBlock(GameData.Text.PlayerName, strs(0))
         '-船長の経験値
-        Me.captainEntry = New CrewEntry(GameData.Text.CurrentIslandName, strs(1))
+        Me.captainEntry = New CrewEntry(GameData.Text.PlayerName, strs(1))
         '-船長の習得スキル
-        Me.captainSkills(0) = New Counter(GameData.Text.CurrentIslandName, CInt(strs(2)), "")
-        Me.captainSkills(1) = New Counter(GameData.Text.CurrentIslandName, CInt(strs(3)), "")
+        Me.captainSkills(0) = New Counter(GameData.Text.PlayerName, CInt(strs(2)), "")
+        Me.captainSkills(1) = New Counter(GameData.Text.PlayerName, CInt(strs(3)), "")
         '-船員情報
         strBy = strs(4).Split(":"c)
         For i = 0 To strBy.Length - 1
@@ -288,7 +288,7 @@ Public Class PartyRoster
         '-船長情報
         cls = New Row(13)
         Dim e As StatBlock = Me.captain
-        cls.SetCell(0, GameData.Text.CurrentIslandName)
+        cls.SetCell(0, GameData.Text.PlayerName)
         cls.SetCell(1, GameData.Index.GetJob(e.Slot2).Name)
         cls.SetCell(2, "男")
         cls.SetCell(3, "0")
@@ -456,7 +456,7 @@ Public Class PartyRoster
     Public Function GetBaseName(ByVal num As Integer) As String
         Dim rtn As String = ""
         If num = 100 Then
-            rtn = GameData.Text.CurrentIslandName
+            rtn = GameData.Text.PlayerName
         Else
             Dim rsv As IslandRecord = GameData.Index.GetCrewProfile(num)
             rtn = rsv.Name
@@ -902,7 +902,7 @@ Public Class PartyRoster
                             cls.SetCell(0, 0)
                             cls.SetCell(1, skr.Name)
                             cls.SetCell(2, skr.Cost)
-                            If GameData.Player.GetGold() < skr.Cost Then
+                            If GameData.Player.GetSecretBooks() < skr.Cost Then
                                 cls.SetColor(2, "ff0000")
                             End If
                             cls.SetCell(3, Me.DescribeSkill(skn))
@@ -921,7 +921,7 @@ Public Class PartyRoster
                     cls.SetCell(0, 0)
                     cls.SetCell(1, slw4.Name)
                     cls.SetCell(2, slw4.Cost)
-                    If slw4.Cost > GameData.Player.GetGold() Then
+                    If slw4.Cost > GameData.Player.GetSecretBooks() Then
                         cls.SetColor(2, "ff0000")
                     End If
                     cls.SetCell(3, Me.DescribeSkill(slw4))
@@ -978,7 +978,7 @@ Public Class PartyRoster
                     cls.SetCell(0, 0)
                     cls.SetCell(1, Me.GetPerkName(t))
                     cls.SetCell(2, Me.GetPerkCost(t))
-                    If GameData.Player.GetGold() < Me.GetPerkCost(t) Then
+                    If GameData.Player.GetSecretBooks() < Me.GetPerkCost(t) Then
                         cls.SetColor(2, "ff0000")
                     End If
                     cls.SetCell(3, Me.GetPerkDescription(t))
@@ -992,7 +992,7 @@ Public Class PartyRoster
             .SetCell(0, 0)
             .SetCell(1, "")
             .SetCell(2, 1)
-            If GameData.Player.GetGold() = 0 Then
+            If GameData.Player.GetSecretBooks() = 0 Then
                 .SetColor(2, "ff0000")
             End If
             .SetCell(3, "")
@@ -1500,7 +1500,7 @@ Public Class PartyRoster
                                         message = message & dsc.Name & "を探す依頼を請けています"
                                     End If
                                 End If
-                            Case GameState.QuestKind.Idle
+                            Case GameState.QuestKind.Payment
                                 message = nuu.Value & "エニス払うなら仲間になるそうです"
                                 value = nuu.Value
                                 If nuu.Value <= GameData.Text.Money Then
@@ -1512,7 +1512,7 @@ Public Class PartyRoster
                             Case GameState.QuestKind.MonsterHunt
                                 utu = GameData.Index.GetSeaMonster(nuu.Value)
                                 value = utu.Id
-                                If GameData.Text.HasActiveEntry(questKind, charaID, utu.Id) = True Then
+                                If GameData.Text.HasCompletedEntry(questKind, charaID, utu.Id) = True Then
                                     canAccept = False
                                     message = utu.Name & "を倒したことを報告しました"
                                     Call Me.SetInParty(charaID)
@@ -1524,10 +1524,10 @@ Public Class PartyRoster
                                         message = utu.Name & "を倒す依頼を請けています"
                                     End If
                                 End If
-                            Case GameState.QuestKind.Subjugation
+                            Case GameState.QuestKind.PirateHunt
                                 lrs = GameData.Index.GetPirateShip(nuu.Value)
                                 value = lrs.Id
-                                If GameData.Text.HasActiveEntry(questKind, charaID, lrs.Id) = True Then
+                                If GameData.Text.HasCompletedEntry(questKind, charaID, lrs.Id) = True Then
                                     canAccept = False
                                     message = lrs.Name & "を倒したことを報告しました"
                                     Call Me.SetInParty(charaID)
@@ -1635,7 +1635,7 @@ Public Class PartyRoster
         cls = New Row(10)
         Dim fra As StatBlock = Me.captain
         cls.SetCell(0, 0)
-        cls.SetCell(1, GameData.Text.CurrentIslandName)
+        cls.SetCell(1, GameData.Text.PlayerName)
         cls.SetCell(2, fra.Slot15)
         cls.SetCell(3, fra.Slot5)
         cls.SetCell(4, fra.Slot6)
@@ -1655,7 +1655,7 @@ Public Class PartyRoster
                 b = False
                 If mune = True AndAlso .Joined = True Then
                     b = True
-                ElseIf mune = False AndAlso GameData.Text.IsTargetOpen(.CrewId) Then
+                ElseIf mune = False AndAlso GameData.Text.HasEntryFromSource(.CrewId) Then
                     b = True
                 End If
                 If b = True Then
@@ -1687,7 +1687,7 @@ Public Class PartyRoster
         Dim rtn As New ArrayList
         Dim cls As Row
         cls = New Row(2)
-        cls.SetCell(0, GameData.Text.CurrentIslandName)
+        cls.SetCell(0, GameData.Text.PlayerName)
         cls.SetCell(1, Me.GetSailorDisplayName(100))
         cls.SetCell(2, 100)
         rtn.Add(cls)
@@ -1723,7 +1723,7 @@ Public Class PartyRoster
             riu = GameData.Index.GetJob(Me.captain.Slot2)
             cls = New Row(13)
             cls.SetCell(0, 0)
-            cls.SetCell(1, GameData.Text.CurrentIslandName)
+            cls.SetCell(1, GameData.Text.PlayerName)
             cls.SetCell(2, riu.Name)
             cls.SetCell(3, "")
             cls.SetCell(4, "")
@@ -1902,7 +1902,7 @@ Public Class PartyRoster
                             n = 99 - Me.captain.Slot15
                         End If
                         Me.captain.Slot15 += n
-                        rtn = GameData.Text.CurrentIslandName & "はLv" & Me.captain.Slot15 & "になった"
+                        rtn = GameData.Text.PlayerName & "はLv" & Me.captain.Slot15 & "になった"
                         '-上昇値
                         Dim coz(5) As Integer
                         Dim sousyoumae(5) As Integer
@@ -2152,9 +2152,9 @@ Public Class PartyRoster
         Dim high As Integer
         Dim race As StatBlock3
         For i = 0 To 1
-            Me.captainSkills(i) = New Counter(GameData.Text.CurrentIslandName, 0, "")
+            Me.captainSkills(i) = New Counter(GameData.Text.PlayerName, 0, "")
         Next
-        Me.captain = New StatBlock(GameData.Text.CurrentIslandName)
+        Me.captain = New StatBlock(GameData.Text.PlayerName)
         With Me.captain
             .Slot1 = 100
             .Slot2 = raceId

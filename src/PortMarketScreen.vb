@@ -228,11 +228,11 @@ Partial Public Class PortMarketScreen
         Dim ItemList As ArrayList
         ' SellItem always holds the current cargo in both modes, because cStockWrite and CopyClick
         ' count cargo kinds and amounts from it.
-        Me.SellItem = GameData.CurrentVoyage.GetTroopRows(True)
+        Me.SellItem = GameData.CurrentVoyage.GetCargoRows(True)
         ' Kobai True means sell mode, where the sliders list cargo from dsn(False). Otherwise they
         ' list the town's goods, and bArrow keeps each slot's item id for buying.
         If Me.Kobai Then
-            ItemList = GameData.CurrentVoyage.GetTroopRows(False)
+            ItemList = GameData.CurrentVoyage.GetCargoRows(False)
             Me.cAllSell.Visible = True
         Else
             ItemList = GameData.Master.GetIslandGoodRows(GameData.Text.CurrentIsland)
@@ -353,7 +353,7 @@ Partial Public Class PortMarketScreen
                         Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(i))
                         MonChange += (CItem.BasePrice * Me.cAddItem(i).Value)
 
-                        GameData.CurrentVoyage.AddTroops(Me.bArrow(i), Me.cAddItem(i).Value)
+                        GameData.CurrentVoyage.AddCargo(Me.bArrow(i), Me.cAddItem(i).Value)
                         GameData.Master.RemoveStock(Me.bArrow(i), Me.cAddItem(i).Value)
 
                         ' CItem.Attack picks the stat group and must lie in 0 to 5, the bounds of
@@ -367,11 +367,11 @@ Partial Public Class PortMarketScreen
             '売却 ********************************************************************************
             Dim YY As Integer = 0
             ' Slider YY is paired with row YY of the list cShow gave the sliders, dsn(False).
-            For Each mData As Row In GameData.CurrentVoyage.GetTroopRows(False)
+            For Each mData As Row In GameData.CurrentVoyage.GetCargoRows(False)
                 If Me.cAddItem(YY).Value > 0 Then
                     MonChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(YY).Value)
 
-                    GameData.CurrentVoyage.RemoveTroops(mData.Cell(0), Me.cAddItem(YY).Value)
+                    GameData.CurrentVoyage.RemoveCargo(mData.Cell(0), Me.cAddItem(YY).Value)
                     GameData.Master.AddSoldAmount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
 
                     Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(mData.Cell(0))
@@ -491,7 +491,7 @@ Partial Public Class PortMarketScreen
         GameData.DrawVoyageReport(Me.Disp)
     End Sub
     Private Sub cStockWrite()
-        Dim Mana As Integer = GameData.CurrentVoyage.CalculateProduction
+        Dim Mana As Integer = GameData.CurrentVoyage.CalculateCargoCapacity
         Dim mNum As Integer = 0
         Dim mKanwa As Integer = 0
         Dim mSum As Integer = Me.SellItem.Count
@@ -613,7 +613,7 @@ Partial Public Class PortMarketScreen
     End Sub
     Private Sub CopyClick(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim Index As Integer = CType(sender, PictureBox).Tag
-        Dim Mana As Integer = GameData.CurrentVoyage.CalculateProduction
+        Dim Mana As Integer = GameData.CurrentVoyage.CalculateCargoCapacity
         Dim mSum As Integer = Me.SellItem.Count
         Dim mNum As Integer = 0
         Dim mKanwa As Integer = 0

@@ -3,75 +3,75 @@
 ''' </summary>
 Public Class QuestEntry
 
-    Private gtnCounter As Counter
-    Private gtoCounter As Counter
-    Private gtsCounter As Counter
-    Private gtpCounter As Counter
-    Private gtqCounter As Counter
-    Private gtrCounter As Counter
+    Private idCounter As Counter
+    Private kindCounter As Counter
+    Private sourceIdCounter As Counter
+    Private targetIdCounter As Counter
+    Private acceptedTurnCounter As Counter
+    Private completedTurnCounter As Counter
 
     ''' <summary>依頼番号</summary>
-    Public Property gtn As Integer
+    Public Property Id As Integer
         Get
-            Return gtnCounter.GetValue()
+            Return idCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gtnCounter.SetValue(value)
+            idCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>依頼の種類</summary>
-    Public Property gto As GameState.QuestKind
+    Public Property Kind As GameState.QuestKind
         Get
-            Return gtoCounter.GetValue()
+            Return kindCounter.GetValue()
         End Get
         Set(ByVal value As GameState.QuestKind)
-            gtoCounter.SetValue(value)
+            kindCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>対象</summary>
-    Public Property gts As Integer
+    Public Property SourceId As Integer
         Get
-            Return gtsCounter.GetValue()
+            Return sourceIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gtsCounter.SetValue(value)
+            sourceIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>場所</summary>
-    Public Property gtp As Integer
+    Public Property TargetId As Integer
         Get
-            Return gtpCounter.GetValue()
+            Return targetIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gtpCounter.SetValue(value)
+            targetIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>受けたターン</summary>
-    Public Property gtq As Integer
+    Public Property AcceptedTurn As Integer
         Get
-            Return gtqCounter.GetValue()
+            Return acceptedTurnCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gtqCounter.SetValue(value)
+            acceptedTurnCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>終えたターン（0 = 進行中）</summary>
-    Public Property gtr As Integer
+    Public Property CompletedTurn As Integer
         Get
-            Return gtrCounter.GetValue()
+            Return completedTurnCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            gtrCounter.SetValue(value)
+            completedTurnCounter.SetValue(value)
         End Set
     End Property
 
     Private Sub CreateCounters(ByVal key As String)
-        gtnCounter = New Counter(key, 0, "")
-        gtoCounter = New Counter(key, 0, "")
-        gtsCounter = New Counter(key, 0, "")
-        gtpCounter = New Counter(key, 0, "")
-        gtqCounter = New Counter(key, 0, "")
-        gtrCounter = New Counter(key, 0, "")
+        idCounter = New Counter(key, 0, "")
+        kindCounter = New Counter(key, 0, "")
+        sourceIdCounter = New Counter(key, 0, "")
+        targetIdCounter = New Counter(key, 0, "")
+        acceptedTurnCounter = New Counter(key, 0, "")
+        completedTurnCounter = New Counter(key, 0, "")
     End Sub
 
     Public Sub New(ByVal key As String)
@@ -82,23 +82,23 @@ Public Class QuestEntry
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)
-        gtnCounter.SetValue(CInt(values(0)))
-        gtoCounter.SetValue(CInt(values(1)))
-        gtsCounter.SetValue(CInt(values(2)))
-        gtpCounter.SetValue(CInt(values(3)))
-        gtqCounter.SetValue(CInt(values(4)))
-        gtrCounter.SetValue(CInt(values(5)))
+        idCounter.SetValue(CInt(values(0)))
+        kindCounter.SetValue(CInt(values(1)))
+        sourceIdCounter.SetValue(CInt(values(2)))
+        targetIdCounter.SetValue(CInt(values(3)))
+        acceptedTurnCounter.SetValue(CInt(values(4)))
+        completedTurnCounter.SetValue(CInt(values(5)))
     End Sub
 
     ''' <summary>保存用の文字列</summary>
-    Public Function eyi() As String
+    Public Function Serialize() As String
         Dim values(5) As String
-        values(0) = CStr(gtnCounter.GetValue())
-        values(1) = CStr(gtoCounter.GetValue())
-        values(2) = CStr(gtsCounter.GetValue())
-        values(3) = CStr(gtpCounter.GetValue())
-        values(4) = CStr(gtqCounter.GetValue())
-        values(5) = CStr(gtrCounter.GetValue())
+        values(0) = CStr(idCounter.GetValue())
+        values(1) = CStr(kindCounter.GetValue())
+        values(2) = CStr(sourceIdCounter.GetValue())
+        values(3) = CStr(targetIdCounter.GetValue())
+        values(4) = CStr(acceptedTurnCounter.GetValue())
+        values(5) = CStr(completedTurnCounter.GetValue())
         Return String.Join(";", values)
     End Function
 End Class

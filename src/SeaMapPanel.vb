@@ -30,21 +30,21 @@ Partial Public Class SeaMapPanel
 
         ShowAllIsland = flgAutoSave
 
-        data = GameData.CurrentVoyage.GetConfig()
+        data = GameData.CurrentVoyage.GetShipStats()
         If ShowAllIsland Then
             ' MeetingID still holds the request chosen in cCMD_Pressed. SailingView zeroes it, so
             ' this must run before SailingView.
             GameData.Text.CompleteEntry(MeetingID)
             data.InjuredCrew = 0
-            GameData.CurrentVoyage.SetConfig(data)
-            GameData.CurrentVoyage.RecalculateLimit()
+            GameData.CurrentVoyage.SetShipStats(data)
+            GameData.CurrentVoyage.RefillShots()
         ElseIf data.Durability = 0 Then
-            GameData.CurrentVoyage.ResetConfig()
-            GameData.CurrentVoyage.ClearTroops()
+            GameData.CurrentVoyage.ResetShipStats()
+            GameData.CurrentVoyage.ClearCargo()
         Else
             data.InjuredCrew = 0
-            GameData.CurrentVoyage.SetConfig(data)
-            GameData.CurrentVoyage.RecalculateLimit()
+            GameData.CurrentVoyage.SetShipStats(data)
+            GameData.CurrentVoyage.RefillShots()
         End If
         ' The turn advances before the limit checks, so the turn just reached is the one tested.
         GameData.Text.AdvanceTurns(1)
@@ -80,7 +80,7 @@ Partial Public Class SeaMapPanel
     End Sub
     Private Sub SetShowCMDList()
         Dim data As PlayerStats
-        data = GameData.CurrentVoyage.GetConfig()
+        data = GameData.CurrentVoyage.GetShipStats()
         ' With no current island (SkillId = 0), both port commands are disabled.
         If data.ShipTypeId = 0 Then
             Port(0).Active = False
@@ -170,7 +170,7 @@ Partial Public Class SeaMapPanel
                 Using g As Graphics = Graphics.FromImage(Disp.Image)
                     g.DrawImage(GameData.Images.GetImage("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
 
-                    SosikiPos = GameData.CurrentVoyage.GetTroopRows(True)
+                    SosikiPos = GameData.CurrentVoyage.GetCargoRows(True)
                     If SosikiPos.Count > 0 Then
                         Dim i As Integer
                         Dim fnt As Font
@@ -327,7 +327,7 @@ Partial Public Class SeaMapPanel
                 fnt = New Font("MS UI Gothic", 14)
 
                 Dim DH As PlayerStats
-                DH = GameData.CurrentVoyage.GetConfig()
+                DH = GameData.CurrentVoyage.GetShipStats()
 
                 '速度計算
                 Dim PorokSoku As Integer
@@ -446,22 +446,22 @@ Partial Public Class SeaMapPanel
             Dim HitID As GameState.QuestKind
             Dim Dispose As Boolean
 
-            ' MeetingID is set by cList_GridChanged. cCMD is only active when a row with an ID was
+            ' MeetingID is set by cList_GridChanged. cCMD is only active when a row with an idCounter was
             ' selected.
             HitID = GameData.Text.GetEntryKind(MeetingID)
             Dispose = True
             ShowAllIsland = False
-            GameData.CurrentVoyage.RecalculateLimit()
+            GameData.CurrentVoyage.RefillShots()
 
             Select Case HitID
                 Case GameState.QuestKind.MonsterHunt
-                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryLocation(MeetingID))
-                Case GameState.QuestKind.Subjugation
-                    RaiseEvent PirateEncountered(GameData.Text.GetEntryLocation(MeetingID))
-                Case GameState.QuestKind.GuildSubjugation
-                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryLocation(MeetingID))
+                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
+                Case GameState.QuestKind.PirateHunt
+                    RaiseEvent PirateEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
                 Case GameState.QuestKind.GuildMonsterHunt
-                    RaiseEvent PirateEncountered(GameData.Text.GetEntryLocation(MeetingID))
+                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
+                Case GameState.QuestKind.GuildPirateHunt
+                    RaiseEvent PirateEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
             End Select
             If Dispose Then Exit Sub
             GameData.Text.CompleteEntry(MeetingID)

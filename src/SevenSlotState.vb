@@ -161,7 +161,7 @@ Partial Public Class SevenSlotState
     End Function
     ''' <summary>
     ''' Needs seven numeric entries; fewer throw and extra ones are ignored. The counters are
-    ''' created with "ID" plus the first entry before being overwritten.
+    ''' created with "idCounter" plus the first entry before being overwritten.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
         Dim 保存データ As String = 内容

@@ -58,8 +58,8 @@ Public Class ShipyardPanel2
 #End Region
 
     Private Sub lsshow()
-        cList.SetItems(GameData.Table.GetColumns("造船所"), GameData.CurrentVoyage.GetUnitRows(GameData.Text.CurrentIsland))
-        cGunList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetRegions())
+        cList.SetItems(GameData.Table.GetColumns("造船所"), GameData.CurrentVoyage.GetShipyardRows(GameData.Text.CurrentIsland))
+        cGunList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetCannonRows())
         ' The gun list stays hidden until a ship is chosen in clList3.
         cGunList.Visible = False
     End Sub
@@ -412,7 +412,7 @@ Public Class ShipyardPanel2
         Dim BP As ProfileRecord = GameData.Index.GetShipType(portList)
         havepage = 0
         pnum = BP.Price
-        Dim sellValue As Integer = GameData.CurrentVoyage.CalculateUpkeep()
+        Dim sellValue As Integer = GameData.CurrentVoyage.CalculateTradeInValue()
         ' Room usage is the four slider counts plus one room for each checked special room. It is
         ' compared against the ship's room capacity, MaxRooms.
         havepage = havepage + csFood.Value
@@ -494,7 +494,7 @@ Public Class ShipyardPanel2
         Dim sPort, gvalue, gnum, gunpage As Integer
         Dim BestPort As ProfileRecord = GameData.Index.GetShipType(portList)
         sPort = BestPort.Price
-        Dim sellValue As Integer = GameData.CurrentVoyage.CalculateUpkeep()
+        Dim sellValue As Integer = GameData.CurrentVoyage.CalculateTradeInValue()
         gvalue = 0
         gnum = 0
         gunpage = cGunList.SelectedRow
@@ -522,7 +522,7 @@ Public Class ShipyardPanel2
 
         GameData.Text.SubtractMoney(sPort)
 
-        sp = GameData.CurrentVoyage.GetConfig()
+        sp = GameData.CurrentVoyage.GetShipStats()
 
         Dim rli As Integer
         With sp
@@ -557,13 +557,13 @@ Public Class ShipyardPanel2
 
             ' Cargo above the new cargo capacity (CargoPerRoom per cargo room) is passed to
             ' reliefAPPLY. For example, 450 held with 3 rooms of 100 gives 150.
-            If (GameData.CurrentVoyage.TotalTroops() > BuySp.CargoPerRoom * .CargoRooms) Then
-                rli = GameData.CurrentVoyage.TotalTroops() - BuySp.CargoPerRoom * .CargoRooms
-                GameData.CurrentVoyage.ConsumeTroops(rli)
+            If (GameData.CurrentVoyage.TotalCargo() > BuySp.CargoPerRoom * .CargoRooms) Then
+                rli = GameData.CurrentVoyage.TotalCargo() - BuySp.CargoPerRoom * .CargoRooms
+                GameData.CurrentVoyage.DiscardCargo(rli)
             End If
         End With
 
-        GameData.CurrentVoyage.SetConfig(sp)
+        GameData.CurrentVoyage.SetShipStats(sp)
 
         ' This reset is the same as the one in licCheck, except that it always runs. Only the
         ' cargo, shell and gun sliders are set back to 0; food and sailor keep their values.

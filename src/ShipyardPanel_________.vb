@@ -59,7 +59,7 @@ Partial Public Class ShipyardPanel
             Dim values() As String = New String(labels.Length - 1) {}
             values(0) = ship.Durability & "/" & shipType.MaxDurability
             If ship.CannonId > 0 Then
-                values(1) = GameData.CurrentVoyage.GetRegionName(ship.CannonId) & " " & ship.Cannons & "門"
+                values(1) = GameData.CurrentVoyage.GetCannonName(ship.CannonId) & " " & ship.Cannons & "門"
             Else
                 values(1) = "大砲なし"
             End If
@@ -110,7 +110,7 @@ Partial Public Class ShipyardPanel
         Dim rows As New ArrayList
 
         Dim current As PlayerStats
-        current = GameData.CurrentVoyage.GetConfig()
+        current = GameData.CurrentVoyage.GetShipStats()
         If current.ShipTypeId > 0 Then
             Dim shipType As ProfileRecord
             shipType = GameData.Index.GetShipType(current.ShipTypeId)
@@ -145,7 +145,7 @@ Partial Public Class ShipyardPanel
             End If
 
             used += stats.CargoRooms
-            If stats.CargoRooms > 0 AndAlso shipType.CargoPerRoom * current.CargoRooms - GameData.CurrentVoyage.TotalTroops() >= shipType.CargoPerRoom Then
+            If stats.CargoRooms > 0 AndAlso shipType.CargoPerRoom * current.CargoRooms - GameData.CurrentVoyage.TotalCargo() >= shipType.CargoPerRoom Then
                 canRemove(2) = True
             End If
 
@@ -276,7 +276,7 @@ Partial Public Class ShipyardPanel
             cList.Visible = True
 
 
-            cSubList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetRegions())
+            cSubList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetCannonRows())
             cSubList.Visible = False
 
         Else
@@ -419,7 +419,7 @@ Partial Public Class ShipyardPanel
         BuildWorkList()
 
         '船の情報を取得　→　ステータス　＆　建設手段の表示
-        ship = GameData.CurrentVoyage.GetConfig()
+        ship = GameData.CurrentVoyage.GetShipStats()
         If ship.ShipTypeId > 0 Then
             'ステータスを表示
             DrawStatus(0)
@@ -481,7 +481,7 @@ Partial Public Class ShipyardPanel
                 Case 1
                     'IDが１のもの
                     '改修ドック
-                    Dim current As PlayerStats = GameData.CurrentVoyage.GetConfig()
+                    Dim current As PlayerStats = GameData.CurrentVoyage.GetShipStats()
                     With current
                         '工事に基づく費用を保管
                         Select Case shipType.SizeClass
@@ -619,7 +619,7 @@ Partial Public Class ShipyardPanel
     '作成実行
     Private Sub cCMD_Pressed() Handles cCMD.Clicked
         If selectedWork = 0 Then Exit Sub
-        Dim current As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim current As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim shipType As ProfileRecord = GameData.Index.GetShipType(current.ShipTypeId)
         Dim cost As Integer = 0
         Dim count As Integer = csNum.Value
@@ -701,7 +701,7 @@ Partial Public Class ShipyardPanel
         ElseIf cost < 0 Then
             GameData.Text.AddMoney(-cost)
         End If
-        GameData.CurrentVoyage.SetConfig(current)
+        GameData.CurrentVoyage.SetShipStats(current)
 
         '表示を戻す
         selectedWork = 0

@@ -143,7 +143,7 @@ Public Class SixSlotState
         Return 結果値
     End Function
     ''' <summary>
-    ''' The counters are created with "ID" plus the fourth entry, not the first. Needs six numeric
+    ''' The counters are created with "idCounter" plus the fourth entry, not the first. Needs six numeric
     ''' entries, and extra ones are ignored.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)

@@ -142,7 +142,7 @@ Partial Public Class SixSlotStore
         Return 結果値
     End Function
     ''' <summary>
-    ''' The counters are created with "ID" plus the third entry before being overwritten. Needs six
+    ''' The counters are created with "idCounter" plus the third entry before being overwritten. Needs six
     ''' numeric entries, and extra ones are ignored.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)

@@ -6,52 +6,52 @@ Public Class Squad
     ''' Holds the units of each group, the troop slots and the player stats. Load and
     ''' InitializeSquad clear all three and rebuild them from scratch.
     ''' </summary>
-    Private unitList As New Collection '//見聞録　冒険者
+    Private shipyardShips As New Collection '//見聞録　冒険者
     ''' <summary>
-    ''' Keyed by "ID" plus the troop id, so there is one slot per id. Adding a second slot with the
-    ''' same key throws, and RemoveTroops and ConsumeTroops delete slots by this key.
+    ''' Keyed by "idCounter" plus the troop id, so there is one slot per id. Adding a second slot with the
+    ''' same key throws, and RemoveCargo and DiscardCargo delete slots by this key.
     ''' </summary>
-    Private troopList As New Collection '//見聞録　所持品の保存
+    Private cargoList As New Collection '//見聞録　所持品の保存
 
-    Private config As PlayerStats '//見聞録　クエストデータ
+    Private shipStats As PlayerStats '//見聞録　クエストデータ
 
     Private Sub ClearAll()
-        Me.unitList.Clear()
-        Me.troopList.Clear()
-        Me.config = Nothing
+        Me.shipyardShips.Clear()
+        Me.cargoList.Clear()
+        Me.shipStats = Nothing
     End Sub
 
     ''' <remarks>クエストデータをコンフィグからロード</remarks>
-    Public Sub Load(ByVal cmd As String)
+    Public Sub Load(ByVal data As String)
         ' The text layout is stats "/" units "/" troops, with the entries inside each part
         ' separated by ":". The first two parts are required, and the troop part may be absent.
-        Dim ary() As String = cmd.Split("/"c)
-        Dim ary2() As String
+        Dim parts() As String = data.Split("/"c)
+        Dim entries() As String
         ' Cleared first so that a load replaces the current state instead of adding to it.
         Me.ClearAll()
         'クエストデータの生成
-        Me.config = New PlayerStats("王国見聞録", ary(0))
+        Me.shipStats = New PlayerStats("王国見聞録", parts(0))
 
         '冒険者データの生成
-        ary2 = ary(1).Split(":"c)
-        For i As Integer = 0 To ary2.Length - 1
+        entries = parts(1).Split(":"c)
+        For i As Integer = 0 To entries.Length - 1
             ' Empty entries, such as those from an empty unit part, are skipped rather than
             ' parsed.
-            If ary2(i) <> "" Then
-                Dim k As New UnitSlot("", ary2(i))
-                Me.unitList.Add(k)
+            If entries(i) <> "" Then
+                Dim ship As New UnitSlot("", entries(i))
+                Me.shipyardShips.Add(ship)
             End If
         Next
 
         '備品データの生成
-        If ary.Length >= 3 Then
-            ary2 = ary(2).Split(":"c)
-            For i As Integer = 0 To ary2.Length - 1
-                If ary2(i) <> "" Then
-                    Dim c As New SquadSlot("", ary2(i))
+        If parts.Length >= 3 Then
+            entries = parts(2).Split(":"c)
+            For i As Integer = 0 To entries.Length - 1
+                If entries(i) <> "" Then
+                    Dim cargo As New SquadSlot("", entries(i))
                     ' If a troop id appears twice in the text, this Add throws on the duplicate
                     ' key.
-                    Me.troopList.Add(c, "ID" & c.TroopId)
+                    Me.cargoList.Add(cargo, "ID" & cargo.GoodsId)
                 End If
             Next
         End If
@@ -62,22 +62,22 @@ Public Class Squad
     ''' when a part has no entries.
     ''' </summary>
     Public Function Serialize() As String
-        Dim ary(2) As String
-        ary(0) = Me.config.Serialize
-        For Each k As UnitSlot In Me.unitList
-            ary(1) += k.Serialize & ":"
+        Dim parts(2) As String
+        parts(0) = Me.shipStats.Serialize
+        For Each ship As UnitSlot In Me.shipyardShips
+            parts(1) += ship.Serialize & ":"
         Next
 
         ' The loop leaves a ":" after every entry, the last one included; for example, units a and
         ' b give "a:b:" before this step.
-        ary(1) = Calc.TrimLastChar(ary(1))
+        parts(1) = Calc.TrimLastChar(parts(1))
 
-        For Each c As SquadSlot In Me.troopList
-            ary(2) += c.Serialize & ":"
+        For Each cargo As SquadSlot In Me.cargoList
+            parts(2) += cargo.Serialize & ":"
         Next
-        ary(2) = Calc.TrimLastChar(ary(2))
+        parts(2) = Calc.TrimLastChar(parts(2))
 
-        Dim str As String = String.Join("/", ary)
+        Dim str As String = String.Join("/", parts)
         Return str
     End Function
 
@@ -86,36 +86,36 @@ Public Class Squad
     ''' numbering: MaxCannons comes before RequiredCrew, Speed before Handling, CrewPerRoom before FoodPerRoom, and
     ''' Id is last.
     ''' </summary>
-    Public Function BuildCityList() As ArrayList
-        Dim l As New ArrayList
-        Dim hosList As Collection = GameData.Index.GetShipTypes
-        For Each hos As ProfileRecord In hosList
-            With hos '//冒険者の宿
-                Dim c As New Row(12)
-                c.SetCell(0, .Name)
-                c.SetCell(1, .Price)
-                c.SetCell(2, .MaxDurability)
-                c.SetCell(3, .MaxCannons)
-                c.SetCell(4, .RequiredCrew)
-                c.SetCell(5, .Speed)
-                c.SetCell(6, .Handling)
-                c.SetCell(7, .MaxRooms)
-                c.SetCell(8, .CrewPerRoom)
-                c.SetCell(9, .FoodPerRoom)
-                c.SetCell(10, .CargoPerRoom)
-                c.SetCell(11, .ShotsPerRoom)
-                c.SetCell(12, .Id)
+    Public Function BuildShipTypeRows() As ArrayList
+        Dim rows As New ArrayList
+        Dim shipTypes As Collection = GameData.Index.GetShipTypes
+        For Each shipType As ProfileRecord In shipTypes
+            With shipType '//冒険者の宿
+                Dim row As New Row(12)
+                row.SetCell(0, .Name)
+                row.SetCell(1, .Price)
+                row.SetCell(2, .MaxDurability)
+                row.SetCell(3, .MaxCannons)
+                row.SetCell(4, .RequiredCrew)
+                row.SetCell(5, .Speed)
+                row.SetCell(6, .Handling)
+                row.SetCell(7, .MaxRooms)
+                row.SetCell(8, .CrewPerRoom)
+                row.SetCell(9, .FoodPerRoom)
+                row.SetCell(10, .CargoPerRoom)
+                row.SetCell(11, .ShotsPerRoom)
+                row.SetCell(12, .Id)
 
-                l.Add(c)
+                rows.Add(row)
             End With
         Next
-        Return l
+        Return rows
     End Function
 
     ''' <summary>
     ''' 備品リスト
     ''' </summary>
-    Public Function BuildBuildingRows() As ArrayList
+    Public Function BuildCrewRoleRows() As ArrayList
         Dim list As New ArrayList
         ' Roles 1 to 7 are always listed. Roles 8, 9 and 10 follow only when HasGalley, HasMaterialRoom and
         ' HasInfirmary are set, in that order. Column 0 is always 0 and column 4 holds the role number.
@@ -130,7 +130,7 @@ Public Class Squad
             list.Add(c)
         Next
 
-        With Me.config
+        With Me.shipStats
             If .HasGalley Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
@@ -167,262 +167,262 @@ Public Class Squad
     ''' <summary>
     ''' 所持金
     ''' </summary>
-    Public Function GetTroopRows(Optional ByVal e As Boolean = False) As ArrayList
+    Public Function GetCargoRows(Optional ByVal includeLocalGoods As Boolean = False) As ArrayList
         ' With e False, only troops whose location differs from the current one are listed; with e
         ' True, every slot is listed. The price column is always for the current location.
-        Dim n As New ArrayList
-        For Each c As SquadSlot In Me.troopList
-            With c
-                Dim flg As Boolean = False
-                If e = False Then
-                    If GameData.Master.GetProducingIsland(.TroopId) <> GameData.Text.CurrentIsland Then
-                        flg = True
+        Dim rows As New ArrayList
+        For Each cargo As SquadSlot In Me.cargoList
+            With cargo
+                Dim listed As Boolean = False
+                If includeLocalGoods = False Then
+                    If GameData.Master.GetProducingIsland(.GoodsId) <> GameData.Text.CurrentIsland Then
+                        listed = True
                     End If
                 Else
-                    flg = True
+                    listed = True
                 End If
-                If flg Then
-                    Dim l As New Row(2)
-                    l.SetCell(0, .TroopId)
-                    l.SetCell(1, .Amount)
-                    l.SetCell(2, GameData.Master.GetSalePrice(.TroopId, GameData.Text.CurrentIsland))
-                    n.Add(l)
+                If listed Then
+                    Dim row As New Row(2)
+                    row.SetCell(0, .GoodsId)
+                    row.SetCell(1, .Amount)
+                    row.SetCell(2, GameData.Master.GetSalePrice(.GoodsId, GameData.Text.CurrentIsland))
+                    rows.Add(row)
                 End If
             End With
         Next
-        Return n
+        Return rows
     End Function
 
-    Public Sub AddTroops(ByVal id As Integer, ByVal su As Integer)
+    Public Sub AddCargo(ByVal goodsId As Integer, ByVal amount As Integer)
         ' Adds to the existing slot for the id if there is one, so the list never holds two slots
         ' for one id.
-        Dim flg As Boolean = False
-        For Each c As SquadSlot In Me.troopList
-            With c
-                If .TroopId = id Then
-                    .Amount += su
-                    flg = True
+        Dim found As Boolean = False
+        For Each cargo As SquadSlot In Me.cargoList
+            With cargo
+                If .GoodsId = goodsId Then
+                    .Amount += amount
+                    found = True
                     Exit For
                 End If
             End With
         Next
-        If flg = False Then
-            Dim col As New SquadSlot("ID" & id)
-            With col
-                .TroopId = id
-                .Amount = su
+        If found = False Then
+            Dim newCargo As New SquadSlot("ID" & goodsId)
+            With newCargo
+                .GoodsId = goodsId
+                .Amount = amount
             End With
-            ' Uses the same key form as Load, so RemoveTroops and ConsumeTroops can find the slot.
-            Me.troopList.Add(col, "ID" & id)
+            ' Uses the same key form as Load, so RemoveCargo and DiscardCargo can find the slot.
+            Me.cargoList.Add(newCargo, "ID" & goodsId)
         End If
     End Sub
 
-    Public Sub ClearTroops()
-        Me.troopList.Clear()
+    Public Sub ClearCargo()
+        Me.cargoList.Clear()
     End Sub
     ''' <summary>
     '''ランダムなアイテムを取り出す
     ''' </summary>
-    Public Function TryPickRandomTroop(ByRef id As Integer, ByRef su As Integer) As Boolean
+    Public Function TryPickRandomCargo(ByRef goodsId As Integer, ByRef amount As Integer) As Boolean
         ' Returns False and leaves id and su unchanged when no troops are held. Nothing is removed
         ' from the list here.
-        Dim flg As Boolean = False
+        Dim picked As Boolean = False
 
         '//アイテムを持っているなら
-        If Me.troopList.Count > 0 Then
-            Dim r As Integer = Calc.RandomBetween(0, Me.troopList.Count - 1)
-            Dim c As Integer = 0
-            For Each k As SquadSlot In Me.troopList
-                With k
-                    If c = r Then
-                        id = .TroopId
+        If Me.cargoList.Count > 0 Then
+            Dim pickIndex As Integer = Calc.RandomBetween(0, Me.cargoList.Count - 1)
+            Dim index As Integer = 0
+            For Each cargo As SquadSlot In Me.cargoList
+                With cargo
+                    If index = pickIndex Then
+                        goodsId = .GoodsId
                         ' The amount is drawn from 1 up to the slot's amount, then capped by
                         ' SizeClass of the SkillId profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
                         ' any other value leaves it uncapped. For example, 40 held with SizeClass of
                         ' 2 gives at most 25.
-                        su = Calc.RandomBetween(1, .Amount)
-                        Dim item As ProfileRecord = GameData.Index.GetShipType(Me.config.ShipTypeId)
-                        Select Case item.SizeClass
+                        amount = Calc.RandomBetween(1, .Amount)
+                        Dim shipType As ProfileRecord = GameData.Index.GetShipType(Me.shipStats.ShipTypeId)
+                        Select Case shipType.SizeClass
                             Case 1
-                                If su > 5 Then su = 5
+                                If amount > 5 Then amount = 5
                             Case 2
-                                If su > 25 Then su = 25
+                                If amount > 25 Then amount = 25
                             Case 3
-                                If su > 100 Then su = 100
+                                If amount > 100 Then amount = 100
                         End Select
-                        flg = True
+                        picked = True
                         Exit For
                     End If
-                    c += 1
+                    index += 1
                 End With
             Next
         End If
 
-        Return flg
+        Return picked
     End Function
 
-    Public Sub RemoveTroops(ByVal id As Integer, ByVal su As Integer)
+    Public Sub RemoveCargo(ByVal goodsId As Integer, ByVal amount As Integer)
         ' An id that is not held changes nothing. The slot is dropped only when its amount reaches
         ' exactly 0, and removal waits until the loop has ended.
-        Dim flg As Boolean = False
-        For Each c As SquadSlot In Me.troopList
-            With c
-                If .TroopId = id Then
-                    .Amount -= su
+        Dim emptied As Boolean = False
+        For Each cargo As SquadSlot In Me.cargoList
+            With cargo
+                If .GoodsId = goodsId Then
+                    .Amount -= amount
                     If .Amount = 0 Then
-                        flg = True
+                        emptied = True
                     End If
                     Exit For
                 End If
             End With
         Next
-        If flg Then
-            Me.troopList.Remove("ID" & id)
+        If emptied Then
+            Me.cargoList.Remove("ID" & goodsId)
         End If
     End Sub
 
-    Public Sub ConsumeTroops(ByVal su As Integer)
+    Public Sub DiscardCargo(ByVal amount As Integer)
         ' Takes su from the slots in list order, removing each slot it empties. For example, slots
         ' of 3 and 10 with su 5: the first is removed and the second falls to 8. A slot holding
         ' exactly su stays in the list at 0. If su exceeds the total, every slot is removed and
         ' the remainder is ignored.
-        Dim col As SquadSlot
-        For Each col In Me.troopList
-            With col
-                If .Amount >= su Then
-                    .Amount -= su
+        Dim cargo As SquadSlot
+        For Each cargo In Me.cargoList
+            With cargo
+                If .Amount >= amount Then
+                    .Amount -= amount
                     Return
                 Else
-                    su -= .Amount
-                    Me.troopList.Remove("ID" & .TroopId)
+                    amount -= .Amount
+                    Me.cargoList.Remove("ID" & .GoodsId)
                 End If
             End With
         Next
     End Sub
 
     ''' <summary>
-    ''' Sums the amounts over all slots, whereas TroopSlotCount counts distinct troop ids.
+    ''' Sums the amounts over all slots, whereas CargoSlotCount counts distinct troop ids.
     ''' </summary>
-    Public Function TotalTroops() As Integer
-        Dim euro As Integer = 0
-        Dim col As SquadSlot
-        For Each col In Me.troopList
-            euro += col.Amount
+    Public Function TotalCargo() As Integer
+        Dim total As Integer = 0
+        Dim cargo As SquadSlot
+        For Each cargo In Me.cargoList
+            total += cargo.Amount
         Next
-        Return euro
+        Return total
     End Function
-    Public Function TroopSlotCount() As Integer
-        Return Me.troopList.Count
+    Public Function CargoSlotCount() As Integer
+        Return Me.cargoList.Count
     End Function
 
 
     ''' <summary>
     ''' HPを設定する（マックスで）
     ''' </summary>
-    Public Sub RecalculateLimit()
+    Public Sub RefillShots()
         ' Shots becomes ShotsPerRoom of the SkillId profile times Turns, for example 8 × 3 = 24. When
         ' SkillId is 0, Shots keeps its value.
-        If Me.config.ShipTypeId > 0 Then
-            Dim h As ProfileRecord = GameData.Index.GetShipType(Me.config.ShipTypeId)
-            Me.config.Shots = h.ShotsPerRoom * Me.config.ShotRooms
+        If Me.shipStats.ShipTypeId > 0 Then
+            Dim shipType As ProfileRecord = GameData.Index.GetShipType(Me.shipStats.ShipTypeId)
+            Me.shipStats.Shots = shipType.ShotsPerRoom * Me.shipStats.ShotRooms
         End If
     End Sub
     ''' <summary>
     ''' 宿名
     ''' </summary>
-    Public Function GetCityName(ByVal id As Integer) As String
-        Dim s As String
-        ' Any exception from the lookup yields "不明" instead of propagating. GetRegionName has no
+    Public Function GetShipTypeName(ByVal shipTypeId As Integer) As String
+        Dim name As String
+        ' Any exception from the lookup yields "不明" instead of propagating. GetCannonName has no
         ' such guard.
         Try
-            Dim hos As ProfileRecord = GameData.Index.GetShipType(id)
-            s = hos.Name
+            Dim shipType As ProfileRecord = GameData.Index.GetShipType(shipTypeId)
+            name = shipType.Name
         Catch ex As Exception
-            s = "不明"
+            name = "不明"
         End Try
-        Return s
+        Return name
     End Function
     ''' <summary>
     ''' 部位名
     ''' </summary>
-    Public Function GetRegionName(ByVal id As Integer) As String
-        Dim s As String = ""
-        Dim bui As Territory = GameData.Index.GetCannon(id)
-        s = bui.Name
-        Return s
+    Public Function GetCannonName(ByVal cannonId As Integer) As String
+        Dim name As String = ""
+        Dim cannon As Territory = GameData.Index.GetCannon(cannonId)
+        name = cannon.Name
+        Return name
     End Function
-    Public Function GetRegions() As ArrayList
-        Dim buiList As Collection = GameData.Index.GetCannons
-        Dim l As New ArrayList
-        For Each bui As Territory In buiList
-            With bui '//部位リスト
-                Dim c As New Row(4)
-                c.SetCell(0, 0)
-                c.SetCell(1, .Name)
-                c.SetCell(2, .Price)
-                c.SetCell(3, .Power)
-                c.SetCell(4, .Id)
+    Public Function GetCannonRows() As ArrayList
+        Dim cannons As Collection = GameData.Index.GetCannons
+        Dim rows As New ArrayList
+        For Each cannon As Territory In cannons
+            With cannon '//部位リスト
+                Dim row As New Row(4)
+                row.SetCell(0, 0)
+                row.SetCell(1, .Name)
+                row.SetCell(2, .Price)
+                row.SetCell(3, .Power)
+                row.SetCell(4, .Id)
 
-                l.Add(c)
+                rows.Add(row)
             End With
         Next
-        Return l
+        Return rows
     End Function
     ''' <summary>
     ''' 名前リスト
     ''' </summary>
-    Public Function GetUnitNames(ByVal cid As Integer) As Row
+    Public Function GetShipyardShipNames(ByVal islandId As Integer) As Row
         ' Fills columns 0, 1 and 2, in list order, with the names of units in group cid.
         ' InitializeSquad gives each group three units.
-        Dim l As New Row(2)
-        Dim c As Integer = 0
-        For Each k As UnitSlot In Me.unitList
-            With k
-                If .GroupId = cid Then
-                    l.SetCell(c, Me.GetCityName(.ProfileId))
-                    c += 1
+        Dim names As New Row(2)
+        Dim column As Integer = 0
+        For Each ship As UnitSlot In Me.shipyardShips
+            With ship
+                If .IslandId = islandId Then
+                    names.SetCell(column, Me.GetShipTypeName(.ShipTypeId))
+                    column += 1
                 End If
             End With
         Next
-        Return l
+        Return names
     End Function
     ''' <summary>
     ''' HP
     ''' </summary>
-    Public Function GetUnitRows(ByVal cid As Integer) As ArrayList
-        Dim l As New ArrayList
-        For Each k As UnitSlot In Me.unitList
-            With k
-                If .GroupId = cid Then
-                    Dim g As ProfileRecord = GameData.Index.GetShipType(.ProfileId)
-                    Dim c As New Row(9)
-                    c.SetCell(0, 0)
-                    c.SetCell(1, g.Name)
-                    c.SetCell(2, g.Price)
+    Public Function GetShipyardRows(ByVal islandId As Integer) As ArrayList
+        Dim rows As New ArrayList
+        For Each ship As UnitSlot In Me.shipyardShips
+            With ship
+                If .IslandId = islandId Then
+                    Dim shipType As ProfileRecord = GameData.Index.GetShipType(.ShipTypeId)
+                    Dim row As New Row(9)
+                    row.SetCell(0, 0)
+                    row.SetCell(1, shipType.Name)
+                    row.SetCell(2, shipType.Price)
                     ' The level column turns red when the current level is below it.
-                    If GameData.Text.Money < g.Price Then
-                        c.SetColor(2, "ff0000")
+                    If GameData.Text.Money < shipType.Price Then
+                        row.SetColor(2, "ff0000")
                     End If
-                    c.SetCell(3, g.MaxDurability)
-                    c.SetCell(4, g.MaxCannons)
-                    c.SetCell(5, g.RequiredCrew)
-                    c.SetCell(6, g.Speed)
-                    c.SetCell(7, g.Handling)
-                    c.SetCell(8, g.MaxRooms)
-                    c.SetCell(9, g.Id)
-                    l.Add(c)
+                    row.SetCell(3, shipType.MaxDurability)
+                    row.SetCell(4, shipType.MaxCannons)
+                    row.SetCell(5, shipType.RequiredCrew)
+                    row.SetCell(6, shipType.Speed)
+                    row.SetCell(7, shipType.Handling)
+                    row.SetCell(8, shipType.MaxRooms)
+                    row.SetCell(9, shipType.Id)
+                    rows.Add(row)
                 End If
             End With
         Next
-        Return l
+        Return rows
     End Function
 
     ''' <summary>
-    ''' After this, with SkillId at 0, CalculateUpkeep and CalculateProduction return 0 and
-    ''' RecalculateLimit changes nothing.
+    ''' After this, with SkillId at 0, CalculateTradeInValue and CalculateCargoCapacity return 0 and
+    ''' RefillShots changes nothing.
     ''' </summary>
-    Public Sub ResetConfig()
-        With Me.config
+    Public Sub ResetShipStats()
+        With Me.shipStats
             .ShipTypeId = 0
             .CannonId = 0
             .Cannons = 0
@@ -435,63 +435,63 @@ Public Class Squad
     ''' クエストデータの取得
     ''' </summary>
     ''' <remarks>主に保存用</remarks>
-    Public Function GetConfig() As PlayerStats
-        Dim e As PlayerStats = Me.config
+    Public Function GetShipStats() As PlayerStats
+        Dim e As PlayerStats = Me.shipStats
         Return e
     End Function
-    Public Sub SetConfig(ByVal qd As PlayerStats)
-        Me.config = qd
+    Public Sub SetShipStats(ByVal stats As PlayerStats)
+        Me.shipStats = stats
     End Sub
     ''' <summary>
     ''' 所持金の計算
     ''' </summary>
-    Public Function CalculateUpkeep() As Integer
+    Public Function CalculateTradeInValue() As Integer
         ' Upkeep is half of Price, rounded down by integer division, plus the territory
         ' Multiplier times Cannons when EffectKind is set. For example, Price 15, Multiplier 4 and
         ' Cannons 2 give 7 + 8 = 15.
-        Dim euro As Integer = 0
-        If Me.config.ShipTypeId > 0 Then
-            Dim myo As ProfileRecord
-            Dim hin As Territory
-            With Me.config
-                myo = GameData.Index.GetShipType(.ShipTypeId)
-                euro = myo.Price \ 2
+        Dim tradeInValue As Integer = 0
+        If Me.shipStats.ShipTypeId > 0 Then
+            Dim shipType As ProfileRecord
+            Dim cannon As Territory
+            With Me.shipStats
+                shipType = GameData.Index.GetShipType(.ShipTypeId)
+                tradeInValue = shipType.Price \ 2
                 If .CannonId > 0 Then
-                    hin = GameData.Index.GetCannon(.CannonId)
-                    euro += hin.Price * .Cannons
+                    cannon = GameData.Index.GetCannon(.CannonId)
+                    tradeInValue += cannon.Price * .Cannons
                 End If
             End With
 
         End If
-        Return euro
+        Return tradeInValue
     End Function
     ''' <summary>
     ''' HP（数値）
     ''' </summary>
-    Public Function CalculateProduction() As Integer
+    Public Function CalculateCargoCapacity() As Integer
         ' Production is TargetRange times CargoPerRoom of the SkillId profile, or 0 when SkillId is 0. For
         ' example, a new game's TargetRange of 3 with CargoPerRoom of 5 gives 15.
-        Dim hp As Integer
-        If Me.config.ShipTypeId > 0 Then
-            Dim myo As ProfileRecord
-            myo = GameData.Index.GetShipType(Me.config.ShipTypeId)
-            hp = Me.config.CargoRooms * myo.CargoPerRoom
+        Dim capacity As Integer
+        If Me.shipStats.ShipTypeId > 0 Then
+            Dim shipType As ProfileRecord
+            shipType = GameData.Index.GetShipType(Me.shipStats.ShipTypeId)
+            capacity = Me.shipStats.CargoRooms * shipType.CargoPerRoom
         Else
-            hp = 0
+            capacity = 0
         End If
-        Return hp
+        Return capacity
     End Function
 
     ''' <summary>
     ''' 新しいクエストデータ
     ''' </summary>
-    Public Sub InitializeSquad(ByVal cid As Integer, ByVal pass As String)
+    Public Sub InitializeSquad(ByVal seed As Integer, ByVal shipName As String)
         '//初期化
         Me.ClearAll()
         'クエストデータの生成
-        Me.config = New PlayerStats("王国見聞録")
+        Me.shipStats = New PlayerStats("王国見聞録")
         ' These starting values are the same for every new game, whatever cid is.
-        With Me.config
+        With Me.shipStats
             .ShipTypeId = 1
             .FoodRooms = 1
             .CrewRooms = 1
@@ -502,34 +502,34 @@ Public Class Squad
             .Shots = 24
             .Durability = 20
             .Crew = 6
-            .ShipName = pass
+            .ShipName = shipName
         End With
 
         '冒険者データの生成
-        If cid = 0 Then
+        If seed = 0 Then
             '//選択なし　初期冒険者を登録
-            Dim cardList As Collection = GameData.Index.GetIslands
+            Dim islands As Collection = GameData.Index.GetIslands
             ' When cid is 0, each extended record gives three units, taken from SmallShipTypeId, MediumShipTypeId and
             ' LargeShipTypeId and grouped by the record id.
-            For Each card As ExtendedRecord In cardList
-                With card
-                    ' The three slots share one "ID" string, which does no harm because
-                    ' unitList.Add is given no key.
-                    Dim c As New UnitSlot("ID" & .Id)
-                    c.GroupId = .Id
-                    c.ProfileId = .SmallShipTypeId
-                    Me.unitList.Add(c)
-                    c = Nothing
-                    c = New UnitSlot("ID" & .Id)
-                    c.GroupId = .Id
-                    c.ProfileId = .MediumShipTypeId
-                    Me.unitList.Add(c)
-                    c = Nothing
-                    c = New UnitSlot("ID" & .Id)
-                    c.GroupId = .Id
-                    c.ProfileId = .LargeShipTypeId
-                    Me.unitList.Add(c)
-                    c = Nothing
+            For Each island As ExtendedRecord In islands
+                With island
+                    ' The three slots share one "idCounter" string, which does no harm because
+                    ' shipyardShips.Add is given no key.
+                    Dim ship As New UnitSlot("ID" & .Id)
+                    ship.IslandId = .Id
+                    ship.ShipTypeId = .SmallShipTypeId
+                    Me.shipyardShips.Add(ship)
+                    ship = Nothing
+                    ship = New UnitSlot("ID" & .Id)
+                    ship.IslandId = .Id
+                    ship.ShipTypeId = .MediumShipTypeId
+                    Me.shipyardShips.Add(ship)
+                    ship = Nothing
+                    ship = New UnitSlot("ID" & .Id)
+                    ship.IslandId = .Id
+                    ship.ShipTypeId = .LargeShipTypeId
+                    Me.shipyardShips.Add(ship)
+                    ship = Nothing
 
                 End With
             Next
@@ -537,27 +537,27 @@ Public Class Squad
             ' Any other cid is passed to Calc.RandomSeeds as its last argument. Each group from 1
             ' to 20 then gets one unit from each of three picks made over 1–8, 9–16 and 17–24.
             ' Each pick must return at least 20 values, since index i - 1 runs up to 19.
-            Dim id1() As Integer = Calc.RandomInts(3, 1, 10000000, cid)
-            Dim id1_1() As Integer = Calc.RandomSpread(20, 1, 8, id1(0))
-            Dim id1_2() As Integer = Calc.RandomSpread(20, 9, 16, id1(1))
-            Dim id1_3() As Integer = Calc.RandomSpread(20, 17, 24, id1(2))
+            Dim seeds() As Integer = Calc.RandomInts(3, 1, 10000000, seed)
+            Dim firstShipTypes() As Integer = Calc.RandomSpread(20, 1, 8, seeds(0))
+            Dim secondShipTypes() As Integer = Calc.RandomSpread(20, 9, 16, seeds(1))
+            Dim thirdShipTypes() As Integer = Calc.RandomSpread(20, 17, 24, seeds(2))
 
             For i As Integer = 1 To 20
-                Dim c As New UnitSlot("ID" & i)
-                c.GroupId = i
-                c.ProfileId = id1_1(i - 1)
-                Me.unitList.Add(c)
-                c = Nothing
-                c = New UnitSlot("ID" & i)
-                c.GroupId = i
-                c.ProfileId = id1_2(i - 1)
-                Me.unitList.Add(c)
-                c = Nothing
-                c = New UnitSlot("ID" & i)
-                c.GroupId = i
-                c.ProfileId = id1_3(i - 1)
-                Me.unitList.Add(c)
-                c = Nothing
+                Dim ship As New UnitSlot("ID" & i)
+                ship.IslandId = i
+                ship.ShipTypeId = firstShipTypes(i - 1)
+                Me.shipyardShips.Add(ship)
+                ship = Nothing
+                ship = New UnitSlot("ID" & i)
+                ship.IslandId = i
+                ship.ShipTypeId = secondShipTypes(i - 1)
+                Me.shipyardShips.Add(ship)
+                ship = Nothing
+                ship = New UnitSlot("ID" & i)
+                ship.IslandId = i
+                ship.ShipTypeId = thirdShipTypes(i - 1)
+                Me.shipyardShips.Add(ship)
+                ship = Nothing
             Next
         End If
     End Sub

@@ -1,18 +1,18 @@
 ''' <summary>
-''' 船荷 1 種類（Squad の troopList の要素）。
+''' 船荷 1 種類（Squad の cargoList の要素）。
 ''' </summary>
 Public Class SquadSlot
 
-    Private TroopIdCounter As Counter
+    Private GoodsIdCounter As Counter
     Private AmountCounter As Counter
 
     ''' <summary>特産品ID</summary>
-    Public Property TroopId As Integer
+    Public Property GoodsId As Integer
         Get
-            Return TroopIdCounter.GetValue()
+            Return GoodsIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            TroopIdCounter.SetValue(value)
+            GoodsIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>数量</summary>
@@ -26,7 +26,7 @@ Public Class SquadSlot
     End Property
 
     Private Sub CreateCounters(ByVal key As String)
-        TroopIdCounter = New Counter(key, 0, "")
+        GoodsIdCounter = New Counter(key, 0, "")
         AmountCounter = New Counter(key, 0, "")
     End Sub
 
@@ -38,14 +38,14 @@ Public Class SquadSlot
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)
-        TroopIdCounter.SetValue(CInt(values(0)))
+        GoodsIdCounter.SetValue(CInt(values(0)))
         AmountCounter.SetValue(CInt(values(1)))
     End Sub
 
     ''' <summary>保存用の文字列</summary>
     Public Function Serialize() As String
         Dim values(1) As String
-        values(0) = CStr(TroopIdCounter.GetValue())
+        values(0) = CStr(GoodsIdCounter.GetValue())
         values(1) = CStr(AmountCounter.GetValue())
         Return String.Join(";", values)
     End Function

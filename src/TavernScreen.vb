@@ -72,7 +72,7 @@ Public Class TavernScreen
             menuButtons(2).Active = False
         End If
 
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats
         If stats.ShipTypeId > 0 Then
             Dim t_Life As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
             ' The remaining room is CrewPerRoom * TargetSide - Crew. Hiring adds to Crew, so the slider
@@ -269,9 +269,9 @@ Public Class TavernScreen
                 DrawMemberInfo(0)
                 ResetMenu()
             Case PartyAction.HireCrew
-                Dim t_Party As PlayerStats = GameData.CurrentVoyage.GetConfig()
+                Dim t_Party As PlayerStats = GameData.CurrentVoyage.GetShipStats()
                 t_Party.Crew += Me.csNum.Value
-                GameData.CurrentVoyage.SetConfig(t_Party)
+                GameData.CurrentVoyage.SetShipStats(t_Party)
 
                 ' The cost of 10 per head must match costLabel's text and the check in
                 ' CountChanged.
@@ -324,7 +324,7 @@ Public Class TavernScreen
                 ' party, money and entries as they were.
                 If haveGold AndAlso Me.cMSG.IsAccepted() Then
                     Select Case join
-                        Case GameState.QuestKind.Idle
+                        Case GameState.QuestKind.Payment
                             GameData.Text.SubtractMoney(amount)
                             GameData.Progress.SetInParty(Me.selectedId)
                         Case GameState.QuestKind.Exploration
@@ -345,7 +345,7 @@ Public Class TavernScreen
                             Else
                                 GameData.Text.AddEntry(join, Me.selectedId, amount)
                             End If
-                        Case GameState.QuestKind.Subjugation
+                        Case GameState.QuestKind.PirateHunt
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
                                 GameData.Progress.SetInParty(Me.selectedId)
                             Else

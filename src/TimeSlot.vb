@@ -27,7 +27,7 @@ Public Class TimeSlot
         階段 = 4
     End Enum
 
-    ''' <summary>ID</summary>
+    ''' <summary>idCounter</summary>
     Public FirstValue As Integer
     ''' <summary>行</summary>
     Public SecondValue As Integer

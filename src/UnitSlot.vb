@@ -1,33 +1,33 @@
 ''' <summary>
-''' 島ごとの造船所の船 1 隻（Squad の unitList の要素）。
+''' 島ごとの造船所の船 1 隻（Squad の shipyardShips の要素）。
 ''' </summary>
 Public Class UnitSlot
 
-    Private GroupIdCounter As Counter
-    Private ProfileIdCounter As Counter
+    Private IslandIdCounter As Counter
+    Private ShipTypeIdCounter As Counter
 
     ''' <summary>島ID</summary>
-    Public Property GroupId As Integer
+    Public Property IslandId As Integer
         Get
-            Return GroupIdCounter.GetValue()
+            Return IslandIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            GroupIdCounter.SetValue(value)
+            IslandIdCounter.SetValue(value)
         End Set
     End Property
     ''' <summary>船の種類ID</summary>
-    Public Property ProfileId As Integer
+    Public Property ShipTypeId As Integer
         Get
-            Return ProfileIdCounter.GetValue()
+            Return ShipTypeIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
-            ProfileIdCounter.SetValue(value)
+            ShipTypeIdCounter.SetValue(value)
         End Set
     End Property
 
     Private Sub CreateCounters(ByVal key As String)
-        GroupIdCounter = New Counter(key, 0, "")
-        ProfileIdCounter = New Counter(key, 0, "")
+        IslandIdCounter = New Counter(key, 0, "")
+        ShipTypeIdCounter = New Counter(key, 0, "")
     End Sub
 
     Public Sub New(ByVal key As String)
@@ -38,15 +38,15 @@ Public Class UnitSlot
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)
-        GroupIdCounter.SetValue(CInt(values(0)))
-        ProfileIdCounter.SetValue(CInt(values(1)))
+        IslandIdCounter.SetValue(CInt(values(0)))
+        ShipTypeIdCounter.SetValue(CInt(values(1)))
     End Sub
 
     ''' <summary>保存用の文字列</summary>
     Public Function Serialize() As String
         Dim values(1) As String
-        values(0) = CStr(GroupIdCounter.GetValue())
-        values(1) = CStr(ProfileIdCounter.GetValue())
+        values(0) = CStr(IslandIdCounter.GetValue())
+        values(1) = CStr(ShipTypeIdCounter.GetValue())
         Return String.Join(";", values)
     End Function
 End Class

@@ -197,7 +197,7 @@ Partial Public Class VoyageView
         Dim reversed As Boolean = False
         Dim stepDir As Integer = 1
         Dim shipLost As Boolean = False
-        stats = GameData.CurrentVoyage.GetConfig()
+        stats = GameData.CurrentVoyage.GetShipStats()
         ship = GameData.Index.GetShipType(stats.ShipTypeId)
         ' The voyage starts with full stores of Amount × ship.FoodPerRoom.
         foodMax = stats.FoodRooms * ship.FoodPerRoom
@@ -211,7 +211,7 @@ Partial Public Class VoyageView
         GameData.Books.Play("航海")
         Dim fromId As Integer = GameData.Text.CurrentIsland
         Dim toId As Integer = ToIslandID
-        ' Routes are looked up with the lower island ID first. Sailing from a higher to a lower ID
+        ' Routes are looked up with the lower island idCounter first. Sailing from a higher to a lower idCounter
         ' swaps the pair, and the waypoint array is then filled from its end.
         If fromId > toId Then
             reversed = True
@@ -464,7 +464,7 @@ Partial Public Class VoyageView
                                     AddMessage(CStr(bonus) & "エニスのボーナスを支払うことで落ち着きました")
                                     Redraw(gfx, pos, heading, 500)
                                 Else
-                                    AddMessage("船員に船を奪われました。" & GameData.Text.CurrentIslandName & "たちは救命ボードで脱出しました")
+                                    AddMessage("船員に船を奪われました。" & GameData.Text.PlayerName & "たちは救命ボードで脱出しました")
                                     Redraw(gfx, pos, heading, 1000)
                                     shipLost = True
                                     Exit Do
@@ -589,7 +589,7 @@ Partial Public Class VoyageView
                             End If
                         End If
                         Dim monsterId As Integer
-                        ' Each rank maps to its own band of monster IDs. The chosen ID's Step
+                        ' Each rank maps to its own band of monster IDs. The chosen idCounter's Step
                         ' later sets the food reward.
                         Select Case rank
                             Case 1
@@ -673,8 +673,8 @@ Partial Public Class VoyageView
                                     If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Lookout) < Calc.RandomBetween(10, ship.RequiredSkill * 25) Then
                                         Dim itemId As Integer
                                         Dim itemCount As Integer
-                                        If GameData.CurrentVoyage.TryPickRandomTroop(itemId, itemCount) Then
-                                            GameData.CurrentVoyage.RemoveTroops(itemId, itemCount)
+                                        If GameData.CurrentVoyage.TryPickRandomCargo(itemId, itemCount) Then
+                                            GameData.CurrentVoyage.RemoveCargo(itemId, itemCount)
                                             AddMessage("大波で" & GameData.Master.GetGoodName(itemId) & "を" & itemCount & "個失いました")
                                             happened = True
                                         End If
@@ -829,20 +829,20 @@ Partial Public Class VoyageView
             stats.Discontent = 0
             stats.InjuredCrew = 0
 
-            GameData.CurrentVoyage.SetConfig(stats)
-            GameData.CurrentVoyage.RecalculateLimit()
+            GameData.CurrentVoyage.SetShipStats(stats)
+            GameData.CurrentVoyage.RefillShots()
             RaiseEvent VoyageCompleted()
         Else
             '乗組員、船がなくなってしまったときの処理
             GameData.Progress.EndCrewMission()
 
             '帰りの航路を策定する
-            GameData.CurrentVoyage.ClearTroops()
+            GameData.CurrentVoyage.ClearCargo()
             ' After a loss the party is placed at the island nearest to where the ship stopped.
             ' Both outcomes raise VoyageCompleted, so handlers cannot tell them apart from the
             ' event alone.
             GameData.Text.CurrentIsland = FindNearestIsland(pos)
-            GameData.CurrentVoyage.ResetConfig()
+            GameData.CurrentVoyage.ResetShipStats()
 
             '港についた通知を出す
             RaiseEvent VoyageCompleted()

@@ -51,7 +51,7 @@ Public Class IntroScene
     Private Sub StoryLine1()
         Dim NS As String = ""
         ' Each use of the player name is wrapped in the same gold color tag.
-        NS &= "ロンデール王国第二王子<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>は苛立っていた" & vbCrLf
+        NS &= "ロンデール王国第二王子<color=#ffd700>" & GameData.Text.PlayerName & "</color>は苛立っていた" & vbCrLf
         NS &= "建国200年を迎え、王国の経済発展は他国が羨むほどの勢いであったが、" & vbCrLf
         NS &= "この国の政治は商人が握っているといっても過言ではないほどの影響力があった" & vbCrLf & vbCrLf
 
@@ -61,14 +61,14 @@ Public Class IntroScene
         NS &= "特に王国御用達商人と呼ばれる１０人の商人の影響力は傑出しており、" & vbCrLf
         NS &= "もう誰にも彼らを止める手立てはなくなってしまった" & vbCrLf & vbCrLf
 
-        NS &= "なによりも<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>を苛立たせたのは、そのような状況になりながら何もしない父親である国王に対してである" & vbCrLf
+        NS &= "なによりも<color=#ffd700>" & GameData.Text.PlayerName & "</color>を苛立たせたのは、そのような状況になりながら何もしない父親である国王に対してである" & vbCrLf
         NS &= "商人の力を削ぐため、規制緩和などの法律を作るように何度も提案したのだが、" & vbCrLf
         NS &= "商売を知らない人間が余計なことをして、王国の経済が破綻したらどうするのだ、と諌められ、" & vbCrLf
         NS &= "ならばと商売を始めてみると、金儲けのような卑しい真似を王族がするな、と怒られた" & vbCrLf
-        NS &= "商人の過度な支配を是正しようとする<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>は、生産者を始め多くの国民から支持されていた" & vbCrLf
+        NS &= "商人の過度な支配を是正しようとする<color=#ffd700>" & GameData.Text.PlayerName & "</color>は、生産者を始め多くの国民から支持されていた" & vbCrLf
         NS &= "一方その人気を危険と判断した王国御用達商人は、王族は中立性を保つため政治活動禁止の法律を作り、彼の動きを縛った" & vbCrLf & vbCrLf
 
-        NS &= "ある日、身動きができずただ海を眺めていた<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>は、漁から戻ってきた漁師から信じられない話を聞いた" & vbCrLf
+        NS &= "ある日、身動きができずただ海を眺めていた<color=#ffd700>" & GameData.Text.PlayerName & "</color>は、漁から戻ってきた漁師から信じられない話を聞いた" & vbCrLf
         NS &= "伝説のローフェ諸島へ行く方法を発見したというのだ" & vbCrLf & vbCrLf
 
         NS &= "ローフェ諸島は古代の歴史書にも書かれている、ロンデール王国の東南に存在する伝説の島々である" & vbCrLf
@@ -87,7 +87,7 @@ Public Class IntroScene
         NS &= "巨大帆船が航行しているとすれば、それなりの規模の人口と技術があると想像できる" & vbCrLf
         NS &= "もしかしたら、王国とは違う独自の文化や発達した技術を持っている可能性がある" & vbCrLf & vbCrLf
 
-        NS &= "<color=#ffd700>" & GameData.Text.CurrentIslandName & "</color>はローフェ諸島に行く方法を聞くと、漁師に船の調達を依頼し、" & vbCrLf
+        NS &= "<color=#ffd700>" & GameData.Text.PlayerName & "</color>はローフェ諸島に行く方法を聞くと、漁師に船の調達を依頼し、" & vbCrLf
         NS &= "準備完了の報告を受けると、誰にも言わず、ロンデール王国を飛び出した" & vbCrLf
 
         Me.cMovie.Visible = True

@@ -265,7 +265,7 @@ Public Class CaveTests
         Dim cost As Integer = 0
         For i As Integer = 0 To list.LastIndex
             Dim item As Combatant = items("ID" & list.GetValue(i, "ID"))
-            Dim ship As ShipRecord = GameData.Index.GetItem(item.Health)
+            Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
             Select Case mode
                 Case "識別" : cost += ship.BasePrice * CDbl(TestStart.Field(trade, "identifyRate"))
                 Case "修理" : cost += ship.BasePrice * CDbl(TestStart.Field(trade, If(item.IsBroken, "brokenRepairRate", "cursedRepairRate")))

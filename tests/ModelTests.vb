@@ -33,9 +33,9 @@ Public Class ModelTests
         Assert.That(GameData.Text.Turn, [Is].EqualTo(1))
         Assert.That(GameData.Text.CurrentIsland, [Is].EqualTo(17))
         Assert.That(GameData.Text.PlayType, [Is].EqualTo(2))
-        Assert.That(GameData.Text.CurrentIslandName, [Is].EqualTo("テスト"))
+        Assert.That(GameData.Text.PlayerName, [Is].EqualTo("テスト"))
 
-        GameData.Text.AddEntry(GameState.QuestKind.Subjugation, 5, 7)
+        GameData.Text.AddEntry(GameState.QuestKind.PirateHunt, 5, 7)
         GameData.Text.CurrentIsland = 3
         Dim saved As String = GameData.Text.Serialize()
 
@@ -44,8 +44,8 @@ Public Class ModelTests
         Assert.That(loaded.Money, [Is].EqualTo(3000))
         Assert.That(loaded.Turn, [Is].EqualTo(1))
         Assert.That(loaded.CurrentIsland, [Is].EqualTo(3))
-        Assert.That(loaded.CurrentIslandName, [Is].EqualTo("テスト"))
-        Assert.That(loaded.HasPendingEntry(GameState.QuestKind.Subjugation, 5, 7), [Is].True)
+        Assert.That(loaded.PlayerName, [Is].EqualTo("テスト"))
+        Assert.That(loaded.HasPendingEntry(GameState.QuestKind.PirateHunt, 5, 7), [Is].True)
         Assert.That(loaded.Serialize(), [Is].EqualTo(saved))
     End Sub
 
@@ -53,7 +53,7 @@ Public Class ModelTests
     Public Sub WholeSaveOfANewWorldLoadsBackUnchanged()
         NewWorld()
         GameData.Player.AddItemEntry(326)
-        GameData.CurrentVoyage.AddTroops(1, 20)
+        GameData.CurrentVoyage.AddCargo(1, 20)
         GameData.Progress.LearnPerk(5, PartyRoster.CombatPerk.Focus)
 
         ' SaveLoadPanel の保存と同じ 5 部分、同じ順で読み戻す
@@ -72,9 +72,9 @@ Public Class ModelTests
         Assert.That(GameData.Master.SerializeState(), [Is].EqualTo(parts(3)))
         Assert.That(GameData.CurrentVoyage.Serialize(), [Is].EqualTo(parts(4)))
         Assert.That(GameData.Player.HasItemEntry(326), [Is].True)
-        Assert.That(GameData.CurrentVoyage.TotalTroops(), [Is].EqualTo(20))
+        Assert.That(GameData.CurrentVoyage.TotalCargo(), [Is].EqualTo(20))
         Assert.That(GameData.Progress.HasPerk(5, PartyRoster.CombatPerk.Focus), [Is].True)
-        Assert.That(GameData.CurrentVoyage.GetUnitNames(17).Cell(0), [Is].Not.Empty)
+        Assert.That(GameData.CurrentVoyage.GetShipyardShipNames(17).Cell(0), [Is].Not.Empty)
     End Sub
 
     <Test>

@@ -164,7 +164,7 @@ Public Class PortPeopleTests
             For Each r As Row In GameData.Progress.BuildAvailableRows(isl.Id)
                 Dim ok As Boolean, msg As String = "", kind As GameState.QuestKind, value As Integer
                 GameData.Progress.GetRecruitDialog(CInt(r.Cell(13)), ok, msg, kind, value)
-                If kind = GameState.QuestKind.Idle Then
+                If kind = GameState.QuestKind.Payment Then
                     GameData.Text.CurrentIsland = isl.Id
                     memberId = CInt(r.Cell(13)) : amount = value
                     Return True
@@ -204,14 +204,14 @@ Public Class PortPeopleTests
         Assert.That(GameData.Progress.CountJoined(), [Is].EqualTo(joined))
 
         ' 船員募集: 10 each, up to the free crew room
-        Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim ship As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim crew As Integer = ship.Crew
         money = GameData.Text.Money
         Press(menu(3))
         Dim slider As ValueSlider = DirectCast(TestStart.Field(screen, "csNum"), ValueSlider)
         slider.Value = 3
         Press(Btn("cCMD"))
-        Assert.That(GameData.CurrentVoyage.GetConfig().Crew, [Is].EqualTo(crew + 3))
+        Assert.That(GameData.CurrentVoyage.GetShipStats().Crew, [Is].EqualTo(crew + 3))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - 30))
 
         Press(Btn("cPort"))
@@ -247,7 +247,7 @@ Public Class PortPeopleTests
             For Each r As Row In GameData.Progress.BuildAvailableRows(isl.Id)
                 Dim ok As Boolean, msg As String = "", kind As GameState.QuestKind, value As Integer
                 GameData.Progress.GetRecruitDialog(CInt(r.Cell(13)), ok, msg, kind, value)
-                If ok AndAlso kind <> GameState.QuestKind.Idle AndAlso id = 0 Then GameData.Text.CurrentIsland = isl.Id : id = CInt(r.Cell(13))
+                If ok AndAlso kind <> GameState.QuestKind.Payment AndAlso id = 0 Then GameData.Text.CurrentIsland = isl.Id : id = CInt(r.Cell(13))
             Next
         Next
         Assert.That(id, [Is].GreaterThan(0))
@@ -334,16 +334,16 @@ Public Class PortPeopleTests
         Dim cost As Integer = GameData.Progress.GetSkillPower(skill)
 
         ' no books: 決定 stays off
-        GameData.Player.SpendGold(GameData.Player.GetGold())
+        GameData.Player.SpendSecretBooks(GameData.Player.GetSecretBooks())
         PickRow(skills, 0)
         Assert.That(Btn("cCMD").Active, [Is].False)
 
-        GameData.Player.AddGold(cost)
+        GameData.Player.AddSecretBooks(cost)
         PickRow(skills, 0) : PickRow(skills, 0)           ' off and on again, now with the books
         Assert.That(Btn("cCMD").Active, [Is].True)
         Dim name As String = skills.GetValue(0, "技名")
         Press(Btn("cCMD"))
-        Assert.That(GameData.Player.GetGold(), [Is].EqualTo(0))
+        Assert.That(GameData.Player.GetSecretBooks(), [Is].EqualTo(0))
         Dim first As String = "", second As String = ""
         GameData.Progress.GetSkillNames(100, first, second)
         Assert.That(first, [Is].EqualTo(name))
@@ -363,7 +363,7 @@ Public Class PortPeopleTests
         GameData.Progress.SetInParty(id)
         GameData.Progress.MarkAsJoined(id)
         ' no ship: still refused
-        Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim ship As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim kind As Integer = ship.ShipTypeId
         ship.ShipTypeId = 0
         OpenFromTown("編成", "cFormation")

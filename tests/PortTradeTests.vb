@@ -126,7 +126,7 @@ Public Class PortTradeTests
     ' ---- J10 ----
     <Test>
     Public Sub J10_DockRepairsDismantlesAndAddsARoom()
-        Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim ship As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim type As ProfileRecord = GameData.Index.GetShipType(ship.ShipTypeId)
         ship.Durability = type.MaxDurability - 4
         Dim rate As Integer = {0, 100, 250, 500}(type.SizeClass)
@@ -167,7 +167,7 @@ Public Class PortTradeTests
         Dim list As ItemListBox = DirectCast(TestStart.Field(yard, "cList"), ItemListBox)
         Dim id As Integer = CInt(list.GetValue(0, "ID"))
         Dim type As ProfileRecord = GameData.Index.GetShipType(id)
-        Dim tradeIn As Integer = GameData.CurrentVoyage.CalculateUpkeep()
+        Dim tradeIn As Integer = GameData.CurrentVoyage.CalculateTradeInValue()
         GameData.Text.AddMoney(type.Price)
         Dim money As Integer = GameData.Text.Money
 
@@ -181,7 +181,7 @@ Public Class PortTradeTests
         Dim buy As ActionButton = DirectCast(TestStart.Field(yard, "cBuy"), ActionButton)
         Assert.That(buy.Active, [Is].True)
         Press(buy)
-        Dim ship As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim ship As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Assert.That(ship.ShipTypeId, [Is].EqualTo(id))
         Assert.That(ship.Durability, [Is].EqualTo(type.MaxDurability))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - (type.Price - tradeIn)))
@@ -196,7 +196,7 @@ Public Class PortTradeTests
         Dim id As Integer = CInt(list.GetValue(0, "ID"))
         Dim type As ProfileRecord = GameData.Index.GetShipType(id)
         GameData.Text.SubtractMoney(GameData.Text.Money)
-        GameData.Text.AddMoney(type.Price - GameData.CurrentVoyage.CalculateUpkeep() - 1)
+        GameData.Text.AddMoney(type.Price - GameData.CurrentVoyage.CalculateTradeInValue() - 1)
         Pick(yard, "cList", "ID", CStr(id))
         DirectCast(TestStart.Field(yard, "csFood"), ValueSlider).Value = 1
         Assert.That(DirectCast(TestStart.Field(yard, "cBuy"), ActionButton).Active, [Is].False)
@@ -209,7 +209,7 @@ Public Class PortTradeTests
         Dim sliders As ValueSlider() = DirectCast(TestStart.Field(market, "cAddItem"), ValueSlider())
         Dim goodId As Integer = DirectCast(TestStart.Field(market, "bArrow"), Integer())(0)
         Dim price As Integer = GameData.Index.GetTradeGood(goodId).BasePrice
-        Dim money As Integer = GameData.Text.Money, cargo As Integer = GameData.CurrentVoyage.TotalTroops()
+        Dim money As Integer = GameData.Text.Money, cargo As Integer = GameData.CurrentVoyage.TotalCargo()
         Dim buy As ActionButton = DirectCast(TestStart.Field(market, "cBuy"), ActionButton)
         ' A trade may open the "new goods" dialog; the player answers it.
         Dim answer As New Timer With {.Interval = 200}
@@ -227,7 +227,7 @@ Public Class PortTradeTests
         money = GameData.Text.Money
         Press(buy)
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - 2 * price))
-        Assert.That(GameData.CurrentVoyage.TotalTroops(), [Is].EqualTo(cargo + 2))
+        Assert.That(GameData.CurrentVoyage.TotalCargo(), [Is].EqualTo(cargo + 2))
 
         ' Goods made on another island are sold by 全売却 at this island's price.
         Dim foreign As Integer = 0
@@ -236,13 +236,13 @@ Public Class PortTradeTests
             If home > 0 AndAlso home <> GameData.Text.CurrentIsland Then foreign = g : Exit For
         Next
         Assert.That(foreign, [Is].GreaterThan(0))
-        GameData.CurrentVoyage.AddTroops(foreign, 3)
+        GameData.CurrentVoyage.AddCargo(foreign, 3)
         Dim worth As Integer = GameData.Master.GetSalePrice(foreign, GameData.Text.CurrentIsland) * 3
         money = GameData.Text.Money
         Press(DirectCast(TestStart.Field(market, "cChange"), ActionButton))
         Press(DirectCast(TestStart.Field(market, "cAllSell"), ActionButton))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money + worth))
-        Assert.That(GameData.CurrentVoyage.TotalTroops(), [Is].EqualTo(cargo + 2))
+        Assert.That(GameData.CurrentVoyage.TotalCargo(), [Is].EqualTo(cargo + 2))
 
         answer.Stop()
         Press(DirectCast(TestStart.Field(market, "cPort"), ActionButton))

@@ -194,7 +194,7 @@ Public Class SeaTests
     ' ---- J21 ----
     <Test>
     Public Sub J21_SailRefusedWithoutCrewOrWagesThenHoverAndClickSailToTheIsland()
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
         Dim crew As Integer = stats.Crew
         Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())
@@ -249,7 +249,7 @@ Public Class SeaTests
         JoinPaidMember()
         Dim wages As Integer = GameData.Progress.SumJoinedPower()
         Assert.That(wages, [Is].GreaterThan(0))
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
         Dim start As ExtendedRecord = GameData.Index.GetIsland(GameData.Text.CurrentIsland)
         Dim money As Integer = GameData.Text.Money, turn As Integer = GameData.Text.Turn
@@ -292,7 +292,7 @@ Public Class SeaTests
         Dim open As Boolean, stone As Integer
         Dim level As Integer = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, open)
         GameData.Master.GetMonsterHuntTarget(GameData.Text.CurrentIsland, level, stone)
-        GameData.Text.AddEntry(GameState.QuestKind.GuildSubjugation, stone, 0)
+        GameData.Text.AddEntry(GameState.QuestKind.GuildMonsterHunt, stone, 0)
         GameData.Master.AcceptMonsterHunt(stone)
         Return GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland).Count
     End Function
@@ -315,7 +315,7 @@ Public Class SeaTests
         Dim requests As Integer = TakeMonsterRequest()
         Assert.That(requests, [Is].GreaterThan(0))
         ' A big crew wins by boarding once the monster comes close.
-        GameData.CurrentVoyage.GetConfig().Crew = 200
+        GameData.CurrentVoyage.GetShipStats().Crew = 200
         Dim turn As Integer = GameData.Text.Turn
 
         Dice(True)
@@ -346,7 +346,7 @@ Public Class SeaTests
     ' ---- J24 ----
     <Test>
     Public Sub J24_PirateBattleFalseSurrenderFiresOnceAndWithoutSailorsIsLost()
-        Dim stats As PlayerStats = GameData.CurrentVoyage.GetConfig()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         stats.HasWorkshop = True      ' the room that allows the one-use stratagems
         stats.Crew = 0         ' no able sailors: no boarding, and the battle is lost
         Dim shells As Integer = stats.Shots
@@ -370,7 +370,7 @@ Public Class SeaTests
         Dim uses() As Counter = DirectCast(TestStart.Field(Naval(), "myTacticUses"), Counter())
         Assert.That(uses(2).GetValue(), [Is].EqualTo(0))
         ' the ship is lost with the battle, and the day advances
-        Assert.That(GameData.CurrentVoyage.GetConfig().ShipTypeId, [Is].EqualTo(0))
+        Assert.That(GameData.CurrentVoyage.GetShipStats().ShipTypeId, [Is].EqualTo(0))
         Assert.That(GameData.Text.Turn, [Is].EqualTo(turn + 1))
     End Sub
 

@@ -129,7 +129,7 @@ Public Class StartTests
     Public Sub NewGame_TypedName_ReachesPortWith3000()
         form = TestStart.Begin()
         TestStart.NewGame(form, "アラン")
-        Assert.AreEqual("アラン", GameData.Text.CurrentIslandName)
+        Assert.AreEqual("アラン", GameData.Text.PlayerName)
         Assert.AreEqual(3000, GameData.Text.Money)
         Assert.AreEqual(17, GameData.Text.CurrentIsland)
         Assert.AreEqual(1, GameData.Text.Turn)
@@ -178,7 +178,7 @@ Public Class StartTests
         TestStart.Raise(TestStart.Field(form, "cCity"), "DialogClosed")
         Assert.AreSame(TestStart.Field(TestStart.Field(form, "cTitle"), "Disp"), Front())
         TestStart.NewGame(form, "ベル")
-        Assert.AreEqual("ベル", GameData.Text.CurrentIslandName)
+        Assert.AreEqual("ベル", GameData.Text.PlayerName)
         Assert.AreEqual(3000, GameData.Text.Money)
         Assert.AreSame(PortDisp(), Front())
     End Sub
@@ -220,7 +220,7 @@ Public Class StartTests
         Assert.AreEqual(4234, GameData.Text.Money)
         Assert.AreEqual(6, GameData.Text.Turn)
         Assert.AreEqual(17, GameData.Text.CurrentIsland)
-        Assert.AreEqual("アラン", GameData.Text.CurrentIslandName)
+        Assert.AreEqual("アラン", GameData.Text.PlayerName)
         Assert.AreEqual(party, GameData.Progress.CountJoined())
         Assert.AreEqual(items, GameData.Player.GetEntryCount())
         ' eventEndNoLoad cleared the busy flag, eventEndSave opened the port
