@@ -132,8 +132,8 @@ Public Class BattleScreen
         Dim effect As Attributes
         For Each effect In playerEffects
             With effect
-                If .Dexterity = actorId AndAlso .Vitality = kind Then
-                    total = total + .Luck
+                If .ActorId = actorId AndAlso .Kind = kind Then
+                    total = total + .Amount
                 End If
             End With
         Next
@@ -145,8 +145,8 @@ Public Class BattleScreen
         Dim effect As Attributes
         For Each effect In enemyEffects
             With effect
-                If .Dexterity = actorId AndAlso .Vitality = kind Then
-                    total = total + .Luck
+                If .ActorId = actorId AndAlso .Kind = kind Then
+                    total = total + .Amount
                 End If
             End With
         Next
@@ -164,7 +164,7 @@ Public Class BattleScreen
             found = False
             For Each effect In playerEffects
                 With effect
-                    If .Strength = j Then
+                    If .Id = j Then
                         found = True
                         Exit For
                     End If
@@ -180,11 +180,11 @@ Public Class BattleScreen
 
         Dim cmd As New Attributes()
         With cmd
-            .Strength = newId
-            .Dexterity = actorId
-            .Vitality = kind
-            .Luck = amount
-            .Intellect = turns
+            .Id = newId
+            .ActorId = actorId
+            .Kind = kind
+            .Amount = amount
+            .TurnsLeft = turns
         End With
 
         playerEffects.Add(cmd, "ID" & newId)
@@ -201,7 +201,7 @@ Public Class BattleScreen
             found = False
             For Each effect In enemyEffects
                 With effect
-                    If .Strength = j Then
+                    If .Id = j Then
                         found = True
                         Exit For
                     End If
@@ -216,11 +216,11 @@ Public Class BattleScreen
 
         Dim cmd As New Attributes()
         With cmd
-            .Strength = newId
-            .Dexterity = actorId
-            .Vitality = kind
-            .Luck = amount
-            .Intellect = turns
+            .Id = newId
+            .ActorId = actorId
+            .Kind = kind
+            .Amount = amount
+            .TurnsLeft = turns
         End With
         enemyEffects.Add(cmd, "ID" & newId)
     End Sub
@@ -229,11 +229,11 @@ Public Class BattleScreen
         Dim cmd As Attributes
         For Each cmd In playerEffects
             With cmd
-                If .Dexterity = actorId Then
+                If .ActorId = actorId Then
                     With cmd
-                        .Intellect -= 1
-                        If cmd.Intellect = 0 Then
-                            playerEffects.Remove("ID" & cmd.Strength)
+                        .TurnsLeft -= 1
+                        If cmd.TurnsLeft = 0 Then
+                            playerEffects.Remove("ID" & cmd.Id)
                         End If
                     End With
                 End If
@@ -245,11 +245,11 @@ Public Class BattleScreen
         Dim cmd As Attributes
         For Each cmd In enemyEffects
             With cmd
-                If .Dexterity = actorId Then
+                If .ActorId = actorId Then
                     With cmd
-                        .Intellect -= 1
-                        If cmd.Intellect = 0 Then
-                            enemyEffects.Remove("ID" & cmd.Strength)
+                        .TurnsLeft -= 1
+                        If cmd.TurnsLeft = 0 Then
+                            enemyEffects.Remove("ID" & cmd.Id)
                         End If
                     End With
                 End If
@@ -270,7 +270,7 @@ Public Class BattleScreen
                     Calc.DrawText(g, .Label, statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
 
                     If analysisFlag.GetValue() = 1 Then '解析スキル
-                        Calc.DrawText(g, .Shield, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
+                        Calc.DrawText(g, .Health, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
                     Else
                         Calc.DrawText(g, "不明", statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
                     End If
@@ -298,13 +298,13 @@ Public Class BattleScreen
             If playerSlots(j) > 0 Then
                 Dim member As Colony = partyMembers("ID" & playerSlots(j))
                 With member
-                    Calc.DrawText(g, GameData.Progress.GetBaseName(playerSlots(j)), statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(g, GameData.Progress.GetCrewName(playerSlots(j)), statusFont, New RectangleF(posX + 80, posY + 2, 150, 30), Color.White, StringAlignment.Near, StringAlignment.Center)
 
-                    Calc.DrawText(g, .Stock, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
+                    Calc.DrawText(g, .Health, statusFont, New RectangleF(posX + 110, posY + 32, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
 
-                    Calc.DrawText(g, .Reserve, statusFont, New RectangleF(posX + 205, posY + 35, 40, 30), Color.White, StringAlignment.Near, StringAlignment.Far)
+                    Calc.DrawText(g, .Sp, statusFont, New RectangleF(posX + 205, posY + 35, 40, 30), Color.White, StringAlignment.Near, StringAlignment.Far)
 
-                    Dim imageName As String = "縮小" & GameData.Progress.GetSailorName(playerSlots(j))
+                    Dim imageName As String = "縮小" & GameData.Progress.GetImageKey(playerSlots(j))
                     Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
                     g.DrawImage(GameData.Images.GetImage(imageName), posX + 1, posY + (65 - imageSize.Height), New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
                 End With
@@ -321,11 +321,11 @@ Public Class BattleScreen
         Dim member As Colony
         For Each member In partyMembers
             With member
-                If Not .IsAlerted Then
-                    If .Progress < 3 Then
+                If Not .IsDead Then
+                    If .Position < 3 Then
                         playerFrontEmpty = False
                     End If
-                    playerSlots(.Progress) = .Capacity
+                    playerSlots(.Position) = .CrewId
                 End If
             End With
         Next
@@ -348,11 +348,11 @@ Public Class BattleScreen
         Dim foe As Unit
         For Each foe In enemies
             With foe
-                If .Shield > 0 Then
-                    If .Damage < 3 Then
+                If .Health > 0 Then
+                    If .Position < 3 Then
                         frontEmpty = False
                     End If
-                    enemySlots(.Damage) = .Health
+                    enemySlots(.Position) = .Serial
                 End If
             End With
         Next
@@ -361,7 +361,7 @@ Public Class BattleScreen
                 enemySlots(i) = enemySlots(i + 3)
                 If enemySlots(i) > 0 Then
                     Dim moved As Unit = enemies("ID" & enemySlots(i))
-                    moved.Damage = moved.Damage - 3
+                    moved.Position = moved.Position - 3
                 End If
             Next
             For i As Integer = 3 To 5
@@ -374,7 +374,7 @@ Public Class BattleScreen
         Dim result As Boolean = True
         For Each foe As Unit In enemies
             With foe
-                If .Shield > 0 Then
+                If .Health > 0 Then
                     result = False
                     Exit For
                 End If
@@ -387,7 +387,7 @@ Public Class BattleScreen
         Dim result As Boolean = True
         For Each member As Colony In partyMembers
             With member
-                If Not .IsAlerted Then
+                If Not .IsDead Then
                     result = False
                     Exit For
                 End If
@@ -446,7 +446,7 @@ Public Class BattleScreen
         g.DrawImage(GameData.Images.GetImage("洞窟戦闘"), area.Left, area.Top, area, GraphicsUnit.Pixel)
 
         If actorId > 0 Then
-            Dim imageName As String = GameData.Progress.GetSailorName(actorId)
+            Dim imageName As String = GameData.Progress.GetImageKey(actorId)
             Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
             g.DrawImage(GameData.Images.GetImage(imageName), 260 - (imageSize.Width \ 2), 600 - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         End If
@@ -457,7 +457,7 @@ Public Class BattleScreen
         g.DrawImage(GameData.Images.GetImage("洞窟戦闘"), area.Left, area.Top, area, GraphicsUnit.Pixel)
 
         If actorId > 0 Then
-            Dim imageName As String = GameData.Progress.GetSailorName(actorId)
+            Dim imageName As String = GameData.Progress.GetImageKey(actorId)
             Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
             g.DrawImage(GameData.Images.GetImage(imageName), 820 - (imageSize.Width \ 2), 600 - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         End If
@@ -516,8 +516,8 @@ Public Class BattleScreen
         Dim member As Colony
         For Each member In partyMembers
             With member
-                If Not .IsAlerted Then
-                    If GameData.Progress.HasLearnedSkill(member.Capacity, 36) Then
+                If Not .IsDead Then
+                    If GameData.Progress.HasLearnedSkill(member.CrewId, 36) Then
                         analysisFlag.SetValue(1)
                     End If
                 End If
@@ -531,7 +531,7 @@ Public Class BattleScreen
             With entry
                 If .IsCasting Then
                     Dim caster As Colony = partyMembers("ID" & .ActorId)
-                    If caster.IsAlerted Then
+                    If caster.IsDead Then
                         turnQueue.Remove("ID" & entry.Id)
                     End If
                 End If
@@ -552,12 +552,12 @@ Public Class BattleScreen
                     If Not .IsEnemy Then
                         Dim sailor As StatBlock = GameData.Progress.GetSailor(.ActorId)
                         Dim member As Colony = partyMembers("ID" & .ActorId)
-                        If Not member.IsAlerted Then
+                        If Not member.IsDead Then
                             Dim row As New Row(2)
                             row.SetCell(0, .Id)
                             If .Initiative < 100 Then
                                 Dim rate As Double = 1 + (GetPlayerEffectTotal(.ActorId, EffectKind.Speed) / 100)
-                                Dim speed As Double = Math.Sqrt(sailor.Slot7 / 10 * rate)
+                                Dim speed As Double = Math.Sqrt(sailor.Agility / 10 * rate)
                                 Dim turnsLeft As Integer = CInt(((100 - .Initiative) / speed))
                                 row.SetCell(1, turnsLeft)
                                 row.SetCell(2, baseScore - Fix((.Initiative + (speed * turnsLeft)) * 100))
@@ -569,7 +569,7 @@ Public Class BattleScreen
                         End If
                     Else
                         Dim foe As Unit = enemies("ID" & .ActorId)
-                        If foe.Shield > 0 Then
+                        If foe.Health > 0 Then
                             Dim row As New Row(2)
                             row.SetCell(0, .Id)
                             If .Initiative < 100 Then
@@ -628,7 +628,7 @@ Public Class BattleScreen
                     Dim tint As Color
                     If Not .IsCasting Then
                         If Not .IsEnemy Then
-                            label = GameData.Progress.GetBaseName(.ActorId)
+                            label = GameData.Progress.GetCrewName(.ActorId)
                             tint = Color.Green
                         Else
                             Dim foe As Unit = enemies("ID" & .ActorId)
@@ -637,7 +637,7 @@ Public Class BattleScreen
                         End If
                     Else
                         Dim spell As Section12Record = GameData.Index.GetSkill(.SkillId)
-                        label = spell.Name & "(" & GameData.Progress.GetBaseName(.ActorId) & ")"
+                        label = spell.Name & "(" & GameData.Progress.GetCrewName(.ActorId) & ")"
                         tint = Color.Aqua
                     End If
                     rect.Size = g.MeasureString(label, labelFont, 1000, layout)
@@ -678,15 +678,15 @@ Public Class BattleScreen
                         If Not .IsCasting Then
                             If Not .IsEnemy Then
                                 Dim member As Colony = partyMembers("ID" & .ActorId)
-                                If Not member.IsAlerted Then
+                                If Not member.IsDead Then
                                     Dim sailor As StatBlock = GameData.Progress.GetSailor(.ActorId)
 
                                     Dim rate As Double = 1 + (GetPlayerEffectTotal(.ActorId, EffectKind.Speed) / 100)
-                                    .Initiative = .Initiative + Math.Sqrt(sailor.Slot7 / 10 * rate) '精神力の早さ/1ターン
+                                    .Initiative = .Initiative + Math.Sqrt(sailor.Agility / 10 * rate) '精神力の早さ/1ターン
                                 End If
                             Else
                                 Dim foe As Unit = enemies("ID" & .ActorId)
-                                If foe.Shield > 0 Then
+                                If foe.Health > 0 Then
                                     Dim rate As Double = 1 + (GetEnemyEffectTotal(.ActorId, EffectKind.Speed) / 100)
                                     .Initiative = .Initiative + Math.Sqrt(foe(Unit.UnitStat.Agility) / 10 * rate) '敵の精神の早さ
                                 End If
@@ -706,12 +706,12 @@ Public Class BattleScreen
                 If Not .IsCasting Then
                     If Not .IsEnemy Then
                         Dim member As Colony = partyMembers("ID" & .ActorId)
-                        If member.IsAlerted Then
+                        If member.IsDead Then
                             canAct = False
                         End If
                     Else
                         Dim foe As Unit = enemies("ID" & .ActorId)
-                        If foe.Shield <= 0 Then
+                        If foe.Health <= 0 Then
                             canAct = False
                         End If
                     End If
@@ -804,7 +804,7 @@ Public Class BattleScreen
             memberEntry = New TurnEntry()
             With memberEntry
                 .IsEnemy = False
-                .ActorId = listedMember.Capacity
+                .ActorId = listedMember.CrewId
                 .IsCasting = False
                 .Id = NextTurnId()
             End With
@@ -818,7 +818,7 @@ Public Class BattleScreen
             With foeEntry
                 .IsCasting = False
                 .IsEnemy = True
-                .ActorId = listedFoe.Health
+                .ActorId = listedFoe.Serial
                 .Id = NextTurnId()
             End With
             turnQueue.Add(foeEntry, "ID" & foeEntry.Id)
@@ -867,12 +867,12 @@ Public Class BattleScreen
                         '戦う準備
                         Dim asleep As Boolean = False
 
-                        Select Case sailor.Slot2
+                        Select Case sailor.RaceId
                             Case 9, 10
                                 canAct = False
                                 message = "学者は攻撃できない"
                             Case Else
-                                If GameData.Player.FindEquippedItemId(.ActorId, PartyRoster.ResourceKind.Base) = 0 Then
+                                If GameData.Player.FindEquippedItemId(.ActorId, PartyRoster.ResourceKind.Weapon) = 0 Then
                                     canAct = False
                                     message = "武器を装備していない"
                                 End If
@@ -887,8 +887,8 @@ Public Class BattleScreen
 
                         If GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.Regen) Then
                             Dim regenerating As Colony = partyMembers("ID" & .ActorId)
-                            Dim amount As Integer = CInt(regenerating.MaxStock * 0.05)
-                            regenerating.ResetStock(amount)
+                            Dim amount As Integer = CInt(regenerating.MaxHealth * 0.05)
+                            regenerating.RestoreHealth(amount)
                             message = Calc.AppendLine(message, "リジェネ効果で体力が" & amount & "回復")
                             turnMessage = message
                         End If
@@ -919,7 +919,7 @@ Public Class BattleScreen
                                 End If
                             Next
 
-                            Select Case sailor.Slot2
+                            Select Case sailor.RaceId
                                 Case 2, 11, 12
                                     actorRanged = True
                                 Case Else
@@ -927,7 +927,7 @@ Public Class BattleScreen
                             End Select
 
                             For i As Integer = 1 To 2 '武器のスキル技を取得
-                                actorSkills(i) = GameData.Progress.GetSkillLevelAt(.ActorId, i)
+                                actorSkills(i) = GameData.Progress.GetLearnedSkillIdAt(.ActorId, i)
                             Next
 
 
@@ -953,7 +953,7 @@ Public Class BattleScreen
                             If selectedSkill > 0 Then
                                 Dim chosen As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                 If chosen.CastTime > 0 Then
-                                    Select Case sailor.Slot2
+                                    Select Case sailor.RaceId
                                         Case 24, 25 'パイレル
                                             If Not GameData.Progress.HasPerk(.ActorId, PartyRoster.CombatPerk.QuickDance) Then
                                                 startsCasting = True
@@ -970,7 +970,7 @@ Public Class BattleScreen
 
                                 'SPの減量
                                 Dim caster As Colony = partyMembers("ID" & .ActorId)
-                                caster.Deplete(chosen.SpCost)
+                                caster.SpendSp(chosen.SpCost)
                             End If
 
 
@@ -979,7 +979,7 @@ Public Class BattleScreen
                                 'あらかじめ攻撃手法選択していた場合、通常攻撃処理を行わない
                                 If selectedSkill = 0 Then
                                     '通常攻撃の場合
-                                    Select Case sailor.Slot2
+                                    Select Case sailor.RaceId
                                         Case 2, 11, 12 '射撃,弓
                                             animation = GameData.Index.GetAnimation(31)
                                         Case Else
@@ -987,11 +987,11 @@ Public Class BattleScreen
                                     End Select
 
                                     targets(selectedTarget - 6) = True
-                                    message = GameData.Progress.GetBaseName(.ActorId) & "の通常攻撃"
+                                    message = GameData.Progress.GetCrewName(.ActorId) & "の通常攻撃"
                                 Else
                                     Dim chosen As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                     animation = GameData.Index.GetAnimation(chosen.EffectId)
-                                    message = GameData.Progress.GetBaseName(.ActorId) & "の" & chosen.Name
+                                    message = GameData.Progress.GetCrewName(.ActorId) & "の" & chosen.Name
                                     Select Case chosen.TargetSide
                                         Case 0 '個人
                                             targets(selectedTarget) = True
@@ -1061,7 +1061,7 @@ Public Class BattleScreen
                                         For l As Integer = 0 To 5
                                             If targets(l) AndAlso playerSlots(l) > 0 Then
                                                 Dim ally As Colony = partyMembers("ID" & playerSlots(l))
-                                                If Not ally.IsAlerted Then
+                                                If Not ally.IsDead Then
                                                     GameData.Books.Play(animation.SoundKey)
                                                     For frameRow As Integer = 0 To animation.FrameRows - 1
                                                         For frameColumn As Integer = 0 To animation.FrameColumns - 1
@@ -1081,14 +1081,14 @@ Public Class BattleScreen
                                                         Dim dam As Integer
                                                         If used.CastTime = 0 Then '自分のHPＭＡＸ
                                                             Dim healed As Colony = partyMembers("ID" & playerSlots(l))
-                                                            dam = Fix(healed.MaxStock * (used.Power / 100))
+                                                            dam = Fix(healed.MaxHealth * (used.Power / 100))
                                                         Else
                                                             dam = Fix(GetStat(.ActorId, StatKind.Vitality) * (used.Power / 100))
                                                         End If
                                                         Dim text As String = dam
                                                         Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
                                                         dam = text
-                                                        ally.ResetStock(dam)
+                                                        ally.RestoreHealth(dam)
 
                                                         '黒背景
                                                         DrawAllySlots(g)
@@ -1111,11 +1111,11 @@ Public Class BattleScreen
 
                                                         Select Case selectedSkill
                                                             Case 55 '狂戦士の祈祷
-                                                                ally.ResetReserve(1)
+                                                                ally.RestoreSp(1)
                                                                 Dim caster As Colony = partyMembers("ID" & currentActor)
-                                                                Dim cost As Integer = Fix(caster.MaxStock * 0.2)
-                                                                caster.Consume(cost)
-                                                                message = GameData.Progress.GetBaseName(playerSlots(l)) & "のSPが1回復した" & vbCrLf & GameData.Progress.GetBaseName(currentActor) & "の体力が" & cost & "減った"
+                                                                Dim cost As Integer = Fix(caster.MaxHealth * 0.2)
+                                                                caster.TakeDamage(cost)
+                                                                message = GameData.Progress.GetCrewName(playerSlots(l)) & "のSPが1回復した" & vbCrLf & GameData.Progress.GetCrewName(currentActor) & "の体力が" & cost & "減った"
                                                             Case 81 'デュープ
                                                                 Dim kind As Integer = Calc.RandomBetween(1, 6)
                                                                 message = GameData.Progress.GetEffectName(kind) & "が100%になった"
@@ -1142,7 +1142,7 @@ Public Class BattleScreen
                                         For l As Integer = 0 To 5
                                             If targets(l) AndAlso enemySlots(l) > 0 Then
                                                 Dim target As Unit = enemies("ID" & enemySlots(l))
-                                                If target.Shield > 0 Then
+                                                If target.Health > 0 Then
                                                     GameData.Books.Play(animation.SoundKey)
 
                                                     For frameRow As Integer = 0 To animation.FrameRows - 1
@@ -1165,11 +1165,11 @@ Public Class BattleScreen
                                                     If selectedSkill = 0 Then
                                                         '通常攻撃
                                                         hit = GetStat(currentActor, StatKind.Focus)
-                                                        If attacker.Product = PartyRoster.Trait.KeenEyed Then
+                                                        If attacker.CombatTrait = PartyRoster.Trait.KeenEyed Then
                                                             hit = hit + 10 '肉体破壊
-                                                        ElseIf attacker.Product = PartyRoster.Trait.Gambler Then
+                                                        ElseIf attacker.CombatTrait = PartyRoster.Trait.Gambler Then
                                                             hit = hit - 10
-                                                        ElseIf attacker.Product = PartyRoster.Trait.Nearsighted Then
+                                                        ElseIf attacker.CombatTrait = PartyRoster.Trait.Nearsighted Then
                                                             hit = hit - 15
                                                         End If
 
@@ -1184,7 +1184,7 @@ Public Class BattleScreen
                                                         odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Attack) / 100)
                                                         dam2 = Fix(dam2 * odr)
 
-                                                        dam3 = target(Unit.UnitStat.Vigor)
+                                                        dam3 = target(Unit.UnitStat.Defense)
 
                                                         odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
                                                         dam3 = Fix(dam3 * odr)
@@ -1231,11 +1231,11 @@ Public Class BattleScreen
                                                                     hit = 50
                                                             End Select
 
-                                                            If attacker.Product = PartyRoster.Trait.KeenEyed Then
+                                                            If attacker.CombatTrait = PartyRoster.Trait.KeenEyed Then
                                                                 hit = hit + 10 '肉体破壊
-                                                            ElseIf attacker.Product = PartyRoster.Trait.Gambler Then
+                                                            ElseIf attacker.CombatTrait = PartyRoster.Trait.Gambler Then
                                                                 hit = hit - 10
-                                                            ElseIf attacker.Product = PartyRoster.Trait.Nearsighted Then
+                                                            ElseIf attacker.CombatTrait = PartyRoster.Trait.Nearsighted Then
                                                                 hit = hit - 15
                                                             End If
 
@@ -1243,7 +1243,7 @@ Public Class BattleScreen
                                                                 hit = 0
                                                             End If
 
-                                                            dam3 = target(Unit.UnitStat.Vigor)
+                                                            dam3 = target(Unit.UnitStat.Defense)
 
                                                             odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
                                                             dam3 = Fix(dam3 * odr)
@@ -1252,7 +1252,7 @@ Public Class BattleScreen
                                                             dam2 = GetStat(currentActor, StatKind.Vitality)
                                                             dam2 = Fix(dam2 * (used.Power / 10))
 
-                                                            dam3 = target(Unit.UnitStat.Wisdom)
+                                                            dam3 = target(Unit.UnitStat.MagicDefense)
 
                                                             odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
                                                             dam3 = Fix(dam3 * odr)
@@ -1261,26 +1261,26 @@ Public Class BattleScreen
 
                                                     '距離
                                                     Dim ryo As Integer = 0
-                                                    If attacker.Product = PartyRoster.Trait.Lonely Then
+                                                    If attacker.CombatTrait = PartyRoster.Trait.Lonely Then
                                                         ryo = CountDistance(1, currentActor)
                                                         If ryo <= 2 Then
                                                             dam2 = Fix(dam2 * (1 - (4 - ryo) / 10))
                                                         ElseIf ryo > 3 Then
                                                             dam2 = Fix(dam2 * (1 + (ryo - 2) / 10))
                                                         End If
-                                                    ElseIf attacker.Product = PartyRoster.Trait.LikesMen Then
+                                                    ElseIf attacker.CombatTrait = PartyRoster.Trait.LikesMen Then
                                                         ryo = CountDistance(3, currentActor)
                                                         If ryo > 3 Then
                                                             dam2 = Fix(dam2 * (1 + (ryo - 3) / 10))
                                                         End If
-                                                    ElseIf attacker.Product = PartyRoster.Trait.LikesWomen Then
+                                                    ElseIf attacker.CombatTrait = PartyRoster.Trait.LikesWomen Then
                                                         ryo = CountDistance(2, currentActor)
                                                         If ryo > 3 Then
                                                             dam2 = Fix(dam2 * (1 + (ryo - 3) / 10))
                                                         End If
                                                     End If
 
-                                                    dam = CalcDamage(sailor.Slot15, dam2, dam3, turn)
+                                                    dam = CalcDamage(sailor.Level, dam2, dam3, turn)
                                                     '属性
                                                     If IsWeakness(selectedSkill, target.Cost) Then
                                                         dam = dam * 3
@@ -1288,7 +1288,7 @@ Public Class BattleScreen
 
                                                     If selectedSkill > 0 Then
                                                         Dim resisted As Section12Record = GameData.Index.GetSkill(selectedSkill)
-                                                        If resisted.Category = target.Weight Then
+                                                        If resisted.Category = target.ResistedElement Then
                                                             dam = dam / 3
                                                         End If
                                                     End If
@@ -1298,8 +1298,8 @@ Public Class BattleScreen
 
                                                         If IsInstantKill(selectedSkill) Then
                                                             message = target.Label & "を仕留めた"
-                                                            target.ReduceShield(target.Shield)
-                                                            RemoveActorTurn(True, target.Health)
+                                                            target.TakeDamage(target.Health)
+                                                            RemoveActorTurn(True, target.Serial)
 
                                                             DrawEnemyStage(g, target.Name)
                                                             DrawAllyStage(g, currentActor)
@@ -1307,9 +1307,9 @@ Public Class BattleScreen
                                                             Disp.Refresh()
                                                             System.Threading.Thread.Sleep(500)
                                                         Else
-                                                            target.ReduceShield(dam)
+                                                            target.TakeDamage(dam)
 
-                                                            If target.Shield > 0 Then
+                                                            If target.Health > 0 Then
                                                                 '特殊能力処理
                                                                 Dim effects As Microsoft.VisualBasic.Collection = CollectStatusEffects(selectedSkill, True)
 
@@ -1317,14 +1317,14 @@ Public Class BattleScreen
                                                                     Dim item As StatsRecord
                                                                     For Each item In effects
                                                                         With item
-                                                                            AddEnemyEffect(target.Health, .EffectKind, .Amount, .Turns)
+                                                                            AddEnemyEffect(target.Serial, .EffectKind, .Amount, .Turns)
                                                                             message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.EffectKind) & "が" & .Amount & "%になった")
                                                                         End With
                                                                     Next
                                                                 End If
 
                                                             Else
-                                                                RemoveActorTurn(True, target.Health)
+                                                                RemoveActorTurn(True, target.Serial)
                                                             End If
 
                                                             DrawEnemyStage(g, target.Name)
@@ -1362,7 +1362,7 @@ Public Class BattleScreen
                                             For l As Integer = 0 To 5
                                                 If playerSlots(l) > 0 Then
                                                     Dim buffed As Colony = partyMembers("ID" & playerSlots(l))
-                                                    If Not buffed.IsAlerted Then
+                                                    If Not buffed.IsDead Then
                                                         AddPlayerEffect(playerSlots(l), 1, 50, 6)
                                                     End If
                                                 End If
@@ -1398,7 +1398,7 @@ Public Class BattleScreen
                                 Dim spell As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                 turnQueue.Add(casting, "ID" & casting.Id)
 
-                                message = GameData.Progress.GetBaseName(current.ActorId) & "は" & spell.Name & "の準備に入った"
+                                message = GameData.Progress.GetCrewName(current.ActorId) & "は" & spell.Name & "の準備に入った"
 
                                 Using g As Graphics = Graphics.FromImage(Disp.Image)
                                     DrawAllyStage(g, .ActorId)
@@ -1413,7 +1413,7 @@ Public Class BattleScreen
                                 Using g As Graphics = Graphics.FromImage(Disp.Image)
                                     DrawAllyStage(g, .ActorId)
                                     DrawEnemyStage(g, "")
-                                    DrawMessage(g, GameData.Progress.GetBaseName(.ActorId) & "は待機した")
+                                    DrawMessage(g, GameData.Progress.GetCrewName(.ActorId) & "は待機した")
                                 End Using
                                 Disp.Refresh()
                                 System.Threading.Thread.Sleep(1000)
@@ -1423,9 +1423,9 @@ Public Class BattleScreen
                                 DrawAllyStage(g, .ActorId)
                                 DrawEnemyStage(g, "")
                                 If asleep Then
-                                    DrawMessage(g, message & vbCrLf & GameData.Progress.GetBaseName(.ActorId) & "は眠っている")
+                                    DrawMessage(g, message & vbCrLf & GameData.Progress.GetCrewName(.ActorId) & "は眠っている")
                                 Else
-                                    DrawMessage(g, message & vbCrLf & GameData.Progress.GetBaseName(.ActorId) & "は待機した")
+                                    DrawMessage(g, message & vbCrLf & GameData.Progress.GetCrewName(.ActorId) & "は待機した")
                                 End If
 
                             End Using
@@ -1443,20 +1443,20 @@ Public Class BattleScreen
 
                         TickEnemyEffects(current.ActorId) '1回減らす
 
-                        If foe.Damage < 3 Then
+                        If foe.Position < 3 Then
                             acts = True
 
-                            If foe.Level > 0 AndAlso Calc.RandomBetween(1, 100) Mod 3 = 0 Then
-                                skillId = foe.Level
+                            If foe.SkillId > 0 AndAlso Calc.RandomBetween(1, 100) Mod 3 = 0 Then
+                                skillId = foe.SkillId
                             End If
 
                         Else
                             '再詠唱中断中
-                            If foe.Level > 0 Then '詠唱中
-                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.Level)
+                            If foe.SkillId > 0 Then '詠唱中
+                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.SkillId)
                                 If enemySkill.Bonus5 = 1 Then '再詠唱中断
                                     acts = True
-                                    skillId = foe.Level
+                                    skillId = foe.SkillId
 
                                 End If
                             End If
@@ -1469,7 +1469,7 @@ Public Class BattleScreen
                                 message = foe.Label & "の攻撃"
                                 targets(PickTarget(False)) = True
                             Else
-                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.Level)
+                                Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(foe.SkillId)
 
                                 message = foe.Label & "の" & enemySkill.Title
                                 '攻撃対象
@@ -1518,13 +1518,13 @@ Public Class BattleScreen
                                 For i As Integer = 0 To 5
                                     If playerSlots(i) > 0 AndAlso targets(i) Then
                                         Dim target As Colony = partyMembers("ID" & playerSlots(i))
-                                        If Not target.IsAlerted Then
+                                        If Not target.IsDead Then
                                             GameData.Books.Play(animation.SoundKey)
                                             Dim sailor As StatBlock = GameData.Progress.GetSailor(playerSlots(i))
 
                                             For frameRow As Integer = 0 To animation.FrameRows - 1
                                                 For frameColumn As Integer = 0 To animation.FrameColumns - 1
-                                                    DrawAllyStage(g, sailor.Slot1)
+                                                    DrawAllyStage(g, sailor.CrewId)
                                                     DrawEnemyStage(g, foe.Name)
                                                     DrawMessage(g, message)
 
@@ -1539,7 +1539,7 @@ Public Class BattleScreen
                                             Dim odr As Double
                                             Dim dam, dam2, dam3, hit As Integer
                                             If skillId = 0 Then '通常攻撃
-                                                dam2 = foe(Unit.UnitStat.Power)
+                                                dam2 = foe(Unit.UnitStat.Attack)
 
                                                 odr = 1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100)
                                                 dam2 = Fix(dam2 * odr)
@@ -1549,7 +1549,7 @@ Public Class BattleScreen
                                                 odr = 1 + (GetPlayerEffectTotal(playerSlots(i), EffectKind.Defense) / 100)
                                                 dam3 = Fix(dam3 * odr)
 
-                                                dam = CalcDamage(foe.Bonus, dam2, dam3, turn)
+                                                dam = CalcDamage(foe.Level, dam2, dam3, turn)
 
                                                 hit = 75
                                                 odr = 1 - (GetStat(playerSlots(i), StatKind.Endurance) / 100)
@@ -1563,7 +1563,7 @@ Public Class BattleScreen
                                             Else 'スキル
                                                 Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(skillId)
 
-                                                dam2 = foe(Unit.UnitStat.Power)
+                                                dam2 = foe(Unit.UnitStat.Attack)
                                                 odr = (1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100))
                                                 odr = odr * (enemySkill.Power / 10)
 
@@ -1575,7 +1575,7 @@ Public Class BattleScreen
                                                     dam3 = GetStat(playerSlots(i), StatKind.Guard)
                                                 End If
 
-                                                dam = CalcDamage(foe.Bonus, dam2, dam3, turn)
+                                                dam = CalcDamage(foe.Level, dam2, dam3, turn)
 
                                                 If enemySkill.Category > 0 AndAlso GameData.Player.OwnerHasResistance(playerSlots(i), enemySkill.Category) Then
                                                     'メンタルウォーミング
@@ -1593,7 +1593,7 @@ Public Class BattleScreen
 
                                             '狙われにくい
 
-                                            If target.Product = PartyRoster.Trait.Swift Then
+                                            If target.CombatTrait = PartyRoster.Trait.Swift Then
                                                 hit = hit - 10
                                             End If
 
@@ -1609,20 +1609,20 @@ Public Class BattleScreen
 
 
                                                 '防御体勢等
-                                                If target.Product = PartyRoster.Trait.Sturdy Then '防御体勢
+                                                If target.CombatTrait = PartyRoster.Trait.Sturdy Then '防御体勢
                                                     dam = Fix(dam * 0.8)
-                                                ElseIf target.Product = PartyRoster.Trait.Frail Then
+                                                ElseIf target.CombatTrait = PartyRoster.Trait.Frail Then
                                                     dam = Fix(dam * 1.2)
                                                 End If
 
-                                                victim.Consume(dam)
+                                                victim.TakeDamage(dam)
 
-                                                If target.IsAlerted Then
-                                                    RemoveActorTurn(False, target.Capacity)
+                                                If target.IsDead Then
+                                                    RemoveActorTurn(False, target.CrewId)
                                                 End If
 
 
-                                                DrawAllyStage(g, sailor.Slot1)
+                                                DrawAllyStage(g, sailor.CrewId)
                                                 DrawEnemyStage(g, foe.Name)
 
                                                 Dim text As String = dam
@@ -1633,12 +1633,12 @@ Public Class BattleScreen
                                                 '眠ったら目覚める
                                                 If sleepFlags(i).GetValue() = 1 Then
                                                     sleepFlags(i).SetValue(0)
-                                                    DrawMessage(g, GameData.Progress.GetBaseName(playerSlots(i)) & "は起きた")
+                                                    DrawMessage(g, GameData.Progress.GetCrewName(playerSlots(i)) & "は起きた")
                                                 End If
                                             Else
-                                                DrawAllyStage(g, sailor.Slot1)
+                                                DrawAllyStage(g, sailor.CrewId)
                                                 DrawEnemyStage(g, foe.Name)
-                                                DrawMessage(g, GameData.Progress.GetBaseName(playerSlots(i)) & "は避けた")
+                                                DrawMessage(g, GameData.Progress.GetCrewName(playerSlots(i)) & "は避けた")
                                             End If
 
                                             DrawAllySlots(g)
@@ -1723,7 +1723,7 @@ Public Class BattleScreen
 
                     If found Then
                         Dim animation As HeaderRecord = GameData.Index.GetAnimation(spell.EffectId)
-                        message = GameData.Progress.GetBaseName(.ActorId) & "の" & spell.Name
+                        message = GameData.Progress.GetCrewName(.ActorId) & "の" & spell.Name
 
                         Dim sheet As Size = GameData.Images.GetImageSize(animation.ImageKey) 'エフェクト全体
                         Dim frameWidth As Integer = sheet.Width \ animation.FrameColumns '1回表示するエフェクトの幅
@@ -1741,7 +1741,7 @@ Public Class BattleScreen
                                 For l As Integer = 0 To 5
                                     If targets(l) AndAlso enemySlots(l) > 0 Then
                                         Dim target As Unit = enemies("ID" & enemySlots(l))
-                                        If target.Shield > 0 Then
+                                        If target.Health > 0 Then
                                             GameData.Books.Play(animation.SoundKey)
 
                                             For frameRow As Integer = 0 To animation.FrameRows - 1
@@ -1765,43 +1765,43 @@ Public Class BattleScreen
 
                                             dam2 = Fix(dam2 * (spell.Power / 10))
                                             Dim ryo As Integer = 0
-                                            If caster.Product = PartyRoster.Trait.Lonely Then
+                                            If caster.CombatTrait = PartyRoster.Trait.Lonely Then
                                                 ryo = CountDistance(1, currentActor)
                                                 If ryo <= 2 Then
                                                     dam2 = Fix(dam2 * (1 - ((4 - ryo) / 10)))
                                                 ElseIf ryo > 3 Then
                                                     dam2 = Fix(dam2 * (1 + ((ryo - 2) / 10)))
                                                 End If
-                                            ElseIf caster.Product = PartyRoster.Trait.LikesMen Then
+                                            ElseIf caster.CombatTrait = PartyRoster.Trait.LikesMen Then
                                                 ryo = CountDistance(3, currentActor)
                                                 If ryo > 3 Then
                                                     dam2 = Fix(dam2 * (1 + ((ryo - 3) / 10)))
                                                 End If
-                                            ElseIf caster.Product = PartyRoster.Trait.LikesWomen Then
+                                            ElseIf caster.CombatTrait = PartyRoster.Trait.LikesWomen Then
                                                 ryo = CountDistance(2, currentActor)
                                                 If ryo > 3 Then
                                                     dam2 = Fix(dam2 * (1 + ((ryo - 3) / 10)))
                                                 End If
                                             End If
 
-                                            dam3 = target(Unit.UnitStat.Wisdom)
+                                            dam3 = target(Unit.UnitStat.MagicDefense)
 
                                             odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Evasion) / 100)
                                             dam3 = Fix(dam3 * odr)
 
-                                            dam = CalcDamage(sailor.Slot15, dam2, dam3, turn)
+                                            dam = CalcDamage(sailor.Level, dam2, dam3, turn)
 
                                             If IsWeakness(.SkillId, target.Cost) Then
                                                 dam = dam * 3
                                             End If
-                                            If spell.Category = target.Weight Then
+                                            If spell.Category = target.ResistedElement Then
                                                 dam = dam / 3
                                             End If
                                             message = ""
-                                            target.ReduceShield(dam)
+                                            target.TakeDamage(dam)
 
-                                            If target.Shield <= 0 Then
-                                                RemoveActorTurn(True, target.Health)
+                                            If target.Health <= 0 Then
+                                                RemoveActorTurn(True, target.Serial)
                                             End If
 
                                             '特殊能力処理
@@ -1811,7 +1811,7 @@ Public Class BattleScreen
                                                 Dim item As StatsRecord
                                                 For Each item In effects
                                                     With item
-                                                        AddEnemyEffect(target.Health, .EffectKind, .Amount, .Turns)
+                                                        AddEnemyEffect(target.Serial, .EffectKind, .Amount, .Turns)
                                                         message = Calc.AppendLine(message, GameData.Progress.GetEffectName(.EffectKind) & "が" & .Amount & "%になった")
                                                     End With
                                                 Next
@@ -1839,7 +1839,7 @@ Public Class BattleScreen
                                 For i As Integer = 0 To 5
                                     If targets(i) AndAlso playerSlots(i) > 0 Then
                                         Dim ally As Colony = partyMembers("ID" & playerSlots(i))
-                                        If Not ally.IsAlerted Then
+                                        If Not ally.IsDead Then
 
                                             GameData.Books.Play(animation.SoundKey)
 
@@ -1860,7 +1860,7 @@ Public Class BattleScreen
                                                 Dim dam As Integer
                                                 If spell.CastTime = 0 Then '自分のHPＭＡＸ
                                                     Dim healed As Colony = partyMembers("ID" & playerSlots(i))
-                                                    dam = Fix(healed.MaxStock * (spell.Power / 100))
+                                                    dam = Fix(healed.MaxHealth * (spell.Power / 100))
                                                 Else
                                                     dam = Fix(GetStat(.ActorId, StatKind.Vitality) * (spell.Power / 100))
                                                 End If
@@ -1869,7 +1869,7 @@ Public Class BattleScreen
 
                                                 dam = text
 
-                                                ally.ResetStock(dam)
+                                                ally.RestoreHealth(dam)
 
                                                 '黒背景
                                                 DrawAllySlots(g)
@@ -2037,7 +2037,7 @@ Public Class BattleScreen
                 Dim member As Colony
                 For Each member In partyMembers
                     With member
-                        If Not .IsAlerted Then
+                        If Not .IsDead Then
                             count = count + 1
                         End If
                     End With
@@ -2046,8 +2046,8 @@ Public Class BattleScreen
                 Dim member As Colony
                 For Each member In partyMembers
                     With member
-                        If Not .IsAlerted AndAlso .Capacity <> actorId AndAlso .Capacity <> 100 Then
-                            Dim island As IslandRecord = GameData.Index.GetCrewProfile(.Capacity)
+                        If Not .IsDead AndAlso .CrewId <> actorId AndAlso .CrewId <> 100 Then
+                            Dim island As IslandRecord = GameData.Index.GetCrewProfile(.CrewId)
                             If island.Gender = 2 Then
                                 count = count + 1
                             End If
@@ -2058,9 +2058,9 @@ Public Class BattleScreen
                 Dim member As Colony
                 For Each member In partyMembers
                     With member
-                        If Not .IsAlerted AndAlso .Capacity <> actorId Then
-                            If .Capacity <> 100 Then
-                                Dim island As IslandRecord = GameData.Index.GetCrewProfile(.Capacity)
+                        If Not .IsDead AndAlso .CrewId <> actorId Then
+                            If .CrewId <> 100 Then
+                                Dim island As IslandRecord = GameData.Index.GetCrewProfile(.CrewId)
                                 If island.Gender = 2 Then
                                     count = count + 1
                                 End If
@@ -2083,7 +2083,7 @@ Public Class BattleScreen
 
         Select Case kind
             Case StatKind.Power
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
@@ -2095,7 +2095,7 @@ Public Class BattleScreen
                     result = 1
                 End If
             Case StatKind.Insight
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Critical)
@@ -2115,7 +2115,7 @@ Public Class BattleScreen
                     result = result + 5
                 End If
             Case StatKind.Guard
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Primary)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Armor)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
@@ -2123,7 +2123,7 @@ Public Class BattleScreen
                 Else
                     result = 1
                 End If
-                itemId = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Secondary)
+                itemId = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Helmet)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
@@ -2135,7 +2135,7 @@ Public Class BattleScreen
                 Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Defense) / 100)
                 result = Fix(itemValue * rate)
             Case StatKind.Focus
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Accuracy)
@@ -2150,9 +2150,9 @@ Public Class BattleScreen
 
 
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(actorId)
-                result = Fix(sailor.Slot8 / 5)
+                result = Fix(sailor.Intelligence / 5)
 
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Base)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     If record.Category = 8 Then '盾　防御力アップ
@@ -2169,11 +2169,11 @@ Public Class BattleScreen
 
 
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(actorId)
-                result = sailor.Slot9
+                result = sailor.Spirit
                 Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Evasion) / 100)
                 result = Fix(result * rate)
             Case StatKind.Agility
-                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Tertiary)
+                Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Shield)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     result = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
@@ -2231,9 +2231,9 @@ Public Class BattleScreen
         Dim positions(5) As Integer
         For Each member In partyMembers
             With member
-                If Not .IsAlerted Then
+                If Not .IsDead Then
                     If anyRow Then
-                        positions(count) = .Progress
+                        positions(count) = .Position
                         If playerFrontEmpty Then
                             positions(count) = positions(count) - 3
                         End If
@@ -2241,13 +2241,13 @@ Public Class BattleScreen
                         count = count + 1
                     Else
                         If Not playerFrontEmpty Then
-                            If .Progress < 3 Then
-                                positions(count) = .Progress
+                            If .Position < 3 Then
+                                positions(count) = .Position
                                 count = count + 1
                             End If
                         Else
-                            If .Progress > 2 Then
-                                positions(count) = .Progress - 3
+                            If .Position > 2 Then
+                                positions(count) = .Position - 3
 
                                 count = count + 1
                             End If
@@ -2431,7 +2431,7 @@ Public Class BattleScreen
                                     usable = True
                                 End If
 
-                                If usable AndAlso actor.Reserve >= skill.SpCost Then
+                                If usable AndAlso actor.Sp >= skill.SpCost Then
                                     allyArrows(hovered * 3 + j).Visible = True
                                 End If
                             End If
@@ -2463,7 +2463,7 @@ Public Class BattleScreen
                                         usable = True
                                     End If
                                 End If
-                                If usable AndAlso actor.Reserve >= skill.SpCost Then
+                                If usable AndAlso actor.Sp >= skill.SpCost Then
                                     enemyArrows((hovered - 6) * 3 + j).Visible = True
                                 End If
                             End If

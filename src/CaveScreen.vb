@@ -242,18 +242,18 @@ Public Class CaveScreen
                     stat = GameData.Progress.GetSailor(lngMemberID)
                     member = CType(clMember("ID" & CStr(lngMemberID)), Colony)
                     With stat
-                        strValue(0) = CStr(.Slot15) & "(" & CStr(GameData.Progress.GetMemberState(.Slot1)) & ")"
-                        strValue(1) = CStr(.Slot5)
-                        strValue(2) = CStr(.Slot6)
-                        strValue(3) = CStr(.Slot7)
-                        strValue(4) = CStr(.Slot8)
-                        strValue(5) = CStr(.Slot9)
-                        strValue(6) = CStr(.Slot10)
-                        strValue(7) = CStr(member.Reserve) & "/" & CStr(.Slot11)
+                        strValue(0) = CStr(.Level) & "(" & CStr(GameData.Progress.GetExperienceGauge(.CrewId)) & ")"
+                        strValue(1) = CStr(.Vitality)
+                        strValue(2) = CStr(.Strength)
+                        strValue(3) = CStr(.Agility)
+                        strValue(4) = CStr(.Intelligence)
+                        strValue(5) = CStr(.Spirit)
+                        strValue(6) = CStr(.Charm)
+                        strValue(7) = CStr(member.Sp) & "/" & CStr(.MaxSp)
                     End With
-                    strSkill(0) = GameData.Progress.GetTraitName(CType(stat.Slot16, PartyRoster.Trait))
-                    strSkill(1) = GameData.Progress.GetTraitName(CType(stat.Slot17, PartyRoster.Trait))
-                    strSkill(2) = GameData.Progress.GetTraitName(CType(stat.Slot18, PartyRoster.Trait))
+                    strSkill(0) = GameData.Progress.GetTraitName(CType(stat.DietTrait, PartyRoster.Trait))
+                    strSkill(1) = GameData.Progress.GetTraitName(CType(stat.CombatTrait, PartyRoster.Trait))
+                    strSkill(2) = GameData.Progress.GetTraitName(CType(stat.RoleTrait, PartyRoster.Trait))
                     GameData.Progress.GetSkillNames(lngMemberID, strSkill(3), strSkill(4))
                     clPerk = GameData.Progress.GetPerkRows(lngMemberID)
                     intPerk = 0
@@ -263,7 +263,7 @@ Public Class CaveScreen
                     Next
 
                     For intSlot As Integer = 0 To 3
-                        lngEquipID = GameData.Progress.GetResourceValue(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
+                        lngEquipID = GameData.Progress.GetEquipableCategory(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
                         If lngEquipID > 0 Then
                             pair = GameData.Index.GetEquipmentCategory(lngEquipID)
                             strName = ""
@@ -482,8 +482,8 @@ Public Class CaveScreen
         Next
         For Each member As Colony In clMember
             With member
-                If Not .IsAlerted Then
-                    lngEquip += GameData.Player.SumEquippedWeight(.Capacity)
+                If Not .IsDead Then
+                    lngEquip += GameData.Player.SumEquippedWeight(.CrewId)
                 End If
             End With
         Next
@@ -495,8 +495,8 @@ Public Class CaveScreen
         Dim lngCapacity As Integer = 0
         For Each member As Colony In clMember
             With member
-                If Not .IsAlerted Then
-                    lngCapacity += .Bonus
+                If Not .IsDead Then
+                    lngCapacity += .Strength
                 End If
             End With
         Next
@@ -507,7 +507,7 @@ Public Class CaveScreen
         Dim intCount As Integer = 0
         For Each member As Colony In clMember
             With member
-                If Not .IsAlerted Then
+                If Not .IsDead Then
                     intCount += 1
                 End If
             End With
@@ -522,31 +522,31 @@ Public Class CaveScreen
         Dim sz As Size
         For Each member As Colony In clMember
             With member
-                If .Progress = intSlot Then
+                If .Position = intSlot Then
                     FLGFound = True
-                    strImage = "縮小" & GameData.Progress.GetSailorName(.Capacity)
-                    Using g As Graphics = Graphics.FromImage(pbMember(.Progress).Image)
-                        g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (.Progress \ 3), 60 * (.Progress Mod 3), 180, 60), GraphicsUnit.Pixel)
+                    strImage = "縮小" & GameData.Progress.GetImageKey(.CrewId)
+                    Using g As Graphics = Graphics.FromImage(pbMember(.Position).Image)
+                        g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (.Position \ 3), 60 * (.Position Mod 3), 180, 60), GraphicsUnit.Pixel)
                         sz = GameData.Images.GetImageSize(strImage)
                         fn = New Font("MS UI Gothic", 14)
                         g.DrawImage(GameData.Images.GetImage(strImage), 3, 3, New Rectangle(0, 0, sz.Width, 48), GraphicsUnit.Pixel)
-                        Calc.DrawText(g, GameData.Progress.GetBaseName(.Capacity), fn, New RectangleF(50, 1, 110, 19), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                        If Not .IsAlerted Then
-                            Calc.DrawText(g, .Stock, fn, New Rectangle(50, 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                        Calc.DrawText(g, GameData.Progress.GetCrewName(.CrewId), fn, New RectangleF(50, 1, 110, 19), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                        If Not .IsDead Then
+                            Calc.DrawText(g, .Health, fn, New Rectangle(50, 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                             Calc.DrawText(g, "/", fn, New Rectangle(105, 20, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                            Calc.DrawText(g, .MaxStock, fn, New Rectangle(120, 20, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                            Calc.DrawText(g, .Limit, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                            Calc.DrawText(g, .MaxHealth, fn, New Rectangle(120, 20, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            Calc.DrawText(g, .Satiety, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                             Calc.DrawText(g, "/", fn, New Rectangle(105, 40, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Calc.DrawText(g, "100", fn, New Rectangle(120, 40, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                         Else
                             Calc.DrawText(g, "行動不能", fn, New Rectangle(50, 20, 110, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                            Calc.DrawText(g, .Limit, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                            Calc.DrawText(g, .Satiety, fn, New Rectangle(50, 40, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                             Calc.DrawText(g, "/", fn, New Rectangle(105, 40, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Calc.DrawText(g, "100", fn, New Rectangle(120, 40, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                         End If
                         fn.Dispose()
                     End Using
-                    pbMember(.Progress).Refresh()
+                    pbMember(.Position).Refresh()
                     Exit For
                 End If
             End With
@@ -652,17 +652,17 @@ Public Class CaveScreen
         End If
         For Each member As Colony In clMember
             With member
-                If Not .IsAlerted Then
+                If Not .IsDead Then
                     If FLGRest Then
                         .Starve(1, intOver)
                     Else
                         .Starve(GetHungerRate(), intOver)
                     End If
-                    If .Limit <= 10 AndAlso Not FLGHungry Then
+                    If .Satiety <= 10 AndAlso Not FLGHungry Then
                         GameData.Books.Play("空腹")
                         FLGHungry = True
                     End If
-                    DrawMember(.Progress)
+                    DrawMember(.Position)
                 End If
             End With
         Next
@@ -1177,9 +1177,9 @@ Public Class CaveScreen
                 End If
                 mon = New Unit("ID" & CStr(intSerial), lngMonsterID)
                 With mon
-                    .Armor = intGroup
-                    .Damage = intPos
-                    .Health = intSerial
+                    .GroupId = intGroup
+                    .Position = intPos
+                    .Serial = intSerial
                     .Label = String.Format("{0:c}", Chr(64 + intUsed(intPick)))
                 End With
                 clFieldMonster.Add(mon, "ID" & CStr(intSerial))
@@ -1300,7 +1300,7 @@ Public Class CaveScreen
     Private Function IsPartyWiped() As Boolean
         Dim FLGWiped As Boolean = True
         For Each member As Colony In clMember
-            If Not member.IsAlerted Then
+            If Not member.IsDead Then
                 FLGWiped = False
                 Exit For
             End If
@@ -1323,8 +1323,8 @@ Public Class CaveScreen
         Dim strMsg As String
         For Each mon As Unit In clFieldMonster
             With mon
-                If .Armor = intGroup Then
-                    clMonster.Add(mon, "ID" & CStr(.Health))
+                If .GroupId = intGroup Then
+                    clMonster.Add(mon, "ID" & CStr(.Serial))
                 End If
             End With
         Next
@@ -1333,7 +1333,7 @@ Public Class CaveScreen
         For IDX As Integer = 0 To 2
             For Each mon As Unit In clMonster
                 With mon
-                    If .Damage = IDX Then
+                    If .Position = IDX Then
                         FLGFound = True
                         Exit For
                     End If
@@ -1343,7 +1343,7 @@ Public Class CaveScreen
         If Not FLGFound Then
             For Each mon As Unit In clMonster
                 With mon
-                    .Damage -= 3
+                    .Position -= 3
                 End With
             Next
         End If
@@ -1365,7 +1365,7 @@ Public Class CaveScreen
             cCave.SetTurnContinues(True)
             For Each mon As Unit In clMonster
                 With mon
-                    If .Shield <= 0 Then
+                    If .Health <= 0 Then
                         intDefeated += 1
                     End If
                 End With
@@ -1386,19 +1386,19 @@ Public Class CaveScreen
                 strLevelUp = ""
                 For Each member As Colony In clMember
                     With member
-                        If .Stock > 0 Then
+                        If .Health > 0 Then
                             intExp = intDefeated
-                            If GameData.Progress.HasPerk(.Capacity, PartyRoster.CombatPerk.Mimic) Then
+                            If GameData.Progress.HasPerk(.CrewId, PartyRoster.CombatPerk.Mimic) Then
                                 intExp = CInt(Fix(intExp * 1.25))
                             End If
-                            If .Product = PartyRoster.Trait.Practical Then
+                            If .CombatTrait = PartyRoster.Trait.Practical Then
                                 intExp = CInt(Fix(intExp * 1.25))
                             End If
-                            strMsg = GameData.Progress.GainExperience(.Capacity, intExp)
+                            strMsg = GameData.Progress.GainExperience(.CrewId, intExp)
                             If strMsg <> "" Then
                                 strLevelUp = Calc.AppendLine(strLevelUp, strMsg)
-                                .MaxStock = GameData.Progress.GetStatValue(.Capacity, StatBlock.SlotKey.Key5)
-                                DrawMember(.Progress)
+                                .MaxHealth = GameData.Progress.GetStatValue(.CrewId, StatBlock.SlotKey.Vitality)
+                                DrawMember(.Position)
                             End If
                         End If
                     End With
@@ -1467,25 +1467,25 @@ Public Class CaveScreen
             FLGSkill = False
             For Each member As Colony In clMember
                 With member
-                    If Not .IsAlerted Then
+                    If Not .IsDead Then
                         Select Case kind
                             Case TimeSlot.SlotCategory.Armor
-                                FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 33)
+                                FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 33)
                             Case TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
-                                FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 34)
+                                FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 34)
                             Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
-                                FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 35)
+                                FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 35)
                             Case TimeSlot.SlotCategory.Weapon
                                 ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
                                 Select Case ship.Category
                                     Case 3, 4
-                                        FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 37)
+                                        FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 37)
                                     Case 1, 2
-                                        FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 38)
+                                        FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 38)
                                     Case 7, 8
-                                        FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 39)
+                                        FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 39)
                                     Case 5, 6
-                                        FLGSkill = GameData.Progress.HasLearnedSkill(.Capacity, 40)
+                                        FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 40)
                                 End Select
                         End Select
                         If FLGSkill Then Exit For
@@ -1594,22 +1594,22 @@ Public Class CaveScreen
                 Case DungeonMap.TrapKind.Fire
                     For Each member As Colony In clMember
                         With member
-                            If Not .IsAlerted Then
+                            If Not .IsDead Then
                                 intHit = Calc.RandomBetween(20, 30)
-                                If .Kind = PartyRoster.Trait.LightEater Then
+                                If .DietTrait = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
-                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
+                                ElseIf .DietTrait = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
-                                If GameData.Player.OwnerHasResistance(.Capacity, 1) Then
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                If GameData.Player.OwnerHasResistance(.CrewId, 1) Then
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "には効かなかった")
                                 ElseIf intHit <= Calc.RandomBetween(1, 100) Then
-                                    intDamage = Calc.RandomBetween(.MaxStock \ 6, .MaxStock \ 3)
-                                    .Consume(intDamage)
-                                    DrawMember(.Progress)
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    intDamage = Calc.RandomBetween(.MaxHealth \ 6, .MaxHealth \ 3)
+                                    .TakeDamage(intDamage)
+                                    DrawMember(.Position)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は" & CStr(intDamage) & "のダメージ")
                                 Else
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は避けた")
                                 End If
                             End If
                         End With
@@ -1617,21 +1617,21 @@ Public Class CaveScreen
                 Case DungeonMap.TrapKind.Landmine
                     For Each member As Colony In clMember
                         With member
-                            If Not .IsAlerted Then
+                            If Not .IsDead Then
                                 intHit = Calc.RandomBetween(25, 40)
-                                If .Kind = PartyRoster.Trait.LightEater Then
+                                If .DietTrait = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
                                     If intHit < 10 Then intHit = 10
-                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
+                                ElseIf .DietTrait = PartyRoster.Trait.Glutton Then
                                     intHit += 10
                                 End If
-                                intDamage = CInt(Fix(.Stock * (intHit / 100)))
-                                If GameData.Player.OwnerHasResistance(.Capacity, 4) Then
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                intDamage = CInt(Fix(.Health * (intHit / 100)))
+                                If GameData.Player.OwnerHasResistance(.CrewId, 4) Then
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "には効かなかった")
                                 Else
-                                    .Consume(intDamage)
-                                    DrawMember(.Progress)
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    .TakeDamage(intDamage)
+                                    DrawMember(.Position)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は" & CStr(intDamage) & "のダメージ")
                                 End If
                             End If
                         End With
@@ -1661,22 +1661,22 @@ Public Class CaveScreen
                 Case DungeonMap.TrapKind.Tornado
                     For Each member As Colony In clMember
                         With member
-                            If Not .IsAlerted Then
+                            If Not .IsDead Then
                                 intHit = Calc.RandomBetween(20, 35)
-                                If .Kind = PartyRoster.Trait.LightEater Then
+                                If .DietTrait = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
-                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
+                                ElseIf .DietTrait = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
-                                If GameData.Player.OwnerHasResistance(.Capacity, 3) Then
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                If GameData.Player.OwnerHasResistance(.CrewId, 3) Then
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "には効かなかった")
                                 ElseIf intHit >= Calc.RandomBetween(1, 100) Then
                                     intDamage = Calc.RandomBetween(30, 50)
-                                    .Consume(intDamage)
-                                    DrawMember(.Progress)
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    .TakeDamage(intDamage)
+                                    DrawMember(.Position)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は" & CStr(intDamage) & "のダメージ")
                                 Else
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は避けた")
                                 End If
                             End If
                         End With
@@ -1684,22 +1684,22 @@ Public Class CaveScreen
                 Case DungeonMap.TrapKind.WaterDrop
                     For Each member As Colony In clMember
                         With member
-                            If Not .IsAlerted Then
+                            If Not .IsDead Then
                                 intHit = Calc.RandomBetween(20, 40)
-                                If .Kind = PartyRoster.Trait.LightEater Then
+                                If .DietTrait = PartyRoster.Trait.LightEater Then
                                     intHit -= 15
-                                ElseIf .Kind = PartyRoster.Trait.Glutton Then
+                                ElseIf .DietTrait = PartyRoster.Trait.Glutton Then
                                     intHit += 15
                                 End If
-                                If GameData.Player.OwnerHasResistance(.Capacity, 2) Then
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "には効かなかった")
+                                If GameData.Player.OwnerHasResistance(.CrewId, 2) Then
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "には効かなかった")
                                 ElseIf intHit >= Calc.RandomBetween(1, 100) Then
                                     intDamage = Calc.RandomBetween(5, 20)
-                                    .Consume(intDamage)
-                                    DrawMember(.Progress)
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は" & CStr(intDamage) & "のダメージ")
+                                    .TakeDamage(intDamage)
+                                    DrawMember(.Position)
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は" & CStr(intDamage) & "のダメージ")
                                 Else
-                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetBaseName(.Capacity) & "は避けた")
+                                    strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "は避けた")
                                 End If
                             End If
                         End With
@@ -1998,7 +1998,7 @@ Public Class CaveScreen
         e.UseDefaultCursors = False
         Dim cCursor As Cursor
         Dim csIcon As Icon
-        Dim strImage As String = "縮小" & GameData.Progress.GetSailorName(lngDropMemberID)
+        Dim strImage As String = "縮小" & GameData.Progress.GetImageKey(lngDropMemberID)
         If e.Effect = DragDropEffects.Copy Then
             csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 0, True)
         ElseIf e.Effect = DragDropEffects.Move Then
@@ -2020,8 +2020,8 @@ Public Class CaveScreen
         Dim lngID As Integer = 0
         For Each member As Colony In clMember
             With member
-                If .Progress = intSlot Then
-                    lngID = .Capacity
+                If .Position = intSlot Then
+                    lngID = .CrewId
                     Exit For
                 End If
             End With
@@ -2050,8 +2050,8 @@ Public Class CaveScreen
         lngDropMemberID = 0
         For Each member As Colony In clMember
             With member
-                If .Progress = lngDropMember Then
-                    lngDropMemberID = .Capacity
+                If .Position = lngDropMember Then
+                    lngDropMemberID = .CrewId
                     Exit For
                 End If
             End With
@@ -2059,7 +2059,7 @@ Public Class CaveScreen
 
         If lngDropMemberID > 0 Then
             result = pbMember(lngDropMember).DoDragDrop("メンバー:" & CStr(lngDropMemberID), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
-            strImage = "縮小" & GameData.Progress.GetSailorName(lngDropMemberID)
+            strImage = "縮小" & GameData.Progress.GetImageKey(lngDropMemberID)
             csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 2, True)
             cCursor = New Cursor(csIcon.Handle)
 
@@ -2084,10 +2084,10 @@ Public Class CaveScreen
 
                 For Each member As Colony In clMember
                     With member
-                        If .Progress = lngDropTo Then
-                            .ApplyTierBonus(lngPack)
+                        If .Position = lngDropTo Then
+                            .Eat(lngPack)
                             ca食料(CInt(lngPack) - 1).Subtract(1)
-                            DrawMember(.Progress)
+                            DrawMember(.Position)
                             DrawFood(lngPack)
                             DrawLoad()
                             Exit For
@@ -2098,9 +2098,9 @@ Public Class CaveScreen
                 lngID = -1
                 For Each member As Colony In clMember
                     With member
-                        If .Progress = lngDropTo Then
-                            lngID = .Progress
-                            .Progress = lngDropMember
+                        If .Position = lngDropTo Then
+                            lngID = .Position
+                            .Position = lngDropMember
                             Exit For
                         End If
                     End With
@@ -2109,8 +2109,8 @@ Public Class CaveScreen
                 If lngID >= 0 Then
                     For Each member As Colony In clMember
                         With member
-                            If .Capacity = lngDropMemberID Then
-                                .Progress = lngID
+                            If .CrewId = lngDropMemberID Then
+                                .Position = lngID
                                 Exit For
                             End If
                         End With
@@ -2119,8 +2119,8 @@ Public Class CaveScreen
                     lngID = CInt(lngDropTo)
                     For Each member As Colony In clMember
                         With member
-                            If .Capacity = lngDropMemberID Then
-                                .Progress = lngID
+                            If .CrewId = lngDropMemberID Then
+                                .Position = lngID
                                 Exit For
                             End If
                         End With
@@ -2145,20 +2145,20 @@ Public Class CaveScreen
                     Dim itDroped() As String
                     Dim lngPack As FoodKind
                     With member
-                        If .Progress = lngDropTo Then
-                            ShowMemberDetail(.Capacity)
+                        If .Position = lngDropTo Then
+                            ShowMemberDetail(.CrewId)
                             pcMsgBG.Visible = True
                             pcMsgBG.BringToFront()
-                            If .Stock > 0 Then
+                            If .Health > 0 Then
                                 itDroped = strDroped.Split(":"c)
                                 lngPack = CType(CInt(itDroped(1)), FoodKind)
-                                If .Kind = PartyRoster.Trait.Vegetarian Then
+                                If .DietTrait = PartyRoster.Trait.Vegetarian Then
                                     If lngPack = FoodKind.Meat Then
                                         e.Effect = DragDropEffects.None
                                     Else
                                         e.Effect = DragDropEffects.Move
                                     End If
-                                ElseIf .Kind = PartyRoster.Trait.Carnivore Then
+                                ElseIf .DietTrait = PartyRoster.Trait.Carnivore Then
                                     Select Case lngPack
                                         Case FoodKind.Fruit, FoodKind.Herb
                                             e.Effect = DragDropEffects.None
@@ -2277,12 +2277,12 @@ Public Class CaveScreen
                         Case DiskStoneEffect.HealAll
                             For Each member As Colony In clMember
                                 With member
-                                    If .IsAlerted Then
-                                        .ClearAlert()
+                                    If .IsDead Then
+                                        .Revive()
                                     End If
-                                    .ResetStock(0)
-                                    .ResetReserve(0)
-                                    DrawMember(.Progress)
+                                    .RestoreHealth(0)
+                                    .RestoreSp(0)
+                                    DrawMember(.Position)
                                 End With
                             Next
                             cCave.ShowMessage("全員が癒された")
@@ -2308,7 +2308,7 @@ Public Class CaveScreen
                             Dim lngCard As Integer = AddItem(TimeSlot.SlotCategory.DiskStone, Calc.RandomBetween(1, 29), 5)
                             For Each member As Colony In clMember
                                 With member
-                                    If Not .IsAlerted AndAlso GameData.Progress.HasLearnedSkill(.Capacity, 35) Then
+                                    If Not .IsDead AndAlso GameData.Progress.HasLearnedSkill(.CrewId, 35) Then
                                         IdentifyItem(lngCard)
                                         Exit For
                                     End If
@@ -2343,42 +2343,42 @@ Public Class CaveScreen
 
                             For Each member As Colony In clMember
                                 With member
-                                    If Not .IsAlerted Then
+                                    If Not .IsDead Then
                                         Select Case newKind
                                             Case TimeSlot.SlotCategory.Armor
-                                                If GameData.Progress.HasLearnedSkill(.Capacity, 33) Then
+                                                If GameData.Progress.HasLearnedSkill(.CrewId, 33) Then
                                                     IdentifyItem(lngNewItem)
                                                     Exit For
                                                 End If
                                             Case TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
-                                                If GameData.Progress.HasLearnedSkill(.Capacity, 34) Then
+                                                If GameData.Progress.HasLearnedSkill(.CrewId, 34) Then
                                                     IdentifyItem(lngNewItem)
                                                     Exit For
                                                 End If
                                             Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
-                                                If GameData.Progress.HasLearnedSkill(.Capacity, 35) Then
+                                                If GameData.Progress.HasLearnedSkill(.CrewId, 35) Then
                                                     IdentifyItem(lngNewItem)
                                                     Exit For
                                                 End If
                                             Case TimeSlot.SlotCategory.Weapon
                                                 Select Case cfgItem.Category
                                                     Case 3, 4
-                                                        If GameData.Progress.HasLearnedSkill(.Capacity, 37) Then
+                                                        If GameData.Progress.HasLearnedSkill(.CrewId, 37) Then
                                                             IdentifyItem(lngNewItem)
                                                             Exit For
                                                         End If
                                                     Case 1, 2
-                                                        If GameData.Progress.HasLearnedSkill(.Capacity, 38) Then
+                                                        If GameData.Progress.HasLearnedSkill(.CrewId, 38) Then
                                                             IdentifyItem(lngNewItem)
                                                             Exit For
                                                         End If
                                                     Case 7, 8
-                                                        If GameData.Progress.HasLearnedSkill(.Capacity, 39) Then
+                                                        If GameData.Progress.HasLearnedSkill(.CrewId, 39) Then
                                                             IdentifyItem(lngNewItem)
                                                             Exit For
                                                         End If
                                                     Case 5, 6
-                                                        If GameData.Progress.HasLearnedSkill(.Capacity, 40) Then
+                                                        If GameData.Progress.HasLearnedSkill(.CrewId, 40) Then
                                                             IdentifyItem(lngNewItem)
                                                             Exit For
                                                         End If

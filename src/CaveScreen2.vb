@@ -210,7 +210,7 @@ Partial Public Class CaveScreen2
                 Dim PerData As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(i))
                 ' Carrying capacity is the sum of each member's ShotRooms, which the detail panel
                 ' shows as 筋力. It is compared against member weight plus supply weight.
-                cpMember += PerData.Slot6
+                cpMember += PerData.Strength
                 MemberWeight += GameData.Player.SumEquippedWeight(Me.clMemberID(i))
                 adIt = True
             End If
@@ -278,10 +278,10 @@ Partial Public Class CaveScreen2
             If Me.clMemberID(i) > 0 Then
                 Dim PerData As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(i))
                 ' 人物ID, スロット, 体力, 筋力, SP
-                Dim member As New Colony(Me.clMemberID(i), i, PerData.Slot5, PerData.Slot6, PerData.Slot11, "王国見聞録")
+                Dim member As New Colony(Me.clMemberID(i), i, PerData.Vitality, PerData.Strength, PerData.MaxSp, "王国見聞録")
                 ' 性格（食事・体格と戦い方）
-                member.Kind = PerData.Slot16
-                member.Product = PerData.Slot17
+                member.DietTrait = PerData.DietTrait
+                member.CombatTrait = PerData.CombatTrait
                 clMember.Add(member, "ID" & CStr(Me.clMemberID(i)))
             End If
         Next
@@ -326,20 +326,20 @@ Partial Public Class CaveScreen2
                 With PerData
                     ' Rows 0-7 of buf are stats. Rows 8-11 are filled by the equipment loop below
                     ' to match the 武器, 鎧, 兜 and 盾 captions.
-                    buf(0) = .Slot15 & "(" & GameData.Progress.GetMemberState(.Slot1) & ")"
-                    buf(1) = CStr(.Slot5)
-                    buf(2) = CStr(.Slot6)
-                    buf(3) = CStr(.Slot7)
-                    buf(4) = CStr(.Slot8)
-                    buf(5) = CStr(.Slot9)
-                    buf(6) = CStr(.Slot10)
-                    buf(7) = CStr(.Slot11)
+                    buf(0) = .Level & "(" & GameData.Progress.GetExperienceGauge(.CrewId) & ")"
+                    buf(1) = CStr(.Vitality)
+                    buf(2) = CStr(.Strength)
+                    buf(3) = CStr(.Agility)
+                    buf(4) = CStr(.Intelligence)
+                    buf(5) = CStr(.Spirit)
+                    buf(6) = CStr(.Charm)
+                    buf(7) = CStr(.MaxSp)
                 End With
                 ' his holds 13 rows: 0-2 traits, 3-4 skills, and perks from row 5 on. Empty rows
                 ' are skipped when drawing.
-                his(0) = GameData.Progress.GetTraitName(PerData.Slot16)
-                his(1) = GameData.Progress.GetTraitName(PerData.Slot17)
-                his(2) = GameData.Progress.GetTraitName(PerData.Slot18)
+                his(0) = GameData.Progress.GetTraitName(PerData.DietTrait)
+                his(1) = GameData.Progress.GetTraitName(PerData.CombatTrait)
+                his(2) = GameData.Progress.GetTraitName(PerData.RoleTrait)
                 GameData.Progress.GetSkillNames(PerID, his(3), his(4))
 
                 Dim MeiSc As ArrayList = GameData.Progress.GetPerkRows(PerID)
@@ -350,7 +350,7 @@ Partial Public Class CaveScreen2
                 Next
 
                 For i As Integer = 0 To 3
-                    Dim ItemID As Integer = GameData.Progress.GetResourceValue(PerID, CType(i, PartyRoster.ResourceKind))
+                    Dim ItemID As Integer = GameData.Progress.GetEquipableCategory(PerID, CType(i, PartyRoster.ResourceKind))
                     ' A resource value of 0 marks a slot this person cannot equip. Otherwise the
                     ' equipped item's name is shown when an equip idCounter exists.
                     If ItemID > 0 Then
@@ -411,7 +411,7 @@ Partial Public Class CaveScreen2
 
                 ' An idCounter of 0 means an empty slot, which keeps only the shaded frame.
                 If Me.clMemberID(Index) > 0 Then
-                    Dim ist As String = "縮小" & GameData.Progress.GetSailorName(Me.clMemberID(Index))
+                    Dim ist As String = "縮小" & GameData.Progress.GetImageKey(Me.clMemberID(Index))
                     Dim scPers As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(Index))
                     Dim Size As Size = GameData.Images.GetImageSize(ist)
                     ' The portrait is bottom-aligned inside the 52-pixel slot by offsetting it by
@@ -420,7 +420,7 @@ Partial Public Class CaveScreen2
                                  New Rectangle(0, 0, Size.Width, Size.Height), GraphicsUnit.Pixel)
 
                     '文字枠追加
-                    Dim fo As String = GameData.Progress.GetBaseName(Me.clMemberID(Index))
+                    Dim fo As String = GameData.Progress.GetCrewName(Me.clMemberID(Index))
                     Calc.DrawText(Gr, fo, New RectangleF(80, 2, 100, 50), f, Color.White, _
                           StringAlignment.Near, StringAlignment.Center, False)
 
@@ -443,7 +443,7 @@ Partial Public Class CaveScreen2
         Dim HoviDrag As DragDropEffects = sd.DoDragDrop("人物:" & CStr(Me.SelectedPerson), _
             DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
         Dim kkIc As Icon
-        Dim ist As String = "縮小" & GameData.Progress.GetSailorName(Me.SelectedPerson)
+        Dim ist As String = "縮小" & GameData.Progress.GetImageKey(Me.SelectedPerson)
         Dim bm As Bitmap = GameData.Images.GetImage(ist)
         kkIc = Me.IconFromImage(bm, 2, True)
         Dim kkCursor As New Cursor(kkIc.Handle)
@@ -457,7 +457,7 @@ Partial Public Class CaveScreen2
         ' shows the plain portrait, Move a blue circle, and anything else a red cross.
         e.UseDefaultCursors = False
         Dim kkIc As Icon
-        Dim ist As String = "縮小" & GameData.Progress.GetSailorName(Me.SelectedPerson)
+        Dim ist As String = "縮小" & GameData.Progress.GetImageKey(Me.SelectedPerson)
         If e.Effect = DragDropEffects.Copy Then
             kkIc = Me.IconFromImage(GameData.Images.GetImage(ist), 0, True)
         ElseIf e.Effect = DragDropEffects.Move Then
@@ -594,7 +594,7 @@ Partial Public Class CaveScreen2
 
         e.UseDefaultCursors = False
         Dim kkIc As Icon
-        Dim ist As String = "縮小" & GameData.Progress.GetSailorName(Me.SelectedPerson)
+        Dim ist As String = "縮小" & GameData.Progress.GetImageKey(Me.SelectedPerson)
         If e.Effect = DragDropEffects.Copy Then
             kkIc = Me.IconFromImage(GameData.Images.GetImage(ist), 0, True)
         ElseIf e.Effect = DragDropEffects.Move Then
@@ -620,7 +620,7 @@ Partial Public Class CaveScreen2
             Dim HoviDrag As DragDropEffects = Me.clMemberSlot(Index).DoDragDrop("移動:" & CStr(Me.SelectedPerson), _
                 DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
             Dim kkIc As Icon
-            Dim ist As String = "縮小" & GameData.Progress.GetSailorName(Me.SelectedPerson)
+            Dim ist As String = "縮小" & GameData.Progress.GetImageKey(Me.SelectedPerson)
             kkIc = Me.IconFromImage(GameData.Images.GetImage(ist), 2, True)
             Dim kkCursor As New Cursor(kkIc.Handle)
             Cursor.Current = kkCursor

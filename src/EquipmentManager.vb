@@ -243,7 +243,7 @@ Public Class EquipmentManager
                     newRow.SetCell(6, ComputeStatValue(item, .EntryId, StatKind.Price))
                     newRow.SetCell(7, "")
                     If .OwnerId > 0 Then
-                        newRow.SetCell(8, GameData.Progress.GetBaseName(.OwnerId))
+                        newRow.SetCell(8, GameData.Progress.GetCrewName(.OwnerId))
                     Else
                         newRow.SetCell(8, "")
                     End If
@@ -283,13 +283,13 @@ Public Class EquipmentManager
                     item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            itemKind = PartyRoster.ResourceKind.Base
+                            itemKind = PartyRoster.ResourceKind.Weapon
                         Case 9, 10, 11
-                            itemKind = PartyRoster.ResourceKind.Primary
+                            itemKind = PartyRoster.ResourceKind.Armor
                         Case 12
-                            itemKind = PartyRoster.ResourceKind.Tertiary
+                            itemKind = PartyRoster.ResourceKind.Shield
                         Case 13, 14
-                            itemKind = PartyRoster.ResourceKind.Secondary
+                            itemKind = PartyRoster.ResourceKind.Helmet
                     End Select
                     If itemKind = kind Then
                         .OwnerId = 0
@@ -311,13 +311,13 @@ Public Class EquipmentManager
                     item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            itemKind = PartyRoster.ResourceKind.Base
+                            itemKind = PartyRoster.ResourceKind.Weapon
                         Case 9, 10, 11
-                            itemKind = PartyRoster.ResourceKind.Primary
+                            itemKind = PartyRoster.ResourceKind.Armor
                         Case 12
-                            itemKind = PartyRoster.ResourceKind.Tertiary
+                            itemKind = PartyRoster.ResourceKind.Shield
                         Case 13, 14
-                            itemKind = PartyRoster.ResourceKind.Secondary
+                            itemKind = PartyRoster.ResourceKind.Helmet
                     End Select
                     If itemKind = kind Then
                         result = .ItemId
@@ -379,13 +379,13 @@ Public Class EquipmentManager
                     item = GameData.Index.GetItem(.ItemId)
                     Select Case item.Category
                         Case 1, 2, 3, 4, 5, 6, 7, 8
-                            itemKind = PartyRoster.ResourceKind.Base
+                            itemKind = PartyRoster.ResourceKind.Weapon
                         Case 9, 10, 11
-                            itemKind = PartyRoster.ResourceKind.Primary
+                            itemKind = PartyRoster.ResourceKind.Armor
                         Case 12
-                            itemKind = PartyRoster.ResourceKind.Tertiary
+                            itemKind = PartyRoster.ResourceKind.Shield
                         Case 13, 14
-                            itemKind = PartyRoster.ResourceKind.Secondary
+                            itemKind = PartyRoster.ResourceKind.Helmet
                     End Select
                     If itemKind = kind Then
                         result = .EntryId
@@ -525,7 +525,7 @@ Public Class EquipmentManager
 
     Public Function CanEquipWithinBudget(ByVal ownerId As Integer, ByVal kind As PartyRoster.ResourceKind, ByVal entryId As Integer) As Boolean
         Dim result As Boolean = False
-        Dim budget As Integer = GameData.Progress.GetStatValue(ownerId, StatBlock.SlotKey.Key6)
+        Dim budget As Integer = GameData.Progress.GetStatValue(ownerId, StatBlock.SlotKey.Strength)
         Dim currentId As Integer = FindEquippedEntryId(ownerId, kind)
         Dim currentAttack As Integer = 0
         Dim currentWeight As Integer = 0
@@ -573,7 +573,7 @@ Public Class EquipmentManager
         Dim currentAttack As Integer
         Dim currentWeight As Integer
         Dim rows As New ArrayList
-        Dim wantedType As Integer = GameData.Progress.GetResourceValue(ownerId, kind)
+        Dim wantedType As Integer = GameData.Progress.GetEquipableCategory(ownerId, kind)
 
         currentId = FindEquippedEntryId(ownerId, kind)
 
@@ -600,9 +600,9 @@ Public Class EquipmentManager
                     If item.Category = wantedType Then
                         If CanEquipWithinBudget(ownerId, kind, .EntryId) = True Then
                             Select Case kind
-                                Case PartyRoster.ResourceKind.Base
+                                Case PartyRoster.ResourceKind.Weapon
                                     newRow = New Row(8)
-                                Case PartyRoster.ResourceKind.Primary
+                                Case PartyRoster.ResourceKind.Armor
                                     newRow = New Row(10)
                                 Case Else
                                     newRow = New Row(6)
@@ -619,7 +619,7 @@ Public Class EquipmentManager
                                 newRow.SetCell(2, attack & "(" & attack - currentAttack & ")")
                             End If
                             Select Case kind
-                                Case PartyRoster.ResourceKind.Base
+                                Case PartyRoster.ResourceKind.Weapon
                                     accuracy = ComputeStatValue(item, .EntryId, StatKind.Accuracy)
                                     If accuracy > currentAccuracy Then
                                         newRow.SetCell(3, accuracy & "(+" & accuracy - currentAccuracy & ")")
@@ -646,7 +646,7 @@ Public Class EquipmentManager
                                     newRow.SetCell(6, freeSlots)
                                     newRow.SetCell(7, price)
                                     newRow.SetCell(8, .EntryId)
-                                Case PartyRoster.ResourceKind.Primary
+                                Case PartyRoster.ResourceKind.Armor
                                     If EntryHasResistance(.EntryId, 1) = True Then
                                         newRow.SetCell(3, "○")
                                     Else

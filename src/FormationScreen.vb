@@ -305,7 +305,7 @@ Partial Public Class FormationScreen
                 Calc.DrawText(gr, weight, fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 100, 25), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(gr, "/", fmt, New RectangleF(320 + rec.Left + 100, 0 + rec.Top + 0, 20, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 With ship
-                    Calc.DrawText(gr, .Slot6, fmt, New RectangleF(320 + rec.Left + 120, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(gr, .Strength, fmt, New RectangleF(320 + rec.Left + 120, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 End With
             End If
         End Using
@@ -341,7 +341,7 @@ Partial Public Class FormationScreen
             If cpid = 0 Then
                 Calc.DrawText(gr, buki(cpart), fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             Else
-                itd = GameData.Progress.GetResourceValue(cpid, CType(cpart, PartyRoster.ResourceKind))
+                itd = GameData.Progress.GetEquipableCategory(cpid, CType(cpart, PartyRoster.ResourceKind))
 
                 If itd > 0 Then
                     Dim ird As IdLabelPair = GameData.Index.GetEquipmentCategory(itd)
@@ -399,7 +399,7 @@ Partial Public Class FormationScreen
 
                 Dim ci As StatBlock = GameData.Progress.GetSailor(cpid)
 
-                Dim si As StatBlock3 = GameData.Index.GetJob(ci.Slot2)
+                Dim si As StatBlock3 = GameData.Index.GetJob(ci.RaceId)
 
                 Dim job As String = ""
                 If cpid = 100 Then
@@ -413,9 +413,9 @@ Partial Public Class FormationScreen
 
                 Dim scstr(13) As String
                 Dim cs As StatBlock = GameData.Progress.GetSailor(cpid)
-                scstr(0) = GameData.Progress.GetTraitName(CType(cs.Slot16, PartyRoster.Trait))
-                scstr(1) = GameData.Progress.GetTraitName(CType(cs.Slot17, PartyRoster.Trait))
-                scstr(2) = GameData.Progress.GetTraitName(CType(cs.Slot18, PartyRoster.Trait))
+                scstr(0) = GameData.Progress.GetTraitName(CType(cs.DietTrait, PartyRoster.Trait))
+                scstr(1) = GameData.Progress.GetTraitName(CType(cs.CombatTrait, PartyRoster.Trait))
+                scstr(2) = GameData.Progress.GetTraitName(CType(cs.RoleTrait, PartyRoster.Trait))
                 scstr(3) = "職種 : " & si.Name
 
                 GameData.Progress.GetSkillNames(cpid, scstr(4), scstr(5))
@@ -455,9 +455,9 @@ Partial Public Class FormationScreen
             Dim ci As StatBlock = GameData.Progress.GetSailor(vnum)
 
             Dim scstr(12) As String
-            scstr(0) = GameData.Progress.GetTraitName(CType(ci.Slot16, PartyRoster.Trait))
-            scstr(1) = GameData.Progress.GetTraitName(CType(ci.Slot17, PartyRoster.Trait))
-            scstr(2) = GameData.Progress.GetTraitName(CType(ci.Slot18, PartyRoster.Trait))
+            scstr(0) = GameData.Progress.GetTraitName(CType(ci.DietTrait, PartyRoster.Trait))
+            scstr(1) = GameData.Progress.GetTraitName(CType(ci.CombatTrait, PartyRoster.Trait))
+            scstr(2) = GameData.Progress.GetTraitName(CType(ci.RoleTrait, PartyRoster.Trait))
 
             GameData.Progress.GetSkillNames(vnum, scstr(3), scstr(4))
             Dim xx As ArrayList = GameData.Progress.GetPerkRows(vnum)
@@ -471,7 +471,7 @@ Partial Public Class FormationScreen
             Dim fmt2 As Font
             fmt2 = New Font(fname, fsize)
 
-            Calc.DrawText(gr, "SP " & CStr(ci.Slot11), fmt2, New RectangleF(1, 1, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(gr, "SP " & CStr(ci.MaxSp), fmt2, New RectangleF(1, 1, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
             For index As Integer = 0 To scstr.Length - 1
                 If scstr(index) <> "" Then
@@ -529,7 +529,7 @@ Partial Public Class FormationScreen
                 Case ScreenMode.Members
                     Me.cPart = CInt(Me.cList.GetValue(value, "ID"))
                     For i As Integer = 0 To Me.cEquipment.Length - 1
-                        Me.cEquipmentInfo(i) = GameData.Progress.GetResourceValue(Me.cPart, CType(i, PartyRoster.ResourceKind))
+                        Me.cEquipmentInfo(i) = GameData.Progress.GetEquipableCategory(Me.cPart, CType(i, PartyRoster.ResourceKind))
                     Next
                 Case ScreenMode.Formation
                     Me.cPart = CInt(Me.cList.GetValue(value, "ID"))
@@ -690,7 +690,7 @@ Partial Public Class FormationScreen
                     Me.cPart = CInt(Me.cSubList1.GetValue(value, "ID"))
                 Case ScreenMode.Formation
                     Me.SelectThink = CInt(Me.cSubList1.GetValue(value, "ID"))
-                    If GameData.Player.GetSecretBooks() >= GameData.Progress.GetSkillPower(Me.SelectThink) Then
+                    If GameData.Player.GetSecretBooks() >= GameData.Progress.GetLearnCost(Me.SelectThink) Then
                         Me.cCMD.Active = True
                     Else
                         Me.cCMD.Active = False
@@ -724,10 +724,10 @@ Partial Public Class FormationScreen
                 Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
                 Me.cSubList1.Visible = False
             Case ScreenMode.Formation
-                Dim price As Integer = GameData.Progress.GetSkillPower(Me.SelectThink)
+                Dim price As Integer = GameData.Progress.GetLearnCost(Me.SelectThink)
                 GameData.Player.SpendSecretBooks(price)
                 If Me.SelectThink = 10000 Then
-                    GameData.Progress.IncrementBattleCount(Me.cPart)
+                    GameData.Progress.IncreaseMaxSp(Me.cPart)
                 ElseIf Me.SelectThink > 1000 Then
                     GameData.Progress.LearnPerk(Me.cPart, CType(Me.SelectThink - 1000, PartyRoster.CombatPerk))
                 Else

@@ -415,7 +415,7 @@ Module GameData
             Calc.DrawText(g, CStr(Text.Money), d, New RectangleF(r1.Left + 20, r1.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             ' The count drawn is one more than CountJoined.
             Calc.DrawText(g, CStr(Progress.CountJoined + 1), d, New RectangleF(r1.Left + 140, r1.Top + 50, 40, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.DrawText(g, CStr(Progress.SumJoinedPower), d, New RectangleF(r1.Left + 210, r1.Top + 50, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(Progress.SumJoinedWages), d, New RectangleF(r1.Left + 210, r1.Top + 50, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             ' Drawn as "entries/maximum".
             Calc.DrawText(g, Player.GetEntryCount & "/" & Player.MaxEntryCount, d, New RectangleF(r1.Left + 20, r1.Top + 75, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             Calc.DrawText(g, CStr(Player.GetSecretBooks), d, New RectangleF(r1.Left + 130, r1.Top + 75, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)

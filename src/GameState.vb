@@ -35,12 +35,12 @@ Public Class GameState
                 Dim tmp As Integer
 
                 Select Case kind
-                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.GetSailorGroup(quest.SourceId)
-                    Case QuestKind.PirateHunt : tmp = GameData.Progress.GetSailorGroup(quest.SourceId)
+                    Case QuestKind.MonsterHunt : tmp = GameData.Progress.GetHomeIslandId(quest.SourceId)
+                    Case QuestKind.PirateHunt : tmp = GameData.Progress.GetHomeIslandId(quest.SourceId)
                     Case QuestKind.GuildMonsterHunt : tmp = GameData.Master.GetMonsterHuntIslandId(quest.SourceId)
                     Case QuestKind.GuildPirateHunt : tmp = GameData.Master.GetPirateHuntIslandId(quest.SourceId)
                     Case QuestKind.GuildExploration : tmp = GameData.Master.GetItemSearchItemId(quest.SourceId)
-                    Case QuestKind.Exploration : tmp = GameData.Progress.GetShipValue(quest.SourceId)
+                    Case QuestKind.Exploration : tmp = GameData.Progress.GetRecruitConditionValue(quest.SourceId)
                 End Select
 
                 Select Case kind
@@ -87,7 +87,7 @@ Public Class GameState
                     Case QuestKind.Exploration, QuestKind.PirateHunt, QuestKind.MonsterHunt
 
 
-                        reportRow.SetCell(1, GameData.Progress.GetBaseName(quest.SourceId))
+                        reportRow.SetCell(1, GameData.Progress.GetCrewName(quest.SourceId))
                         '目的地を省略している場合の処理
                         If quest.SourceId = 100 Then
                             reportRow.SetCell(4, "")
@@ -96,7 +96,7 @@ Public Class GameState
                         Else
 
                             Dim stats As StatBlock = GameData.Progress.GetSailor(quest.SourceId)
-                            reportRow.SetCell(4, GameData.Master.GetIslandName(stats.Slot13))
+                            reportRow.SetCell(4, GameData.Master.GetIslandName(stats.HomeIslandId))
                         End If
 
                     Case QuestKind.GuildExploration
@@ -135,9 +135,9 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        targetId = GameData.Progress.GetShipValue(.SourceId)
+                        targetId = GameData.Progress.GetRecruitConditionValue(.SourceId)
                         record = GameData.Index.GetItem(targetId)
-                        areaId = GameData.Progress.GetShipIncome(.SourceId)
+                        areaId = GameData.Progress.GetRecruitItemCaveId(.SourceId)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
                         targetId = GameData.Master.GetItemSearchItemId(.SourceId)
@@ -271,7 +271,7 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        areaId = GameData.Progress.GetShipIncome(.SourceId)
+                        areaId = GameData.Progress.GetRecruitItemCaveId(.SourceId)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
                         targetId = GameData.Master.GetItemSearchItemId(.SourceId)
@@ -304,7 +304,7 @@ Public Class GameState
 
                     If kind = QuestKind.Exploration Then
                         '施設のID
-                        areaId = GameData.Progress.GetShipIncome(.SourceId)
+                        areaId = GameData.Progress.GetRecruitItemCaveId(.SourceId)
                     ElseIf kind = QuestKind.GuildExploration Then
                         '動物のID
                         targetId = GameData.Master.GetItemSearchItemId(.SourceId)
@@ -313,7 +313,7 @@ Public Class GameState
                     End If
                     If areaId = areaToFind Then
                         If kind = QuestKind.Exploration Then
-                            result = GameData.Progress.GetShipValue(.SourceId)
+                            result = GameData.Progress.GetRecruitConditionValue(.SourceId)
                             Exit For
                         ElseIf kind = QuestKind.GuildExploration Then
                             result = GameData.Master.GetItemSearchItemId(.SourceId)
@@ -391,9 +391,9 @@ Public Class GameState
                     Dim ownerGuild As Integer
                     Select Case kind
                         Case QuestKind.MonsterHunt
-                            ownerGuild = GameData.Progress.GetSailorGroup(.SourceId)
+                            ownerGuild = GameData.Progress.GetHomeIslandId(.SourceId)
                         Case QuestKind.PirateHunt
-                            ownerGuild = GameData.Progress.GetSailorGroup(.SourceId)
+                            ownerGuild = GameData.Progress.GetHomeIslandId(.SourceId)
                         Case QuestKind.GuildMonsterHunt
                             ownerGuild = GameData.Master.GetMonsterHuntIslandId(.SourceId)
                         Case QuestKind.GuildPirateHunt
@@ -435,7 +435,7 @@ Public Class GameState
 
                             Case QuestKind.PirateHunt, QuestKind.MonsterHunt
 
-                                reportRow.SetCell(2, GameData.Progress.GetBaseName(.SourceId))
+                                reportRow.SetCell(2, GameData.Progress.GetCrewName(.SourceId))
 
                                 reportRow.SetCell(3, .Id)
 

@@ -264,7 +264,7 @@ Public Class MapDetailPanel
                             Next i
                         Case "仲間"
                             Dim PiInfo As StatBlock = GameData.Progress.GetSailor(mID)
-                            Dim hInfo As StatBlock3 = GameData.Index.GetJob(PiInfo.Slot2)
+                            Dim hInfo As StatBlock3 = GameData.Index.GetJob(PiInfo.RaceId)
                             Dim gStr As String = "", jSize As Size
 
                             ' idCounter 100 uses the player portrait. Other IDs use the note of their
@@ -278,19 +278,19 @@ Public Class MapDetailPanel
                             ' 3 upward, and the array has room for eight of them.
                             Dim StrData(10) As String, m As StatBlock = GameData.Progress.GetSailor(mID)
 
-                            StrData(0) = GameData.Progress.GetTraitName(CType(m.Slot16, PartyRoster.Trait))
-                            StrData(1) = GameData.Progress.GetTraitName(CType(m.Slot17, PartyRoster.Trait))
-                            StrData(2) = GameData.Progress.GetTraitName(CType(m.Slot18, PartyRoster.Trait))
+                            StrData(0) = GameData.Progress.GetTraitName(CType(m.DietTrait, PartyRoster.Trait))
+                            StrData(1) = GameData.Progress.GetTraitName(CType(m.CombatTrait, PartyRoster.Trait))
+                            StrData(2) = GameData.Progress.GetTraitName(CType(m.RoleTrait, PartyRoster.Trait))
 
-                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.Slot16, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 0, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.Slot17, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 20, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.Slot18, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 40, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.DietTrait, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 0, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.CombatTrait, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 20, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.RoleTrait, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 40, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
                             Dim mEItem(3) As String
                             Dim ItemTitle() As String = {"武器", " 鎧 ", " 兜 ", " 盾 "}
                             Dim ArmorID As Integer
                             For i = 0 To 3
-                                ArmorID = GameData.Progress.GetResourceValue(mID, CType(i, PartyRoster.ResourceKind))
+                                ArmorID = GameData.Progress.GetEquipableCategory(mID, CType(i, PartyRoster.ResourceKind))
                                 ' A non-positive idCounter marks a slot that cannot be equipped. If
                                 ' the slot is allowed but nothing is equipped, the entry stays
                                 ' Nothing and only the title is drawn.

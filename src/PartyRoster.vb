@@ -44,10 +44,10 @@ Public Class PartyRoster
     End Enum
 
     Public Enum ResourceKind
-        Base = 0
-        Primary
-        Secondary
-        Tertiary
+        Weapon = 0
+        Armor
+        Helmet
+        Shield
     End Enum
 
     ''' <summary>特技</summary>
@@ -121,61 +121,61 @@ Public Class PartyRoster
     ''' <summary>
     ''' 名簿の情報を格納
     ''' </summary>
-    ''' <param name="str">名簿の情報を格納したstring
+    ''' <param name="rosterText">名簿の情報を格納したstring
     ''' "船長/船長の経験値/習得スキル1/習得スキル2/船員/スキル/加入状況/特技"
     ''' </param>
-    Public Sub ParseRoster(ByVal str As String)
-        Dim strGet As String = str
-        Dim strs() As String = strGet.Split("/"c) '船長/船長の経験値/習得スキル/船員/スキル/加入状況/特技を取得
-        Dim strBy() As String
-        Dim prt As PerkEntry
-        Dim emp As StatBlock
-        Dim flt As CrewEntry
-        Dim rsv As LearnedSkill
+    Public Sub ParseRoster(ByVal rosterText As String)
+        Dim strGet As String = rosterText
+        Dim sections() As String = strGet.Split("/"c) '船長/船長の経験値/習得スキル/船員/スキル/加入状況/特技を取得
+        Dim records() As String
+        Dim perkEntry As PerkEntry
+        Dim member As StatBlock
+        Dim entry As CrewEntry
+        Dim skillEntry As LearnedSkill
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
         Dim m As Integer
         Call Me.ClearAll()
         '-船長情報
-        Me.captain = New StatBlock(GameData.Text.PlayerName, strs(0))
+        Me.captain = New StatBlock(GameData.Text.PlayerName, sections(0))
         '-船長の経験値
-        Me.captainEntry = New CrewEntry(GameData.Text.PlayerName, strs(1))
+        Me.captainEntry = New CrewEntry(GameData.Text.PlayerName, sections(1))
         '-船長の習得スキル
-        Me.captainSkills(0) = New Counter(GameData.Text.PlayerName, CInt(strs(2)), "")
-        Me.captainSkills(1) = New Counter(GameData.Text.PlayerName, CInt(strs(3)), "")
+        Me.captainSkills(0) = New Counter(GameData.Text.PlayerName, CInt(sections(2)), "")
+        Me.captainSkills(1) = New Counter(GameData.Text.PlayerName, CInt(sections(3)), "")
         '-船員情報
-        strBy = strs(4).Split(":"c)
-        For i = 0 To strBy.Length - 1
-            If strBy(i) <> "" Then
-                emp = New StatBlock("", strBy(i))
-                Me.stats.Add(emp, "ID" & emp.Slot1,)
+        records = sections(4).Split(":"c)
+        For i = 0 To records.Length - 1
+            If records(i) <> "" Then
+                member = New StatBlock("", records(i))
+                Me.stats.Add(member, "ID" & member.CrewId,)
             End If
         Next
         '-スキル情報
-        strBy = strs(5).Split(":"c)
-        For j = 0 To strBy.Length - 1
-            If strBy(j) <> "" Then
-                rsv = New LearnedSkill("", strBy(j))
-                Me.skills.Add(rsv)
+        records = sections(5).Split(":"c)
+        For j = 0 To records.Length - 1
+            If records(j) <> "" Then
+                skillEntry = New LearnedSkill("", records(j))
+                Me.skills.Add(skillEntry)
             End If
         Next
         '-加入状況
-        strBy = strs(6).Split(":"c)
-        For k = 0 To strBy.Length - 1
-            If strBy(k) <> "" Then
-                flt = New CrewEntry("", strBy(k))
-                Me.crew.Add(flt, "ID" & flt.CrewId)
+        records = sections(6).Split(":"c)
+        For k = 0 To records.Length - 1
+            If records(k) <> "" Then
+                entry = New CrewEntry("", records(k))
+                Me.crew.Add(entry, "ID" & entry.CrewId)
             End If
         Next
         '-特技情報
-        If strs.Length >= 8 Then
-            If strs(7) <> "" Then
-                strBy = strs(7).Split(":"c)
-                For m = 0 To strBy.Length - 1
-                    If strBy(m) <> "" Then
-                        prt = New PerkEntry("", strBy(m))
-                        Me.perks.Add(prt)
+        If sections.Length >= 8 Then
+            If sections(7) <> "" Then
+                records = sections(7).Split(":"c)
+                For m = 0 To records.Length - 1
+                    If records(m) <> "" Then
+                        perkEntry = New PerkEntry("", records(m))
+                        Me.perks.Add(perkEntry)
                     End If
                 Next
             End If
@@ -187,40 +187,40 @@ Public Class PartyRoster
     ''' </summary>
     ''' <returns>名簿の文字列</returns>
     Public Function ToSaveString() As String
-        Dim str(7) As String '名簿の情報を格納する
-        str(0) = Me.captain.Serialize()   '船長情報
-        str(1) = Me.captainEntry.Serialize()   '船長の経験値
-        str(2) = Me.captainSkills(0).GetValue() '習得スキル1
-        str(3) = Me.captainSkills(1).GetValue() '習得スキル2
-        Dim str2 As String
-        For Each emp As StatBlock In Me.stats '船員情報
-            str(4) += emp.Serialize() & ":"
+        Dim sections(7) As String '名簿の情報を格納する
+        sections(0) = Me.captain.Serialize()   '船長情報
+        sections(1) = Me.captainEntry.Serialize()   '船長の経験値
+        sections(2) = Me.captainSkills(0).GetValue() '習得スキル1
+        sections(3) = Me.captainSkills(1).GetValue() '習得スキル2
+        Dim rosterText As String
+        For Each member As StatBlock In Me.stats '船員情報
+            sections(4) += member.Serialize() & ":"
         Next
-        str(4) = Calc.TrimLastChar(str(4))
-        Dim rsv As LearnedSkill         'スキル情報
-        For Each rsv In Me.skills
-            str(5) = str(5) & rsv.Serialize() & ":"
+        sections(4) = Calc.TrimLastChar(sections(4))
+        Dim skillEntry As LearnedSkill         'スキル情報
+        For Each skillEntry In Me.skills
+            sections(5) = sections(5) & skillEntry.Serialize() & ":"
         Next
-        str(5) = Calc.TrimLastChar(str(5))
-        Dim flt As CrewEntry         '加入状況
-        For Each flt In Me.crew
-            str(6) = str(6) & flt.Serialize() & ":"
+        sections(5) = Calc.TrimLastChar(sections(5))
+        Dim entry As CrewEntry         '加入状況
+        For Each entry In Me.crew
+            sections(6) = sections(6) & entry.Serialize() & ":"
         Next
-        str(6) = Calc.TrimLastChar(str(6))
-        Dim prt As PerkEntry         '特技情報
-        For Each prt In Me.perks
-            str(7) = str(7) & prt.Serialize() & ":"
+        sections(6) = Calc.TrimLastChar(sections(6))
+        Dim perkEntry As PerkEntry         '特技情報
+        For Each perkEntry In Me.perks
+            sections(7) = sections(7) & perkEntry.Serialize() & ":"
         Next
-        str(7) = Calc.TrimLastChar(str(7))
-        str2 = String.Join("/", str) '各部分を"/"で結合する
-        Return str2
+        sections(7) = Calc.TrimLastChar(sections(7))
+        rosterText = String.Join("/", sections) '各部分を"/"で結合する
+        Return rosterText
     End Function
 
     ''' <summary>役職を解除し、同行中の船員を離脱させる</summary>
     Public Sub EndCrewMission()
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            With flt
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry
                 If .Role > 0 Then
                     .Role = 0
                 End If
@@ -233,23 +233,23 @@ Public Class PartyRoster
     End Sub
 
     ''' <summary>経験値ゲージを返す(最大レベルなら100)</summary>
-    ''' <param name="num">100:船長 / その他:キャラクターID</param>
-    Public Function GetMemberState(ByVal num As Integer) As Integer
+    ''' <param name="crewId">100:船長 / その他:キャラクターID</param>
+    Public Function GetExperienceGauge(ByVal crewId As Integer) As Integer
         Dim rtn As Integer = Nothing
-        If num = 100 Then
+        If crewId = 100 Then
             rtn = Me.captainEntry.Experience
-            If Me.captain.Slot15 = 99 Then
+            If Me.captain.Level = 99 Then
                 rtn = 100
             End If
             Return rtn
         End If
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            With flt       '加入状況
-                If .CrewId = num Then
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry       '加入状況
+                If .CrewId = crewId Then
                     rtn = .Experience
-                    Dim e As StatBlock = Me.stats.Item("ID" & .CrewId)
-                    If e.Slot15 = 99 Then
+                    Dim member As StatBlock = Me.stats.Item("ID" & .CrewId)
+                    If member.Level = 99 Then
                         rtn = 100
                     End If
                 End If
@@ -261,19 +261,19 @@ Public Class PartyRoster
     ''' <summary>船長と同行中の船員に経験値を与え、結果の文を返す</summary>
     Public Function GetExperienceText() As String
         Dim rtn As String = ""
-        Dim i As Integer = 2 + (10 - GameData.Text.PlayType * 2)
-        rtn = Me.GainExperience(100, i)
+        Dim experience As Integer = 2 + (10 - GameData.Text.PlayType * 2)
+        rtn = Me.GainExperience(100, experience)
         Dim bonus As Integer = Nothing
-        Dim f As CrewEntry
-        For Each f In Me.crew
-            With f
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry
                 If .Joined = True Then
                     If .Role > 0 Then
                         bonus = Calc.RandomBetween(1, 3)
                     Else
                         bonus = 0
                     End If
-                    rtn = Calc.AppendLine(rtn, Me.GainExperience(.CrewId, i + bonus))
+                    rtn = Calc.AppendLine(rtn, Me.GainExperience(.CrewId, experience + bonus))
                 End If
             End With
         Next
@@ -284,65 +284,65 @@ Public Class PartyRoster
     ''' <returns></returns>
     Public Function BuildPartyRows() As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
+        Dim listRow As Row
         '-船長情報
-        cls = New Row(13)
-        Dim e As StatBlock = Me.captain
-        cls.SetCell(0, GameData.Text.PlayerName)
-        cls.SetCell(1, GameData.Index.GetJob(e.Slot2).Name)
-        cls.SetCell(2, "男")
-        cls.SetCell(3, "0")
-        cls.SetCell(4, e.Slot15)
-        cls.SetCell(5, e.Slot5)
-        cls.SetCell(6, e.Slot6)
-        cls.SetCell(7, e.Slot7)
-        cls.SetCell(8, e.Slot8)
-        cls.SetCell(9, e.Slot9)
-        cls.SetCell(10, e.Slot10)
-        cls.SetCell(11, "ロンデール王国")
-        cls.SetCell(12, "○")
-        cls.SetCell(13, 100)
-        rtn.Add(cls)
+        listRow = New Row(13)
+        Dim captainStats As StatBlock = Me.captain
+        listRow.SetCell(0, GameData.Text.PlayerName)
+        listRow.SetCell(1, GameData.Index.GetJob(captainStats.RaceId).Name)
+        listRow.SetCell(2, "男")
+        listRow.SetCell(3, "0")
+        listRow.SetCell(4, captainStats.Level)
+        listRow.SetCell(5, captainStats.Vitality)
+        listRow.SetCell(6, captainStats.Strength)
+        listRow.SetCell(7, captainStats.Agility)
+        listRow.SetCell(8, captainStats.Intelligence)
+        listRow.SetCell(9, captainStats.Spirit)
+        listRow.SetCell(10, captainStats.Charm)
+        listRow.SetCell(11, "ロンデール王国")
+        listRow.SetCell(12, "○")
+        listRow.SetCell(13, 100)
+        rtn.Add(listRow)
         '-仲間にできる船員情報
-        Dim flt As CrewEntry
-        Dim emp As StatBlock
-        Dim prt As IslandRecord
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        Dim profile As IslandRecord
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry
             If f.Recruitable = True Then
-                emp = Me.stats.Item("ID" & f.CrewId)
-                prt = GameData.Index.GetCrewProfile(f.CrewId)
-                Dim riu As StatBlock3
-                riu = GameData.Index.GetJob(emp.Slot2)
-                cls = New Row(13)
-                cls.SetCell(0, prt.Name)
-                cls.SetCell(1, riu.Name)
-                cls.SetCell(2, Me.GetGenderName(prt.Gender))
-                cls.SetCell(3, emp.Slot14)
-                cls.SetCell(4, emp.Slot15)
-                cls.SetCell(5, emp.Slot5)
-                cls.SetCell(6, emp.Slot6)
-                cls.SetCell(7, emp.Slot7)
-                cls.SetCell(8, emp.Slot8)
-                cls.SetCell(9, emp.Slot9)
-                cls.SetCell(10, emp.Slot10)
-                cls.SetCell(11, GameData.Master.GetIslandName(emp.Slot13))
+                member = Me.stats.Item("ID" & f.CrewId)
+                profile = GameData.Index.GetCrewProfile(f.CrewId)
+                Dim race As StatBlock3
+                race = GameData.Index.GetJob(member.RaceId)
+                listRow = New Row(13)
+                listRow.SetCell(0, profile.Name)
+                listRow.SetCell(1, race.Name)
+                listRow.SetCell(2, Me.GetGenderName(profile.Gender))
+                listRow.SetCell(3, member.Wage)
+                listRow.SetCell(4, member.Level)
+                listRow.SetCell(5, member.Vitality)
+                listRow.SetCell(6, member.Strength)
+                listRow.SetCell(7, member.Agility)
+                listRow.SetCell(8, member.Intelligence)
+                listRow.SetCell(9, member.Spirit)
+                listRow.SetCell(10, member.Charm)
+                listRow.SetCell(11, GameData.Master.GetIslandName(member.HomeIslandId))
                 If f.Joined = True Then
-                    cls.SetCell(12, "○")
+                    listRow.SetCell(12, "○")
                 Else
-                    cls.SetCell(12, "×")
+                    listRow.SetCell(12, "×")
                 End If
-                cls.SetCell(13, f.CrewId)
-                rtn.Add(cls)
+                listRow.SetCell(13, f.CrewId)
+                rtn.Add(listRow)
             End If
         Next
         Return rtn
     End Function
 
     ''' <summary>性格を文字に変換する</summary>
-    Public Function GetTraitName(ByVal num As Trait) As String
+    Public Function GetTraitName(ByVal traitId As Trait) As String
         Dim rtn As String = ""
-        Select Case num
+        Select Case traitId
             Case Trait.Glutton
                 rtn = "大食い"
             Case Trait.LightEater
@@ -406,14 +406,14 @@ Public Class PartyRoster
     ''' <summary>特技の一覧</summary>
     Public Function GetPerkRows(ByVal ownerId As Integer) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
-        Dim prv As PerkEntry
-        For Each prv In Me.perks
-            Dim rsv As PerkEntry = prv
-            If rsv.OwnerId = ownerId Then
-                cls = New Row(0)
-                cls.SetCell(0, Me.GetPerkName(rsv.Perk))
-                rtn.Add(cls)
+        Dim listRow As Row
+        Dim entry As PerkEntry
+        For Each entry In Me.perks
+            Dim perkEntry As PerkEntry = entry
+            If perkEntry.OwnerId = ownerId Then
+                listRow = New Row(0)
+                listRow.SetCell(0, Me.GetPerkName(perkEntry.Perk))
+                rtn.Add(listRow)
             End If
         Next
         Return rtn
@@ -421,67 +421,67 @@ Public Class PartyRoster
 
     ''' <summary>キャラクターの説明を返す</summary>
     ''' <param name="charaID">100:船長 / その他:キャラクターID</param>
-    Public Function GetSailorName(ByVal charaID As Integer) As String
+    Public Function GetImageKey(ByVal charaID As Integer) As String
         Dim rtn As String = ""
         If charaID = 100 Then
             rtn = "プレイヤー"
         Else
-            Dim emp As StatBlock = Me.stats.Item("ID" & charaID)
-            Dim prv As StatBlock3 = GameData.Index.GetJob(emp.Slot2)
-            rtn = prv.ImageKey
+            Dim member As StatBlock = Me.stats.Item("ID" & charaID)
+            Dim race As StatBlock3 = GameData.Index.GetJob(member.RaceId)
+            rtn = race.ImageKey
         End If
         Return rtn
     End Function
 
     ''' <summary>キャラクターの種族名を返す</summary>
     ''' <param name="charaId">100:船長 / その他:キャラクターID</param>
-    Public Function GetSailorDisplayName(ByVal charaId As Integer, Optional ByVal shortName As Boolean = False) As String
+    Public Function GetRaceName(ByVal charaId As Integer, Optional ByVal shortName As Boolean = False) As String
         Dim rtn As String = ""
         If charaId = 100 Then
             If shortName = False Then
-                Dim prd As StatBlock3 = GameData.Index.GetJob(Me.captain.Slot2)
-                rtn = prd.Name
+                Dim captainRace As StatBlock3 = GameData.Index.GetJob(Me.captain.RaceId)
+                rtn = captainRace.Name
             Else
                 rtn = "プレイヤー"
             End If
             Return rtn
         End If
-        Dim emp As StatBlock = Me.stats.Item("ID" & charaId)
-        Dim plu As StatBlock3 = GameData.Index.GetJob(emp.Slot2)
-        rtn = plu.Name
+        Dim member As StatBlock = Me.stats.Item("ID" & charaId)
+        Dim race As StatBlock3 = GameData.Index.GetJob(member.RaceId)
+        rtn = race.Name
         Return rtn
     End Function
 
     ''' <summary>キャラクターIDの名前を返す</summary>
-    Public Function GetBaseName(ByVal num As Integer) As String
+    Public Function GetCrewName(ByVal crewId As Integer) As String
         Dim rtn As String = ""
-        If num = 100 Then
+        If crewId = 100 Then
             rtn = GameData.Text.PlayerName
         Else
-            Dim rsv As IslandRecord = GameData.Index.GetCrewProfile(num)
-            rtn = rsv.Name
+            Dim profile As IslandRecord = GameData.Index.GetCrewProfile(crewId)
+            rtn = profile.Name
         End If
         Return rtn
     End Function
 
     ''' <summary>スキルを習得済みか調べる</summary>
     ''' <returns>習得済みならTrue</returns>
-    Public Function HasLearnedSkill(ByVal typeNumber As Integer, ByVal memberNumber As Integer) As Boolean
+    Public Function HasLearnedSkill(ByVal crewId As Integer, ByVal skillId As Integer) As Boolean
         Dim rtn As Boolean = False
-        If typeNumber = 100 Then
+        If crewId = 100 Then
             Dim i As Integer = 0
             Do
-                If Me.captainSkills(i).GetValue() = memberNumber Then
+                If Me.captainSkills(i).GetValue() = skillId Then
                     rtn = True
                     Exit Do
                 End If
                 i += 1
             Loop While i <= 1
         Else
-            Dim rsv As LearnedSkill
-            For Each rsv In Me.skills
-                Dim f As LearnedSkill = rsv
-                If f.OwnerId = typeNumber AndAlso f.SkillId = memberNumber Then
+            Dim skillEntry As LearnedSkill
+            For Each skillEntry In Me.skills
+                Dim f As LearnedSkill = skillEntry
+                If f.OwnerId = crewId AndAlso f.SkillId = skillId Then
                     If f.Learned = True Then
                         rtn = True
                     End If
@@ -494,18 +494,18 @@ Public Class PartyRoster
 
     ''' <summary>指定番目の習得済みスキルIDを返す</summary>
     ''' <param name="ID">100:船長 / その他:キャラクターID</param>
-    ''' <param name="num">何番目を探すのか</param>
-    Public Function GetSkillLevelAt(ByVal ID As Integer, ByVal num As Integer) As Integer
+    ''' <param name="index">何番目を探すのか</param>
+    Public Function GetLearnedSkillIdAt(ByVal ID As Integer, ByVal index As Integer) As Integer
         Dim rtn As Integer = 0
         If ID = 100 Then
-            rtn = CInt(Me.captainSkills(num - 1).GetValue())
+            rtn = CInt(Me.captainSkills(index - 1).GetValue())
         Else
             Dim i As Integer = 1
-            Dim rsv As LearnedSkill
-            For Each rsv In Me.skills
-                Dim f As LearnedSkill = rsv 'スキル情報
+            Dim skillEntry As LearnedSkill
+            For Each skillEntry In Me.skills
+                Dim f As LearnedSkill = skillEntry 'スキル情報
                 If f.OwnerId = ID Then
-                    If i = num Then
+                    If i = index Then
                         If f.Learned = True Then
                             rtn = f.SkillId
                         End If
@@ -520,49 +520,49 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>スキル名を取得する</summary>
-    ''' <param name="number">100:船長 / その他:キャラクターID</param>
-    Public Sub GetSkillNames(ByVal number As Integer, ByRef horumonNM As String, ByRef HorumonNM2 As String)
-        horumonNM = ""
-        HorumonNM2 = ""
+    ''' <param name="crewId">100:船長 / その他:キャラクターID</param>
+    Public Sub GetSkillNames(ByVal crewId As Integer, ByRef firstName As String, ByRef secondName As String)
+        firstName = ""
+        secondName = ""
         Dim i As Integer
         '-船長
-        If number = 100 Then
+        If crewId = 100 Then
             For i = 0 To 1
                 If Me.captainSkills(i).GetValue() > 0 Then
-                    Dim rsv As Section12Record
-                    rsv = GameData.Index.GetSkill(CInt(Me.captainSkills(i).GetValue()))
-                    If horumonNM = "" Then
-                        horumonNM = rsv.Name
+                    Dim skillRecord As Section12Record
+                    skillRecord = GameData.Index.GetSkill(CInt(Me.captainSkills(i).GetValue()))
+                    If firstName = "" Then
+                        firstName = skillRecord.Name
                     Else
-                        HorumonNM2 = rsv.Name
+                        secondName = skillRecord.Name
                     End If
-                ElseIf horumonNM = "" Then
-                    horumonNM = "未修得"
+                ElseIf firstName = "" Then
+                    firstName = "未修得"
                 Else
-                    HorumonNM2 = "未修得"
+                    secondName = "未修得"
                 End If
             Next
             Return
         End If
-        Dim rsv2 As LearnedSkill
-        Dim rsv3 As Section12Record
-        For Each rsv2 In Me.skills
-            Dim rsv4 As LearnedSkill = rsv2
-            If rsv4.OwnerId = number Then
-                rsv3 = GameData.Index.GetSkill(rsv4.SkillId)
-                If horumonNM = "" Then
-                    horumonNM = rsv3.Name
-                    If rsv4.Learned = True Then
-                        horumonNM &= "(済)"
+        Dim entry As LearnedSkill
+        Dim skill As Section12Record
+        For Each entry In Me.skills
+            Dim skillEntry As LearnedSkill = entry
+            If skillEntry.OwnerId = crewId Then
+                skill = GameData.Index.GetSkill(skillEntry.SkillId)
+                If firstName = "" Then
+                    firstName = skill.Name
+                    If skillEntry.Learned = True Then
+                        firstName &= "(済)"
                     Else
-                        horumonNM &= "(未)"
+                        firstName &= "(未)"
                     End If
                 Else
-                    HorumonNM2 = rsv3.Name
-                    If rsv4.Learned = True Then
-                        HorumonNM2 &= "(済)"
+                    secondName = skill.Name
+                    If skillEntry.Learned = True Then
+                        secondName &= "(済)"
                     Else
-                        HorumonNM2 &= "(未)"
+                        secondName &= "(未)"
                     End If
                 End If
             End If
@@ -570,35 +570,35 @@ Public Class PartyRoster
     End Sub
 
     ''' <summary>スキル・特技の消費ポイントを取得する</summary>
-    Public Function GetSkillPower(ByVal skillNUMBER As Integer) As Integer
+    Public Function GetLearnCost(ByVal optionId As Integer) As Integer
         Dim rtn As Integer
-        If skillNUMBER = 10000 Then
+        If optionId = 10000 Then
             rtn = 1
         Else
-            If skillNUMBER > 1000 Then
-                rtn = Me.GetPerkCost(skillNUMBER - 1000)
+            If optionId > 1000 Then
+                rtn = Me.GetPerkCost(optionId - 1000)
             Else
-                Dim riu As Section12Record
-                riu = GameData.Index.GetSkill(skillNUMBER)
-                rtn = riu.Cost
+                Dim skill As Section12Record
+                skill = GameData.Index.GetSkill(optionId)
+                rtn = skill.Cost
             End If
         End If
         Return rtn
     End Function
 
     ''' <summary>戦闘回数を加算する</summary>
-    ''' <param name="num">100:船長 / その他:キャラクターID</param>
-    Public Sub IncrementBattleCount(ByVal num As Integer)
-        If num = 100 Then
+    ''' <param name="crewId">100:船長 / その他:キャラクターID</param>
+    Public Sub IncreaseMaxSp(ByVal crewId As Integer)
+        If crewId = 100 Then
             With Me.captain
-                .Slot11 += 1
+                .MaxSp += 1
             End With
         Else
-            Dim emp As StatBlock
-            For Each emp In Me.stats
-                With emp
-                    If .Slot1 = num Then
-                        .Slot11 += 1
+            Dim member As StatBlock
+            For Each member In Me.stats
+                With member
+                    If .CrewId = crewId Then
+                        .MaxSp += 1
                         Exit Sub
                     End If
                 End With
@@ -611,20 +611,20 @@ Public Class PartyRoster
     ''' <param name="perk">特技</param>
     Public Sub LearnPerk(ByVal ID As Integer, ByVal perk As CombatPerk)
         If Me.HasPerk(ID, perk) Then Exit Sub
-        Dim prt As New PerkEntry("ID" & ID)
-        prt.OwnerId = ID
-        prt.Perk = perk
-        Me.perks.Add(prt)
+        Dim perkEntry As New PerkEntry("ID" & ID)
+        perkEntry.OwnerId = ID
+        perkEntry.Perk = perk
+        Me.perks.Add(perkEntry)
     End Sub
 
     ''' <summary>特技を持っているか知る</summary>
-    ''' <param name="MoveValue">キャラクターID</param>
-    Public Function HasPerk(ByVal MoveValue As Integer, ByVal HorumonID As CombatPerk) As Boolean
+    ''' <param name="crewId">キャラクターID</param>
+    Public Function HasPerk(ByVal crewId As Integer, ByVal perk As CombatPerk) As Boolean
         Dim rtn As Boolean = False
-        Dim rsv As PerkEntry
-        For Each rsv In Me.perks
-            With rsv
-                If .OwnerId = MoveValue AndAlso .Perk = HorumonID Then
+        Dim perkEntry As PerkEntry
+        For Each perkEntry In Me.perks
+            With perkEntry
+                If .OwnerId = crewId AndAlso .Perk = perk Then
                     rtn = True
                     Exit For
                 End If
@@ -634,10 +634,10 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>特技の消費ポイントを返す</summary>
-    ''' <param name="HorumonID"></param>
-    Public Function GetPerkCost(ByVal HorumonID As CombatPerk) As Integer
+    ''' <param name="perk"></param>
+    Public Function GetPerkCost(ByVal perk As CombatPerk) As Integer
         Dim rtn As Integer = 0
-        Select Case HorumonID
+        Select Case perk
             Case CombatPerk.Focus
                 rtn = 4
             Case CombatPerk.Mimic
@@ -661,10 +661,10 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>特技の説明を取得する</summary>
-    ''' <param name="HorumonID"></param>
-    Public Function GetPerkDescription(ByVal HorumonID As CombatPerk) As String
+    ''' <param name="perk"></param>
+    Public Function GetPerkDescription(ByVal perk As CombatPerk) As String
         Dim rtn As String = ""
-        Select Case HorumonID
+        Select Case perk
             Case CombatPerk.Focus
                 rtn = "攻撃が必ずあたる"
             Case CombatPerk.Mimic
@@ -688,10 +688,10 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>特技名を取得する</summary>
-    ''' <param name="HorumonID"></param>
-    Public Function GetPerkName(ByVal HorumonID As CombatPerk) As String
+    ''' <param name="perk"></param>
+    Public Function GetPerkName(ByVal perk As CombatPerk) As String
         Dim rtn As String = ""
-        Select Case HorumonID
+        Select Case perk
             Case CombatPerk.Focus
                 rtn = "精神統一"
             Case CombatPerk.Mimic
@@ -715,10 +715,10 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>効果の種類を文字にする</summary>
-    ''' <param name="kouka"></param>
-    Public Function GetEffectName(ByVal kouka As Integer) As String
+    ''' <param name="effectKind"></param>
+    Public Function GetEffectName(ByVal effectKind As Integer) As String
         Dim rtn As String = ""
-        Select Case kouka
+        Select Case effectKind
             Case 1
                 rtn = "攻撃"
             Case 2
@@ -835,16 +835,16 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>指定したスキルIDの効果を返す</summary>
-    ''' <param name="WazaID"></param>
-    Public Function GetSkillEffects(ByVal WazaID As Integer) As Collection
+    ''' <param name="skillId"></param>
+    Public Function GetSkillEffects(ByVal skillId As Integer) As Collection
         Dim rtn As New Collection
         Dim effects As Collection
         effects = GameData.Index.GetSkillEffects()
-        Dim es As StatsRecord
-        For Each es In effects
-            With es
-                If .SkillId = WazaID Then
-                    rtn.Add(es,,,)
+        Dim effect As StatsRecord
+        For Each effect In effects
+            With effect
+                If .SkillId = skillId Then
+                    rtn.Add(effect,,,)
                 End If
             End With
         Next
@@ -852,107 +852,107 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>習得できるスキル・特技の一覧を返す</summary>
-    ''' <param name="number">100:船長 / その他:キャラクターID</param>
+    ''' <param name="crewId">100:船長 / その他:キャラクターID</param>
     ''' <returns>スキル・特技の情報</returns>
-    Public Function BuildSkillRows(ByVal number As Integer) As ArrayList
+    Public Function BuildSkillRows(ByVal crewId As Integer) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
-        Dim slw As Collection
-        Dim skn As Section12Record
+        Dim listRow As Row
+        Dim allSkills As Collection
+        Dim record As Section12Record
         Dim f As Boolean
         Dim l As Integer
-        Dim skr As Section12Record
+        Dim candidate As Section12Record
         Dim i As Integer
-        Dim t As CombatPerk
+        Dim perk As CombatPerk
         Dim j As Integer
-        Dim slw2 As LearnedSkill
+        Dim entry As LearnedSkill
         Dim slw3 As LearnedSkill
-        Dim slw4 As Section12Record
-        Dim slw5 As LearnedSkill
+        Dim unlearnedSkill As Section12Record
+        Dim skillEntry As LearnedSkill
         Dim slw6 As LearnedSkill
         '-船長
-        If number = 100 Then
+        If crewId = 100 Then
             If Me.captainSkills(0).GetValue() = 0 OrElse Me.captainSkills(1).GetValue() = 0 Then
-                slw = GameData.Index.GetSkills()
-                For Each skn In slw
-                    skr = skn
-                    If skr.Group = Me.captain.Slot2 Then
+                allSkills = GameData.Index.GetSkills()
+                For Each record In allSkills
+                    candidate = record
+                    If candidate.Group = Me.captain.RaceId Then
                         f = False
                         For l = 0 To 1
-                            If Me.captainSkills(l).GetValue() = skr.Id Then
+                            If Me.captainSkills(l).GetValue() = candidate.Id Then
                                 f = True
                                 Exit For
                             End If
                         Next
-                        If Me.captain.Slot2 = 22 And Not f Then
+                        If Me.captain.RaceId = 22 And Not f Then
                             If Me.captainSkills(0).GetValue() = 0 Then
-                                If skr.Level = 30 Then
+                                If candidate.Level = 30 Then
                                     f = True
                                 End If
                             Else
-                                Dim rsa As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(0).GetValue()))
-                                If skr.Category <> rsa.Category Then
+                                Dim firstSkill As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(0).GetValue()))
+                                If candidate.Category <> firstSkill.Category Then
                                     f = True
                                 End If
                             End If
                         End If
                         '-
                         If Not f Then
-                            cls = New Row(4)
-                            cls.SetCell(0, 0)
-                            cls.SetCell(1, skr.Name)
-                            cls.SetCell(2, skr.Cost)
-                            If GameData.Player.GetSecretBooks() < skr.Cost Then
-                                cls.SetColor(2, "ff0000")
+                            listRow = New Row(4)
+                            listRow.SetCell(0, 0)
+                            listRow.SetCell(1, candidate.Name)
+                            listRow.SetCell(2, candidate.Cost)
+                            If GameData.Player.GetSecretBooks() < candidate.Cost Then
+                                listRow.SetColor(2, "ff0000")
                             End If
-                            cls.SetCell(3, Me.DescribeSkill(skn))
-                            cls.SetCell(4, skr.Id)
-                            rtn.Add(cls)
+                            listRow.SetCell(3, Me.DescribeSkill(record))
+                            listRow.SetCell(4, candidate.Id)
+                            rtn.Add(listRow)
                         End If
                     End If
                 Next
             End If
         Else
-            For Each slw2 In Me.skills
-                slw5 = slw2
-                If slw5.OwnerId = number AndAlso slw5.Learned = False Then
-                    slw4 = GameData.Index.GetSkill(slw5.SkillId)
-                    cls = New Row(4)
-                    cls.SetCell(0, 0)
-                    cls.SetCell(1, slw4.Name)
-                    cls.SetCell(2, slw4.Cost)
-                    If slw4.Cost > GameData.Player.GetSecretBooks() Then
-                        cls.SetColor(2, "ff0000")
+            For Each entry In Me.skills
+                skillEntry = entry
+                If skillEntry.OwnerId = crewId AndAlso skillEntry.Learned = False Then
+                    unlearnedSkill = GameData.Index.GetSkill(skillEntry.SkillId)
+                    listRow = New Row(4)
+                    listRow.SetCell(0, 0)
+                    listRow.SetCell(1, unlearnedSkill.Name)
+                    listRow.SetCell(2, unlearnedSkill.Cost)
+                    If unlearnedSkill.Cost > GameData.Player.GetSecretBooks() Then
+                        listRow.SetColor(2, "ff0000")
                     End If
-                    cls.SetCell(3, Me.DescribeSkill(slw4))
-                    cls.SetCell(4, slw4.Id)
-                    rtn.Add(cls)
+                    listRow.SetCell(3, Me.DescribeSkill(unlearnedSkill))
+                    listRow.SetCell(4, unlearnedSkill.Id)
+                    rtn.Add(listRow)
                 End If
             Next
         End If
         '-特技
         For i = 1 To 8
-            t = i
-            If Not Me.HasPerk(number, t) Then
+            perk = i
+            If Not Me.HasPerk(crewId, perk) Then
                 f = False
-                t = i
-                Select Case t
+                perk = i
+                Select Case perk
                     Case CombatPerk.Silentcast, CombatPerk.MagicBoost
-                        If number = 100 Then
+                        If crewId = 100 Then
                             For j = 0 To 1
                                 If Me.captainSkills(j).GetValue() > 0 Then
-                                    Dim riu As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(j).GetValue()))
-                                    If riu.ChargeTurns > 0 Then
+                                    Dim knownSkill As Section12Record = GameData.Index.GetSkill(CInt(Me.captainSkills(j).GetValue()))
+                                    If knownSkill.ChargeTurns > 0 Then
                                         f = True
                                     End If
                                 End If
                             Next
                         Else
-                            For Each slw2 In Me.skills
-                                slw5 = slw2
-                                If slw5.OwnerId = number AndAlso slw5.Learned = True Then
-                                    Dim rsa As Section12Record = GameData.Index.GetSkill(slw5.SkillId)
-                                    If rsa.ChargeTurns > 0 AndAlso rsa.Group <> 24 AndAlso rsa.Group <> 25 Then
+                            For Each entry In Me.skills
+                                skillEntry = entry
+                                If skillEntry.OwnerId = crewId AndAlso skillEntry.Learned = True Then
+                                    Dim knownSkill As Section12Record = GameData.Index.GetSkill(skillEntry.SkillId)
+                                    If knownSkill.ChargeTurns > 0 AndAlso knownSkill.Group <> 24 AndAlso knownSkill.Group <> 25 Then
                                         f = True
                                     End If
                                 End If
@@ -961,10 +961,10 @@ Public Class PartyRoster
                     Case CombatPerk.QuickDance
                         For Each slw3 In Me.skills
                             slw6 = slw3
-                            If slw6.OwnerId = number AndAlso slw6.Learned = True Then
-                                Dim rsa As Section12Record = GameData.Index.GetSkill(slw6.SkillId)
-                                If rsa.ChargeTurns > 0 Then
-                                    If rsa.Group = 24 OrElse rsa.Group = 25 Then
+                            If slw6.OwnerId = crewId AndAlso slw6.Learned = True Then
+                                Dim knownSkill As Section12Record = GameData.Index.GetSkill(slw6.SkillId)
+                                If knownSkill.ChargeTurns > 0 Then
+                                    If knownSkill.Group = 24 OrElse knownSkill.Group = 25 Then
                                         f = True
                                     End If
                                 End If
@@ -974,21 +974,21 @@ Public Class PartyRoster
                         f = True
                 End Select
                 If f Then
-                    cls = New Row(4)
-                    cls.SetCell(0, 0)
-                    cls.SetCell(1, Me.GetPerkName(t))
-                    cls.SetCell(2, Me.GetPerkCost(t))
-                    If GameData.Player.GetSecretBooks() < Me.GetPerkCost(t) Then
-                        cls.SetColor(2, "ff0000")
+                    listRow = New Row(4)
+                    listRow.SetCell(0, 0)
+                    listRow.SetCell(1, Me.GetPerkName(perk))
+                    listRow.SetCell(2, Me.GetPerkCost(perk))
+                    If GameData.Player.GetSecretBooks() < Me.GetPerkCost(perk) Then
+                        listRow.SetColor(2, "ff0000")
                     End If
-                    cls.SetCell(3, Me.GetPerkDescription(t))
-                    cls.SetCell(4, 1000 + i)
-                    rtn.Add(cls)
+                    listRow.SetCell(3, Me.GetPerkDescription(perk))
+                    listRow.SetCell(4, 1000 + i)
+                    rtn.Add(listRow)
                 End If
             End If
         Next
-        cls = New Row(4)
-        With cls
+        listRow = New Row(4)
+        With listRow
             .SetCell(0, 0)
             .SetCell(1, "")
             .SetCell(2, 1)
@@ -998,16 +998,16 @@ Public Class PartyRoster
             .SetCell(3, "")
             .SetCell(4, 10000)
         End With
-        rtn.Add(cls)
+        rtn.Add(listRow)
         Return rtn
     End Function
 
     ''' <summary>役職の適性と効果の内容を返す</summary>
-    ''' <param name="n">役職</param>
+    ''' <param name="role">役職</param>
     ''' <returns>指定した役職の内容</returns>
-    Public Function GetAptitudeDescription(ByVal n As ShipRole) As String
+    Public Function GetAptitudeDescription(ByVal role As ShipRole) As String
         Dim rtn As String = ""
-        Select Case n
+        Select Case role
             Case ShipRole.Deputy '副官[精神+魅力]
                 rtn = "適性(精神+魅力)　船員の不満を抑える"
             Case ShipRole.Gunner '砲撃手[筋力+精神]
@@ -1035,11 +1035,11 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>役職名を返す</summary>
-    ''' <param name="n">役職</param>
+    ''' <param name="role">役職</param>
     ''' <returns>役職名</returns>
-    Public Function GetRoleName(ByVal n As ShipRole) As String
+    Public Function GetRoleName(ByVal role As ShipRole) As String
         Dim rtn As String = ""
-        Select Case n
+        Select Case role
             Case ShipRole.Deputy
                 rtn = "副官"
             Case ShipRole.Gunner
@@ -1067,17 +1067,17 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>役職に就いている船員の名前を返す</summary>
-    ''' <param name="n">役職</param>
+    ''' <param name="role">役職</param>
     ''' <returns>船員の名前</returns>
-    Public Function GetRoleHolderName(ByVal n As ShipRole) As String
+    Public Function GetRoleHolderName(ByVal role As ShipRole) As String
         Dim rtn As String = "なし"
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt
-            Dim rsv As IslandRecord
-            If f.Role = n Then
-                rsv = GameData.Index.GetCrewProfile(f.CrewId)
-                rtn = rsv.Name
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry
+            Dim profile As IslandRecord
+            If f.Role = role Then
+                profile = GameData.Index.GetCrewProfile(f.CrewId)
+                rtn = profile.Name
                 Exit For
             End If
         Next
@@ -1086,87 +1086,87 @@ Public Class PartyRoster
 
     ''' <summary>役職の効果値を算出する</summary>
     ''' <param name="ID">キャラクターID</param>
-    ''' <param name="numb">役職</param>
-    Public Function CalculateRoleBonus(ByVal ID As Integer, ByVal numb As ShipRole) As Integer
+    ''' <param name="role">役職</param>
+    Public Function CalculateRoleBonus(ByVal ID As Integer, ByVal role As ShipRole) As Integer
         Dim rtn As Integer = 0
-        Dim emp As StatBlock
-        Dim j As Double
-        Dim ST1 As StatBlock.SlotKey
-        Dim ST2 As StatBlock.SlotKey
-        Select Case numb
+        Dim member As StatBlock
+        Dim traitMultiplier As Double
+        Dim firstStat As StatBlock.SlotKey
+        Dim secondStat As StatBlock.SlotKey
+        Select Case role
             Case ShipRole.Deputy
-                ST1 = StatBlock.SlotKey.Key9
-                ST2 = StatBlock.SlotKey.Key10
+                firstStat = StatBlock.SlotKey.Spirit
+                secondStat = StatBlock.SlotKey.Charm
             Case ShipRole.Gunner
-                ST1 = StatBlock.SlotKey.Key6
-                ST2 = StatBlock.SlotKey.Key9
+                firstStat = StatBlock.SlotKey.Strength
+                secondStat = StatBlock.SlotKey.Spirit
             Case ShipRole.Cook
-                ST1 = StatBlock.SlotKey.Key5
-                ST2 = StatBlock.SlotKey.Key10
+                firstStat = StatBlock.SlotKey.Vitality
+                secondStat = StatBlock.SlotKey.Charm
             Case ShipRole.Swordsman
-                ST1 = StatBlock.SlotKey.Key6
-                ST2 = StatBlock.SlotKey.Key7
+                firstStat = StatBlock.SlotKey.Strength
+                secondStat = StatBlock.SlotKey.Agility
             Case ShipRole.Strategist
-                ST1 = StatBlock.SlotKey.Key8
-                ST2 = StatBlock.SlotKey.Key10
+                firstStat = StatBlock.SlotKey.Intelligence
+                secondStat = StatBlock.SlotKey.Charm
             Case ShipRole.Doctor
-                ST1 = StatBlock.SlotKey.Key8
-                ST2 = StatBlock.SlotKey.Key9
+                firstStat = StatBlock.SlotKey.Intelligence
+                secondStat = StatBlock.SlotKey.Spirit
             Case ShipRole.Helmsman
-                ST1 = StatBlock.SlotKey.Key5
-                ST2 = StatBlock.SlotKey.Key7
+                firstStat = StatBlock.SlotKey.Vitality
+                secondStat = StatBlock.SlotKey.Agility
             Case ShipRole.Shipwright
-                ST1 = StatBlock.SlotKey.Key6
-                ST2 = StatBlock.SlotKey.Key8
+                firstStat = StatBlock.SlotKey.Strength
+                secondStat = StatBlock.SlotKey.Intelligence
             Case ShipRole.Surveyor
-                ST1 = StatBlock.SlotKey.Key7
-                ST2 = StatBlock.SlotKey.Key8
+                firstStat = StatBlock.SlotKey.Agility
+                secondStat = StatBlock.SlotKey.Intelligence
             Case ShipRole.Lookout
-                ST1 = StatBlock.SlotKey.Key5
-                ST2 = StatBlock.SlotKey.Key9
+                firstStat = StatBlock.SlotKey.Vitality
+                secondStat = StatBlock.SlotKey.Spirit
         End Select
-        Dim rbn(1) As Integer
-        j = 1.5
-        emp = Me.stats.Item("ID" & ID)
-        With emp
-            rbn(0) = .GetSlotValue(ST1)
-            rbn(1) = .GetSlotValue(ST2)
-            If ST1 = StatBlock.SlotKey.Key5 Then
-                rbn(0) = rbn(0) \ 4
+        Dim statValues(1) As Integer
+        traitMultiplier = 1.5
+        member = Me.stats.Item("ID" & ID)
+        With member
+            statValues(0) = .GetSlotValue(firstStat)
+            statValues(1) = .GetSlotValue(secondStat)
+            If firstStat = StatBlock.SlotKey.Vitality Then
+                statValues(0) = statValues(0) \ 4
             End If
-            rbn(0) += rbn(1)
-            If numb = ShipRole.Cook AndAlso .Slot18 = Trait.Domestic Then
-                rbn(0) = rbn(0) * j
+            statValues(0) += statValues(1)
+            If role = ShipRole.Cook AndAlso .RoleTrait = Trait.Domestic Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Deputy AndAlso .Slot18 = Trait.Talkative Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Deputy AndAlso .RoleTrait = Trait.Talkative Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Surveyor AndAlso .Slot18 = Trait.Meticulous Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Surveyor AndAlso .RoleTrait = Trait.Meticulous Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Strategist AndAlso .Slot18 = Trait.MindsEye Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Strategist AndAlso .RoleTrait = Trait.MindsEye Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Swordsman AndAlso .Slot18 = Trait.BattleMad Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Swordsman AndAlso .RoleTrait = Trait.BattleMad Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Helmsman AndAlso .Slot18 = Trait.Dexterous Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Helmsman AndAlso .RoleTrait = Trait.Dexterous Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Gunner AndAlso .Slot18 = Trait.SpatialSense Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Gunner AndAlso .RoleTrait = Trait.SpatialSense Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Lookout AndAlso .Slot18 = Trait.Concentration Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Lookout AndAlso .RoleTrait = Trait.Concentration Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Doctor AndAlso .Slot18 = Trait.Erudite Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Doctor AndAlso .RoleTrait = Trait.Erudite Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
-            If numb = ShipRole.Shipwright AndAlso .Slot18 = Trait.Expert Then
-                rbn(0) = rbn(0) * j
+            If role = ShipRole.Shipwright AndAlso .RoleTrait = Trait.Expert Then
+                statValues(0) = statValues(0) * traitMultiplier
             End If
         End With
-        rtn = rbn(0) \ 2
+        rtn = statValues(0) \ 2
         If rtn > 999 Then
             rtn = 999
         End If
@@ -1174,17 +1174,17 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>役職の効果値を取得。担当者がいなければ5を返す</summary>
-    ''' <param name="n">役職</param>
+    ''' <param name="role">役職</param>
     ''' <returns>効果値</returns>
-    Public Function GetRoleBonus(ByVal n As ShipRole) As Integer
+    Public Function GetRoleBonus(ByVal role As ShipRole) As Integer
         Dim rtn As Integer = 5
-        Dim flt As CrewEntry
-        Dim n2 As ShipRole
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt  '加入状況
-            n2 = f.Role
-            If n2 = n Then
-                rtn = Me.CalculateRoleBonus(f.CrewId, n)
+        Dim entry As CrewEntry
+        Dim holderRole As ShipRole
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry  '加入状況
+            holderRole = f.Role
+            If holderRole = role Then
+                rtn = Me.CalculateRoleBonus(f.CrewId, role)
                 Exit For
             End If
         Next
@@ -1193,31 +1193,31 @@ Public Class PartyRoster
 
     ''' <summary>同行中の船員の役職適性を取得</summary>
     ''' <returns>船員の情報</returns>
-    Public Function BuildRoleRows(ByVal pickup As ShipRole) As ArrayList
+    Public Function BuildRoleRows(ByVal role As ShipRole) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
+        Dim listRow As Row
         '
-        Dim flt As CrewEntry
-        Dim emp As StatBlock
-        Dim prp As IslandRecord
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        Dim profile As IslandRecord
         Dim comparer As RowComparer
         Dim keys As SortKeys
         '
-        For Each flt In Me.crew '加入状況
-            Dim f As CrewEntry = flt
+        For Each entry In Me.crew '加入状況
+            Dim f As CrewEntry = entry
             If f.Joined = True Then
-                prp = GameData.Index.GetCrewProfile(f.CrewId)
-                emp = Me.stats.Item("ID" & f.CrewId)
-                cls = New Row(5)
-                With cls
+                profile = GameData.Index.GetCrewProfile(f.CrewId)
+                member = Me.stats.Item("ID" & f.CrewId)
+                listRow = New Row(5)
+                With listRow
                     .SetCell(0, 0)
-                    .SetCell(1, prp.Name)
+                    .SetCell(1, profile.Name)
                     .SetCell(2, Me.GetRoleName(f.Role))
-                    .SetCell(3, Me.CalculateRoleBonus(f.CrewId, pickup))
-                    .SetCell(4, Me.GetTraitName(emp.Slot18))
+                    .SetCell(3, Me.CalculateRoleBonus(f.CrewId, role))
+                    .SetCell(4, Me.GetTraitName(member.RoleTrait))
                     .SetCell(5, f.CrewId)
                 End With
-                rtn.Add(cls)
+                rtn.Add(listRow)
             End If
         Next
         If rtn.Count > 1 Then
@@ -1232,18 +1232,18 @@ Public Class PartyRoster
 
     ''' <summary>指定した能力の数値</summary>
     ''' <param name="charaID">100:船長/その他:キャラクターID</param>
-    ''' <param name="param">指定したい能力</param>
-    Public Function GetStatValue(ByVal charaID As Integer, ByVal param As StatBlock.SlotKey) As Integer
+    ''' <param name="stat">指定したい能力</param>
+    Public Function GetStatValue(ByVal charaID As Integer, ByVal stat As StatBlock.SlotKey) As Integer
         Dim rtn As Integer = 0
         If charaID = 100 Then
-            rtn = Me.captain.GetSlotValue(param)
+            rtn = Me.captain.GetSlotValue(stat)
             Return rtn
         End If
-        Dim emp As StatBlock
-        For Each emp In Me.stats
-            Dim e As StatBlock = emp
-            If e.Slot1 = charaID Then
-                rtn = e.GetSlotValue(param)
+        Dim member As StatBlock
+        For Each member In Me.stats
+            Dim e As StatBlock = member
+            If e.CrewId = charaID Then
+                rtn = e.GetSlotValue(stat)
                 Exit For
             End If
         Next
@@ -1252,34 +1252,34 @@ Public Class PartyRoster
 
     ''' <summary>種族の値を返す</summary>
     ''' <param name="charaID">100:船長/その他:キャラクターID</param>
-    ''' <param name="r">取得したい項目</param>
-    Public Function GetResourceValue(ByVal charaID As Integer, ByVal r As ResourceKind) As Integer
+    ''' <param name="slot">取得したい項目</param>
+    Public Function GetEquipableCategory(ByVal charaID As Integer, ByVal slot As ResourceKind) As Integer
         Dim rtn As Integer = 0
-        Dim f As StatBlock3
+        Dim race As StatBlock3
         If charaID = 100 Then '船長
-            f = GameData.Index.GetJob(captain.Slot2)
+            race = GameData.Index.GetJob(captain.RaceId)
         Else
-            Dim emp As StatBlock = stats.Item("ID" & charaID)
-            f = GameData.Index.GetJob(emp.Slot2)
+            Dim member As StatBlock = stats.Item("ID" & charaID)
+            race = GameData.Index.GetJob(member.RaceId)
         End If
-        Select Case r
-            Case ResourceKind.Primary
-                rtn = f.ArmorCategory
-            Case ResourceKind.Secondary
-                rtn = f.HelmetCategory
-            Case ResourceKind.Tertiary
-                rtn = f.ShieldCategory
-            Case ResourceKind.Base
-                rtn = f.WeaponCategory
+        Select Case slot
+            Case ResourceKind.Armor
+                rtn = race.ArmorCategory
+            Case ResourceKind.Helmet
+                rtn = race.HelmetCategory
+            Case ResourceKind.Shield
+                rtn = race.ShieldCategory
+            Case ResourceKind.Weapon
+                rtn = race.WeaponCategory
         End Select
         Return rtn
     End Function
 
     ''' <summary>性別を返す</summary>
-    ''' <param name="sei">1:男 2:女</param>
-    Public Function GetGenderName(ByVal sei As Integer) As String
+    ''' <param name="gender">1:男 2:女</param>
+    Public Function GetGenderName(ByVal gender As Integer) As String
         Dim rtn As String = "男"
-        If sei = 2 Then
+        If gender = 2 Then
             rtn = "女"
         End If
         Return rtn
@@ -1287,32 +1287,32 @@ Public Class PartyRoster
 
     ''' <summary>役職を任命する(同じ役職の前任者は解任)</summary>
     ''' <param name="charaID">キャラクターID</param>
-    ''' <param name="yaka">役職</param>
-    Public Sub AssignRole(ByVal charaID As Integer, ByVal yaka As ShipRole)
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt       '加入状況
-            If f.Role = yaka Then
+    ''' <param name="role">役職</param>
+    Public Sub AssignRole(ByVal charaID As Integer, ByVal role As ShipRole)
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry       '加入状況
+            If f.Role = role Then
                 f.Role = 0
                 Exit For
             End If
         Next
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt       '加入状況
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry       '加入状況
             If f.CrewId = charaID Then
-                f.Role = yaka
+                f.Role = role
                 Exit For
             End If
         Next
     End Sub
 
     ''' <summary>役職を空席にする</summary>
-    ''' <param name="yaka"></param>
-    Public Sub ClearRole(ByVal yaka As ShipRole)
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt       '加入状況
-            If f.Role = yaka Then
+    ''' <param name="role"></param>
+    Public Sub ClearRole(ByVal role As ShipRole)
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry       '加入状況
+            If f.Role = role Then
                 f.Role = 0
                 Exit For
             End If
@@ -1321,9 +1321,9 @@ Public Class PartyRoster
 
     ''' <summary>船員の役職を解除する</summary>
     Public Sub ClearCrewRole(ByVal charaID As Integer)
-        Dim f As CrewEntry
-        For Each f In Me.crew
-            With f
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry
                 If .CrewId = charaID Then
                     .Role = 0
                     Exit For
@@ -1333,10 +1333,10 @@ Public Class PartyRoster
     End Sub
 
     ''' <summary>船員を仲間にできる状態にする</summary>
-    Public Sub SetInParty(ByVal charaID As Integer)
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            With flt
+    Public Sub MarkRecruitable(ByVal charaID As Integer)
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry
                 If .CrewId = charaID Then
                     .Recruitable = True
                     Exit For
@@ -1347,10 +1347,10 @@ Public Class PartyRoster
 
     ''' <summary>船員を同行させる</summary>
     Public Sub MarkAsJoined(ByVal charaID As Integer)
-        Dim flt As CrewEntry
+        Dim entry As CrewEntry
         '-船員
-        For Each flt In Me.crew
-            With flt
+        For Each entry In Me.crew
+            With entry
                 If .CrewId = charaID Then
                     .Joined = True
                     Exit For
@@ -1361,9 +1361,9 @@ Public Class PartyRoster
 
     ''' <summary>船員を離脱させる</summary>
     Public Sub MarkAsLeft(ByVal charaID As Integer)
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            With flt
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry
                 If .CrewId = charaID Then
                     .Joined = False
                     Exit For
@@ -1375,13 +1375,13 @@ Public Class PartyRoster
     ''' <summary>船員の所属を取得する</summary>
     ''' <param name="ID">キャラクターID</param>
     ''' <returns>0ならなし</returns>
-    Public Function GetSailorGroup(ByVal ID As Integer) As Integer
+    Public Function GetHomeIslandId(ByVal ID As Integer) As Integer
         Dim rtn As Integer = 0
-        Dim emp As StatBlock
-        For Each emp In Me.stats
-            Dim e As StatBlock = emp
-            If e.Slot1 = ID Then
-                rtn = e.Slot13
+        Dim member As StatBlock
+        For Each member In Me.stats
+            Dim e As StatBlock = member
+            If e.CrewId = ID Then
+                rtn = e.HomeIslandId
                 Exit For
             End If
         Next
@@ -1390,15 +1390,15 @@ Public Class PartyRoster
 
     ''' <summary>船員の加入条件の値を返す</summary>
     ''' <param name="ID">キャラクターID</param>
-    Public Function GetShipValue(ByVal ID As Integer) As Integer
-        Dim emp As StatBlock
+    Public Function GetRecruitConditionValue(ByVal ID As Integer) As Integer
+        Dim member As StatBlock
         Dim rtn As Integer = 0
-        For Each emp In Me.stats
-            With emp
-                If .Slot1 = ID Then
-                    Dim rcu As Section20Record
-                    rcu = GameData.Index.GetRecruitCondition(.Slot12)
-                    rtn = rcu.Value
+        For Each member In Me.stats
+            With member
+                If .CrewId = ID Then
+                    Dim condition As Section20Record
+                    condition = GameData.Index.GetRecruitCondition(.RecruitConditionId)
+                    rtn = condition.Value
                     Exit For
                 End If
             End With
@@ -1413,9 +1413,9 @@ Public Class PartyRoster
         Dim emp As StatBlock
         For Each emp In Me.stats
             With emp
-                If .Slot1 = IDX Then
+                If .CrewId = IDX Then
                     Dim lst As Section20Record
-                    lst = GameData.Index.GetRecruitCondition(.Slot12)
+                    lst = GameData.Index.GetRecruitCondition(.RecruitConditionId)
                     rtn = lst.Value
                     Exit For
                 End If
@@ -1425,33 +1425,33 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>加入条件のアイテムがある場所を返す</summary>
-    ''' <param name="IDX">キャラクターID</param>
-    Public Function GetShipIncome(ByVal IDX As Integer) As Integer
+    ''' <param name="crewId">キャラクターID</param>
+    Public Function GetRecruitItemCaveId(ByVal crewId As Integer) As Integer
         Dim rtn As Integer = 0
-        Dim emp As StatBlock
-        emp = Me.stats.Item("ID" & IDX)
-        Dim col As Section20Record
-        col = GameData.Index.GetRecruitCondition(emp.Slot12)
-        If col.Kind = 2 Then
-            rtn = GameData.Master.GetItemCaveId(col.Value)
+        Dim member As StatBlock
+        member = Me.stats.Item("ID" & crewId)
+        Dim condition As Section20Record
+        condition = GameData.Index.GetRecruitCondition(member.RecruitConditionId)
+        If condition.Kind = 2 Then
+            rtn = GameData.Master.GetItemCaveId(condition.Value)
         End If
         Return rtn
     End Function
 
     ''' <summary>指定した場所にある加入条件のアイテムIDを返す</summary>
-    ''' <param name="IDX">場所のID</param>
-    Public Function FindShipOwnerId(ByVal IDX As Integer) As Integer
+    ''' <param name="caveId">場所のID</param>
+    Public Function FindRecruitItemIdInCave(ByVal caveId As Integer) As Integer
         Dim rtn As Integer = 0
-        Dim emp As StatBlock
-        Dim ds3 As Section20Record
-        Dim dsd As ShipRecord
-        For Each emp In Me.stats
-            With emp
-                ds3 = GameData.Index.GetRecruitCondition(.Slot12)
-                If ds3.Kind = 2 Then
-                    dsd = GameData.Index.GetItem(ds3.Value)
-                    If GameData.Master.GetItemCaveId(dsd.Id) = IDX Then
-                        rtn = dsd.Id
+        Dim member As StatBlock
+        Dim condition As Section20Record
+        Dim item As ShipRecord
+        For Each member In Me.stats
+            With member
+                condition = GameData.Index.GetRecruitCondition(.RecruitConditionId)
+                If condition.Kind = 2 Then
+                    item = GameData.Index.GetItem(condition.Value)
+                    If GameData.Master.GetItemCaveId(item.Id) = caveId Then
+                        rtn = item.Id
                         Exit For
                     End If
                 End If
@@ -1467,76 +1467,76 @@ Public Class PartyRoster
     ''' <param name="questKind">条件の種類</param>
     ''' <param name="value">条件の値</param>
     Public Sub GetRecruitDialog(ByVal charaID As Integer, ByRef canAccept As Boolean, ByRef message As String, ByRef questKind As GameState.QuestKind, ByRef value As Integer)
-        Dim emp As StatBlock
-        Dim nuu As Section20Record
-        Dim pis As CaveDefinition
-        Dim nia As ExtendedRecord
-        Dim dsc As ShipRecord
-        Dim utu As RecordLine
-        Dim lrs As ElevenFieldRecord
-        For Each emp In Me.stats
-            With emp
-                If .Slot1 = charaID Then
-                    If .Slot12 > 0 Then
-                        nuu = GameData.Index.GetRecruitCondition(.Slot12)
-                        questKind = nuu.Kind
+        Dim member As StatBlock
+        Dim condition As Section20Record
+        Dim cave As CaveDefinition
+        Dim island As ExtendedRecord
+        Dim item As ShipRecord
+        Dim monster As RecordLine
+        Dim fleet As ElevenFieldRecord
+        For Each member In Me.stats
+            With member
+                If .CrewId = charaID Then
+                    If .RecruitConditionId > 0 Then
+                        condition = GameData.Index.GetRecruitCondition(.RecruitConditionId)
+                        questKind = condition.Kind
                         canAccept = True
                         Select Case questKind
                             Case GameState.QuestKind.Exploration
-                                dsc = GameData.Index.GetItem(nuu.Value)
-                                pis = GameData.Index.GetCave(GameData.Master.GetItemCaveId(dsc.Id))
-                                nia = GameData.Index.GetIsland(pis.RegionId)
-                                value = dsc.Id
-                                If GameData.Text.HasPendingEntry(questKind, charaID, dsc.Id) = False Then
-                                    message = nia.Name & "の" & pis.Name & "にあるという" & vbCrLf
-                                    message = message & dsc.Name & "をくれるなら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
+                                item = GameData.Index.GetItem(condition.Value)
+                                cave = GameData.Index.GetCave(GameData.Master.GetItemCaveId(item.Id))
+                                island = GameData.Index.GetIsland(cave.RegionId)
+                                value = item.Id
+                                If GameData.Text.HasPendingEntry(questKind, charaID, item.Id) = False Then
+                                    message = island.Name & "の" & cave.Name & "にあるという" & vbCrLf
+                                    message = message & item.Name & "をくれるなら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
                                 Else
-                                    If GameData.Player.HasItemEntry(dsc.Id) = True Then
-                                        message = nia.Name & "の" & pis.Name & "にあるという" & vbCrLf
-                                        message = message & dsc.Name & "をくれるなら仲間になるそうです" & vbCrLf & "アイテムを渡しますか？"
+                                    If GameData.Player.HasItemEntry(item.Id) = True Then
+                                        message = island.Name & "の" & cave.Name & "にあるという" & vbCrLf
+                                        message = message & item.Name & "をくれるなら仲間になるそうです" & vbCrLf & "アイテムを渡しますか？"
                                     Else
                                         canAccept = False
-                                        message = nia.Name & "の" & pis.Name & "にあるという" & vbCrLf
-                                        message = message & dsc.Name & "を探す依頼を請けています"
+                                        message = island.Name & "の" & cave.Name & "にあるという" & vbCrLf
+                                        message = message & item.Name & "を探す依頼を請けています"
                                     End If
                                 End If
                             Case GameState.QuestKind.Payment
-                                message = nuu.Value & "エニス払うなら仲間になるそうです"
-                                value = nuu.Value
-                                If nuu.Value <= GameData.Text.Money Then
+                                message = condition.Value & "エニス払うなら仲間になるそうです"
+                                value = condition.Value
+                                If condition.Value <= GameData.Text.Money Then
                                     message = message & vbCrLf & "支払いますか?(" & GameData.Text.Money & "エニス所持)"
                                 Else
                                     canAccept = False
                                     message = message & vbCrLf & "お金が足りません(" & GameData.Text.Money & "エニス所持)"
                                 End If
                             Case GameState.QuestKind.MonsterHunt
-                                utu = GameData.Index.GetSeaMonster(nuu.Value)
-                                value = utu.Id
-                                If GameData.Text.HasCompletedEntry(questKind, charaID, utu.Id) = True Then
+                                monster = GameData.Index.GetSeaMonster(condition.Value)
+                                value = monster.Id
+                                If GameData.Text.HasCompletedEntry(questKind, charaID, monster.Id) = True Then
                                     canAccept = False
-                                    message = utu.Name & "を倒したことを報告しました"
-                                    Call Me.SetInParty(charaID)
+                                    message = monster.Name & "を倒したことを報告しました"
+                                    Call Me.MarkRecruitable(charaID)
                                 Else
-                                    If GameData.Text.HasPendingEntry(questKind, charaID, utu.Id) = False Then
-                                        message = utu.Name & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
+                                    If GameData.Text.HasPendingEntry(questKind, charaID, monster.Id) = False Then
+                                        message = monster.Name & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
                                     Else
                                         canAccept = False
-                                        message = utu.Name & "を倒す依頼を請けています"
+                                        message = monster.Name & "を倒す依頼を請けています"
                                     End If
                                 End If
                             Case GameState.QuestKind.PirateHunt
-                                lrs = GameData.Index.GetPirateShip(nuu.Value)
-                                value = lrs.Id
-                                If GameData.Text.HasCompletedEntry(questKind, charaID, lrs.Id) = True Then
+                                fleet = GameData.Index.GetPirateShip(condition.Value)
+                                value = fleet.Id
+                                If GameData.Text.HasCompletedEntry(questKind, charaID, fleet.Id) = True Then
                                     canAccept = False
-                                    message = lrs.Name & "を倒したことを報告しました"
-                                    Call Me.SetInParty(charaID)
+                                    message = fleet.Name & "を倒したことを報告しました"
+                                    Call Me.MarkRecruitable(charaID)
                                 Else
-                                    If GameData.Text.HasPendingEntry(questKind, charaID, lrs.Id) = False Then
-                                        message = lrs.Name & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
+                                    If GameData.Text.HasPendingEntry(questKind, charaID, fleet.Id) = False Then
+                                        message = fleet.Name & "を倒したら仲間になるそうです" & vbCrLf & "依頼を請けますか?"
                                     Else
                                         canAccept = False
-                                        message = lrs.Name & "を倒す依頼を請けています"
+                                        message = fleet.Name & "を倒す依頼を請けています"
                                     End If
                                 End If
                         End Select
@@ -1548,38 +1548,38 @@ Public Class PartyRoster
     End Sub
 
     ''' <summary>指定した所属の、まだ仲間にできない船員の一覧</summary>
-    ''' <param name="ID">所属</param>
-    Public Function BuildAvailableRows(ByVal ID As Integer) As ArrayList
+    ''' <param name="islandId">所属</param>
+    Public Function BuildAvailableRows(ByVal islandId As Integer) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
+        Dim listRow As Row
         '
-        Dim fli As CrewEntry
-        Dim emp As StatBlock
-        Dim riu As StatBlock3
-        Dim prp As IslandRecord
-        For Each fli In Me.crew
-            With fli
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        Dim race As StatBlock3
+        Dim profile As IslandRecord
+        For Each entry In Me.crew
+            With entry
                 If .Joined = False AndAlso .Recruitable = False Then
-                    emp = Me.stats.Item("ID" & .CrewId)
-                    If emp.Slot13 = ID Then
-                        prp = GameData.Index.GetCrewProfile(.CrewId)
-                        riu = GameData.Index.GetJob(emp.Slot2)
-                        cls = New Row(13)
-                        cls.SetCell(0, 0)
-                        cls.SetCell(1, prp.Name)
-                        cls.SetCell(2, riu.Name)
-                        cls.SetCell(3, Me.GetRoleName(fli.Role))
-                        cls.SetCell(4, Me.GetGenderName(prp.Gender))
-                        cls.SetCell(5, emp.Slot14)
-                        cls.SetCell(6, emp.Slot15)
-                        cls.SetCell(7, emp.Slot5)
-                        cls.SetCell(8, emp.Slot6)
-                        cls.SetCell(9, emp.Slot7)
-                        cls.SetCell(10, emp.Slot8)
-                        cls.SetCell(11, emp.Slot9)
-                        cls.SetCell(12, emp.Slot10)
-                        cls.SetCell(13, fli.CrewId)
-                        rtn.Add(cls)
+                    member = Me.stats.Item("ID" & .CrewId)
+                    If member.HomeIslandId = islandId Then
+                        profile = GameData.Index.GetCrewProfile(.CrewId)
+                        race = GameData.Index.GetJob(member.RaceId)
+                        listRow = New Row(13)
+                        listRow.SetCell(0, 0)
+                        listRow.SetCell(1, profile.Name)
+                        listRow.SetCell(2, race.Name)
+                        listRow.SetCell(3, Me.GetRoleName(entry.Role))
+                        listRow.SetCell(4, Me.GetGenderName(profile.Gender))
+                        listRow.SetCell(5, member.Wage)
+                        listRow.SetCell(6, member.Level)
+                        listRow.SetCell(7, member.Vitality)
+                        listRow.SetCell(8, member.Strength)
+                        listRow.SetCell(9, member.Agility)
+                        listRow.SetCell(10, member.Intelligence)
+                        listRow.SetCell(11, member.Spirit)
+                        listRow.SetCell(12, member.Charm)
+                        listRow.SetCell(13, entry.CrewId)
+                        rtn.Add(listRow)
                     End If
                 End If
             End With
@@ -1588,38 +1588,38 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>指定した所属の、仲間にできる待機中の船員の一覧</summary>
-    ''' <param name="ID">所属</param>
-    Public Function BuildWaitingRows(ByVal ID As Integer) As ArrayList
+    ''' <param name="islandId">所属</param>
+    Public Function BuildWaitingRows(ByVal islandId As Integer) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
+        Dim listRow As Row
         '
-        Dim fli As CrewEntry
-        Dim emp As StatBlock
-        Dim riu As StatBlock3
-        Dim prp As IslandRecord
-        For Each fli In Me.crew
-            With fli
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        Dim race As StatBlock3
+        Dim profile As IslandRecord
+        For Each entry In Me.crew
+            With entry
                 If .Joined = False AndAlso .Recruitable = True Then
-                    emp = Me.stats.Item("ID" & .CrewId)
-                    If emp.Slot13 = ID Then
-                        prp = GameData.Index.GetCrewProfile(.CrewId)
-                        riu = GameData.Index.GetJob(emp.Slot2)
-                        cls = New Row(13)
-                        cls.SetCell(0, 0)
-                        cls.SetCell(1, prp.Name)
-                        cls.SetCell(2, riu.Name)
-                        cls.SetCell(3, Me.GetRoleName(fli.Role))
-                        cls.SetCell(4, Me.GetGenderName(prp.Gender))
-                        cls.SetCell(5, emp.Slot14)
-                        cls.SetCell(6, emp.Slot15)
-                        cls.SetCell(7, emp.Slot5)
-                        cls.SetCell(8, emp.Slot6)
-                        cls.SetCell(9, emp.Slot7)
-                        cls.SetCell(10, emp.Slot8)
-                        cls.SetCell(11, emp.Slot9)
-                        cls.SetCell(12, emp.Slot10)
-                        cls.SetCell(13, fli.CrewId)
-                        rtn.Add(cls)
+                    member = Me.stats.Item("ID" & .CrewId)
+                    If member.HomeIslandId = islandId Then
+                        profile = GameData.Index.GetCrewProfile(.CrewId)
+                        race = GameData.Index.GetJob(member.RaceId)
+                        listRow = New Row(13)
+                        listRow.SetCell(0, 0)
+                        listRow.SetCell(1, profile.Name)
+                        listRow.SetCell(2, race.Name)
+                        listRow.SetCell(3, Me.GetRoleName(entry.Role))
+                        listRow.SetCell(4, Me.GetGenderName(profile.Gender))
+                        listRow.SetCell(5, member.Wage)
+                        listRow.SetCell(6, member.Level)
+                        listRow.SetCell(7, member.Vitality)
+                        listRow.SetCell(8, member.Strength)
+                        listRow.SetCell(9, member.Agility)
+                        listRow.SetCell(10, member.Intelligence)
+                        listRow.SetCell(11, member.Spirit)
+                        listRow.SetCell(12, member.Charm)
+                        listRow.SetCell(13, entry.CrewId)
+                        rtn.Add(listRow)
                     End If
                 End If
             End With
@@ -1628,54 +1628,54 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>船長と、同行中または対象の船員の能力一覧を返す</summary>
-    ''' <param name="mune">同行中の船員を取得するならtrue</param>
-    Public Function BuildCrewRows(Optional mune As Boolean = True) As ArrayList
+    ''' <param name="listJoined">同行中の船員を取得するならtrue</param>
+    Public Function BuildCrewRows(Optional listJoined As Boolean = True) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
-        cls = New Row(10)
-        Dim fra As StatBlock = Me.captain
-        cls.SetCell(0, 0)
-        cls.SetCell(1, GameData.Text.PlayerName)
-        cls.SetCell(2, fra.Slot15)
-        cls.SetCell(3, fra.Slot5)
-        cls.SetCell(4, fra.Slot6)
-        cls.SetCell(5, fra.Slot7)
-        cls.SetCell(6, fra.Slot8)
-        cls.SetCell(7, fra.Slot9)
-        cls.SetCell(8, fra.Slot10)
-        cls.SetCell(9, fra.Slot11)
-        cls.SetCell(10, 100)
-        rtn.Add(cls)
-        Dim fli As CrewEntry
-        Dim b As Boolean
-        Dim emp As StatBlock
-        Dim prp As IslandRecord
-        For Each fli In Me.crew
-            With fli
-                b = False
-                If mune = True AndAlso .Joined = True Then
-                    b = True
-                ElseIf mune = False AndAlso GameData.Text.HasEntryFromSource(.CrewId) Then
-                    b = True
+        Dim listRow As Row
+        listRow = New Row(10)
+        Dim captainStats As StatBlock = Me.captain
+        listRow.SetCell(0, 0)
+        listRow.SetCell(1, GameData.Text.PlayerName)
+        listRow.SetCell(2, captainStats.Level)
+        listRow.SetCell(3, captainStats.Vitality)
+        listRow.SetCell(4, captainStats.Strength)
+        listRow.SetCell(5, captainStats.Agility)
+        listRow.SetCell(6, captainStats.Intelligence)
+        listRow.SetCell(7, captainStats.Spirit)
+        listRow.SetCell(8, captainStats.Charm)
+        listRow.SetCell(9, captainStats.MaxSp)
+        listRow.SetCell(10, 100)
+        rtn.Add(listRow)
+        Dim entry As CrewEntry
+        Dim included As Boolean
+        Dim member As StatBlock
+        Dim profile As IslandRecord
+        For Each entry In Me.crew
+            With entry
+                included = False
+                If listJoined = True AndAlso .Joined = True Then
+                    included = True
+                ElseIf listJoined = False AndAlso GameData.Text.HasEntryFromSource(.CrewId) Then
+                    included = True
                 End If
-                If b = True Then
-                    emp = Me.stats.Item("ID" & .CrewId)
-                    prp = GameData.Index.GetCrewProfile(.CrewId)
-                    cls = New Row(10)
-                    With emp
-                        cls.SetCell(0, 0)
-                        cls.SetCell(1, prp.Name)
-                        cls.SetCell(2, .Slot15)
-                        cls.SetCell(3, .Slot5)
-                        cls.SetCell(4, .Slot6)
-                        cls.SetCell(5, .Slot7)
-                        cls.SetCell(6, .Slot8)
-                        cls.SetCell(7, .Slot9)
-                        cls.SetCell(8, .Slot10)
-                        cls.SetCell(9, .Slot11)
-                        cls.SetCell(10, .Slot1)
+                If included = True Then
+                    member = Me.stats.Item("ID" & .CrewId)
+                    profile = GameData.Index.GetCrewProfile(.CrewId)
+                    listRow = New Row(10)
+                    With member
+                        listRow.SetCell(0, 0)
+                        listRow.SetCell(1, profile.Name)
+                        listRow.SetCell(2, .Level)
+                        listRow.SetCell(3, .Vitality)
+                        listRow.SetCell(4, .Strength)
+                        listRow.SetCell(5, .Agility)
+                        listRow.SetCell(6, .Intelligence)
+                        listRow.SetCell(7, .Spirit)
+                        listRow.SetCell(8, .Charm)
+                        listRow.SetCell(9, .MaxSp)
+                        listRow.SetCell(10, .CrewId)
                     End With
-                    rtn.Add(cls)
+                    rtn.Add(listRow)
                 End If
             End With
         Next
@@ -1685,25 +1685,25 @@ Public Class PartyRoster
     ''' <summary>船長と同行中の船員の名前とIDを返す</summary>
     Public Function BuildTargetRows() As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
-        cls = New Row(2)
-        cls.SetCell(0, GameData.Text.PlayerName)
-        cls.SetCell(1, Me.GetSailorDisplayName(100))
-        cls.SetCell(2, 100)
-        rtn.Add(cls)
-        Dim fli As CrewEntry
-        Dim emp As StatBlock
-        For Each fli In Me.crew
-            With fli
+        Dim listRow As Row
+        listRow = New Row(2)
+        listRow.SetCell(0, GameData.Text.PlayerName)
+        listRow.SetCell(1, Me.GetRaceName(100))
+        listRow.SetCell(2, 100)
+        rtn.Add(listRow)
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        For Each entry In Me.crew
+            With entry
                 If .Joined = True Then
-                    emp = Me.stats.Item("ID" & .CrewId)
-                    cls = New Row(2)
-                    With emp
-                        cls.SetCell(0, Me.GetBaseName(.Slot1))
-                        cls.SetCell(1, Me.GetSailorDisplayName(.Slot1))
-                        cls.SetCell(2, .Slot1)
+                    member = Me.stats.Item("ID" & .CrewId)
+                    listRow = New Row(2)
+                    With member
+                        listRow.SetCell(0, Me.GetCrewName(.CrewId))
+                        listRow.SetCell(1, Me.GetRaceName(.CrewId))
+                        listRow.SetCell(2, .CrewId)
                     End With
-                    rtn.Add(cls)
+                    rtn.Add(listRow)
                 End If
             End With
         Next
@@ -1711,60 +1711,60 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>同行中の船員の詳細を返す</summary>
-    ''' <param name="mune">Falseなら船長も含める</param>
+    ''' <param name="excludeCaptain">Falseなら船長も含める</param>
     ''' <remarks>名前, 種族, 役職, 性別, 能力を格納する</remarks>
-    Public Function BuildMemberRows(Optional ByVal mune As Boolean = True) As ArrayList
+    Public Function BuildMemberRows(Optional ByVal excludeCaptain As Boolean = True) As ArrayList
         Dim rtn As New ArrayList
-        Dim cls As Row
-        Dim emp As StatBlock
-        Dim riu As StatBlock3
-        If mune = False Then
-            emp = Me.captain
-            riu = GameData.Index.GetJob(Me.captain.Slot2)
-            cls = New Row(13)
-            cls.SetCell(0, 0)
-            cls.SetCell(1, GameData.Text.PlayerName)
-            cls.SetCell(2, riu.Name)
-            cls.SetCell(3, "")
-            cls.SetCell(4, "")
-            cls.SetCell(5, emp.Slot14)
-            cls.SetCell(6, emp.Slot15)
-            cls.SetCell(7, emp.Slot5)
-            cls.SetCell(8, emp.Slot6)
-            cls.SetCell(9, emp.Slot7)
-            cls.SetCell(10, emp.Slot8)
-            cls.SetCell(11, emp.Slot9)
-            cls.SetCell(12, emp.Slot10)
-            cls.SetCell(13, 100)
-            rtn.Add(cls)
+        Dim listRow As Row
+        Dim captainStats As StatBlock
+        Dim captainRace As StatBlock3
+        If excludeCaptain = False Then
+            captainStats = Me.captain
+            captainRace = GameData.Index.GetJob(Me.captain.RaceId)
+            listRow = New Row(13)
+            listRow.SetCell(0, 0)
+            listRow.SetCell(1, GameData.Text.PlayerName)
+            listRow.SetCell(2, captainRace.Name)
+            listRow.SetCell(3, "")
+            listRow.SetCell(4, "")
+            listRow.SetCell(5, captainStats.Wage)
+            listRow.SetCell(6, captainStats.Level)
+            listRow.SetCell(7, captainStats.Vitality)
+            listRow.SetCell(8, captainStats.Strength)
+            listRow.SetCell(9, captainStats.Agility)
+            listRow.SetCell(10, captainStats.Intelligence)
+            listRow.SetCell(11, captainStats.Spirit)
+            listRow.SetCell(12, captainStats.Charm)
+            listRow.SetCell(13, 100)
+            rtn.Add(listRow)
         End If
         '船員
-        Dim flt As CrewEntry
-        Dim emp2 As StatBlock
-        Dim plu As StatBlock3
-        Dim prp As IslandRecord
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt       '加入状況
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        Dim race As StatBlock3
+        Dim profile As IslandRecord
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry       '加入状況
             If f.Joined = True Then '同行中
-                emp2 = Me.stats.Item("ID" & f.CrewId)
-                prp = GameData.Index.GetCrewProfile(f.CrewId)
-                plu = GameData.Index.GetJob(emp2.Slot2)
-                cls = New Row(13)
-                cls.SetCell(0, 0)
-                cls.SetCell(1, prp.Name)
-                cls.SetCell(2, plu.Name)
-                cls.SetCell(3, Me.GetRoleName(f.Role))
-                cls.SetCell(4, Me.GetGenderName(prp.Gender))
-                cls.SetCell(5, emp2.Slot14)
-                cls.SetCell(6, emp2.Slot15)
-                cls.SetCell(7, emp2.Slot5)
-                cls.SetCell(8, emp2.Slot6)
-                cls.SetCell(9, emp2.Slot7)
-                cls.SetCell(10, emp2.Slot8)
-                cls.SetCell(11, emp2.Slot9)
-                cls.SetCell(12, emp2.Slot10)
-                cls.SetCell(13, f.CrewId)
-                rtn.Add(cls)
+                member = Me.stats.Item("ID" & f.CrewId)
+                profile = GameData.Index.GetCrewProfile(f.CrewId)
+                race = GameData.Index.GetJob(member.RaceId)
+                listRow = New Row(13)
+                listRow.SetCell(0, 0)
+                listRow.SetCell(1, profile.Name)
+                listRow.SetCell(2, race.Name)
+                listRow.SetCell(3, Me.GetRoleName(f.Role))
+                listRow.SetCell(4, Me.GetGenderName(profile.Gender))
+                listRow.SetCell(5, member.Wage)
+                listRow.SetCell(6, member.Level)
+                listRow.SetCell(7, member.Vitality)
+                listRow.SetCell(8, member.Strength)
+                listRow.SetCell(9, member.Agility)
+                listRow.SetCell(10, member.Intelligence)
+                listRow.SetCell(11, member.Spirit)
+                listRow.SetCell(12, member.Charm)
+                listRow.SetCell(13, f.CrewId)
+                rtn.Add(listRow)
             End If
         Next
         Return rtn
@@ -1789,9 +1789,9 @@ Public Class PartyRoster
         If charaID = 100 Then
             rtn = True
         Else
-            Dim flt As CrewEntry
-            For Each flt In Me.crew
-                Dim f As CrewEntry = flt '加入状況
+            Dim entry As CrewEntry
+            For Each entry In Me.crew
+                Dim f As CrewEntry = entry '加入状況
                 If f.CrewId = charaID Then
                     rtn = f.Joined
                     Exit For
@@ -1804,9 +1804,9 @@ Public Class PartyRoster
     ''' <summary>同行中の人数を取得する</summary>
     Public Function CountJoined() As Integer
         Dim rtn As Integer = 0
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            Dim f As CrewEntry = flt  '加入状況
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            Dim f As CrewEntry = entry  '加入状況
             If f.Joined = True Then
                 rtn += 1
             End If
@@ -1815,15 +1815,15 @@ Public Class PartyRoster
     End Function
 
     ''' <summary>同行中の船員の戦力の合計</summary>
-    Public Function SumJoinedPower() As Integer
+    Public Function SumJoinedWages() As Integer
         Dim rtn As Integer = 0
-        Dim flt As CrewEntry
-        Dim emp As StatBlock
-        For Each flt In Me.crew
-            With flt
+        Dim entry As CrewEntry
+        Dim member As StatBlock
+        For Each entry In Me.crew
+            With entry
                 If .Joined = True Then
-                    emp = Me.stats.Item("ID" & .CrewId)
-                    rtn += emp.Slot14
+                    member = Me.stats.Item("ID" & .CrewId)
+                    rtn += member.Wage
                 End If
             End With
         Next
@@ -1832,22 +1832,22 @@ Public Class PartyRoster
 
     ''' <summary>スキルを習得する</summary>
     ''' <param name="ID">100:船長 / その他:キャラクターID</param>
-    ''' <param name="value">スキルID</param>
-    Public Sub LearnSkill(ByVal ID As Integer, ByVal value As Integer)
-        Dim rsv As LearnedSkill
+    ''' <param name="skillId">スキルID</param>
+    Public Sub LearnSkill(ByVal ID As Integer, ByVal skillId As Integer)
+        Dim skillEntry As LearnedSkill
         If ID = 100 Then
             '-空いている枠に登録
             If Me.captainSkills(0).GetValue() = 0 Then
-                Me.captainSkills(0).SetValue(value)
+                Me.captainSkills(0).SetValue(skillId)
             Else
-                Me.captainSkills(1).SetValue(value)
+                Me.captainSkills(1).SetValue(skillId)
             End If
         Else
             '-船員
-            For Each rsv In Me.skills
-                With rsv     'スキル情報
+            For Each skillEntry In Me.skills
+                With skillEntry     'スキル情報
                     If .OwnerId = ID Then
-                        If .SkillId = value Then
+                        If .SkillId = skillId Then
                             .Learned = True
                             Exit For
                         End If
@@ -1858,10 +1858,10 @@ Public Class PartyRoster
     End Sub
 
     ''' <summary>能力の名称を返す</summary>
-    ''' <param name="inside">能力の番号</param>
-    Public Function GetStatLabel(ByVal inside As Integer) As String
+    ''' <param name="statIndex">能力の番号</param>
+    Public Function GetStatLabel(ByVal statIndex As Integer) As String
         Dim rtn As String = ""
-        Select Case inside
+        Select Case statIndex
             Case 0
                 rtn = "体力"
             Case 1
@@ -1886,157 +1886,157 @@ Public Class PartyRoster
     ''' <returns>レベルアップの結果</returns>
     Public Function GainExperience(ByVal ID As Integer, ByVal Experience As Integer) As String
         Dim rtn As String = ""
-        Dim cri As Double
-        Dim riu As StatBlock3
-        Dim us1 As String
-        Dim n As Integer
+        Dim vitalityFactor As Double
+        Dim race As StatBlock3
+        Dim gainText As String
+        Dim levelsGained As Integer
         Dim j As Integer
         If ID = 100 Then
             With Me.captainEntry
-                If Me.captain.Slot15 < 99 Then
+                If Me.captain.Level < 99 Then
                     .Experience += Experience
                     If .Experience >= 100 Then
-                        n = .Experience \ 100
-                        .Experience -= (100 * n)
-                        If Me.captain.Slot15 + n > 99 Then
-                            n = 99 - Me.captain.Slot15
+                        levelsGained = .Experience \ 100
+                        .Experience -= (100 * levelsGained)
+                        If Me.captain.Level + levelsGained > 99 Then
+                            levelsGained = 99 - Me.captain.Level
                         End If
-                        Me.captain.Slot15 += n
-                        rtn = GameData.Text.PlayerName & "はLv" & Me.captain.Slot15 & "になった"
+                        Me.captain.Level += levelsGained
+                        rtn = GameData.Text.PlayerName & "はLv" & Me.captain.Level & "になった"
                         '-上昇値
-                        Dim coz(5) As Integer
-                        Dim sousyoumae(5) As Integer
-                        sousyoumae(0) = Me.captain.Slot5
-                        sousyoumae(1) = Me.captain.Slot6
-                        sousyoumae(2) = Me.captain.Slot7
-                        sousyoumae(3) = Me.captain.Slot8
-                        sousyoumae(4) = Me.captain.Slot9
-                        sousyoumae(5) = Me.captain.Slot10
-                        riu = GameData.Index.GetJob(Me.captain.Slot2)
-                        For j = 1 To n
-                            .VitalityGrowth += (riu.Vitality * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .StrengthGrowth += (riu.Strength * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .AgilityGrowth += (riu.Agility * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .IntelligenceGrowth += (riu.Intelligence * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .SpiritGrowth += (riu.Spirit * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
-                            .CharmGrowth += (riu.Charm * 3 + Calc.RandomBetween(0, 5) + Me.captain.Slot4)
+                        Dim newStats(5) As Integer
+                        Dim statsBefore(5) As Integer
+                        statsBefore(0) = Me.captain.Vitality
+                        statsBefore(1) = Me.captain.Strength
+                        statsBefore(2) = Me.captain.Agility
+                        statsBefore(3) = Me.captain.Intelligence
+                        statsBefore(4) = Me.captain.Spirit
+                        statsBefore(5) = Me.captain.Charm
+                        race = GameData.Index.GetJob(Me.captain.RaceId)
+                        For j = 1 To levelsGained
+                            .VitalityGrowth += (race.Vitality * 3 + Calc.RandomBetween(0, 5) + Me.captain.GrowthBonus)
+                            .StrengthGrowth += (race.Strength * 3 + Calc.RandomBetween(0, 5) + Me.captain.GrowthBonus)
+                            .AgilityGrowth += (race.Agility * 3 + Calc.RandomBetween(0, 5) + Me.captain.GrowthBonus)
+                            .IntelligenceGrowth += (race.Intelligence * 3 + Calc.RandomBetween(0, 5) + Me.captain.GrowthBonus)
+                            .SpiritGrowth += (race.Spirit * 3 + Calc.RandomBetween(0, 5) + Me.captain.GrowthBonus)
+                            .CharmGrowth += (race.Charm * 3 + Calc.RandomBetween(0, 5) + Me.captain.GrowthBonus)
                         Next
                         '-
-                        Dim sousyoum(5) As Integer
-                        cri = 2 + (riu.Vitality * 2 / 10)
-                        sousyoum(0) = CInt(Fix(.VitalityGrowth \ 11 * cri))
-                        sousyoum(1) = .StrengthGrowth \ 11
-                        sousyoum(2) = .AgilityGrowth \ 11
-                        sousyoum(3) = .IntelligenceGrowth \ 11
-                        sousyoum(4) = .SpiritGrowth \ 11
-                        sousyoum(5) = .CharmGrowth \ 11
-                        .VitalityGrowth -= (sousyoum(0) * 11)
-                        .StrengthGrowth -= (sousyoum(1) * 11)
-                        .AgilityGrowth -= (sousyoum(2) * 11)
-                        .IntelligenceGrowth -= (sousyoum(3) * 11)
-                        .SpiritGrowth -= (sousyoum(4) * 11)
-                        .CharmGrowth -= (sousyoum(5) * 11)
-                        Me.captain.Slot5 += sousyoum(0)
-                        Me.captain.Slot6 += sousyoum(1)
-                        Me.captain.Slot7 += sousyoum(2)
-                        Me.captain.Slot8 += sousyoum(3)
-                        Me.captain.Slot9 += sousyoum(4)
-                        Me.captain.Slot10 += sousyoum(5)
+                        Dim statGains(5) As Integer
+                        vitalityFactor = 2 + (race.Vitality * 2 / 10)
+                        statGains(0) = CInt(Fix(.VitalityGrowth \ 11 * vitalityFactor))
+                        statGains(1) = .StrengthGrowth \ 11
+                        statGains(2) = .AgilityGrowth \ 11
+                        statGains(3) = .IntelligenceGrowth \ 11
+                        statGains(4) = .SpiritGrowth \ 11
+                        statGains(5) = .CharmGrowth \ 11
+                        .VitalityGrowth -= (statGains(0) * 11)
+                        .StrengthGrowth -= (statGains(1) * 11)
+                        .AgilityGrowth -= (statGains(2) * 11)
+                        .IntelligenceGrowth -= (statGains(3) * 11)
+                        .SpiritGrowth -= (statGains(4) * 11)
+                        .CharmGrowth -= (statGains(5) * 11)
+                        Me.captain.Vitality += statGains(0)
+                        Me.captain.Strength += statGains(1)
+                        Me.captain.Agility += statGains(2)
+                        Me.captain.Intelligence += statGains(3)
+                        Me.captain.Spirit += statGains(4)
+                        Me.captain.Charm += statGains(5)
                         '-
-                        coz(0) = Me.captain.Slot5
-                        coz(1) = Me.captain.Slot6
-                        coz(2) = Me.captain.Slot7
-                        coz(3) = Me.captain.Slot8
-                        coz(4) = Me.captain.Slot9
-                        coz(5) = Me.captain.Slot10
-                        us1 = ""
+                        newStats(0) = Me.captain.Vitality
+                        newStats(1) = Me.captain.Strength
+                        newStats(2) = Me.captain.Agility
+                        newStats(3) = Me.captain.Intelligence
+                        newStats(4) = Me.captain.Spirit
+                        newStats(5) = Me.captain.Charm
+                        gainText = ""
                         '-前の文字に追加
                         For j = 0 To 5
-                            If sousyoum(j) > 0 Then
-                                us1 &= Me.GetStatLabel(j) & "が" & coz(j) & "(+" & sousyoum(j) & ")、"
+                            If statGains(j) > 0 Then
+                                gainText &= Me.GetStatLabel(j) & "が" & newStats(j) & "(+" & statGains(j) & ")、"
                             End If
                         Next
-                        If us1 <> "" Then
-                            us1 = Left(us1, us1.Length - 1) & "になった"
-                            rtn = Calc.AppendLine(rtn, us1)
+                        If gainText <> "" Then
+                            gainText = Left(gainText, gainText.Length - 1) & "になった"
+                            rtn = Calc.AppendLine(rtn, gainText)
                         End If
                     End If
                 End If
             End With
             Return rtn
         End If
-        Dim flt As CrewEntry
-        For Each flt In Me.crew
-            With flt        '加入状況
+        Dim entry As CrewEntry
+        For Each entry In Me.crew
+            With entry        '加入状況
                 If .CrewId = ID Then
-                    Dim emp As StatBlock = Me.stats.Item("ID" & ID)
-                    If emp.Slot15 < 99 Then
+                    Dim member As StatBlock = Me.stats.Item("ID" & ID)
+                    If member.Level < 99 Then
                         .Experience += Experience
                         If .Experience >= 100 Then
-                            n = .Experience \ 100
-                            .Experience -= (100 * n)
-                            Dim rsv As IslandRecord = GameData.Index.GetCrewProfile(.CrewId)
-                            If emp.Slot15 + n > 99 Then
-                                n = 99 - emp.Slot15
+                            levelsGained = .Experience \ 100
+                            .Experience -= (100 * levelsGained)
+                            Dim profile As IslandRecord = GameData.Index.GetCrewProfile(.CrewId)
+                            If member.Level + levelsGained > 99 Then
+                                levelsGained = 99 - member.Level
                             End If
-                            emp.Slot15 += n
-                            rtn = rsv.Name & "はLv" & emp.Slot15 & "になった"
+                            member.Level += levelsGained
+                            rtn = profile.Name & "はLv" & member.Level & "になった"
                             '-上昇値
-                            Dim coz(5) As Integer
-                            Dim sousyoumae(5) As Integer
-                            sousyoumae(0) = emp.Slot5
-                            sousyoumae(1) = emp.Slot6
-                            sousyoumae(2) = emp.Slot7
-                            sousyoumae(3) = emp.Slot8
-                            sousyoumae(4) = emp.Slot9
-                            sousyoumae(5) = emp.Slot10
-                            riu = GameData.Index.GetJob(emp.Slot2)
-                            For j = 1 To n
-                                .VitalityGrowth += (riu.Vitality * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .StrengthGrowth += (riu.Strength * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .AgilityGrowth += (riu.Agility * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .IntelligenceGrowth += (riu.Intelligence * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .SpiritGrowth += (riu.Spirit * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
-                                .CharmGrowth += (riu.Charm * 3 + Calc.RandomBetween(0, 5) + emp.Slot4)
+                            Dim newStats(5) As Integer
+                            Dim statsBefore(5) As Integer
+                            statsBefore(0) = member.Vitality
+                            statsBefore(1) = member.Strength
+                            statsBefore(2) = member.Agility
+                            statsBefore(3) = member.Intelligence
+                            statsBefore(4) = member.Spirit
+                            statsBefore(5) = member.Charm
+                            race = GameData.Index.GetJob(member.RaceId)
+                            For j = 1 To levelsGained
+                                .VitalityGrowth += (race.Vitality * 3 + Calc.RandomBetween(0, 5) + member.GrowthBonus)
+                                .StrengthGrowth += (race.Strength * 3 + Calc.RandomBetween(0, 5) + member.GrowthBonus)
+                                .AgilityGrowth += (race.Agility * 3 + Calc.RandomBetween(0, 5) + member.GrowthBonus)
+                                .IntelligenceGrowth += (race.Intelligence * 3 + Calc.RandomBetween(0, 5) + member.GrowthBonus)
+                                .SpiritGrowth += (race.Spirit * 3 + Calc.RandomBetween(0, 5) + member.GrowthBonus)
+                                .CharmGrowth += (race.Charm * 3 + Calc.RandomBetween(0, 5) + member.GrowthBonus)
                             Next
                             '-
-                            Dim sousyoum(5) As Integer
-                            cri = 2 + (riu.Vitality * 2 / 10)
-                            sousyoum(0) = CInt(Fix(.VitalityGrowth \ 11 * cri))
-                            sousyoum(1) = .StrengthGrowth \ 11
-                            sousyoum(2) = .AgilityGrowth \ 11
-                            sousyoum(3) = .IntelligenceGrowth \ 11
-                            sousyoum(4) = .SpiritGrowth \ 11
-                            sousyoum(5) = .CharmGrowth \ 11
-                            .VitalityGrowth -= (sousyoum(0) * 11)
-                            .StrengthGrowth -= (sousyoum(1) * 11)
-                            .AgilityGrowth -= (sousyoum(2) * 11)
-                            .IntelligenceGrowth -= (sousyoum(3) * 11)
-                            .SpiritGrowth -= (sousyoum(4) * 11)
-                            .CharmGrowth -= (sousyoum(5) * 11)
-                            emp.Slot5 += sousyoum(0)
-                            emp.Slot6 += sousyoum(1)
-                            emp.Slot7 += sousyoum(2)
-                            emp.Slot8 += sousyoum(3)
-                            emp.Slot9 += sousyoum(4)
-                            emp.Slot10 += sousyoum(5)
+                            Dim statGains(5) As Integer
+                            vitalityFactor = 2 + (race.Vitality * 2 / 10)
+                            statGains(0) = CInt(Fix(.VitalityGrowth \ 11 * vitalityFactor))
+                            statGains(1) = .StrengthGrowth \ 11
+                            statGains(2) = .AgilityGrowth \ 11
+                            statGains(3) = .IntelligenceGrowth \ 11
+                            statGains(4) = .SpiritGrowth \ 11
+                            statGains(5) = .CharmGrowth \ 11
+                            .VitalityGrowth -= (statGains(0) * 11)
+                            .StrengthGrowth -= (statGains(1) * 11)
+                            .AgilityGrowth -= (statGains(2) * 11)
+                            .IntelligenceGrowth -= (statGains(3) * 11)
+                            .SpiritGrowth -= (statGains(4) * 11)
+                            .CharmGrowth -= (statGains(5) * 11)
+                            member.Vitality += statGains(0)
+                            member.Strength += statGains(1)
+                            member.Agility += statGains(2)
+                            member.Intelligence += statGains(3)
+                            member.Spirit += statGains(4)
+                            member.Charm += statGains(5)
                             '-
-                            coz(0) = emp.Slot5
-                            coz(1) = emp.Slot6
-                            coz(2) = emp.Slot7
-                            coz(3) = emp.Slot8
-                            coz(4) = emp.Slot9
-                            coz(5) = emp.Slot10
-                            us1 = ""
+                            newStats(0) = member.Vitality
+                            newStats(1) = member.Strength
+                            newStats(2) = member.Agility
+                            newStats(3) = member.Intelligence
+                            newStats(4) = member.Spirit
+                            newStats(5) = member.Charm
+                            gainText = ""
                             '-前の文字に追加
                             For j = 0 To 5
-                                If sousyoum(j) > 0 Then
-                                    us1 &= Me.GetStatLabel(j) & "が" & coz(j) & "(+" & sousyoum(j) & ")、"
+                                If statGains(j) > 0 Then
+                                    gainText &= Me.GetStatLabel(j) & "が" & newStats(j) & "(+" & statGains(j) & ")、"
                                 End If
                             Next
-                            If us1 <> "" Then
-                                us1 = Left(us1, us1.Length - 1) & "になった"
-                                rtn = Calc.AppendLine(rtn, us1)
+                            If gainText <> "" Then
+                                gainText = Left(gainText, gainText.Length - 1) & "になった"
+                                rtn = Calc.AppendLine(rtn, gainText)
                             End If
                         End If
                     End If
@@ -2051,77 +2051,77 @@ Public Class PartyRoster
     ''' <param name="level">レベル</param>
     ''' <param name="hp">体力</param>
     ''' <param name="power">筋力</param>
-    Private Function CalculateRating(ByVal level As Integer, ByVal hp As Integer, ByVal power As Integer) As Integer
+    Private Function CalculateWage(ByVal level As Integer, ByVal hp As Integer, ByVal power As Integer) As Integer
         Dim rtn As Integer = CInt(Math.Pow(level, 2) * 10 + hp * 5 + power * 10)
         rtn = (rtn \ 50) * 50
         Return rtn
     End Function
 
     ''' <summary>レベルに応じた能力値を算出する</summary>
-    Private Sub RollStatsForLevel(ByRef jyf As StatBlock, ByVal seed As Integer)
-        Dim riu As StatBlock3 = GameData.Index.GetJob(jyf.Slot2)
+    Private Sub RollStatsForLevel(ByRef member As StatBlock, ByVal seed As Integer)
+        Dim race As StatBlock3 = GameData.Index.GetJob(member.RaceId)
         Dim i As Integer
-        Dim saikoro As Integer()
+        Dim seeds As Integer()
 
-        Dim indexNO As Integer()
+        Dim baseRolls As Integer()
         '-
-        saikoro = Calc.RandomInts(10, 1, 100000000, seed)
-        indexNO = Calc.RandomInts(6, 6, 18, saikoro(0))
-        With jyf
-            .Slot5 = (riu.Vitality + indexNO(0) \ 2) * 4
-            .Slot6 = riu.Strength + indexNO(1)
-            .Slot7 = riu.Agility + indexNO(2)
-            .Slot8 = riu.Intelligence + indexNO(3)
-            .Slot9 = riu.Spirit + indexNO(4)
-            .Slot10 = riu.Charm + indexNO(5)
+        seeds = Calc.RandomInts(10, 1, 100000000, seed)
+        baseRolls = Calc.RandomInts(6, 6, 18, seeds(0))
+        With member
+            .Vitality = (race.Vitality + baseRolls(0) \ 2) * 4
+            .Strength = race.Strength + baseRolls(1)
+            .Agility = race.Agility + baseRolls(2)
+            .Intelligence = race.Intelligence + baseRolls(3)
+            .Spirit = race.Spirit + baseRolls(4)
+            .Charm = race.Charm + baseRolls(5)
         End With
-        If jyf.Slot15 <= 1 Then
+        If member.Level <= 1 Then
             Exit Sub
         End If
-        Dim lzg As StatBlock3 = riu
-        Dim ltm() As Integer
-        ltm = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(1))
-        Dim tdk() As Integer
-        tdk = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(2))
-        Dim tfi() As Integer
-        tfi = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(3))
-        Dim tfk() As Integer
-        tfk = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(4))
-        Dim tfm() As Integer
-        tfm = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(5))
-        Dim tfo() As Integer
-        tfo = Calc.RandomInts(jyf.Slot15 - 1, 0, 5, saikoro(6))
+        Dim lzg As StatBlock3 = race
+        Dim vitalityRolls() As Integer
+        vitalityRolls = Calc.RandomInts(member.Level - 1, 0, 5, seeds(1))
+        Dim strengthRolls() As Integer
+        strengthRolls = Calc.RandomInts(member.Level - 1, 0, 5, seeds(2))
+        Dim agilityRolls() As Integer
+        agilityRolls = Calc.RandomInts(member.Level - 1, 0, 5, seeds(3))
+        Dim intelligenceRolls() As Integer
+        intelligenceRolls = Calc.RandomInts(member.Level - 1, 0, 5, seeds(4))
+        Dim spiritRolls() As Integer
+        spiritRolls = Calc.RandomInts(member.Level - 1, 0, 5, seeds(5))
+        Dim charmRolls() As Integer
+        charmRolls = Calc.RandomInts(member.Level - 1, 0, 5, seeds(6))
         Dim total(5) As Integer
-        For i = 0 To jyf.Slot15 - 2
-            total(0) += (lzg.Vitality * 3 + ltm(i) + jyf.Slot4)
-            total(1) += (lzg.Strength * 3 + tdk(i) + jyf.Slot4)
-            total(2) += (lzg.Agility * 3 + tfi(i) + jyf.Slot4)
-            total(3) += (lzg.Intelligence * 3 + tfk(i) + jyf.Slot4)
-            total(4) += (lzg.Spirit * 3 + tfm(i) + jyf.Slot4)
-            total(5) += (lzg.Charm * 3 + tfo(i) + jyf.Slot4)
+        For i = 0 To member.Level - 2
+            total(0) += (lzg.Vitality * 3 + vitalityRolls(i) + member.GrowthBonus)
+            total(1) += (lzg.Strength * 3 + strengthRolls(i) + member.GrowthBonus)
+            total(2) += (lzg.Agility * 3 + agilityRolls(i) + member.GrowthBonus)
+            total(3) += (lzg.Intelligence * 3 + intelligenceRolls(i) + member.GrowthBonus)
+            total(4) += (lzg.Spirit * 3 + spiritRolls(i) + member.GrowthBonus)
+            total(5) += (lzg.Charm * 3 + charmRolls(i) + member.GrowthBonus)
         Next
-        With jyf
-            .Slot5 += (1 + total(0) \ 11) * 4
-            .Slot6 += 1 + total(1) \ 11
-            .Slot7 += 1 + total(2) \ 11
-            .Slot8 += 1 + total(3) \ 11
-            .Slot9 += 1 + total(4) \ 11
-            .Slot10 += 1 + total(5) \ 11
+        With member
+            .Vitality += (1 + total(0) \ 11) * 4
+            .Strength += 1 + total(1) \ 11
+            .Agility += 1 + total(2) \ 11
+            .Intelligence += 1 + total(3) \ 11
+            .Spirit += 1 + total(4) \ 11
+            .Charm += 1 + total(5) \ 11
         End With
         lzg = Nothing
     End Sub
 
     ''' <summary>船長と船員の名簿を作成する</summary>
-    ''' <param name="strength_total">0より大きければ乱数の種として船員を生成、それ以外は既定の船員データから作成</param>
-    ''' <param name="number">船長の種族の番号</param>
-    Public Sub BuildRoster(ByVal strength_total As Integer, ByVal number As Integer)
-        Dim l As Collection
-        l = GameData.Index.GetCrewProfiles()
+    ''' <param name="seed">0より大きければ乱数の種として船員を生成、それ以外は既定の船員データから作成</param>
+    ''' <param name="captainChoice">船長の種族の番号</param>
+    Public Sub BuildRoster(ByVal seed As Integer, ByVal captainChoice As Integer)
+        Dim profiles As Collection
+        profiles = GameData.Index.GetCrewProfiles()
         Me.ClearAll()
         Dim entry As CrewEntry
         Dim member As StatBlock
         Dim raceId As Integer
-        Select Case number
+        Select Case captainChoice
             Case 0
                 raceId = 9
             Case 1
@@ -2156,27 +2156,27 @@ Public Class PartyRoster
         Next
         Me.captain = New StatBlock(GameData.Text.PlayerName)
         With Me.captain
-            .Slot1 = 100
-            .Slot2 = raceId
-            .Slot15 = 1
-            .Slot16 = Calc.RandomBetween(1, 7)
-            .Slot17 = Calc.RandomBetween(8, 17)
-            .Slot18 = Calc.RandomBetween(18, 27)
-            .Slot4 = Calc.RandomBetween(8, 10)
-            race = GameData.Index.GetJob(.Slot2)
+            .CrewId = 100
+            .RaceId = raceId
+            .Level = 1
+            .DietTrait = Calc.RandomBetween(1, 7)
+            .CombatTrait = Calc.RandomBetween(8, 17)
+            .RoleTrait = Calc.RandomBetween(18, 27)
+            .GrowthBonus = Calc.RandomBetween(8, 10)
+            race = GameData.Index.GetJob(.RaceId)
             low = 6
             high = 16
-            .Slot5 = Calc.RandomBetween(race.Vitality + 5, race.Vitality + 10) * 4
-            .Slot6 = Calc.RandomBetween(race.Strength + low, race.Strength + high)
-            .Slot7 = Calc.RandomBetween(race.Agility + low, race.Agility + high)
-            .Slot8 = Calc.RandomBetween(race.Intelligence + low, race.Intelligence + high)
-            .Slot9 = Calc.RandomBetween(race.Spirit + low, race.Spirit + high)
-            .Slot10 = Calc.RandomBetween(race.Charm + low, race.Charm + high)
-            Me.captainEntry = New CrewEntry("ID" & .Slot1)
-            Me.captainEntry.CrewId = .Slot1
+            .Vitality = Calc.RandomBetween(race.Vitality + 5, race.Vitality + 10) * 4
+            .Strength = Calc.RandomBetween(race.Strength + low, race.Strength + high)
+            .Agility = Calc.RandomBetween(race.Agility + low, race.Agility + high)
+            .Intelligence = Calc.RandomBetween(race.Intelligence + low, race.Intelligence + high)
+            .Spirit = Calc.RandomBetween(race.Spirit + low, race.Spirit + high)
+            .Charm = Calc.RandomBetween(race.Charm + low, race.Charm + high)
+            Me.captainEntry = New CrewEntry("ID" & .CrewId)
+            Me.captainEntry.CrewId = .CrewId
             Me.captainEntry.Recruitable = True
         End With
-        If strength_total > 0 Then
+        If seed > 0 Then
             Dim seeds As Integer()
             Dim statSeeds As Integer()
             Dim levels As Integer()
@@ -2191,14 +2191,14 @@ Public Class PartyRoster
             Dim growthHigh As Integer()
             Dim growthTop As Integer()
             Dim conditions As Integer()
-            Dim countLow As Integer()
-            Dim countMid As Integer()
-            Dim countHigh As Integer()
-            Dim countTop As Integer()
-            Dim groups As Integer()
-            Dim traits16 As Integer()
-            Dim traits17 As Integer()
-            Dim traits18 As Integer()
+            Dim maxSpLow As Integer()
+            Dim maxSpMid As Integer()
+            Dim maxSpHigh As Integer()
+            Dim maxSpTop As Integer()
+            Dim homeIslands As Integer()
+            Dim dietTraits As Integer()
+            Dim combatTraits As Integer()
+            Dim roleTraits As Integer()
             Dim learnedMid As Integer()
             Dim learnedHigh As Integer()
             Dim learnedTop As Integer()
@@ -2218,7 +2218,7 @@ Public Class PartyRoster
             Dim idx As Integer
             Dim groupNo As Integer
             Dim profile As IslandRecord
-            seeds = Calc.RandomInts(21, 1, 10000000, strength_total)
+            seeds = Calc.RandomInts(21, 1, 10000000, seed)
             statSeeds = Calc.RandomInts(52, 1, 10000000, seeds(0))
             levels = Calc.RandomInts(52, 1, 30, seeds(1))
             For Each r As StatBlock3 In GameData.Index.GetJobs()
@@ -2239,14 +2239,14 @@ Public Class PartyRoster
             growthHigh = Calc.RandomInts(52, 5, 8, seeds(6))
             growthTop = Calc.RandomInts(52, 4, 7, seeds(7))
             conditions = Calc.Shuffle(Calc.Sequence(1, 52), seeds(8))
-            countLow = Calc.RandomInts(52, 0, 2, seeds(9))
-            countMid = Calc.RandomInts(52, 1, 5, seeds(10))
-            countHigh = Calc.RandomInts(52, 3, 6, seeds(11))
-            countTop = Calc.RandomInts(52, 4, 8, seeds(12))
-            groups = Calc.RandomSpread(52, 1, 20, seeds(13))
-            traits16 = Calc.RandomSpread(52, 1, 7, seeds(14))
-            traits17 = Calc.RandomSpread(52, 8, 17, seeds(15))
-            traits18 = Calc.RandomSpread(52, 18, 27, seeds(16))
+            maxSpLow = Calc.RandomInts(52, 0, 2, seeds(9))
+            maxSpMid = Calc.RandomInts(52, 1, 5, seeds(10))
+            maxSpHigh = Calc.RandomInts(52, 3, 6, seeds(11))
+            maxSpTop = Calc.RandomInts(52, 4, 8, seeds(12))
+            homeIslands = Calc.RandomSpread(52, 1, 20, seeds(13))
+            dietTraits = Calc.RandomSpread(52, 1, 7, seeds(14))
+            combatTraits = Calc.RandomSpread(52, 8, 17, seeds(15))
+            roleTraits = Calc.RandomSpread(52, 18, 27, seeds(16))
             learnedMid = Calc.RandomSpread(52, 0, 1, seeds(17))
             learnedHigh = Calc.RandomSpread(52, 0, 2, seeds(18))
             learnedTop = Calc.RandomSpread(52, 1, 2, seeds(19))
@@ -2300,198 +2300,198 @@ Public Class PartyRoster
             For idx = 0 To 51
                 member = New StatBlock("ID" & idx + 1)
                 '-IDの代入
-                member.Slot1 = idx + 1
-                profile = GameData.Index.GetCrewProfile(member.Slot1)
-                member.Slot15 = levels(idx)
+                member.CrewId = idx + 1
+                profile = GameData.Index.GetCrewProfile(member.CrewId)
+                member.Level = levels(idx)
                 If profile.Gender = 1 Then
-                    member.Slot2 = maleRaces(maleCount)
+                    member.RaceId = maleRaces(maleCount)
                     maleCount += 1
                 Else
-                    member.Slot2 = femaleRaces(femaleCount)
+                    member.RaceId = femaleRaces(femaleCount)
                     femaleCount += 1
                 End If
-                Select Case member.Slot15
+                Select Case member.Level
                     Case 1 To 5
-                        member.Slot4 = growthLow(idxLow)
-                        member.Slot11 = countLow(idxLow)
+                        member.GrowthBonus = growthLow(idxLow)
+                        member.MaxSp = maxSpLow(idxLow)
                         idxLow += 1
                     Case 6 To 12
-                        member.Slot4 = growthMid(idxMid)
-                        member.Slot11 = countMid(idxMid)
+                        member.GrowthBonus = growthMid(idxMid)
+                        member.MaxSp = maxSpMid(idxMid)
                         idxMid += 1
                     Case 13 To 20
-                        member.Slot4 = growthHigh(idxHigh)
-                        member.Slot11 = countHigh(idxHigh)
+                        member.GrowthBonus = growthHigh(idxHigh)
+                        member.MaxSp = maxSpHigh(idxHigh)
                         idxHigh += 1
                     Case Else
-                        member.Slot4 = growthTop(idxTop)
-                        member.Slot11 = countTop(idxTop)
+                        member.GrowthBonus = growthTop(idxTop)
+                        member.MaxSp = maxSpTop(idxTop)
                         idxTop += 1
                 End Select
                 Me.RollStatsForLevel(member, statSeeds(idx))         '-レベルからその時点での能力を算出
-                member.Slot12 = conditions(idx)
-                member.Slot13 = groups(idx)
-                member.Slot16 = traits16(idx)
-                member.Slot17 = traits17(idx)
-                member.Slot18 = traits18(idx)
-                member.Slot14 = Me.CalculateRating(member.Slot15, member.Slot5, member.Slot6)
-                Me.stats.Add(member, "ID" & member.Slot1,)
+                member.RecruitConditionId = conditions(idx)
+                member.HomeIslandId = homeIslands(idx)
+                member.DietTrait = dietTraits(idx)
+                member.CombatTrait = combatTraits(idx)
+                member.RoleTrait = roleTraits(idx)
+                member.Wage = Me.CalculateWage(member.Level, member.Vitality, member.Strength)
+                Me.stats.Add(member, "ID" & member.CrewId,)
                 '-スキル情報
-                Dim zl As New LearnedSkill("ID" & member.Slot1)
-                Dim zl2 As New LearnedSkill("ID" & member.Slot1)
-                zl.OwnerId = member.Slot1
-                zl2.OwnerId = member.Slot1
-                Select Case member.Slot2
+                Dim firstSkill As New LearnedSkill("ID" & member.CrewId)
+                Dim secondSkill As New LearnedSkill("ID" & member.CrewId)
+                firstSkill.OwnerId = member.CrewId
+                secondSkill.OwnerId = member.CrewId
+                Select Case member.RaceId
                     Case 16, 17
-                        zl.SkillId = 61
-                        zl2.SkillId = skillTable(16, skillCount(16))
+                        firstSkill.SkillId = 61
+                        secondSkill.SkillId = skillTable(16, skillCount(16))
                         skillCount(16) += 1
                     Case 7, 8
                         groupNo = 7
-                        zl.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
-                        zl2.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
+                        firstSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
+                        secondSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
                         skillCount(groupNo) += 1
                     Case 9, 10
                         groupNo = 9
-                        zl.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
-                        zl2.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
+                        firstSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
+                        secondSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
                         skillCount(groupNo) += 1
                     Case 11, 12
                         groupNo = 11
-                        zl.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
-                        zl2.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
+                        firstSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
+                        secondSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
                         skillCount(groupNo) += 1
                     Case 13, 14
                         groupNo = 13
-                        zl.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
-                        zl2.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
+                        firstSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
+                        secondSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
                         skillCount(groupNo) += 1
                     Case 18, 19
                         groupNo = 18
-                        zl.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
-                        zl2.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
+                        firstSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
+                        secondSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
                         skillCount(groupNo) += 1
                     Case 20, 21
                         groupNo = 20
-                        zl.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
-                        zl2.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
+                        firstSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2)
+                        secondSkill.SkillId = skillTable(groupNo, skillCount(groupNo) * 2 + 1)
                         skillCount(groupNo) += 1
                     Case 22, 23
                         groupNo = 22
                         If skillTable(groupNo, skillCount(groupNo)) = 1 Then
-                            zl.SkillId = 82
-                            zl2.SkillId = 83
+                            firstSkill.SkillId = 82
+                            secondSkill.SkillId = 83
                         ElseIf skillTable(groupNo, skillCount(groupNo)) = 2 Then
-                            zl.SkillId = 84
-                            zl2.SkillId = 85
+                            firstSkill.SkillId = 84
+                            secondSkill.SkillId = 85
                         ElseIf skillTable(groupNo, skillCount(groupNo)) = 3 Then
-                            zl.SkillId = 86
-                            zl2.SkillId = 87
+                            firstSkill.SkillId = 86
+                            secondSkill.SkillId = 87
                         ElseIf skillTable(groupNo, skillCount(groupNo)) = 4 Then
-                            zl.SkillId = 88
-                            zl2.SkillId = 89
+                            firstSkill.SkillId = 88
+                            secondSkill.SkillId = 89
                         End If
                         skillCount(groupNo) += 1
                     Case Else
-                        zl.SkillId = skillTable(member.Slot2, skillCount(member.Slot2) * 2)
-                        zl2.SkillId = skillTable(member.Slot2, skillCount(member.Slot2) * 2 + 1)
-                        skillCount(member.Slot2) += 1
+                        firstSkill.SkillId = skillTable(member.RaceId, skillCount(member.RaceId) * 2)
+                        secondSkill.SkillId = skillTable(member.RaceId, skillCount(member.RaceId) * 2 + 1)
+                        skillCount(member.RaceId) += 1
                 End Select
-                Select Case member.Slot15
+                Select Case member.Level
                     Case 1 To 5
                     Case 6 To 12
                         If learnedMid(idxMid - 1) > 0 Then
-                            zl.Learned = True
+                            firstSkill.Learned = True
                         End If
                         If learnedMid(idxMid - 1) > 1 Then
-                            zl2.Learned = True
+                            secondSkill.Learned = True
                         End If
                     Case 13 To 20
                         If learnedHigh(idxHigh - 1) > 0 Then
-                            zl.Learned = True
+                            firstSkill.Learned = True
                         End If
                         If learnedHigh(idxHigh - 1) > 1 Then
-                            zl2.Learned = True
+                            secondSkill.Learned = True
                         End If
                     Case Else
                         If learnedTop(idxTop - 1) > 0 Then
-                            zl.Learned = True
+                            firstSkill.Learned = True
                         End If
                         If learnedTop(idxTop - 1) > 1 Then
-                            zl2.Learned = True
+                            secondSkill.Learned = True
                         End If
                 End Select
-                Me.skills.Add(zl,,,)
-                Me.skills.Add(zl2,,,)
-                entry = New CrewEntry("ID" & member.Slot1)
-                entry.CrewId = member.Slot1
-                If member.Slot12 = 0 Then
+                Me.skills.Add(firstSkill,,,)
+                Me.skills.Add(secondSkill,,,)
+                entry = New CrewEntry("ID" & member.CrewId)
+                entry.CrewId = member.CrewId
+                If member.RecruitConditionId = 0 Then
                     entry.Recruitable = True
                 End If
-                Me.crew.Add(entry, "ID" & member.Slot1,)
+                Me.crew.Add(entry, "ID" & member.CrewId,)
             Next
         Else
-            For Each tp As IslandRecord In l
-                Dim bpu As IslandRecord = tp
-                member = New StatBlock("ID" & bpu.Id)
-                member.Slot1 = bpu.Id
-                member.Slot3 = bpu.Wealth
-                member.Slot10 = bpu.Charm
-                member.Slot12 = bpu.RecruitConditionId
-                member.Slot8 = bpu.Intelligence
-                member.Slot13 = bpu.HomeIslandId
-                member.Slot15 = bpu.Wealth - 14
-                If member.Slot15 <= 0 Then
-                    member.Slot15 = 1
+            For Each record As IslandRecord In profiles
+                Dim profile As IslandRecord = record
+                member = New StatBlock("ID" & profile.Id)
+                member.CrewId = profile.Id
+                member.Slot3 = profile.Wealth
+                member.Charm = profile.Charm
+                member.RecruitConditionId = profile.RecruitConditionId
+                member.Intelligence = profile.Intelligence
+                member.HomeIslandId = profile.HomeIslandId
+                member.Level = profile.Wealth - 14
+                If member.Level <= 0 Then
+                    member.Level = 1
                 End If
-                member.Slot9 = bpu.Spirit
-                member.Slot2 = bpu.RaceId
-                member.Slot5 = bpu.Vitality * 4
-                member.Slot6 = bpu.Strength
-                member.Slot4 = bpu.GrowthBonus
-                member.Slot7 = bpu.Agility
-                member.Slot11 = bpu.MaxSp
-                member.Slot14 = Me.CalculateRating(member.Slot15, bpu.Vitality, bpu.Strength)
-                member.Slot16 = bpu.BodyTrait
-                member.Slot17 = bpu.BattleTrait
-                member.Slot18 = bpu.RoleTrait
-                Dim skl1 As New LearnedSkill("ID" & bpu.Id)
-                skl1.OwnerId = bpu.Id
-                skl1.SkillId = bpu.FirstSkillId
-                If bpu.LearnedSkillCount > 0 Then
-                    skl1.Learned = True
+                member.Spirit = profile.Spirit
+                member.RaceId = profile.RaceId
+                member.Vitality = profile.Vitality * 4
+                member.Strength = profile.Strength
+                member.GrowthBonus = profile.GrowthBonus
+                member.Agility = profile.Agility
+                member.MaxSp = profile.MaxSp
+                member.Wage = Me.CalculateWage(member.Level, profile.Vitality, profile.Strength)
+                member.DietTrait = profile.BodyTrait
+                member.CombatTrait = profile.BattleTrait
+                member.RoleTrait = profile.RoleTrait
+                Dim firstSkill As New LearnedSkill("ID" & profile.Id)
+                firstSkill.OwnerId = profile.Id
+                firstSkill.SkillId = profile.FirstSkillId
+                If profile.LearnedSkillCount > 0 Then
+                    firstSkill.Learned = True
                 End If
-                Me.skills.Add(skl1,,,)
-                Dim skl2 As New LearnedSkill("ID" & bpu.Id)
-                skl2.OwnerId = bpu.Id
-                skl2.SkillId = bpu.SecondSkillId
-                If bpu.LearnedSkillCount > 1 Then
-                    skl2.Learned = True
+                Me.skills.Add(firstSkill,,,)
+                Dim secondSkill As New LearnedSkill("ID" & profile.Id)
+                secondSkill.OwnerId = profile.Id
+                secondSkill.SkillId = profile.SecondSkillId
+                If profile.LearnedSkillCount > 1 Then
+                    secondSkill.Learned = True
                 End If
-                Me.skills.Add(skl2,,,)
-                entry = New CrewEntry("ID" & bpu.Id)
-                entry.CrewId = bpu.Id
-                If bpu.RecruitConditionId = 0 Then
+                Me.skills.Add(secondSkill,,,)
+                entry = New CrewEntry("ID" & profile.Id)
+                entry.CrewId = profile.Id
+                If profile.RecruitConditionId = 0 Then
                     entry.Recruitable = True
                 End If
-                Me.crew.Add(entry, "ID" & bpu.Id,)
-                Me.stats.Add(member, "ID" & bpu.Id,)
+                Me.crew.Add(entry, "ID" & profile.Id,)
+                Me.stats.Add(member, "ID" & profile.Id,)
             Next
         End If
     End Sub
 
     ''' <summary>船員の性格を振り直す</summary>
     Private Sub ReassignTraits()
-        Dim saikoro As Integer()
-        saikoro = Calc.RandomInts(21, 1, 10000000, 1)
-        Dim traits As Integer()
-        traits = Calc.RandomSpread(52, 18, 27, saikoro(16))
+        Dim seeds As Integer()
+        seeds = Calc.RandomInts(21, 1, 10000000, 1)
+        Dim roleTraits As Integer()
+        roleTraits = Calc.RandomSpread(52, 18, 27, seeds(16))
         Dim i As Integer
         For i = 1 To 52
-            For Each emp As StatBlock In Me.stats
-                With emp
-                    If .Slot1 = i Then
-                        .Slot18 = traits(i - 1)
+            For Each member As StatBlock In Me.stats
+                With member
+                    If .CrewId = i Then
+                        .RoleTrait = roleTraits(i - 1)
                         Exit For
                     End If
                 End With
@@ -2501,109 +2501,109 @@ Public Class PartyRoster
 
     ''' <summary>スキルの説明文を組み立てる</summary>
     Private Sub BuildSkillDescriptions()
-        Dim col As Collection = GameData.Index.GetSkills()
-        Dim mgh As Collection
-        Dim wza As String
-        For Each itm As Section12Record In col
-            Dim s As Section12Record = itm
-            Dim tln As String = ""
+        Dim skillRecords As Collection = GameData.Index.GetSkills()
+        Dim effects As Collection
+        Dim effectText As String
+        For Each record As Section12Record In skillRecords
+            Dim s As Section12Record = record
+            Dim description As String = ""
             '-タイプ
             Select Case s.Category
                 Case 0
                     If s.Group = 9 Then
-                        tln = s.Name & "する"
+                        description = s.Name & "する"
                     ElseIf s.Ranged = 0 Then
-                        tln = "近距離攻撃技。"
+                        description = "近距離攻撃技。"
                     Else
-                        tln = "遠距離攻撃技。"
+                        description = "遠距離攻撃技。"
                     End If
                 Case 1
-                    tln = "火属性魔法。"
+                    description = "火属性魔法。"
                 Case 2
-                    tln = "水属性魔法。"
+                    description = "水属性魔法。"
                 Case 3
-                    tln = "風属性魔法。"
+                    description = "風属性魔法。"
                 Case 4
-                    tln = "土属性魔法。"
+                    description = "土属性魔法。"
                 Case 5
-                    tln = "回復。"
+                    description = "回復。"
                 Case 6
-                    tln = "補助技。"
+                    description = "補助技。"
             End Select
             '-消費sp
             If s.SpCost > 0 Then
-                tln &= "消費SP" & s.SpCost & "。"
+                description &= "消費SP" & s.SpCost & "。"
             End If
             '-効果範囲
             If s.Group = 9 Then
             ElseIf s.TargetSide = 0 Then
-                tln += "対象:自分"
+                description += "対象:自分"
             ElseIf s.TargetSide = 1 Then
                 If s.TargetRange = 0 Then
-                    tln += "対象:味方単体"
+                    description += "対象:味方単体"
                 ElseIf s.TargetRange = 1 Then
-                    tln += "対象:味方全体"
+                    description += "対象:味方全体"
                 End If
             Else
                 If s.TargetRange = 0 Then
                     If s.Ranged = 0 Then
-                        tln += "対象:敵単体"
+                        description += "対象:敵単体"
                     Else
-                        tln += "対象:敵単体"
+                        description += "対象:敵単体"
                     End If
                 ElseIf s.TargetRange = 1 Then
                     If s.Ranged = 0 Then
-                        tln += "対象:敵全体"
+                        description += "対象:敵全体"
                     Else
-                        tln += "対象:敵全体"
+                        description += "対象:敵全体"
                     End If
                 ElseIf s.TargetRange = 2 Then
-                    tln += "対象:敵前列"
+                    description += "対象:敵前列"
                 Else
                     If s.Ranged = 0 Then
-                        tln += "対象:敵前後列"
+                        description += "対象:敵前後列"
                     Else
-                        tln += "対象:敵前後列"
+                        description += "対象:敵前後列"
                     End If
                 End If
             End If
             s = Nothing
-            mgh = Me.GetSkillEffects(itm.Id)
-            If mgh.Count > 0 Then
-                For Each ces2 As StatsRecord In mgh
-                    Dim oir As StatsRecord = ces2
-                    wza = GameData.Progress.GetEffectName(oir.EffectKind)
-                    Select Case oir.EffectKind
+            effects = Me.GetSkillEffects(record.Id)
+            If effects.Count > 0 Then
+                For Each effectRecord As StatsRecord In effects
+                    Dim effect As StatsRecord = effectRecord
+                    effectText = GameData.Progress.GetEffectName(effect.EffectKind)
+                    Select Case effect.EffectKind
                         Case 17
-                            If oir.SkillId = 44 Then
-                                wza = "全体に65％で命中"
-                            ElseIf oir.SkillId = 81 Then
-                                wza = "何かが起こる"
+                            If effect.SkillId = 44 Then
+                                effectText = "全体に65％で命中"
+                            ElseIf effect.SkillId = 81 Then
+                                effectText = "何かが起こる"
                             End If
                         Case 16
-                            wza &= "(成功率" & oir.Amount & "％)"
+                            effectText &= "(成功率" & effect.Amount & "％)"
                         Case 1 To 9
                             '効果範囲
-                            If oir.TargetSide = 0 Then
+                            If effect.TargetSide = 0 Then
                                 '味方
-                                If oir.TargetRange = 0 Then
-                                    wza = "単体" & wza & oir.Amount & "％"
-                                ElseIf oir.TargetRange = 1 Then
-                                    wza = "味方全体" & wza & oir.Amount & "％"
+                                If effect.TargetRange = 0 Then
+                                    effectText = "単体" & effectText & effect.Amount & "％"
+                                ElseIf effect.TargetRange = 1 Then
+                                    effectText = "味方全体" & effectText & effect.Amount & "％"
                                 Else
-                                    wza = "味方同列" & wza & oir.Amount & "％"
+                                    effectText = "味方同列" & effectText & effect.Amount & "％"
                                 End If
                             Else
                                 '敵
-                                If oir.TargetRange = 0 Then
-                                    wza = "単体" & wza & oir.Amount & "％"
-                                ElseIf oir.TargetRange = 1 Then
-                                    wza = "敵全体" & wza & oir.Amount & "％"
+                                If effect.TargetRange = 0 Then
+                                    effectText = "単体" & effectText & effect.Amount & "％"
+                                ElseIf effect.TargetRange = 1 Then
+                                    effectText = "敵全体" & effectText & effect.Amount & "％"
                                 Else
-                                    wza = "敵同列" & wza & oir.Amount & "％"
+                                    effectText = "敵同列" & effectText & effect.Amount & "％"
                                 End If
                             End If
-                            wza &= "(" & oir.Turns & "ターン継続)"
+                            effectText &= "(" & effect.Turns & "ターン継続)"
                     End Select
                 Next
             End If

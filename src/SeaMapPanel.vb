@@ -90,12 +90,12 @@ Partial Public Class SeaMapPanel
         Dim island As ProfileRecord
         island = GameData.Index.GetShipType(data.ShipTypeId)
         ' Both commands need Crew of at least the island's RequiredCrew. Port(0) also needs Money of at
-        ' least SumJoinedPower, and Port(1) needs at least one guild request.
+        ' least SumJoinedWages, and Port(1) needs at least one guild request.
         If data.Crew < island.RequiredCrew Then
             Port(0).Active = False
             Port(1).Active = False
         Else
-            If GameData.Progress.SumJoinedPower() > GameData.Text.Money Then
+            If GameData.Progress.SumJoinedWages() > GameData.Text.Money Then
                 Port(0).Active = False
             Else
                 Port(0).Active = True

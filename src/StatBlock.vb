@@ -20,69 +20,69 @@ Public Class StatBlock
     Private 人望 As Counter
 
     Enum SlotKey
-        Key1 = 1
-        Key2
+        CrewId = 1
+        RaceId
         Key3
-        Key4
-        Key5
-        Key6
-        Key7
-        Key8
-        Key9
-        Key10
-        Key11
-        Key12
-        Key13
-        Key14
-        Key15
-        Key16
-        Key17
-        Key18
+        GrowthBonus
+        Vitality
+        Strength
+        Agility
+        Intelligence
+        Spirit
+        Charm
+        MaxSp
+        RecruitConditionId
+        HomeIslandId
+        Wage
+        Level
+        DietTrait
+        CombatTrait
+        RoleTrait
     End Enum
 
     Public Function GetSlotValue(e As SlotKey) As Integer
         Select Case e
-            Case SlotKey.Key1
+            Case SlotKey.CrewId
                 Return CInt(体力.GetValue())
-            Case SlotKey.Key2
+            Case SlotKey.RaceId
                 Return CInt(知力.GetValue())
             Case SlotKey.Key3
                 Return CInt(速度.GetValue())
-            Case SlotKey.Key4
+            Case SlotKey.GrowthBonus
                 Return CInt(精神力.GetValue())
-            Case SlotKey.Key5
+            Case SlotKey.Vitality
                 Return CInt(生命力.GetValue())
-            Case SlotKey.Key6
+            Case SlotKey.Strength
                 Return CInt(筋力.GetValue())
-            Case SlotKey.Key7
+            Case SlotKey.Agility
                 Return CInt(外見.GetValue())
-            Case SlotKey.Key8
+            Case SlotKey.Intelligence
                 Return CInt(応変力.GetValue())
-            Case SlotKey.Key9
+            Case SlotKey.Spirit
                 Return CInt(打撃力.GetValue())
-            Case SlotKey.Key10
+            Case SlotKey.Charm
                 Return CInt(気力.GetValue())
-            Case SlotKey.Key11
+            Case SlotKey.MaxSp
                 Return CInt(器用さ.GetValue())
-            Case SlotKey.Key12
+            Case SlotKey.RecruitConditionId
                 Return CInt(歩く.GetValue())
-            Case SlotKey.Key13
+            Case SlotKey.HomeIslandId
                 Return CInt(動く.GetValue())
-            Case SlotKey.Key14
+            Case SlotKey.Wage
                 Return CInt(集中力.GetValue())
-            Case SlotKey.Key15
+            Case SlotKey.Level
                 Return CInt(支配力.GetValue())
-            Case SlotKey.Key16
+            Case SlotKey.DietTrait
                 Return CInt(分析力.GetValue())
-            Case SlotKey.Key17
+            Case SlotKey.CombatTrait
                 Return CInt(数学.GetValue())
-            Case SlotKey.Key18
+            Case SlotKey.RoleTrait
                 Return CInt(人望.GetValue())
             Case Else : Return 0
         End Select
     End Function
 
-    Public Property Slot1 As Integer
+    Public Property CrewId As Integer
         Get
             Return CInt(体力.GetValue())
         End Get
@@ -90,7 +90,7 @@ Public Class StatBlock
             体力.SetValue(value)
         End Set
     End Property
-    Public Property Slot2 As Integer
+    Public Property RaceId As Integer
         Get
             Return CInt(知力.GetValue())
         End Get
@@ -106,7 +106,7 @@ Public Class StatBlock
             速度.SetValue(value)
         End Set
     End Property
-    Public Property Slot4 As Integer
+    Public Property GrowthBonus As Integer
         Get
             Return CInt(精神力.GetValue())
         End Get
@@ -114,7 +114,7 @@ Public Class StatBlock
             精神力.SetValue(value)
         End Set
     End Property
-    Public Property Slot5 As Integer
+    Public Property Vitality As Integer
         Get
             Return CInt(生命力.GetValue())
         End Get
@@ -122,7 +122,7 @@ Public Class StatBlock
             生命力.SetValue(value)
         End Set
     End Property
-    Public Property Slot6 As Integer
+    Public Property Strength As Integer
         Get
             Return CInt(筋力.GetValue())
         End Get
@@ -130,7 +130,7 @@ Public Class StatBlock
             筋力.SetValue(value)
         End Set
     End Property
-    Public Property Slot7 As Integer
+    Public Property Agility As Integer
         Get
             Return CInt(外見.GetValue())
         End Get
@@ -138,7 +138,7 @@ Public Class StatBlock
             外見.SetValue(value)
         End Set
     End Property
-    Public Property Slot8 As Integer
+    Public Property Intelligence As Integer
         Get
             Return CInt(応変力.GetValue())
         End Get
@@ -146,7 +146,7 @@ Public Class StatBlock
             応変力.SetValue(value)
         End Set
     End Property
-    Public Property Slot9 As Integer
+    Public Property Spirit As Integer
         Get
             Return CInt(打撃力.GetValue())
         End Get
@@ -154,7 +154,7 @@ Public Class StatBlock
             打撃力.SetValue(value)
         End Set
     End Property
-    Public Property Slot10 As Integer
+    Public Property Charm As Integer
         Get
             Return CInt(気力.GetValue())
         End Get
@@ -162,7 +162,7 @@ Public Class StatBlock
             気力.SetValue(value)
         End Set
     End Property
-    Public Property Slot11 As Integer
+    Public Property MaxSp As Integer
         Get
             Return CInt(器用さ.GetValue())
         End Get
@@ -170,7 +170,7 @@ Public Class StatBlock
             器用さ.SetValue(value)
         End Set
     End Property
-    Public Property Slot12 As Integer
+    Public Property RecruitConditionId As Integer
         Get
             Return CInt(歩く.GetValue())
         End Get
@@ -178,7 +178,7 @@ Public Class StatBlock
             歩く.SetValue(value)
         End Set
     End Property
-    Public Property Slot13 As Integer
+    Public Property HomeIslandId As Integer
         Get
             Return CInt(動く.GetValue())
         End Get
@@ -186,7 +186,7 @@ Public Class StatBlock
             動く.SetValue(value)
         End Set
     End Property
-    Public Property Slot14 As Integer
+    Public Property Wage As Integer
         Get
             Return CInt(集中力.GetValue())
         End Get
@@ -194,7 +194,7 @@ Public Class StatBlock
             集中力.SetValue(value)
         End Set
     End Property
-    Public Property Slot15 As Integer
+    Public Property Level As Integer
         Get
             Return CInt(支配力.GetValue())
         End Get
@@ -202,7 +202,7 @@ Public Class StatBlock
             支配力.SetValue(value)
         End Set
     End Property
-    Public Property Slot16 As Integer
+    Public Property DietTrait As Integer
         Get
             Return CInt(分析力.GetValue())
         End Get
@@ -210,7 +210,7 @@ Public Class StatBlock
             分析力.SetValue(value)
         End Set
     End Property
-    Public Property Slot17 As Integer
+    Public Property CombatTrait As Integer
         Get
             Return CInt(数学.GetValue())
         End Get
@@ -218,7 +218,7 @@ Public Class StatBlock
             数学.SetValue(value)
         End Set
     End Property
-    Public Property Slot18 As Integer
+    Public Property RoleTrait As Integer
         Get
             Return CInt(人望.GetValue())
         End Get
@@ -228,81 +228,81 @@ Public Class StatBlock
     End Property
 
 
-    Private Sub 初期化(ByRef zDefID As String)
+    Private Sub 初期化(ByRef key As String)
 
 
-        体力 = New Counter(zDefID, 0, "")
-        知力 = New Counter(zDefID, 0, "")
-        速度 = New Counter(zDefID, 0, "")
-        精神力 = New Counter(zDefID, 0, "")
-        生命力 = New Counter(zDefID, 0, "")
-        筋力 = New Counter(zDefID, 0, "")
-        外見 = New Counter(zDefID, 0, "")
-        応変力 = New Counter(zDefID, 0, "")
-        打撃力 = New Counter(zDefID, 0, "")
-        気力 = New Counter(zDefID, 0, "")
-        器用さ = New Counter(zDefID, 0, "")
-        歩く = New Counter(zDefID, 0, "")
-        動く = New Counter(zDefID, 0, "")
-        集中力 = New Counter(zDefID, 0, "")
-        支配力 = New Counter(zDefID, 0, "")
-        分析力 = New Counter(zDefID, 0, "")
-        数学 = New Counter(zDefID, 0, "")
-        人望 = New Counter(zDefID, 0, "")
+        体力 = New Counter(key, 0, "")
+        知力 = New Counter(key, 0, "")
+        速度 = New Counter(key, 0, "")
+        精神力 = New Counter(key, 0, "")
+        生命力 = New Counter(key, 0, "")
+        筋力 = New Counter(key, 0, "")
+        外見 = New Counter(key, 0, "")
+        応変力 = New Counter(key, 0, "")
+        打撃力 = New Counter(key, 0, "")
+        気力 = New Counter(key, 0, "")
+        器用さ = New Counter(key, 0, "")
+        歩く = New Counter(key, 0, "")
+        動く = New Counter(key, 0, "")
+        集中力 = New Counter(key, 0, "")
+        支配力 = New Counter(key, 0, "")
+        分析力 = New Counter(key, 0, "")
+        数学 = New Counter(key, 0, "")
+        人望 = New Counter(key, 0, "")
 
         支配力.Maximum = 99
 
 
     End Sub
-    Public Sub New(ByRef zDefID As String)
-        初期化(zDefID)
+    Public Sub New(ByRef key As String)
+        初期化(key)
     End Sub
 
     Public Function Serialize() As String
-        Dim mArr(17) As String
-        mArr(0) = CStr(体力.GetValue())
-        mArr(1) = CStr(知力.GetValue())
-        mArr(2) = CStr(速度.GetValue())
-        mArr(3) = CStr(精神力.GetValue())
-        mArr(4) = CStr(生命力.GetValue())
-        mArr(5) = CStr(筋力.GetValue())
-        mArr(6) = CStr(外見.GetValue())
-        mArr(7) = CStr(応変力.GetValue())
-        mArr(8) = CStr(打撃力.GetValue())
-        mArr(9) = CStr(気力.GetValue())
-        mArr(10) = CStr(器用さ.GetValue())
-        mArr(11) = CStr(歩く.GetValue())
-        mArr(12) = CStr(動く.GetValue())
-        mArr(13) = CStr(集中力.GetValue())
-        mArr(14) = CStr(支配力.GetValue())
-        mArr(15) = CStr(分析力.GetValue())
-        mArr(16) = CStr(数学.GetValue())
-        mArr(17) = CStr(人望.GetValue())
-        Return Join(mArr, ";")
+        Dim values(17) As String
+        values(0) = CStr(体力.GetValue())
+        values(1) = CStr(知力.GetValue())
+        values(2) = CStr(速度.GetValue())
+        values(3) = CStr(精神力.GetValue())
+        values(4) = CStr(生命力.GetValue())
+        values(5) = CStr(筋力.GetValue())
+        values(6) = CStr(外見.GetValue())
+        values(7) = CStr(応変力.GetValue())
+        values(8) = CStr(打撃力.GetValue())
+        values(9) = CStr(気力.GetValue())
+        values(10) = CStr(器用さ.GetValue())
+        values(11) = CStr(歩く.GetValue())
+        values(12) = CStr(動く.GetValue())
+        values(13) = CStr(集中力.GetValue())
+        values(14) = CStr(支配力.GetValue())
+        values(15) = CStr(分析力.GetValue())
+        values(16) = CStr(数学.GetValue())
+        values(17) = CStr(人望.GetValue())
+        Return Join(values, ";")
     End Function
-    Public Sub New(ByRef zDefID As String, mString As String)
-        Dim mArr() As String = mString.Split(";"c)
+    Public Sub New(ByRef key As String, data As String)
+        Dim values() As String = data.Split(";"c)
 
-        初期化("ID" & mArr(0))
+        初期化("ID" & values(0))
 
-        体力.SetValue(CInt(mArr(0)))
-        知力.SetValue(CInt(mArr(1)))
-        速度.SetValue(CInt(mArr(2)))
-        精神力.SetValue(CInt(mArr(3)))
-        生命力.SetValue(CInt(mArr(4)))
-        筋力.SetValue(CInt(mArr(5)))
-        外見.SetValue(CInt(mArr(6)))
-        応変力.SetValue(CInt(mArr(7)))
-        打撃力.SetValue(CInt(mArr(8)))
-        気力.SetValue(CInt(mArr(9)))
-        器用さ.SetValue(CInt(mArr(10)))
-        歩く.SetValue(CInt(mArr(11)))
-        動く.SetValue(CInt(mArr(12)))
-        集中力.SetValue(CInt(mArr(13)))
-        支配力.SetValue(CInt(mArr(14)))
-        分析力.SetValue(CInt(mArr(15)))
-        数学.SetValue(CInt(mArr(16)))
-        人望.SetValue(CInt(mArr(17)))
+        体力.SetValue(CInt(values(0)))
+        知力.SetValue(CInt(values(1)))
+        速度.SetValue(CInt(values(2)))
+        精神力.SetValue(CInt(values(3)))
+        生命力.SetValue(CInt(values(4)))
+        筋力.SetValue(CInt(values(5)))
+        外見.SetValue(CInt(values(6)))
+        応変力.SetValue(CInt(values(7)))
+        打撃力.SetValue(CInt(values(8)))
+        気力.SetValue(CInt(values(9)))
+        器用さ.SetValue(CInt(values(10)))
+        歩く.SetValue(CInt(values(11)))
+        動く.SetValue(CInt(values(12)))
+        集中力.SetValue(CInt(values(13)))
+        支配力.SetValue(CInt(values(14)))
+        分析力.SetValue(CInt(values(15)))
+        数学.SetValue(CInt(values(16)))
+        人望.SetValue(CInt(values(17)))
 
     End Sub
 

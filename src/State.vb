@@ -3,50 +3,50 @@ Imports System.Math
 ''' Plain holder for five attribute values with no range checks.
 ''' </summary>
 Public Class Attributes
-    Private dir_ As Integer
-    Private hp_ As Integer
-    Private ko_ As Integer
-    Private maisu_ As Integer
-    Private mbr_ As Integer
+    Private id_ As Integer
+    Private actorId_ As Integer
+    Private kind_ As Integer
+    Private turnsLeft_ As Integer
+    Private amount_ As Integer
 
-    Public Property Strength() As Integer
+    Public Property Id() As Integer
         Get
-            Return dir_
+            Return id_
         End Get
         Set(value As Integer)
-            dir_ = value
+            id_ = value
         End Set
     End Property
-    Public Property Dexterity() As Integer
+    Public Property ActorId() As Integer
         Get
-            Return hp_
+            Return actorId_
         End Get
         Set(value As Integer)
-            hp_ = value
+            actorId_ = value
         End Set
     End Property
-    Public Property Vitality() As Integer
+    Public Property Kind() As Integer
         Get
-            Return ko_
+            Return kind_
         End Get
         Set(value As Integer)
-            ko_ = value
+            kind_ = value
         End Set
     End Property
-    Public Property Intellect() As Integer
+    Public Property TurnsLeft() As Integer
         Get
-            Return maisu_
+            Return turnsLeft_
         End Get
         Set(value As Integer)
-            maisu_ = value
+            turnsLeft_ = value
         End Set
     End Property
-    Public Property Luck() As Integer
+    Public Property Amount() As Integer
         Get
-            Return mbr_
+            Return amount_
         End Get
         Set(value As Integer)
-            mbr_ = value
+            amount_ = value
         End Set
     End Property
 
@@ -56,48 +56,48 @@ End Class
 Partial Public Class Unit
 
 
-    Public Sub ReduceShield(amount As Integer)
-        imrate_.Subtract(amount)
+    Public Sub TakeDamage(amount As Integer)
+        health_.Subtract(amount)
     End Sub
 
     Public Enum UnitStat
-        Shield
-        Power
+        Health
+        Attack
         Agility
-        Wisdom
-        Vigor
+        MagicDefense
+        Defense
         Fortune
         Focus
 
     End Enum
 
 
-    Public Function GetLevel() As Integer
+    Public Function GetSkillId() As Integer
         Return base_.SkillId
 
     End Function
 
     Private Function StatRate(e As UnitStat) As Double
         ' The counter holds the rate in tenths, so a stored 10 means 1.0 and 15 means 1.5.
-        Return imstat_(e).GetValue() / 10
+        Return statRates_(e).GetValue() / 10
     End Function
 
     Default Public ReadOnly Property Stat(e As UnitStat) As Integer
         Get
             Dim result As Integer
             Select Case e
-                Case UnitStat.Shield
-                    result = imrate_.GetValue()
-                Case UnitStat.Power
+                Case UnitStat.Health
+                    result = health_.GetValue()
+                Case UnitStat.Attack
                     ' The Double product is narrowed to Integer by rounding to the nearest
                     ' value, with ties going to even, not by truncation. Attack = 4 and rate
                     ' 1.3 give 26.
                     result = base_.Attack * 5 * StatRate(e)
                 Case UnitStat.Agility
                     result = base_.Speed * 5 * StatRate(e)
-                Case UnitStat.Wisdom
+                Case UnitStat.MagicDefense
                     result = base_.MagicDefense * 5 * StatRate(e)
-                Case UnitStat.Vigor
+                Case UnitStat.Defense
                     ' Vigor alone scales with rank. The "/" is floating division, so rank 1
                     ' gives a factor of 1.5, not 1. Defense = 3, rank 2 and rate 1.0 give 3 *
                     ' 5 * 2 * 1 = 30.
@@ -115,28 +115,28 @@ Partial Public Class Unit
 
     End Property
 
-    Public Property Health() As Integer
+    Public Property Serial() As Integer
         Get
-            Return lv_.GetValue()
+            Return serial_.GetValue()
         End Get
         Set(value As Integer)
-            lv_.SetValue(value)
+            serial_.SetValue(value)
         End Set
     End Property
-    Public Property Armor() As Integer
+    Public Property GroupId() As Integer
         Get
-            Return xp_.GetValue()
+            Return groupId_.GetValue()
         End Get
         Set(value As Integer)
-            xp_.SetValue(value)
+            groupId_.SetValue(value)
         End Set
     End Property
-    Public Property Damage() As Integer
+    Public Property Position() As Integer
         Get
-            Return yen_.GetValue()
+            Return position_.GetValue()
         End Get
         Set(value As Integer)
-            yen_.SetValue(value)
+            position_.SetValue(value)
         End Set
     End Property
 
@@ -154,12 +154,12 @@ Partial Public Class Unit
 
         End Set
     End Property
-    Public Property Shield() As Integer
+    Public Property Health() As Integer
         Get
-            Return imrate_.GetValue()
+            Return health_.GetValue()
         End Get
         Set(value As Integer)
-            imrate_.SetValue(value)
+            health_.SetValue(value)
         End Set
     End Property
 
@@ -169,15 +169,15 @@ Partial Public Class Unit
         End Get
     End Property
 
-    ReadOnly Property Level() As Integer
+    ReadOnly Property SkillId() As Integer
         Get
             Return base_.SkillId
         End Get
     End Property
 
-    ReadOnly Property Bonus() As Integer
+    ReadOnly Property Level() As Integer
         Get
-            Return tax.GetValue()
+            Return level_.GetValue()
         End Get
     End Property
 
@@ -186,7 +186,7 @@ Partial Public Class Unit
             Return base_.Column9
         End Get
     End Property
-    ReadOnly Property Weight() As Integer
+    ReadOnly Property ResistedElement() As Integer
         Get
             Return base_.ResistedCategory
         End Get
@@ -206,24 +206,24 @@ Partial Public Class Unit
         base_ = GameData.Index.GetCaveMonster(recordId)
         Select Case base_.Rank
             Case 1
-                tax.SetValue(Calc.RandomBetween(3, 8))
+                level_.SetValue(Calc.RandomBetween(3, 8))
                 ' Shield is 20 plus ShieldFactor times 10 times a rank roll times the shield rate;
                 ' rank 1 has no roll. With ShieldFactor = 2, a roll of 4 and a rate of 1.0, rank 2
                 ' gives 20 + 2 * 10 * 4 * 1 = 100.
-                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * StatRate(UnitStat.Shield)))
+                health_.SetValue(CInt(20 + base_.ShieldFactor * 10 * StatRate(UnitStat.Health)))
             Case 2
-                tax.SetValue(Calc.RandomBetween(10, 20))
-                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(3, 5) * StatRate(UnitStat.Shield)))
+                level_.SetValue(Calc.RandomBetween(10, 20))
+                health_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(3, 5) * StatRate(UnitStat.Health)))
             Case 3
-                tax.SetValue(Calc.RandomBetween(20, 30))
-                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(7, 11) * StatRate(UnitStat.Shield)))
+                level_.SetValue(Calc.RandomBetween(20, 30))
+                health_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(7, 11) * StatRate(UnitStat.Health)))
             Case 4
-                tax.SetValue(Calc.RandomBetween(25, 35))
-                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(14, 18) * StatRate(UnitStat.Shield)))
+                level_.SetValue(Calc.RandomBetween(25, 35))
+                health_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(14, 18) * StatRate(UnitStat.Health)))
             ' Ranks 5 and 6 share the same bonus and shield ranges.
             Case 5, 6
-                tax.SetValue(Calc.RandomBetween(30, 40))
-                imrate_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(18, 22) * StatRate(UnitStat.Shield)))
+                level_.SetValue(Calc.RandomBetween(30, 40))
+                health_.SetValue(CInt(20 + base_.ShieldFactor * 10 * Calc.RandomBetween(18, 22) * StatRate(UnitStat.Health)))
 
 
         End Select
@@ -236,24 +236,24 @@ Partial Public Class Unit
     ''' 10, i.e. 1.0.
     ''' </summary>
     Private Sub InitializeCounters(ByRef key As String)
-        lv_ = New Counter(key, 0, "")
-        xp_ = New Counter(key, 0, "")
-        yen_ = New Counter(key, 0, "")
-        imrate_ = New Counter(key, 0, "")
-        tax = New Counter(key, 0, "")
-        For i As Integer = 0 To imstat_.Length - 1
-            imstat_(i) = New Counter(key, 10, "")
+        serial_ = New Counter(key, 0, "")
+        groupId_ = New Counter(key, 0, "")
+        position_ = New Counter(key, 0, "")
+        health_ = New Counter(key, 0, "")
+        level_ = New Counter(key, 0, "")
+        For i As Integer = 0 To statRates_.Length - 1
+            statRates_(i) = New Counter(key, 10, "")
         Next
     End Sub
 
-    Private lv_ As Counter
-    Private xp_ As Counter
-    Private yen_ As Counter
+    Private serial_ As Counter
+    Private groupId_ As Counter
+    Private position_ As Counter
     Private nickname_ As String
-    Private imrate_ As Counter
+    Private health_ As Counter
     Private base_ As WideRecord
-    Private imstat_() As Counter = New Counter(6) {}
-    Private tax As Counter
+    Private statRates_() As Counter = New Counter(6) {}
+    Private level_ As Counter
 
 
 End Class
@@ -268,28 +268,28 @@ Public Class Colony
     ''' Only Ration and Feast raise the reserve and lift a pause. Meal and Herb change stock and
     ''' limit only.
     ''' </summary>
-    Public Sub ApplyTierBonus(food As CaveScreen.FoodKind)
+    Public Sub Eat(food As CaveScreen.FoodKind)
         Select Case food
             Case CaveScreen.FoodKind.Fruit
-                hp_.AddValue(100)
-                sp_.AddValue(25)
+                health_.AddValue(100)
+                satiety_.AddValue(25)
             Case CaveScreen.FoodKind.Herb
-                hp_.AddValue(150)
-                sp_.AddValue(5)
-                sit_.AddValue(1)
+                health_.AddValue(150)
+                satiety_.AddValue(5)
+                sp_.AddValue(1)
                 If IsPaused Then
                     congeal_.SetValue(0)
                 End If
             Case CaveScreen.FoodKind.Medicine
-                hp_.AddValue(500)
+                health_.AddValue(500)
+                satiety_.AddValue(5)
                 sp_.AddValue(5)
-                sit_.AddValue(5)
                 If IsPaused Then
                     congeal_.SetValue(0)
                 End If
             Case CaveScreen.FoodKind.Meat
-                hp_.AddValue(50)
-                sp_.AddValue(50)
+                health_.AddValue(50)
+                satiety_.AddValue(50)
         End Select
 
     End Sub
@@ -301,9 +301,9 @@ Public Class Colony
     ''' Consume, so such a member can fall.
     ''' </summary>
     Public Sub Starve(hunger As Integer, over As Integer)
-        sp_.SetValue(Math.Max(0, sp_.GetValue() - hunger))
-        If sp_.GetValue() = 0 OrElse over > 0 Then
-            Consume(hunger + over)
+        satiety_.SetValue(Math.Max(0, satiety_.GetValue() - hunger))
+        If satiety_.GetValue() = 0 OrElse over > 0 Then
+            TakeDamage(hunger + over)
         End If
     End Sub
 
@@ -316,47 +316,47 @@ Public Class Colony
     End Sub
     ''' <summary>
     ''' The alert is raised once stock reaches zero or below. Nothing here lowers it again, not
-    ''' even a later refill; only ClearAlert does.
+    ''' even a later refill; only Revive does.
     ''' </summary>
-    Public Sub Consume(amount As Integer)
-        hp_.Subtract(amount)
+    Public Sub TakeDamage(amount As Integer)
+        health_.Subtract(amount)
 
-        If hp_.GetValue() <= 0 Then
+        If health_.GetValue() <= 0 Then
             dead_.SetValue(1)
         End If
 
     End Sub
 
-    Public Sub Deplete(amount As Integer)
-        sit_.Subtract(amount)
+    Public Sub SpendSp(amount As Integer)
+        sp_.Subtract(amount)
 
     End Sub
     ''' <summary>
     ''' Zero means refill to the maximum, so adding exactly 0 is not possible. A negative value
     ''' subtracts.
     ''' </summary>
-    Public Sub ResetReserve(Optional s As Integer = 0)
-        If s = 0 Then
-            sit_.SetValue(sit_.Maximum)
+    Public Sub RestoreSp(Optional amount As Integer = 0)
+        If amount = 0 Then
+            sp_.SetValue(sp_.Maximum)
         Else
 
-            sit_.AddValue(s)
+            sp_.AddValue(amount)
         End If
     End Sub
 
-    Public Sub ClearAlert()
+    Public Sub Revive()
         dead_.SetValue(0)
 
     End Sub
     ''' <summary>
-    ''' Same rule as ResetReserve: zero refills stock to MaxStock, any other value is added.
+    ''' Same rule as RestoreSp: zero refills stock to MaxHealth, any other value is added.
     ''' </summary>
-    Public Sub ResetStock(Optional s As Integer = 0)
-        If s = 0 Then
-            hp_.SetValue(hp_.Maximum)
+    Public Sub RestoreHealth(Optional amount As Integer = 0)
+        If amount = 0 Then
+            health_.SetValue(health_.Maximum)
         Else
 
-            hp_.AddValue(s)
+            health_.AddValue(amount)
         End If
     End Sub
 
@@ -366,95 +366,95 @@ Public Class Colony
     ''' </summary>
     Public Enum ResourceKind
 
-        Food = 1
-        Wood = 2
-        Stone = 3
-        Iron = 4
+        Glutton = 1
+        LightEater = 2
+        Carnivore = 3
+        Vegetarian = 4
 
-        Gold = 5
-        Gem = 6
-        Crystal = 7
+        Strong = 5
+        Lucky = 6
+        Unlucky = 7
 
     End Enum
     Public Enum ProductKind
 
-        Bread = 8
-        Plank = 9
-        Brick = 10
-        Tool = 11
-        Weapon = 12
-        Jewel = 13
-        Potion = 14
-        Cloth = 15
-        Armor = 16
-        Cart = 17
+        Sturdy = 8
+        Frail = 9
+        Swift = 10
+        Lonely = 11
+        Gambler = 12
+        LikesMen = 13
+        LikesWomen = 14
+        Practical = 15
+        KeenEyed = 16
+        Nearsighted = 17
     End Enum
     ''' <summary>
     ''' Counters start at 0, and neither enum has a member with that value. A new colony reads
     ''' back an unnamed Product and Kind until they are set.
     ''' </summary>
-    Public Property Product() As ProductKind
+    Public Property CombatTrait() As ProductKind
         Get
-            Return see_.GetValue()
+            Return combatTrait_.GetValue()
         End Get
         Set(value As ProductKind)
-            see_.SetValue(value)
+            combatTrait_.SetValue(value)
         End Set
     End Property
 
-    Public Property Kind() As ResourceKind
+    Public Property DietTrait() As ResourceKind
         Get
-            Return shinpou_.GetValue()
+            Return dietTrait_.GetValue()
         End Get
         Set(value As ResourceKind)
-            shinpou_.SetValue(value)
+            dietTrait_.SetValue(value)
         End Set
     End Property
 
-    Public ReadOnly Property Capacity() As Integer
+    Public ReadOnly Property CrewId() As Integer
         Get
-            Return id_.GetValue()
+            Return crewId_.GetValue()
         End Get
 
     End Property
 
-    Public Property Stock() As Integer
+    Public Property Health() As Integer
         Get
-            Return hp_.GetValue()
-        End Get
-        Set(value As Integer)
-            hp_.SetValue(value)
-        End Set
-    End Property
-
-    Public Property Limit() As Integer
-        Get
-            Return sp_.GetValue()
+            Return health_.GetValue()
         End Get
         Set(value As Integer)
-            sp_.SetValue(value)
+            health_.SetValue(value)
         End Set
     End Property
 
-    Public Property Progress() As Integer
+    Public Property Satiety() As Integer
         Get
-            Return on_.GetValue()
+            Return satiety_.GetValue()
         End Get
         Set(value As Integer)
-            on_.SetValue(value)
+            satiety_.SetValue(value)
         End Set
     End Property
 
-    Public Property MaxStock() As Integer
+    Public Property Position() As Integer
         Get
-            Return hp_.Maximum
+            Return position_.GetValue()
         End Get
         Set(value As Integer)
-            hp_.Maximum = value
+            position_.SetValue(value)
         End Set
     End Property
 
-    Public ReadOnly Property IsAlerted() As Boolean
+    Public Property MaxHealth() As Integer
+        Get
+            Return health_.Maximum
+        End Get
+        Set(value As Integer)
+            health_.Maximum = value
+        End Set
+    End Property
+
+    Public ReadOnly Property IsDead() As Boolean
         Get
             If dead_.GetValue() = 0 Then
                 Return False
@@ -466,17 +466,17 @@ Public Class Colony
         End Get
     End Property
 
-    Public Property Bonus() As Integer
+    Public Property Strength() As Integer
         Get
-            Return exp_.GetValue()
+            Return strength_.GetValue()
         End Get
         Set(value As Integer)
-            exp_.SetValue(value)
+            strength_.SetValue(value)
         End Set
     End Property
-    Public ReadOnly Property Reserve() As Integer
+    Public ReadOnly Property Sp() As Integer
         Get
-            Return sit_.GetValue()
+            Return sp_.GetValue()
         End Get
     End Property
     Public ReadOnly Property IsPaused() As Boolean
@@ -492,45 +492,45 @@ Public Class Colony
         End Get
     End Property
     ''' <summary>
-    ''' ka becomes Capacity, sp becomes Progress, and hp becomes both Stock and MaxStock. st and
+    ''' ka becomes Capacity, sp becomes Progress, and hp becomes both Stock and MaxHealth. st and
     ''' sit go through the Counter constructor for Bonus and Reserve, and sit is also the
     ''' reserve maximum. Limit always starts at 100 with a maximum of 100.
     ''' </summary>
-    Public Sub New(ka As Integer, sp As Integer, hp As Integer, st As Integer, sit As Integer, yh As String)
-        id_ = New Counter(yh, 0, "")
-        hp_ = New Counter(yh, 0, "")
-        sp_ = New Counter(yh, 0, "")
-        on_ = New Counter(yh, 0, "")
-        dead_ = New Counter(yh, 0, "")
-        ido_ = New Counter(yh, 0, "")
-        exp_ = New Counter(yh, st, "")
-        sit_ = New Counter(yh, sit, "")
-        shinpou_ = New Counter(yh, 0, "")
-        see_ = New Counter(yh, 0, "")
-        congeal_ = New Counter(yh, 0, "")
+    Public Sub New(crewId As Integer, position As Integer, health As Integer, strength As Integer, maxSp As Integer, key As String)
+        crewId_ = New Counter(key, 0, "")
+        health_ = New Counter(key, 0, "")
+        satiety_ = New Counter(key, 0, "")
+        position_ = New Counter(key, 0, "")
+        dead_ = New Counter(key, 0, "")
+        ido_ = New Counter(key, 0, "")
+        strength_ = New Counter(key, strength, "")
+        sp_ = New Counter(key, maxSp, "")
+        dietTrait_ = New Counter(key, 0, "")
+        combatTrait_ = New Counter(key, 0, "")
+        congeal_ = New Counter(key, 0, "")
 
 
-        id_.SetValue(ka)
-        hp_.SetValue(hp)
-        hp_.Maximum = hp
-        sp_.SetValue(100)
-        sp_.Maximum = 100
-        on_.SetValue(sp)
-        sit_.Maximum = sit
+        crewId_.SetValue(crewId)
+        health_.SetValue(health)
+        health_.Maximum = health
+        satiety_.SetValue(100)
+        satiety_.Maximum = 100
+        position_.SetValue(position)
+        sp_.Maximum = maxSp
 
     End Sub
 
-    Private id_ As Counter
+    Private crewId_ As Counter
 
-    Private hp_ As Counter
-    Private sp_ As Counter
-    Private on_ As Counter
+    Private health_ As Counter
+    Private satiety_ As Counter
+    Private position_ As Counter
     Private dead_ As Counter
     Private ido_ As Counter
-    Private exp_ As Counter
-    Private sit_ As Counter
-    Private shinpou_ As Counter
-    Private see_ As Counter
+    Private strength_ As Counter
+    Private sp_ As Counter
+    Private dietTrait_ As Counter
+    Private combatTrait_ As Counter
     Private congeal_ As Counter
 
 

@@ -326,13 +326,13 @@ Public Class TavernScreen
                     Select Case join
                         Case GameState.QuestKind.Payment
                             GameData.Text.SubtractMoney(amount)
-                            GameData.Progress.SetInParty(Me.selectedId)
+                            GameData.Progress.MarkRecruitable(Me.selectedId)
                         Case GameState.QuestKind.Exploration
                             ' For Delivery the first acceptance only records an entry. A later
                             ' acceptance, while that entry is pending, adds the member, removes
                             ' the item and completes the entry.
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
-                                GameData.Progress.SetInParty(Me.selectedId)
+                                GameData.Progress.MarkRecruitable(Me.selectedId)
                                 GameData.Player.RemoveEntryByItem(amount)
                                 GameData.Text.CompleteEntry(join, Me.selectedId, amount)
                             Else
@@ -341,13 +341,13 @@ Public Class TavernScreen
                         Case GameState.QuestKind.MonsterHunt
                             ' Escort and Errand follow the same two-step rule but take no item.
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
-                                GameData.Progress.SetInParty(Me.selectedId)
+                                GameData.Progress.MarkRecruitable(Me.selectedId)
                             Else
                                 GameData.Text.AddEntry(join, Me.selectedId, amount)
                             End If
                         Case GameState.QuestKind.PirateHunt
                             If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
-                                GameData.Progress.SetInParty(Me.selectedId)
+                                GameData.Progress.MarkRecruitable(Me.selectedId)
                             Else
                                 GameData.Text.AddEntry(join, Me.selectedId, amount)
                             End If
@@ -393,7 +393,7 @@ Public Class TavernScreen
             If memberId > 0 Then
                 Calc.FillShade(g, New System.Drawing.Point(320 + infoArea.Left, 0 + infoArea.Top), New System.Drawing.Size(infoArea.Width, infoArea.Height), Color.Black, 50)
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
-                Dim job As StatBlock3 = GameData.Index.GetJob(sailor.Slot2)
+                Dim job As StatBlock3 = GameData.Index.GetJob(sailor.RaceId)
 
                 Dim temp As String = ""
                 ' Id 100 uses the player thumbnail instead of a job thumbnail.
@@ -410,13 +410,13 @@ Public Class TavernScreen
 
                 Dim lines(10) As String
                 With GameData.Progress.GetSailor(memberId)
-                    lines(0) = GameData.Progress.GetTraitName(.Slot16)
-                    lines(1) = GameData.Progress.GetTraitName(.Slot17)
-                    lines(2) = GameData.Progress.GetTraitName(.Slot18)
+                    lines(0) = GameData.Progress.GetTraitName(.DietTrait)
+                    lines(1) = GameData.Progress.GetTraitName(.CombatTrait)
+                    lines(2) = GameData.Progress.GetTraitName(.RoleTrait)
                 End With
-                Calc.DrawText(g, GameData.Progress.GetTraitName(sailor.Slot16), infoFont, New RectangleF(320 + infoArea.Left + 1, 0 + infoArea.Top + 60, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                Calc.DrawText(g, GameData.Progress.GetTraitName(sailor.Slot17), infoFont, New RectangleF(320 + infoArea.Left + 1, 0 + infoArea.Top + 80, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                Calc.DrawText(g, GameData.Progress.GetTraitName(sailor.Slot18), infoFont, New RectangleF(320 + infoArea.Left + 1, 0 + infoArea.Top + 100, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(g, GameData.Progress.GetTraitName(sailor.DietTrait), infoFont, New RectangleF(320 + infoArea.Left + 1, 0 + infoArea.Top + 60, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(g, GameData.Progress.GetTraitName(sailor.CombatTrait), infoFont, New RectangleF(320 + infoArea.Left + 1, 0 + infoArea.Top + 80, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Calc.DrawText(g, GameData.Progress.GetTraitName(sailor.RoleTrait), infoFont, New RectangleF(320 + infoArea.Left + 1, 0 + infoArea.Top + 100, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
                 lines(0) = "職種 : " + job.Name
                 GameData.Progress.GetSkillNames(memberId, lines(1), lines(2))

@@ -814,14 +814,14 @@ Partial Public Class VoyageView
 
         mapBox.Enabled = False
         RaiseEvent VoyageEnding()
-        ' When money falls short of the SumJoinedPower total, the crew mission ends before the
+        ' When money falls short of the SumJoinedWages total, the crew mission ends before the
         ' payment is taken.
         If Not shipLost Then '船無事着
-            Dim wages As Integer = GameData.Progress.SumJoinedPower()
+            Dim wages As Integer = GameData.Progress.SumJoinedWages()
             If GameData.Text.Money < wages Then
                 GameData.Progress.EndCrewMission()
             End If
-            GameData.Text.SubtractMoney(GameData.Progress.SumJoinedPower())
+            GameData.Text.SubtractMoney(GameData.Progress.SumJoinedWages())
             GameData.Text.CurrentIsland = ToIslandID
 
             ' On arrival Discontent and InjuredCrew are zeroed, and the stats are written back before

@@ -174,7 +174,7 @@ Public Class CaveTests
         Dim start As Point = PlayerCell()   ' the stairs cell
         ' (made tough: the captain is a 学者 and does not attack, monsters may meet the party early)
         For Each member As Colony In DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
-            member.MaxStock = 999 : member.ResetStock()
+            member.MaxHealth = 999 : member.RestoreHealth()
         Next
 
         ' J27: a step by the keys, and back
@@ -192,15 +192,15 @@ Public Class CaveTests
         ' J28: the smallest monster group meets the party (weakened so the short test wins)
         Dim sizes As New Dictionary(Of Integer, Integer)
         For Each mon As Unit In DirectCast(TestStart.Field(Cave(), "clFieldMonster"), Collection)
-            sizes(mon.Armor) = If(sizes.ContainsKey(mon.Armor), sizes(mon.Armor), 0) + 1
+            sizes(mon.GroupId) = If(sizes.ContainsKey(mon.GroupId), sizes(mon.GroupId), 0) + 1
         Next
         Dim group As Integer = sizes.OrderBy(Function(kv) kv.Value).First().Key
         For Each mon As Unit In DirectCast(TestStart.Field(Cave(), "clFieldMonster"), Collection)
-            If mon.Armor = group Then mon.Shield = 1
+            If mon.GroupId = group Then mon.Health = 1
         Next
         TestStart.Raise(TestStart.Field(Cave(), "cCave"), "MonsterDefeated", group, False, False)
         For Each mon As Unit In DirectCast(TestStart.Field(Cave(), "clFieldMonster"), Collection)
-            If mon.Armor = group Then Assert.LessOrEqual(mon.Shield, 0, "the group was beaten")
+            If mon.GroupId = group Then Assert.LessOrEqual(mon.Health, 0, "the group was beaten")
         Next
         Assert.IsTrue(DirectCast(TestStart.Field(Cave(), "Disp"), Control).Enabled, "BattleEnded gave the cave its input back")
 
@@ -243,16 +243,16 @@ Public Class CaveTests
         Dim monsters As Collection = DirectCast(TestStart.Field(Cave(), "clFieldMonster"), Collection)
         Dim groups As New List(Of Integer)
         For Each mon As Unit In monsters
-            If Not groups.Contains(mon.Armor) Then groups.Add(mon.Armor)
+            If Not groups.Contains(mon.GroupId) Then groups.Add(mon.GroupId)
         Next
         ' every group of the floor in turn, each battle with the whole party up and at full health
         Dim wins As Integer = 0
         For Each group As Integer In groups
             For Each member As Colony In DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
-                member.ClearAlert() : member.ResetStock()
+                member.Revive() : member.RestoreHealth()
             Next
             TestStart.Raise(TestStart.Field(Cave(), "cCave"), "MonsterDefeated", group, True, False)
-            If Not monsters.Cast(Of Unit)().Any(Function(mon) mon.Armor = group AndAlso mon.Shield > 0) Then wins += 1
+            If Not monsters.Cast(Of Unit)().Any(Function(mon) mon.GroupId = group AndAlso mon.Health > 0) Then wins += 1
         Next
         Assert.That(wins * 4, [Is].GreaterThanOrEqualTo(groups.Count * 3), wins & " of " & groups.Count & " battles won")
     End Sub
@@ -278,7 +278,7 @@ Public Class CaveTests
     Public Sub J27_WipedOut_ReturnsToThePort()
         Press(DirectCast(TestStart.Field(Prepare(0), "cCMD"), ActionButton))
         For Each member As Colony In DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
-            member.Consume(member.Stock)
+            member.TakeDamage(member.Health)
         Next
         Dim start As Point = PlayerCell()
         For Each k As Keys In {Keys.W, Keys.S, Keys.A, Keys.D}

@@ -81,14 +81,14 @@ Public Class ModelTests
     Public Sub CaveHungerEmptiesSatietyThenStarvingCostsStock()
         Dim member As New Colony(1, 0, 100, 0, 10, "テスト")
         member.Starve(5, 0)
-        Assert.That(member.Limit, [Is].EqualTo(95))
-        Assert.That(member.Stock, [Is].EqualTo(100))
-        member.Limit = 3
+        Assert.That(member.Satiety, [Is].EqualTo(95))
+        Assert.That(member.Health, [Is].EqualTo(100))
+        member.Satiety = 3
         member.Starve(5, 2)
-        Assert.That(member.Limit, [Is].EqualTo(0))
-        Assert.That(member.Stock, [Is].EqualTo(93))
-        member.ApplyTierBonus(CaveScreen.FoodKind.Fruit)
-        Assert.That(member.Limit, [Is].EqualTo(25))
+        Assert.That(member.Satiety, [Is].EqualTo(0))
+        Assert.That(member.Health, [Is].EqualTo(93))
+        member.Eat(CaveScreen.FoodKind.Fruit)
+        Assert.That(member.Satiety, [Is].EqualTo(25))
     End Sub
 
 End Class

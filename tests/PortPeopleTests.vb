@@ -265,7 +265,7 @@ Public Class PortPeopleTests
     Public Sub J13_TavernRefusesToInviteIntoAFullParty()
         Dim id As Integer, amount As Integer
         Assert.That(MoveToPayingRecruit(id, amount), [Is].True)
-        GameData.Progress.SetInParty(id)
+        GameData.Progress.MarkRecruitable(id)
         ' twelve others have joined already
         Dim n As Integer = 0
         For Each r As Row In GameData.Progress.BuildMemberRows(False)
@@ -295,12 +295,12 @@ Public Class PortPeopleTests
         For Each item As ShipRecord In GameData.Index.GetItems()
             If item.Category <= 8 Then
                 entry = GameData.Player.AddItemEntry(item.Id)
-                If GameData.Player.BuildUpgradeRows(100, PartyRoster.ResourceKind.Base).Count > 0 Then Exit For
+                If GameData.Player.BuildUpgradeRows(100, PartyRoster.ResourceKind.Weapon).Count > 0 Then Exit For
                 GameData.Player.RemoveEntry(entry) : entry = 0
             End If
         Next
         Assert.That(entry, [Is].GreaterThan(0))
-        GameData.Player.UnequipCategory(100, PartyRoster.ResourceKind.Base)
+        GameData.Player.UnequipCategory(100, PartyRoster.ResourceKind.Weapon)
 
         OpenFromTown("編成", "cFormation")
         Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "cSubList2"), ActionButton())
@@ -309,11 +309,11 @@ Public Class PortPeopleTests
         Dim slots() As PictureBox = DirectCast(TestStart.Field(screen, "cEquipment"), PictureBox())
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)
         TestStart.CallPrivate(slots(0), "OnMouseUp", e)          ' left click: "どれを装備しますか？", the first row
-        Assert.That(GameData.Player.FindEquippedEntryId(100, PartyRoster.ResourceKind.Base), [Is].GreaterThan(0))
+        Assert.That(GameData.Player.FindEquippedEntryId(100, PartyRoster.ResourceKind.Weapon), [Is].GreaterThan(0))
 
         ' right click: off again
         TestStart.CallPrivate(slots(0), "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
-        Assert.That(GameData.Player.FindEquippedEntryId(100, PartyRoster.ResourceKind.Base), [Is].EqualTo(0))
+        Assert.That(GameData.Player.FindEquippedEntryId(100, PartyRoster.ResourceKind.Weapon), [Is].EqualTo(0))
 
         Press(Btn("cCancel"))                             ' 戻る: the three modes again
         Assert.That(modes(0).Visible, [Is].True)
@@ -331,7 +331,7 @@ Public Class PortPeopleTests
         Dim skills As ItemListBox = List("cSubList1")
         Assert.That(skills.Visible, [Is].True)
         Dim skill As Integer = CInt(skills.GetValue(0, "ID"))
-        Dim cost As Integer = GameData.Progress.GetSkillPower(skill)
+        Dim cost As Integer = GameData.Progress.GetLearnCost(skill)
 
         ' no books: 決定 stays off
         GameData.Player.SpendSecretBooks(GameData.Player.GetSecretBooks())
@@ -360,7 +360,7 @@ Public Class PortPeopleTests
 
         Dim id As Integer, amount As Integer
         Assert.That(MoveToPayingRecruit(id, amount), [Is].True)
-        GameData.Progress.SetInParty(id)
+        GameData.Progress.MarkRecruitable(id)
         GameData.Progress.MarkAsJoined(id)
         ' no ship: still refused
         Dim ship As PlayerStats = GameData.CurrentVoyage.GetShipStats()

@@ -121,7 +121,7 @@ Public Class SeaTests
     Private Shared Sub JoinPaidMember()
         For Each c As CrewEntry In DirectCast(TestStart.Field(GameData.Progress, "crew"), IEnumerable)
             GameData.Progress.MarkAsJoined(c.CrewId)
-            If GameData.Progress.SumJoinedPower() > 0 Then Exit For
+            If GameData.Progress.SumJoinedWages() > 0 Then Exit For
         Next
     End Sub
 
@@ -212,7 +212,7 @@ Public Class SeaTests
         ' Enough sailors but one エニス short of the wages: refused the same way.
         stats.Crew = crew
         JoinPaidMember()
-        Dim wages As Integer = GameData.Progress.SumJoinedPower()
+        Dim wages As Integer = GameData.Progress.SumJoinedWages()
         GameData.Text.SubtractMoney(GameData.Text.Money - wages + 1)
         OpenSeaMap()
         Assert.That(ports(0).Active, [Is].False)
@@ -247,7 +247,7 @@ Public Class SeaTests
     <Test>
     Public Sub J22_VoyageMeetsAMonsterFleesAndArrivesWithDaysFoodAndWages()
         JoinPaidMember()
-        Dim wages As Integer = GameData.Progress.SumJoinedPower()
+        Dim wages As Integer = GameData.Progress.SumJoinedWages()
         Assert.That(wages, [Is].GreaterThan(0))
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
