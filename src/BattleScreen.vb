@@ -39,9 +39,9 @@ Public Class BattleScreen
         Attack = 1
         Defense = 2
         Speed = 3
-        Magic = 4
-        Accuracy = 5
-        Evasion = 6
+        Accuracy = 4
+        Evasion = 5
+        MagicDefense = 6
         Critical = 7
         Resistance = 8
     End Enum
@@ -50,13 +50,13 @@ Public Class BattleScreen
         Power = 1
         Guard = 2
 
-        Agility = 3
-        Vitality = 4
+        ShieldEvasion = 3
+        MagicPower = 4
 
-        Luck = 5
-        Focus = 6
-        Endurance = 7
-        Insight = 8
+        MagicDefense = 5
+        Accuracy = 6
+        Evasion = 7
+        Critical = 8
     End Enum
 
     ''' <summary>洞窟戦闘画面を作成する</summary>
@@ -178,8 +178,8 @@ Public Class BattleScreen
         Loop Until j > 1000
 
 
-        Dim cmd As New Attributes()
-        With cmd
+        Dim newEffect As New Attributes()
+        With newEffect
             .Id = newId
             .ActorId = actorId
             .Kind = kind
@@ -187,7 +187,7 @@ Public Class BattleScreen
             .TurnsLeft = turns
         End With
 
-        playerEffects.Add(cmd, "ID" & newId)
+        playerEffects.Add(newEffect, "ID" & newId)
     End Sub
 
     Private Sub AddEnemyEffect(ByVal actorId As Integer, ByVal kind As Integer, ByVal amount As Integer, ByVal turns As Integer)
@@ -214,26 +214,26 @@ Public Class BattleScreen
             j = j + 1
         Loop Until j > 1000
 
-        Dim cmd As New Attributes()
-        With cmd
+        Dim newEffect As New Attributes()
+        With newEffect
             .Id = newId
             .ActorId = actorId
             .Kind = kind
             .Amount = amount
             .TurnsLeft = turns
         End With
-        enemyEffects.Add(cmd, "ID" & newId)
+        enemyEffects.Add(newEffect, "ID" & newId)
     End Sub
 
     Private Sub TickPlayerEffects(ByVal actorId As Integer)  '1ターン分の状態異常の回数を減らす　プレイヤー
-        Dim cmd As Attributes
-        For Each cmd In playerEffects
-            With cmd
+        Dim effect As Attributes
+        For Each effect In playerEffects
+            With effect
                 If .ActorId = actorId Then
-                    With cmd
+                    With effect
                         .TurnsLeft -= 1
-                        If cmd.TurnsLeft = 0 Then
-                            playerEffects.Remove("ID" & cmd.Id)
+                        If effect.TurnsLeft = 0 Then
+                            playerEffects.Remove("ID" & effect.Id)
                         End If
                     End With
                 End If
@@ -242,14 +242,14 @@ Public Class BattleScreen
     End Sub
 
     Private Sub TickEnemyEffects(ByVal actorId As Integer)  '1ターン分の状態異常の回数を減らす　対象　
-        Dim cmd As Attributes
-        For Each cmd In enemyEffects
-            With cmd
+        Dim effect As Attributes
+        For Each effect In enemyEffects
+            With effect
                 If .ActorId = actorId Then
-                    With cmd
+                    With effect
                         .TurnsLeft -= 1
-                        If cmd.TurnsLeft = 0 Then
-                            enemyEffects.Remove("ID" & cmd.Id)
+                        If effect.TurnsLeft = 0 Then
+                            enemyEffects.Remove("ID" & effect.Id)
                         End If
                     End With
                 End If
@@ -1078,17 +1078,17 @@ Public Class BattleScreen
                                                     '効果
                                                     Dim used As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                                     If used.Category = 5 Then '蘇生である場合
-                                                        Dim dam As Integer
+                                                        Dim healAmount As Integer
                                                         If used.CastTime = 0 Then '自分のHPＭＡＸ
                                                             Dim healed As Colony = partyMembers("ID" & playerSlots(l))
-                                                            dam = Fix(healed.MaxHealth * (used.Power / 100))
+                                                            healAmount = Fix(healed.MaxHealth * (used.Power / 100))
                                                         Else
-                                                            dam = Fix(GetStat(.ActorId, StatKind.Vitality) * (used.Power / 100))
+                                                            healAmount = Fix(GetStat(.ActorId, StatKind.MagicPower) * (used.Power / 100))
                                                         End If
-                                                        Dim text As String = dam
+                                                        Dim text As String = healAmount
                                                         Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
-                                                        dam = text
-                                                        ally.RestoreHealth(dam)
+                                                        healAmount = text
+                                                        ally.RestoreHealth(healAmount)
 
                                                         '黒背景
                                                         DrawAllySlots(g)
@@ -1160,11 +1160,11 @@ Public Class BattleScreen
 
                                                     message = ""
 
-                                                    Dim dam, dam2, dam3, hit As Integer
-                                                    Dim odr As Double
+                                                    Dim damage, attack, defense, hit As Integer
+                                                    Dim rate As Double
                                                     If selectedSkill = 0 Then
                                                         '通常攻撃
-                                                        hit = GetStat(currentActor, StatKind.Focus)
+                                                        hit = GetStat(currentActor, StatKind.Accuracy)
                                                         If attacker.CombatTrait = PartyRoster.Trait.KeenEyed Then
                                                             hit = hit + 10 '肉体破壊
                                                         ElseIf attacker.CombatTrait = PartyRoster.Trait.Gambler Then
@@ -1173,25 +1173,25 @@ Public Class BattleScreen
                                                             hit = hit - 15
                                                         End If
 
-                                                        odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Magic) / 100)
-                                                        hit = Fix(hit * odr)
+                                                        rate = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Accuracy) / 100)
+                                                        hit = Fix(hit * rate)
 
-                                                        odr = 1 - (GetEnemyEffectTotal(enemySlots(l), EffectKind.Accuracy) / 100)
-                                                        hit = Fix(hit * odr)
+                                                        rate = 1 - (GetEnemyEffectTotal(enemySlots(l), EffectKind.Evasion) / 100)
+                                                        hit = Fix(hit * rate)
 
-                                                        dam2 = GetStat(currentActor, StatKind.Power)
+                                                        attack = GetStat(currentActor, StatKind.Power)
 
-                                                        odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Attack) / 100)
-                                                        dam2 = Fix(dam2 * odr)
+                                                        rate = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Attack) / 100)
+                                                        attack = Fix(attack * rate)
 
-                                                        dam3 = target(Unit.UnitStat.Defense)
+                                                        defense = target(Unit.UnitStat.Defense)
 
-                                                        odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
-                                                        dam3 = Fix(dam3 * odr)
+                                                        rate = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
+                                                        defense = Fix(defense * rate)
 
-                                                        Dim critical As Integer = GetStat(currentActor, StatKind.Insight)
+                                                        Dim critical As Integer = GetStat(currentActor, StatKind.Critical)
                                                         If critical >= Calc.RandomBetween(1, 100) Then
-                                                            dam2 = Fix(dam2 * 1.5)
+                                                            attack = Fix(attack * 1.5)
                                                             message = Calc.AppendLine(message, "必殺")
                                                         End If
 
@@ -1204,23 +1204,23 @@ Public Class BattleScreen
                                                         Dim used As Section12Record = GameData.Index.GetSkill(selectedSkill)
 
                                                         hit = 100
-                                                        odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Magic) / 100)
-                                                        hit = Fix(hit * odr)
+                                                        rate = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Accuracy) / 100)
+                                                        hit = Fix(hit * rate)
 
-                                                        odr = 1 - (GetEnemyEffectTotal(enemySlots(l), EffectKind.Accuracy) / 100)
+                                                        rate = 1 - (GetEnemyEffectTotal(enemySlots(l), EffectKind.Evasion) / 100)
 
-                                                        hit = Fix(hit * odr)
+                                                        hit = Fix(hit * rate)
 
                                                         If used.Category = 0 Then
-                                                            dam2 = GetStat(currentActor, StatKind.Power)
-                                                            dam2 = Fix(dam2 * (used.Power / 10))
+                                                            attack = GetStat(currentActor, StatKind.Power)
+                                                            attack = Fix(attack * (used.Power / 10))
 
-                                                            odr = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Attack) / 100)
-                                                            dam2 = Fix(dam2 * odr)
+                                                            rate = 1 + (GetPlayerEffectTotal(currentActor, EffectKind.Attack) / 100)
+                                                            attack = Fix(attack * rate)
 
-                                                            Dim critical As Integer = GetStat(currentActor, StatKind.Insight)
+                                                            Dim critical As Integer = GetStat(currentActor, StatKind.Critical)
                                                             If critical >= Calc.RandomBetween(1, 100) Then
-                                                                dam2 = Fix(dam2 * 1.5)
+                                                                attack = Fix(attack * 1.5)
                                                                 message = Calc.AppendLine(message, "必殺")
                                                             End If
 
@@ -1243,53 +1243,53 @@ Public Class BattleScreen
                                                                 hit = 0
                                                             End If
 
-                                                            dam3 = target(Unit.UnitStat.Defense)
+                                                            defense = target(Unit.UnitStat.Defense)
 
-                                                            odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
-                                                            dam3 = Fix(dam3 * odr)
+                                                            rate = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
+                                                            defense = Fix(defense * rate)
 
                                                         Else
-                                                            dam2 = GetStat(currentActor, StatKind.Vitality)
-                                                            dam2 = Fix(dam2 * (used.Power / 10))
+                                                            attack = GetStat(currentActor, StatKind.MagicPower)
+                                                            attack = Fix(attack * (used.Power / 10))
 
-                                                            dam3 = target(Unit.UnitStat.MagicDefense)
+                                                            defense = target(Unit.UnitStat.MagicDefense)
 
-                                                            odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
-                                                            dam3 = Fix(dam3 * odr)
+                                                            rate = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Defense) / 100)
+                                                            defense = Fix(defense * rate)
                                                         End If
                                                     End If
 
                                                     '距離
-                                                    Dim ryo As Integer = 0
+                                                    Dim allyCount As Integer = 0
                                                     If attacker.CombatTrait = PartyRoster.Trait.Lonely Then
-                                                        ryo = CountDistance(1, currentActor)
-                                                        If ryo <= 2 Then
-                                                            dam2 = Fix(dam2 * (1 - (4 - ryo) / 10))
-                                                        ElseIf ryo > 3 Then
-                                                            dam2 = Fix(dam2 * (1 + (ryo - 2) / 10))
+                                                        allyCount = CountAllies(1, currentActor)
+                                                        If allyCount <= 2 Then
+                                                            attack = Fix(attack * (1 - (4 - allyCount) / 10))
+                                                        ElseIf allyCount > 3 Then
+                                                            attack = Fix(attack * (1 + (allyCount - 2) / 10))
                                                         End If
                                                     ElseIf attacker.CombatTrait = PartyRoster.Trait.LikesMen Then
-                                                        ryo = CountDistance(3, currentActor)
-                                                        If ryo > 3 Then
-                                                            dam2 = Fix(dam2 * (1 + (ryo - 3) / 10))
+                                                        allyCount = CountAllies(3, currentActor)
+                                                        If allyCount > 3 Then
+                                                            attack = Fix(attack * (1 + (allyCount - 3) / 10))
                                                         End If
                                                     ElseIf attacker.CombatTrait = PartyRoster.Trait.LikesWomen Then
-                                                        ryo = CountDistance(2, currentActor)
-                                                        If ryo > 3 Then
-                                                            dam2 = Fix(dam2 * (1 + (ryo - 3) / 10))
+                                                        allyCount = CountAllies(2, currentActor)
+                                                        If allyCount > 3 Then
+                                                            attack = Fix(attack * (1 + (allyCount - 3) / 10))
                                                         End If
                                                     End If
 
-                                                    dam = CalcDamage(sailor.Level, dam2, dam3, turn)
+                                                    damage = CalcDamage(sailor.Level, attack, defense, turn)
                                                     '属性
                                                     If IsWeakness(selectedSkill, target.Cost) Then
-                                                        dam = dam * 3
+                                                        damage = damage * 3
                                                     End If
 
                                                     If selectedSkill > 0 Then
                                                         Dim resisted As Section12Record = GameData.Index.GetSkill(selectedSkill)
                                                         If resisted.Category = target.ResistedElement Then
-                                                            dam = dam / 3
+                                                            damage = damage / 3
                                                         End If
                                                     End If
 
@@ -1307,7 +1307,7 @@ Public Class BattleScreen
                                                             Disp.Refresh()
                                                             System.Threading.Thread.Sleep(500)
                                                         Else
-                                                            target.TakeDamage(dam)
+                                                            target.TakeDamage(damage)
 
                                                             If target.Health > 0 Then
                                                                 '特殊能力処理
@@ -1331,9 +1331,9 @@ Public Class BattleScreen
                                                             DrawAllyStage(g, currentActor)
                                                             DrawMessage(g, message)
 
-                                                            Dim text As String = dam
+                                                            Dim text As String = damage
                                                             Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
-                                                            dam = text
+                                                            damage = text
 
                                                             Disp.Refresh()
                                                             System.Threading.Thread.Sleep(500)
@@ -1536,58 +1536,58 @@ Public Class BattleScreen
                                             Next
 
                                             'ダメージ計算
-                                            Dim odr As Double
-                                            Dim dam, dam2, dam3, hit As Integer
+                                            Dim rate As Double
+                                            Dim damage, attack, defense, hit As Integer
                                             If skillId = 0 Then '通常攻撃
-                                                dam2 = foe(Unit.UnitStat.Attack)
+                                                attack = foe(Unit.UnitStat.Attack)
 
-                                                odr = 1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100)
-                                                dam2 = Fix(dam2 * odr)
+                                                rate = 1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100)
+                                                attack = Fix(attack * rate)
 
-                                                dam3 = GetStat(playerSlots(i), StatKind.Guard)
+                                                defense = GetStat(playerSlots(i), StatKind.Guard)
 
-                                                odr = 1 + (GetPlayerEffectTotal(playerSlots(i), EffectKind.Defense) / 100)
-                                                dam3 = Fix(dam3 * odr)
+                                                rate = 1 + (GetPlayerEffectTotal(playerSlots(i), EffectKind.Defense) / 100)
+                                                defense = Fix(defense * rate)
 
-                                                dam = CalcDamage(foe.Level, dam2, dam3, turn)
+                                                damage = CalcDamage(foe.Level, attack, defense, turn)
 
                                                 hit = 75
-                                                odr = 1 - (GetStat(playerSlots(i), StatKind.Endurance) / 100)
-                                                hit = Fix(hit * odr)
+                                                rate = 1 - (GetStat(playerSlots(i), StatKind.Evasion) / 100)
+                                                hit = Fix(hit * rate)
 
-                                                odr = GetStat(playerSlots(i), StatKind.Agility)
-                                                If odr > 0 Then
-                                                    hit = Fix(hit * (1 - (odr / 100)))
+                                                rate = GetStat(playerSlots(i), StatKind.ShieldEvasion)
+                                                If rate > 0 Then
+                                                    hit = Fix(hit * (1 - (rate / 100)))
                                                 End If
 
                                             Else 'スキル
                                                 Dim enemySkill As ItemRecord = GameData.Index.GetEnemySkill(skillId)
 
-                                                dam2 = foe(Unit.UnitStat.Attack)
-                                                odr = (1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100))
-                                                odr = odr * (enemySkill.Power / 10)
+                                                attack = foe(Unit.UnitStat.Attack)
+                                                rate = (1 + (GetEnemyEffectTotal(current.ActorId, EffectKind.Attack) / 100))
+                                                rate = rate * (enemySkill.Power / 10)
 
-                                                dam2 = Fix(dam2 * odr)
+                                                attack = Fix(attack * rate)
 
                                                 If enemySkill.Category > 0 Then
-                                                    dam3 = GetStat(playerSlots(i), StatKind.Luck)
+                                                    defense = GetStat(playerSlots(i), StatKind.MagicDefense)
                                                 Else
-                                                    dam3 = GetStat(playerSlots(i), StatKind.Guard)
+                                                    defense = GetStat(playerSlots(i), StatKind.Guard)
                                                 End If
 
-                                                dam = CalcDamage(foe.Level, dam2, dam3, turn)
+                                                damage = CalcDamage(foe.Level, attack, defense, turn)
 
                                                 If enemySkill.Category > 0 AndAlso GameData.Player.OwnerHasResistance(playerSlots(i), enemySkill.Category) Then
                                                     'メンタルウォーミング
 
-                                                    dam = dam / 3
+                                                    damage = damage / 3
                                                 End If
 
 
                                                 hit = enemySkill.Accuracy
-                                                odr = GetStat(playerSlots(i), StatKind.Agility)
-                                                If odr > 0 AndAlso hit > 0 Then
-                                                    hit = Fix(hit * (1 - (odr / 100)))
+                                                rate = GetStat(playerSlots(i), StatKind.ShieldEvasion)
+                                                If rate > 0 AndAlso hit > 0 Then
+                                                    hit = Fix(hit * (1 - (rate / 100)))
                                                 End If
                                             End If
 
@@ -1604,18 +1604,18 @@ Public Class BattleScreen
                                                 Dim resist As Integer = -1 * GetPlayerEffectTotal(playerSlots(i), EffectKind.Resistance)
                                                 If resist > 0 Then
                                                     If resist > 100 Then resist = 100
-                                                    dam = Fix(dam * (1 - (resist / 100)))
+                                                    damage = Fix(damage * (1 - (resist / 100)))
                                                 End If
 
 
                                                 '防御体勢等
                                                 If target.CombatTrait = PartyRoster.Trait.Sturdy Then '防御体勢
-                                                    dam = Fix(dam * 0.8)
+                                                    damage = Fix(damage * 0.8)
                                                 ElseIf target.CombatTrait = PartyRoster.Trait.Frail Then
-                                                    dam = Fix(dam * 1.2)
+                                                    damage = Fix(damage * 1.2)
                                                 End If
 
-                                                victim.TakeDamage(dam)
+                                                victim.TakeDamage(damage)
 
                                                 If target.IsDead Then
                                                     RemoveActorTurn(False, target.CrewId)
@@ -1625,9 +1625,9 @@ Public Class BattleScreen
                                                 DrawAllyStage(g, sailor.CrewId)
                                                 DrawEnemyStage(g, foe.Name)
 
-                                                Dim text As String = dam
+                                                Dim text As String = damage
                                                 Calc.DrawText(g, text, messageFont, New Rectangle(160, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
-                                                dam = text
+                                                damage = text
 
 
                                                 '眠ったら目覚める
@@ -1758,47 +1758,47 @@ Public Class BattleScreen
                                             Next
 
                                             'ダメージ計算
-                                            Dim dam, dam2, dam3 As Integer
-                                            Dim odr As Double
+                                            Dim damage, attack, defense As Integer
+                                            Dim rate As Double
 
-                                            dam2 = GetStat(.ActorId, StatKind.Vitality)
+                                            attack = GetStat(.ActorId, StatKind.MagicPower)
 
-                                            dam2 = Fix(dam2 * (spell.Power / 10))
-                                            Dim ryo As Integer = 0
+                                            attack = Fix(attack * (spell.Power / 10))
+                                            Dim allyCount As Integer = 0
                                             If caster.CombatTrait = PartyRoster.Trait.Lonely Then
-                                                ryo = CountDistance(1, currentActor)
-                                                If ryo <= 2 Then
-                                                    dam2 = Fix(dam2 * (1 - ((4 - ryo) / 10)))
-                                                ElseIf ryo > 3 Then
-                                                    dam2 = Fix(dam2 * (1 + ((ryo - 2) / 10)))
+                                                allyCount = CountAllies(1, currentActor)
+                                                If allyCount <= 2 Then
+                                                    attack = Fix(attack * (1 - ((4 - allyCount) / 10)))
+                                                ElseIf allyCount > 3 Then
+                                                    attack = Fix(attack * (1 + ((allyCount - 2) / 10)))
                                                 End If
                                             ElseIf caster.CombatTrait = PartyRoster.Trait.LikesMen Then
-                                                ryo = CountDistance(3, currentActor)
-                                                If ryo > 3 Then
-                                                    dam2 = Fix(dam2 * (1 + ((ryo - 3) / 10)))
+                                                allyCount = CountAllies(3, currentActor)
+                                                If allyCount > 3 Then
+                                                    attack = Fix(attack * (1 + ((allyCount - 3) / 10)))
                                                 End If
                                             ElseIf caster.CombatTrait = PartyRoster.Trait.LikesWomen Then
-                                                ryo = CountDistance(2, currentActor)
-                                                If ryo > 3 Then
-                                                    dam2 = Fix(dam2 * (1 + ((ryo - 3) / 10)))
+                                                allyCount = CountAllies(2, currentActor)
+                                                If allyCount > 3 Then
+                                                    attack = Fix(attack * (1 + ((allyCount - 3) / 10)))
                                                 End If
                                             End If
 
-                                            dam3 = target(Unit.UnitStat.MagicDefense)
+                                            defense = target(Unit.UnitStat.MagicDefense)
 
-                                            odr = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.Evasion) / 100)
-                                            dam3 = Fix(dam3 * odr)
+                                            rate = 1 + (GetEnemyEffectTotal(enemySlots(l), EffectKind.MagicDefense) / 100)
+                                            defense = Fix(defense * rate)
 
-                                            dam = CalcDamage(sailor.Level, dam2, dam3, turn)
+                                            damage = CalcDamage(sailor.Level, attack, defense, turn)
 
                                             If IsWeakness(.SkillId, target.Cost) Then
-                                                dam = dam * 3
+                                                damage = damage * 3
                                             End If
                                             If spell.Category = target.ResistedElement Then
-                                                dam = dam / 3
+                                                damage = damage / 3
                                             End If
                                             message = ""
-                                            target.TakeDamage(dam)
+                                            target.TakeDamage(damage)
 
                                             If target.Health <= 0 Then
                                                 RemoveActorTurn(True, target.Serial)
@@ -1821,9 +1821,9 @@ Public Class BattleScreen
                                             DrawAllyStage(g, .ActorId)
                                             DrawMessage(g, message)
 
-                                            Dim text As String = dam
+                                            Dim text As String = damage
                                             Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.White, StringAlignment.Center, StringAlignment.Far)
-                                            dam = text
+                                            damage = text
 
                                             DrawEnemySlots(g)
                                             Disp.Refresh()
@@ -1857,19 +1857,19 @@ Public Class BattleScreen
                                             Next
 
                                             If spell.Category = 5 Then
-                                                Dim dam As Integer
+                                                Dim healAmount As Integer
                                                 If spell.CastTime = 0 Then '自分のHPＭＡＸ
                                                     Dim healed As Colony = partyMembers("ID" & playerSlots(i))
-                                                    dam = Fix(healed.MaxHealth * (spell.Power / 100))
+                                                    healAmount = Fix(healed.MaxHealth * (spell.Power / 100))
                                                 Else
-                                                    dam = Fix(GetStat(.ActorId, StatKind.Vitality) * (spell.Power / 100))
+                                                    healAmount = Fix(GetStat(.ActorId, StatKind.MagicPower) * (spell.Power / 100))
                                                 End If
-                                                Dim text As String = dam
+                                                Dim text As String = healAmount
                                                 Calc.DrawText(g, text, messageFont, New Rectangle(720, 580, 200, 20), Color.Aqua, StringAlignment.Center, StringAlignment.Far)
 
-                                                dam = text
+                                                healAmount = text
 
-                                                ally.RestoreHealth(dam)
+                                                ally.RestoreHealth(healAmount)
 
                                                 '黒背景
                                                 DrawAllySlots(g)
@@ -2029,7 +2029,7 @@ Public Class BattleScreen
     End Function
 
     '距離を返す　1:敵キャラの中で自分より近い奴　2:自分より近い敵の中で自分以外の奴 3:自分より遠い敵
-    Private Function CountDistance(ByVal mode As Integer, ByVal actorId As Integer) As Integer
+    Private Function CountAllies(ByVal mode As Integer, ByVal actorId As Integer) As Integer
         Dim count As Integer = 0
         Select Case mode
             Case 1
@@ -2094,7 +2094,7 @@ Public Class BattleScreen
                 Else
                     result = 1
                 End If
-            Case StatKind.Insight
+            Case StatKind.Critical
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
@@ -2134,19 +2134,19 @@ Public Class BattleScreen
 
                 Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Defense) / 100)
                 result = Fix(itemValue * rate)
-            Case StatKind.Focus
+            Case StatKind.Accuracy
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Accuracy)
 
-                    Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Magic) / 100)
+                    Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Accuracy) / 100)
 
                     result = Fix(itemValue * rate)
                 Else
                     result = 50
                 End If
-            Case StatKind.Vitality
+            Case StatKind.MagicPower
 
 
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(actorId)
@@ -2165,14 +2165,14 @@ Public Class BattleScreen
                     result = result * 1.25
                 End If
 
-            Case StatKind.Luck
+            Case StatKind.MagicDefense
 
 
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(actorId)
                 result = sailor.Spirit
-                Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Evasion) / 100)
+                Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.MagicDefense) / 100)
                 result = Fix(result * rate)
-            Case StatKind.Agility
+            Case StatKind.ShieldEvasion
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Shield)
                 If itemId > 0 Then
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
@@ -2181,8 +2181,8 @@ Public Class BattleScreen
                 If GameData.Progress.HasPerk(actorId, PartyRoster.CombatPerk.Dodge) Then
                     result = result + 10
                 End If
-            Case StatKind.Endurance
-                itemValue = GetPlayerEffectTotal(actorId, EffectKind.Accuracy)
+            Case StatKind.Evasion
+                itemValue = GetPlayerEffectTotal(actorId, EffectKind.Evasion)
 
                 If itemValue > 0 Then
                     result = itemValue
@@ -2205,14 +2205,14 @@ Public Class BattleScreen
         If turn > 128 Then
             turn = 128
         End If
-        Dim dou As Double
-        dou = (level + attack) / 32
-        Dim iuk As Integer = CInt(level * attack / 32)
-        Dim dam As Integer = Fix((((dou * iuk) + attack) * ((12 + turn) / 16)))
-        Dim dam2 As Integer = CInt(dam * ((512 - defense) / 512))
-        Dim lower As Integer = CInt(dam2 * 0.9375)
+        Dim sumFactor As Double
+        sumFactor = (level + attack) / 32
+        Dim productFactor As Integer = CInt(level * attack / 32)
+        Dim baseDamage As Integer = Fix((((sumFactor * productFactor) + attack) * ((12 + turn) / 16)))
+        Dim reducedDamage As Integer = CInt(baseDamage * ((512 - defense) / 512))
+        Dim lower As Integer = CInt(reducedDamage * 0.9375)
 
-        Dim upper As Integer = dam2 - 1
+        Dim upper As Integer = reducedDamage - 1
         If lower > upper Then
             Dim swap As Integer = lower
             lower = upper

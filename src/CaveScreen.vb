@@ -9,28 +9,28 @@ Public Class CaveScreen
     Private WithEvents cMSG As Overlays.ConfirmDialog
 
     Private cCHK_Trap(4) As CellControl
-    Private FLGServiMSG As Boolean = False
+    Private FLGWaiting As Boolean = False
     Private cMSGBase As Form
-    Private pcMsgBG As PictureBox
-    Private imgMsgBG As Bitmap
-    Private FLGInStopping As Boolean = False
+    Private pbMemberDetail As PictureBox
+    Private imgMemberDetailBG As Bitmap
+    Private FLGBusy As Boolean = False
 
     'キャラクター関連
     Private pbMember(5) As PictureBox
     Private pbItems(3) As PictureBox
 
-    Private WithEvents pbLift As PictureBox
+    Private WithEvents pbLoad As PictureBox
     Private WithEvents pbDisk As PictureBox
 
     Private lngMenuLeft As Integer = 780
     Private clMember As Collection
     Private caTrapLevel As Counter
     Private ca食料(3) As Counter
-    Private lngDropItemNo As Integer
-    Private lngDropMember As Integer
-    Private lngDropMemberID As Integer
-    Private lngDisplayX As Integer
-    Private lngDisplayY As Integer
+    Private lngDragFoodIndex As Integer
+    Private lngDragMemberSlot As Integer
+    Private lngDragMemberID As Integer
+    Private lngFloorRows As Integer
+    Private lngFloorCols As Integer
     Private lngOffsetY As Integer
     Private lngOffsetX As Integer
 
@@ -38,7 +38,7 @@ Public Class CaveScreen
     Private clHavingItems As New Collection
     Private clItemEffects As New Collection
     Private clDropItem As New Collection
-    Private arrCave As CaveDefinition
+    Private cfgCave As CaveDefinition
     Private caWeakTurns As Counter
     Private clFieldMonster As New Collection
 
@@ -54,7 +54,7 @@ Public Class CaveScreen
     Public Event BusyEnded As BusyEndedHandler
     Public Event CaveCleared As CaveClearedHandler
     Public Event PartyWiped As PartyWipedHandler
-    Public Event ExploreRequested As ExploreRequestedHandler
+    Public Event BattleRequested As ExploreRequestedHandler
 
     Private Function ShowConfirm(ByVal strMessage As String, Optional ByVal FLGCancel As Boolean = False, Optional ByVal FLGDrawText As Boolean = False) As Boolean
         Disp.Enabled = False
@@ -78,7 +78,7 @@ Public Class CaveScreen
                 fn.Dispose()
             End Using
         End If
-        FLGServiMSG = True
+        FLGWaiting = True
         cMSG = New Overlays.ConfirmDialog(cMSGBase, ptDialog, szDialog, imgBG, "はい", "いいえ")
         If Not FLGDrawText Then
             cMSG.ShowMessage(strMessage, False, False, 10)
@@ -89,7 +89,7 @@ Public Class CaveScreen
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
-        Loop While FLGServiMSG
+        Loop While FLGWaiting
         Application.DoEvents()
         FLGResult = cMSG.IsAccepted()
         imgBG.Dispose()
@@ -101,7 +101,7 @@ Public Class CaveScreen
         Return FLGResult
     End Function
 
-    Private Function ShowSelect(ByVal strMessage As String, ByVal clList As ArrayList, ByVal strListType As String, ByVal strKey As String, Optional ByVal FLGMulti As Boolean = False, Optional ByVal FLGOption As Boolean = True) As String
+    Private Function ShowSelect(ByVal strMessage As String, ByVal clList As ArrayList, ByVal strListType As String, ByVal strKey As String, Optional ByVal FLGMulti As Boolean = False, Optional ByVal FLGAllowCancel As Boolean = True) As String
         Disp.Enabled = False
         Dim imgBG As Bitmap
         Dim ptDialog As Point
@@ -116,14 +116,14 @@ Public Class CaveScreen
         End Using
         Calc.FillShade(imgBG, ptDialog, szDialog, Color.Black, 50)
         Calc.DrawFrame(imgBG, ptDialog, szDialog, Color.Gold, 1)
-        FLGServiMSG = True
+        FLGWaiting = True
         cMSG = New Overlays.ConfirmDialog(cMSGBase, ptDialog, szDialog, imgBG, "はい", "いいえ")
-        cMSG.ShowMessage(strMessage, clList, strListType, strKey, FLGMulti, FLGOption, 16)
+        cMSG.ShowMessage(strMessage, clList, strListType, strKey, FLGMulti, FLGAllowCancel, 16)
         Application.DoEvents()
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
-        Loop While FLGServiMSG
+        Loop While FLGWaiting
         If cMSG.IsAccepted() Then
             strResult = cMSG.SelectValue()
         Else
@@ -233,10 +233,10 @@ Public Class CaveScreen
         Dim lngEntryID As Integer
         Dim pair As IdLabelPair
         Dim strName As String
-        Dim intV1, intV2, intV3 As Integer
-        Using g As Graphics = Graphics.FromImage(pcMsgBG.Image)
-            With pcMsgBG
-                g.DrawImage(imgMsgBG, 0, 0, New Rectangle(0, 0, .Width, .Height), GraphicsUnit.Pixel)
+        Dim intAttack, intPrice, intWeight As Integer
+        Using g As Graphics = Graphics.FromImage(pbMemberDetail.Image)
+            With pbMemberDetail
+                g.DrawImage(imgMemberDetailBG, 0, 0, New Rectangle(0, 0, .Width, .Height), GraphicsUnit.Pixel)
                 Calc.DrawFrame(g, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
                 If lngMemberID > 0 Then
                     stat = GameData.Progress.GetSailor(lngMemberID)
@@ -269,7 +269,7 @@ Public Class CaveScreen
                             strName = ""
                             lngEntryID = GameData.Player.FindEquippedEntryId(lngMemberID, CType(intSlot, PartyRoster.ResourceKind))
                             If lngEntryID > 0 Then
-                                GameData.Player.ReadEntryStats(lngEntryID, strName, intV1, intV2, intV3)
+                                GameData.Player.ReadEntryStats(lngEntryID, strName, intAttack, intPrice, intWeight)
                                 strValue(8 + intSlot) = strName
                             End If
                         Else
@@ -293,7 +293,7 @@ Public Class CaveScreen
                 End If
             End With
         End Using
-        pcMsgBG.Refresh()
+        pbMemberDetail.Refresh()
         fn.Dispose()
     End Sub
 
@@ -303,7 +303,7 @@ Public Class CaveScreen
         Select Case kind
             Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                 Dim FLGIdentified As Boolean = False
-                Dim ship As ShipRecord
+                Dim cfgItem As ShipRecord
                 For Each item As Combatant In clHavingItems
                     With item
                         If .Serial = lngSerial Then
@@ -313,11 +313,11 @@ Public Class CaveScreen
                     End With
                 Next
                 If FLGIdentified Then
-                    ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
+                    cfgItem = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
                     For Each effect As CounterTrio In clItemEffects
                         With effect
                             If .ItemSerial = lngSerial Then
-                                strText = strText & "[" & GetAffixName(ship.Category, .Kind) & "]"
+                                strText = strText & "[" & GetAffixName(cfgItem.Category, .Kind) & "]"
                             End If
                         End With
                     Next
@@ -465,7 +465,7 @@ Public Class CaveScreen
             End Select
         Next
         Dim intBonus As Integer
-        Dim ship As ShipRecord
+        Dim cfgItem As ShipRecord
         For Each item As Combatant In clHavingItems
             With item
                 If .IsTaken Then
@@ -473,9 +473,9 @@ Public Class CaveScreen
                         Case TimeSlot.SlotCategory.SecretBook, TimeSlot.SlotCategory.DiskStone
                             lngLoad += .Weight
                         Case Else
-                            ship = GameData.Index.GetItem(.ItemId)
-                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Weight)
-                            lngLoad += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Weight, intBonus)
+                            cfgItem = GameData.Index.GetItem(.ItemId)
+                            intBonus = GetAffixBonus(.Serial, cfgItem.Category, EquipmentManager.StatKind.Weight)
+                            lngLoad += GameData.Player.ComputeStatValue(cfgItem, EquipmentManager.StatKind.Weight, intBonus)
                     End Select
                 End If
             End With
@@ -601,17 +601,17 @@ Public Class CaveScreen
     End Sub
 
     Private Sub DrawLoad()
-        Using g As Graphics = Graphics.FromImage(pbLift.Image)
+        Using g As Graphics = Graphics.FromImage(pbLoad.Image)
             Dim fn As New Font("MS UI Gothic", 14)
-            g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(pbLift.Left, pbLift.Top, pbLift.Width, pbLift.Height), GraphicsUnit.Pixel)
-            Calc.DrawFrame(g, pbLift.Width, pbLift.Height, 1, Color.White)
+            g.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(pbLoad.Left, pbLoad.Top, pbLoad.Width, pbLoad.Height), GraphicsUnit.Pixel)
+            Calc.DrawFrame(g, pbLoad.Width, pbLoad.Height, 1, Color.White)
             g.DrawImage(GameData.Images.GetImage("荷物"), 0, 0, New Rectangle(0, 0, 24, 24), GraphicsUnit.Pixel)
             Calc.DrawText(g, CStr(GetLoad()), fn, New Rectangle(30, 0, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Calc.DrawText(g, "/", fn, New Rectangle(80, 0, 10, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             Calc.DrawText(g, CStr(GetCapacity()), fn, New Rectangle(90, 0, 50, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             fn.Dispose()
         End Using
-        pbLift.Refresh()
+        pbLoad.Refresh()
     End Sub
 
     Private Sub DrawDiskCount()
@@ -707,7 +707,7 @@ Public Class CaveScreen
                     rw = New Row(3)
                     rw.SetCell(0, CStr(0))
                     rw.SetCell(1, GetCaveItemName(.Serial))
-                    If GameData.Master.IsDiskStoneIdentified(arrCave.Id, .ItemId) Then
+                    If GameData.Master.IsDiskStoneIdentified(cfgCave.Id, .ItemId) Then
                         rw.SetCell(2, GameData.Master.GetDiskStoneEffectText(.ItemId))
                     Else
                         rw.SetCell(2, "")
@@ -723,7 +723,7 @@ Public Class CaveScreen
 
     Private Function GetCaveItemName(ByVal lngSerial As Integer) As String
         Dim strResult As String = ""
-        Dim ship As ShipRecord
+        Dim cfgItem As ShipRecord
         Dim item As Combatant
         Dim strName As String
         Dim rec As ShortRecord
@@ -734,8 +734,8 @@ Public Class CaveScreen
                 strName = ""
                 Select Case .Kind
                     Case TimeSlot.SlotCategory.DiskStone
-                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .ItemId) Then
-                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, .ItemId))
+                        If Not GameData.Master.IsDiskStoneIdentified(cfgCave.Id, .ItemId) Then
+                            rec = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(cfgCave.Id, .ItemId))
                             strName = rec.Text & "円盤石"
                         Else
                             stone = GameData.Index.GetDiskStoneEffect(.ItemId)
@@ -744,8 +744,8 @@ Public Class CaveScreen
                     Case TimeSlot.SlotCategory.SecretBook
                         strName = "秘技書"
                     Case Else
-                        ship = GameData.Index.GetItem(.ItemId)
-                        strName = ship.Name
+                        cfgItem = GameData.Index.GetItem(.ItemId)
+                        strName = cfgItem.Name
                 End Select
                 strResult = strName
             End With
@@ -760,7 +760,7 @@ Public Class CaveScreen
             Dim intBonus As Integer
             Dim rwOther As Row
             Dim rwEquip As Row
-            Dim ship As ShipRecord
+            Dim cfgItem As ShipRecord
             With item
                 If .IsTaken AndAlso .Serial <> lngExcept Then
                     Select Case .Kind
@@ -776,18 +776,18 @@ Public Class CaveScreen
                             clList.Add(rwOther)
                             rwOther = Nothing
                         Case Else
-                            ship = GameData.Index.GetItem(.ItemId)
+                            cfgItem = GameData.Index.GetItem(.ItemId)
                             rwEquip = New Row(6)
                             rwEquip.SetCell(0, CStr(0))
                             rwEquip.SetCell(1, GetCaveItemName(.Serial))
-                            rwEquip.SetCell(2, cCave.GetItemName(.Kind, ship.Category))
+                            rwEquip.SetCell(2, cCave.GetItemName(.Kind, cfgItem.Category))
                             If Not .IsIdentified Then
                                 rwEquip.SetCell(3, "")
                             Else
                                 rwEquip.SetCell(3, GetAffixText(.Serial))
                             End If
-                            intBonus = GetAffixBonus(.Serial, ship.Category, EquipmentManager.StatKind.Weight)
-                            rwEquip.SetCell(4, CStr(GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Weight, intBonus)))
+                            intBonus = GetAffixBonus(.Serial, cfgItem.Category, EquipmentManager.StatKind.Weight)
+                            rwEquip.SetCell(4, CStr(GameData.Player.ComputeStatValue(cfgItem, EquipmentManager.StatKind.Weight, intBonus)))
                             rwEquip.SetCell(5, .GetStatusText())
                             rwEquip.SetCell(6, CStr(.Serial))
                             clList.Add(rwEquip)
@@ -860,40 +860,40 @@ Public Class CaveScreen
     End Function
 
     Private Sub RollItem(ByVal kind As TimeSlot.SlotCategory, ByRef lngItemID As Integer, ByRef intEnergy As Integer)
-        Dim ship As ShipRecord
+        Dim cfgItem As ShipRecord
         Select Case kind
             Case TimeSlot.SlotCategory.Armor
-                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetItem(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(cfgCave.Rank, kind)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 18)
             Case TimeSlot.SlotCategory.DiskStone
                 intEnergy = 5
                 lngItemID = Calc.RandomBetween(1, 29)
             Case TimeSlot.SlotCategory.Helmet
-                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetItem(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(cfgCave.Rank, kind)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(4, 17)
             Case TimeSlot.SlotCategory.Shield
-                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetItem(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(cfgCave.Rank, kind)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(8, 14)
             Case TimeSlot.SlotCategory.SecretBook
                 intEnergy = 1
             Case TimeSlot.SlotCategory.Weapon
-                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetItem(lngItemID)
+                lngItemID = GameData.Player.PickMatchingId(cfgCave.Rank, kind)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intEnergy = Calc.RandomBetween(6, 15)
             Case TimeSlot.SlotCategory.KeyItem
-                ship = GameData.Index.GetItem(lngItemID)
-                intEnergy = ship.Weight
+                cfgItem = GameData.Index.GetItem(lngItemID)
+                intEnergy = cfgItem.Weight
             Case TimeSlot.SlotCategory.Treasure
-                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetItem(lngItemID)
-                intEnergy = ship.Weight
+                lngItemID = GameData.Player.PickMatchingId(cfgCave.Rank, kind)
+                cfgItem = GameData.Index.GetItem(lngItemID)
+                intEnergy = cfgItem.Weight
             Case TimeSlot.SlotCategory.Material
-                lngItemID = GameData.Player.PickMatchingId(arrCave.Rank, kind)
-                ship = GameData.Index.GetItem(lngItemID)
-                intEnergy = ship.Weight
+                lngItemID = GameData.Player.PickMatchingId(cfgCave.Rank, kind)
+                cfgItem = GameData.Index.GetItem(lngItemID)
+                intEnergy = cfgItem.Weight
         End Select
     End Sub
 
@@ -904,21 +904,21 @@ Public Class CaveScreen
         Dim intCount As Integer
         Dim intAffix As Integer
         Dim intGood() As Integer
-        Dim ship As ShipRecord
+        Dim cfgItem As ShipRecord
         Dim intElement As Integer
         Dim intRoll As Integer
         Select Case kind
             Case TimeSlot.SlotCategory.Weapon
                 intGood = New Integer() {1, 3, 4, 7, 9}
                 intBad = New Integer() {2, 5, 6, 8}
-                ship = GameData.Index.GetItem(lngItemID)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.SlotCount
+                    intCount = cfgItem.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.SlotCount)
+                    intCount = Calc.RandomBetween(1, cfgItem.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -942,14 +942,14 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Armor
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
-                ship = GameData.Index.GetItem(lngItemID)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.SlotCount
+                    intCount = cfgItem.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.SlotCount)
+                    intCount = Calc.RandomBetween(1, cfgItem.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -982,14 +982,14 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Helmet
                 intGood = New Integer() {1, 4, 5}
                 intBad = New Integer() {2, 3, 6}
-                ship = GameData.Index.GetItem(lngItemID)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.SlotCount
+                    intCount = cfgItem.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.SlotCount)
+                    intCount = Calc.RandomBetween(1, cfgItem.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -1013,14 +1013,14 @@ Public Class CaveScreen
             Case TimeSlot.SlotCategory.Shield
                 intGood = New Integer() {2, 3, 5}
                 intBad = New Integer() {1, 4, 6}
-                ship = GameData.Index.GetItem(lngItemID)
+                cfgItem = GameData.Index.GetItem(lngItemID)
                 intRoll = Calc.RandomBetween(1, 100)
                 If intRoll <= 10 Then
                     intCount = 0
                 ElseIf intRoll <= 35 Then
-                    intCount = ship.SlotCount
+                    intCount = cfgItem.SlotCount
                 Else
-                    intCount = Calc.RandomBetween(1, ship.SlotCount)
+                    intCount = Calc.RandomBetween(1, cfgItem.SlotCount)
                 End If
                 If intCount > 0 Then
                     For IDX As Integer = 1 To intCount
@@ -1080,8 +1080,8 @@ Public Class CaveScreen
                         kind = TimeSlot.SlotCategory.DiskStone
                 End Select
             ElseIf mode = TimeSlot.SlotMode.宝箱 Then
-                If IDX = 0 AndAlso GameData.Text.HasTargetInArea(arrCave.Id) Then
-                    lngKeyItem = GameData.Text.GetTargetItemInArea(arrCave.Id)
+                If IDX = 0 AndAlso GameData.Text.HasTargetInArea(cfgCave.Id) Then
+                    lngKeyItem = GameData.Text.GetTargetItemInArea(cfgCave.Id)
                     If lngKeyItem > 0 AndAlso Not GameData.Player.HasItemEntry(lngKeyItem) Then
                         kind = TimeSlot.SlotCategory.KeyItem
                         lngItemID = lngKeyItem
@@ -1128,7 +1128,7 @@ Public Class CaveScreen
         Dim intMonster() As Integer
         Dim intUsed() As Integer
         Dim mon As Unit
-        Dim intGroups As Integer = Calc.RandomBetween(arrCave.Width \ 2, arrCave.Width)
+        Dim intGroups As Integer = Calc.RandomBetween(cfgCave.Width \ 2, cfgCave.Width)
         Dim intSerial As Integer
         Dim intCount As Integer = 0
         Dim clMonsterList As Collection = GameData.Index.GetCaveMonsters()
@@ -1139,7 +1139,7 @@ Public Class CaveScreen
         Dim lngMonsterID As Integer
         For Each rec As WideRecord In clMonsterList
             With rec
-                If .Rank = arrCave.Rank Then
+                If .Rank = cfgCave.Rank Then
                     intCount += 1
                 End If
             End With
@@ -1149,7 +1149,7 @@ Public Class CaveScreen
         intSerial = 0
         For Each rec As WideRecord In clMonsterList
             With rec
-                If .Rank = arrCave.Rank Then
+                If .Rank = cfgCave.Rank Then
                     intMonster(intSerial) = .Id
                     intSerial += 1
                 End If
@@ -1160,7 +1160,7 @@ Public Class CaveScreen
         For intGroup As Integer = 1 To intGroups
             intPattern = Calc.Shuffle(Calc.Sequence(0, 5), Calc.RandomBetween(1, 10000000))
             intLast = Calc.RandomBetween(0, 5)
-            If arrCave.Rank = 5 Then
+            If cfgCave.Rank = 5 Then
                 intLast = Calc.RandomBetween(0, 3)
             End If
             For IDX As Integer = 0 To intUsed.Length - 1
@@ -1171,7 +1171,7 @@ Public Class CaveScreen
                 lngMonsterID = intMonster(intPick)
                 intPos = intPattern(IDX)
                 intUsed(intPick) += 1
-                If arrCave.Rank = 5 AndAlso intLast = 0 Then
+                If cfgCave.Rank = 5 AndAlso intLast = 0 Then
                     lngMonsterID = Calc.RandomBetween(8, 10)
                     intPos = 1
                 End If
@@ -1235,8 +1235,8 @@ Public Class CaveScreen
                 If .Serial = lngSerial Then
                     .MarkIdentified()
                     If .Kind = TimeSlot.SlotCategory.DiskStone Then
-                        If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, .ItemId) Then
-                            GameData.Master.IdentifyDiskStone(arrCave.Id, .ItemId)
+                        If Not GameData.Master.IsDiskStoneIdentified(cfgCave.Id, .ItemId) Then
+                            GameData.Master.IdentifyDiskStone(cfgCave.Id, .ItemId)
                         End If
                     End If
                     Exit For
@@ -1311,10 +1311,10 @@ Public Class CaveScreen
     Public Sub EnableInput()
         Disp.Enabled = True
         Disp.BringToFront()
-        FLGServiMSG = False
+        FLGWaiting = False
     End Sub
 
-    Private Sub cCave_MonsterDefeated(ByVal intGroup As Integer, ByVal FLGNoGameOver As Boolean, ByVal FLGRetreat As Boolean) Handles cCave.MonsterDefeated
+    Private Sub cCave_MonsterDefeated(ByVal intGroup As Integer, ByVal FLGNoGameOver As Boolean, ByVal FLGAsleep As Boolean) Handles cCave.MonsterDefeated
         Dim intDefeated As Integer
         Dim clMonster As New Collection
         Dim FLGFound As Boolean
@@ -1349,12 +1349,12 @@ Public Class CaveScreen
         End If
 
         Disp.Enabled = False
-        FLGServiMSG = True
-        RaiseEvent ExploreRequested(clMember, clMonster, FLGRetreat)
+        FLGWaiting = True
+        RaiseEvent BattleRequested(clMember, clMonster, FLGAsleep)
         Do
             Application.DoEvents()
             System.Threading.Thread.Sleep(10)
-        Loop While FLGServiMSG
+        Loop While FLGWaiting
 
         GameData.Books.Play("探検")
         For IDX As Integer = 0 To 5
@@ -1371,7 +1371,7 @@ Public Class CaveScreen
                 End With
             Next
             If intDefeated > 0 Then
-                Select Case arrCave.Rank
+                Select Case cfgCave.Rank
                     Case 1
                         intDefeated = intDefeated * 1
                     Case 2
@@ -1424,7 +1424,7 @@ Public Class CaveScreen
         Dim FLGEquip As Boolean
         Dim strName As String = ""
         Dim FLGSkill As Boolean
-        Dim ship As ShipRecord
+        Dim cfgItem As ShipRecord
         FLGEquip = False
         Select Case kind
             Case TimeSlot.SlotCategory.Medicine, TimeSlot.SlotCategory.Meat, TimeSlot.SlotCategory.Fruit, TimeSlot.SlotCategory.Herb
@@ -1476,8 +1476,8 @@ Public Class CaveScreen
                             Case TimeSlot.SlotCategory.DiskStone, TimeSlot.SlotCategory.Material
                                 FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 35)
                             Case TimeSlot.SlotCategory.Weapon
-                                ship = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
-                                Select Case ship.Category
+                                cfgItem = GameData.Index.GetItem(GetItemValue(lngSerial, Combatant.CombatValue.ItemId))
+                                Select Case cfgItem.Category
                                     Case 3, 4
                                         FLGSkill = GameData.Progress.HasLearnedSkill(.CrewId, 37)
                                     Case 1, 2
@@ -1512,20 +1512,20 @@ Public Class CaveScreen
         Disp.Enabled = False
         Dim lngGold As Integer
         Dim intBooks As Integer = 0
-        Dim ship As ShipRecord
+        Dim cfgItem As ShipRecord
         lngGold = 0
         For Each item As Combatant In clHavingItems
             With item
                 If .IsTaken AndAlso .Kind <> TimeSlot.SlotCategory.DiskStone Then
                     Select Case .Kind
                         Case TimeSlot.SlotCategory.Treasure
-                            ship = GameData.Index.GetItem(.ItemId)
+                            cfgItem = GameData.Index.GetItem(.ItemId)
                             If .IsCursed Then
-                                lngGold = CInt(lngGold + ship.BasePrice * 0.75)
+                                lngGold = CInt(lngGold + cfgItem.BasePrice * 0.75)
                             ElseIf .IsBroken Then
-                                lngGold = CInt(lngGold + ship.BasePrice * 0.5)
+                                lngGold = CInt(lngGold + cfgItem.BasePrice * 0.5)
                             Else
-                                lngGold += ship.BasePrice
+                                lngGold += cfgItem.BasePrice
                             End If
                         Case TimeSlot.SlotCategory.SecretBook
                             If Not .IsBroken AndAlso Not .IsCursed Then
@@ -1545,15 +1545,15 @@ Public Class CaveScreen
         Me.ShowConfirm("洞窟から脱出しました" & vbCrLf & vbCrLf & "秘技書" & CStr(intBooks) & "冊入手" & vbCrLf & vbCrLf & "売却アイテム" & CStr(lngGold) & "エニス", False, False)
         GameData.Text.AddMoney(lngGold)
         GameData.Player.AddSecretBooks(intBooks)
-        RaiseEvent CaveCleared(arrCave.Id, clItem, clEffect)
+        RaiseEvent CaveCleared(cfgCave.Id, clItem, clEffect)
     End Sub
 
-    Private Sub cCave_EncounterStarted() Handles cCave.EncounterStarted
+    Private Sub cCave_StairsUsed() Handles cCave.StairsUsed
         EscapeCave()
     End Sub
 
     Private Sub cCave_ActionStarted() Handles cCave.ActionStarted
-        FLGInStopping = True
+        FLGBusy = True
         Disp.Enabled = False
         RaiseEvent BusyStarted()
     End Sub
@@ -1572,7 +1572,7 @@ Public Class CaveScreen
         End If
     End Sub
 
-    Private Sub cCave_TrapTriggered(ByVal intX As Integer, ByVal intY As Integer, ByVal trap As DungeonMap.TrapKind, ByVal FLGCareful As Boolean) Handles cCave.TrapTriggered
+    Private Sub cCave_TrapTriggered(ByVal intRow As Integer, ByVal intCol As Integer, ByVal trap As DungeonMap.TrapKind, ByVal FLGCareful As Boolean) Handles cCave.TrapTriggered
         Dim strComment As String
         Dim FLGShowCell As Boolean = False
         Dim strMessage As String = ""
@@ -1751,11 +1751,11 @@ Public Class CaveScreen
                     FLGShowCell = True
             End Select
         End If
-        cCave.ShowCellResult(intX, intY, FLGShowCell, "", strComment)
+        cCave.ShowCellResult(intRow, intCol, FLGShowCell, "", strComment)
     End Sub
 
     Private Sub cCave_ActionFinished() Handles cCave.ActionFinished
-        FLGInStopping = False
+        FLGBusy = False
         Disp.Enabled = True
         RaiseEvent BusyEnded()
     End Sub
@@ -1764,7 +1764,7 @@ Public Class CaveScreen
         Disp.Enabled = False
         cCave.ShowMessageAndRefresh("全滅しました")
         ShowConfirm("", False, False)
-        RaiseEvent PartyWiped(arrCave.Id)
+        RaiseEvent PartyWiped(cfgCave.Id)
     End Sub
 
     Public Sub LoadCave(ByVal clPartyMember As Collection, ByVal CaveID As Integer, ByVal clInput As Row)
@@ -1776,14 +1776,14 @@ Public Class CaveScreen
 
         GameData.Books.Play("探検")
 
-        arrCave = GameData.Index.GetCave(CaveID)
+        cfgCave = GameData.Index.GetCave(CaveID)
 
-        lngDisplayX = arrCave.Width
-        lngDisplayY = arrCave.Height
+        lngFloorRows = cfgCave.Width
+        lngFloorCols = cfgCave.Height
         clMember = clPartyMember
 
         With cCave
-            .LoadFloor(lngDisplayX, lngDisplayY, MakeMonsters(), MakeItemList(TimeSlot.SlotMode.宝箱, lngDisplayX), MakeItemList(TimeSlot.SlotMode.アイテム, lngDisplayX))
+            .LoadFloor(lngFloorRows, lngFloorCols, MakeMonsters(), MakeItemList(TimeSlot.SlotMode.宝箱, lngFloorRows), MakeItemList(TimeSlot.SlotMode.アイテム, lngFloorRows))
         End With
 
         For IDX As Integer = 0 To 5
@@ -1824,13 +1824,13 @@ Public Class CaveScreen
 
         cCave = New DungeonMap(Disp)
 
-        Dim asp(5) As Bitmap
+        Dim imgMember(5) As Bitmap
         For IDX As Integer = 0 To 5
             pbMember(IDX) = New PictureBox
-            asp(IDX) = New Bitmap(180, 60)
-            asp(IDX).SetResolution(96.012F, 96.012F)
-            Using gspsp As Graphics = Graphics.FromImage(asp(IDX))
-                gspsp.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (IDX \ 3), 60 * (IDX Mod 3), 180, 60), GraphicsUnit.Pixel)
+            imgMember(IDX) = New Bitmap(180, 60)
+            imgMember(IDX).SetResolution(96.012F, 96.012F)
+            Using gMember As Graphics = Graphics.FromImage(imgMember(IDX))
+                gMember.DrawImage(GameData.Images.GetImage("洞窟全景"), 0, 0, New Rectangle(lngMenuLeft + 180 - 180 * (IDX \ 3), 60 * (IDX Mod 3), 180, 60), GraphicsUnit.Pixel)
             End Using
 
             With pbMember(IDX)
@@ -1839,7 +1839,7 @@ Public Class CaveScreen
                 .Visible = True
                 .Enabled = True
                 .AllowDrop = True
-                .Image = asp(IDX)
+                .Image = imgMember(IDX)
                 .Tag = IDX
                 AddHandler .DragDrop, AddressOf pbMember_DragDrop
                 AddHandler .DragOver, AddressOf pbMember_DragOver
@@ -1851,16 +1851,16 @@ Public Class CaveScreen
             Disp.Controls.Add(pbMember(IDX))
         Next
 
-        Dim aspsp(3) As Bitmap
+        Dim imgFood(3) As Bitmap
         For IDX As Integer = 0 To 3
-            aspsp(IDX) = New Bitmap(80, 80)
-            aspsp(IDX).SetResolution(96.012F, 96.012F)
+            imgFood(IDX) = New Bitmap(80, 80)
+            imgFood(IDX).SetResolution(96.012F, 96.012F)
             pbItems(IDX) = New PictureBox
 
             With pbItems(IDX)
                 .Location = New Point(lngMenuLeft + IDX * 85, 200)
                 .Size = New Size(80, 80)
-                .Image = aspsp(IDX)
+                .Image = imgFood(IDX)
                 .Tag = IDX
                 .AllowDrop = True
                 AddHandler .GiveFeedback, AddressOf pbItems_GiveFeedback
@@ -1871,25 +1871,25 @@ Public Class CaveScreen
             ca食料(IDX) = New Counter("王国見聞録", 0)
         Next
 
-        pbLift = New PictureBox
-        Dim sp As New Bitmap(160, 40)
-        sp.SetResolution(96.012F, 96.012F)
+        pbLoad = New PictureBox
+        Dim imgLoad As New Bitmap(160, 40)
+        imgLoad.SetResolution(96.012F, 96.012F)
 
-        With pbLift
+        With pbLoad
             .Location = New Point(lngMenuLeft + 20, 300)
             .Size = New Size(160, 40)
-            .Image = sp
+            .Image = imgLoad
         End With
-        Disp.Controls.Add(pbLift)
+        Disp.Controls.Add(pbLoad)
 
         pbDisk = New PictureBox
-        Dim spDisk As New Bitmap(80, 40)
+        Dim imgDisk As New Bitmap(80, 40)
 
         With pbDisk
             .Location = New Point(lngMenuLeft + 200, 300)
-            .Size = New Size(spDisk.Width, spDisk.Height)
+            .Size = New Size(imgDisk.Width, imgDisk.Height)
             .BorderStyle = Windows.Forms.BorderStyle.None
-            .Image = spDisk
+            .Image = imgDisk
         End With
         Disp.Controls.Add(pbDisk)
 
@@ -1898,7 +1898,7 @@ Public Class CaveScreen
 
         caWeakTurns = New Counter("王国見聞録", 0)
 
-        Dim asg() As String = { _
+        Dim strTrapCheck() As String = { _
                             "念入りにチェック" _
                             , "慎重にチェック" _
                             , "適度なチェック" _
@@ -1909,7 +1909,7 @@ Public Class CaveScreen
             With cCHK_Trap(IDX)
                 .FontSize = 14
                 .TextColor = Color.White
-                .SetCheck(Disp.Image, GameData.Images.GetImage("check"), asg(IDX), False, True)
+                .SetCheck(Disp.Image, GameData.Images.GetImage("check"), strTrapCheck(IDX), False, True)
                 .BackAlpha = 50
                 .FillColor = Color.Black
                 .Visible = True
@@ -1921,28 +1921,28 @@ Public Class CaveScreen
 
         cCHK_Trap(2).Checked = True
 
-        Using gpspBG As Graphics = Graphics.FromImage(Disp.Image)
+        Using gLabel As Graphics = Graphics.FromImage(Disp.Image)
             Dim fn As New Font("MS UI Gothic", 14)
-            Calc.DrawText(gpspBG, "罠チェック", fn, New RectangleF(lngMenuLeft, 350, 200, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(gLabel, "罠チェック", fn, New RectangleF(lngMenuLeft, 350, 200, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             fn.Dispose()
         End Using
 
-        Dim itemMsgBG As New Bitmap(250, 260)
+        Dim imgMemberDetail As New Bitmap(250, 260)
 
-        pcMsgBG = New PictureBox
-        With pcMsgBG
+        pbMemberDetail = New PictureBox
+        With pbMemberDetail
             .Location = New Point(850, 350)
-            .Size = New Size(itemMsgBG.Width, itemMsgBG.Height)
-            .Image = itemMsgBG
+            .Size = New Size(imgMemberDetail.Width, imgMemberDetail.Height)
+            .Image = imgMemberDetail
             .Visible = False
         End With
-        Disp.Controls.Add(pcMsgBG)
+        Disp.Controls.Add(pbMemberDetail)
 
-        imgMsgBG = New Bitmap(itemMsgBG.Width, itemMsgBG.Height)
+        imgMemberDetailBG = New Bitmap(imgMemberDetail.Width, imgMemberDetail.Height)
         Dim imgMsgBGBackup As Bitmap = Overlays.CaptureImage(Disp)
-        Using gMG As Graphics = Graphics.FromImage(imgMsgBG)
-            gMG.DrawImage(imgMsgBGBackup, 0, 0, New Rectangle(pcMsgBG.Left, pcMsgBG.Top, imgMsgBG.Width, imgMsgBG.Height), GraphicsUnit.Pixel)
-            Calc.FillShade(gMG, New Point(0, 0), imgMsgBG.Size, Color.Black, 50)
+        Using gMG As Graphics = Graphics.FromImage(imgMemberDetailBG)
+            gMG.DrawImage(imgMsgBGBackup, 0, 0, New Rectangle(pbMemberDetail.Left, pbMemberDetail.Top, imgMemberDetailBG.Width, imgMemberDetailBG.Height), GraphicsUnit.Pixel)
+            Calc.FillShade(gMG, New Point(0, 0), imgMemberDetailBG.Size, Color.Black, 50)
         End Using
         imgMsgBGBackup.Dispose()
     End Sub
@@ -1961,7 +1961,7 @@ Public Class CaveScreen
     Private Sub pbItems_GiveFeedback(ByVal sender As Object, ByVal e As System.Windows.Forms.GiveFeedbackEventArgs)
         e.UseDefaultCursors = False
         Dim cCursor As Cursor
-        Dim strFood As String = GetFoodName(CType(lngDropItemNo + 1, FoodKind))
+        Dim strFood As String = GetFoodName(CType(lngDragFoodIndex + 1, FoodKind))
         Dim csIcon As Icon
         If e.Effect = DragDropEffects.Copy Then
             csIcon = Me.MakeIcon(GameData.Images.GetImage(strFood), 0, True)
@@ -1979,13 +1979,13 @@ Public Class CaveScreen
     End Sub
 
     Private Sub pbItems_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
-        If FLGInStopping = True Then Exit Sub
-        lngDropItemNo = CInt(CType(sender, PictureBox).Tag)
+        If FLGBusy = True Then Exit Sub
+        lngDragFoodIndex = CInt(CType(sender, PictureBox).Tag)
 
-        If ca食料(lngDropItemNo).GetValue() > 0 Then
+        If ca食料(lngDragFoodIndex).GetValue() > 0 Then
             Dim cCursor As Cursor
-            Dim result As System.Windows.Forms.DragDropEffects = pbItems(lngDropItemNo).DoDragDrop("食料:" & CStr(lngDropItemNo + 1), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
-            Dim strFood As String = GetFoodName(CType(lngDropItemNo + 1, FoodKind))
+            Dim result As System.Windows.Forms.DragDropEffects = pbItems(lngDragFoodIndex).DoDragDrop("食料:" & CStr(lngDragFoodIndex + 1), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
+            Dim strFood As String = GetFoodName(CType(lngDragFoodIndex + 1, FoodKind))
             Dim csIcon As Icon = Me.MakeIcon(GameData.Images.GetImage(strFood), 2, True)
             cCursor = New Cursor(csIcon.Handle)
 
@@ -1998,7 +1998,7 @@ Public Class CaveScreen
         e.UseDefaultCursors = False
         Dim cCursor As Cursor
         Dim csIcon As Icon
-        Dim strImage As String = "縮小" & GameData.Progress.GetImageKey(lngDropMemberID)
+        Dim strImage As String = "縮小" & GameData.Progress.GetImageKey(lngDragMemberID)
         If e.Effect = DragDropEffects.Copy Then
             csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 0, True)
         ElseIf e.Effect = DragDropEffects.Move Then
@@ -2015,7 +2015,7 @@ Public Class CaveScreen
     End Sub
 
     Private Sub pbMember_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs)
-        If FLGInStopping = True Then Exit Sub
+        If FLGBusy = True Then Exit Sub
         Dim intSlot As Integer = CInt(CType(sender, PictureBox).Tag)
         Dim lngID As Integer = 0
         For Each member As Colony In clMember
@@ -2029,37 +2029,37 @@ Public Class CaveScreen
 
         If lngID > 0 Then
             ShowMemberDetail(lngID)
-            pcMsgBG.Visible = True
-            pcMsgBG.BringToFront()
+            pbMemberDetail.Visible = True
+            pbMemberDetail.BringToFront()
         Else
-            pcMsgBG.Visible = False
+            pbMemberDetail.Visible = False
         End If
     End Sub
 
     Private Sub pbMember_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs)
-        pcMsgBG.Visible = False
+        pbMemberDetail.Visible = False
     End Sub
 
     Private Sub pbMember_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
-        If FLGInStopping = True Then Exit Sub
-        lngDropMember = CInt(CType(sender, PictureBox).Tag)
+        If FLGBusy = True Then Exit Sub
+        lngDragMemberSlot = CInt(CType(sender, PictureBox).Tag)
         Dim cCursor As Cursor
         Dim result As System.Windows.Forms.DragDropEffects
         Dim csIcon As Icon
         Dim strImage As String
-        lngDropMemberID = 0
+        lngDragMemberID = 0
         For Each member As Colony In clMember
             With member
-                If .Position = lngDropMember Then
-                    lngDropMemberID = .CrewId
+                If .Position = lngDragMemberSlot Then
+                    lngDragMemberID = .CrewId
                     Exit For
                 End If
             End With
         Next
 
-        If lngDropMemberID > 0 Then
-            result = pbMember(lngDropMember).DoDragDrop("メンバー:" & CStr(lngDropMemberID), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
-            strImage = "縮小" & GameData.Progress.GetImageKey(lngDropMemberID)
+        If lngDragMemberID > 0 Then
+            result = pbMember(lngDragMemberSlot).DoDragDrop("メンバー:" & CStr(lngDragMemberID), DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
+            strImage = "縮小" & GameData.Progress.GetImageKey(lngDragMemberID)
             csIcon = Me.MakeIcon(GameData.Images.GetImage(strImage), 2, True)
             cCursor = New Cursor(csIcon.Handle)
 
@@ -2069,26 +2069,26 @@ Public Class CaveScreen
     End Sub
 
     Private Sub pbMember_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
-        If FLGInStopping = True Then Exit Sub
+        If FLGBusy = True Then Exit Sub
         Dim lngDropTo As String = CStr(CInt(CType(sender, PictureBox).Tag))
         If e.Data.GetDataPresent(GetType(String)) Then
             Dim strDroped As String = CStr(e.Data.GetData(GetType(String)))
             Dim itDroped() As String
-            Dim lngPack As FoodKind
+            Dim food As FoodKind
             Dim lngID As Integer
 
             '食料ドラッグからの場合
             If strDroped.StartsWith("食料:") Then
                 itDroped = strDroped.Split(":"c)
-                lngPack = CType(CInt(itDroped(1)), FoodKind)
+                food = CType(CInt(itDroped(1)), FoodKind)
 
                 For Each member As Colony In clMember
                     With member
                         If .Position = lngDropTo Then
-                            .Eat(lngPack)
-                            ca食料(CInt(lngPack) - 1).Subtract(1)
+                            .Eat(food)
+                            ca食料(CInt(food) - 1).Subtract(1)
                             DrawMember(.Position)
-                            DrawFood(lngPack)
+                            DrawFood(food)
                             DrawLoad()
                             Exit For
                         End If
@@ -2100,7 +2100,7 @@ Public Class CaveScreen
                     With member
                         If .Position = lngDropTo Then
                             lngID = .Position
-                            .Position = lngDropMember
+                            .Position = lngDragMemberSlot
                             Exit For
                         End If
                     End With
@@ -2109,7 +2109,7 @@ Public Class CaveScreen
                 If lngID >= 0 Then
                     For Each member As Colony In clMember
                         With member
-                            If .CrewId = lngDropMemberID Then
+                            If .CrewId = lngDragMemberID Then
                                 .Position = lngID
                                 Exit For
                             End If
@@ -2119,7 +2119,7 @@ Public Class CaveScreen
                     lngID = CInt(lngDropTo)
                     For Each member As Colony In clMember
                         With member
-                            If .CrewId = lngDropMemberID Then
+                            If .CrewId = lngDragMemberID Then
                                 .Position = lngID
                                 Exit For
                             End If
@@ -2127,13 +2127,13 @@ Public Class CaveScreen
                     Next
                 End If
                 DrawMember(lngID)
-                DrawMember(lngDropMember)
+                DrawMember(lngDragMemberSlot)
             End If
         End If
     End Sub
 
     Private Sub pbMember_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
-        If FLGInStopping = True Then Exit Sub
+        If FLGBusy = True Then Exit Sub
         Dim lngDropTo As Integer = CInt(CType(sender, PictureBox).Tag)
 
         If e.Data.GetDataPresent(GetType(String)) Then
@@ -2143,23 +2143,23 @@ Public Class CaveScreen
             If strDroped.StartsWith("食料:") Then
                 For Each member As Colony In clMember
                     Dim itDroped() As String
-                    Dim lngPack As FoodKind
+                    Dim food As FoodKind
                     With member
                         If .Position = lngDropTo Then
                             ShowMemberDetail(.CrewId)
-                            pcMsgBG.Visible = True
-                            pcMsgBG.BringToFront()
+                            pbMemberDetail.Visible = True
+                            pbMemberDetail.BringToFront()
                             If .Health > 0 Then
                                 itDroped = strDroped.Split(":"c)
-                                lngPack = CType(CInt(itDroped(1)), FoodKind)
+                                food = CType(CInt(itDroped(1)), FoodKind)
                                 If .DietTrait = PartyRoster.Trait.Vegetarian Then
-                                    If lngPack = FoodKind.Meat Then
+                                    If food = FoodKind.Meat Then
                                         e.Effect = DragDropEffects.None
                                     Else
                                         e.Effect = DragDropEffects.Move
                                     End If
                                 ElseIf .DietTrait = PartyRoster.Trait.Carnivore Then
-                                    Select Case lngPack
+                                    Select Case food
                                         Case FoodKind.Fruit, FoodKind.Herb
                                             e.Effect = DragDropEffects.None
                                         Case Else
@@ -2186,7 +2186,7 @@ Public Class CaveScreen
     End Sub
 
     Private Sub cMSG_Closed() Handles cMSG.Closed
-        FLGServiMSG = False
+        FLGWaiting = False
     End Sub
 
     Private Sub Disp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Disp.Click
@@ -2197,7 +2197,7 @@ Public Class CaveScreen
 
     Private Sub pbDisk_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbDisk.MouseClick
         Dim intTarget As Integer
-        If FLGInStopping = True Then Exit Sub
+        If FLGBusy = True Then Exit Sub
         If caWeakTurns.GetValue() > 0 Then
             ShowConfirm("", False, False)
             Exit Sub
@@ -2209,8 +2209,8 @@ Public Class CaveScreen
             If strSelectCard <> "" Then
                 Dim effect As DiskStoneEffect = CType(GetItemValue(CInt(strSelectCard), Combatant.CombatValue.ItemId), DiskStoneEffect)
                 Dim stone As FlagRecord = GameData.Index.GetDiskStoneEffect(CInt(effect))
-                If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, CInt(effect)) Then
-                    Dim cardName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, CInt(effect)))
+                If Not GameData.Master.IsDiskStoneIdentified(cfgCave.Id, CInt(effect)) Then
+                    Dim cardName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(cfgCave.Id, CInt(effect)))
                     cCave.ShowMessage(cardName.Text & "円盤石を割った")
                 Else
                     cCave.ShowMessage(stone.Text & "の円盤石を割った")
@@ -2228,9 +2228,9 @@ Public Class CaveScreen
                     End If
                 End If
 
-                If Not GameData.Master.IsDiskStoneIdentified(arrCave.Id, CInt(effect)) Then
-                    Dim unknownName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(arrCave.Id, CInt(effect)))
-                    GameData.Master.IdentifyDiskStone(arrCave.Id, CInt(effect))
+                If Not GameData.Master.IsDiskStoneIdentified(cfgCave.Id, CInt(effect)) Then
+                    Dim unknownName As ShortRecord = GameData.Index.GetDiskStoneName(GameData.Master.GetDiskStoneNameId(cfgCave.Id, CInt(effect)))
+                    GameData.Master.IdentifyDiskStone(cfgCave.Id, CInt(effect))
                     cCave.ShowMessage(unknownName.Text & "円盤石は" & stone.Text & "の円盤石だった")
                 End If
 
@@ -2242,7 +2242,7 @@ Public Class CaveScreen
                             Case DiskStoneEffect.Identify
                                 IdentifyItem(intTarget)
                                 cCave.ShowMessage(GetCaveItemName(intTarget) & "が識別された")
-                            Case DiskStoneEffect.LoseStone
+                            Case DiskStoneEffect.MonsterDecrease
                                 cCave.ShowMessage(GetCaveItemName(intTarget) & "を失った")
                                 RemoveItem(intTarget)
                             Case DiskStoneEffect.Purify
@@ -2250,7 +2250,7 @@ Public Class CaveScreen
                             Case DiskStoneEffect.Curse
                                 cCave.ShowMessage(GetCaveItemName(intTarget) & "が呪われた")
                                 CurseItem(intTarget)
-                            Case DiskStoneEffect.Disenchant
+                            Case DiskStoneEffect.DestroyItem
                                 cCave.ShowMessage(GetCaveItemName(intTarget) & "を失った")
                                 RemoveItem(intTarget)
                             Case DiskStoneEffect.Duplicate
@@ -2287,13 +2287,13 @@ Public Class CaveScreen
                             Next
                             cCave.ShowMessage("全員が癒された")
                         Case DiskStoneEffect.GainItem
-                            Dim lngItemID As Integer = GameData.Player.PickTreasureId(arrCave.Rank)
+                            Dim lngItemID As Integer = GameData.Player.PickTreasureId(cfgCave.Rank)
                             Dim cfgItem As ShipRecord = GameData.Index.GetItem(lngItemID)
                             Dim lngNewItem As Integer = AddItem(TimeSlot.SlotCategory.Treasure, lngItemID, cfgItem.Weight)
                             cCave.ShowMessage(GetCaveItemName(lngNewItem) & "を手に入れた")
                             TakeItem(lngNewItem)
                         Case DiskStoneEffect.Rewrite
-                            Dim clListCard As ArrayList = GameData.Master.GetIdentifiedDiskStoneRows(arrCave.Id)
+                            Dim clListCard As ArrayList = GameData.Master.GetIdentifiedDiskStoneRows(cfgCave.Id)
                             If clListCard.Count > 0 Then
                                 Dim CardTarget As String = ShowSelect("書き換える円盤石を選択してください", clListCard, "円盤石使用", "ID", False, False)
                                 If CardTarget <> "" Then
@@ -2433,10 +2433,10 @@ Public Class CaveScreen
                 DrawDiskCount()
                 DrawLoad()
                 Select Case effect
-                    Case DiskStoneEffect.Enlighten, DiskStoneEffect.Sharpen, DiskStoneEffect.Bless, DiskStoneEffect.Strengthen, _
-                         DiskStoneEffect.Guard, DiskStoneEffect.Ward, DiskStoneEffect.Quicken, DiskStoneEffect.Fortify, _
-                         DiskStoneEffect.Soothe, DiskStoneEffect.Restore, DiskStoneEffect.Recharge, DiskStoneEffect.Reveal, _
-                         DiskStoneEffect.Inspect, DiskStoneEffect.LoseStone
+                    Case DiskStoneEffect.MonsterWarp, DiskStoneEffect.StairsWarp, DiskStoneEffect.RandomWarp, DiskStoneEffect.TreasureWarp, _
+                         DiskStoneEffect.Lighten, DiskStoneEffect.MonsterMapping, DiskStoneEffect.MonsterVanish, DiskStoneEffect.TrapVanish, _
+                         DiskStoneEffect.MonsterSleep, DiskStoneEffect.TrapIncrease, DiskStoneEffect.Slowness, DiskStoneEffect.PlayerSleep, _
+                         DiskStoneEffect.Confusion, DiskStoneEffect.MonsterDecrease
                         cCave.RunFloorEvent(effect)
                 End Select
             End If
@@ -2445,8 +2445,8 @@ Public Class CaveScreen
         End If
     End Sub
 
-    Private Sub pbLift_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbLift.MouseClick
-        If FLGInStopping = True Then Exit Sub
+    Private Sub pbLoad_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbLoad.MouseClick
+        If FLGBusy = True Then Exit Sub
         Dim clList As ArrayList = GetItemList(0)
         If clList.Count > 0 Then
             Dim strSelect As String = ShowSelect("捨てるアイテムを選択してください", clList, "洞窟アイテム", "ID", True, True)
@@ -2464,13 +2464,13 @@ Public Class CaveScreen
     End Sub
 
     Private Sub Disp_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles Disp.MouseEnter
-        pcMsgBG.Visible = False
+        pbMemberDetail.Visible = False
     End Sub
 
     Public Delegate Sub BusyStartedHandler()
     Public Delegate Sub BusyEndedHandler()
     Public Delegate Sub CaveClearedHandler(ByVal CaveID As Integer, ByVal clHavingItem As Collection, ByVal clItemEffect As Collection)
-    Public Delegate Sub ExploreRequestedHandler(ByRef arrMember As Collection, ByRef arrMonster As Collection, ByVal FLGRetreat As Boolean)
+    Public Delegate Sub ExploreRequestedHandler(ByRef arrMember As Collection, ByRef arrMonster As Collection, ByVal FLGAsleep As Boolean)
 
     Public Enum FoodKind As Integer
         Medicine = 1
@@ -2482,33 +2482,33 @@ Public Class CaveScreen
     Public Delegate Sub PartyWipedHandler(ByVal CaveID As Integer)
 
     Public Enum DiskStoneEffect As Integer
-        Enlighten = 1
+        MonsterWarp = 1
         Escape = 2
-        Sharpen = 3
-        Bless = 4
-        Strengthen = 5
-        Guard = 6
+        StairsWarp = 3
+        RandomWarp = 4
+        TreasureWarp = 5
+        Lighten = 6
         GainItem = 7
-        Ward = 8
-        Quicken = 9
-        Fortify = 10
+        MonsterMapping = 8
+        MonsterVanish = 9
+        TrapVanish = 10
         FoodIncrease = 11
         HealAll = 12
         Rewrite = 13
         CreateNewStone = 14
         Transform = 15
-        Soothe = 16
-        Restore = 17
+        MonsterSleep = 16
+        TrapIncrease = 17
         StealItem = 18
-        Recharge = 19
+        Slowness = 19
         Weaken = 20
-        Reveal = 21
-        Inspect = 22
+        PlayerSleep = 21
+        Confusion = 22
         Identify = 23
-        LoseStone = 24
+        MonsterDecrease = 24
         Purify = 25
         Curse = 26
-        Disenchant = 27
+        DestroyItem = 27
         Duplicate = 28
         Regenerate = 29
     End Enum

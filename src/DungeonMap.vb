@@ -6,15 +6,15 @@ Public Class DungeonMap
   Public Event ExplorationChanged As ExplorationChangedHandler 'セルを通過した時
   Public Event ItemPicked As ItemPickedHandler                'アイテムを拾った時
   Public Event TrapTriggered As TrapTriggeredHandler          '罠にかかった時
-  Public Event EncounterStarted As EncounterStartedHandler    '階段を使用した時
+  Public Event StairsUsed As EncounterStartedHandler    '階段を使用した時
   Public Event MonsterDefeated As MonsterDefeatedHandler      'モンスターと遭遇した時
   Public Event IdleTurnPassed As IdleTurnHandler
 
   Private WithEvents Disp As PictureBox
 
 #Region "フィールド"
-  Private MANXNum As Integer
-  Private MANYNum As Integer
+  Private MANRowCount As Integer
+  Private MANColCount As Integer
   Private MANMouseRow As Integer
   Private MANMouseCol As Integer
   Private MANPlyRow As Integer
@@ -23,18 +23,18 @@ Public Class DungeonMap
   Private MANLft As Integer
   Private MANPointX As Integer
   Private MANPointY As Integer
-  Private MANFLGLoading As Boolean = False
+  Private MANFLGBusy As Boolean = False
   Private MANMainMap As Bitmap
-  Private MANMapMan As Bitmap
-  Private MANRobList As New ArrayList
-  Private MANCPBuf(4) As String
-  Private MANCPTip(4) As String
-  Private MANMapAnimeMC As String = ""
+  Private MANMiniMap As Bitmap
+  Private MANCellList As New ArrayList
+  Private MANLogLines(4) As String
+  Private MANLogTips(4) As String
+  Private MANFootMessage As String = ""
   Private REPTurn As Counter
-  Private REPDarkened As Counter
+  Private REPLit As Counter
   Private REPDetected As Counter
   Private REPCursed As Counter
-  Private REPHaste As Counter
+  Private REPSlowness As Counter
   Private ItemList As New Collection
   Private MonList As New Collection
   Private FLGNowRunProcess As Boolean = False
@@ -64,18 +64,18 @@ Public Class DungeonMap
   Private Sub ClearParamAll()
     FLGContinue = True
     FLGStairs = False
-    REPDarkened.SetValue(0)
+    REPLit.SetValue(0)
     REPDetected.SetValue(0)
     REPCursed.SetValue(0)
-    REPHaste.SetValue(0)
-    For fi As Integer = 0 To MANCPBuf.Length - 1
-      MANCPBuf(fi) = ""
-      MANCPTip(fi) = ""
+    REPSlowness.SetValue(0)
+    For fi As Integer = 0 To MANLogLines.Length - 1
+      MANLogLines(fi) = ""
+      MANLogTips(fi) = ""
     Next
-    MANMapAnimeMC = ""
+    MANFootMessage = ""
     ItemList.Clear()
     MonList.Clear()
-    MANRobList.Clear()
+    MANCellList.Clear()
   End Sub
 
   Public Sub SetExternalObjects(ByRef lst As Collection)
@@ -203,7 +203,7 @@ Public Class DungeonMap
   Private Function ExistsMonster(ByVal pRow As Integer, ByVal pCol As Integer) As Boolean
     Dim ret As Boolean = False
     For Each mon As Token In MonList
-      If mon.Primary = pCol AndAlso mon.Secondary = pRow Then
+      If mon.Column = pCol AndAlso mon.Row = pRow Then
         ret = True
         Exit For
       End If
@@ -219,16 +219,16 @@ Public Class DungeonMap
     Dim fy As Integer
     ' Same window placement as MovePlayerTo. The absolute cell is always MANTop + MANPlyRow,
     ' MANLft + MANPlyCol.
-    If MANXNum = 6 AndAlso MANYNum = 8 Then
+    If MANRowCount = 6 AndAlso MANColCount = 8 Then
       MANPlyRow = pRow
       MANPlyCol = pCol
     Else
       If pRow - 3 < 0 Then
         MANPlyRow = pRow
         MANTop = 0
-      ElseIf MANXNum - pRow < 3 Then
-        MANPlyRow = 6 - (MANXNum - pRow)
-        MANTop = MANXNum - 6
+      ElseIf MANRowCount - pRow < 3 Then
+        MANPlyRow = 6 - (MANRowCount - pRow)
+        MANTop = MANRowCount - 6
       Else
         MANPlyRow = 3
         MANTop = pRow - 3
@@ -236,9 +236,9 @@ Public Class DungeonMap
       If pCol - 4 < 0 Then
         MANPlyCol = pCol
         MANLft = 0
-      ElseIf MANYNum - pCol < 4 Then
-        MANPlyCol = 8 - (MANYNum - pCol)
-        MANLft = MANYNum - 8
+      ElseIf MANColCount - pCol < 4 Then
+        MANPlyCol = 8 - (MANColCount - pCol)
+        MANLft = MANColCount - 8
       Else
         MANPlyCol = 4
         MANLft = pCol - 4
@@ -283,9 +283,9 @@ Public Class DungeonMap
     fmonid = 0
     FLGDefeated = False
     For Each mon As Token In MonList
-      If mon.Primary = pCol AndAlso mon.Secondary = pRow Then
+      If mon.Column = pCol AndAlso mon.Row = pRow Then
         ' A sleeping monster (Amount above 0) is removed without raising MonsterDefeated.
-        If mon.Amount > 0 Then
+        If mon.SleepTurns > 0 Then
           FLGDefeated = True
           MonList.Remove("ID" & mon.ID)
         End If
@@ -314,23 +314,23 @@ Public Class DungeonMap
   ''' <summary>
   ''' 円盤石の効果を実行する
   ''' </summary>
-  Public Sub RunFloorEvent(ByVal e As CaveScreen.DiskStoneEffect)
+  Public Sub RunFloorEvent(ByVal pEffect As CaveScreen.DiskStoneEffect)
     Dim frow As Integer
     Dim fcol As Integer
     Dim FLGmove As Boolean = True
     RaiseEvent ActionStarted()
     FLGNowRunProcess = True
     Disp.Enabled = False
-    Select Case e
-      Case CaveScreen.DiskStoneEffect.Enlighten
+    Select Case pEffect
+      Case CaveScreen.DiskStoneEffect.MonsterWarp
         If MonList.Count > 0 Then
           ' Walks to the fmoncnt-th monster in enumeration order.
-          Dim fmoncnt As Integer = Calc.RandomBetween(0, MonList.Count - 1)
+          Dim fmonIndex As Integer = Calc.RandomBetween(0, MonList.Count - 1)
           Dim i As Integer = 0
           For Each mon As Token In MonList
-            If fmoncnt = i Then
-              frow = mon.Secondary
-              fcol = mon.Primary
+            If fmonIndex = i Then
+              frow = mon.Row
+              fcol = mon.Column
               Exit For
             End If
             i += 1
@@ -340,12 +340,12 @@ Public Class DungeonMap
           SetInfo("モンスターがいない", "")
         End If
 
-      Case CaveScreen.DiskStoneEffect.Sharpen
+      Case CaveScreen.DiskStoneEffect.StairsWarp
         ' LoadFloor always adds one 階段 entry.
         For Each itm As TimeSlot In ItemList
           If itm.Mode = TimeSlot.SlotMode.階段 Then
-            frow = itm.SecondValue
-            fcol = itm.ThirdValue
+            frow = itm.Row
+            fcol = itm.Column
             Exit For
           End If
         Next
@@ -360,10 +360,10 @@ Public Class DungeonMap
         SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.Bless
+      Case CaveScreen.DiskStoneEffect.RandomWarp
         ' Any cell may be chosen, including the current one.
-        frow = Calc.RandomBetween(1, MANXNum)
-        fcol = Calc.RandomBetween(1, MANYNum)
+        frow = Calc.RandomBetween(1, MANRowCount)
+        fcol = Calc.RandomBetween(1, MANColCount)
         If ExistsMonster(frow, fcol) Then
           JumpToMonster(frow, fcol)
         Else
@@ -373,13 +373,13 @@ Public Class DungeonMap
         SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.Strengthen
+      Case CaveScreen.DiskStoneEffect.TreasureWarp
         Dim TrsNum As Integer = 0
-        ' LastValue 0 marks an opened box (RedrawCell and MANDrawMapping draw it as opened), so
+        ' Content 0 marks an opened box (RedrawCell and MANDrawMapping draw it as opened), so
         ' only full boxes are counted and targeted.
         For Each itm As TimeSlot In ItemList
           '中身のある宝箱の時
-          If itm.Mode = TimeSlot.SlotMode.宝箱 AndAlso itm.LastValue > 0 Then
+          If itm.Mode = TimeSlot.SlotMode.宝箱 AndAlso itm.Content > 0 Then
             TrsNum += 1
           End If
         Next
@@ -388,10 +388,10 @@ Public Class DungeonMap
           ' Picks the n-th full box in enumeration order, counted with the same test as above.
           TrsNum = Calc.RandomBetween(0, TrsNum - 1)
           For Each itm As TimeSlot In ItemList
-            If itm.Mode = TimeSlot.SlotMode.宝箱 AndAlso itm.LastValue > 0 Then
+            If itm.Mode = TimeSlot.SlotMode.宝箱 AndAlso itm.Content > 0 Then
               If fTrsNum = TrsNum Then
-                frow = itm.SecondValue
-                fcol = itm.ThirdValue
+                frow = itm.Row
+                fcol = itm.Column
                 Exit For
               End If
               fTrsNum += 1
@@ -409,59 +409,59 @@ Public Class DungeonMap
           SetInfo("宝箱がなかった", "")
         End If
 
-      Case CaveScreen.DiskStoneEffect.Guard
-        ' REPDarkened 1 lifts the vision mask (MANDrawMask draws only at 0) and lets every visible
+      Case CaveScreen.DiskStoneEffect.Lighten
+        ' REPLit 1 lifts the vision mask (MANDrawMask draws only at 0) and lets every visible
         ' monster step animate.
-        REPDarkened.SetValue(1)
+        REPLit.SetValue(1)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.Ward
+      Case CaveScreen.DiskStoneEffect.MonsterMapping
         ' REPDetected above 0 draws every monster on the minimap, on mapped cells or not.
         REPDetected.SetValue(1)
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.Quicken
+      Case CaveScreen.DiskStoneEffect.MonsterVanish
         SetInfo("洞窟からモンスターの気配が消えた", "")
         For Each mon As Token In MonList
           MonList.Remove("ID" & mon.ID)
         Next
         ShowMAP()
 
-      Case CaveScreen.DiskStoneEffect.Fortify
+      Case CaveScreen.DiskStoneEffect.TrapVanish
         SetInfo("フロアの罠が消えた", "")
         Using fg As Graphics = Graphics.FromImage(MANMainMap)
           For Each itm As TimeSlot In ItemList
             If itm.Mode = TimeSlot.SlotMode.罠 Then
-              Dim ftargetnum As Integer = GetCellStatistic(itm.SecondValue, itm.ThirdValue, Statistics.StatisticKind.Floor)
+              Dim ftile As Integer = GetCellStatistic(itm.Row, itm.Column, Statistics.StatisticKind.Floor)
               ' Repaints the bare tile over the trap icon in MANMainMap before the entry is
               ' dropped.
-              fg.DrawImage(GameData.Images.GetImage("tile" & ftargetnum), (itm.ThirdValue - 1) * 96, (itm.SecondValue - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
-              ItemList.Remove("ID" & itm.FirstValue)
+              fg.DrawImage(GameData.Images.GetImage("tile" & ftile), (itm.Column - 1) * 96, (itm.Row - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
+              ItemList.Remove("ID" & itm.Id)
             End If
           Next
         End Using
 
-      Case CaveScreen.DiskStoneEffect.Soothe
+      Case CaveScreen.DiskStoneEffect.MonsterSleep
         SetInfo("モンスターは眠りについた", "")
         For Each mon As Token In MonList
           ' Only awake monsters get 5 to 8 turns of sleep; one already asleep keeps its count.
-          If mon.Amount = 0 Then
-            mon.Amount = Calc.RandomBetween(5, 8)
+          If mon.SleepTurns = 0 Then
+            mon.SleepTurns = Calc.RandomBetween(5, 8)
           End If
         Next
 
-      Case CaveScreen.DiskStoneEffect.Restore
+      Case CaveScreen.DiskStoneEffect.TrapIncrease
         SetInfo("洞窟に罠が増えた", "")
-        ItmTrp()
+        AddTraps()
 
-      Case CaveScreen.DiskStoneEffect.Recharge
+      Case CaveScreen.DiskStoneEffect.Slowness
         SetInfo("体が重くなった", "")
-        ' An active Slowness is not extended; a new roll happens only once REPHaste is back at 0.
-        If REPHaste.GetValue() = 0 Then
-          REPHaste.SetValue(Calc.RandomBetween(4, 7))
+        ' An active Slowness is not extended; a new roll happens only once REPSlowness is back at 0.
+        If REPSlowness.GetValue() = 0 Then
+          REPSlowness.SetValue(Calc.RandomBetween(4, 7))
         End If
 
-      Case CaveScreen.DiskStoneEffect.Reveal
+      Case CaveScreen.DiskStoneEffect.PlayerSleep
         ' Up to 5 turns pass, with monsters moving each turn. The loop ends early when a battle is
         ' won (REPSleep cleared) or a handler left FLGContinue False.
         REPSleep.SetValue(1)
@@ -480,18 +480,18 @@ Public Class DungeonMap
         '除外フラグを設定
         FLGmove = False
 
-      Case CaveScreen.DiskStoneEffect.Inspect
-        Dim fClst() As Integer
+      Case CaveScreen.DiskStoneEffect.Confusion
+        Dim fdirs() As Integer
         For fi As Integer = 1 To 5
           SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
           SetInfo("混乱している", "")
           ' Each confused turn tries the four directions in random order and takes the first one
           ' open on the current tile. Every step taken costs one monster move.
-          fClst = Calc.Shuffle(Calc.Sequence(1, 4), 0)
-          Dim ftgtnum As Integer = GetCellStatistic(MANTop + MANPlyRow, MANLft + MANPlyCol, Statistics.StatisticKind.Floor)
-          For fmc As Integer = 0 To fClst.Length - 1
-            If CanMoveDirection(ftgtnum, fClst(fmc)) Then
-              MoveChara(fClst(fmc))
+          fdirs = Calc.Shuffle(Calc.Sequence(1, 4), 0)
+          Dim ftile As Integer = GetCellStatistic(MANTop + MANPlyRow, MANLft + MANPlyCol, Statistics.StatisticKind.Floor)
+          For fmc As Integer = 0 To fdirs.Length - 1
+            If CanMoveDirection(ftile, fdirs(fmc)) Then
+              MoveChara(fdirs(fmc))
               MoveMonsters()
               NotifyPassing()
               ShowMAP()
@@ -507,14 +507,14 @@ Public Class DungeonMap
         '除外フラグを設定
         FLGmove = False
 
-      Case CaveScreen.DiskStoneEffect.LoseStone
+      Case CaveScreen.DiskStoneEffect.MonsterDecrease
         SetInfo("洞窟からモンスターの気配が減った", "")
         If MonList.Count > 0 Then
           ' Removes one monster chosen at random; nothing happens on an empty list.
-          Dim fmoncnt As Integer = Calc.RandomBetween(0, MonList.Count - 1)
+          Dim fmonIndex As Integer = Calc.RandomBetween(0, MonList.Count - 1)
           Dim i As Integer = 0
           For Each mon As Token In MonList
-            If fmoncnt = i Then
+            If fmonIndex = i Then
               MonList.Remove("ID" & mon.ID)
               Exit For
             End If
@@ -536,9 +536,9 @@ Public Class DungeonMap
   ''' <summary>
   ''' 罠の効果を実行する
   ''' </summary>
-  Public Sub RunTrapEffect(ByVal e As TrapKind)
+  Public Sub RunTrapEffect(ByVal pTrap As TrapKind)
     RaiseEvent ActionStarted()
-    Select Case e
+    Select Case pTrap
       Case TrapKind.Teleport
         SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
         Dim FLGfree As Boolean = True
@@ -546,11 +546,11 @@ Public Class DungeonMap
         Dim fcol As Integer
         Do
           ' Retries random cells until one holds no monster.
-          frow = Calc.RandomBetween(1, MANXNum)
-          fcol = Calc.RandomBetween(1, MANYNum)
+          frow = Calc.RandomBetween(1, MANRowCount)
+          fcol = Calc.RandomBetween(1, MANColCount)
           FLGfree = True
           For Each mon As Token In MonList
-            If mon.Secondary = frow AndAlso mon.Primary = fcol Then
+            If mon.Row = frow AndAlso mon.Column = fcol Then
               FLGfree = False
               Exit For
             End If
@@ -560,14 +560,14 @@ Public Class DungeonMap
 
       Case TrapKind.Confusion
         SetStartMappingNOPassing(MANTop + MANPlyRow, MANLft + MANPlyCol)
-        Dim fClst() As Integer
+        Dim fdirs() As Integer
         For fi As Integer = 1 To 5
           SetInfo("混乱している", "")
-          fClst = Calc.Shuffle(Calc.Sequence(1, 4), 0)
-          Dim ftgtnum As Integer = GetCellStatistic(MANTop + MANPlyRow, MANLft + MANPlyCol, Statistics.StatisticKind.Floor)
-          For fmc As Integer = 0 To fClst.Length - 1
-            If CanMoveDirection(ftgtnum, fClst(fmc)) Then
-              MoveChara(fClst(fmc))
+          fdirs = Calc.Shuffle(Calc.Sequence(1, 4), 0)
+          Dim ftile As Integer = GetCellStatistic(MANTop + MANPlyRow, MANLft + MANPlyCol, Statistics.StatisticKind.Floor)
+          For fmc As Integer = 0 To fdirs.Length - 1
+            If CanMoveDirection(ftile, fdirs(fmc)) Then
+              MoveChara(fdirs(fmc))
               MoveMonsters()
               NotifyPassing()
               ShowMAP()
@@ -608,12 +608,12 @@ Public Class DungeonMap
     If pmsg <> "" Then
       SetInfo(pmsg, "")
     End If
-    MANMapAnimeMC = pFootMsg
+    MANFootMessage = pFootMsg
     If FLGRemove Then
       RemoveItemList(pRow, pCol)
       Using fg As Graphics = Graphics.FromImage(MANMainMap)
-        Dim tgtImgNum As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
-        fg.DrawImage(GameData.Images.GetImage("tile" & tgtImgNum), (pCol - 1) * 96, (pRow - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
+        Dim ftile As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
+        fg.DrawImage(GameData.Images.GetImage("tile" & ftile), (pCol - 1) * 96, (pRow - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
       End Using
     End If
     ShowMAP()
@@ -626,8 +626,8 @@ Public Class DungeonMap
 
   Private Sub RemoveItemList(ByVal pRow As Integer, ByVal pCol As Integer)
     For Each itm As TimeSlot In ItemList
-      If itm.SecondValue = pRow AndAlso itm.ThirdValue = pCol Then
-        ItemList.Remove("ID" & itm.FirstValue)
+      If itm.Row = pRow AndAlso itm.Column = pCol Then
+        ItemList.Remove("ID" & itm.Id)
         Exit Sub
       End If
     Next
@@ -640,7 +640,7 @@ Public Class DungeonMap
     Dim ret As Boolean = True
     For Each itm As TimeSlot In ItemList
       '条件に一致するアイテムが見つかったとき
-      If itm.SecondValue = pRow AndAlso itm.ThirdValue = pCol Then
+      If itm.Row = pRow AndAlso itm.Column = pCol Then
         ret = False
         Exit For
       End If
@@ -651,7 +651,7 @@ Public Class DungeonMap
   Private Function GetItmMode(ByVal pRow As Integer, ByVal pCol As Integer) As TimeSlot.SlotMode
     Dim ret As TimeSlot.SlotMode = TimeSlot.SlotMode.Null
     For Each itm As TimeSlot In ItemList
-      If itm.SecondValue = pRow AndAlso itm.ThirdValue = pCol Then
+      If itm.Row = pRow AndAlso itm.Column = pCol Then
         ret = itm.Mode
         Exit For
       End If
@@ -661,7 +661,7 @@ Public Class DungeonMap
 
   Private Sub SetItmOpened(ByVal pRow As Integer, ByVal pCol As Integer)
     For Each itm As TimeSlot In ItemList
-      If itm.SecondValue = pRow AndAlso itm.ThirdValue = pCol Then
+      If itm.Row = pRow AndAlso itm.Column = pCol Then
         itm.OpenBox()
         Exit Sub
       End If
@@ -670,9 +670,9 @@ Public Class DungeonMap
 
   Private Sub GetItmInfo(ByVal pRow As Integer, ByVal pCol As Integer, ByRef pMode As Integer, ByRef pCategory As TimeSlot.SlotCategory, ByRef pValue As Integer)
     For Each itm As TimeSlot In ItemList
-      If itm.SecondValue = pRow AndAlso itm.ThirdValue = pCol Then
+      If itm.Row = pRow AndAlso itm.Column = pCol Then
         pMode = itm.Mode
-        pValue = itm.LastValue
+        pValue = itm.Content
         pCategory = itm.Category
         Exit Sub
       End If
@@ -680,13 +680,13 @@ Public Class DungeonMap
   End Sub
 
   ''' <summary>
-  ''' Coordinates with no cell in MANRobList are silently ignored.
+  ''' Coordinates with no cell in MANCellList are silently ignored.
   ''' </summary>
   Private Sub SetCellStatistic(ByVal pRow As Integer, ByVal pCol As Integer, ByVal pKind As Statistics.StatisticKind, ByVal pValue As Integer)
     'ターゲットマップセルの情報を更新
-    For Each rob As Statistics In MANRobList
-      If rob.Second = pRow AndAlso rob.Third = pCol Then
-        rob.SetStatistic(pKind, pValue)
+    For Each cell As Statistics In MANCellList
+      If cell.Row = pRow AndAlso cell.Column = pCol Then
+        cell.SetStatistic(pKind, pValue)
         Exit Sub
       End If
     Next
@@ -698,9 +698,9 @@ Public Class DungeonMap
   ''' </summary>
   Private Function GetCellStatistic(ByVal pRow As Integer, ByVal pCol As Integer, ByVal pKind As Statistics.StatisticKind) As Integer
     Dim ret As Integer = 0
-    For Each rob As Statistics In MANRobList
-      If rob.Second = pRow AndAlso rob.Third = pCol Then
-        ret = rob.GetStatistic(pKind)
+    For Each cell As Statistics In MANCellList
+      If cell.Row = pRow AndAlso cell.Column = pCol Then
+        ret = cell.GetStatistic(pKind)
         Exit For
       End If
     Next
@@ -708,10 +708,10 @@ Public Class DungeonMap
   End Function
 
   Private Sub GetCellPosition(ByVal pIndex As Integer, ByRef pRow As Integer, ByRef pCol As Integer)
-    For Each rob As Statistics In MANRobList
-      If rob.First = pIndex Then
-        pRow = rob.Second
-        pCol = rob.Third
+    For Each cell As Statistics In MANCellList
+      If cell.Index = pIndex Then
+        pRow = cell.Row
+        pCol = cell.Column
         Exit Sub
       End If
     Next
@@ -719,9 +719,9 @@ Public Class DungeonMap
 
   Private Function GetCellIndex(ByVal pRow As Integer, ByVal pCol As Integer) As Integer
     Dim ret As Integer = 0
-    For Each rob As Statistics In MANRobList
-      If rob.Second = pRow AndAlso rob.Third = pCol Then
-        ret = rob.First
+    For Each cell As Statistics In MANCellList
+      If cell.Row = pRow AndAlso cell.Column = pCol Then
+        ret = cell.Index
         Exit For
       End If
     Next
@@ -730,8 +730,8 @@ Public Class DungeonMap
 
   Private Function IsAllCleared() As Boolean
     Dim ret As Boolean = True
-    For Each rob As Statistics In MANRobList
-      If rob.Override = 0 AndAlso rob.Primary > 0 Then
+    For Each cell As Statistics In MANCellList
+      If cell.Passed = 0 AndAlso cell.Floor > 0 Then
         ret = False
         Exit For
       End If
@@ -843,7 +843,7 @@ Public Class DungeonMap
       End Select
     End If
     For Each mon As Token In MonList
-      If mon.Primary = pCol AndAlso mon.Secondary = pRow Then
+      If mon.Column = pCol AndAlso mon.Row = pRow Then
         ret = False
         Exit For
       End If
@@ -864,16 +864,16 @@ Public Class DungeonMap
       Dim frow As Integer
       Dim fcol As Integer
       Do
-        frow = Calc.RandomBetween(1, MANXNum)
-        fcol = Calc.RandomBetween(1, MANYNum)
+        frow = Calc.RandomBetween(1, MANRowCount)
+        fcol = Calc.RandomBetween(1, MANColCount)
         FLGfree = IsMonsterFree(frow, fcol, 0)
         ' Re-rolls any cell that holds another monster or is the player's start cell.
         If FLGfree AndAlso frow = pRow AndAlso fcol = pCol Then
           FLGfree = False
         End If
         If FLGfree Then
-          mon.Secondary = frow
-          mon.Primary = fcol
+          mon.Row = frow
+          mon.Column = fcol
         End If
       Loop While Not FLGfree
       MonList.Add(mon, "ID" & fi)
@@ -891,11 +891,11 @@ Public Class DungeonMap
     Dim fmy As Integer
     Using fg As Graphics = Graphics.FromImage(Disp.Image)
       Dim fcnt As Integer
-      ' While REPHaste is above zero the monsters get two passes per turn and the counter drops by
+      ' While REPSlowness is above zero the monsters get two passes per turn and the counter drops by
       ' one. A Slowness roll of 4 to 7 therefore gives that many double turns.
-      If REPHaste.GetValue() > 0 Then
+      If REPSlowness.GetValue() > 0 Then
         fcnt = 1
-        REPHaste.Subtract(1)
+        REPSlowness.Subtract(1)
       Else
         fcnt = 0
       End If
@@ -903,42 +903,42 @@ Public Class DungeonMap
         For Each mon As Token In MonList
           ' Amount is the sleep count. At 0 the monster is awake and moves; above 0 it drops by
           ' one per pass instead of moving.
-          If mon.Amount = 0 Then
+          If mon.SleepTurns = 0 Then
             Dim fdirs() As Integer = Calc.Shuffle(Calc.Sequence(1, 4), 0)
-            Dim ftile As Integer = GetCellStatistic(mon.Secondary, mon.Primary, Statistics.StatisticKind.Floor)
+            Dim ftile As Integer = GetCellStatistic(mon.Row, mon.Column, Statistics.StatisticKind.Floor)
             Dim fdir As Integer = 0
             For fi As Integer = 0 To fdirs.Length - 1
               ' Takes a random direction that is open on the monster's tile, leads to a cell with
               ' no other monster, and differs from the one stored in Phase. The player's cell is
               ' not tested here; reaching it is handled by the fstep 2 battle below.
-              If mon.Phase <> fdirs(fi) AndAlso CanMoveDirection(ftile, fdirs(fi)) AndAlso IsMonsterFree(mon.Secondary, mon.Primary, fdirs(fi)) Then
+              If mon.Direction <> fdirs(fi) AndAlso CanMoveDirection(ftile, fdirs(fi)) AndAlso IsMonsterFree(mon.Row, mon.Column, fdirs(fi)) Then
                 fdir = fdirs(fi)
                 Exit For
               End If
             Next
             ' With no such direction, the stored Phase is reused if its target holds no monster.
             ' If fdir stays 0, no case below matches and the monster stays put this pass.
-            If fdir = 0 AndAlso IsMonsterFree(mon.Secondary, mon.Primary, mon.Phase) Then
-              fdir = mon.Phase
+            If fdir = 0 AndAlso IsMonsterFree(mon.Row, mon.Column, mon.Direction) Then
+              fdir = mon.Direction
             End If
-            mon.Phase = fdir
+            mon.Direction = fdir
             ' A plain step draws 3 frames of 32 px, one 96 px cell. A step toward the player's
             ' cell stops after 2 frames (64 px) and starts a battle instead of moving.
             Dim fstep As Integer = 3
             ' Screen position of the monster sprite before the step, from its absolute cell minus
             ' the window offset, at +32 inside the 96 px cell.
-            fmx = (mon.Primary - MANLft - 1) * 96 + 32
-            fmy = (mon.Secondary - MANTop - 1) * 96 + 32
+            fmx = (mon.Column - MANLft - 1) * 96 + 32
+            fmy = (mon.Row - MANTop - 1) * 96 + 32
             Select Case fdir
               Case 1
                 'プレイヤーに隣接する時
-                If mon.Secondary - 1 = MANTop + MANPlyRow AndAlso mon.Primary = MANLft + MANPlyCol Then
+                If mon.Row - 1 = MANTop + MANPlyRow AndAlso mon.Column = MANLft + MANPlyCol Then
                   fstep = 2
                 End If
-                If MANTop < mon.Secondary AndAlso MANTop + 6 >= mon.Secondary - 1 AndAlso MANLft < mon.Primary AndAlso MANLft + 8 >= mon.Primary Then
-                  ' AndAlso binds tighter than OrElse. While dark (REPDarkened 0) only a step that
+                If MANTop < mon.Row AndAlso MANTop + 6 >= mon.Row - 1 AndAlso MANLft < mon.Column AndAlso MANLft + 8 >= mon.Column Then
+                  ' AndAlso binds tighter than OrElse. While dark (REPLit 0) only a step that
                   ' ends in a battle is animated; once lit (1) every visible step is.
-                  If REPDarkened.GetValue() = 0 AndAlso fstep = 2 OrElse REPDarkened.GetValue() = 1 Then
+                  If REPLit.GetValue() = 0 AndAlso fstep = 2 OrElse REPLit.GetValue() = 1 Then
                     For fj As Integer = 1 To fstep
                       fg.DrawImage(MANMainMap, 0, 0, New Rectangle(fpx, fpy, 768, 576), GraphicsUnit.Pixel)
                       MANDrawPly(fg)
@@ -962,17 +962,17 @@ Public Class DungeonMap
                       Exit For
                     End If
                   Else
-                    mon.Secondary -= 1
+                    mon.Row -= 1
                   End If
                 Else
-                  mon.Secondary -= 1
+                  mon.Row -= 1
                 End If
               Case 2
-                If mon.Secondary = MANTop + MANPlyRow AndAlso mon.Primary - 1 = MANLft + MANPlyCol Then
+                If mon.Row = MANTop + MANPlyRow AndAlso mon.Column - 1 = MANLft + MANPlyCol Then
                   fstep = 2
                 End If
-                If MANTop < mon.Secondary AndAlso MANTop + 6 >= mon.Secondary AndAlso MANLft < mon.Primary - 1 AndAlso MANLft + 8 >= mon.Primary - 1 Then
-                  If REPDarkened.GetValue() = 0 AndAlso fstep = 2 OrElse REPDarkened.GetValue() = 1 Then
+                If MANTop < mon.Row AndAlso MANTop + 6 >= mon.Row AndAlso MANLft < mon.Column - 1 AndAlso MANLft + 8 >= mon.Column - 1 Then
+                  If REPLit.GetValue() = 0 AndAlso fstep = 2 OrElse REPLit.GetValue() = 1 Then
                     For fj As Integer = 1 To fstep
                       fg.DrawImage(MANMainMap, 0, 0, New Rectangle(fpx, fpy, 768, 576), GraphicsUnit.Pixel)
                       MANDrawPly(fg)
@@ -994,17 +994,17 @@ Public Class DungeonMap
                       Exit For
                     End If
                   Else
-                    mon.Primary -= 1
+                    mon.Column -= 1
                   End If
                 Else
-                  mon.Primary -= 1
+                  mon.Column -= 1
                 End If
               Case 3
-                If mon.Secondary = MANTop + MANPlyRow AndAlso mon.Primary + 1 = MANLft + MANPlyCol Then
+                If mon.Row = MANTop + MANPlyRow AndAlso mon.Column + 1 = MANLft + MANPlyCol Then
                   fstep = 2
                 End If
-                If MANTop < mon.Secondary AndAlso MANTop + 6 >= mon.Secondary AndAlso MANLft < mon.Primary + 1 AndAlso MANLft + 8 >= mon.Primary Then
-                  If REPDarkened.GetValue() = 0 AndAlso fstep = 2 OrElse REPDarkened.GetValue() = 1 Then
+                If MANTop < mon.Row AndAlso MANTop + 6 >= mon.Row AndAlso MANLft < mon.Column + 1 AndAlso MANLft + 8 >= mon.Column Then
+                  If REPLit.GetValue() = 0 AndAlso fstep = 2 OrElse REPLit.GetValue() = 1 Then
                     For fj As Integer = 1 To fstep
                       fg.DrawImage(MANMainMap, 0, 0, New Rectangle(fpx, fpy, 768, 576), GraphicsUnit.Pixel)
                       MANDrawPly(fg)
@@ -1026,17 +1026,17 @@ Public Class DungeonMap
                       Exit For
                     End If
                   Else
-                    mon.Primary += 1
+                    mon.Column += 1
                   End If
                 Else
-                  mon.Primary += 1
+                  mon.Column += 1
                 End If
               Case 4
-                If mon.Secondary + 1 = MANTop + MANPlyRow AndAlso mon.Primary = MANLft + MANPlyCol Then
+                If mon.Row + 1 = MANTop + MANPlyRow AndAlso mon.Column = MANLft + MANPlyCol Then
                   fstep = 2
                 End If
-                If MANTop < mon.Secondary + 1 AndAlso MANTop + 6 >= mon.Secondary AndAlso MANLft < mon.Primary AndAlso MANLft + 8 >= mon.Primary Then
-                  If REPDarkened.GetValue() = 0 AndAlso fstep = 2 OrElse REPDarkened.GetValue() = 1 Then
+                If MANTop < mon.Row + 1 AndAlso MANTop + 6 >= mon.Row AndAlso MANLft < mon.Column AndAlso MANLft + 8 >= mon.Column Then
+                  If REPLit.GetValue() = 0 AndAlso fstep = 2 OrElse REPLit.GetValue() = 1 Then
                     For fj As Integer = 1 To fstep
                       fg.DrawImage(MANMainMap, 0, 0, New Rectangle(fpx, fpy, 768, 576), GraphicsUnit.Pixel)
                       MANDrawPly(fg)
@@ -1058,15 +1058,15 @@ Public Class DungeonMap
                       Exit For
                     End If
                   Else
-                    mon.Secondary += 1
+                    mon.Row += 1
                   End If
                 Else
-                  mon.Secondary += 1
+                  mon.Row += 1
                 End If
             End Select
           Else
             '眠っている時
-            mon.Amount -= 1
+            mon.SleepTurns -= 1
           End If
         Next
         If FLGStop Then
@@ -1079,73 +1079,73 @@ Public Class DungeonMap
   ''' <summary>
   ''' マップ生成メソッド
   ''' </summary>
-  ''' <param name="pSD">乱数シード</param>
-  Private Sub Creatingfloor(ByVal pSD As Integer)
-    ' The same pSD always yields the same layout, because System.Random with a fixed seed repeats
+  ''' <param name="pSeed">乱数シード</param>
+  Private Sub Creatingfloor(ByVal pSeed As Integer)
+    ' The same pSeed always yields the same layout, because System.Random with a fixed seed repeats
     ' its sequence; LoadFloor passes a new random seed each time.
-    Dim rand As New Random(pSD)
-    Dim fAryBit(,) As Object
+    Dim rand As New Random(pSeed)
+    Dim fEdgeGrid(,) As Object
     ' Cell centres sit at odd/odd slots, edges at odd/even or even/odd, and pillars at even/even.
     ' The outer border and the pillars get 0 and every other slot starts at 1. A slot of 1 becomes
     ' a True flag, which CanMoveDirection treats as open, so every inner edge starts open and the
     ' border closed.
-    ReDim fAryBit(MANXNum * 2, MANYNum * 2)
+    ReDim fEdgeGrid(MANRowCount * 2, MANColCount * 2)
     '配列の全要素を初期化(0=壁無し、1=壁有り)
-    For fcp As Integer = 0 To MANXNum * 2
-      For fcs As Integer = 0 To MANYNum * 2
+    For fcp As Integer = 0 To MANRowCount * 2
+      For fcs As Integer = 0 To MANColCount * 2
         If fcp = 0 OrElse fcs = 0 Then
-          fAryBit(fcp, fcs) = 0
-        ElseIf fcp = MANXNum * 2 OrElse fcs = MANYNum * 2 Then
-          fAryBit(fcp, fcs) = 0
+          fEdgeGrid(fcp, fcs) = 0
+        ElseIf fcp = MANRowCount * 2 OrElse fcs = MANColCount * 2 Then
+          fEdgeGrid(fcp, fcs) = 0
         ElseIf fcp Mod 2 = 0 AndAlso fcs Mod 2 = 0 Then
-          fAryBit(fcp, fcs) = 0
+          fEdgeGrid(fcp, fcs) = 0
         Else
-          fAryBit(fcp, fcs) = 1
+          fEdgeGrid(fcp, fcs) = 1
         End If
       Next
     Next
 
-    Dim tmp As Integer
+    Dim fside As Integer
     ' Each inner pillar (fx * 2, fy * 2) sets exactly one of its four neighbouring edge slots to
     ' 0. A pick may land on an edge that a neighbouring pillar has already set.
-    For fx As Integer = 1 To MANXNum - 1
-      For fy As Integer = 1 To MANYNum - 1
+    For fx As Integer = 1 To MANRowCount - 1
+      For fy As Integer = 1 To MANColCount - 1
         ' Only the first pillar row may pick the edge above it (case 0). Mod 4 gives 0 to 3, while
         ' Mod 3 + 1 on later rows gives only 1 to 3 (left, right, below).
         If fx = 1 Then
-          tmp = rand.Next(1, 100) Mod 4
+          fside = rand.Next(1, 100) Mod 4
         Else
-          tmp = rand.Next(1, 100) Mod 3 + 1
+          fside = rand.Next(1, 100) Mod 3 + 1
         End If
-        Select Case tmp
+        Select Case fside
           Case 0
-            fAryBit(fx * 2 - 1, fy * 2) = 0
+            fEdgeGrid(fx * 2 - 1, fy * 2) = 0
           Case 1
-            fAryBit(fx * 2, fy * 2 - 1) = 0
+            fEdgeGrid(fx * 2, fy * 2 - 1) = 0
           Case 2
-            fAryBit(fx * 2, fy * 2 + 1) = 0
+            fEdgeGrid(fx * 2, fy * 2 + 1) = 0
           Case 3
-            fAryBit(fx * 2 + 1, fy * 2) = 0
+            fEdgeGrid(fx * 2 + 1, fy * 2) = 0
         End Select
       Next
     Next
 
-    For rc As Integer = 1 To MANXNum
-      For rr As Integer = 1 To MANYNum
+    For frow As Integer = 1 To MANRowCount
+      For fcol As Integer = 1 To MANColCount
         ' Element order is 0 = edge on the previous row, 1 = previous column, 2 = next column, 3 =
         ' next row. CanMoveDirection reads the same order as directions 1 to 4 (up, left, right,
         ' down), and a True element counts as an open side there.
         Dim fwallwk() As Boolean = {False, False, False, False}
         '① -> 左
-        fwallwk(0) = CBool(fAryBit(rc * 2 - 2, rr * 2 - 1))
+        fwallwk(0) = CBool(fEdgeGrid(frow * 2 - 2, fcol * 2 - 1))
         '② -> 上
-        fwallwk(1) = CBool(fAryBit(rc * 2 - 1, rr * 2 - 2))
+        fwallwk(1) = CBool(fEdgeGrid(frow * 2 - 1, fcol * 2 - 2))
         '③ -> 下
-        fwallwk(2) = CBool(fAryBit(rc * 2 - 1, rr * 2))
+        fwallwk(2) = CBool(fEdgeGrid(frow * 2 - 1, fcol * 2))
         '④ -> 右
-        fwallwk(3) = CBool(fAryBit(rc * 2, rr * 2 - 1))
+        fwallwk(3) = CBool(fEdgeGrid(frow * 2, fcol * 2 - 1))
         '座標（x,y）のセルに壁パターンをセット
-        SetCellStatistic(rc, rr, Statistics.StatisticKind.Floor, GetWallPtnbyWallList(fwallwk))
+        SetCellStatistic(frow, fcol, Statistics.StatisticKind.Floor, GetWallPtnbyWallList(fwallwk))
       Next
     Next
   End Sub
@@ -1175,27 +1175,27 @@ Public Class DungeonMap
     If pmsg = "" Then
       Return
     End If
-    For ix As Integer = 1 To MANCPBuf.Length - 1
-      MANCPBuf(ix - 1) = MANCPBuf(ix)
-      MANCPTip(ix - 1) = MANCPTip(ix)
+    For ix As Integer = 1 To MANLogLines.Length - 1
+      MANLogLines(ix - 1) = MANLogLines(ix)
+      MANLogTips(ix - 1) = MANLogTips(ix)
     Next
-    MANCPBuf(MANCPBuf.Length - 1) = pmsg
-    MANCPTip(MANCPBuf.Length - 1) = ptip
+    MANLogLines(MANLogLines.Length - 1) = pmsg
+    MANLogTips(MANLogLines.Length - 1) = ptip
   End Sub
 
   ''' <summary>
   ''' モンスターを描画するメソッド
   ''' </summary>
-  ''' <param name="e">描画対象</param>
+  ''' <param name="ag">描画対象</param>
   ''' <param name="pmonid">描画しないモンスターID</param>
-  ''' <param name="pvarx">X方向のずれ</param>
-  ''' <param name="pvary">Y方向のずれ</param>
-  Private Sub MANDrawMonster(ByRef e As Graphics, Optional ByVal pmonid As Integer = 0, Optional ByVal pvarx As Integer = 0, Optional ByVal pvary As Integer = 0)
+  ''' <param name="pMoveX">X方向のずれ</param>
+  ''' <param name="pMoveY">Y方向のずれ</param>
+  Private Sub MANDrawMonster(ByRef ag As Graphics, Optional ByVal pmonid As Integer = 0, Optional ByVal pMoveX As Integer = 0, Optional ByVal pMoveY As Integer = 0)
     For Each mon As Token In MonList
       ' Only monsters inside the 6 x 8 window are drawn. pmonid skips the one being animated; 0
       ' skips none because IDs start at 1.
-      If mon.ID <> pmonid AndAlso MANTop + 1 <= mon.Secondary AndAlso mon.Secondary <= MANTop + 6 AndAlso MANLft + 1 <= mon.Primary AndAlso mon.Primary <= MANLft + 8 Then
-        e.DrawImage(GameData.Images.GetImage("モンスター"), (mon.Primary - MANLft - 1) * 96 + 32 + pvarx, (mon.Secondary - MANTop - 1) * 96 + 32 + pvary, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
+      If mon.ID <> pmonid AndAlso MANTop + 1 <= mon.Row AndAlso mon.Row <= MANTop + 6 AndAlso MANLft + 1 <= mon.Column AndAlso mon.Column <= MANLft + 8 Then
+        ag.DrawImage(GameData.Images.GetImage("モンスター"), (mon.Column - MANLft - 1) * 96 + 32 + pMoveX, (mon.Row - MANTop - 1) * 96 + 32 + pMoveY, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
       End If
     Next
   End Sub
@@ -1203,30 +1203,30 @@ Public Class DungeonMap
   ''' <summary>
   ''' メッセージログの描画
   ''' </summary>
-  Private Sub MANDrawMessage(ByRef e As Graphics)
+  Private Sub MANDrawMessage(ByRef ag As Graphics)
     Dim falpha As Integer = 40
     Dim fbrush As SolidBrush
     Dim ffont As Font
     Dim fcmx As ColorMatrix
     Dim fimgatr As ImageAttributes
     Dim fopacity As Single
-    For fi As Integer = 0 To MANCPBuf.Length - 1
-      If MANCPBuf(fi) <> "" Then
+    For fi As Integer = 0 To MANLogLines.Length - 1
+      If MANLogLines(fi) <> "" Then
         ' Older lines fade. Alpha is 255 - age * 40 and y is 549 - age * 20, so the newest line is
         ' opaque at y 549 and the oldest (age 4) has alpha 95 at y 469.
-        fbrush = New SolidBrush(Color.FromArgb(255 - (MANCPBuf.Length - 1 - fi) * falpha, Color.White))
+        fbrush = New SolidBrush(Color.FromArgb(255 - (MANLogLines.Length - 1 - fi) * falpha, Color.White))
         ffont = New Font("MS UI Gothic", 16)
-        e.DrawString(MANCPBuf(fi), ffont, fbrush, 30, 549 - (MANCPBuf.Length - 1 - fi) * 20)
+        ag.DrawString(MANLogLines(fi), ffont, fbrush, 30, 549 - (MANLogLines.Length - 1 - fi) * 20)
         fbrush.Dispose()
         ffont.Dispose()
-        If MANCPTip(fi) <> "" Then
+        If MANLogTips(fi) <> "" Then
           ' Only the 64-bit branch fades the tip icon with the line's opacity, through a
           ' ColorMatrix; the other branch draws it opaque.
           If Not Environment.Is64BitOperatingSystem Then
-            e.DrawImage(GameData.Images.GetImage(MANCPTip(fi)), 6, 552 - (MANCPBuf.Length - 1 - fi) * 20, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
+            ag.DrawImage(GameData.Images.GetImage(MANLogTips(fi)), 6, 552 - (MANLogLines.Length - 1 - fi) * 20, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
           Else
             fcmx = New ColorMatrix()
-            fopacity = (255 - (MANCPBuf.Length - 1 - fi) * falpha) / 255.0F
+            fopacity = (255 - (MANLogLines.Length - 1 - fi) * falpha) / 255.0F
             fcmx.Matrix00 = 1
             fcmx.Matrix11 = 1
             fcmx.Matrix22 = 1
@@ -1234,17 +1234,17 @@ Public Class DungeonMap
             fcmx.Matrix44 = 1
             fimgatr = New ImageAttributes()
             fimgatr.SetColorMatrix(fcmx)
-            e.DrawImage(GameData.Images.GetImage(MANCPTip(fi)), New Rectangle(6, 552 - (MANCPBuf.Length - 1 - fi) * 20, 20, 20), 0, 0, 20, 20, GraphicsUnit.Pixel, fimgatr)
+            ag.DrawImage(GameData.Images.GetImage(MANLogTips(fi)), New Rectangle(6, 552 - (MANLogLines.Length - 1 - fi) * 20, 20, 20), 0, 0, 20, 20, GraphicsUnit.Pixel, fimgatr)
           End If
         End If
       End If
     Next
   End Sub
 
-  Private Sub MANDrawFootMessage(ByRef e As Graphics)
-    If MANMapAnimeMC <> "" Then
+  Private Sub MANDrawFootMessage(ByRef ag As Graphics)
+    If MANFootMessage <> "" Then
       Dim ffont As New Font("MS UI Gothic", 16)
-      Calc.DrawText(e, MANMapAnimeMC, ffont, New RectangleF(468, 376, 300, 200), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+      Calc.DrawText(ag, MANFootMessage, ffont, New RectangleF(468, 376, 300, 200), Color.White, StringAlignment.Far, StringAlignment.Far, False)
       ffont.Dispose()
     End If
   End Sub
@@ -1252,14 +1252,14 @@ Public Class DungeonMap
   ''' <summary>
   ''' 行動中描画
   ''' </summary>
-  Private Sub MANDrawRunProcess(ByRef e As Graphics)
+  Private Sub MANDrawRunProcess(ByRef ag As Graphics)
     Dim fmglenght As Integer = 75
     ' The clock and 処理中 text are drawn at the top right only while FLGNowRunProcess is True.
     If FLGNowRunProcess Then
-      e.DrawImage(GameData.Images.GetImage("時計"), 768 - fmglenght - 20, 10, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
+      ag.DrawImage(GameData.Images.GetImage("時計"), 768 - fmglenght - 20, 10, New Rectangle(0, 0, 20, 20), GraphicsUnit.Pixel)
       Dim fotFont As Font
       fotFont = New Font("MS UI Gothic", 16)
-      Calc.DrawText(e, "処理中", fotFont, New RectangleF(768 - fmglenght, 10, fmglenght, 200), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+      Calc.DrawText(ag, "処理中", fotFont, New RectangleF(768 - fmglenght, 10, fmglenght, 200), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
       fotFont.Dispose()
     End If
   End Sub
@@ -1272,16 +1272,16 @@ Public Class DungeonMap
     ' player is held at window row 3 / column 4 and the window is clamped to the floor edges.
     ' Example with 20 rows: pRow 10 gives MANTop 7 and MANPlyRow 3; pRow 19 gives MANTop 14 and
     ' MANPlyRow 5; pRow 2 gives MANTop 0 and MANPlyRow 2.
-    If MANXNum = 6 AndAlso MANYNum = 8 Then
+    If MANRowCount = 6 AndAlso MANColCount = 8 Then
       MANPlyRow = pRow
       MANPlyCol = pCol
     Else
       If pRow - 3 < 0 Then
         MANPlyRow = pRow
         MANTop = 0
-      ElseIf MANXNum - pRow < 3 Then
-        MANPlyRow = 6 - (MANXNum - pRow)
-        MANTop = MANXNum - 6
+      ElseIf MANRowCount - pRow < 3 Then
+        MANPlyRow = 6 - (MANRowCount - pRow)
+        MANTop = MANRowCount - 6
       Else
         MANPlyRow = 3
         MANTop = pRow - 3
@@ -1289,9 +1289,9 @@ Public Class DungeonMap
       If pCol - 4 < 0 Then
         MANPlyCol = pCol
         MANLft = 0
-      ElseIf MANYNum - pCol < 4 Then
-        MANPlyCol = 8 - (MANYNum - pCol)
-        MANLft = MANYNum - 8
+      ElseIf MANColCount - pCol < 4 Then
+        MANPlyCol = 8 - (MANColCount - pCol)
+        MANLft = MANColCount - 8
       Else
         MANPlyCol = 4
         MANLft = pCol - 4
@@ -1310,25 +1310,25 @@ Public Class DungeonMap
   ''' <param name="pBoxItems">宝箱に入れるアイテム</param>
   ''' <param name="pFloorItems">床に置くアイテム</param>
   Private Sub CreateFloorList(ByRef pRow As Integer, ByRef pCol As Integer, ByVal pBoxItems As Collection, ByVal pFloorItems As Collection)
-    Dim fFDUP() As Integer
-    Dim fFD() As Integer
-    Dim fFDPointer() As Integer
+    Dim fShuffledCells() As Integer
+    Dim fDeadEnds() As Integer
+    Dim fDeadEndList() As Integer
     Dim FLGok As Boolean = False
     Dim fidx As Integer
-    Dim fItemOrder() As Integer
-    Dim fIndex As Integer
+    Dim fBoxCells() As Integer
+    Dim fStairsIndex As Integer
     Dim fTrapCnt As Integer
-    Dim stpID As Integer
+    Dim fDeadEndIdx As Integer
     Dim ftile As Integer
     Dim frow As Integer
     Dim fcol As Integer
     '階段の座標を決定
     Do
-      pRow = Calc.RandomBetween(1, MANXNum)
-      pCol = Calc.RandomBetween(1, MANYNum)
+      pRow = Calc.RandomBetween(1, MANRowCount)
+      pCol = Calc.RandomBetween(1, MANColCount)
       FLGok = False
       ftile = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
-      fIndex = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Index)
+      fStairsIndex = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Index)
       Select Case ftile
         ' The stairs may go on any tile except 0, 7, 8, 10 and 14. The player starts on this cell,
         ' because LoadFloor passes the same coordinates to MovePlayerTo.
@@ -1336,56 +1336,56 @@ Public Class DungeonMap
           FLGok = True
       End Select
     Loop While Not FLGok
-    AddItemList(fIndex, pRow, pCol, TimeSlot.SlotMode.階段, Nothing, 0)
+    AddItemList(fStairsIndex, pRow, pCol, TimeSlot.SlotMode.階段, Nothing, 0)
 
     '行き止まりのセルを取得
-    stpID = 0
-    ' Sized for every cell, but only the first stpID slots are filled and copied into fFDPointer.
-    ReDim fFD(MANXNum * MANYNum)
-    For fi As Integer = 1 To MANXNum
-      For fj As Integer = 1 To MANYNum
+    fDeadEndIdx = 0
+    ' Sized for every cell, but only the first fDeadEndIdx slots are filled and copied into fDeadEndList.
+    ReDim fDeadEnds(MANRowCount * MANColCount)
+    For fi As Integer = 1 To MANRowCount
+      For fj As Integer = 1 To MANColCount
         If fi <> pRow OrElse fj <> pCol Then
           Select Case GetCellStatistic(fi, fj, Statistics.StatisticKind.Floor)
             ' Tiles 4, 5, 6 and 7 are the patterns with exactly one open side (left, right, down,
             ' up), i.e. dead ends. The stairs cell is skipped so a box never shares it.
             Case 4, 5, 6, 7
-              fFD(stpID) = GetCellStatistic(fi, fj, Statistics.StatisticKind.Index)
-              stpID += 1
+              fDeadEnds(fDeadEndIdx) = GetCellStatistic(fi, fj, Statistics.StatisticKind.Index)
+              fDeadEndIdx += 1
           End Select
         End If
       Next
     Next
-    ReDim fFDPointer(stpID - 1)
-    For fi As Integer = 0 To stpID - 1
-      fFDPointer(fi) = fFD(fi)
+    ReDim fDeadEndList(fDeadEndIdx - 1)
+    For fi As Integer = 0 To fDeadEndIdx - 1
+      fDeadEndList(fi) = fDeadEnds(fi)
     Next
 
     '行き止まりに宝箱を配置
-    fItemOrder = Calc.Shuffle(fFDPointer, 0)
-    stpID = 0
+    fBoxCells = Calc.Shuffle(fDeadEndList, 0)
+    fDeadEndIdx = 0
     For Each itmrow As Row In pBoxItems
-      ' Boxes are placed only while stpID < Length - 1, so with n dead ends at most n - 1 boxes go
+      ' Boxes are placed only while fDeadEndIdx < Length - 1, so with n dead ends at most n - 1 boxes go
       ' down; surplus rows of pBoxItems are dropped.
-      If stpID < fItemOrder.Length - 1 Then
-        GetCellPosition(fItemOrder(stpID), frow, fcol)
+      If fDeadEndIdx < fBoxCells.Length - 1 Then
+        GetCellPosition(fBoxCells(fDeadEndIdx), frow, fcol)
         ' Each row holds the value in Cell(0) and the category in Cell(1). The entry key is the
         ' cell index, and Collection.Add throws on a duplicate key, so one cell holds one entry.
-        AddItemList(fItemOrder(stpID), frow, fcol, TimeSlot.SlotMode.宝箱, CType(itmrow.Cell(1), TimeSlot.SlotCategory), CInt(itmrow.Cell(0)))
-        stpID += 1
+        AddItemList(fBoxCells(fDeadEndIdx), frow, fcol, TimeSlot.SlotMode.宝箱, CType(itmrow.Cell(1), TimeSlot.SlotCategory), CInt(itmrow.Cell(0)))
+        fDeadEndIdx += 1
       End If
     Next
 
     'アイテムを配置
-    fFDUP = Calc.Shuffle(Calc.Sequence(1, MANXNum * MANYNum), 0)
+    fShuffledCells = Calc.Shuffle(Calc.Sequence(1, MANRowCount * MANColCount), 0)
     ' One shuffled list of all cell indices drives both item and trap placement. fidx carries
     ' over, so trap placement starts where item placement stopped.
     fidx = 0
     For Each itmrow As Row In pFloorItems
-      For fk As Integer = fidx To fFDUP.Length - 1
-        GetCellPosition(fFDUP(fk), frow, fcol)
+      For fk As Integer = fidx To fShuffledCells.Length - 1
+        GetCellPosition(fShuffledCells(fk), frow, fcol)
         Dim fmode As Integer = GetItmMode(frow, fcol)
         If fmode = 0 Then
-          AddItemList(fFDUP(fidx), frow, fcol, TimeSlot.SlotMode.アイテム, CType(itmrow.Cell(1), TimeSlot.SlotCategory), CInt(itmrow.Cell(0)))
+          AddItemList(fShuffledCells(fidx), frow, fcol, TimeSlot.SlotMode.アイテム, CType(itmrow.Cell(1), TimeSlot.SlotCategory), CInt(itmrow.Cell(0)))
           fidx += 1
           Exit For
         End If
@@ -1395,16 +1395,16 @@ Public Class DungeonMap
 
     '罠を配置
     fTrapCnt = 0
-    For fk As Integer = fidx To fFDUP.Length - 1
-      GetCellPosition(fFDUP(fk), frow, fcol)
+    For fk As Integer = fidx To fShuffledCells.Length - 1
+      GetCellPosition(fShuffledCells(fk), frow, fcol)
       Dim fmode As Integer = GetItmMode(frow, fcol)
       If fmode = 0 Then
         ' The trap kind is drawn from 1 to 10, the range of TrapKind.
-        AddItemList(fFDUP(fk), frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
+        AddItemList(fShuffledCells(fk), frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
         fTrapCnt += 1
-        ' Placement stops once fTrapCnt exceeds MANXNum, so a 10-row floor gets at most 11 traps,
+        ' Placement stops once fTrapCnt exceeds MANRowCount, so a 10-row floor gets at most 11 traps,
         ' and fewer when free cells run out.
-        If fTrapCnt > MANXNum Then
+        If fTrapCnt > MANRowCount Then
           Exit For
         End If
       End If
@@ -1414,24 +1414,24 @@ Public Class DungeonMap
   ''' <summary>
   ''' フロア生成後に、フロアに罠を追加するメソッド
   ''' </summary>
-  Private Sub ItmTrp()
+  Private Sub AddTraps()
     Dim fmaxID As Integer
     Dim frow As Integer
     Dim fcol As Integer
-    ' Tries ftgtID + 1 random cells (0 To ftgtID); cells that already hold an entry are skipped,
+    ' Tries ftrapTries + 1 random cells (0 To ftrapTries); cells that already hold an entry are skipped,
     ' so fewer traps may be added.
-    Dim ftgtID As Integer = Calc.RandomBetween(MANXNum \ 2, MANXNum)
+    Dim ftrapTries As Integer = Calc.RandomBetween(MANRowCount \ 2, MANRowCount)
     For Each itm As TimeSlot In ItemList
-      If itm.FirstValue > fmaxID Then
-        fmaxID = itm.FirstValue
+      If itm.Id > fmaxID Then
+        fmaxID = itm.Id
       End If
     Next
-    ' New keys start past the largest FirstValue in use, because Collection.Add throws on a
+    ' New keys start past the largest Id in use, because Collection.Add throws on a
     ' duplicate key.
     fmaxID += 1
-    For i As Integer = 0 To ftgtID
-      frow = Calc.RandomBetween(1, MANXNum)
-      fcol = Calc.RandomBetween(1, MANYNum)
+    For i As Integer = 0 To ftrapTries
+      frow = Calc.RandomBetween(1, MANRowCount)
+      fcol = Calc.RandomBetween(1, MANColCount)
       Dim fmode As Integer = GetItmMode(frow, fcol)
       If fmode = 0 Then
         AddItemList(fmaxID + i, frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
@@ -1450,14 +1450,14 @@ Public Class DungeonMap
     Dim frow As Integer
     Dim fcol As Integer
     Using fg As Graphics = Graphics.FromImage(MANMainMap)
-      For Each rob As Statistics In MANRobList
-        fg.DrawImage(GameData.Images.GetImage("tile" & rob.Primary), (rob.Third - 1) * 96, (rob.Second - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
+      For Each cell As Statistics In MANCellList
+        fg.DrawImage(GameData.Images.GetImage("tile" & cell.Floor), (cell.Column - 1) * 96, (cell.Row - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
       Next
       ' Traps are not painted here; each one appears only when stepped on (MoveChara via
       ' DrawTrap).
       For Each itm As TimeSlot In ItemList
-        frow = itm.SecondValue
-        fcol = itm.ThirdValue
+        frow = itm.Row
+        fcol = itm.Column
         Select Case itm.Mode
           Case TimeSlot.SlotMode.階段
             fg.DrawImage(GameData.Images.GetImage("階段上"), (fcol - 1) * 96 + 40, (frow - 1) * 96 + 16, New Rectangle(0, 0, 16, 32), GraphicsUnit.Pixel)
@@ -1473,47 +1473,47 @@ Public Class DungeonMap
   ''' <summary>
   ''' フロア初期化メソッド
   ''' </summary>
-  ''' <param name="pXn">行数</param>
-  ''' <param name="pYn">列数</param>
+  ''' <param name="pRows">行数</param>
+  ''' <param name="pCols">列数</param>
   ''' <param name="pMonNum">モンスター数</param>
-  Public Sub LoadFloor(ByVal pXn As Integer, ByVal pYn As Integer, ByVal pMonNum As Integer, ByRef pBoxItems As Collection, ByRef pFloorItems As Collection)
+  Public Sub LoadFloor(ByVal pRows As Integer, ByVal pCols As Integer, ByVal pMonNum As Integer, ByRef pBoxItems As Collection, ByRef pFloorItems As Collection)
     MANTop = 0
     MANLft = 0
-    MANXNum = pXn
-    MANYNum = pYn
+    MANRowCount = pRows
+    MANColCount = pCols
     ' The old floor bitmaps are disposed before being replaced. Disp.Image is a separate bitmap
     ' and is kept.
     If MANMainMap IsNot Nothing Then
       MANMainMap.Dispose()
     End If
-    If MANMapMan IsNot Nothing Then
-      MANMapMan.Dispose()
+    If MANMiniMap IsNot Nothing Then
+      MANMiniMap.Dispose()
     End If
     '変数初期化
     ClearParamAll()
     'MANMainMapをリサイズ(全体マップ:96×96、マッピング:12×12)
-    MANMainMap = New Bitmap(96 * pYn, 96 * pXn)
-    MANMapMan = New Bitmap(12 * pYn, 12 * pXn)
+    MANMainMap = New Bitmap(96 * pCols, 96 * pRows)
+    MANMiniMap = New Bitmap(12 * pCols, 12 * pRows)
     Dim BrushNormal As New SolidBrush(Color.Black)
     Dim fstartRow As Integer
     Dim fstartCol As Integer
-    Using fg As Graphics = Graphics.FromImage(MANMapMan)
-      fg.FillRectangle(BrushNormal, New Rectangle(0, 0, MANMapMan.Width, MANMapMan.Height))
+    Using fg As Graphics = Graphics.FromImage(MANMiniMap)
+      fg.FillRectangle(BrushNormal, New Rectangle(0, 0, MANMiniMap.Width, MANMiniMap.Height))
     End Using
     ' Black is made transparent, so unmapped cells show the view beneath.
-    MANMapMan.MakeTransparent(Color.Black)
+    MANMiniMap.MakeTransparent(Color.Black)
     'MANRobListにセル情報をセット
     Dim Index As Integer = 1
     ' Cells are numbered row by row from 1: index = (row - 1) * columns + col, so row 2, column 3
     ' of an 8-column floor is 11. These indices are also the keys of the stairs, box, item and
     ' placed trap entries.
-    For fi As Integer = 1 To pXn
-      For fj As Integer = 1 To pYn
-        ' Every cell must be in MANRobList before Creatingfloor, because SetCellStatistic silently
+    For fi As Integer = 1 To pRows
+      For fj As Integer = 1 To pCols
+        ' Every cell must be in MANCellList before Creatingfloor, because SetCellStatistic silently
         ' skips coordinates it cannot find.
-        Dim fnRob As New Statistics(Index, fi, fj)
-        fnRob.Primary = 0
-        MANRobList.Add(fnRob)
+        Dim fnewCell As New Statistics(Index, fi, fj)
+        fnewCell.Floor = 0
+        MANCellList.Add(fnewCell)
         Index += 1
       Next
     Next
@@ -1537,10 +1537,10 @@ Public Class DungeonMap
     ' REPTurn starts at 3 until SetTurnCount replaces it.
     REPTurn = New Counter("王国見聞録", 0, "")
     REPTurn.SetValue(3)
-    REPDarkened = New Counter("王国見聞録", 0, "")
+    REPLit = New Counter("王国見聞録", 0, "")
     REPDetected = New Counter("王国見聞録", 0, "")
     REPCursed = New Counter("王国見聞録", 0, "")
-    REPHaste = New Counter("王国見聞録", 0, "")
+    REPSlowness = New Counter("王国見聞録", 0, "")
     REPSleep = New Counter("王国見聞録", 0, "")
 
     ' The view is fixed at 768 x 576, i.e. 8 columns by 6 rows of 96 px cells, and starts
@@ -1567,42 +1567,42 @@ Public Class DungeonMap
   ''' </summary>
   ''' <param name="pRow">対象のマップ座標X</param>
   ''' <param name="pCol">対象のマップ座標Y</param>
-  ''' <param name="pWidth">セル内の横位置(1～3)</param>
-  ''' <param name="pHight">セル内の縦位置(1～3)</param>
+  ''' <param name="pX">セル内の横位置(1～3)</param>
+  ''' <param name="pY">セル内の縦位置(1～3)</param>
   Private Function ThisCellIsAccessiblle(ByVal pRow As Integer, ByVal pCol As Integer,
-                                         ByVal pWidth As Integer, ByVal pHight As Integer,
+                                         ByVal pX As Integer, ByVal pY As Integer,
                                          Optional ByVal FLGsetmap As Boolean = True) As Boolean
     ' The cell is split into 3 x 3 parts of 32 px. The four edge-middle parts follow directions 1
     ' to 4 of CanMoveDirection. The centre is allowed only with FLGsetmap True (mouse examine),
     ' and corners never.
     Dim ret As Boolean
-    Dim fnowCellinfo As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
+    Dim ftile As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
     ret = False
-    If fnowCellinfo = 0 Then
+    If ftile = 0 Then
       ret = False
-    ElseIf pWidth = 2 AndAlso pHight = 2 Then
+    ElseIf pX = 2 AndAlso pY = 2 Then
       If FLGsetmap Then
         ret = True
       Else
         ret = False
       End If
-    ElseIf pWidth = 2 AndAlso pHight = 1 Then
-      Select Case fnowCellinfo
+    ElseIf pX = 2 AndAlso pY = 1 Then
+      Select Case ftile
         Case 1, 3, 7, 8, 10, 12, 13, 14
           ret = True
       End Select
-    ElseIf pWidth = 1 AndAlso pHight = 2 Then
-      Select Case fnowCellinfo
+    ElseIf pX = 1 AndAlso pY = 2 Then
+      Select Case ftile
         Case 1, 2, 4, 10, 11, 13, 14, 15
           ret = True
       End Select
-    ElseIf pWidth = 3 AndAlso pHight = 2 Then
-      Select Case fnowCellinfo
+    ElseIf pX = 3 AndAlso pY = 2 Then
+      Select Case ftile
         Case 1, 2, 5, 8, 9, 12, 14, 15
           ret = True
       End Select
-    ElseIf pWidth = 2 AndAlso pHight = 3 Then
-      Select Case fnowCellinfo
+    ElseIf pX = 2 AndAlso pY = 3 Then
+      Select Case ftile
         Case 1, 3, 6, 9, 11, 12, 13, 15
           ret = True
       End Select
@@ -1610,11 +1610,11 @@ Public Class DungeonMap
     Return ret
   End Function
 
-  Private Sub DrawPointer(ByRef e As Graphics, ByVal pRow As Integer, ByVal pCol As Integer, ByVal pX As Integer, ByVal pY As Integer)
+  Private Sub DrawPointer(ByRef ag As Graphics, ByVal pRow As Integer, ByVal pCol As Integer, ByVal pX As Integer, ByVal pY As Integer)
     Dim fx As Integer = (pCol - MANLft - 1) * 96
     Dim fy As Integer = (pRow - MANTop - 1) * 96
     If pX > 0 AndAlso pY > 0 AndAlso ThisCellIsAccessiblle(pRow, pCol, pX, pY, True) Then
-      e.DrawImage(GameData.Images.GetImage("point"), fx + (pX - 1) * 32, fy + (pY - 1) * 32, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
+      ag.DrawImage(GameData.Images.GetImage("point"), fx + (pX - 1) * 32, fy + (pY - 1) * 32, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
     End If
   End Sub
 
@@ -1626,16 +1626,16 @@ Public Class DungeonMap
     Dim BrushNormal As New SolidBrush(Color.Black)
     Dim fx As Integer
     Dim fy As Integer
-    Using fg As Graphics = Graphics.FromImage(MANMapMan)
-      fg.FillRectangle(BrushNormal, New Rectangle(0, 0, MANMapMan.Width, MANMapMan.Height))
+    Using fg As Graphics = Graphics.FromImage(MANMiniMap)
+      fg.FillRectangle(BrushNormal, New Rectangle(0, 0, MANMiniMap.Width, MANMiniMap.Height))
     End Using
-    MANMapMan.MakeTransparent(Color.Black)
-    Using fg As Graphics = Graphics.FromImage(MANMapMan)
-      For Each rob As Statistics In MANRobList
-        rob.QuaternaryEnabled = True
-        fx = (rob.Third - 1) * 12
-        fy = (rob.Second - 1) * 12
-        fg.DrawImage(GameData.Images.GetImage("マッピング" & rob.Primary), fx, fy, New Rectangle(0, 0, 12, 12), GraphicsUnit.Pixel)
+    MANMiniMap.MakeTransparent(Color.Black)
+    Using fg As Graphics = Graphics.FromImage(MANMiniMap)
+      For Each cell As Statistics In MANCellList
+        cell.Mapped = True
+        fx = (cell.Column - 1) * 12
+        fy = (cell.Row - 1) * 12
+        fg.DrawImage(GameData.Images.GetImage("マッピング" & cell.Floor), fx, fy, New Rectangle(0, 0, 12, 12), GraphicsUnit.Pixel)
       Next
     End Using
     BrushNormal.Dispose()
@@ -1644,13 +1644,13 @@ Public Class DungeonMap
   Private Sub SetStartMappingNOPassing(ByVal pRow As Integer, ByVal pCol As Integer)
     '訪れたことがない場合
     If GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Mapped) = 0 Then
-      ' Each cell is drawn into MANMapMan only on its first visit.
+      ' Each cell is drawn into MANMiniMap only on its first visit.
       SetCellStatistic(pRow, pCol, Statistics.StatisticKind.Mapped, 1)
-      Dim ftgtnum As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
-      Using fg As Graphics = Graphics.FromImage(MANMapMan)
+      Dim ftile As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
+      Using fg As Graphics = Graphics.FromImage(MANMiniMap)
         Dim fx As Integer = (pCol - 1) * 12
         Dim fy As Integer = (pRow - 1) * 12
-        fg.DrawImage(GameData.Images.GetImage("マッピング" & ftgtnum), fx, fy, New Rectangle(0, 0, 12, 12), GraphicsUnit.Pixel)
+        fg.DrawImage(GameData.Images.GetImage("マッピング" & ftile), fx, fy, New Rectangle(0, 0, 12, 12), GraphicsUnit.Pixel)
       End Using
     End If
   End Sub
@@ -1668,11 +1668,11 @@ Public Class DungeonMap
     Dim fbrOpened As SolidBrush
     Dim fbrMon As SolidBrush
     '画像の開始座標を算出(全体画像－マッピングサイズ)/2
-    Dim fpx As Integer = (768 - MANYNum * 12) \ 2
+    Dim fpx As Integer = (768 - MANColCount * 12) \ 2
     ' Together with fpx, this centres the minimap in the 768 x 576 view. For example, 20 columns
     ' give x (768 - 240) \ 2 = 264 and 15 rows give y (576 - 180) \ 2 = 198.
-    Dim fpy As Integer = (576 - MANXNum * 12) \ 2
-    ag.DrawImage(MANMapMan, fpx, fpy, New Rectangle(0, 0, MANMapMan.Width, MANMapMan.Height), GraphicsUnit.Pixel)
+    Dim fpy As Integer = (576 - MANRowCount * 12) \ 2
+    ag.DrawImage(MANMiniMap, fpx, fpy, New Rectangle(0, 0, MANMiniMap.Width, MANMiniMap.Height), GraphicsUnit.Pixel)
     fbrStairs = New SolidBrush(Color.White)
     fbrTrap = New SolidBrush(Color.HotPink)
     fbrBox = New SolidBrush(Color.Aqua)
@@ -1684,28 +1684,28 @@ Public Class DungeonMap
         Case TimeSlot.SlotMode.階段
           ' The stairs marker is always drawn; items, traps and boxes appear only once their cell
           ' is Mapped.
-          ag.FillRectangle(fbrStairs, New Rectangle(fpx + (itm.ThirdValue - 1) * 12 + 4, fpy + (itm.SecondValue - 1) * 12 + 4, 4, 4))
+          ag.FillRectangle(fbrStairs, New Rectangle(fpx + (itm.Column - 1) * 12 + 4, fpy + (itm.Row - 1) * 12 + 4, 4, 4))
         Case TimeSlot.SlotMode.アイテム
-          If GetCellStatistic(itm.SecondValue, itm.ThirdValue, Statistics.StatisticKind.Mapped) = 1 Then
-            ag.FillRectangle(fbrItem, New Rectangle(fpx + (itm.ThirdValue - 1) * 12 + 4, fpy + (itm.SecondValue - 1) * 12 + 4, 4, 4))
+          If GetCellStatistic(itm.Row, itm.Column, Statistics.StatisticKind.Mapped) = 1 Then
+            ag.FillRectangle(fbrItem, New Rectangle(fpx + (itm.Column - 1) * 12 + 4, fpy + (itm.Row - 1) * 12 + 4, 4, 4))
           End If
         Case TimeSlot.SlotMode.罠
-          If GetCellStatistic(itm.SecondValue, itm.ThirdValue, Statistics.StatisticKind.Mapped) = 1 Then
-            ag.FillRectangle(fbrTrap, New Rectangle(fpx + (itm.ThirdValue - 1) * 12 + 4, fpy + (itm.SecondValue - 1) * 12 + 4, 4, 4))
+          If GetCellStatistic(itm.Row, itm.Column, Statistics.StatisticKind.Mapped) = 1 Then
+            ag.FillRectangle(fbrTrap, New Rectangle(fpx + (itm.Column - 1) * 12 + 4, fpy + (itm.Row - 1) * 12 + 4, 4, 4))
           End If
         Case TimeSlot.SlotMode.宝箱
-          If GetCellStatistic(itm.SecondValue, itm.ThirdValue, Statistics.StatisticKind.Mapped) = 1 Then
-            If itm.LastValue = 0 Then
-              ag.FillRectangle(fbrOpened, New Rectangle(fpx + (itm.ThirdValue - 1) * 12 + 4, fpy + (itm.SecondValue - 1) * 12 + 4, 4, 4))
+          If GetCellStatistic(itm.Row, itm.Column, Statistics.StatisticKind.Mapped) = 1 Then
+            If itm.Content = 0 Then
+              ag.FillRectangle(fbrOpened, New Rectangle(fpx + (itm.Column - 1) * 12 + 4, fpy + (itm.Row - 1) * 12 + 4, 4, 4))
             Else
-              ag.FillRectangle(fbrBox, New Rectangle(fpx + (itm.ThirdValue - 1) * 12 + 4, fpy + (itm.SecondValue - 1) * 12 + 4, 4, 4))
+              ag.FillRectangle(fbrBox, New Rectangle(fpx + (itm.Column - 1) * 12 + 4, fpy + (itm.Row - 1) * 12 + 4, 4, 4))
             End If
           End If
       End Select
     Next
     If REPDetected.GetValue() > 0 Then
       For Each mon As Token In MonList
-        ag.FillRectangle(fbrMon, New Rectangle(fpx + (mon.Primary - 1) * 12 + 4, fpy + (mon.Secondary - 1) * 12 + 4, 4, 4))
+        ag.FillRectangle(fbrMon, New Rectangle(fpx + (mon.Column - 1) * 12 + 4, fpy + (mon.Row - 1) * 12 + 4, 4, 4))
       Next
     End If
     fbrStairs.Dispose()
@@ -1725,21 +1725,21 @@ Public Class DungeonMap
   ''' <summary>
   ''' 視界外を暗くするマスクの描画
   ''' </summary>
-  Private Sub MANDrawMask(ByRef e As Graphics, Optional ByVal pMoveX As Integer = 0, Optional ByVal pMoveY As Integer = 0)
+  Private Sub MANDrawMask(ByRef ag As Graphics, Optional ByVal pMoveX As Integer = 0, Optional ByVal pMoveY As Integer = 0)
     ' The mask source window slides 96 px per window column and row, so the unmasked area follows
     ' the player. MANPlyCol 8 starts it at x 0 and MANPlyCol 1 at x 672; MANPlyRow 6 starts it at
     ' y 0. pMoveX and pMoveY shift it with the sprite during a step.
     Dim fx As Integer = (8 - MANPlyCol) * 96 + pMoveX
     Dim fy As Integer = (6 - MANPlyRow) * 96 + pMoveY
-    If REPDarkened.GetValue() = 0 Then
-      e.DrawImage(GameData.Images.GetImage("mask"), 0, 0, New Rectangle(fx, fy, 768, 576), GraphicsUnit.Pixel)
+    If REPLit.GetValue() = 0 Then
+      ag.DrawImage(GameData.Images.GetImage("mask"), 0, 0, New Rectangle(fx, fy, 768, 576), GraphicsUnit.Pixel)
     End If
   End Sub
 
   Private Function FindMonster(ByVal pRow As Integer, ByVal pCol As Integer, ByRef pMonID As Integer) As Boolean
     Dim ret As Boolean = False
     For Each mon As Token In MonList
-      If mon.Primary = pCol AndAlso mon.Secondary = pRow Then
+      If mon.Column = pCol AndAlso mon.Row = pRow Then
         ret = True
         pMonID = mon.ID
         Exit For
@@ -1804,7 +1804,7 @@ Public Class DungeonMap
   ''' <param name="pDir">方向(1:上 2:左 3:右 4:下)</param>
   Private Sub MoveChara(ByVal pDir As Integer)
     ' Clears the foot message set by ShowCellResult, so it lasts until the next move.
-    MANMapAnimeMC = ""
+    MANFootMessage = ""
     Dim fpx As Integer
     Dim fpy As Integer
     Dim FLGStop As Boolean
@@ -2154,11 +2154,11 @@ Public Class DungeonMap
     End Using
   End Sub
 
-  Public Function GetTrapName(ByVal e As TrapKind) As String
+  Public Function GetTrapName(ByVal pTrap As TrapKind) As String
     ' The names double as image keys: DrawTrap draws the name itself, and PlayTrapAnimation uses
     ' "effect" plus the name.
     Dim fret As String = ""
-    Select Case e
+    Select Case pTrap
       Case TrapKind.Weakness
         fret = "衰弱の罠"
       Case TrapKind.RollingStone
@@ -2186,9 +2186,9 @@ Public Class DungeonMap
   ''' <summary>
   ''' 罠のエフェクトを再生する
   ''' </summary>
-  Public Sub PlayTrapAnimation(ByVal e As TrapKind)
+  Public Sub PlayTrapAnimation(ByVal pTrap As TrapKind)
     ' RollingStone plays no effect sheet; only the message is logged.
-    If e <> TrapKind.RollingStone Then
+    If pTrap <> TrapKind.RollingStone Then
       Dim fpx As Integer = MANLft * 96
       Dim fpy As Integer = MANTop * 96
       ' +18 centres the 60 px effect horizontally on the 32 px sprite drawn at +32 (18 + 30 = 32 +
@@ -2200,13 +2200,13 @@ Public Class DungeonMap
       Dim fsize As Size
       Dim fcx As Integer = (MANPlyCol - 1) * 96 + 32
       Dim fcy As Integer = (MANPlyRow - 1) * 96 + 32
-      Dim fname As String = GetTrapName(e)
+      Dim fname As String = GetTrapName(pTrap)
       fsize = GameData.Images.GetImageSize("effect" & fname)
       ' The effect image is a sheet of 60 x 60 frames read row by row, at 50 ms each. A 240 x 120
       ' sheet gives 8 frames, 400 ms.
       fny = fsize.Height \ 60
       fnx = fsize.Width \ 60
-      SetInfo(GetTrapName(e) & "に引っかかった", "")
+      SetInfo(GetTrapName(pTrap) & "に引っかかった", "")
       Using fg As Graphics = Graphics.FromImage(Disp.Image)
         For fr As Integer = 0 To fny - 1
           For fc As Integer = 0 To fnx - 1
@@ -2225,15 +2225,15 @@ Public Class DungeonMap
         Next
       End Using
     Else
-      SetInfo(GetTrapName(e) & "に引っかかった", "")
+      SetInfo(GetTrapName(pTrap) & "に引っかかった", "")
     End If
   End Sub
 
-  Private Sub DrawTrap(ByVal e As TrapKind, ByVal pRow As Integer, ByVal pCol As Integer)
+  Private Sub DrawTrap(ByVal pTrap As TrapKind, ByVal pRow As Integer, ByVal pCol As Integer)
     Using fg As Graphics = Graphics.FromImage(MANMainMap)
       Dim ftile As Integer = GetCellStatistic(pRow, pCol, Statistics.StatisticKind.Floor)
       fg.DrawImage(GameData.Images.GetImage("tile" & ftile), (pCol - 1) * 96, (pRow - 1) * 96, New Rectangle(0, 0, 96, 96), GraphicsUnit.Pixel)
-      fg.DrawImage(GameData.Images.GetImage(GetTrapName(e)), (pCol - 1) * 96 + 36, (pRow - 1) * 96 + 40, New Rectangle(0, 0, 24, 24), GraphicsUnit.Pixel)
+      fg.DrawImage(GameData.Images.GetImage(GetTrapName(pTrap)), (pCol - 1) * 96 + 36, (pRow - 1) * 96 + 40, New Rectangle(0, 0, 24, 24), GraphicsUnit.Pixel)
     End Using
   End Sub
 
@@ -2269,15 +2269,15 @@ Public Class DungeonMap
   End Function
 
   Private Sub ShowMAP()
-    Using fgcami As Graphics = Graphics.FromImage(Disp.Image)
-      fgcami.DrawImage(MANMainMap, 0, 0, New Rectangle(MANLft * 96, MANTop * 96, 768, 576), GraphicsUnit.Pixel)
-      MANDrawPly(fgcami)              '主人公の描画
-      MANDrawMonster(fgcami, 0, 0, 0) 'モンスターの描画
-      MANDrawMask(fgcami, 0, 0)
-      MANDrawMapping(fgcami)          'マッピングの描画
-      MANDrawMessage(fgcami)          'メッセージログの描画
-      MANDrawFootMessage(fgcami)
-      MANDrawRunProcess(fgcami)       '行動中描画
+    Using fg As Graphics = Graphics.FromImage(Disp.Image)
+      fg.DrawImage(MANMainMap, 0, 0, New Rectangle(MANLft * 96, MANTop * 96, 768, 576), GraphicsUnit.Pixel)
+      MANDrawPly(fg)              '主人公の描画
+      MANDrawMonster(fg, 0, 0, 0) 'モンスターの描画
+      MANDrawMask(fg, 0, 0)
+      MANDrawMapping(fg)          'マッピングの描画
+      MANDrawMessage(fg)          'メッセージログの描画
+      MANDrawFootMessage(fg)
+      MANDrawRunProcess(fg)       '行動中描画
       Disp.Refresh()
     End Using
   End Sub
@@ -2324,7 +2324,7 @@ Public Class DungeonMap
         ' after this Space press.
         Disp.Enabled = False
         FLGStairs = True
-        RaiseEvent EncounterStarted()
+        RaiseEvent StairsUsed()
       Case TimeSlot.SlotMode.罠
         GetItmInfo(pRow, pCol, fmode, fcat, fval)
         RaiseEvent TrapTriggered(pRow, pCol, fval, True)
@@ -2351,7 +2351,7 @@ Public Class DungeonMap
     Dim FLGAction As Boolean
     Dim FLGMoved As Boolean = False
     FLGAction = False
-    MANFLGLoading = True
+    MANFLGBusy = True
     Disp.Enabled = False
     Select Case e.KeyCode
       Case Keys.A
@@ -2378,7 +2378,7 @@ Public Class DungeonMap
         CheckCell(MANTop + MANPlyRow, MANLft + MANPlyCol)
         FLGAction = True
     End Select
-    ' If a handler left FLGContinue False, the display stays disabled and MANFLGLoading stays
+    ' If a handler left FLGContinue False, the display stays disabled and MANFLGBusy stays
     ' True, so MouseMove returns early until a later action resets it.
     If FLGContinue Then
       ' AndAlso binds tighter than OrElse. A move always lets the monsters act, while Space does
@@ -2404,7 +2404,7 @@ Public Class DungeonMap
       End If
       Application.DoEvents()
       Disp.Enabled = True
-      MANFLGLoading = False
+      MANFLGBusy = False
     Else
       NotifyPassing()
     End If
@@ -2424,7 +2424,7 @@ Public Class DungeonMap
     If ThisCellIsAccessiblle(MANMouseRow, MANMouseCol, MANPointX, MANPointY, True) Then
       RaiseEvent ActionStarted()
       FLGNowRunProcess = True
-      MANFLGLoading = True
+      MANFLGBusy = True
       Disp.Enabled = False
       MoveChara(GetPointerCommand(MANPointX, MANPointY))
       Select Case GetPointerCommand(MANPointX, MANPointY)
@@ -2444,7 +2444,7 @@ Public Class DungeonMap
       ShowMAP()
       Application.DoEvents()
       Disp.Enabled = True
-      MANFLGLoading = False
+      MANFLGBusy = False
       MANPointX = 0
       MANPointY = 0
       RaiseEvent ActionFinished()
@@ -2473,7 +2473,7 @@ Public Class DungeonMap
     Dim fpx As Integer = (e.X - (fcol - MANLft - 1) * 96) \ 32 + 1
     Dim fpy As Integer = (e.Y - (frow - MANTop - 1) * 96) \ 32 + 1
     ' During an action the stored mouse cell and part keep their last values.
-    If MANFLGLoading Then
+    If MANFLGBusy Then
       Return
     End If
     'プレイヤーのセル上にある時
@@ -2517,10 +2517,10 @@ Public Class DungeonMap
   ''' <summary>
   ''' Only the stored value 1 reads as True; Lighten in RunFloorEvent sets the same counter.
   ''' </summary>
-  Public Property Darkened As Boolean
+  Public Property Lit As Boolean
     Get
       Dim ret As Boolean
-      If REPDarkened.GetValue() = 1 Then
+      If REPLit.GetValue() = 1 Then
         ret = True
       Else
         ret = False
@@ -2529,9 +2529,9 @@ Public Class DungeonMap
     End Get
     Set(ByVal value As Boolean)
       If value Then
-        REPDarkened.SetValue(1)
+        REPLit.SetValue(1)
       Else
-        REPDarkened.SetValue(0)
+        REPLit.SetValue(0)
       End If
     End Set
   End Property

@@ -389,7 +389,7 @@ Public Class MainForm
 
     End Sub
 
-    Private Sub cMngCaveExploreRequested(ByRef ePartyList As Collection, ByRef eEnemyListInRoom As Collection, ByVal [friend] As Boolean) Handles cMngCave.ExploreRequested
+    Private Sub cMngCaveExploreRequested(ByRef ePartyList As Collection, ByRef eEnemyListInRoom As Collection, ByVal [friend] As Boolean) Handles cMngCave.BattleRequested
         ' The same collections are handed straight to the battle screen.
         Me.cCaveBattle.StartBattle(ePartyList, eEnemyListInRoom, [friend])
     End Sub

@@ -1,21 +1,21 @@
 Public Class NavalBattleScreen
     '海戦制御用のクラスです
-    Public Delegate Sub BattleEndedHandler(ReturnFLG As Integer, ResultFLG As Boolean)
+    Public Delegate Sub BattleEndedHandler(returnMode As Integer, won As Boolean)
     Public Event BattleEnded As BattleEndedHandler
 
     Private WithEvents Disp As PictureBox
-    Private myPersonnel As PlayerStats
-    Private mySeaship As ProfileRecord
-    Private myEnemyShip As EnemyFleet
-    Private myEnemySeatype As ProfileRecord
+    Private myPlayer As PlayerStats
+    Private myShipType As ProfileRecord
+    Private myEnemyFleet As EnemyFleet
+    Private myEnemyShipType As ProfileRecord
     Private myPersonFont1 As Font = New Font("MS UI Gothic", 14)
     Private myPersonFont2 As Font = New Font("MS UI Gothic", 12)
     Private myInfoFont1 As Font = New Font("MS UI Gothic", 16, FontStyle.Bold)
     Private Const EnemyX As Integer = 800
     Private Const PlayerX As Integer = 280
     Private Const BaseY As Integer = 500
-    Private myEnemy As EnemyShip
-    Private myEnemyBase As RecordLine
+    Private myMonster As EnemyShip
+    Private myMonsterRecord As RecordLine
     Private myPart(3) As ActionButton
     Private myShipArc As ArcPath
     Private myEnemyArc As ArcPath
@@ -28,8 +28,8 @@ Public Class NavalBattleScreen
     Private myMonsterAction As Counter
     Private WithEvents cMSG As Overlays.ConfirmDialog
     Private myWaiting As Boolean = False
-    Private myReturnFLG As Integer
-    Private myIsWar As Boolean
+    Private myReturnMode As Integer
+    Private myIsFleetBattle As Boolean
 
     Private Enum Tactic
         Flee = 1
@@ -60,9 +60,9 @@ Public Class NavalBattleScreen
         Dim [Step] As Integer
     End Structure
 
-    Private Function GetTacticName(e As Tactic) As String
+    Private Function GetTacticName(kind As Tactic) As String
         Dim name As String = ""
-        Select Case e
+        Select Case kind
             Case Tactic.Flee : name = "逃走"
             Case Tactic.Taunt : name = "挑発"
             Case Tactic.PowerStrike : name = "強撃"
@@ -80,8 +80,8 @@ Public Class NavalBattleScreen
         Return name
     End Function
 
-    Private Sub GetTacticDescription(e As Tactic, ByRef success As String, ByRef failure As String)
-        Select Case e
+    Private Sub GetTacticDescription(kind As Tactic, ByRef success As String, ByRef failure As String)
+        Select Case kind
             Case Tactic.Flee
                 success = "戦闘から離脱する"
                 failure = "自分たちは旋回、敵は白兵"
@@ -135,54 +135,54 @@ Public Class NavalBattleScreen
         limit = ""
         rate = 0
         Dim desc(1) As String
-        If myIsWar = True Then
+        If myIsFleetBattle = True Then
             Dim i As Integer
-            Dim Flag As Boolean
+            Dim available As Boolean
             For i = Tactic.Taunt To Tactic.Decoy
-                Flag = False
+                available = False
                 Select Case i
                     Case Tactic.Taunt, Tactic.PowerStrike, Tactic.Truce
                         If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                             If i = Tactic.PowerStrike Then
-                                If myPersonnel.Crew > 0 Then Flag = True
+                                If myPlayer.Crew > 0 Then available = True
                             ElseIf i = Tactic.Truce Then
-                                If GameData.Text.Money > 0 Then Flag = True
+                                If GameData.Text.Money > 0 Then available = True
                             Else
-                                Flag = True
+                                available = True
                             End If
                             rate = GetSuccessRate(CType(i, Tactic))
                             limit = "無制限"
                         End If
                     Case Tactic.ShortRest
-                        If myPersonnel.HasInfirmary = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
+                        If myPlayer.HasInfirmary = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
                             If myTacticUses(i - 5).GetValue = 1 Then
-                                If myPersonnel.InjuredCrew > 0 Then
-                                    Flag = True
+                                If myPlayer.InjuredCrew > 0 Then
+                                    available = True
                                     limit = "1"
                                     rate = 100
                                 End If
                             End If
                         End If
                     Case Tactic.Smokescreen, Tactic.FalseSurrender, Tactic.FalseBombardment, Tactic.Decoy
-                        If myPersonnel.HasWorkshop Then
+                        If myPlayer.HasWorkshop Then
                             If myTacticUses(i - 5).GetValue = 1 Then
                                 If i = Tactic.FalseSurrender Then
-                                    If myPersonnel.Shots > 0 Then
-                                        Flag = True
+                                    If myPlayer.Shots > 0 Then
+                                        available = True
                                     End If
                                 ElseIf i = Tactic.FalseBombardment Then
-                                    If myPersonnel.Crew > 0 Then
-                                        Flag = True
+                                    If myPlayer.Crew > 0 Then
+                                        available = True
                                     End If
                                 Else
-                                    Flag = True
+                                    available = True
                                 End If
                                 limit = "1"
                                 rate = 100
                             End If
                         End If
                 End Select
-                If Flag = True Then
+                If available = True Then
                     Call GetTacticDescription(CType(i, Tactic), desc(0), desc(1))
                     item = New Row(6)
                     With item
@@ -192,9 +192,9 @@ Public Class NavalBattleScreen
                 End If
             Next i
         Else
-            If myPersonnel.HasInfirmary = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
+            If myPlayer.HasInfirmary = True AndAlso GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor) <> "なし" Then
                 If myTacticUses(0).GetValue = 1 Then
-                    If myPersonnel.InjuredCrew > 0 Then
+                    If myPlayer.InjuredCrew > 0 Then
                         limit = "1"
                         rate = 100
                         Call GetTacticDescription(Tactic.ShortRest, desc(0), desc(1))
@@ -207,32 +207,32 @@ Public Class NavalBattleScreen
                 End If
             End If
             Dim i As Integer
-            Dim Flag As Boolean
+            Dim available As Boolean
             For i = Tactic.FalseBait To Tactic.Intimidate
-                Flag = False
+                available = False
                 Select Case i
                     Case Tactic.FalseBait
-                        If myPersonnel.HasWorkshop AndAlso myBaitUses(i - 10).GetValue > 0 Then
-                            If i = Tactic.FalseBait AndAlso myPersonnel.Shots > 0 Then
-                                Flag = True
+                        If myPlayer.HasWorkshop AndAlso myBaitUses(i - 10).GetValue > 0 Then
+                            If i = Tactic.FalseBait AndAlso myPlayer.Shots > 0 Then
+                                available = True
                             End If
                             rate = GetSuccessRate(CType(i, Tactic))
                             limit = CStr(myBaitUses(i - 10).GetValue)
                         End If
                     Case Tactic.ScatterBait
-                        If myPersonnel.HasGalley AndAlso myBaitUses(i - 10).GetValue > 0 Then
-                            Flag = True
+                        If myPlayer.HasGalley AndAlso myBaitUses(i - 10).GetValue > 0 Then
+                            available = True
                             rate = GetSuccessRate(CType(i, Tactic))
                             limit = CStr(myBaitUses(i - 10).GetValue)
                         End If
                     Case Tactic.Intimidate
-                        If myPersonnel.HasWorkshop AndAlso myPersonnel.Crew > 0 Then
-                            Flag = True
+                        If myPlayer.HasWorkshop AndAlso myPlayer.Crew > 0 Then
+                            available = True
                         End If
                         rate = GetSuccessRate(CType(i, Tactic))
                         limit = "無制限"
                 End Select
-                If Flag = True Then
+                If available = True Then
                     Call GetTacticDescription(CType(i, Tactic), desc(0), desc(1))
                     item = New Row(6)
                     With item
@@ -247,20 +247,20 @@ Public Class NavalBattleScreen
 
     Private Function GetTruceCost() As Integer
         Dim retv As Integer
-        retv = 5000 * Calc.RandomBetween(CInt(myEnemySeatype.SizeClass ^ 2), CInt(myEnemySeatype.SizeClass ^ 3)) + myEnemyShip.Durability * 1000 + myEnemyShip.Crew * 100
+        retv = 5000 * Calc.RandomBetween(CInt(myEnemyShipType.SizeClass ^ 2), CInt(myEnemyShipType.SizeClass ^ 3)) + myEnemyFleet.Durability * 1000 + myEnemyFleet.Crew * 100
         Return retv
     End Function
 
-    Private Function GetSuccessRate(e As Tactic) As Integer
+    Private Function GetSuccessRate(kind As Tactic) As Integer
         Dim retv As Integer = 100
-        Dim cf As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) \ 5
-        Select Case e
+        Dim strategistScore As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) \ 5
+        Select Case kind
             Case Tactic.Flee
                 retv = 20
-                If myIsWar = True Then
-                    Select Case myEnemySeatype.SizeClass
+                If myIsFleetBattle = True Then
+                    Select Case myEnemyShipType.SizeClass
                         Case 1
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 20 : retv = retv + 5
                                 Case Is <= 50 : retv = retv + 10
                                 Case Is <= 100 : retv = retv + 20
@@ -268,7 +268,7 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                         Case 2
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 50 : retv = retv + 5
                                 Case Is <= 100 : retv = retv + 10
                                 Case Is <= 200 : retv = retv + 20
@@ -276,7 +276,7 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                         Case 3
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 100 : retv = retv + 5
                                 Case Is <= 200 : retv = retv + 10
                                 Case Is <= 350 : retv = retv + 20
@@ -285,9 +285,9 @@ Public Class NavalBattleScreen
                             End Select
                     End Select
                 Else
-                    Select Case myEnemy.SizeClass
+                    Select Case myMonster.SizeClass
                         Case 1
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 10 : retv = retv + 5
                                 Case Is <= 30 : retv = retv + 10
                                 Case Is <= 75 : retv = retv + 20
@@ -295,7 +295,7 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                         Case 2
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 20 : retv = retv + 5
                                 Case Is <= 50 : retv = retv + 10
                                 Case Is <= 100 : retv = retv + 20
@@ -303,7 +303,7 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                         Case 3
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 50 : retv = retv + 5
                                 Case Is <= 100 : retv = retv + 10
                                 Case Is <= 200 : retv = retv + 20
@@ -311,7 +311,7 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                         Case 4
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 100 : retv = retv + 5
                                 Case Is <= 200 : retv = retv + 10
                                 Case Is <= 350 : retv = retv + 20
@@ -319,7 +319,7 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                         Case 5
-                            Select Case cf
+                            Select Case strategistScore
                                 Case Is <= 150 : retv = retv + 5
                                 Case Is <= 250 : retv = retv + 10
                                 Case Is <= 450 : retv = retv + 20
@@ -327,9 +327,9 @@ Public Class NavalBattleScreen
                                 Case Else : retv = retv + 45
                             End Select
                     End Select
-                    If myEnemyBase.HitPoints > myEnemy.HitPoints Then
+                    If myMonsterRecord.HitPoints > myMonster.HitPoints Then
                         Dim ratio As Double
-                        ratio = myEnemy.HitPoints / myEnemyBase.HitPoints
+                        ratio = myMonster.HitPoints / myMonsterRecord.HitPoints
                         If ratio <= 0.5 Then
                             retv = retv + 30
                         ElseIf ratio <= 0.7 Then
@@ -343,9 +343,9 @@ Public Class NavalBattleScreen
                 End If
             Case Tactic.Taunt
                 retv = 40
-                Select Case myEnemySeatype.SizeClass
+                Select Case myEnemyShipType.SizeClass
                     Case 1
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 35 : retv = retv + 5
                             Case Is <= 70 : retv = retv + 10
                             Case Is <= 125 : retv = retv + 20
@@ -353,7 +353,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 2
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 70 : retv = retv + 5
                             Case Is <= 125 : retv = retv + 10
                             Case Is <= 250 : retv = retv + 20
@@ -361,7 +361,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 3
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 125 : retv = retv + 5
                             Case Is <= 250 : retv = retv + 10
                             Case Is <= 400 : retv = retv + 20
@@ -371,9 +371,9 @@ Public Class NavalBattleScreen
                 End Select
             Case Tactic.PowerStrike
                 retv = 30
-                Select Case myEnemySeatype.SizeClass
+                Select Case myEnemyShipType.SizeClass
                     Case 1
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 30 : retv = retv + 5
                             Case Is <= 65 : retv = retv + 10
                             Case Is <= 115 : retv = retv + 20
@@ -381,7 +381,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 2
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 65 : retv = retv + 5
                             Case Is <= 115 : retv = retv + 10
                             Case Is <= 220 : retv = retv + 20
@@ -389,7 +389,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 3
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 115 : retv = retv + 5
                             Case Is <= 220 : retv = retv + 10
                             Case Is <= 375 : retv = retv + 20
@@ -399,9 +399,9 @@ Public Class NavalBattleScreen
                 End Select
             Case Tactic.Truce
                 retv = 50
-                Select Case myEnemySeatype.SizeClass
+                Select Case myEnemyShipType.SizeClass
                     Case 1
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 25 : retv = retv + 5
                             Case Is <= 55 : retv = retv + 10
                             Case Is <= 110 : retv = retv + 20
@@ -409,7 +409,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 2
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 55 : retv = retv + 5
                             Case Is <= 110 : retv = retv + 10
                             Case Is <= 210 : retv = retv + 20
@@ -417,7 +417,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 3
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 110 : retv = retv + 5
                             Case Is <= 210 : retv = retv + 10
                             Case Is <= 360 : retv = retv + 20
@@ -437,9 +437,9 @@ Public Class NavalBattleScreen
                 retv = 100
             Case Tactic.FalseBait
                 retv = 65
-                Select Case myEnemy.SizeClass
+                Select Case myMonster.SizeClass
                     Case 1
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 10 : retv = retv + 5
                             Case Is <= 30 : retv = retv + 10
                             Case Is <= 75 : retv = retv + 20
@@ -447,7 +447,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 2
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 20 : retv = retv + 5
                             Case Is <= 50 : retv = retv + 10
                             Case Is <= 100 : retv = retv + 20
@@ -455,7 +455,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 3
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 50 : retv = retv + 5
                             Case Is <= 100 : retv = retv + 10
                             Case Is <= 200 : retv = retv + 20
@@ -463,7 +463,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 4
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 100 : retv = retv + 5
                             Case Is <= 200 : retv = retv + 10
                             Case Is <= 350 : retv = retv + 20
@@ -471,7 +471,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 5
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 150 : retv = retv + 5
                             Case Is <= 250 : retv = retv + 10
                             Case Is <= 450 : retv = retv + 20
@@ -481,9 +481,9 @@ Public Class NavalBattleScreen
                 End Select
             Case Tactic.ScatterBait
                 retv = 40
-                Select Case myEnemy.SizeClass
+                Select Case myMonster.SizeClass
                     Case 1
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 10 : retv = retv + 5
                             Case Is <= 30 : retv = retv + 10
                             Case Is <= 75 : retv = retv + 20
@@ -491,7 +491,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 2
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 20 : retv = retv + 5
                             Case Is <= 50 : retv = retv + 10
                             Case Is <= 100 : retv = retv + 20
@@ -499,7 +499,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 3
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 50 : retv = retv + 5
                             Case Is <= 100 : retv = retv + 10
                             Case Is <= 200 : retv = retv + 20
@@ -507,7 +507,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 4
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 100 : retv = retv + 5
                             Case Is <= 200 : retv = retv + 10
                             Case Is <= 350 : retv = retv + 20
@@ -515,7 +515,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 5
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 150 : retv = retv + 5
                             Case Is <= 250 : retv = retv + 10
                             Case Is <= 450 : retv = retv + 20
@@ -523,9 +523,9 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                 End Select
-                If myEnemyBase.HitPoints > myEnemy.HitPoints Then
+                If myMonsterRecord.HitPoints > myMonster.HitPoints Then
                     Dim ratio As Double
-                    ratio = myEnemy.HitPoints / myEnemyBase.HitPoints
+                    ratio = myMonster.HitPoints / myMonsterRecord.HitPoints
                     If ratio <= 0.5 Then
                         retv = retv + 30
                     ElseIf ratio <= 0.7 Then
@@ -538,9 +538,9 @@ Public Class NavalBattleScreen
                 End If
             Case Tactic.Intimidate
                 retv = 50
-                Select Case myEnemy.SizeClass
+                Select Case myMonster.SizeClass
                     Case 1
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 10 : retv = retv + 5
                             Case Is <= 30 : retv = retv + 10
                             Case Is <= 75 : retv = retv + 20
@@ -548,7 +548,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 2
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 20 : retv = retv + 5
                             Case Is <= 50 : retv = retv + 10
                             Case Is <= 100 : retv = retv + 20
@@ -556,7 +556,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 3
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 50 : retv = retv + 5
                             Case Is <= 100 : retv = retv + 10
                             Case Is <= 200 : retv = retv + 20
@@ -564,7 +564,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 4
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 100 : retv = retv + 5
                             Case Is <= 200 : retv = retv + 10
                             Case Is <= 350 : retv = retv + 20
@@ -572,7 +572,7 @@ Public Class NavalBattleScreen
                             Case Else : retv = retv + 45
                         End Select
                     Case 5
-                        Select Case cf
+                        Select Case strategistScore
                             Case Is <= 150 : retv = retv + 5
                             Case Is <= 250 : retv = retv + 10
                             Case Is <= 450 : retv = retv + 20
@@ -585,8 +585,8 @@ Public Class NavalBattleScreen
         Return retv
     End Function
 
-    Private Function GetShipDirection(e As Double) As String
-        Dim degree As Double = e * 180 / Math.PI
+    Private Function GetShipDirection(angle As Double) As String
+        Dim degree As Double = angle * 180 / Math.PI
         Select Case degree
             Case 10 To 170 : Return "東"
             Case -170 To -10 : Return "西"
@@ -594,8 +594,8 @@ Public Class NavalBattleScreen
             Case Else : Return "南"
         End Select
     End Function
-    Private Function GetEnemyDirection(e As Double) As String
-        Dim degree As Double = e * 180 / Math.PI
+    Private Function GetEnemyDirection(angle As Double) As String
+        Dim degree As Double = angle * 180 / Math.PI
         Select Case degree
             Case 10 To 170 : Return "西"
             Case -170 To -10 : Return "東"
@@ -606,7 +606,7 @@ Public Class NavalBattleScreen
 
     Private Sub SetupShipTurn()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(mySeaship.Name & "東")
+        shipSize = GameData.Images.GetImageSize(myShipType.Name & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = 40 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 180 : myShipArc.ArcHeight = 80
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -615,7 +615,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyTurn()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Name & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemyShipType.Name & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = -40 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 180 : myEnemyArc.ArcHeight = 80
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -624,7 +624,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupShipBoarding()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(mySeaship.Name & "東")
+        shipSize = GameData.Images.GetImageSize(myShipType.Name & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = -120 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 300 : myShipArc.ArcHeight = 40
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -633,7 +633,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyBoarding()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Name & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemyShipType.Name & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = 120 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 300 : myEnemyArc.ArcHeight = 40
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -642,7 +642,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupShipGunnery()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(mySeaship.Name & "東")
+        shipSize = GameData.Images.GetImageSize(myShipType.Name & "東")
         myShipArc.IsMovingForward = False : myShipArc.IsReversed = False : myShipArc.Angle = 0
         myShipArc.Progress = 0 : myShipArc.PreviousPosition.X = 0 : myShipArc.PreviousPosition.Y = 0 : myShipArc.Range = 60 : myShipArc.ArcHeight = 100
         myShipArc.OriginX = PlayerX - myShipArc.Progress
@@ -651,7 +651,7 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupEnemyGunnery()
         Dim shipSize As Size
-        shipSize = GameData.Images.GetImageSize(myEnemySeatype.Name & "東")
+        shipSize = GameData.Images.GetImageSize(myEnemyShipType.Name & "東")
         myEnemyArc.IsMovingForward = True : myEnemyArc.IsReversed = False : myEnemyArc.Angle = 0
         myEnemyArc.Progress = 0 : myEnemyArc.PreviousPosition.X = 0 : myEnemyArc.PreviousPosition.Y = 0 : myEnemyArc.Range = 60 : myEnemyArc.ArcHeight = 100
         myEnemyArc.OriginX = EnemyX - myEnemyArc.Progress
@@ -660,13 +660,13 @@ Public Class NavalBattleScreen
     End Sub
     Private Sub SetupMonsterCharge()
         Dim monsterSize As Size
-        monsterSize = GameData.Images.GetImageSize(myEnemy.Name)
+        monsterSize = GameData.Images.GetImageSize(myMonster.Name)
         myMonsterArc.Step = 30 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
         myMonsterArc.Range = 360 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
     End Sub
     Private Sub SetupMonsterDive()
         Dim monsterSize As Size
-        monsterSize = GameData.Images.GetImageSize(myEnemy.Name)
+        monsterSize = GameData.Images.GetImageSize(myMonster.Name)
         myMonsterArc.Step = 0 : myMonsterArc.Progress = 0 : myMonsterArc.IsMovingForward = False : myMonsterArc.PreviousPosition.X = 0 : myMonsterArc.PreviousPosition.Y = 0
         myMonsterArc.Range = 0 : myMonsterArc.OriginX = EnemyX : myMonsterArc.OriginY = BaseY - monsterSize.Height \ 2
     End Sub
@@ -674,29 +674,29 @@ Public Class NavalBattleScreen
     Private Function GetShipGunDamage() As Integer
         Dim retv As Integer
         Dim Damage As Integer
-        Dim arms As Integer
+        Dim shots As Integer
         Damage = 0
-        arms = 0
-        Dim repi As Integer
-        Dim sr As Territory
-        sr = GameData.Index.GetCannon(myPersonnel.CannonId)
-        Damage = Calc.RandomBetween(sr.Power \ 2, sr.Power)
+        shots = 0
+        Dim gunnerSkill As Integer
+        Dim cannon As Territory
+        cannon = GameData.Index.GetCannon(myPlayer.CannonId)
+        Damage = Calc.RandomBetween(cannon.Power \ 2, cannon.Power)
         If Damage = 0 Then Damage = 1
-        If myPersonnel.Cannons > myPersonnel.Shots Then
-            arms = myPersonnel.Shots
+        If myPlayer.Cannons > myPlayer.Shots Then
+            shots = myPlayer.Shots
         Else
-            arms = myPersonnel.Cannons
+            shots = myPlayer.Cannons
         End If
-        repi = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
-        Dim rst As Integer = myEnemySeatype.Handling * mySeaship.RequiredSkill
+        gunnerSkill = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
+        Dim evasion As Integer = myEnemyShipType.Handling * myShipType.RequiredSkill
 
         Dim i As Integer
-        For i = 1 To arms
-            If Calc.RandomBetween(repi \ 5, repi) >= Calc.RandomBetween(rst \ 5, CInt(rst * 1.5)) Then
-                If myPersonnel.HasPowderRoom = True Then
-                    Damage = Damage + Calc.RandomBetween(2, CInt(Fix(sr.Power * 1.5)))
+        For i = 1 To shots
+            If Calc.RandomBetween(gunnerSkill \ 5, gunnerSkill) >= Calc.RandomBetween(evasion \ 5, CInt(evasion * 1.5)) Then
+                If myPlayer.HasPowderRoom = True Then
+                    Damage = Damage + Calc.RandomBetween(2, CInt(Fix(cannon.Power * 1.5)))
                 Else
-                    Damage = Damage + Calc.RandomBetween(1, sr.Power)
+                    Damage = Damage + Calc.RandomBetween(1, cannon.Power)
                 End If
             End If
         Next i
@@ -706,27 +706,27 @@ Public Class NavalBattleScreen
     Private Function GetEnemyGunDamage() As Integer
         Dim retv As Integer
         Dim Damage As Integer
-        Dim arms As Integer
+        Dim shots As Integer
         Damage = 0
-        arms = 0
-        Dim repi As Integer
-        Dim sr As Territory
-        sr = GameData.Index.GetCannon(myEnemyShip.CannonId)
-        Damage = Calc.RandomBetween(sr.Power \ 2, sr.Power)
+        shots = 0
+        Dim gunnerSkill As Integer
+        Dim cannon As Territory
+        cannon = GameData.Index.GetCannon(myEnemyFleet.CannonId)
+        Damage = Calc.RandomBetween(cannon.Power \ 2, cannon.Power)
         If Damage = 0 Then Damage = 1
 
-        If myEnemyShip.Shots < myEnemyShip.Cannons Then
-            arms = myEnemyShip.Shots
+        If myEnemyFleet.Shots < myEnemyFleet.Cannons Then
+            shots = myEnemyFleet.Shots
         Else
-            arms = myEnemyShip.Cannons
+            shots = myEnemyFleet.Cannons
         End If
-        repi = myEnemyShip.GunnerySkill
-        Dim rst As Integer = mySeaship.Handling * myEnemySeatype.RequiredSkill
+        gunnerSkill = myEnemyFleet.GunnerySkill
+        Dim evasion As Integer = myShipType.Handling * myEnemyShipType.RequiredSkill
 
         Dim i As Integer
-        For i = 1 To arms
-            If Calc.RandomBetween(repi \ 5, repi) >= Calc.RandomBetween(rst \ 5, CInt(rst * 1.5)) Then
-                Damage = Damage + Calc.RandomBetween(1, sr.Power)
+        For i = 1 To shots
+            If Calc.RandomBetween(gunnerSkill \ 5, gunnerSkill) >= Calc.RandomBetween(evasion \ 5, CInt(evasion * 1.5)) Then
+                Damage = Damage + Calc.RandomBetween(1, cannon.Power)
             End If
         Next i
         retv = Damage
@@ -736,24 +736,24 @@ Public Class NavalBattleScreen
         Dim retv As Integer
         Dim Damage As Integer
         Damage = 0
-        Dim repi As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) / myEnemyShip.BoardingSkill
-        If repi > 3 Then
-            repi = 3
-        ElseIf repi < 0.3 Then
-            repi = 0.3
+        Dim boardingRatio As Double = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) / myEnemyFleet.BoardingSkill
+        If boardingRatio > 3 Then
+            boardingRatio = 3
+        ElseIf boardingRatio < 0.3 Then
+            boardingRatio = 0.3
         End If
 
         Damage = 0
         Dim i As Integer
-        For i = 1 To myPersonnel.Crew
-            If Calc.RandomBetween(1, 100) <= 10 * repi Then
+        For i = 1 To myPlayer.Crew
+            If Calc.RandomBetween(1, 100) <= 10 * boardingRatio Then
                 Damage = Damage + 1
             End If
         Next i
         If Damage = 0 Then
             Damage = 1
-        ElseIf Damage > myEnemyShip.Crew Then
-            Damage = myEnemyShip.Crew
+        ElseIf Damage > myEnemyFleet.Crew Then
+            Damage = myEnemyFleet.Crew
         End If
         retv = Damage
         Return retv
@@ -763,24 +763,24 @@ Public Class NavalBattleScreen
         Dim Damage As Integer
         Damage = 0
 
-        Dim repi As Double = myEnemyShip.BoardingSkill / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
-        If repi > 3 Then
-            repi = 3
-        ElseIf repi < 0.3 Then
-            repi = 0.3
+        Dim boardingRatio As Double = myEnemyFleet.BoardingSkill / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
+        If boardingRatio > 3 Then
+            boardingRatio = 3
+        ElseIf boardingRatio < 0.3 Then
+            boardingRatio = 0.3
         End If
 
         Damage = 0
         Dim i As Integer
-        For i = 1 To myEnemyShip.Crew
-            If Calc.RandomBetween(1, 100) <= 10 * repi Then
+        For i = 1 To myEnemyFleet.Crew
+            If Calc.RandomBetween(1, 100) <= 10 * boardingRatio Then
                 Damage = Damage + 1
             End If
         Next i
         If Damage = 0 Then
             Damage = 1
-        ElseIf Damage > myPersonnel.Crew Then
-            Damage = myPersonnel.Crew
+        ElseIf Damage > myPlayer.Crew Then
+            Damage = myPlayer.Crew
         End If
         retv = Damage
         Return retv
@@ -822,52 +822,52 @@ Public Class NavalBattleScreen
             Case 0
                 Select Case enemyAction
                     Case 0
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemyShip.BoardingSkill Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemyFleet.BoardingSkill Then
                             amount = GetEnemyCrewLoss()
-                            myEnemyShip.Crew = myEnemyShip.Crew - amount
-                            msg = myEnemyShip.Name & "の" & CStr(amount) & "人が怪我しました"
-                            If myEnemyShip.Crew > 0 Then
+                            myEnemyFleet.Crew = myEnemyFleet.Crew - amount
+                            msg = myEnemyFleet.Name & "の" & CStr(amount) & "人が怪我しました"
+                            If myEnemyFleet.Crew > 0 Then
                                 amount = GetShipCrewLoss()
-                                myPersonnel.Crew = myPersonnel.Crew - amount
-                                myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
-                                msg = msg & vbCrLf & myPersonnel.ShipName & "の" & CStr(amount) & "人が怪我しました"
+                                myPlayer.Crew = myPlayer.Crew - amount
+                                myPlayer.InjuredCrew = myPlayer.InjuredCrew + amount
+                                msg = msg & vbCrLf & myPlayer.ShipName & "の" & CStr(amount) & "人が怪我しました"
                             End If
                         Else
                             amount = GetShipCrewLoss()
-                            myPersonnel.Crew = myPersonnel.Crew - amount
-                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
-                            msg = myPersonnel.ShipName & "の" & CStr(amount) & "人が怪我しました"
-                            If myPersonnel.Crew > 0 Then
+                            myPlayer.Crew = myPlayer.Crew - amount
+                            myPlayer.InjuredCrew = myPlayer.InjuredCrew + amount
+                            msg = myPlayer.ShipName & "の" & CStr(amount) & "人が怪我しました"
+                            If myPlayer.Crew > 0 Then
                                 amount = GetEnemyCrewLoss()
-                                myEnemyShip.Crew = myEnemyShip.Crew - amount
-                                msg = msg & vbCrLf & myEnemyShip.Name & "の" & CStr(amount) & "人が怪我しました"
+                                myEnemyFleet.Crew = myEnemyFleet.Crew - amount
+                                msg = msg & vbCrLf & myEnemyFleet.Name & "の" & CStr(amount) & "人が怪我しました"
                             End If
                         End If
                     Case 1
-                        If myEnemyShip.Shots > 0 Then
+                        If myEnemyFleet.Shots > 0 Then
                             amount = GetEnemyGunDamage()
-                            myPersonnel.Durability = myPersonnel.Durability - amount
-                            msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                            myPlayer.Durability = myPlayer.Durability - amount
+                            msg = myPlayer.ShipName & "の船体に" & CStr(amount) & "のダメージ"
                         Else
-                            msg = myEnemyShip.Name & "は砲弾がない"
+                            msg = myEnemyFleet.Name & "は砲弾がない"
                         End If
                     Case 2
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 10 * mySeaship.Handling))
-                        Dim f1 As Boolean = False
-                        Select Case myEnemySeatype.SizeClass
+                        Dim maneuver As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 10 * myShipType.Handling))
+                        Dim evaded As Boolean = False
+                        Select Case myEnemyShipType.SizeClass
                             Case 1
-                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Handling * Calc.RandomBetween(2, 4) Then f1 = True
+                                If Calc.RandomBetween(maneuver \ 3, maneuver) < myEnemyShipType.Handling * Calc.RandomBetween(2, 4) Then evaded = True
                             Case 2
-                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Handling * Calc.RandomBetween(3, 7) Then f1 = True
+                                If Calc.RandomBetween(maneuver \ 3, maneuver) < myEnemyShipType.Handling * Calc.RandomBetween(3, 7) Then evaded = True
                             Case 3
-                                If Calc.RandomBetween(mod1 \ 3, mod1) < myEnemySeatype.Handling * Calc.RandomBetween(5, 12) Then f1 = True
+                                If Calc.RandomBetween(maneuver \ 3, maneuver) < myEnemyShipType.Handling * Calc.RandomBetween(5, 12) Then evaded = True
                         End Select
-                        If f1 = False Then
+                        If evaded = False Then
                             amount = GetEnemyCrewLoss()
-                            myEnemyShip.Crew = myEnemyShip.Crew - amount
-                            msg = myEnemyShip.Name & "の船員" & CStr(amount) & "人が怪我しました"
+                            myEnemyFleet.Crew = myEnemyFleet.Crew - amount
+                            msg = myEnemyFleet.Name & "の船員" & CStr(amount) & "人が怪我しました"
                         Else
-                            msg = myPersonnel.ShipName & "の攻撃は避けられた"
+                            msg = myPlayer.ShipName & "の攻撃は避けられた"
                         End If
                 End Select
 
@@ -875,64 +875,64 @@ Public Class NavalBattleScreen
                 Select Case enemyAction
                     Case 0
                         amount = GetShipGunDamage()
-                        myEnemyShip.Durability = myEnemyShip.Durability - amount
-                        msg = myEnemyShip.Name & "の船体に" & CStr(amount) & "のダメージ"
+                        myEnemyFleet.Durability = myEnemyFleet.Durability - amount
+                        msg = myEnemyFleet.Name & "の船体に" & CStr(amount) & "のダメージ"
                     Case 1
-                        Dim sr As Territory
-                        sr = GameData.Index.GetCannon(myPersonnel.CannonId)
-                        If sr.Power >= myEnemyShip.CannonPower Then
+                        Dim cannon As Territory
+                        cannon = GameData.Index.GetCannon(myPlayer.CannonId)
+                        If cannon.Power >= myEnemyFleet.CannonPower Then
                             amount = GetShipGunDamage()
-                            myEnemyShip.Durability = myEnemyShip.Durability - amount
-                            msg = myEnemyShip.Name & "の船体に" & CStr(amount) & "のダメージ"
-                            If myEnemyShip.Durability > 0 AndAlso myEnemyShip.Shots > 0 Then
+                            myEnemyFleet.Durability = myEnemyFleet.Durability - amount
+                            msg = myEnemyFleet.Name & "の船体に" & CStr(amount) & "のダメージ"
+                            If myEnemyFleet.Durability > 0 AndAlso myEnemyFleet.Shots > 0 Then
                                 amount = GetEnemyGunDamage()
-                                myPersonnel.Durability = myPersonnel.Durability - amount
-                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
-                            ElseIf myEnemyShip.Shots <= 0 AndAlso myEnemyShip.Durability > 0 Then
-                                msg = msg & vbCrLf & myEnemyShip.Name & "は砲弾がない"
+                                myPlayer.Durability = myPlayer.Durability - amount
+                                msg = msg & vbCrLf & myPlayer.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                            ElseIf myEnemyFleet.Shots <= 0 AndAlso myEnemyFleet.Durability > 0 Then
+                                msg = msg & vbCrLf & myEnemyFleet.Name & "は砲弾がない"
                             End If
                         Else
-                            If myEnemyShip.Shots > 0 Then
+                            If myEnemyFleet.Shots > 0 Then
                                 amount = GetEnemyGunDamage()
-                                myPersonnel.Durability = myPersonnel.Durability - amount
-                                msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                                myPlayer.Durability = myPlayer.Durability - amount
+                                msg = myPlayer.ShipName & "の船体に" & CStr(amount) & "のダメージ"
                             Else
-                                msg = myEnemyShip.Name & "は砲弾がない"
+                                msg = myEnemyFleet.Name & "は砲弾がない"
                             End If
-                            If myPersonnel.Crew > 0 AndAlso myPersonnel.Durability > 0 Then
+                            If myPlayer.Crew > 0 AndAlso myPlayer.Durability > 0 Then
                                 amount = GetShipGunDamage()
-                                myEnemyShip.Durability = myEnemyShip.Durability - amount
-                                msg = msg & vbCrLf & myEnemyShip.Name & "の船体に" & CStr(amount) & "のダメージ"
+                                myEnemyFleet.Durability = myEnemyFleet.Durability - amount
+                                msg = msg & vbCrLf & myEnemyFleet.Name & "の船体に" & CStr(amount) & "のダメージ"
                             End If
                         End If
                     Case 2
-                        msg = myEnemyShip.Name & "に当たらなかった"
+                        msg = myEnemyFleet.Name & "に当たらなかった"
                 End Select
 
             Case 2
                 Select Case enemyAction
                     Case 0
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * mySeaship.Handling))
-                        Dim f1 As Boolean = False
-                        Select Case myEnemySeatype.SizeClass
+                        Dim maneuver As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 15 * myShipType.Handling))
+                        Dim evaded As Boolean = False
+                        Select Case myEnemyShipType.SizeClass
                             Case 1
-                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Handling * Calc.RandomBetween(2, 10) Then f1 = True
+                                If Calc.RandomBetween(maneuver \ 3, maneuver) >= myEnemyShipType.Handling * Calc.RandomBetween(2, 10) Then evaded = True
                             Case 2
-                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Handling * Calc.RandomBetween(10, 25) Then f1 = True
+                                If Calc.RandomBetween(maneuver \ 3, maneuver) >= myEnemyShipType.Handling * Calc.RandomBetween(10, 25) Then evaded = True
                             Case 3
-                                If Calc.RandomBetween(mod1 \ 3, mod1) >= myEnemySeatype.Handling * Calc.RandomBetween(15, 40) Then f1 = True
+                                If Calc.RandomBetween(maneuver \ 3, maneuver) >= myEnemyShipType.Handling * Calc.RandomBetween(15, 40) Then evaded = True
                         End Select
 
-                        If f1 = False Then
+                        If evaded = False Then
                             amount = GetShipCrewLoss()
-                            myPersonnel.Crew = myPersonnel.Crew - amount
-                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
-                            msg = myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我した"
+                            myPlayer.Crew = myPlayer.Crew - amount
+                            myPlayer.InjuredCrew = myPlayer.InjuredCrew + amount
+                            msg = myPlayer.ShipName & "の船員" & CStr(amount) & "人が怪我した"
                         Else
-                            msg = myPersonnel.ShipName & "は攻撃を避けた"
+                            msg = myPlayer.ShipName & "は攻撃を避けた"
                         End If
                     Case 1
-                        msg = myPersonnel.ShipName & "は避けた"
+                        msg = myPlayer.ShipName & "は避けた"
                     Case 2
                         msg = "お互いに旋回した"
                 End Select
@@ -996,7 +996,7 @@ Public Class NavalBattleScreen
                             Dim shotB As Point
                             shotB.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 55
                             shotB.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y
-                            If myEnemyShip.Shots > 0 Then
+                            If myEnemyFleet.Shots > 0 Then
                                 g.DrawImage(GameData.Images.GetImage("砲弾1"), shotB.X, shotB.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                             End If
                         ElseIf i < myEnemyArc.Range \ myEnemyArc.Step + 5 Then
@@ -1007,7 +1007,7 @@ Public Class NavalBattleScreen
                             Dim shotD As Point
                             shotD.X = myEnemyArc.OriginX + myEnemyArc.Position.X - (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 40
                             shotD.Y = myEnemyArc.OriginY + myEnemyArc.Position.Y + (i - myEnemyArc.Range \ myEnemyArc.Step + 1) * 15
-                            If myEnemyShip.Shots > 0 Then
+                            If myEnemyFleet.Shots > 0 Then
                                 g.DrawImage(GameData.Images.GetImage("砲弾1"), shotD.X, shotD.Y, New Rectangle(0, 0, 10, 10), GraphicsUnit.Pixel)
                             End If
                         Else
@@ -1024,16 +1024,16 @@ Public Class NavalBattleScreen
             Next i
 
             If myAction = 1 Then
-                myPersonnel.Shots = myPersonnel.Shots - myPersonnel.Cannons
-                If myPersonnel.Shots <= 0 Then myPart(1).Active = False
+                myPlayer.Shots = myPlayer.Shots - myPlayer.Cannons
+                If myPlayer.Shots <= 0 Then myPart(1).Active = False
             End If
 
-            If myPersonnel.Crew = 0 Then
+            If myPlayer.Crew = 0 Then
                 myPart(0).Active = False
             End If
 
             If enemyAction = 1 Then
-                myEnemyShip.Shots = myEnemyShip.Shots - myEnemyShip.Cannons
+                myEnemyFleet.Shots = myEnemyFleet.Shots - myEnemyFleet.Cannons
             End If
             g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
@@ -1046,7 +1046,7 @@ Public Class NavalBattleScreen
         End Using
     End Sub
 
-    Private Sub DrawEnemyArc(ByRef e As Graphics, frame As Integer, Optional advance As Boolean = True)
+    Private Sub DrawEnemyArc(ByRef g As Graphics, frame As Integer, Optional advance As Boolean = True)
         Dim height As Integer
         height = CInt(Fix(myEnemyArc.ArcHeight * Math.Sqrt(Math.Pow(myEnemyArc.Range, 2) - Math.Pow(myEnemyArc.Progress, 2)) / myEnemyArc.Range))
         myEnemyArc.Position.X = myEnemyArc.Progress : myEnemyArc.Position.Y = height
@@ -1054,14 +1054,14 @@ Public Class NavalBattleScreen
         If myEnemyArc.IsReversed = True Then myEnemyArc.Position.Y = -myEnemyArc.Position.Y
         myEnemyArc.Angle = Math.Atan2(myEnemyArc.Position.Y, myEnemyArc.Position.X)
 
-        Dim p As String = myEnemySeatype.Name & GetEnemyDirection(myEnemyArc.Angle)
+        Dim imageName As String = myEnemyShipType.Name & GetEnemyDirection(myEnemyArc.Angle)
         Dim imageSize As Size
-        imageSize = GameData.Images.GetImageSize(p)
+        imageSize = GameData.Images.GetImageSize(imageName)
         If myEnemyArc.PreviousPosition.X = myEnemyArc.Position.X AndAlso myEnemyArc.PreviousPosition.Y = myEnemyArc.Position.Y Then
-            e.DrawImage(GameData.Images.GetImage(p), myEnemyArc.OriginX + myEnemyArc.PreviousPosition.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage(imageName), myEnemyArc.OriginX + myEnemyArc.PreviousPosition.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
             Exit Sub
         End If
-        e.DrawImage(GameData.Images.GetImage(p), myEnemyArc.OriginX + myEnemyArc.Position.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(imageName), myEnemyArc.OriginX + myEnemyArc.Position.X - imageSize.Width \ 2, myEnemyArc.OriginY + myEnemyArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         If myEnemyArc.PreviousPosition.X = 0 AndAlso myEnemyArc.PreviousPosition.Y = 0 Then myEnemyArc.PreviousPosition = myEnemyArc.Position
 
         If advance = True Then
@@ -1080,7 +1080,7 @@ Public Class NavalBattleScreen
         Dim bonusStep As Integer
         Dim crew As Integer
         Dim amount As Integer
-        Dim cz As Double
+        Dim boardingRatio As Double
         Dim frames As Integer
         Dim msg As String = ""
         Dim i As Integer
@@ -1110,11 +1110,11 @@ Public Class NavalBattleScreen
             frames = shipFrames
         End If
 
-        cz = (myEnemy.Attack * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
-        If cz > 3 Then
-            cz = 3
-        ElseIf cz < 0.3 Then
-            cz = 0.3
+        boardingRatio = (myMonster.Attack * 2) / GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman)
+        If boardingRatio > 3 Then
+            boardingRatio = 3
+        ElseIf boardingRatio < 0.3 Then
+            boardingRatio = 0.3
         End If
         bonusStep = 5
 
@@ -1122,178 +1122,178 @@ Public Class NavalBattleScreen
             Case 0
                 Select Case enemyAction
                     Case 1
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myEnemy.Attack * 2 Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Swordsman) >= myMonster.Attack * 2 Then
                             amount = 0
-                            For i = 1 To myPersonnel.Crew
-                                If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.Evasion * cz / 3)), CInt(Fix(myEnemy.Evasion * cz * 2))) Then
+                            For i = 1 To myPlayer.Crew
+                                If Calc.RandomBetween(1, 100) + (3 - boardingRatio) * bonusStep >= Calc.RandomBetween(CInt(Fix(myMonster.Evasion * boardingRatio / 3)), CInt(Fix(myMonster.Evasion * boardingRatio * 2))) Then
                                     amount = amount + 1
-                                    If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
+                                    If Calc.RandomBetween(1, 100) <= (3 - boardingRatio) * 10 Then
                                         amount = amount + 1
                                     End If
                                 End If
                             Next i
                             If amount = 0 Then amount = 1
-                            myEnemy.HitPoints = myEnemy.HitPoints - amount
-                            msg = myEnemy.Name & "に" & CStr(amount) & "のダメージ"
+                            myMonster.HitPoints = myMonster.HitPoints - amount
+                            msg = myMonster.Name & "に" & CStr(amount) & "のダメージ"
 
-                            If myEnemy.HitPoints > 0 Then
+                            If myMonster.HitPoints > 0 Then
                                 '反撃
-                                amount = 1 + myEnemy.Attack \ 6
+                                amount = 1 + myMonster.Attack \ 6
                                 Dim i2 As Integer
-                                For i2 = 1 To 2 + myEnemy.Attack \ 8
-                                    If Calc.RandomBetween(mySeaship.MaxDurability \ 4, mySeaship.MaxDurability \ 2) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
+                                For i2 = 1 To 2 + myMonster.Attack \ 8
+                                    If Calc.RandomBetween(myShipType.MaxDurability \ 4, myShipType.MaxDurability \ 2) <= Calc.RandomBetween(myMonster.Attack \ 4, myMonster.Attack \ 2) Then
                                         amount = amount + 1
                                     End If
                                 Next i2
-                                myPersonnel.Durability = myPersonnel.Durability - amount
-                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                                myPlayer.Durability = myPlayer.Durability - amount
+                                msg = msg & vbCrLf & myPlayer.ShipName & "の船体に" & CStr(amount) & "のダメージ"
 
-                                crew = myPersonnel.Crew
+                                crew = myPlayer.Crew
                                 amount = 1
                                 For i = 1 To crew
-                                    If Calc.RandomBetween(mySeaship.RequiredSkill, mySeaship.RequiredSkill + myPersonnel.Crew) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
+                                    If Calc.RandomBetween(myShipType.RequiredSkill, myShipType.RequiredSkill + myPlayer.Crew) <= Calc.RandomBetween(myMonster.Attack \ 4, myMonster.Attack \ 2) Then
                                         amount = amount + 1
                                     End If
                                 Next i
-                                If myPersonnel.Crew < amount Then amount = myPersonnel.Crew
-                                myPersonnel.Crew = myPersonnel.Crew - amount : myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
+                                If myPlayer.Crew < amount Then amount = myPlayer.Crew
+                                myPlayer.Crew = myPlayer.Crew - amount : myPlayer.InjuredCrew = myPlayer.InjuredCrew + amount
                                 If amount > 0 Then
-                                    msg = msg & vbCrLf & myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
+                                    msg = msg & vbCrLf & myPlayer.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
                                 End If
                             End If
                         Else
-                            amount = 1 + myEnemy.Attack \ 6
+                            amount = 1 + myMonster.Attack \ 6
                             Dim i2 As Integer
-                            For i2 = 1 To 2 + myEnemy.Attack \ 8
-                                If Calc.RandomBetween(mySeaship.MaxDurability \ 4, mySeaship.MaxDurability \ 2) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
+                            For i2 = 1 To 2 + myMonster.Attack \ 8
+                                If Calc.RandomBetween(myShipType.MaxDurability \ 4, myShipType.MaxDurability \ 2) <= Calc.RandomBetween(myMonster.Attack \ 4, myMonster.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i2
-                            myPersonnel.Durability = myPersonnel.Durability - amount
-                            msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                            myPlayer.Durability = myPlayer.Durability - amount
+                            msg = myPlayer.ShipName & "の船体に" & CStr(amount) & "のダメージ"
 
-                            crew = myPersonnel.Crew
+                            crew = myPlayer.Crew
                             amount = 1
                             For i = 1 To crew
-                                If Calc.RandomBetween(mySeaship.RequiredSkill, mySeaship.RequiredSkill + myPersonnel.Crew) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
+                                If Calc.RandomBetween(myShipType.RequiredSkill, myShipType.RequiredSkill + myPlayer.Crew) <= Calc.RandomBetween(myMonster.Attack \ 4, myMonster.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i
-                            If myPersonnel.Crew < amount Then amount = myPersonnel.Crew
-                            myPersonnel.Crew = myPersonnel.Crew - amount : myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
+                            If myPlayer.Crew < amount Then amount = myPlayer.Crew
+                            myPlayer.Crew = myPlayer.Crew - amount : myPlayer.InjuredCrew = myPlayer.InjuredCrew + amount
                             If amount > 0 Then
-                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
+                                msg = msg & vbCrLf & myPlayer.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
                             End If
 
-                            If myPersonnel.Durability > 0 AndAlso myPersonnel.Crew > 0 Then
+                            If myPlayer.Durability > 0 AndAlso myPlayer.Crew > 0 Then
                                 amount = 0
-                                For i = 1 To myPersonnel.Crew
-                                    If Calc.RandomBetween(1, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.Evasion * cz / 3)), CInt(Fix(myEnemy.Evasion * cz * 2))) Then
+                                For i = 1 To myPlayer.Crew
+                                    If Calc.RandomBetween(1, 100) + (3 - boardingRatio) * bonusStep >= Calc.RandomBetween(CInt(Fix(myMonster.Evasion * boardingRatio / 3)), CInt(Fix(myMonster.Evasion * boardingRatio * 2))) Then
                                         amount = amount + 1
-                                        If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
+                                        If Calc.RandomBetween(1, 100) <= (3 - boardingRatio) * 10 Then
                                             amount = amount + 1
                                         End If
                                     End If
                                 Next i
                                 If amount = 0 Then amount = 1
-                                myEnemy.HitPoints = myEnemy.HitPoints - amount
-                                msg = msg & vbCrLf & myEnemy.Name & "に" & CStr(amount) & "のダメージ"
+                                myMonster.HitPoints = myMonster.HitPoints - amount
+                                msg = msg & vbCrLf & myMonster.Name & "に" & CStr(amount) & "のダメージ"
                             End If
                         End If
                     Case 0
-                        Dim Hit As Boolean = False
-                        If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Handling))
-                        If Hit = True Then
-                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Id * 5, myEnemyBase.Id * 25) Then
-                                Hit = False
+                        Dim evaded As Boolean = False
+                        If Calc.RandomBetween(1, 100) Mod 4 = 0 Then evaded = True
+                        Dim maneuver As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * myShipType.Handling))
+                        If evaded = True Then
+                            If Calc.RandomBetween(maneuver \ 3, maneuver) >= Calc.RandomBetween(myMonsterRecord.Id * 5, myMonsterRecord.Id * 25) Then
+                                evaded = False
                             End If
                         End If
 
-                        If Hit = False Then
+                        If evaded = False Then
                             amount = 0
-                            For i = 1 To myPersonnel.Crew
-                                If Calc.RandomBetween(5, 100) + (3 - cz) * bonusStep >= Calc.RandomBetween(CInt(Fix(myEnemy.Evasion * cz / 3)), CInt(Fix(myEnemy.Evasion * cz * 2))) Then
+                            For i = 1 To myPlayer.Crew
+                                If Calc.RandomBetween(5, 100) + (3 - boardingRatio) * bonusStep >= Calc.RandomBetween(CInt(Fix(myMonster.Evasion * boardingRatio / 3)), CInt(Fix(myMonster.Evasion * boardingRatio * 2))) Then
                                     amount = amount + 1
-                                    If Calc.RandomBetween(1, 100) <= (3 - cz) * 10 Then
+                                    If Calc.RandomBetween(1, 100) <= (3 - boardingRatio) * 10 Then
                                         amount = amount + 1
                                     End If
                                 End If
                             Next i
                             If amount = 0 Then amount = 1
-                            myEnemy.HitPoints = myEnemy.HitPoints - amount
-                            msg = myEnemy.Name & "に" & CStr(amount) & "のダメージ"
+                            myMonster.HitPoints = myMonster.HitPoints - amount
+                            msg = myMonster.Name & "に" & CStr(amount) & "のダメージ"
                         Else
-                            msg = myEnemy.Name & "に避けられた"
+                            msg = myMonster.Name & "に避けられた"
                         End If
                 End Select
 
             Case 1
                 Select Case enemyAction
                     Case 1
-                        Dim sr As Territory
-                        sr = GameData.Index.GetCannon(myPersonnel.CannonId)
-                        amount = Calc.RandomBetween(sr.Power \ 2, sr.Power)
+                        Dim cannon As Territory
+                        cannon = GameData.Index.GetCannon(myPlayer.CannonId)
+                        amount = Calc.RandomBetween(cannon.Power \ 2, cannon.Power)
                         If amount = 0 Then amount = 1
                         Dim shots As Integer
-                        If myPersonnel.Cannons > myPersonnel.Shots Then
-                            shots = myPersonnel.Shots
+                        If myPlayer.Cannons > myPlayer.Shots Then
+                            shots = myPlayer.Shots
                         Else
-                            shots = myPersonnel.Cannons
+                            shots = myPlayer.Cannons
                         End If
                         Dim i2 As Integer
                         For i2 = 1 To shots
                             Dim skill As Integer = GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Gunner)
-                            If Calc.RandomBetween(skill \ 3, skill) >= Calc.RandomBetween(myEnemy.Id * 2, myEnemy.Id * 12) Then
-                                If myPersonnel.HasPowderRoom = True Then
-                                    amount = amount + Calc.RandomBetween(2, CInt(Fix(sr.Power * 1.5)))
+                            If Calc.RandomBetween(skill \ 3, skill) >= Calc.RandomBetween(myMonster.Id * 2, myMonster.Id * 12) Then
+                                If myPlayer.HasPowderRoom = True Then
+                                    amount = amount + Calc.RandomBetween(2, CInt(Fix(cannon.Power * 1.5)))
                                 Else
-                                    amount = amount + Calc.RandomBetween(1, sr.Power)
+                                    amount = amount + Calc.RandomBetween(1, cannon.Power)
                                 End If
                             End If
                         Next i2
-                        myEnemy.HitPoints = myEnemy.HitPoints - amount
-                        msg = myEnemy.Name & "に" & CStr(amount) & "のダメージ"
+                        myMonster.HitPoints = myMonster.HitPoints - amount
+                        msg = myMonster.Name & "に" & CStr(amount) & "のダメージ"
                     Case 0
-                        msg = myEnemy.Name & "に砲弾は当たらなかった"
+                        msg = myMonster.Name & "に砲弾は当たらなかった"
                 End Select
 
             Case 2
                 Select Case enemyAction
                     Case 1
-                        Dim mod1 As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * mySeaship.Handling))
-                        Dim Hit As Boolean = False
-                        If Calc.RandomBetween(1, 100) Mod 4 = 0 Then Hit = True
-                        If Hit = True Then
-                            If Calc.RandomBetween(mod1 \ 3, mod1) >= Calc.RandomBetween(myEnemyBase.Id * 5, myEnemyBase.Id * 25) Then
-                                Hit = False
+                        Dim maneuver As Integer = CInt(Fix(GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) / 5 * myShipType.Handling))
+                        Dim evaded As Boolean = False
+                        If Calc.RandomBetween(1, 100) Mod 4 = 0 Then evaded = True
+                        If evaded = True Then
+                            If Calc.RandomBetween(maneuver \ 3, maneuver) >= Calc.RandomBetween(myMonsterRecord.Id * 5, myMonsterRecord.Id * 25) Then
+                                evaded = False
                             End If
                         End If
-                        If Hit = False Then
-                            amount = 1 + myEnemy.Attack \ 6
+                        If evaded = False Then
+                            amount = 1 + myMonster.Attack \ 6
                             Dim i2 As Integer
-                            For i2 = 1 To 2 + myEnemy.Attack \ 8
-                                If Calc.RandomBetween(mySeaship.MaxDurability \ 4, mySeaship.MaxDurability \ 2) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
+                            For i2 = 1 To 2 + myMonster.Attack \ 8
+                                If Calc.RandomBetween(myShipType.MaxDurability \ 4, myShipType.MaxDurability \ 2) <= Calc.RandomBetween(myMonster.Attack \ 4, myMonster.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i2
-                            myPersonnel.Durability = myPersonnel.Durability - amount
-                            msg = myPersonnel.ShipName & "の船体に" & CStr(amount) & "のダメージ"
-                            crew = myPersonnel.Crew
+                            myPlayer.Durability = myPlayer.Durability - amount
+                            msg = myPlayer.ShipName & "の船体に" & CStr(amount) & "のダメージ"
+                            crew = myPlayer.Crew
                             amount = 1
                             For i = 1 To crew
-                                If Calc.RandomBetween(mySeaship.RequiredSkill, mySeaship.RequiredSkill + myPersonnel.Crew) <= Calc.RandomBetween(myEnemy.Attack \ 4, myEnemy.Attack \ 2) Then
+                                If Calc.RandomBetween(myShipType.RequiredSkill, myShipType.RequiredSkill + myPlayer.Crew) <= Calc.RandomBetween(myMonster.Attack \ 4, myMonster.Attack \ 2) Then
                                     amount = amount + 1
                                 End If
                             Next i
-                            If myPersonnel.Crew < amount Then amount = myPersonnel.Crew
-                            myPersonnel.Crew = myPersonnel.Crew - amount : myPersonnel.InjuredCrew = myPersonnel.InjuredCrew + amount
+                            If myPlayer.Crew < amount Then amount = myPlayer.Crew
+                            myPlayer.Crew = myPlayer.Crew - amount : myPlayer.InjuredCrew = myPlayer.InjuredCrew + amount
 
                             If amount > 0 Then
-                                msg = msg & vbCrLf & myPersonnel.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
+                                msg = msg & vbCrLf & myPlayer.ShipName & "の船員" & CStr(amount) & "人が怪我をしました"
                             End If
                         Else
-                            msg = myEnemy.Name & "の突進を避けました"
+                            msg = myMonster.Name & "の突進を避けました"
                         End If
                     Case 0
                         msg = "お互いに警戒しています"
@@ -1348,7 +1348,7 @@ Public Class NavalBattleScreen
                             DrawMonster(g)
                         ElseIf frame <= 10 Then
                             DrawMonsterDive(g, frame - 7)
-                        ElseIf frame > 22 AndAlso myEnemy.HitPoints > 0 Then
+                        ElseIf frame > 22 AndAlso myMonster.HitPoints > 0 Then
                             DrawMonsterSurface(g, frame - 23)
                         End If
                     Case 1
@@ -1356,7 +1356,7 @@ Public Class NavalBattleScreen
                             DrawMonsterCharge(g, frame)
                         ElseIf frame <= myMonsterArc.Range \ myMonsterArc.Step + 5 Then
                             DrawMonsterDive(g, frame - myMonsterArc.Range \ myMonsterArc.Step)
-                        ElseIf frame > (myMonsterArc.Range \ myMonsterArc.Step) * 2 + 5 AndAlso myEnemy.HitPoints > 0 Then
+                        ElseIf frame > (myMonsterArc.Range \ myMonsterArc.Step) * 2 + 5 AndAlso myMonster.HitPoints > 0 Then
                             DrawMonsterSurface(g, frame - ((myMonsterArc.Range \ myMonsterArc.Step) * 2 + 2))
                         End If
                         If myAction = 2 AndAlso frame = myMonsterArc.Range \ myMonsterArc.Step Then
@@ -1370,17 +1370,17 @@ Public Class NavalBattleScreen
                 Application.DoEvents()
             Next frame
             If myAction = 1 Then
-                myPersonnel.Shots = myPersonnel.Shots - myPersonnel.Cannons
-                If myPersonnel.Shots <= 0 Then
+                myPlayer.Shots = myPlayer.Shots - myPlayer.Cannons
+                If myPlayer.Shots <= 0 Then
                     myPart(1).Active = False
                 End If
             End If
-            If myPersonnel.Crew = 0 Then
+            If myPlayer.Crew = 0 Then
                 myPart(0).Active = False
             End If
             g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
-            If myEnemy.HitPoints > 0 Then
+            If myMonster.HitPoints > 0 Then
                 DrawMonster(g)
             End If
             DrawShipInfo(g)
@@ -1391,46 +1391,46 @@ Public Class NavalBattleScreen
         End Using
     End Sub
 
-    Private Sub DrawMonsterCharge(ByRef e As Graphics, frame As Integer)
+    Private Sub DrawMonsterCharge(ByRef g As Graphics, frame As Integer)
         myMonsterArc.Position.X = myMonsterArc.Progress
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
-        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim imageSize As Size = GameData.Images.GetImageSize(myMonster.Name)
+        g.DrawImage(GameData.Images.GetImage(myMonster.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - imageSize.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         myMonsterArc.Progress = myMonsterArc.Progress - myMonsterArc.Step
         If myMonsterArc.Progress = myMonsterArc.Range Then
             myMonsterArc.IsMovingForward = True
         End If
     End Sub
-    Private Sub DrawMonsterSurface(ByRef e As Graphics, frame As Integer)
+    Private Sub DrawMonsterSurface(ByRef g As Graphics, frame As Integer)
         myMonsterArc.Position.X = 0
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
+        Dim imageSize As Size = GameData.Images.GetImageSize(myMonster.Name)
         If frame <= 5 Then
-            Dim rowHeight As Integer = sr.Height \ 5
-            If sr.Height Mod 5 <> 0 Then
+            Dim rowHeight As Integer = imageSize.Height \ 5
+            If imageSize.Height Mod 5 <> 0 Then
                 rowHeight = rowHeight + 1
             End If
             Dim shown As Integer = rowHeight * frame
-            e.DrawImage(GameData.Images.GetImage(myEnemy.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + sr.Height - shown, New Rectangle(0, 0, sr.Width, shown), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage(myMonster.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - imageSize.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - imageSize.Height \ 2 + imageSize.Height - shown, New Rectangle(0, 0, imageSize.Width, shown), GraphicsUnit.Pixel)
         Else
-            DrawMonster(e)
+            DrawMonster(g)
         End If
     End Sub
-    Private Sub DrawMonsterDive(ByRef e As Graphics, frame As Integer)
+    Private Sub DrawMonsterDive(ByRef g As Graphics, frame As Integer)
         myMonsterArc.Position.X = myMonsterArc.Progress
         Dim rowHeight As Integer
         Dim hidden As Integer
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
-        rowHeight = sr.Height \ 5
-        If sr.Height Mod 5 <> 0 Then
+        Dim imageSize As Size = GameData.Images.GetImageSize(myMonster.Name)
+        rowHeight = imageSize.Height \ 5
+        If imageSize.Height Mod 5 <> 0 Then
             rowHeight = rowHeight + 1
         End If
         hidden = rowHeight * frame
-        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - sr.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - sr.Height \ 2 + hidden, New Rectangle(0, 0, sr.Width, sr.Height - hidden), GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(myMonster.Name), myMonsterArc.OriginX + myMonsterArc.Position.X - imageSize.Width \ 2, myMonsterArc.OriginY + myMonsterArc.Position.Y - imageSize.Height \ 2 + hidden, New Rectangle(0, 0, imageSize.Width, imageSize.Height - hidden), GraphicsUnit.Pixel)
         If frame = 5 Then
             myMonsterArc.IsReversed = True
         End If
     End Sub
 
-    Private Sub DrawShipArc(ByRef e As Graphics, frame As Integer, Optional advance As Boolean = True)
+    Private Sub DrawShipArc(ByRef g As Graphics, frame As Integer, Optional advance As Boolean = True)
         Dim height As Integer
         height = CInt(Fix(myShipArc.ArcHeight * Math.Sqrt(Math.Pow(myShipArc.Range, 2) - Math.Pow(myShipArc.Progress, 2)) / myShipArc.Range))
         myShipArc.Position.X = myShipArc.Progress : myShipArc.Position.Y = height
@@ -1438,14 +1438,14 @@ Public Class NavalBattleScreen
         If myShipArc.IsReversed = True Then myShipArc.Position.Y = -myShipArc.Position.Y
         myShipArc.Angle = Math.Atan2(myShipArc.Position.Y, myShipArc.Position.X)
 
-        Dim p As String = mySeaship.Name & GetShipDirection(myShipArc.Angle)
+        Dim imageName As String = myShipType.Name & GetShipDirection(myShipArc.Angle)
         Dim imageSize As Size
-        imageSize = GameData.Images.GetImageSize(p)
+        imageSize = GameData.Images.GetImageSize(imageName)
         If myShipArc.PreviousPosition.X = myShipArc.Position.X AndAlso myShipArc.PreviousPosition.Y = myShipArc.Position.Y Then
-            e.DrawImage(GameData.Images.GetImage(p), myShipArc.OriginX + myShipArc.PreviousPosition.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage(imageName), myShipArc.OriginX + myShipArc.PreviousPosition.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.PreviousPosition.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
             Exit Sub
         End If
-        e.DrawImage(GameData.Images.GetImage(p), myShipArc.OriginX + myShipArc.Position.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(imageName), myShipArc.OriginX + myShipArc.Position.X - imageSize.Width \ 2, myShipArc.OriginY + myShipArc.Position.Y - imageSize.Height \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         If myShipArc.PreviousPosition.X = 0 AndAlso myShipArc.PreviousPosition.Y = 0 Then myShipArc.PreviousPosition = myShipArc.Position
 
         If advance = True Then
@@ -1459,93 +1459,93 @@ Public Class NavalBattleScreen
         End If
     End Sub
 
-    Private Sub DrawBackground(ByRef e As Graphics)
-        e.DrawImage(GameData.Images.GetImage("海背景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
+    Private Sub DrawBackground(ByRef g As Graphics)
+        g.DrawImage(GameData.Images.GetImage("海背景"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
     End Sub
 
-    Private Sub DrawShipInfo(ByRef e As Graphics)
+    Private Sub DrawShipInfo(ByRef g As Graphics)
         Dim left As Integer = 310
         Dim top As Integer = 40
         Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
-        e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
         Dim weapon As Territory
-        e.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
-        Calc.DrawText(e, myPersonnel.ShipName, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-        If myPersonnel.CannonId > 0 Then
-            weapon = GameData.Index.GetCannon(myPersonnel.CannonId)
-            Calc.DrawText(e, weapon.Name & " " & CStr(myPersonnel.Cannons) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        g.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
+        Calc.DrawText(g, myPlayer.ShipName, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        If myPlayer.CannonId > 0 Then
+            weapon = GameData.Index.GetCannon(myPlayer.CannonId)
+            Calc.DrawText(g, weapon.Name & " " & CStr(myPlayer.Cannons) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         Else
-            Calc.DrawText(e, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+            Calc.DrawText(g, "大砲なし", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         End If
-        Calc.DrawText(e, myPersonnel.Durability, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, CStr(mySeaship.Handling), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, myPersonnel.Shots, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, myPersonnel.Crew, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-        Calc.DrawText(e, myPersonnel.InjuredCrew, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(g, myPlayer.Durability, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(g, CStr(myShipType.Handling), myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(g, myPlayer.Shots, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(g, myPlayer.Crew, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(g, myPlayer.InjuredCrew, myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
     End Sub
 
-    Private Sub DrawShip(ByRef e As Graphics)
+    Private Sub DrawShip(ByRef g As Graphics)
         Dim area As Rectangle = New Rectangle(230, 400, 100, 100)
-        Dim p As String = mySeaship.Name & "東"
-        Dim imageSize As Size = GameData.Images.GetImageSize(p)
-        e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage(p), PlayerX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        Dim imageName As String = myShipType.Name & "東"
+        Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
+        g.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(imageName), PlayerX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
-    Private Sub DrawEnemyShip(ByRef e As Graphics)
+    Private Sub DrawEnemyShip(ByRef g As Graphics)
         Dim area As Rectangle = New Rectangle(750, 400, 100, 100)
-        Dim p As String = myEnemySeatype.Name & "西"
-        Dim imageSize As Size = GameData.Images.GetImageSize(p)
-        e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage(p), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+        Dim imageName As String = myEnemyShipType.Name & "西"
+        Dim imageSize As Size = GameData.Images.GetImageSize(imageName)
+        g.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(imageName), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
-    Private Sub DrawMonster(ByRef e As Graphics)
+    Private Sub DrawMonster(ByRef g As Graphics)
         Dim area As Rectangle = New Rectangle(700, 300, 200, 200)
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
-        e.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), EnemyX - sr.Width \ 2, BaseY - sr.Height, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim imageSize As Size = GameData.Images.GetImageSize(myMonster.Name)
+        g.DrawImage(GameData.Images.GetImage("海背景"), area.Left, area.Top, area, GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(myMonster.Name), EnemyX - imageSize.Width \ 2, BaseY - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
     End Sub
 
-    Private Sub DrawEnemyShipInfo(ByRef e As Graphics)
+    Private Sub DrawEnemyShipInfo(ByRef g As Graphics)
         Dim left As Integer = 620
         Dim top As Integer = 40
         Dim weapon As Territory
         Dim panel As Rectangle = New Rectangle(left, top, 250, 128)
-        e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
-        Calc.DrawText(e, myEnemyShip.Name, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+        g.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage("海戦情報"), left, top, New Rectangle(0, 0, panel.Width, panel.Height), GraphicsUnit.Pixel)
+        Calc.DrawText(g, myEnemyFleet.Name, myPersonFont1, New RectangleF(left + 20, top + 5, 220, 45), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
-        weapon = GameData.Index.GetCannon(myEnemyShip.CannonId)
-        Calc.DrawText(e, weapon.Name & " " & CStr(myEnemyShip.Cannons) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+        weapon = GameData.Index.GetCannon(myEnemyFleet.CannonId)
+        Calc.DrawText(g, weapon.Name & " " & CStr(myEnemyFleet.Cannons) & "門", myPersonFont1, New RectangleF(left + 20, top + 50, 220, 25), Color.White, StringAlignment.Center, StringAlignment.Far, False)
 
         If myIntel(0).GetValue = 1 Then
-            Calc.DrawText(e, myEnemyShip.Durability, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, myEnemyFleet.Durability, myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
-            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, "不明", myPersonFont2, New RectangleF(left + 20, top + 75, 60, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
-        Calc.DrawText(e, myEnemyShip.Handling, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+        Calc.DrawText(g, myEnemyFleet.Handling, myPersonFont2, New RectangleF(left + 110, top + 75, 30, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
 
         If myIntel(1).GetValue = 1 Then
-            Calc.DrawText(e, myEnemyShip.Shots, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, myEnemyFleet.Shots, myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
-            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, "不明", myPersonFont2, New RectangleF(left + 185, top + 75, 45, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
 
         If myIntel(2).GetValue = 1 Then
-            Calc.DrawText(e, myEnemyShip.Crew, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Calc.DrawText(e, CStr(myEnemyShip.InjuredCrew), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, myEnemyFleet.Crew, myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, CStr(myEnemyFleet.InjuredCrew), myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         Else
-            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Calc.DrawText(e, "不明", myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, "不明", myPersonFont2, New RectangleF(left + 40, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, "不明", myPersonFont2, New RectangleF(left + 140, top + 100, 40, 25), Color.White, StringAlignment.Far, StringAlignment.Far, False)
         End If
     End Sub
 
-    Private Sub DrawMonsterInfo(ByRef e As Graphics)
+    Private Sub DrawMonsterInfo(ByRef g As Graphics)
         Dim left As Integer = 620
         Dim top As Integer = 40
         Dim panel As Rectangle = New Rectangle(left, top, 250, 140)
-        Dim sr As Size = GameData.Images.GetImageSize(myEnemy.Name)
-        e.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
-        e.DrawImage(GameData.Images.GetImage(myEnemy.Name), left, top + panel.Height - sr.Height - 10, New Rectangle(0, 0, sr.Width, sr.Height), GraphicsUnit.Pixel)
+        Dim imageSize As Size = GameData.Images.GetImageSize(myMonster.Name)
+        g.DrawImage(GameData.Images.GetImage("海背景"), left, top, panel, GraphicsUnit.Pixel)
+        g.DrawImage(GameData.Images.GetImage(myMonster.Name), left, top + panel.Height - imageSize.Height - 10, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
         If myIntel(0).GetValue = 1 Then
             Dim bar As Bitmap = New Bitmap(100, 10)
             Using barGraphics = Graphics.FromImage(bar)
@@ -1553,29 +1553,29 @@ Public Class NavalBattleScreen
                 barGraphics.FillRectangle(brush, barGraphics.VisibleClipBounds)
                 brush.Dispose()
             End Using
-            Dim barWidth As Integer = CInt(Fix(myEnemy.HitPoints / myEnemyBase.HitPoints * bar.Width))
-            If barWidth = 0 AndAlso myEnemy.HitPoints > 0 Then
+            Dim barWidth As Integer = CInt(Fix(myMonster.HitPoints / myMonsterRecord.HitPoints * bar.Width))
+            If barWidth = 0 AndAlso myMonster.HitPoints > 0 Then
                 barWidth = 1
             ElseIf barWidth > bar.Width Then
                 barWidth = bar.Width
             End If
-            e.DrawImage(bar, left, top + panel.Height - bar.Height, New Rectangle(0, 0, barWidth, bar.Height), GraphicsUnit.Pixel)
-            Calc.DrawFrame(e, New Point(left, top + panel.Height - bar.Height), New Point(left + barWidth - 1, top + panel.Height - 1), 1, Color.Gold)
+            g.DrawImage(bar, left, top + panel.Height - bar.Height, New Rectangle(0, 0, barWidth, bar.Height), GraphicsUnit.Pixel)
+            Calc.DrawFrame(g, New Point(left, top + panel.Height - bar.Height), New Point(left + barWidth - 1, top + panel.Height - 1), 1, Color.Gold)
             bar.Dispose()
         End If
         If myIntel(1).GetValue = 1 Then
-            Calc.DrawText(e, myEnemy.HitPoints, myInfoFont1, New RectangleF(left, top + panel.Height - 30, sr.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+            Calc.DrawText(g, myMonster.HitPoints, myInfoFont1, New RectangleF(left, top + panel.Height - 30, imageSize.Width, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)
         End If
     End Sub
 
-    Private Sub DrawMessage(ByRef e As Graphics, TextData As String, Optional slp As Integer = 0)
-        Calc.DrawText(e, TextData, myInfoFont1, New RectangleF(260, 200, 600, 80), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+    Private Sub DrawMessage(ByRef g As Graphics, text As String, Optional waitMilliseconds As Integer = 0)
+        Calc.DrawText(g, text, myInfoFont1, New RectangleF(260, 200, 600, 80), Color.White, StringAlignment.Center, StringAlignment.Center, False)
         Disp.Refresh()
         Application.DoEvents()
-        If slp > 0 Then System.Threading.Thread.Sleep(slp)
+        If waitMilliseconds > 0 Then System.Threading.Thread.Sleep(waitMilliseconds)
     End Sub
 
-    Public Sub StartFleetBattle(ByRef player As PlayerStats, enemyId As Integer, returnFLG As Integer)
+    Public Sub StartFleetBattle(ByRef player As PlayerStats, enemyId As Integer, returnMode As Integer)
         Dim record As ElevenFieldRecord
         Dim weapon As Territory
         Dim order() As Integer
@@ -1587,42 +1587,42 @@ Public Class NavalBattleScreen
         Next i
         myFleeCount.SetValue(0)
         GameData.Books.Play("海戦")
-        myIsWar = True
-        myPersonnel = player
+        myIsFleetBattle = True
+        myPlayer = player
         For i = 0 To myTacticUses.Length - 1
             myTacticUses(i).SetValue(1)
         Next i
         For i = 0 To myIntel.Length - 1
             myIntel(i).SetValue(0)
         Next i
-        If myPersonnel.CannonId = 0 OrElse myPersonnel.Shots = 0 Then
+        If myPlayer.CannonId = 0 OrElse myPlayer.Shots = 0 Then
             myPart(1).Active = False
         End If
-        If myPersonnel.Crew = 0 Then
+        If myPlayer.Crew = 0 Then
             myPart(0).Active = False
         End If
-        myReturnFLG = returnFLG
+        myReturnMode = returnMode
         record = GameData.Index.GetPirateShip(enemyId)
-        myEnemyShip = Nothing
-        myEnemyShip = New EnemyFleet("ID" & CStr(enemyId), record.Name)
-        myEnemySeatype = GameData.Index.GetShipType(record.ShipTypeId)
+        myEnemyFleet = Nothing
+        myEnemyFleet = New EnemyFleet("ID" & CStr(enemyId), record.Name)
+        myEnemyShipType = GameData.Index.GetShipType(record.ShipTypeId)
         weapon = GameData.Index.GetCannon(record.CannonId)
-        With myEnemyShip
+        With myEnemyFleet
             .CannonId = record.CannonId
             .Cannons = record.Cannons
             .GunnerySkill = record.GunnerySkill
             .BoardingSkill = record.BoardingSkill
-            .Shots = record.ShotRooms * myEnemySeatype.ShotsPerRoom
-            .Crew = record.CrewRooms * myEnemySeatype.CrewPerRoom
-            .Durability = myEnemySeatype.MaxDurability
+            .Shots = record.ShotRooms * myEnemyShipType.ShotsPerRoom
+            .Crew = record.CrewRooms * myEnemyShipType.CrewPerRoom
+            .Durability = myEnemyShipType.MaxDurability
             .CannonPower = weapon.Power
-            .Handling = myEnemySeatype.Handling
+            .Handling = myEnemyShipType.Handling
             .Id = enemyId
             .Level = record.Level
             .ShipTypeId = record.ShipTypeId
         End With
         rank = 0
-        Select Case myEnemySeatype.SizeClass
+        Select Case myEnemyShipType.SizeClass
             Case 1
                 Select Case GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist)
                     Case Is >= 200 : rank = 3
@@ -1646,7 +1646,7 @@ Public Class NavalBattleScreen
         For i = 0 To rank - 1
             myIntel(order(i)).SetValue(1)
         Next i
-        mySeaship = GameData.Index.GetShipType(myPersonnel.ShipTypeId)
+        myShipType = GameData.Index.GetShipType(myPlayer.ShipTypeId)
         Using g = Graphics.FromImage(Disp.Image)
             DrawBackground(g)
             DrawShipInfo(g)
@@ -1660,7 +1660,7 @@ Public Class NavalBattleScreen
         End With
     End Sub
 
-    Public Sub StartSingleBattle(ByRef player As PlayerStats, enemyId As Integer, returnFLG As Integer)
+    Public Sub StartSingleBattle(ByRef player As PlayerStats, enemyId As Integer, returnMode As Integer)
         Dim threshold As Integer
         Dim i As Integer
         For i = 0 To myPart.Length - 1
@@ -1669,35 +1669,35 @@ Public Class NavalBattleScreen
         Next i
         myFleeCount.SetValue(0)
         GameData.Books.Play("海戦")
-        myIsWar = False
+        myIsFleetBattle = False
         myBaitUses(0).SetValue(5)
         myBaitUses(1).SetValue(3)
         myTacticUses(0).SetValue(1)
-        myPersonnel = player
-        If myPersonnel.CannonId = 0 OrElse myPersonnel.Shots = 0 Then
+        myPlayer = player
+        If myPlayer.CannonId = 0 OrElse myPlayer.Shots = 0 Then
             myPart(1).Active = False
         End If
-        If myPersonnel.Crew = 0 Then
+        If myPlayer.Crew = 0 Then
             myPart(0).Active = False
         End If
-        myReturnFLG = returnFLG
-        myPersonnel = player
-        mySeaship = GameData.Index.GetShipType(myPersonnel.ShipTypeId)
-        myEnemyBase = GameData.Index.GetSeaMonster(enemyId)
-        myEnemy = Nothing
-        myEnemy = New EnemyShip(myEnemyBase.Name)
-        With myEnemy
+        myReturnMode = returnMode
+        myPlayer = player
+        myShipType = GameData.Index.GetShipType(myPlayer.ShipTypeId)
+        myMonsterRecord = GameData.Index.GetSeaMonster(enemyId)
+        myMonster = Nothing
+        myMonster = New EnemyShip(myMonsterRecord.Name)
+        With myMonster
             .Id = enemyId
-            .Attack = myEnemyBase.Attack
-            .Evasion = myEnemyBase.Evasion
-            .HitPoints = myEnemyBase.HitPoints
-            .Name = myEnemyBase.Name
-            .SizeClass = myEnemyBase.SizeClass
+            .Attack = myMonsterRecord.Attack
+            .Evasion = myMonsterRecord.Evasion
+            .HitPoints = myMonsterRecord.HitPoints
+            .Name = myMonsterRecord.Name
+            .SizeClass = myMonsterRecord.SizeClass
         End With
         For i = 0 To myIntel.Length - 1
             myIntel(i).SetValue(0)
         Next i
-        threshold = CInt(myEnemyBase.Id * Calc.RandomBetween(7, 10) + myEnemyBase.Id ^ 2 \ Calc.RandomBetween(4, 7))
+        threshold = CInt(myMonsterRecord.Id * Calc.RandomBetween(7, 10) + myMonsterRecord.Id ^ 2 \ Calc.RandomBetween(4, 7))
         If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= threshold Then
             myIntel(0).SetValue(1)
         End If
@@ -1724,8 +1724,8 @@ Public Class NavalBattleScreen
         Dim Back As Bitmap
         Back = New Bitmap(owner.Width, owner.Height)
         Back.SetResolution(96.012F, 96.012F)
-        Using MG = Graphics.FromImage(Back)
-            MG.DrawImage(GameData.Images.GetImage("海背景"), 0, 0, New Rectangle(0, 0, Back.Width, Back.Height), GraphicsUnit.Pixel)
+        Using g = Graphics.FromImage(Back)
+            g.DrawImage(GameData.Images.GetImage("海背景"), 0, 0, New Rectangle(0, 0, Back.Width, Back.Height), GraphicsUnit.Pixel)
         End Using
         With Disp
             .Location = New Point(0, 0)
@@ -1765,7 +1765,7 @@ Public Class NavalBattleScreen
     End Sub
 
     Private Sub ChooseFleetAction()
-        If myEnemyShip.Shots > 0 Then
+        If myEnemyFleet.Shots > 0 Then
             myFleetAction.SetValue(Calc.RandomBetween(0, 2))
         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
             myFleetAction.SetValue(0)
@@ -1778,19 +1778,19 @@ Public Class NavalBattleScreen
         myMonsterAction.SetValue(Calc.RandomBetween(0, 1))
     End Sub
 
-    Private Sub myButtonClick(ByVal e As Integer)
+    Private Sub myButtonClick(ByVal clickedAction As Integer)
         Dim healed As Integer
         Dim isEscaped As Boolean = False
         Dim msg As String
-        Dim myAction As Integer = e
+        Dim myAction As Integer = clickedAction
         msg = ""
         Disp.Enabled = False
         Dim selected As Tactic
         Dim enemyAction As Integer
         Dim i As Integer
-        If myIsWar Then
+        If myIsFleetBattle Then
             enemyAction = CInt(myFleetAction.GetValue)
-            Select Case e
+            Select Case clickedAction
                 Case 3
                     Dim ret As String = ShowSelect("どの計略を使いますか?", GetTacticList(), "計略", "ID", False, True)
                     If ret = "" Then Exit Sub
@@ -1862,7 +1862,7 @@ Public Class NavalBattleScreen
                                 ChooseFleetAction()
                                 If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                     Dim isSure As Boolean = False
-                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.Level ^ 2 * 10), CInt(myEnemyShip.Level ^ 2 * 30)) Then
+                                    If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyFleet.Level ^ 2 * 10), CInt(myEnemyFleet.Level ^ 2 * 30)) Then
                                         isSure = True
                                     ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                         isSure = True
@@ -1870,40 +1870,40 @@ Public Class NavalBattleScreen
                                     If isSure = False Then
                                         Select Case myFleetAction.GetValue
                                             Case 0
-                                                If myEnemyShip.Shots > 0 Then
+                                                If myEnemyFleet.Shots > 0 Then
                                                     If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                                     Else
-                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                                     End If
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                                 End If
                                             Case 1
                                                 If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                                 End If
                                             Case 2
-                                                If myEnemyShip.Shots > 0 Then
+                                                If myEnemyFleet.Shots > 0 Then
                                                     If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                                     Else
-                                                        msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                                     End If
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                                 End If
                                         End Select
                                     Else
                                         Select Case myFleetAction.GetValue
                                             Case 0
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                             Case 1
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                             Case 2
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                         End Select
                                     End If
                                 Else
@@ -1923,18 +1923,18 @@ Public Class NavalBattleScreen
                                 Exit Sub
                             End If
                         Case Tactic.ShortRest
-                            For i = 1 To myPersonnel.InjuredCrew
+                            For i = 1 To myPlayer.InjuredCrew
                                 If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
                             If healed = 0 Then healed = 1
-                            If healed > myPersonnel.InjuredCrew Then healed = myPersonnel.InjuredCrew
-                            myPersonnel.Crew = myPersonnel.Crew + healed
-                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew - healed
+                            If healed > myPlayer.InjuredCrew Then healed = myPlayer.InjuredCrew
+                            myPlayer.Crew = myPlayer.Crew + healed
+                            myPlayer.InjuredCrew = myPlayer.InjuredCrew - healed
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
-                            If myPersonnel.Crew = 0 Then
+                            If myPlayer.Crew = 0 Then
                                 myPart(0).Active = False
                             Else
                                 myPart(0).Active = True
@@ -1951,7 +1951,7 @@ Public Class NavalBattleScreen
                             ChooseFleetAction()
                             If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.Level ^ 2 * 10), CInt(myEnemyShip.Level ^ 2 * 30)) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyFleet.Level ^ 2 * 10), CInt(myEnemyFleet.Level ^ 2 * 30)) Then
                                     isSure = True
                                 ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
@@ -1959,40 +1959,40 @@ Public Class NavalBattleScreen
                                 If isSure = False Then
                                     Select Case myFleetAction.GetValue
                                         Case 0
-                                            If myEnemyShip.Shots > 0 Then
+                                            If myEnemyFleet.Shots > 0 Then
                                                 If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                                 End If
                                             Else
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                             End If
                                         Case 1
                                             If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                             Else
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                             End If
                                         Case 2
-                                            If myEnemyShip.Shots > 0 Then
+                                            If myEnemyFleet.Shots > 0 Then
                                                 If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                                 Else
-                                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                                 End If
                                             Else
-                                                msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                                msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                             End If
                                     End Select
                                 Else
                                     Select Case myFleetAction.GetValue
                                         Case 0
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                         Case 1
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                         Case 2
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                     End Select
                                 End If
                             Else
@@ -2050,27 +2050,27 @@ Public Class NavalBattleScreen
                 For i = 0 To myPart.Length - 1
                     myPart(i).Visible = True
                 Next i
-                If myPersonnel.Durability <= 0 OrElse myPersonnel.Crew = 0 Then
-                    myPersonnel.Durability = 0
-                    ShowMessage(myEnemyShip.Name & "に敗北した", False)
-                    RaiseEvent BattleEnded(myReturnFLG, False)
-                ElseIf myEnemyShip.Durability <= 0 OrElse myEnemyShip.Crew = 0 Then
-                    If myEnemyShip.Crew = 0 Then
-                        Dim seatype As ProfileRecord = GameData.Index.GetShipType(myEnemyShip.ShipTypeId)
+                If myPlayer.Durability <= 0 OrElse myPlayer.Crew = 0 Then
+                    myPlayer.Durability = 0
+                    ShowMessage(myEnemyFleet.Name & "に敗北した", False)
+                    RaiseEvent BattleEnded(myReturnMode, False)
+                ElseIf myEnemyFleet.Durability <= 0 OrElse myEnemyFleet.Crew = 0 Then
+                    If myEnemyFleet.Crew = 0 Then
+                        Dim seatype As ProfileRecord = GameData.Index.GetShipType(myEnemyFleet.ShipTypeId)
                         Dim reward As Integer = seatype.Price \ 2
-                        Dim weapon As Territory = GameData.Index.GetCannon(myEnemyShip.CannonId)
-                        reward = reward + weapon.Price * myEnemyShip.Cannons
+                        Dim weapon As Territory = GameData.Index.GetCannon(myEnemyFleet.CannonId)
+                        reward = reward + weapon.Price * myEnemyFleet.Cannons
                         GameData.Text.AddMoney(reward)
-                        ShowMessage(myEnemyShip.Name & "に勝利した" & vbCrLf & "海賊船を売って" & CStr(reward) & "エニスを入手", False)
+                        ShowMessage(myEnemyFleet.Name & "に勝利した" & vbCrLf & "海賊船を売って" & CStr(reward) & "エニスを入手", False)
                     Else
-                        ShowMessage(myEnemyShip.Name & "に勝利した", False)
+                        ShowMessage(myEnemyFleet.Name & "に勝利した", False)
                     End If
-                    RaiseEvent BattleEnded(myReturnFLG, True)
+                    RaiseEvent BattleEnded(myReturnMode, True)
                 Else
                     ChooseFleetAction()
                     If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyShip.Level ^ 2 * 10), CInt(myEnemyShip.Level ^ 2 * 30)) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(CInt(myEnemyFleet.Level ^ 2 * 10), CInt(myEnemyFleet.Level ^ 2 * 30)) Then
                             isSure = True
                         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
@@ -2078,40 +2078,40 @@ Public Class NavalBattleScreen
                         If isSure = False Then
                             Select Case myFleetAction.GetValue
                                 Case 0
-                                    If myEnemyShip.Shots > 0 Then
+                                    If myEnemyFleet.Shots > 0 Then
                                         If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                         Else
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                         End If
                                     Else
-                                        msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                     End If
                                 Case 1
                                     If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                        msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                     Else
-                                        msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                                     End If
                                 Case 2
-                                    If myEnemyShip.Shots > 0 Then
+                                    If myEnemyFleet.Shots > 0 Then
                                         If Calc.RandomBetween(1, 100) Mod 2 = 0 Then
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                         Else
-                                            msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                            msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                         End If
                                     Else
-                                        msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                        msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                     End If
                             End Select
                         Else
                             Select Case myFleetAction.GetValue
                                 Case 0
-                                    msg = "参謀の提言 " & myEnemyShip.Name & "は白兵と予想"
+                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は白兵と予想"
                                 Case 1
-                                    msg = "参謀の提言 " & myEnemyShip.Name & "は砲撃と予想"
+                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は砲撃と予想"
                                 Case 2
-                                    msg = "参謀の提言 " & myEnemyShip.Name & "は旋回と予想"
+                                    msg = "参謀の提言 " & myEnemyFleet.Name & "は旋回と予想"
                             End Select
                         End If
                     Else
@@ -2134,11 +2134,11 @@ Public Class NavalBattleScreen
                     DrawMessage(g, msg, 1000)
                 End Using
                 ShowMessage("", False)
-                RaiseEvent BattleEnded(myReturnFLG, False)
+                RaiseEvent BattleEnded(myReturnMode, False)
             End If
         Else
             enemyAction = CInt(myMonsterAction.GetValue)
-            Select Case e
+            Select Case clickedAction
                 Case 3
                     Dim ret As String = ShowSelect("どの計略を使いますか?", GetTacticList(), "計略", "ID", False, True)
                     If ret = "" Then Exit Sub
@@ -2181,18 +2181,18 @@ Public Class NavalBattleScreen
                             End If
                             myBaitUses(1).Subtract(1)
                         Case Tactic.ShortRest
-                            For i = 1 To myPersonnel.InjuredCrew
+                            For i = 1 To myPlayer.InjuredCrew
                                 If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Doctor) \ 3 >= Calc.RandomBetween(1, 100) Then
                                     healed = healed + 1
                                 End If
                             Next i
                             If healed = 0 Then healed = 1
-                            If healed > myPersonnel.InjuredCrew Then healed = myPersonnel.InjuredCrew
-                            myPersonnel.Crew = myPersonnel.Crew + healed
-                            myPersonnel.InjuredCrew = myPersonnel.InjuredCrew - healed
+                            If healed > myPlayer.InjuredCrew Then healed = myPlayer.InjuredCrew
+                            myPlayer.Crew = myPlayer.Crew + healed
+                            myPlayer.InjuredCrew = myPlayer.InjuredCrew - healed
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
-                            If myPersonnel.Crew = 0 Then
+                            If myPlayer.Crew = 0 Then
                                 myPart(0).Active = False
                             Else
                                 myPart(0).Active = True
@@ -2209,7 +2209,7 @@ Public Class NavalBattleScreen
                             ChooseMonsterAction()
                             If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                                 Dim isSure As Boolean = False
-                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.Id * 10, myEnemy.Id * 30) Then
+                                If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myMonster.Id * 10, myMonster.Id * 30) Then
                                     isSure = True
                                 ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                                     isSure = True
@@ -2217,16 +2217,16 @@ Public Class NavalBattleScreen
                                 If isSure = False Then
                                     Select Case myMonsterAction.GetValue
                                         Case 1
-                                            msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
+                                            msg = "参謀の提言 " & myMonster.Name & "は潜ると予想"
                                         Case 0
-                                            msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
+                                            msg = "参謀の提言 " & myMonster.Name & "は突撃と予想"
                                     End Select
                                 Else
                                     Select Case myMonsterAction.GetValue
                                         Case 0
-                                            msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
+                                            msg = "参謀の提言 " & myMonster.Name & "は潜ると予想"
                                         Case 1
-                                            msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
+                                            msg = "参謀の提言 " & myMonster.Name & "は突撃と予想"
                                     End Select
                                 End If
                             Else
@@ -2265,24 +2265,24 @@ Public Class NavalBattleScreen
                 For i = 0 To myPart.Length - 1
                     myPart(i).Visible = True
                 Next i
-                If myReturnFLG = 1 Then
-                    If myPersonnel.Durability <= 0 OrElse myPersonnel.Crew <= 0 Then
-                        ShowMessage(myEnemy.Name & "に敗北した", False)
-                        RaiseEvent BattleEnded(myReturnFLG, False)
+                If myReturnMode = 1 Then
+                    If myPlayer.Durability <= 0 OrElse myPlayer.Crew <= 0 Then
+                        ShowMessage(myMonster.Name & "に敗北した", False)
+                        RaiseEvent BattleEnded(myReturnMode, False)
                         Exit Sub
                     End If
                 End If
-                If myReturnFLG = 2 AndAlso myPersonnel.Durability <= 0 Then
-                    ShowMessage(myEnemy.Name & "に敗北した", False)
-                    RaiseEvent BattleEnded(myReturnFLG, False)
-                ElseIf myEnemy.HitPoints <= 0 Then
-                    ShowMessage(myEnemy.Name & "に勝利した", False)
-                    RaiseEvent BattleEnded(myReturnFLG, True)
+                If myReturnMode = 2 AndAlso myPlayer.Durability <= 0 Then
+                    ShowMessage(myMonster.Name & "に敗北した", False)
+                    RaiseEvent BattleEnded(myReturnMode, False)
+                ElseIf myMonster.HitPoints <= 0 Then
+                    ShowMessage(myMonster.Name & "に勝利した", False)
+                    RaiseEvent BattleEnded(myReturnMode, True)
                 Else
                     ChooseMonsterAction()
                     If GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Strategist) <> "なし" Then
                         Dim isSure As Boolean = False
-                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myEnemy.Id * 10, myEnemy.Id * 30) Then
+                        If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= Calc.RandomBetween(myMonster.Id * 10, myMonster.Id * 30) Then
                             isSure = True
                         ElseIf Calc.RandomBetween(1, 100) Mod 2 = 0 Then
                             isSure = True
@@ -2290,16 +2290,16 @@ Public Class NavalBattleScreen
                         If isSure = False Then
                             Select Case myMonsterAction.GetValue
                                 Case 1
-                                    msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
+                                    msg = "参謀の提言 " & myMonster.Name & "は潜ると予想"
                                 Case 0
-                                    msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
+                                    msg = "参謀の提言 " & myMonster.Name & "は突撃と予想"
                             End Select
                         Else
                             Select Case myMonsterAction.GetValue
                                 Case 0
-                                    msg = "参謀の提言 " & myEnemy.Name & "は潜ると予想"
+                                    msg = "参謀の提言 " & myMonster.Name & "は潜ると予想"
                                 Case 1
-                                    msg = "参謀の提言 " & myEnemy.Name & "は突撃と予想"
+                                    msg = "参謀の提言 " & myMonster.Name & "は突撃と予想"
                             End Select
                         End If
                     Else
@@ -2322,7 +2322,7 @@ Public Class NavalBattleScreen
                     DrawMessage(g, msg, 1000)
                 End Using
                 ShowMessage("", False)
-                RaiseEvent BattleEnded(myReturnFLG, False)
+                RaiseEvent BattleEnded(myReturnMode, False)
             End If
         End If
     End Sub
@@ -2355,7 +2355,7 @@ Public Class NavalBattleScreen
         Return result
     End Function
 
-    Private Function ShowSelect(text As String, items As ArrayList, header As String, keyName As String, Optional option1 As Boolean = False, Optional option2 As Boolean = True) As String
+    Private Function ShowSelect(text As String, items As ArrayList, header As String, keyName As String, Optional multiSelect As Boolean = False, Optional allowCancel As Boolean = True) As String
         Disp.Enabled = False
         Dim back As Bitmap
         Dim pos As Point
@@ -2367,7 +2367,7 @@ Public Class NavalBattleScreen
         Calc.DrawFrame(back, pos, dialogSize, Color.Gold, 1)
         myWaiting = True
         cMSG = New Overlays.ConfirmDialog(GameData.MainForm, pos, dialogSize, back, "はい", "いいえ")
-        cMSG.ShowMessage(text, items, header, keyName, option1, option2, 16)
+        cMSG.ShowMessage(text, items, header, keyName, multiSelect, allowCancel, 16)
         Application.DoEvents()
         Do
             System.Threading.Thread.Sleep(100)

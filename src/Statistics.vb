@@ -1,5 +1,5 @@
 ''' <summary>
-''' 洞窟のフロアの 1 セル。DungeonMap の MANRobList の要素。
+''' 洞窟のフロアの 1 セル。DungeonMap の MANCellList の要素。
 ''' </summary>
 Public Class Statistics
     Public Enum StatisticKind
@@ -11,38 +11,38 @@ Public Class Statistics
     End Enum
 
     ''' <summary>セル番号</summary>
-    Public First As Integer
+    Public Index As Integer
     ''' <summary>行</summary>
-    Public Second As Integer
+    Public Row As Integer
     ''' <summary>列</summary>
-    Public Third As Integer
+    Public Column As Integer
     ''' <summary>床タイル</summary>
-    Public Primary As Integer
+    Public Floor As Integer
     ''' <summary>通過済み（0 = まだ）</summary>
-    Public Override As Integer
+    Public Passed As Integer
     ''' <summary>罠を見つけた</summary>
     Private TrapFound As Integer
     ''' <summary>マッピング済み</summary>
-    Public QuaternaryEnabled As Boolean
+    Public Mapped As Boolean
 
     Public Sub New(ByVal index As Integer, ByVal row As Integer, ByVal col As Integer)
-        Me.First = index
-        Me.Second = row
-        Me.Third = col
+        Me.Index = index
+        Me.Row = row
+        Me.Column = col
     End Sub
 
     Public Function GetStatistic(ByVal kind As StatisticKind) As Integer
         Select Case kind
             Case StatisticKind.Index
-                Return Me.First
+                Return Me.Index
             Case StatisticKind.Floor
-                Return Me.Primary
+                Return Me.Floor
             Case StatisticKind.Passed
-                Return Me.Override
+                Return Me.Passed
             Case StatisticKind.TrapFound
                 Return Me.TrapFound
             Case StatisticKind.Mapped
-                Return If(Me.QuaternaryEnabled, 1, 0)
+                Return If(Me.Mapped, 1, 0)
         End Select
         Return 0
     End Function
@@ -50,15 +50,15 @@ Public Class Statistics
     Public Sub SetStatistic(ByVal kind As StatisticKind, ByVal value As Integer)
         Select Case kind
             Case StatisticKind.Index
-                Me.First = value
+                Me.Index = value
             Case StatisticKind.Floor
-                Me.Primary = value
+                Me.Floor = value
             Case StatisticKind.Passed
-                Me.Override = value
+                Me.Passed = value
             Case StatisticKind.TrapFound
                 Me.TrapFound = value
             Case StatisticKind.Mapped
-                Me.QuaternaryEnabled = (value <> 0)
+                Me.Mapped = (value <> 0)
         End Select
     End Sub
 End Class

@@ -28,27 +28,27 @@ Public Class TimeSlot
     End Enum
 
     ''' <summary>idCounter</summary>
-    Public FirstValue As Integer
+    Public Id As Integer
     ''' <summary>行</summary>
-    Public SecondValue As Integer
+    Public Row As Integer
     ''' <summary>列</summary>
-    Public ThirdValue As Integer
+    Public Column As Integer
     ''' <summary>中身（アイテムの通し番号、罠の種類）。開けた宝箱は 0</summary>
-    Public LastValue As Integer
+    Public Content As Integer
     Public Mode As SlotMode
     Public Category As SlotCategory
 
     Public Sub New(ByVal id As Integer, ByVal row As Integer, ByVal col As Integer, ByVal mode As SlotMode, ByVal category As SlotCategory, ByVal value As Integer)
-        Me.FirstValue = id
-        Me.SecondValue = row
-        Me.ThirdValue = col
+        Me.Id = id
+        Me.Row = row
+        Me.Column = col
         Me.Mode = mode
         Me.Category = category
-        Me.LastValue = value
+        Me.Content = value
     End Sub
 
     ''' <summary>宝箱を開ける（中身は一度だけ）</summary>
     Public Sub OpenBox()
-        Me.LastValue = 0
+        Me.Content = 0
     End Sub
 End Class

@@ -5,13 +5,13 @@ Public Class Token
     ''' <summary>モンスター番号</summary>
     Public ID As Integer
     ''' <summary>列</summary>
-    Public Primary As Integer
+    Public Column As Integer
     ''' <summary>行</summary>
-    Public Secondary As Integer
+    Public Row As Integer
     ''' <summary>向き</summary>
-    Public Phase As Integer
+    Public Direction As Integer
     ''' <summary>眠りのターン数</summary>
-    Public Amount As Integer
+    Public SleepTurns As Integer
 
     Public Sub New(ByVal id As Integer)
         Me.ID = id
