@@ -2411,7 +2411,7 @@ Public Class DungeonMap
   End Sub
 
   Public Sub ProcessKeyDown(ByVal e As KeyEventArgs)
-    ' ActionStarted and ActionFinished bracket the whole key action. FLGNowRunProcess shows the
+    ' Closed and DialogClosed bracket the whole key action. FLGNowRunProcess shows the
     ' 処理中 marker while it runs.
     RaiseEvent ActionStarted()
     FLGNowRunProcess = True

@@ -10,27 +10,27 @@ Public Class FileHelper
     ''' テキストファイルの最終行に追加書き込みする
     ''' </summary>
     ''' <param name="FilePath">書き込むテキストファイル</param>
-    ''' <param name="AddStr">書き込むテキスト</param>
+    ''' <param name="text">書き込むテキスト</param>
     ''' <remarks></remarks>
-    Public Sub AppendText(ByVal FilePath As String, ByVal AddStr As String)
+    Public Sub AppendText(ByVal FilePath As String, ByVal text As String)
 
         ' An existing file gets CRLF before the text, so each call starts a new line. A missing
         ' file is created without a leading line break.
         If System.IO.File.Exists(FilePath) = True Then
 
-            Dim objRead As System.IO.StreamWriter
+            Dim writer As System.IO.StreamWriter
 
             ' True opens the file for appending.
-            objRead = New System.IO.StreamWriter(FilePath, True, System.Text.Encoding.GetEncoding("shift_jis"))
+            writer = New System.IO.StreamWriter(FilePath, True, System.Text.Encoding.GetEncoding("shift_jis"))
 
-            objRead.Write(vbCrLf & AddStr)
+            writer.Write(vbCrLf & text)
 
             '//閉じる
-            objRead.Close()
+            writer.Close()
 
         Else
 
-            WriteText(FilePath, AddStr)
+            WriteText(FilePath, text)
 
         End If
 
@@ -40,16 +40,16 @@ Public Class FileHelper
     ''' テキストファイルを新規に書き込む
     ''' </summary>
     ''' <param name="FilePath">書き込むテキストファイル</param>
-    ''' <param name="AddStr">書き込むテキスト</param>
+    ''' <param name="text">書き込むテキスト</param>
     ''' <remarks></remarks>
-    Public Sub WriteText(ByVal FilePath As String, ByVal AddStr As String)
+    Public Sub WriteText(ByVal FilePath As String, ByVal text As String)
 
         Dim objWrite As System.IO.StreamWriter
 
         ' False overwrites an existing file or creates a new one.
         objWrite = New System.IO.StreamWriter(FilePath, False, System.Text.Encoding.GetEncoding("shift_jis"))
 
-        objWrite.Write(AddStr)
+        objWrite.Write(text)
 
         objWrite.Close()
 
@@ -87,14 +87,14 @@ Public Class FileHelper
     ''' <summary>
     ''' ディレクトリの存在有無
     ''' </summary>
-    ''' <param name="FilePath">確認するディレクトリ名</param>
+    ''' <param name="directoryPath">確認するディレクトリ名</param>
     ''' <returns>存在する場合 True</returns>
     ''' <remarks></remarks>
-    Public Function DirectoryExists(ByVal FilePath As String) As Boolean
+    Public Function DirectoryExists(ByVal directoryPath As String) As Boolean
 
         Dim fExist As Boolean
 
-        fExist = System.IO.Directory.Exists(FilePath)
+        fExist = System.IO.Directory.Exists(directoryPath)
 
         Return fExist
 

@@ -1,17 +1,17 @@
 Partial Public Class FormationScreen
 
-    Public Event Confirmed As ConfirmHandler
-    Public Event Opening As OpeningHandler
-    Public Event Closing As ClosingHandler
+    Public Event Closed As ConfirmHandler
+    Public Event DialogOpening As OpeningHandler
+    Public Event DialogClosed As ClosingHandler
 
     Public Delegate Sub ConfirmHandler()
     Public Delegate Sub OpeningHandler()
     Public Delegate Sub ClosingHandler()
 
     Private Enum ScreenMode
-        Members = 1
-        Formation = 2
-        Crew = 3
+        Equipment = 1
+        Skills = 2
+        Roles = 3
     End Enum
 
     Private WithEvents Disp As PictureBox
@@ -23,92 +23,92 @@ Partial Public Class FormationScreen
     Private WithEvents cCMD As ActionButton
     Private WithEvents cCancel As ActionButton
 
-    Private TargetKind As ScreenMode
-    Private TargetEquipmentKind As PartyRoster.ShipRole
+    Private currentMode As ScreenMode
+    Private selectedRole As PartyRoster.ShipRole
 
-    Private cPart As Integer
+    Private selectedMemberId As Integer
     Private cEquipment(3) As PictureBox
-    Private cEquipmentInfo(3) As Integer
-    Private SelectEquipment As Integer
+    Private equipTypes(3) As Integer
+    Private selectedSlot As Integer
     Private SelectAbility As Integer
-    Private SelectThink As Integer
+    Private selectedSkillId As Integer
     Private cDetailImage As PictureBox
     Private WithEvents cMSG As Overlays.ConfirmDialog
 
-    Private echange As Boolean = False
+    Private waitingForDialog As Boolean = False
 
-    Private Function showmsgdialogchose(ByVal text As String, ByVal item As ArrayList, ByVal caption As String, ByRef chose As Integer) As Boolean
-        Dim ok As Boolean = False
+    Private Function AskChoice(ByVal message As String, ByVal rows As ArrayList, ByVal tableName As String, ByRef chosenId As Integer) As Boolean
+        Dim accepted As Boolean = False
 
         Disp.Enabled = False
-        RaiseEvent Opening()
-        Dim clientsize As Size = New Size(800, 600)
-        Dim m As Point = New Point(320 + (800 - clientsize.Width) \ 2, 0 + (600 - clientsize.Height) \ 2)
+        RaiseEvent DialogOpening()
+        Dim dialogSize As Size = New Size(800, 600)
+        Dim dialogPos As Point = New Point(320 + (800 - dialogSize.Width) \ 2, 0 + (600 - dialogSize.Height) \ 2)
         Dim bmp As Bitmap = Overlays.CaptureImage(Me.Disp)
-        Calc.FillShade(bmp, m, clientsize, Color.Black, 50)
-        Calc.DrawFrame(bmp, m, clientsize, Color.Gold, 1)
-        echange = True
-        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, m, clientsize, bmp, "はい", "いいえ")
-        cMSG.ShowMessage(text, item, caption, "ID", False, True, 20)
+        Calc.FillShade(bmp, dialogPos, dialogSize, Color.Black, 50)
+        Calc.DrawFrame(bmp, dialogPos, dialogSize, Color.Gold, 1)
+        waitingForDialog = True
+        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, dialogPos, dialogSize, bmp, "はい", "いいえ")
+        cMSG.ShowMessage(message, rows, tableName, "ID", False, True, 20)
 
         Application.DoEvents()
 
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
-        Loop While echange = True
+        Loop While waitingForDialog = True
 
         Application.DoEvents()
 
-        ok = cMSG.IsAccepted()
-        If ok = True Then
-            chose = CInt(cMSG.selectvalue())
+        accepted = cMSG.IsAccepted()
+        If accepted = True Then
+            chosenId = CInt(cMSG.selectvalue())
         End If
         bmp.Dispose()
         Disp.BringToFront()
 
         cMSG.CloseDialog()
         cMSG = Nothing
-        RaiseEvent Closing()
+        RaiseEvent DialogClosed()
         Disp.Enabled = True
 
-        Return ok
+        Return accepted
     End Function
 
-    Private Function showmsgdialog(ByVal text As String, ByVal buttondraw As Boolean) As Boolean
+    Private Function ShowDialogMessage(ByVal message As String, ByVal askYesNo As Boolean) As Boolean
         Disp.Enabled = False
-        RaiseEvent Opening()
-        Dim clientsize As Size = New Size(480, 360)
-        Dim m As Point = New Point(320 + (800 - clientsize.Width) \ 2, 0 + (600 - clientsize.Height) \ 2)
+        RaiseEvent DialogOpening()
+        Dim dialogSize As Size = New Size(480, 360)
+        Dim dialogPos As Point = New Point(320 + (800 - dialogSize.Width) \ 2, 0 + (600 - dialogSize.Height) \ 2)
         Dim bmp As Bitmap = Overlays.CaptureImage(Me.Disp)
-        Calc.FillShade(bmp, m, clientsize, Color.Black, 50)
-        Calc.DrawFrame(bmp, m, clientsize, Color.Gold, 1)
-        echange = True
-        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, m, clientsize, bmp, "はい", "いいえ")
-        cMSG.ShowMessage(text, buttondraw, False, 10)
+        Calc.FillShade(bmp, dialogPos, dialogSize, Color.Black, 50)
+        Calc.DrawFrame(bmp, dialogPos, dialogSize, Color.Gold, 1)
+        waitingForDialog = True
+        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, dialogPos, dialogSize, bmp, "はい", "いいえ")
+        cMSG.ShowMessage(message, askYesNo, False, 10)
 
         Application.DoEvents()
 
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
-        Loop While echange = True
+        Loop While waitingForDialog = True
 
         Application.DoEvents()
 
-        Dim no As Boolean = cMSG.IsAccepted()
+        Dim accepted As Boolean = cMSG.IsAccepted()
         bmp.Dispose()
         Disp.BringToFront()
 
         cMSG.CloseDialog()
         cMSG = Nothing
-        RaiseEvent Closing()
+        RaiseEvent DialogClosed()
         Disp.Enabled = True
 
-        Return no
+        Return accepted
     End Function
 
-    Private Sub checkcanchangeFighter()
+    Private Sub UpdateRoleButton()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         If GameData.Progress.CountJoined() = 0 OrElse stats.ShipTypeId = 0 Then
             Me.cSubList2(2).Active = False
@@ -118,34 +118,34 @@ Partial Public Class FormationScreen
     End Sub
 
     Public Sub ReturnToMenu()
-        Me.checkcanchangeFighter()
-        Me.viewlist(True)
+        Me.UpdateRoleButton()
+        Me.ShowModeButtons(True)
         GameData.DrawVoyageReport(Me.Disp)
-        Me.viewequipmentinfo(0)
-        Me.cPart = 0
+        Me.DrawMemberInfo(0)
+        Me.selectedMemberId = 0
         With Me.Disp
             .BringToFront()
             .Enabled = True
         End With
     End Sub
 
-    Public Sub New(ByRef m_Form As Form)
+    Public Sub New(ByRef owner As Form)
         Me.Disp = New PictureBox
 
-        Dim bmp_main As Bitmap = New Bitmap(m_Form.Width, m_Form.Height)
-        Using gr As Graphics = Graphics.FromImage(bmp_main)
-            gr.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, bmp_main.Width, bmp_main.Height), GraphicsUnit.Pixel)
+        Dim canvas As Bitmap = New Bitmap(owner.Width, owner.Height)
+        Using gr As Graphics = Graphics.FromImage(canvas)
+            gr.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
             gr.DrawImage(GameData.Images.GetImage("編成"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
         End Using
 
         With Me.Disp
             .Location = New Point(0, 0)
-            .Size = New Size(m_Form.Width, m_Form.Height)
-            .Image = bmp_main
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = canvas
             .Enabled = False
             .Visible = True
         End With
-        m_Form.Controls.Add(Disp)
+        owner.Controls.Add(Disp)
 
         Me.cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
         With Me.cPort
@@ -155,13 +155,13 @@ Partial Public Class FormationScreen
         End With
         Disp.Controls.Add(Me.cPort)
 
-        Dim bmp As Bitmap = New Bitmap(260, 200)
+        Dim detailCanvas As Bitmap = New Bitmap(260, 200)
 
         Me.cDetailImage = New PictureBox
         With Me.cDetailImage
             .Location = New Point(30, 250)
-            .Size = New Size(bmp.Width, bmp.Height)
-            .Image = bmp
+            .Size = New Size(detailCanvas.Width, detailCanvas.Height)
+            .Image = detailCanvas
             .Enabled = False
             .Visible = False
         End With
@@ -185,15 +185,15 @@ Partial Public Class FormationScreen
         End With
         Disp.Controls.Add(Me.cSubList1)
 
-        Dim text() As String = New String() {"装備", "秘技書", "船役職"}
+        Dim captions() As String = New String() {"装備", "秘技書", "船役職"}
         For i As Integer = 0 To Me.cSubList2.Length - 1
             Me.cSubList2(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
             With Me.cSubList2(i)
                 .FontSize = 14
                 .SetBackground(Disp.Image)
-                .Caption = text(i)
+                .Caption = captions(i)
                 .Value = i + 1
-                AddHandler .Clicked, AddressOf drawpart
+                AddHandler .Clicked, AddressOf OpenMode
             End With
             Disp.Controls.Add(Me.cSubList2(i))
         Next
@@ -216,19 +216,19 @@ Partial Public Class FormationScreen
         End With
         Disp.Controls.Add(Me.cCancel)
 
-        Dim bmpec() As Bitmap = New Bitmap(3) {}
+        Dim slotImages() As Bitmap = New Bitmap(3) {}
 
         For i As Integer = 0 To Me.cEquipment.Length - 1
             Me.cEquipment(i) = New PictureBox
             With Me.cEquipment(i)
                 .Location = New Point(420 + (i Mod 2) * 320, 400 + (i \ 2) * 70)
                 .Size = New Size(300, 60)
-                bmpec(i) = New Bitmap(.Size.Width, .Size.Height)
-                .Image = bmpec(i)
+                slotImages(i) = New Bitmap(.Size.Width, .Size.Height)
+                .Image = slotImages(i)
                 .Tag = i
-                AddHandler .MouseEnter, AddressOf mauseover
-                AddHandler .MouseLeave, AddressOf mauseleave
-                AddHandler .MouseUp, AddressOf equipment
+                AddHandler .MouseEnter, AddressOf EquipmentSlot_MouseEnter
+                AddHandler .MouseLeave, AddressOf EquipmentSlot_MouseLeave
+                AddHandler .MouseUp, AddressOf EquipmentSlot_MouseUp
                 .Visible = False
             End With
             Disp.Controls.Add(Me.cEquipment(i))
@@ -237,74 +237,74 @@ Partial Public Class FormationScreen
         AddHandler Me.cCancel.Clicked, AddressOf ReturnToMenu
     End Sub
 
-    Private Sub returnport() Handles cPort.Clicked
+    Private Sub cPort_Clicked() Handles cPort.Clicked
         Disp.Enabled = False
-        RaiseEvent Confirmed()
+        RaiseEvent Closed()
     End Sub
 
     '送られたパラメータの種類によって、リストの内容を見せる
-    Private Sub viewlist(ByVal tf As Boolean)
+    Private Sub ShowModeButtons(ByVal showButtons As Boolean)
         Dim index As Integer = 0
         For i As Integer = index To Me.cSubList2.Length - 1
-            Me.cSubList2(i).Visible = tf
+            Me.cSubList2(i).Visible = showButtons
         Next
         Me.cList.Visible = False
         Me.cSubList1.Visible = False
 
-        Me.cCMD.Visible = Not tf
+        Me.cCMD.Visible = Not showButtons
         Me.cCMD.Active = False
-        Me.cCancel.Visible = Not tf
+        Me.cCancel.Visible = Not showButtons
 
         For index = 0 To Me.cEquipment.Length - 1
             Me.cEquipment(index).Visible = False
         Next
-        Me.drawequipment(0)
+        Me.DrawWeight(0)
         Me.cDetailImage.Visible = False
     End Sub
 
-    Private Sub drawpart(ByVal p As Integer)
-        Me.TargetKind = CType(p, ScreenMode)
-        Me.viewlist(False)
+    Private Sub OpenMode(ByVal mode As Integer)
+        Me.currentMode = CType(mode, ScreenMode)
+        Me.ShowModeButtons(False)
 
-        Select Case Me.TargetKind
-            Case ScreenMode.Members
-                Dim item1 As ArrayList = GameData.Progress.BuildMemberRows(False)
+        Select Case Me.currentMode
+            Case ScreenMode.Equipment
+                Dim rows As ArrayList = GameData.Progress.BuildMemberRows(False)
                 Me.cList.VisibleRows = 16
-                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), item1)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), rows)
                 Me.cList.Visible = True
                 For i As Integer = 0 To Me.cEquipment.Length - 1
-                    Me.viewequipment(0, i, False)
+                    Me.DrawEquipmentSlot(0, i, False)
                     Me.cEquipment(i).Visible = True
                 Next
-            Case ScreenMode.Crew
+            Case ScreenMode.Roles
                 Me.cList.VisibleRows = 11
-                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
-                Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
+                Dim rows As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
+                Me.cList.SetItems(GameData.Table.GetColumns("船員"), rows)
                 Me.cList.Visible = True
-            Case ScreenMode.Formation
+            Case ScreenMode.Skills
                 Me.cList.VisibleRows = 11
-                Dim item1 As ArrayList = GameData.Progress.BuildCrewRows(True)
-                Me.cList.SetItems(GameData.Table.GetColumns("編成"), item1)
+                Dim rows As ArrayList = GameData.Progress.BuildCrewRows(True)
+                Me.cList.SetItems(GameData.Table.GetColumns("編成"), rows)
                 Me.cList.Visible = True
         End Select
 
     End Sub
 
-    Private Sub drawequipment(ByVal cpid As Integer)
+    Private Sub DrawWeight(ByVal memberId As Integer)
         Dim rec As Rectangle = New Rectangle(250, 562, 200, 25)
         Dim fmt As Font = New Font("MS UI Gothic", 14)
         Using gr As Graphics = Graphics.FromImage(Disp.Image)
             gr.DrawImage(GameData.Images.GetImage("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
 
-            If cpid > 0 Then
+            If memberId > 0 Then
                 Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), rec.Size, Color.Black, 50)
 
-                Dim ship As StatBlock = GameData.Progress.GetSailor(cpid)
-                Dim weight As Integer = GameData.Player.SumEquippedWeight(cpid)
+                Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
+                Dim weight As Integer = GameData.Player.SumEquippedWeight(memberId)
                 Calc.DrawText(gr, "重量", fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Calc.DrawText(gr, weight, fmt, New RectangleF(320 + rec.Left + 0, 0 + rec.Top + 0, 100, 25), Color.White, StringAlignment.Far, StringAlignment.Center, False)
                 Calc.DrawText(gr, "/", fmt, New RectangleF(320 + rec.Left + 100, 0 + rec.Top + 0, 20, 25), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                With ship
+                With sailor
                     Calc.DrawText(gr, .Strength, fmt, New RectangleF(320 + rec.Left + 120, 0 + rec.Top + 0, 60, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 End With
             End If
@@ -314,77 +314,77 @@ Partial Public Class FormationScreen
         fmt.Dispose()
     End Sub
 
-    Private Sub viewequipment(ByVal cpid As Integer, ByVal cpart As Integer, ByVal disable As Boolean)
-        Dim itd As Integer
+    Private Sub DrawEquipmentSlot(ByVal memberId As Integer, ByVal slot As Integer, ByVal highlighted As Boolean)
+        Dim equipType As Integer
         Dim name As String
-        Dim weight As Integer
+        Dim entryId As Integer
 
-        Dim buki() As String = New String() {"武器", "防具", "兜", "盾"}
-        Dim fmt_basic As Font = New Font("MS UI Gothic", 14)
+        Dim slotNames() As String = New String() {"武器", "防具", "兜", "盾"}
+        Dim titleFont As Font = New Font("MS UI Gothic", 14)
         Dim fmt As Font = New Font("MS UI Gothic", 12)
 
-        Using gr As Graphics = Graphics.FromImage(Me.cEquipment(cpart).Image)
+        Using gr As Graphics = Graphics.FromImage(Me.cEquipment(slot).Image)
             gr.DrawImage(GameData.Images.GetImage("編成"), 0, 0, _
-                New Rectangle(Me.cEquipment(cpart).Left - 320, Me.cEquipment(cpart).Top - 0, Me.cEquipment(cpart).Width, Me.cEquipment(cpart).Height), GraphicsUnit.Pixel)
-            If disable = False Then
-                Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Black, 50)
+                New Rectangle(Me.cEquipment(slot).Left - 320, Me.cEquipment(slot).Top - 0, Me.cEquipment(slot).Width, Me.cEquipment(slot).Height), GraphicsUnit.Pixel)
+            If highlighted = False Then
+                Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(slot).Size, Color.Black, 50)
             Else
-                Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(cpart).Size, Color.Gray, 50)
+                Calc.FillShade(gr, New Point(0, 0), Me.cEquipment(slot).Size, Color.Gray, 50)
             End If
 
-            If disable = False Then
-                Calc.DrawFrame(gr, Me.cEquipment(cpart).Width - 1, Me.cEquipment(cpart).Height - 1, 1, Color.Gold)
+            If highlighted = False Then
+                Calc.DrawFrame(gr, Me.cEquipment(slot).Width - 1, Me.cEquipment(slot).Height - 1, 1, Color.Gold)
             Else
-                Calc.DrawFrame(gr, Me.cEquipment(cpart).Width - 1, Me.cEquipment(cpart).Height - 1, 1, Color.Aqua)
+                Calc.DrawFrame(gr, Me.cEquipment(slot).Width - 1, Me.cEquipment(slot).Height - 1, 1, Color.Aqua)
             End If
 
-            If cpid = 0 Then
-                Calc.DrawText(gr, buki(cpart), fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+            If memberId = 0 Then
+                Calc.DrawText(gr, slotNames(slot), titleFont, New RectangleF(0, 0, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
             Else
-                itd = GameData.Progress.GetEquipableCategory(cpid, CType(cpart, PartyRoster.ResourceKind))
+                equipType = GameData.Progress.GetEquipableCategory(memberId, CType(slot, PartyRoster.ResourceKind))
 
-                If itd > 0 Then
-                    Dim ird As IdLabelPair = GameData.Index.GetEquipmentCategory(itd)
-                    Calc.DrawText(gr, buki(cpart) & "(" & ird.Label & ")", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                If equipType > 0 Then
+                    Dim equipTypeRecord As IdLabelPair = GameData.Index.GetEquipmentCategory(equipType)
+                    Calc.DrawText(gr, slotNames(slot) & "(" & equipTypeRecord.Label & ")", titleFont, New RectangleF(0, 0, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                     name = ""
-                    weight = GameData.Player.FindEquippedEntryId(cpid, CType(cpart, PartyRoster.ResourceKind))
-                    If weight > 0 Then
-                        Dim tmp4 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.Price)
-                        Dim tmp3 As Integer = GameData.Player.GetStatValueOfEntry(weight, EquipmentManager.StatKind.FreeSlots)
-                        Dim tmp5 As Integer
-                        Dim tmp_hit As Integer
-                        Dim tmp_weight As Integer
-                        GameData.Player.ReadEntryStats(weight, name, tmp5, tmp_weight, tmp_hit)
-                        Calc.DrawText(gr, name & "(スロット=" & CStr(tmp3) & " 価格=" & CStr(tmp4) & ")", fmt, New RectangleF(0, 20, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                    entryId = GameData.Player.FindEquippedEntryId(memberId, CType(slot, PartyRoster.ResourceKind))
+                    If entryId > 0 Then
+                        Dim price As Integer = GameData.Player.GetStatValueOfEntry(entryId, EquipmentManager.StatKind.Price)
+                        Dim slots As Integer = GameData.Player.GetStatValueOfEntry(entryId, EquipmentManager.StatKind.FreeSlots)
+                        Dim power As Integer
+                        Dim hit As Integer
+                        Dim weight As Integer
+                        GameData.Player.ReadEntryStats(entryId, name, power, weight, hit)
+                        Calc.DrawText(gr, name & "(スロット=" & CStr(slots) & " 価格=" & CStr(price) & ")", fmt, New RectangleF(0, 20, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                        Select Case cpart
+                        Select Case slot
                             Case 0 '武器
-                                Dim itda As ShipRecord = GameData.Index.GetItem(GameData.Player.GetItemIdOfEntry(weight))
-                                Dim tmp9 As Integer = GameData.Player.ComputeStatValue(itda, weight, EquipmentManager.StatKind.Critical)
+                                Dim itemRecord As ShipRecord = GameData.Index.GetItem(GameData.Player.GetItemIdOfEntry(entryId))
+                                Dim critical As Integer = GameData.Player.ComputeStatValue(itemRecord, entryId, EquipmentManager.StatKind.Critical)
 
-                                If tmp9 = 0 Then tmp9 = 2 Else tmp9 = 2 + tmp9 * 3
-                                Calc.DrawText(gr, "攻撃=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & " 命中=" & CStr(tmp_hit) & " 会心=" & CStr(tmp9), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                If critical = 0 Then critical = 2 Else critical = 2 + critical * 3
+                                Calc.DrawText(gr, "攻撃=" & CStr(power) & " 重量=" & CStr(weight) & " 命中=" & CStr(hit) & " 会心=" & CStr(critical), fmt, New RectangleF(0, 40, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 1 '防具
-                                Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight) & GameData.Player.DescribeResistances(weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "防御=" & CStr(power) & " 重量=" & CStr(weight) & GameData.Player.DescribeResistances(entryId), fmt, New RectangleF(0, 40, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 2 '兜
-                                Calc.DrawText(gr, "防御=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "防御=" & CStr(power) & " 重量=" & CStr(weight), fmt, New RectangleF(0, 40, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Case 3 '盾
-                                Calc.DrawText(gr, "回避=" & CStr(tmp5) & " 重量=" & CStr(tmp_weight), fmt, New RectangleF(0, 40, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(gr, "回避=" & CStr(power) & " 重量=" & CStr(weight), fmt, New RectangleF(0, 40, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                         End Select
                     End If
 
                 Else
-                    Calc.DrawText(gr, buki(cpart) & "(装備不可)", fmt_basic, New RectangleF(0, 0, Me.cEquipment(cpart).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                    Calc.DrawText(gr, slotNames(slot) & "(装備不可)", titleFont, New RectangleF(0, 0, Me.cEquipment(slot).Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 End If
             End If
         End Using
-        Me.cEquipment(cpart).Refresh()
+        Me.cEquipment(slot).Refresh()
 
-        fmt_basic.Dispose()
+        titleFont.Dispose()
     End Sub
 
-    Private Sub viewequipmentinfo(ByVal cpid As Integer)
+    Private Sub DrawMemberInfo(ByVal memberId As Integer)
         Const fname As String = "MS UI Gothic"
         Dim fmt As Font
         fmt = New Font(fname, 12)
@@ -394,44 +394,44 @@ Partial Public Class FormationScreen
         Using gr As Graphics = Graphics.FromImage(Disp.Image)
             gr.DrawImage(GameData.Images.GetImage("編成"), 320 + rec.Left, 0 + rec.Top, rec, GraphicsUnit.Pixel)
 
-            If cpid > 0 Then
+            If memberId > 0 Then
                 Calc.FillShade(gr, New Point(320 + rec.Left, 0 + rec.Top), New Size(rec.Width, rec.Height), Color.Black, 50)
 
-                Dim ci As StatBlock = GameData.Progress.GetSailor(cpid)
+                Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
 
-                Dim si As StatBlock3 = GameData.Index.GetJob(ci.RaceId)
+                Dim job As StatBlock3 = GameData.Index.GetJob(sailor.RaceId)
 
-                Dim job As String = ""
-                If cpid = 100 Then
-                    job = "プレイヤー"
+                Dim portraitName As String = ""
+                If memberId = 100 Then
+                    portraitName = "プレイヤー"
                 Else
-                    job = si.ImageKey
+                    portraitName = job.ImageKey
                 End If
 
-                Dim bmpsize As Size = GameData.Images.GetImageSize("縮小" & job)
-                gr.DrawImage(GameData.Images.GetImage("縮小" & job), 320 + rec.Left, 0 + rec.Top + (49 - bmpsize.Height), New Rectangle(0, 0, bmpsize.Width, bmpsize.Height), GraphicsUnit.Pixel)
+                Dim bmpsize As Size = GameData.Images.GetImageSize("縮小" & portraitName)
+                gr.DrawImage(GameData.Images.GetImage("縮小" & portraitName), 320 + rec.Left, 0 + rec.Top + (49 - bmpsize.Height), New Rectangle(0, 0, bmpsize.Width, bmpsize.Height), GraphicsUnit.Pixel)
 
-                Dim scstr(13) As String
-                Dim cs As StatBlock = GameData.Progress.GetSailor(cpid)
-                scstr(0) = GameData.Progress.GetTraitName(CType(cs.DietTrait, PartyRoster.Trait))
-                scstr(1) = GameData.Progress.GetTraitName(CType(cs.CombatTrait, PartyRoster.Trait))
-                scstr(2) = GameData.Progress.GetTraitName(CType(cs.RoleTrait, PartyRoster.Trait))
-                scstr(3) = "職種 : " & si.Name
+                Dim lines(13) As String
+                Dim member As StatBlock = GameData.Progress.GetSailor(memberId)
+                lines(0) = GameData.Progress.GetTraitName(CType(member.DietTrait, PartyRoster.Trait))
+                lines(1) = GameData.Progress.GetTraitName(CType(member.CombatTrait, PartyRoster.Trait))
+                lines(2) = GameData.Progress.GetTraitName(CType(member.RoleTrait, PartyRoster.Trait))
+                lines(3) = "職種 : " & job.Name
 
-                GameData.Progress.GetSkillNames(cpid, scstr(4), scstr(5))
+                GameData.Progress.GetSkillNames(memberId, lines(4), lines(5))
 
-                Dim xx As ArrayList = GameData.Progress.GetPerkRows(cpid)
-                Dim cnt As Integer = 0
-                If xx.Count > 0 Then
-                    For Each xt As Row In xx
-                        scstr(6 + cnt) = xt.Cell(0)
-                        cnt += 1
+                Dim perkRows As ArrayList = GameData.Progress.GetPerkRows(memberId)
+                Dim perkIndex As Integer = 0
+                If perkRows.Count > 0 Then
+                    For Each perkRow As Row In perkRows
+                        lines(6 + perkIndex) = perkRow.Cell(0)
+                        perkIndex += 1
                     Next
                 End If
 
-                For index As Integer = 0 To scstr.Length - 1
-                    If scstr(index) <> "" Then
-                        Calc.DrawText(gr, scstr(index), fmt, New RectangleF(320 + rec.Left, 0 + rec.Top + 50 + index * 20, rec.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                For index As Integer = 0 To lines.Length - 1
+                    If lines(index) <> "" Then
+                        Calc.DrawText(gr, lines(index), fmt, New RectangleF(320 + rec.Left, 0 + rec.Top + 50 + index * 20, rec.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                     End If
                 Next
             End If
@@ -442,7 +442,7 @@ Partial Public Class FormationScreen
         fmt.Dispose()
     End Sub
 
-    Private Sub viewequipmentinfo2(ByVal vnum As Integer)
+    Private Sub DrawMemberDetail(ByVal memberId As Integer)
         Const fname As String = "MS UI Gothic"
         Const fsize As Integer = 12
 
@@ -452,30 +452,30 @@ Partial Public Class FormationScreen
             Calc.FillShade(gr, New Point(0, 0), Me.cDetailImage.Size, Color.Black, 50)
             Calc.DrawFrame(gr, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
 
-            Dim ci As StatBlock = GameData.Progress.GetSailor(vnum)
+            Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
 
-            Dim scstr(12) As String
-            scstr(0) = GameData.Progress.GetTraitName(CType(ci.DietTrait, PartyRoster.Trait))
-            scstr(1) = GameData.Progress.GetTraitName(CType(ci.CombatTrait, PartyRoster.Trait))
-            scstr(2) = GameData.Progress.GetTraitName(CType(ci.RoleTrait, PartyRoster.Trait))
+            Dim lines(12) As String
+            lines(0) = GameData.Progress.GetTraitName(CType(sailor.DietTrait, PartyRoster.Trait))
+            lines(1) = GameData.Progress.GetTraitName(CType(sailor.CombatTrait, PartyRoster.Trait))
+            lines(2) = GameData.Progress.GetTraitName(CType(sailor.RoleTrait, PartyRoster.Trait))
 
-            GameData.Progress.GetSkillNames(vnum, scstr(3), scstr(4))
-            Dim xx As ArrayList = GameData.Progress.GetPerkRows(vnum)
-            Dim cnt As Integer = 0
+            GameData.Progress.GetSkillNames(memberId, lines(3), lines(4))
+            Dim perkRows As ArrayList = GameData.Progress.GetPerkRows(memberId)
+            Dim perkIndex As Integer = 0
 
-            For Each xt As Row In xx
-                scstr(5 + cnt) = xt.Cell(0)
-                cnt += 1
+            For Each perkRow As Row In perkRows
+                lines(5 + perkIndex) = perkRow.Cell(0)
+                perkIndex += 1
             Next
 
             Dim fmt2 As Font
             fmt2 = New Font(fname, fsize)
 
-            Calc.DrawText(gr, "SP " & CStr(ci.MaxSp), fmt2, New RectangleF(1, 1, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(gr, "SP " & CStr(sailor.MaxSp), fmt2, New RectangleF(1, 1, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
-            For index As Integer = 0 To scstr.Length - 1
-                If scstr(index) <> "" Then
-                    Calc.DrawText(gr, scstr(index), fmt2, New RectangleF(1, 1 + 20 + index * 20, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            For index As Integer = 0 To lines.Length - 1
+                If lines(index) <> "" Then
+                    Calc.DrawText(gr, lines(index), fmt2, New RectangleF(1, 1 + 20 + index * 20, 145, 19), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 End If
             Next
 
@@ -484,56 +484,56 @@ Partial Public Class FormationScreen
         Me.cDetailImage.Refresh()
     End Sub
 
-    Private Sub selectlist() Handles cList.PointerLeft
-        Select Case Me.TargetKind
-            Case ScreenMode.Members
+    Private Sub cList_PointerLeft() Handles cList.PointerLeft
+        Select Case Me.currentMode
+            Case ScreenMode.Equipment
                 For i As Integer = 0 To Me.cEquipment.Length - 1
-                    Me.viewequipment(Me.cPart, i, False)
+                    Me.DrawEquipmentSlot(Me.selectedMemberId, i, False)
                 Next
-                Me.drawequipment(Me.cPart)
-                If Me.cPart = 0 Then
+                Me.DrawWeight(Me.selectedMemberId)
+                If Me.selectedMemberId = 0 Then
                     Me.cDetailImage.Visible = False
                 Else
-                    Me.viewequipmentinfo2(Me.cPart)
+                    Me.DrawMemberDetail(Me.selectedMemberId)
                     Me.cDetailImage.Refresh()
                 End If
-            Case ScreenMode.Formation
-                Me.viewequipmentinfo(Me.cPart)
+            Case ScreenMode.Skills
+                Me.DrawMemberInfo(Me.selectedMemberId)
         End Select
     End Sub
 
-    Private Sub selectlistValue(ByVal value As Integer, ByVal index As Integer) Handles cList.ItemPointed
-        Select Case Me.TargetKind
-            Case ScreenMode.Members
-                Dim t As Integer = CInt(Me.cList.GetValue(value, "ID"))
+    Private Sub cList_ItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
+        Select Case Me.currentMode
+            Case ScreenMode.Equipment
+                Dim memberId As Integer = CInt(Me.cList.GetValue(index, "ID"))
                 For i As Integer = 0 To Me.cEquipment.Length - 1
-                    Me.viewequipment(t, i, False)
+                    Me.DrawEquipmentSlot(memberId, i, False)
                 Next
-                Me.drawequipment(t)
-                Me.viewequipmentinfo2(t)
+                Me.DrawWeight(memberId)
+                Me.DrawMemberDetail(memberId)
                 Me.cDetailImage.Visible = True
-            Case ScreenMode.Formation
-                Dim t As Integer = CInt(Me.cList.GetValue(value, "ID"))
-                Me.viewequipmentinfo(t)
+            Case ScreenMode.Skills
+                Dim memberId As Integer = CInt(Me.cList.GetValue(index, "ID"))
+                Me.DrawMemberInfo(memberId)
         End Select
     End Sub
 
-    Private Sub selectlist2(ByVal value As Integer, ByVal index As Integer) Handles cList.SelectionChanged
-        If Me.cList.IsChecked(value) = True Then
-            Select Case Me.TargetKind
-                Case ScreenMode.Crew
-                    Me.TargetEquipmentKind = CType(Me.cList.GetValue(value, "ID"), PartyRoster.ShipRole)
-                    Dim item1 As ArrayList = GameData.Progress.BuildRoleRows(Me.TargetEquipmentKind)
+    Private Sub cList_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
+        If Me.cList.IsChecked(index) = True Then
+            Select Case Me.currentMode
+                Case ScreenMode.Roles
+                    Me.selectedRole = CType(Me.cList.GetValue(index, "ID"), PartyRoster.ShipRole)
+                    Dim item1 As ArrayList = GameData.Progress.BuildRoleRows(Me.selectedRole)
                     Me.cSubList1.SetItems(GameData.Table.GetColumns("船役職"), item1)
                     Me.cSubList1.Visible = True
-                Case ScreenMode.Members
-                    Me.cPart = CInt(Me.cList.GetValue(value, "ID"))
+                Case ScreenMode.Equipment
+                    Me.selectedMemberId = CInt(Me.cList.GetValue(index, "ID"))
                     For i As Integer = 0 To Me.cEquipment.Length - 1
-                        Me.cEquipmentInfo(i) = GameData.Progress.GetEquipableCategory(Me.cPart, CType(i, PartyRoster.ResourceKind))
+                        Me.equipTypes(i) = GameData.Progress.GetEquipableCategory(Me.selectedMemberId, CType(i, PartyRoster.ResourceKind))
                     Next
-                Case ScreenMode.Formation
-                    Me.cPart = CInt(Me.cList.GetValue(value, "ID"))
-                    Dim item1 As ArrayList = GameData.Progress.BuildSkillRows(Me.cPart)
+                Case ScreenMode.Skills
+                    Me.selectedMemberId = CInt(Me.cList.GetValue(index, "ID"))
+                    Dim item1 As ArrayList = GameData.Progress.BuildSkillRows(Me.selectedMemberId)
                     If item1.Count > 0 Then
                         Me.cSubList1.SetItems(GameData.Table.GetColumns("技リスト"), item1)
                         Me.cSubList1.Visible = True
@@ -542,27 +542,27 @@ Partial Public Class FormationScreen
                     End If
             End Select
         Else
-            Select Case Me.TargetKind
-                Case ScreenMode.Crew
+            Select Case Me.currentMode
+                Case ScreenMode.Roles
                     Me.cSubList1.Visible = False
-                Case ScreenMode.Members
-                    Me.cPart = 0
+                Case ScreenMode.Equipment
+                    Me.selectedMemberId = 0
                     For i As Integer = 0 To Me.cEquipment.Length - 1
-                        Me.cEquipmentInfo(i) = 0
+                        Me.equipTypes(i) = 0
                     Next
-                Case ScreenMode.Formation
-                    Me.cPart = 0
+                Case ScreenMode.Skills
+                    Me.selectedMemberId = 0
                     Me.cSubList1.Visible = False
             End Select
         End If
         Me.cCMD.Active = False
     End Sub
 
-    Private Sub equipment(ByVal sender As Object, ByVal mevnt As System.Windows.Forms.MouseEventArgs)
+    Private Sub EquipmentSlot_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         Dim index As Integer = CType(CType(sender, PictureBox).Tag, Integer)
-        If mevnt.Button = MouseButtons.Left Then
-            If Me.cEquipmentInfo(index) > 0 Then
-                Me.SelectEquipment = index
+        If e.Button = MouseButtons.Left Then
+            If Me.equipTypes(index) > 0 Then
+                Me.selectedSlot = index
                 Dim name As String = ""
                 Select Case index
                     Case 0 : name = "装備武器"
@@ -571,52 +571,52 @@ Partial Public Class FormationScreen
                     Case 3 : name = "装備盾"
                 End Select
 
-                Dim msglist As ArrayList = GameData.Player.BuildUpgradeRows(Me.cPart, CType(index, PartyRoster.ResourceKind))
-                If msglist.Count > 0 Then
-                    Dim value As Integer
-                    If showmsgdialogchose("どれを装備しますか？", msglist, name, value) = True Then
-                        GameData.Player.UnequipCategory(Me.cPart, CType(Me.SelectEquipment, PartyRoster.ResourceKind))
-                        GameData.Player.AssignEquipOwner(Me.cPart, value)
-                        Me.viewequipment(Me.cPart, Me.SelectEquipment, False)
-                        Me.drawequipment(Me.cPart)
+                Dim choices As ArrayList = GameData.Player.BuildUpgradeRows(Me.selectedMemberId, CType(index, PartyRoster.ResourceKind))
+                If choices.Count > 0 Then
+                    Dim entryId As Integer
+                    If AskChoice("どれを装備しますか？", choices, name, entryId) = True Then
+                        GameData.Player.UnequipCategory(Me.selectedMemberId, CType(Me.selectedSlot, PartyRoster.ResourceKind))
+                        GameData.Player.AssignEquipOwner(Me.selectedMemberId, entryId)
+                        Me.DrawEquipmentSlot(Me.selectedMemberId, Me.selectedSlot, False)
+                        Me.DrawWeight(Me.selectedMemberId)
                     End If
                 Else
-                    Me.SelectEquipment = -1
-                    showmsgdialog("　", False)
+                    Me.selectedSlot = -1
+                    ShowDialogMessage("　", False)
                 End If
             End If
-        ElseIf mevnt.Button = MouseButtons.Right Then
-            If Me.cEquipmentInfo(index) > 0 Then
-                GameData.Player.UnequipCategory(Me.cPart, CType(index, PartyRoster.ResourceKind))
-                Me.viewequipment(Me.cPart, index, True)
-                Me.drawequipment(Me.cPart)
+        ElseIf e.Button = MouseButtons.Right Then
+            If Me.equipTypes(index) > 0 Then
+                GameData.Player.UnequipCategory(Me.selectedMemberId, CType(index, PartyRoster.ResourceKind))
+                Me.DrawEquipmentSlot(Me.selectedMemberId, index, True)
+                Me.DrawWeight(Me.selectedMemberId)
             End If
         End If
     End Sub
 
-    Private Sub mauseover(ByVal sender As Object, ByVal mevnt As System.EventArgs)
+    Private Sub EquipmentSlot_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim index As Integer = CType(CType(sender, PictureBox).Tag, Integer)
-        If Me.cEquipmentInfo(index) > 0 Then
-            Me.viewequipment(Me.cPart, index, True)
+        If Me.equipTypes(index) > 0 Then
+            Me.DrawEquipmentSlot(Me.selectedMemberId, index, True)
         End If
     End Sub
 
-    Private Sub mauseleave(ByVal sender As Object, ByVal mevnt As System.EventArgs)
+    Private Sub EquipmentSlot_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim index As Integer = CType(CType(sender, PictureBox).Tag, Integer)
-        If Me.cEquipmentInfo(index) > 0 Then
-            Me.viewequipment(Me.cPart, index, False)
+        If Me.equipTypes(index) > 0 Then
+            Me.DrawEquipmentSlot(Me.selectedMemberId, index, False)
         End If
     End Sub
 
-    Private Sub selectcancel() Handles cSubList1.PointerLeft
-        If Me.TargetKind = ScreenMode.Formation Then Me.cDetailImage.Visible = False
+    Private Sub cSubList1_PointerLeft() Handles cSubList1.PointerLeft
+        If Me.currentMode = ScreenMode.Skills Then Me.cDetailImage.Visible = False
     End Sub
 
-    Private Sub selectlistthink(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.ItemPointed
-        If Me.TargetKind = ScreenMode.Formation Then
-            Dim thinkparam As Integer = CInt(Me.cSubList1.GetValue(value, "ID"))
-            If thinkparam < 1000 Then
-                Dim effects As Collection = GameData.Progress.GetSkillEffects(thinkparam)
+    Private Sub cSubList1_ItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cSubList1.ItemPointed
+        If Me.currentMode = ScreenMode.Skills Then
+            Dim skillId As Integer = CInt(Me.cSubList1.GetValue(index, "ID"))
+            If skillId < 1000 Then
+                Dim effects As Collection = GameData.Progress.GetSkillEffects(skillId)
                 If effects.Count > 0 Then
                     Dim fmt As Font = New Font("MS UI Gothic", 12)
                     Using gr As Graphics = Graphics.FromImage(Me.cDetailImage.Image)
@@ -625,36 +625,36 @@ Partial Public Class FormationScreen
                         Calc.DrawFrame(gr, Me.cDetailImage.Width - 1, Me.cDetailImage.Height - 1, 1, Color.Gold)
 
                         Dim cnt As Integer = 0
-                        For Each y As StatsRecord In effects
-                            Dim msg As String = GameData.Progress.GetEffectName(y.EffectKind)
-                            Select Case y.EffectKind
+                        For Each effect As StatsRecord In effects
+                            Dim msg As String = GameData.Progress.GetEffectName(effect.EffectKind)
+                            Select Case effect.EffectKind
                                 Case 17
-                                    If y.SkillId = 44 Then
+                                    If effect.SkillId = 44 Then
                                         msg = "全体に65％で命中"
-                                    ElseIf y.SkillId = 81 Then
+                                    ElseIf effect.SkillId = 81 Then
                                         msg = "何かが起こる"
                                     End If
                                 Case 16
-                                    msg = msg & "(成功率" & y.Amount & "％)"
+                                    msg = msg & "(成功率" & effect.Amount & "％)"
                                 Case 1 To 9
-                                    If y.TargetSide = 0 Then
-                                        If y.TargetRange = 0 Then
-                                            msg = "単体" & msg & y.Amount & "％"
-                                        ElseIf y.TargetRange = 1 Then
-                                            msg = "味方全体" & msg & y.Amount & "％"
+                                    If effect.TargetSide = 0 Then
+                                        If effect.TargetRange = 0 Then
+                                            msg = "単体" & msg & effect.Amount & "％"
+                                        ElseIf effect.TargetRange = 1 Then
+                                            msg = "味方全体" & msg & effect.Amount & "％"
                                         Else
-                                            msg = "味方同列" & msg & y.Amount & "％"
+                                            msg = "味方同列" & msg & effect.Amount & "％"
                                         End If
                                     Else
-                                        If y.TargetRange = 0 Then
-                                            msg = "単体" & msg & y.Amount & "％"
-                                        ElseIf y.TargetRange = 1 Then
-                                            msg = "敵全体" & msg & y.Amount & "％"
+                                        If effect.TargetRange = 0 Then
+                                            msg = "単体" & msg & effect.Amount & "％"
+                                        ElseIf effect.TargetRange = 1 Then
+                                            msg = "敵全体" & msg & effect.Amount & "％"
                                         Else
-                                            msg = "敵同列" & msg & y.Amount & "％"
+                                            msg = "敵同列" & msg & effect.Amount & "％"
                                         End If
                                     End If
-                                    msg = msg & "(" & y.Turns & "ターン継続)"
+                                    msg = msg & "(" & effect.Turns & "ターン継続)"
                             End Select
                             Calc.DrawText(gr, msg, fmt, New RectangleF(1, 1 + cnt * 20, Me.cDetailImage.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             cnt += 1
@@ -682,71 +682,71 @@ Partial Public Class FormationScreen
         End If
     End Sub
 
-    Private Sub selectlistcmd(ByVal value As Integer, ByVal index As Integer) Handles cSubList1.SelectionChanged
-        If Me.cSubList1.IsChecked(value) = True Then
-            Select Case Me.TargetKind
-                Case ScreenMode.Crew
+    Private Sub cSubList1_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cSubList1.SelectionChanged
+        If Me.cSubList1.IsChecked(index) = True Then
+            Select Case Me.currentMode
+                Case ScreenMode.Roles
                     Me.cCMD.Active = True
-                    Me.cPart = CInt(Me.cSubList1.GetValue(value, "ID"))
-                Case ScreenMode.Formation
-                    Me.SelectThink = CInt(Me.cSubList1.GetValue(value, "ID"))
-                    If GameData.Player.GetSecretBooks() >= GameData.Progress.GetLearnCost(Me.SelectThink) Then
+                    Me.selectedMemberId = CInt(Me.cSubList1.GetValue(index, "ID"))
+                Case ScreenMode.Skills
+                    Me.selectedSkillId = CInt(Me.cSubList1.GetValue(index, "ID"))
+                    If GameData.Player.GetSecretBooks() >= GameData.Progress.GetLearnCost(Me.selectedSkillId) Then
                         Me.cCMD.Active = True
                     Else
                         Me.cCMD.Active = False
                     End If
-                Case ScreenMode.Members
+                Case ScreenMode.Equipment
             End Select
         Else
-            Select Case Me.TargetKind
-                Case ScreenMode.Crew
-                    Me.cPart = 0
-                Case ScreenMode.Formation
-                    Me.SelectThink = 0
-                Case ScreenMode.Members
+            Select Case Me.currentMode
+                Case ScreenMode.Roles
+                    Me.selectedMemberId = 0
+                Case ScreenMode.Skills
+                    Me.selectedSkillId = 0
+                Case ScreenMode.Equipment
             End Select
             Me.cCMD.Active = False
         End If
     End Sub
 
-    Private Sub cmdsetBlue() Handles cCMD.Clicked
-        Select Case Me.TargetKind
-            Case ScreenMode.Members
-                GameData.Player.UnequipCategory(Me.cPart, CType(Me.SelectEquipment, PartyRoster.ResourceKind))
-                GameData.Player.AssignEquipOwner(Me.cPart, Me.SelectAbility)
-                Me.viewequipment(Me.cPart, Me.SelectEquipment, False)
-                Me.drawequipment(Me.cPart)
-            Case ScreenMode.Crew
-                GameData.Progress.ClearCrewRole(Me.cPart)
-                GameData.Progress.AssignRole(Me.cPart, Me.TargetEquipmentKind)
+    Private Sub cCMD_Clicked() Handles cCMD.Clicked
+        Select Case Me.currentMode
+            Case ScreenMode.Equipment
+                GameData.Player.UnequipCategory(Me.selectedMemberId, CType(Me.selectedSlot, PartyRoster.ResourceKind))
+                GameData.Player.AssignEquipOwner(Me.selectedMemberId, Me.SelectAbility)
+                Me.DrawEquipmentSlot(Me.selectedMemberId, Me.selectedSlot, False)
+                Me.DrawWeight(Me.selectedMemberId)
+            Case ScreenMode.Roles
+                GameData.Progress.ClearCrewRole(Me.selectedMemberId)
+                GameData.Progress.AssignRole(Me.selectedMemberId, Me.selectedRole)
 
                 Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
                 Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
                 Me.cSubList1.Visible = False
-            Case ScreenMode.Formation
-                Dim price As Integer = GameData.Progress.GetLearnCost(Me.SelectThink)
+            Case ScreenMode.Skills
+                Dim price As Integer = GameData.Progress.GetLearnCost(Me.selectedSkillId)
                 GameData.Player.SpendSecretBooks(price)
-                If Me.SelectThink = 10000 Then
-                    GameData.Progress.IncreaseMaxSp(Me.cPart)
-                ElseIf Me.SelectThink > 1000 Then
-                    GameData.Progress.LearnPerk(Me.cPart, CType(Me.SelectThink - 1000, PartyRoster.CombatPerk))
+                If Me.selectedSkillId = 10000 Then
+                    GameData.Progress.IncreaseMaxSp(Me.selectedMemberId)
+                ElseIf Me.selectedSkillId > 1000 Then
+                    GameData.Progress.LearnPerk(Me.selectedMemberId, CType(Me.selectedSkillId - 1000, PartyRoster.CombatPerk))
                 Else
-                    GameData.Progress.LearnSkill(Me.cPart, Me.SelectThink)
+                    GameData.Progress.LearnSkill(Me.selectedMemberId, Me.selectedSkillId)
                 End If
 
                 Dim item1 As ArrayList = GameData.Progress.BuildCrewRows(True)
                 Me.cList.SetItems(GameData.Table.GetColumns("編成"), item1)
                 Me.cSubList1.Visible = False
-                Me.cPart = 0
-                Me.viewequipmentinfo(0)
+                Me.selectedMemberId = 0
+                Me.DrawMemberInfo(0)
                 GameData.DrawVoyageReport(Me.Disp)
         End Select
         Me.cCMD.Active = False
         Me.cCMD.ResetState()
     End Sub
 
-    Private Sub delegateOK() Handles cMSG.Closed
-        Me.echange = False
+    Private Sub cMSG_Closed() Handles cMSG.Closed
+        Me.waitingForDialog = False
     End Sub
 
 End Class

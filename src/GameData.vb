@@ -38,7 +38,7 @@ Module GameData
     ''' </summary>
     Public MainForm As Form
 
-    Public Const LookupKey As String = "krpe"   'ファイル接頭語
+    Public Const FilePrefix As String = "krpe"   'ファイル接頭語
     Public Const TitleText As String = "王国見聞録"      '表示するゲーム名
     ''' <summary>
     ''' Each AddTable is followed by its own columns. A new table's columns must come right after
@@ -395,47 +395,47 @@ Module GameData
         End With
     End Sub
     'ウィンドウ描画
-    Public Sub DrawVoyageReport(ByVal bp As PictureBox)
-        Dim d As New Font("MS UI Gothic", 14)
+    Public Sub DrawVoyageReport(ByVal target As PictureBox)
+        Dim textFont As New Font("MS UI Gothic", 14)
         ' The three panels stack from y 30 to 130, 160 to 310 and 340 to 470. At x 10 with width
         ' 300, each leaves a 10 px margin inside the 320 px PanelWidth.
-        Dim r1 As New Rectangle(10, 30, 300, 100)                    'プレイヤー
-        Dim r2 As New Rectangle(10, 160, 300, 150)                   '島
-        Dim r3 As New Rectangle(10, 340, 300, 130)                   '船
+        Dim playerRect As New Rectangle(10, 30, 300, 100)                    'プレイヤー
+        Dim islandRect As New Rectangle(10, 160, 300, 150)                   '島
+        Dim shipRect As New Rectangle(10, 340, 300, 130)                   '船
         ' bp.Image must already hold a bitmap. The report is drawn into that image, not onto the
         ' control, so nothing shows until the Refresh at the end.
-        Using g As Graphics = Graphics.FromImage(bp.Image)
+        Using g As Graphics = Graphics.FromImage(target.Image)
             g.SmoothingMode = SmoothingMode.AntiAlias
             '----------------------------------------------
             'プレイヤー情報
-            g.DrawImage(Images.GetImage("出航"), r1.Left, r1.Top, r1, GraphicsUnit.Pixel)
-            g.DrawImage(Images.GetImage("プレイヤー情報"), r1.Left, r1.Top, New Rectangle(0, 0, r1.Width, r1.Height), GraphicsUnit.Pixel)
-            Calc.DrawText(g, Text.PlayerName, d, New RectangleF(r1.Left + 30, r1.Top + 10, 150, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.DrawText(g, CStr(Text.Turn), d, New RectangleF(r1.Left + 120, r1.Top + 10, 120, 30), Color.White, StringAlignment.Far, StringAlignment.Far, False)
-            Calc.DrawText(g, CStr(Text.Money), d, New RectangleF(r1.Left + 20, r1.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            g.DrawImage(Images.GetImage("出航"), playerRect.Left, playerRect.Top, playerRect, GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("プレイヤー情報"), playerRect.Left, playerRect.Top, New Rectangle(0, 0, playerRect.Width, playerRect.Height), GraphicsUnit.Pixel)
+            Calc.DrawText(g, Text.PlayerName, textFont, New RectangleF(playerRect.Left + 30, playerRect.Top + 10, 150, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(Text.Turn), textFont, New RectangleF(playerRect.Left + 120, playerRect.Top + 10, 120, 30), Color.White, StringAlignment.Far, StringAlignment.Far, False)
+            Calc.DrawText(g, CStr(Text.Money), textFont, New RectangleF(playerRect.Left + 20, playerRect.Top + 50, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
             ' The count drawn is one more than CountJoined.
-            Calc.DrawText(g, CStr(Progress.CountJoined + 1), d, New RectangleF(r1.Left + 140, r1.Top + 50, 40, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-            Calc.DrawText(g, CStr(Progress.SumJoinedWages), d, New RectangleF(r1.Left + 210, r1.Top + 50, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(Progress.CountJoined + 1), textFont, New RectangleF(playerRect.Left + 140, playerRect.Top + 50, 40, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(Progress.SumJoinedWages), textFont, New RectangleF(playerRect.Left + 210, playerRect.Top + 50, 70, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
             ' Drawn as "entries/maximum".
-            Calc.DrawText(g, Player.GetEntryCount & "/" & Player.MaxEntryCount, d, New RectangleF(r1.Left + 20, r1.Top + 75, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-            Calc.DrawText(g, CStr(Player.GetSecretBooks), d, New RectangleF(r1.Left + 130, r1.Top + 75, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(g, Player.GetEntryCount & "/" & Player.MaxEntryCount, textFont, New RectangleF(playerRect.Left + 20, playerRect.Top + 75, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+            Calc.DrawText(g, CStr(Player.GetSecretBooks), textFont, New RectangleF(playerRect.Left + 130, playerRect.Top + 75, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
 
             '----------------------------------------------
             '島リスト
-            g.DrawImage(Images.GetImage("出航"), r2.Left, r2.Top, r2, GraphicsUnit.Pixel)
-            g.DrawImage(Images.GetImage("島情報"), r2.Left, r2.Top, New Rectangle(0, 0, r2.Width, r2.Height), GraphicsUnit.Pixel)
-            Calc.DrawText(g, Master.GetIslandName(Text.CurrentIsland), d, New RectangleF(r2.Left + 20, r2.Top + 10, 180, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)            '島名
+            g.DrawImage(Images.GetImage("出航"), islandRect.Left, islandRect.Top, islandRect, GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("島情報"), islandRect.Left, islandRect.Top, New Rectangle(0, 0, islandRect.Width, islandRect.Height), GraphicsUnit.Pixel)
+            Calc.DrawText(g, Master.GetIslandName(Text.CurrentIsland), textFont, New RectangleF(islandRect.Left + 20, islandRect.Top + 10, 180, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)            '島名
             With Master.BuildIslandInfoRow(Text.CurrentIsland)
                 ' Cell(0) to Cell(6) are drawn under the same headings, in the same order, as the
                 ' 島リスト columns from 友好度 to 金属加工.
-                Calc.DrawText(g, .Cell(0), d, New RectangleF(r2.Left + 220, r2.Top + 10, 50, 30), Color.White, StringAlignment.Near, StringAlignment.Far, False)    '友好度
-                Calc.DrawText(g, .Cell(1), d, New RectangleF(r2.Left + 45, r2.Top + 50, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '倉庫
-                Calc.DrawText(g, .Cell(2), d, New RectangleF(r2.Left + 125, r2.Top + 50, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '動植物
-                Calc.DrawText(g, .Cell(3), d, New RectangleF(r2.Left + 205, r2.Top + 50, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '食品加工
-                Calc.DrawText(g, .Cell(4), d, New RectangleF(r2.Left + 45, r2.Top + 70, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '鉱物
-                Calc.DrawText(g, .Cell(5), d, New RectangleF(r2.Left + 125, r2.Top + 70, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '宝飾品
-                Calc.DrawText(g, .Cell(6), d, New RectangleF(r2.Left + 205, r2.Top + 70, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '金属加工
-                ' Cells 7 to 11 give up to five icons spaced 60 px apart. With r2.Left = 10 they
+                Calc.DrawText(g, .Cell(0), textFont, New RectangleF(islandRect.Left + 220, islandRect.Top + 10, 50, 30), Color.White, StringAlignment.Near, StringAlignment.Far, False)    '友好度
+                Calc.DrawText(g, .Cell(1), textFont, New RectangleF(islandRect.Left + 45, islandRect.Top + 50, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '倉庫
+                Calc.DrawText(g, .Cell(2), textFont, New RectangleF(islandRect.Left + 125, islandRect.Top + 50, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '動植物
+                Calc.DrawText(g, .Cell(3), textFont, New RectangleF(islandRect.Left + 205, islandRect.Top + 50, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '食品加工
+                Calc.DrawText(g, .Cell(4), textFont, New RectangleF(islandRect.Left + 45, islandRect.Top + 70, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '鉱物
+                Calc.DrawText(g, .Cell(5), textFont, New RectangleF(islandRect.Left + 125, islandRect.Top + 70, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '宝飾品
+                Calc.DrawText(g, .Cell(6), textFont, New RectangleF(islandRect.Left + 205, islandRect.Top + 70, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)      '金属加工
+                ' Cells 7 to 11 give up to five icons spaced 60 px apart. With islandRect.Left = 10 they
                 ' sit at x 16, 76, 136, 196 and 256, and the last 48 px icon ends at 304, inside
                 ' the panel's right edge at 310. The x position comes from i, so a skipped cell
                 ' leaves a gap instead of shifting later icons left.
@@ -447,60 +447,60 @@ Module GameData
                     With Index.GetTradeGood(CInt(.Cell(i)))
                         ' The icon is looked up by the record's Name, so every such name needs a
                         ' matching key in Images.
-                        g.DrawImage(Images.GetImage(.Name), r2.Left + 6 + (i - 7) * 60, r2.Top + 98, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                        Calc.DrawText(g, CStr(Master.GetStock(.Id)), d, New RectangleF(r2.Left + 6 + (i - 7) * 60, r2.Top + 98, 48, 48), Color.White, StringAlignment.Center, StringAlignment.Far, False)
+                        g.DrawImage(Images.GetImage(.Name), islandRect.Left + 6 + (i - 7) * 60, islandRect.Top + 98, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                        Calc.DrawText(g, CStr(Master.GetStock(.Id)), textFont, New RectangleF(islandRect.Left + 6 + (i - 7) * 60, islandRect.Top + 98, 48, 48), Color.White, StringAlignment.Center, StringAlignment.Far, False)
                     End With
                 Next
             End With
 
             '----------------------------------------------
             '船リスト
-            g.DrawImage(Images.GetImage("出航"), r3.Left, r3.Top, r3, GraphicsUnit.Pixel)
-            g.DrawImage(Images.GetImage("船情報"), r3.Left, r3.Top, New Rectangle(0, 0, r3.Width, r3.Height), GraphicsUnit.Pixel)
-            Dim ss As PlayerStats = CurrentVoyage.GetShipStats
+            g.DrawImage(Images.GetImage("出航"), shipRect.Left, shipRect.Top, shipRect, GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("船情報"), shipRect.Left, shipRect.Top, New Rectangle(0, 0, shipRect.Width, shipRect.Height), GraphicsUnit.Pixel)
+            Dim stats As PlayerStats = CurrentVoyage.GetShipStats
             ' A SkillId of zero or below means there is no ship. The panel then shows only the red
             ' message, and no ship record is looked up.
-            If ss.ShipTypeId > 0 Then
+            If stats.ShipTypeId > 0 Then
                 ' Ship figures below come from the record selected by SkillId, combined with
                 ' multipliers kept in the ship's PlayerStats.
-                Dim sss As ProfileRecord = Index.GetShipType(ss.ShipTypeId)
-                Calc.DrawText(g, ss.ShipName & "(" & sss.Name & ")", d, New RectangleF(r3.Left + 20, r3.Top + 10, 240, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)      '船名
-                Calc.DrawText(g, CStr(sss.Speed), d, New RectangleF(r3.Left + 45, r3.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '価格
-                Calc.DrawText(g, CStr(sss.Handling), d, New RectangleF(r3.Left + 135, r3.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '耐久
+                Dim shipType As ProfileRecord = Index.GetShipType(stats.ShipTypeId)
+                Calc.DrawText(g, stats.ShipName & "(" & shipType.Name & ")", textFont, New RectangleF(shipRect.Left + 20, shipRect.Top + 10, 240, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)      '船名
+                Calc.DrawText(g, CStr(shipType.Speed), textFont, New RectangleF(shipRect.Left + 45, shipRect.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '価格
+                Calc.DrawText(g, CStr(shipType.Handling), textFont, New RectangleF(shipRect.Left + 135, shipRect.Top + 50, 40, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)       '耐久
                 ' Crew is shown as current over required, Durability over MaxDurability, with no multiplier,
                 ' unlike the food, cargo, shot and consumption figures below.
-                Calc.DrawText(g, ss.Durability & "/" & sss.MaxDurability, d, New RectangleF(r3.Left + 215, r3.Top + 50, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)        '船員
+                Calc.DrawText(g, stats.Durability & "/" & shipType.MaxDurability, textFont, New RectangleF(shipRect.Left + 215, shipRect.Top + 50, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)        '船員
                 ' & binds looser than *, so the capacity is multiplied before the text is joined.
                 ' For example Crew = 40, CrewPerRoom = 100 and TargetSide = 2 show "40/200".
-                Calc.DrawText(g, ss.Crew & "/" & sss.CrewPerRoom * ss.CrewRooms, d, New RectangleF(r3.Left + 30, r3.Top + 80, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '食料
+                Calc.DrawText(g, stats.Crew & "/" & shipType.CrewPerRoom * stats.CrewRooms, textFont, New RectangleF(shipRect.Left + 30, shipRect.Top + 80, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '食料
 
 
 
                 ' A EffectKind of zero or below draws "大砲なし" with a count of 0, but the cannon capacity
                 ' MaxCannons is still shown.
-                If ss.CannonId > 0 Then
-                    Dim ssss As Territory = Index.GetCannon(ss.CannonId)
+                If stats.CannonId > 0 Then
+                    Dim cannon As Territory = Index.GetCannon(stats.CannonId)
 
-                    Calc.DrawText(g, ssss.Name & " " & ss.Cannons & "/" & sss.MaxCannons, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
+                    Calc.DrawText(g, cannon.Name & " " & stats.Cannons & "/" & shipType.MaxCannons, textFont, New RectangleF(shipRect.Left + 135, shipRect.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 Else
-                    Calc.DrawText(g, "大砲なし 0/" & sss.MaxCannons, d, New RectangleF(r3.Left + 135, r3.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
+                    Calc.DrawText(g, "大砲なし 0/" & shipType.MaxCannons, textFont, New RectangleF(shipRect.Left + 135, shipRect.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 End If
                 ' Cargo is TotalCargo over CargoPerRoom times TargetRange. For example CargoPerRoom = 50 and
                 ' TargetRange = 3 give a limit of 150.
-                Calc.DrawText(g, CurrentVoyage.TotalCargo & "/" & sss.CargoPerRoom * ss.CargoRooms, d, New RectangleF(r3.Left + 25, r3.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
+                Calc.DrawText(g, CurrentVoyage.TotalCargo & "/" & shipType.CargoPerRoom * stats.CargoRooms, textFont, New RectangleF(shipRect.Left + 25, shipRect.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
                 ' Shot and food use (the next line) are drawn as the product alone, with no
                 ' current value in front.
-                Calc.DrawText(g, CStr(sss.ShotsPerRoom * ss.ShotRooms), d, New RectangleF(r3.Left + 135, r3.Top + 108, 60, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '弾数
-                Calc.DrawText(g, CStr(sss.FoodPerRoom * ss.FoodRooms), d, New RectangleF(r3.Left + 215, r3.Top + 108, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '消費食料
+                Calc.DrawText(g, CStr(shipType.ShotsPerRoom * stats.ShotRooms), textFont, New RectangleF(shipRect.Left + 135, shipRect.Top + 108, 60, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '弾数
+                Calc.DrawText(g, CStr(shipType.FoodPerRoom * stats.FoodRooms), textFont, New RectangleF(shipRect.Left + 215, shipRect.Top + 108, 50, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)          '消費食料
             Else
-                Calc.DrawText(g, "船がありません", d, New RectangleF(r3.Left + 20, r3.Top + 10, 240, 30), Color.Red, StringAlignment.Center, StringAlignment.Center, False)
+                Calc.DrawText(g, "船がありません", textFont, New RectangleF(shipRect.Left + 20, shipRect.Top + 10, 240, 30), Color.Red, StringAlignment.Center, StringAlignment.Center, False)
             End If
             '----------------------------------------------
         End Using
         ' The font is created per call, so it is released here once all the text has been drawn.
-        d.Dispose()
+        textFont.Dispose()
         ' Drawing into the PictureBox's Image does not repaint the control by itself, so Refresh
         ' is what puts the new report on screen.
-        bp.Refresh()
+        target.Refresh()
     End Sub
 End Module

@@ -10,30 +10,30 @@ Partial Public Class GuildMenu
     Private cLi() As ActionButton
     Private WithEvents cCMD As ActionButton
     Private WithEvents cCancel As ActionButton
-    Private cClicked_Kind As MenuAction
+    Private selectedAction As MenuAction
     Private WithEvents cMSG As Overlays.ConfirmDialog
-    Private cMSG_Active As Boolean
-    Private cClickedCur As Integer
+    Private waitingForDialog As Boolean
+    Private selectedGoodId As Integer
 
-    Private Sub ShowGuildDispValue()
-        Dim Lst As ArrayList
-        Dim TotalValue As Integer
+    Private Sub UpdateMenuButtons()
+        Dim rows As ArrayList
+        Dim timesDone As Integer
 
         Disp.Enabled = False
 
-        Dim BtlValue As Integer
-        Dim BtlKnd As Boolean
+        Dim requestLevel As Integer
+        Dim accepted As Boolean
 
         '港湾投資が可能かチェック
-        TotalValue = GameData.Master.GetPortLevel(GameData.Text.CurrentIsland)
-        If TotalValue < 4 Then
+        timesDone = GameData.Master.GetPortLevel(GameData.Text.CurrentIsland)
+        If timesDone < 4 Then
             cLi(0).Active = True
         Else
             cLi(0).Active = False
         End If
 
-        Lst = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
-        If Lst.Count > 0 Then
+        rows = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
+        If rows.Count > 0 Then
             cLi(1).Active = True
         Else
             cLi(1).Active = False
@@ -46,32 +46,32 @@ Partial Public Class GuildMenu
             cLi(2).Active = False
         End If
 
-        TotalValue = GameData.Master.GetDonationCount(GameData.Text.CurrentIsland)
-        If TotalValue < 8 Then
+        timesDone = GameData.Master.GetDonationCount(GameData.Text.CurrentIsland)
+        If timesDone < 8 Then
             cLi(3).Active = True
         Else
             cLi(3).Active = False
         End If
 
-        BtlKnd = False
-        BtlValue = 0
+        accepted = False
+        requestLevel = 0
 
-        BtlValue = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, BtlKnd)
-        If BtlValue > 0 Then
+        requestLevel = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, accepted)
+        If requestLevel > 0 Then
             cLi(4).Active = True
         Else
             cLi(4).Active = False
         End If
 
-        BtlValue = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, BtlKnd)
-        If BtlValue > 0 Then
+        requestLevel = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, accepted)
+        If requestLevel > 0 Then
             cLi(5).Active = True
         Else
             cLi(5).Active = False
         End If
 
-        BtlValue = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, BtlKnd)
-        If BtlValue > 0 Then
+        requestLevel = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, accepted)
+        If requestLevel > 0 Then
             cLi(6).Active = True
         Else
             cLi(6).Active = False
@@ -84,8 +84,8 @@ Partial Public Class GuildMenu
     End Sub
 
     Public Sub Show()
-        cLi_SetVisible(True)
-        ShowGuildDispValue()
+        SetMenuVisible(True)
+        UpdateMenuButtons()
         GameData.DrawVoyageReport(Disp)
         With Disp
             .BringToFront()
@@ -93,9 +93,9 @@ Partial Public Class GuildMenu
         End With
     End Sub
 
-    Public Sub New(ByRef P As Form)
-        Dim NI As System.Drawing.Bitmap
-        Dim LI() As String
+    Public Sub New(ByRef owner As Form)
+        Dim canvas As System.Drawing.Bitmap
+        Dim captions() As String
         Dim I As Integer
 
         ReDim cLi(7)
@@ -103,25 +103,25 @@ Partial Public Class GuildMenu
         Disp = New PictureBox
 
         'ウィンドウのイメージ作る
-        NI = New System.Drawing.Bitmap(P.Width, P.Height)
+        canvas = New System.Drawing.Bitmap(owner.Width, owner.Height)
 
-        Using Gr As Graphics = Graphics.FromImage(NI)
-            Gr.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, NI.Width, NI.Height), GraphicsUnit.Pixel)
+        Using Gr As Graphics = Graphics.FromImage(canvas)
+            Gr.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
             Gr.DrawImage(GameData.Images.GetImage("ギルド"), 320, 0, New Rectangle(0, 0, 800, 600), GraphicsUnit.Pixel)
         End Using
 
         With Disp
             .Location = New System.Drawing.Point(0, 0)
-            .Size = New System.Drawing.Size(P.Width, P.Height)
-            .Image = NI
+            .Size = New System.Drawing.Size(owner.Width, owner.Height)
+            .Image = canvas
             .Enabled = False
             .Visible = True
         End With
-        P.Controls.Add(Disp)
+        owner.Controls.Add(Disp)
 
-        Dim LP = New Point(965, 602)
-        Dim LS = New System.Drawing.Size(150, 25)
-        cPort = New ActionButton(LP, LS)
+        Dim buttonLocation = New Point(965, 602)
+        Dim buttonSize = New System.Drawing.Size(150, 25)
+        cPort = New ActionButton(buttonLocation, buttonSize)
 
         With cPort
             .FontSize = 14
@@ -130,9 +130,9 @@ Partial Public Class GuildMenu
         End With
         Disp.Controls.Add(cPort)
 
-        LP = New Point(345, 25)
+        buttonLocation = New Point(345, 25)
         With Disp
-            cList = New ItemListBox(LP, .Image, False)
+            cList = New ItemListBox(buttonLocation, .Image, False)
 
             With cList
                 .FlickEnabled = False
@@ -146,14 +146,14 @@ Partial Public Class GuildMenu
         End With
 
         Disp.Controls.Add(cList)
-        LI = New String() {"港湾投資", "商業投資", "新しい特産品", "寄付", "モンスター討伐", "海賊討伐", "アイテム捜索", "交易ログ"}
+        captions = New String() {"港湾投資", "商業投資", "新しい特産品", "寄付", "モンスター討伐", "海賊討伐", "アイテム捜索", "交易ログ"}
 
         For I = 0 To cLi.Length - 1
             cLi(I) = New ActionButton(New Point(345, 25 + (I * 40)), New System.Drawing.Size(150, 25))
             With cLi(I)
                 .FontSize = 14
                 .SetBackground(Disp.Image)
-                .Caption = LI(I)
+                .Caption = captions(I)
                 .Value = I + 1
                 AddHandler .Clicked, AddressOf cLi_Clicked
             End With
@@ -187,41 +187,41 @@ Partial Public Class GuildMenu
 
     ' 戻る：リストを閉じてメニューに戻す
     Private Sub cCancel_Clicked() Handles cCancel.Clicked
-        cClickedCur = 0
+        selectedGoodId = 0
         cCancel.ResetState()
 
-        Call cLi_SetVisible(True)
-        Call ShowGuildDispValue()
+        Call SetMenuVisible(True)
+        Call UpdateMenuButtons()
     End Sub
 
-    Private Sub cLi_SetVisible(Flg As Boolean)
+    Private Sub SetMenuVisible(visible As Boolean)
         Dim I As Integer
 
         For I = 0 To cLi.Length - 1
-            cLi(I).Visible = Flg
+            cLi(I).Visible = visible
         Next I
 
-        cCMD.Visible = Not Flg
+        cCMD.Visible = Not visible
         cCMD.Active = False
-        cCancel.Visible = Not Flg
+        cCancel.Visible = Not visible
         cList.Visible = False
     End Sub
 
-    Private Sub cLi_Clicked(idx As Integer)
-        cClicked_Kind = CType(idx, MenuAction)
+    Private Sub cLi_Clicked(action As Integer)
+        selectedAction = CType(action, MenuAction)
 
-        Dim Lst As ArrayList
-        Dim Flg As Boolean
-        Dim Flg2 As Boolean
-        Dim Level As Integer
+        Dim rows As ArrayList
+        Dim canAfford As Boolean
+        Dim endingReady As Boolean
+        Dim requestLevel As Integer
         Dim Accepted As Boolean = False
-        Dim KindKind As Integer = 0
+        Dim targetId As Integer = 0
         Dim 依頼地 As String = ""
 
-        Flg = False
-        Flg2 = False
+        canAfford = False
+        endingReady = False
 
-        Select Case cClicked_Kind
+        Select Case selectedAction
             Case MenuAction.PortInvestment
                 Dim 投資済み数 As Integer
                 Dim 次の投資費用 As Integer
@@ -240,12 +240,12 @@ Partial Public Class GuildMenu
                 If 次の投資費用 > GameData.Text.Money Then
                     Msg &= "お金がありません(所持金" & GameData.Text.Money & "エニス)"
                 Else
-                    Flg = True
+                    canAfford = True
                     Msg &= "実行しますか？(所持金" & GameData.Text.Money & "エニス)"
                 End If
 
-                If コマンド問合せ(Msg, Flg) = True Then
-                    If Flg = True Then
+                If コマンド問合せ(Msg, canAfford) = True Then
+                    If canAfford = True Then
                         GameData.Text.SubtractMoney(次の投資費用)
                         GameData.Master.InvestPort(GameData.Text.CurrentIsland)
 
@@ -253,128 +253,128 @@ Partial Public Class GuildMenu
                     End If
                 End If
 
-                Call ShowGuildDispValue()
+                Call UpdateMenuButtons()
 
             Case MenuAction.CommerceInvestment
-                cLi_SetVisible(False)
+                SetMenuVisible(False)
 
-                Lst = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
-                cList.SetItems(GameData.Table.GetColumns("商業投資"), Lst)
+                rows = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
+                cList.SetItems(GameData.Table.GetColumns("商業投資"), rows)
                 cList.Visible = True
 
             Case MenuAction.SpecialtyDevelopment
-                cLi_SetVisible(False)
+                SetMenuVisible(False)
 
-                Lst = GameData.Master.GetSpecialtyCandidateRows(GameData.Text.CurrentIsland)
-                cList.SetItems(GameData.Table.GetColumns("新特産品"), Lst)
+                rows = GameData.Master.GetSpecialtyCandidateRows(GameData.Text.CurrentIsland)
+                cList.SetItems(GameData.Table.GetColumns("新特産品"), rows)
                 cList.Visible = True
 
             Case MenuAction.Donation
                 Dim FriendshipLevel As Integer
-                Dim kind As Integer = 0
-                Dim Value As Integer
+                Dim friendshipGain As Integer = 0
+                Dim cost As Integer
                 Dim Msg As String
 
                 FriendshipLevel = GameData.Master.GetDonationCount(GameData.Text.CurrentIsland)
-                Value = GameData.Master.GetDonationCost(FriendshipLevel, kind)
+                cost = GameData.Master.GetDonationCost(FriendshipLevel, friendshipGain)
 
-                Msg = GameData.Master.GetIslandName(GameData.Text.CurrentIsland) & "に" & Value & "エニスを寄付します(友好度+" & kind & ")" & vbCrLf
-                If Value > GameData.Text.Money Then
+                Msg = GameData.Master.GetIslandName(GameData.Text.CurrentIsland) & "に" & cost & "エニスを寄付します(友好度+" & friendshipGain & ")" & vbCrLf
+                If cost > GameData.Text.Money Then
                     Msg &= "お金がありません(所持金" & GameData.Text.Money & "エニス)"
                 Else
-                    Flg = True
+                    canAfford = True
                     Msg &= "実行しますか？(所持金" & GameData.Text.Money & "エニス)"
                 End If
 
-                If コマンド問合せ(Msg, Flg) = True Then
-                    If Flg = True Then
-                        GameData.Text.SubtractMoney(Value)
-                        GameData.Master.Donate(GameData.Text.CurrentIsland, kind)
+                If コマンド問合せ(Msg, canAfford) = True Then
+                    If canAfford = True Then
+                        GameData.Text.SubtractMoney(cost)
+                        GameData.Master.Donate(GameData.Text.CurrentIsland, friendshipGain)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.IsEndingConditionMet()
+                        endingReady = GameData.Master.IsEndingConditionMet()
                     End If
                 End If
 
-                Call ShowGuildDispValue()
+                Call UpdateMenuButtons()
 
             Case MenuAction.ItemSearch
                 Dim ItemID As Integer = 0
-                Dim Item As ShipRecord
+                Dim itemRecord As ShipRecord
 
-                Level = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, Accepted)
-                依頼地 = GameData.Master.GetItemSearchTarget(GameData.Text.CurrentIsland, Level, KindKind, ItemID)
+                requestLevel = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, Accepted)
+                依頼地 = GameData.Master.GetItemSearchTarget(GameData.Text.CurrentIsland, requestLevel, targetId, ItemID)
 
                 If Accepted = True Then
                     If GameData.Player.HasItemEntry(ItemID) = True Then
-                        Item = GameData.Index.GetItem(ItemID)
-                        コマンド問合せ(Item.Name & "を渡しました(友好度+" & Level * 3 & ")", False)
+                        itemRecord = GameData.Index.GetItem(ItemID)
+                        コマンド問合せ(itemRecord.Name & "を渡しました(友好度+" & requestLevel * 3 & ")", False)
                         GameData.Player.RemoveEntryByItem(ItemID)
-                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 3)
-                        GameData.Master.CompleteItemSearch(KindKind)
-                        GameData.Text.CompleteEntry(GameState.QuestKind.GuildExploration, KindKind, 0)
+                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, requestLevel * 3)
+                        GameData.Master.CompleteItemSearch(targetId)
+                        GameData.Text.CompleteEntry(GameState.QuestKind.GuildExploration, targetId, 0)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.IsEndingConditionMet()
+                        endingReady = GameData.Master.IsEndingConditionMet()
                     Else
                         コマンド問合せ(依頼地 & "の捜索依頼を請けています", False)
                     End If
-                ElseIf コマンド問合せ(依頼地 & "の捜索をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 3 & ")", True) = True Then
-                    GameData.Text.AddEntry(GameState.QuestKind.GuildExploration, KindKind, 0)
-                    GameData.Master.AcceptItemSearch(KindKind)
+                ElseIf コマンド問合せ(依頼地 & "の捜索をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & requestLevel * 3 & ")", True) = True Then
+                    GameData.Text.AddEntry(GameState.QuestKind.GuildExploration, targetId, 0)
+                    GameData.Master.AcceptItemSearch(targetId)
                 End If
 
-                Call ShowGuildDispValue()
+                Call UpdateMenuButtons()
 
             Case MenuAction.MonsterHunt
-                Level = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, Accepted)
-                依頼地 = GameData.Master.GetMonsterHuntTarget(GameData.Text.CurrentIsland, Level, KindKind)
+                requestLevel = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, Accepted)
+                依頼地 = GameData.Master.GetMonsterHuntTarget(GameData.Text.CurrentIsland, requestLevel, targetId)
 
                 If Accepted = True Then
-                    If GameData.Text.HasCompletedEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0) = True Then
-                        コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & Level * 2 & ")", False)
-                        GameData.Master.CompleteMonsterHunt(KindKind)
-                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 2)
+                    If GameData.Text.HasCompletedEntry(GameState.QuestKind.GuildMonsterHunt, targetId, 0) = True Then
+                        コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & requestLevel * 2 & ")", False)
+                        GameData.Master.CompleteMonsterHunt(targetId)
+                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, requestLevel * 2)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.IsEndingConditionMet()
+                        endingReady = GameData.Master.IsEndingConditionMet()
                     Else
                         コマンド問合せ(依頼地 & "の討伐依頼を請けています", False)
                     End If
-                ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 2 & ")", True) = True Then
-                    GameData.Text.AddEntry(GameState.QuestKind.GuildMonsterHunt, KindKind, 0)
-                    GameData.Master.AcceptMonsterHunt(KindKind)
+                ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & requestLevel * 2 & ")", True) = True Then
+                    GameData.Text.AddEntry(GameState.QuestKind.GuildMonsterHunt, targetId, 0)
+                    GameData.Master.AcceptMonsterHunt(targetId)
                 End If
 
-                Call ShowGuildDispValue()
+                Call UpdateMenuButtons()
 
             Case MenuAction.PirateHunt
-                Level = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, Accepted)
-                依頼地 = GameData.Master.GetPirateHuntTarget(GameData.Text.CurrentIsland, Level, KindKind)
+                requestLevel = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, Accepted)
+                依頼地 = GameData.Master.GetPirateHuntTarget(GameData.Text.CurrentIsland, requestLevel, targetId)
 
                 If Accepted = True Then
-                    If GameData.Text.HasCompletedEntry(GameState.QuestKind.GuildPirateHunt, KindKind, 0) = True Then
-                        コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & Level * 3 & ")", False)
-                        GameData.Master.CompletePirateHunt(KindKind)
-                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, Level * 3)
+                    If GameData.Text.HasCompletedEntry(GameState.QuestKind.GuildPirateHunt, targetId, 0) = True Then
+                        コマンド問合せ(依頼地 & "の討伐を報告しました(友好度+" & requestLevel * 3 & ")", False)
+                        GameData.Master.CompletePirateHunt(targetId)
+                        GameData.Master.AddFriendship(GameData.Text.CurrentIsland, requestLevel * 3)
                         GameData.DrawVoyageReport(Disp)
-                        Flg2 = GameData.Master.IsEndingConditionMet()
+                        endingReady = GameData.Master.IsEndingConditionMet()
                     Else
                         コマンド問合せ(依頼地 & "の討伐依頼を請けています", False)
                     End If
-                ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & Level * 3 & ")", True) = True Then
-                    GameData.Text.AddEntry(GameState.QuestKind.GuildPirateHunt, KindKind, 0)
-                    GameData.Master.AcceptPirateHunt(KindKind)
+                ElseIf コマンド問合せ(依頼地 & "の討伐をして欲しいそうです" & vbCrLf & "依頼を請けますか？(友好度+" & requestLevel * 3 & ")", True) = True Then
+                    GameData.Text.AddEntry(GameState.QuestKind.GuildPirateHunt, targetId, 0)
+                    GameData.Master.AcceptPirateHunt(targetId)
                 End If
 
-                Call ShowGuildDispValue()
+                Call UpdateMenuButtons()
 
             Case MenuAction.TradeLog
-                Lst = GameData.Master.GetTradeLogRows(GameData.Text.CurrentIsland)
-                If Lst.Count > 0 Then
-                    cLi_SetVisible(False)
-                    cList.SetItems(GameData.Table.GetColumns("交易ログ"), Lst)
+                rows = GameData.Master.GetTradeLogRows(GameData.Text.CurrentIsland)
+                If rows.Count > 0 Then
+                    SetMenuVisible(False)
+                    cList.SetItems(GameData.Table.GetColumns("交易ログ"), rows)
                     cList.Visible = True
                 Else
                     コマンド問合せ("", False)
-                    Call ShowGuildDispValue()
+                    Call UpdateMenuButtons()
                 End If
 
         End Select
@@ -382,25 +382,25 @@ Partial Public Class GuildMenu
     End Sub
 
     Private Sub cCMD_Clicked() Handles cCMD.Clicked
-        Dim Flg As Boolean = False
+        Dim endingReached As Boolean = False
 
-        Select Case cClicked_Kind
+        Select Case selectedAction
             Case MenuAction.PortInvestment
 
             Case MenuAction.CommerceInvestment
-                Dim KND As Integer
-                KND = GameData.Master.GetCommerceInvestmentCost(cClickedCur)
-                GameData.Text.SubtractMoney(KND)
+                Dim cost As Integer
+                cost = GameData.Master.GetCommerceInvestmentCost(selectedGoodId)
+                GameData.Text.SubtractMoney(cost)
 
-                GameData.Master.InvestCommerce(cClickedCur)
+                GameData.Master.InvestCommerce(selectedGoodId)
 
             Case MenuAction.SpecialtyDevelopment
-                Dim KND As Integer
-                KND = GameData.Master.GetDevelopmentCost(cClickedCur)
-                GameData.Text.SubtractMoney(KND)
+                Dim cost As Integer
+                cost = GameData.Master.GetDevelopmentCost(selectedGoodId)
+                GameData.Text.SubtractMoney(cost)
 
-                GameData.Master.SetProducingIsland(cClickedCur, GameData.Text.CurrentIsland)
-                Flg = GameData.Master.IsEndingConditionMet()
+                GameData.Master.SetProducingIsland(selectedGoodId, GameData.Text.CurrentIsland)
+                endingReached = GameData.Master.IsEndingConditionMet()
 
             Case MenuAction.Donation
 
@@ -410,12 +410,12 @@ Partial Public Class GuildMenu
 
         cCMD.ResetState()
 
-        Call cLi_SetVisible(True)
-        Call ShowGuildDispValue()
+        Call SetMenuVisible(True)
+        Call UpdateMenuButtons()
 
         GameData.DrawVoyageReport(Disp)
 
-        If Flg = True Then
+        If endingReached = True Then
             GameData.Text.EndingFlag = True
             Disp.Enabled = False
 
@@ -424,35 +424,35 @@ Partial Public Class GuildMenu
     End Sub
 
     Private Sub cMSG_Closed() Handles cMSG.Closed
-        cMSG_Active = False
+        waitingForDialog = False
     End Sub
 
-    Private Function コマンド問合せ(Msg As String, Flg As Boolean) As Boolean
+    Private Function コマンド問合せ(Msg As String, askYesNo As Boolean) As Boolean
         Disp.Enabled = False
 
         Dim BackImage As System.Drawing.Bitmap
-        Dim Pos As System.Drawing.Point
-        Dim Sz As System.Drawing.Size
+        Dim dialogPos As System.Drawing.Point
+        Dim dialogSize As System.Drawing.Size
         Dim Result As Boolean
 
         RaiseEvent DialogOpening()
 
-        Sz = New System.Drawing.Size(480, 360)
-        Pos = New System.Drawing.Point(320 + (800 - Sz.Width) \ 2, 0 + (600 - Sz.Height) \ 2)
+        dialogSize = New System.Drawing.Size(480, 360)
+        dialogPos = New System.Drawing.Point(320 + (800 - dialogSize.Width) \ 2, 0 + (600 - dialogSize.Height) \ 2)
 
         BackImage = Overlays.CaptureImage(Disp)
-        Calc.FillShade(BackImage, Pos, Sz, Color.Black, 50)
-        Calc.DrawFrame(BackImage, Pos, Sz, Color.Gold, 1)
+        Calc.FillShade(BackImage, dialogPos, dialogSize, Color.Black, 50)
+        Calc.DrawFrame(BackImage, dialogPos, dialogSize, Color.Gold, 1)
 
-        cMSG_Active = True
-        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, Pos, Sz, BackImage, "はい", "いいえ")
-        cMSG.ShowMessage(Msg, Flg, False, 10)
+        waitingForDialog = True
+        cMSG = New Overlays.ConfirmDialog(GameData.MainForm, dialogPos, dialogSize, BackImage, "はい", "いいえ")
+        cMSG.ShowMessage(Msg, askYesNo, False, 10)
 
         Application.DoEvents()
         Do
             System.Threading.Thread.Sleep(100)
             Application.DoEvents()
-        Loop While cMSG_Active
+        Loop While waitingForDialog
         Application.DoEvents()
 
         Result = cMSG.IsAccepted()
@@ -470,33 +470,33 @@ Partial Public Class GuildMenu
         Return Result
     End Function
 
-    Private Sub cLi_ItemClicked(idx As Integer, IDX2 As Integer) Handles cList.SelectionChanged
-        Dim KND As Integer = 0
+    Private Sub cList_SelectionChanged(index As Integer, column As Integer) Handles cList.SelectionChanged
+        Dim cost As Integer = 0
 
-        If cList.IsChecked(idx) = True Then
-            cClickedCur = CInt(cList.GetValue(idx, "ID"))
+        If cList.IsChecked(index) = True Then
+            selectedGoodId = CInt(cList.GetValue(index, "ID"))
 
-            Dim ReadyFlg As Boolean = False
+            Dim canRun As Boolean = False
 
-            Select Case cClicked_Kind
+            Select Case selectedAction
                 Case MenuAction.CommerceInvestment
-                    KND = GameData.Master.GetCommerceInvestmentCost(cClickedCur)
-                    ReadyFlg = True
+                    cost = GameData.Master.GetCommerceInvestmentCost(selectedGoodId)
+                    canRun = True
                 Case MenuAction.SpecialtyDevelopment
-                    KND = GameData.Master.GetDevelopmentCost(cClickedCur)
-                    ReadyFlg = GameData.Master.MeetsTechnologyRequirement(GameData.Text.CurrentIsland, cClickedCur)
+                    cost = GameData.Master.GetDevelopmentCost(selectedGoodId)
+                    canRun = GameData.Master.MeetsTechnologyRequirement(GameData.Text.CurrentIsland, selectedGoodId)
 
             End Select
 
-            If GameData.Text.Money >= KND AndAlso ReadyFlg = True Then
+            If GameData.Text.Money >= cost AndAlso canRun = True Then
                 cCMD.Active = True
             Else
                 cCMD.Active = False
             End If
 
         Else
-            cClickedCur = 0
-            Select Case cClicked_Kind
+            selectedGoodId = 0
+            Select Case selectedAction
                 Case MenuAction.SpecialtyDevelopment
                     cCMD.Active = False
                 Case MenuAction.CommerceInvestment

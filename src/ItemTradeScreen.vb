@@ -11,7 +11,7 @@ Public Class ItemTradeScreen
     Private WithEvents cReverse As ActionButton    'チェックを反転
 
     'オプション
-    Private openOption As Integer
+    Private caveId As Integer
 
     Private items As Collection   'アイテム
     Private traits As Collection   '性格
@@ -104,12 +104,12 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 Dim row As New Row(5)
-                Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
+                Dim itemData As ShipRecord = GameData.Index.GetItem(.ItemId)
                 row.SetCell(0, 0)
-                row.SetCell(1, ship.Name)
-                row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
-                Dim bonus As Integer = GetTraitBonus(.Serial, ship.Category, EquipmentManager.StatKind.Price)
-                row.SetCell(3, GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, bonus))
+                row.SetCell(1, itemData.Name)
+                row.SetCell(2, GameData.Player.GetCategoryName(itemData.Category))
+                Dim bonus As Integer = GetTraitBonus(.Serial, itemData.Category, EquipmentManager.StatKind.Price)
+                row.SetCell(3, GameData.Player.ComputeStatValue(itemData, EquipmentManager.StatKind.Price, bonus))
                 row.SetCell(4, GetTraitText(.Serial))
                 row.SetCell(5, .Serial)
                 list.Add(row)
@@ -125,16 +125,16 @@ Public Class ItemTradeScreen
             With item
                 If .IsBroken = True OrElse .IsCursed = True Then
                     Dim row As New Row(7)
-                    Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
+                    Dim itemData As ShipRecord = GameData.Index.GetItem(.ItemId)
                     row.SetCell(0, 0)
-                    row.SetCell(1, ship.Name)
-                    row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
+                    row.SetCell(1, itemData.Name)
+                    row.SetCell(2, GameData.Player.GetCategoryName(itemData.Category))
                     If .IsBroken = True Then
-                        row.SetCell(3, ship.BasePrice * brokenSellRate)
-                        row.SetCell(4, ship.BasePrice * brokenRepairRate)
+                        row.SetCell(3, itemData.BasePrice * brokenSellRate)
+                        row.SetCell(4, itemData.BasePrice * brokenRepairRate)
                     Else
-                        row.SetCell(3, ship.BasePrice * cursedSellRate)
-                        row.SetCell(4, ship.BasePrice * cursedRepairRate)
+                        row.SetCell(3, itemData.BasePrice * cursedSellRate)
+                        row.SetCell(4, itemData.BasePrice * cursedRepairRate)
                     End If
                     row.SetCell(5, .GetStatusText)
                     If .IsIdentified = True Then
@@ -160,11 +160,11 @@ Public Class ItemTradeScreen
                         If .IsIdentified = False Then
                             Dim row As New Row(5)
                             row.SetCell(0, 0)
-                            Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
-                            row.SetCell(1, ship.Name)
-                            row.SetCell(2, GameData.Player.GetCategoryName(ship.Category))
-                            row.SetCell(3, ship.BasePrice)
-                            row.SetCell(4, ship.BasePrice * identifyRate)
+                            Dim itemData As ShipRecord = GameData.Index.GetItem(.ItemId)
+                            row.SetCell(1, itemData.Name)
+                            row.SetCell(2, GameData.Player.GetCategoryName(itemData.Category))
+                            row.SetCell(3, itemData.BasePrice)
+                            row.SetCell(4, itemData.BasePrice * identifyRate)
                             row.SetCell(5, .Serial)
                             list.Add(row)
                         End If
@@ -200,13 +200,13 @@ Public Class ItemTradeScreen
         For Each item As Combatant In items
             With item
                 If .Kind = TimeSlot.SlotCategory.Treasure Then
-                    Dim ship As ShipRecord = GameData.Index.GetItem(.ItemId)
+                    Dim itemData As ShipRecord = GameData.Index.GetItem(.ItemId)
                     If .IsCursed = True Then
-                        experience += ship.BasePrice * 0.75
+                        experience += itemData.BasePrice * 0.75
                     ElseIf .IsBroken = True Then
-                        experience += ship.BasePrice * 0.5
+                        experience += itemData.BasePrice * 0.5
                     Else
-                        experience += ship.BasePrice
+                        experience += itemData.BasePrice
                     End If
                     '削除
                     items.Remove("ID" & .Serial)
@@ -218,8 +218,8 @@ Public Class ItemTradeScreen
     End Function
 
 
-    Public Sub Open(ByVal optionValue As Integer, ByVal itemCollection As Collection, ByVal traitCollection As Collection)
-        openOption = optionValue
+    Public Sub Open(ByVal caveId As Integer, ByVal itemCollection As Collection, ByVal traitCollection As Collection)
+        Me.caveId = caveId
         items = itemCollection
         traits = traitCollection
 
@@ -228,7 +228,7 @@ Public Class ItemTradeScreen
         Dim showScreen As Boolean = True    '表示するか否か
         Dim repairList As ArrayList = BuildRepairList()
         If repairList.Count > 0 Then
-            dij_SetRepair()
+            SetRepairMode()
             cList.SetItems(GameData.Table.GetColumns("修理アイテム"), repairList)
         Else
             Dim identifyList As ArrayList = BuildIdentifyList() '識別一覧
@@ -273,7 +273,7 @@ Public Class ItemTradeScreen
         End If
     End Sub
 
-    Private Sub dij_SetRepair()
+    Private Sub SetRepairMode()
         mode = "修理"
         cCMD.Caption = "修理する"
     End Sub
@@ -292,14 +292,14 @@ Public Class ItemTradeScreen
                 'データ
                 Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
+                Dim itemData As ShipRecord = GameData.Index.GetItem(item.ItemId)
 
                 If cList.IsChecked(i) = True Then
                     '選択まま
 
                     Select Case mode
                         Case "識別"
-                            cost += ship.BasePrice * identifyRate
+                            cost += itemData.BasePrice * identifyRate
                             item.MarkIdentified()
                         Case "売却"
                             'リソースを得る
@@ -313,10 +313,10 @@ Public Class ItemTradeScreen
                             Next
                         Case "修理"
                             If item.IsBroken = True Then
-                                cost += ship.BasePrice * brokenRepairRate
+                                cost += itemData.BasePrice * brokenRepairRate
                                 item.ClearBroken()
                             Else
-                                cost += ship.BasePrice * cursedRepairRate
+                                cost += itemData.BasePrice * cursedRepairRate
                                 item.ClearCursed()
                             End If
                     End Select
@@ -324,15 +324,15 @@ Public Class ItemTradeScreen
                     '必要リソースと持ちリソース
                     Select Case mode
                         Case "識別"
-                            resource += ship.BasePrice
+                            resource += itemData.BasePrice
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Price)
-                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, bonus)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, itemData.Category, EquipmentManager.StatKind.Price)
+                            resource += GameData.Player.ComputeStatValue(itemData, EquipmentManager.StatKind.Price, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
-                                resource += ship.BasePrice * brokenSellRate
+                                resource += itemData.BasePrice * brokenSellRate
                             Else
-                                resource += ship.BasePrice * cursedSellRate
+                                resource += itemData.BasePrice * cursedSellRate
                             End If
                     End Select
                     items.Remove("ID" & item.Serial)
@@ -400,36 +400,36 @@ Public Class ItemTradeScreen
                 'データ
                 Dim id As Integer = cList.GetValue(i, "ID")
                 Dim item As Combatant = items("ID" & id)
-                Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
+                Dim itemData As ShipRecord = GameData.Index.GetItem(item.ItemId)
 
                 If cList.IsChecked(i) = True Then
                     '選択まま
 
                     Select Case mode
                         Case "識別"
-                            cost += ship.BasePrice * identifyRate
+                            cost += itemData.BasePrice * identifyRate
                         Case "売却"
                             sellCount += 1
                         Case "修理"
                             If item.IsBroken = True Then
-                                cost += ship.BasePrice * brokenRepairRate
+                                cost += itemData.BasePrice * brokenRepairRate
                             Else
-                                cost += ship.BasePrice * cursedRepairRate
+                                cost += itemData.BasePrice * cursedRepairRate
                             End If
                     End Select
                 Else
                     '必要リソースと持ちリソース
                     Select Case mode
                         Case "識別"
-                            resource += ship.BasePrice
+                            resource += itemData.BasePrice
                         Case "売却"
-                            Dim bonus As Integer = GetTraitBonus(item.Serial, ship.Category, EquipmentManager.StatKind.Price)
-                            resource += GameData.Player.ComputeStatValue(ship, EquipmentManager.StatKind.Price, bonus)
+                            Dim bonus As Integer = GetTraitBonus(item.Serial, itemData.Category, EquipmentManager.StatKind.Price)
+                            resource += GameData.Player.ComputeStatValue(itemData, EquipmentManager.StatKind.Price, bonus)
                         Case "修理"
                             If item.IsBroken = True Then
-                                resource += ship.BasePrice * brokenSellRate
+                                resource += itemData.BasePrice * brokenSellRate
                             Else
-                                resource += ship.BasePrice * cursedSellRate
+                                resource += itemData.BasePrice * cursedSellRate
                             End If
                     End Select
                 End If
@@ -475,7 +475,7 @@ Public Class ItemTradeScreen
         cCMD.Active = GameData.Text.Money + resource >= cost
     End Sub
 
-    Private Sub cList_Changed(ByVal index As Integer, ByVal state As Integer) Handles cList.SelectionChanged
+    Private Sub cList_Changed(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
         Static busy As Boolean
         If busy Then
             Exit Sub
@@ -594,11 +594,11 @@ Public Class ItemTradeScreen
             Case TimeSlot.SlotCategory.KeyItem
             Case TimeSlot.SlotCategory.Weapon, TimeSlot.SlotCategory.Armor, TimeSlot.SlotCategory.Shield, TimeSlot.SlotCategory.Helmet
                 '性格
-                Dim ship As ShipRecord = GameData.Index.GetItem(item.ItemId)
+                Dim itemData As ShipRecord = GameData.Index.GetItem(item.ItemId)
                 For Each trait As CounterTrio In traits
                     With trait
                         If .ItemSerial = serial Then
-                            result = result & "[" & GetTraitName(ship.Category, .Kind) & "]"
+                            result = result & "[" & GetTraitName(itemData.Category, .Kind) & "]"
                         End If
                     End With
                 Next

@@ -302,48 +302,48 @@ Public Class MainForm
         Me.cTitle.showMessage(msg)
 
     End Sub
-    Private Sub cCityIslandVisited(ByVal code As Integer) Handles cCity.IslandVisited
-        Me.cJouney.RunVoyage(code)
+    Private Sub cCityIslandVisited(ByVal islandId As Integer) Handles cCity.IslandVisited
+        Me.cJouney.RunVoyage(islandId)
 
     End Sub
-    Private Sub cCityCaveExplored(ByVal id As Integer, ByVal ePartyList As Collection, ByVal partyRow As Row) Handles cCity.CaveExplored
+    Private Sub cCityExpeditionRequested(ByVal caveId As Integer, ByVal ePartyList As Collection, ByVal supplies As Row) Handles cCity.ExpeditionRequested
         ' Set before LoadCave so that key input reaches the cave screen as soon as it appears.
         Me.mStatus = "洞窟探索"
-        Me.cMngCave.LoadCave(ePartyList, id, partyRow)
+        Me.cMngCave.LoadCave(ePartyList, caveId, supplies)
     End Sub
     Private Sub cCityEndingReached() Handles cCity.EndingReached
         Me.cOpening.PlayStage(1)
     End Sub
-    Private Sub cCityCommandRequested(ByVal msg As String) Handles cCity.CommandRequested
-        Me.cSaveLoad.show(msg)
+    Private Sub cCityCommandRequested(ByVal command As String) Handles cCity.CommandRequested
+        Me.cSaveLoad.show(command)
     End Sub
     Private Sub cCityDialogClosed() Handles cCity.DialogClosed
         ' Book state is reset before returning to the title screen.
         GameData.Books.Reset()
         Me.cTitle.exitReadForm()
     End Sub
-    Private Sub cCityReturnRequested() Handles cCity.ReturnRequested
+    Private Sub cCityBusyStarted() Handles cCity.BusyStarted
         fDisableForm = True ' フォームを操作できないようにする
     End Sub
-    Private Sub cCityMonsterEncountered(ByVal code As Integer) Handles cCity.MonsterEncountered
+    Private Sub cCityMonsterEncountered(ByVal monsterId As Integer) Handles cCity.MonsterEncountered
         ' Mode 1 marks battles started from the port. BattleEnded passes it back so the result
         ' returns to the port controller.
-        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetShipStats(), code, 1)
+        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetShipStats(), monsterId, 1)
     End Sub
-    Private Sub cCityPirateEncountered(ByVal code As Integer) Handles cCity.PirateEncountered
-        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetShipStats(), code, 1)
+    Private Sub cCityPirateEncountered(ByVal pirateId As Integer) Handles cCity.PirateEncountered
+        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetShipStats(), pirateId, 1)
     End Sub
-    Private Sub cCitySeaDeparted() Handles cCity.SeaDeparted
+    Private Sub cCityBusyEnded() Handles cCity.BusyEnded
         fDisableForm = False ' フォームを操作できるようにする
     End Sub
 
-    Private Sub cJouneyMonsterEncountered(ByVal code As Integer) Handles cJouney.MonsterEncountered
+    Private Sub cJouneyMonsterEncountered(ByVal monsterId As Integer) Handles cJouney.MonsterEncountered
         ' Mode 2 marks battles started during a voyage, so the result returns to the voyage
         ' view.
-        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetShipStats(), code, 2)
+        Me.cNavalBattle.StartSingleBattle(GameData.CurrentVoyage.GetShipStats(), monsterId, 2)
     End Sub
-    Private Sub cJouneyPirateEncountered(ByVal code As Integer) Handles cJouney.PirateEncountered
-        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetShipStats(), code, 2)
+    Private Sub cJouneyPirateEncountered(ByVal pirateId As Integer) Handles cJouney.PirateEncountered
+        Me.cNavalBattle.StartFleetBattle(GameData.CurrentVoyage.GetShipStats(), pirateId, 2)
     End Sub
     Private Sub cJouneyVoyageCompleted() Handles cJouney.VoyageCompleted
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
@@ -393,14 +393,14 @@ Public Class MainForm
         ' The same collections are handed straight to the battle screen.
         Me.cCaveBattle.StartBattle(ePartyList, eEnemyListInRoom, [friend])
     End Sub
-    Private Sub cMngCavePartyWiped(ByVal mode As Integer) Handles cMngCave.PartyWiped
+    Private Sub cMngCavePartyWiped(ByVal caveId As Integer) Handles cMngCave.PartyWiped
         ' Cleared so that keys stop reaching the cave screen once the party leaves.
         Me.mStatus = ""
-        Me.cCity.ReturnToIsland(mode)
+        Me.cCity.ReturnFromWipedCave(caveId)
     End Sub
-    Private Sub cMngCaveCaveCleared(ByVal mode As Integer, ByVal ePartyList As Collection, ByVal eItemList As Collection) Handles cMngCave.CaveCleared
+    Private Sub cMngCaveCaveCleared(ByVal caveId As Integer, ByVal foundItems As Collection, ByVal itemTraits As Collection) Handles cMngCave.CaveCleared
         Me.mStatus = ""
-        Me.cCity.EnterIsland(mode, ePartyList, eItemList)
+        Me.cCity.ReturnFromClearedCave(caveId, foundItems, itemTraits)
     End Sub
     Private Sub cMngCaveBusyStarted() Handles cMngCave.BusyStarted
         fDisableForm = True ' フォームを操作できないようにする
@@ -414,13 +414,13 @@ Public Class MainForm
         Me.cMngCave.EnableInput()
     End Sub
 
-    Private Sub cNavalBattleBattleEnded(ByVal mode As Integer, ByVal isLeaderDie As Boolean) Handles cNavalBattle.BattleEnded
+    Private Sub cNavalBattleBattleEnded(ByVal mode As Integer, ByVal won As Boolean) Handles cNavalBattle.BattleEnded
         ' Modes other than 1 or 2 are ignored.
         Select Case mode
             Case 1
-                Me.cCity.ToggleVoyage(isLeaderDie)
+                Me.cCity.ResumeAfterCombat(won)
             Case 2
-                Me.cJouney.ResumeAfterCombat(isLeaderDie)
+                Me.cJouney.ResumeAfterCombat(won)
         End Select
 
     End Sub

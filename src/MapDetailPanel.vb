@@ -6,7 +6,7 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' カーソルがクリックされたときに発生します。
     ''' </summary>
-    Public Event Selected As ActionHandler
+    Public Event Closed As ActionHandler
 
     ''' <summary>
     ''' リスト表示用ピクチャボックス
@@ -32,35 +32,35 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' 矩形の定数群
     ''' </summary>
-    Private P_Land_Rct As Rectangle, P_Tokusan_Rct As Rectangle, P_Ship_Rct As Rectangle, P_Zing_Rct As Rectangle, P_Arm_Rct As Rectangle, P_Irai_Rct As Rectangle
+    Private islandRect As Rectangle, goodsRect As Rectangle, shipRect As Rectangle, memberRect As Rectangle, itemRect As Rectangle, requestRect As Rectangle
 
     ''' <summary>
     ''' 情報画面を作ります。背景は「出航」だけで、左側に詳細、右側の上に種類のボタン、その下にリストを置きます。
     ''' </summary>
-    Public Sub New(ByRef pForm As Form)
+    Public Sub New(ByRef owner As Form)
         Disp = New PictureBox
 
-        Dim xBitmap As New Bitmap(pForm.Width, pForm.Height)
-        Using g As Graphics = Graphics.FromImage(xBitmap)
-            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
+        Dim canvas As New Bitmap(owner.Width, owner.Height)
+        Using g As Graphics = Graphics.FromImage(canvas)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
         End Using
 
         With Disp
             .Location = New Point(0, 0)
-            .Size = New Size(pForm.Width, pForm.Height)
-            .Image = xBitmap
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = canvas
             .Enabled = False
             .Visible = True
         End With
-        pForm.Controls.Add(Disp)
+        owner.Controls.Add(Disp)
 
         ' 詳細の描画領域（画面の座標）。島はその下 (100, 470) にミニマップも描く
-        P_Land_Rct = New Rectangle(10, 2, 300, 466)
-        P_Zing_Rct = New Rectangle(10, 10, 300, 370)
-        P_Ship_Rct = New Rectangle(10, 10, 300, 300)
-        P_Tokusan_Rct = New Rectangle(10, 10, 300, 50)
-        P_Arm_Rct = New Rectangle(10, 10, 300, 240)
-        P_Irai_Rct = New Rectangle(10, 10, 300, 200)
+        islandRect = New Rectangle(10, 2, 300, 466)
+        memberRect = New Rectangle(10, 10, 300, 370)
+        shipRect = New Rectangle(10, 10, 300, 300)
+        goodsRect = New Rectangle(10, 10, 300, 50)
+        itemRect = New Rectangle(10, 10, 300, 240)
+        requestRect = New Rectangle(10, 10, 300, 200)
 
         '港に戻る
         cPort = New ActionButton(New Point(965, 602), New Size(150, 25))
@@ -123,18 +123,18 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' カーソルをクリックしたときの反応
     ''' </summary>
-    Private Sub ListClick() Handles cPort.Clicked
+    Private Sub cPort_Clicked() Handles cPort.Clicked
         ' Disabled before raising the event, so list changes are ignored until ClearSelection
         ' enables the display again.
         Disp.Enabled = False
-        RaiseEvent Selected()   '----クリアシーンへ
+        RaiseEvent Closed()   '----クリアシーンへ
     End Sub
 
     ''' <summary>
     ''' リストを更新し、表示します。
     ''' </summary>
-    ''' <param name="TypeName">リスト内容を指定します「 島・仲間・船・特産品・依頼・アイテム 」</param>
-    Private Sub ListChange(ByVal TypeName As String)
+    ''' <param name="listName">リスト内容を指定します「 島・仲間・船・特産品・依頼・アイテム 」</param>
+    Private Sub ListChange(ByVal listName As String)
         If Disp.Visible Then
             ' A disabled display means a rebuild or a click is in progress, so the request is
             ' ignored. Nothing changes while the display is hidden.
@@ -144,26 +144,26 @@ Public Class MapDetailPanel
             ' cannot start in between.
             Disp.Enabled = False
 
-            Dim ListTitle As String = TypeName & "リスト"
+            Dim tableName As String = listName & "リスト"
             ' Set before the list is built, because the detail drawing picks its area and
             ' layout from this name. An unknown name gives an empty list, and the detail
             ' drawing then draws nothing.
-            StrList = TypeName
+            StrList = listName
 
-            Dim dList As ArrayList
-            Select Case TypeName
-                Case "島" : dList = GameData.Master.GetIslandListRows()
-                Case "船" : dList = GameData.CurrentVoyage.BuildShipTypeRows()
-                Case "仲間" : dList = GameData.Progress.BuildPartyRows()
-                Case "アイテム" : dList = GameData.Player.BuildItemRows()
-                Case "依頼" : dList = GameData.Text.BuildReport()
-                Case "特産品" : dList = GameData.Master.GetSpecialtyListRows()
-                Case Else : dList = New ArrayList
+            Dim rows As ArrayList
+            Select Case listName
+                Case "島" : rows = GameData.Master.GetIslandListRows()
+                Case "船" : rows = GameData.CurrentVoyage.BuildShipTypeRows()
+                Case "仲間" : rows = GameData.Progress.BuildPartyRows()
+                Case "アイテム" : rows = GameData.Player.BuildItemRows()
+                Case "依頼" : rows = GameData.Text.BuildReport()
+                Case "特産品" : rows = GameData.Master.GetSpecialtyListRows()
+                Case Else : rows = New ArrayList
             End Select
 
             ' An empty result hides the list instead of writing it with no rows.
-            If dList.Count > 0 Then
-                cList.SetItems(GameData.Table.GetColumns(ListTitle), dList)
+            If rows.Count > 0 Then
+                cList.SetItems(GameData.Table.GetColumns(tableName), rows)
                 cList.Visible = True
             Else
                 cList.Visible = False
@@ -176,181 +176,181 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' 要素選択時のリストの更新
     ''' </summary>
-    Private Sub ListChange(ByVal id As Integer, ByVal OptInt As Integer) Handles cList.ItemPointed
+    Private Sub ListChange(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
         ' The event gives a row index. The record idCounter is read from that row's "idCounter" column, and
         ' CInt throws if the value is not numeric.
-        Dim mID As Integer = CInt(cList.GetValue(id, "ID"))
-        LisMakeDraw(mID)
+        Dim recordId As Integer = CInt(cList.GetValue(index, "ID"))
+        DrawDetails(recordId)
     End Sub
 
     ''' <summary>
     ''' 選択項目の詳細を描画します。
     ''' </summary>
-    Private Sub LisMakeDraw(ByVal mID As Integer)
+    Private Sub DrawDetails(ByVal recordId As Integer)
         ' Draws straight into the display image, so Disp.Image must already be set. Refresh at
         ' the end shows the result.
         Using g As Graphics = Graphics.FromImage(Disp.Image)
-            Dim DrawFlag As Boolean = False
-            Dim DrawPos As New Point(100, 470)
-            Dim DrawBackRct As Rectangle
+            Dim hasArea As Boolean = False
+            Dim miniMapPos As New Point(100, 470)
+            Dim detailRect As Rectangle
             Select Case StrList
-                Case "島" : DrawFlag = True : DrawBackRct = P_Land_Rct
-                Case "仲間" : DrawFlag = True : DrawBackRct = P_Zing_Rct
-                Case "船" : DrawFlag = True : DrawBackRct = P_Ship_Rct
-                Case "特産品" : DrawFlag = True : DrawBackRct = P_Tokusan_Rct
-                Case "アイテム" : DrawFlag = True : DrawBackRct = P_Arm_Rct
-                Case "依頼" : DrawFlag = True : DrawBackRct = P_Irai_Rct
+                Case "島" : hasArea = True : detailRect = islandRect
+                Case "仲間" : hasArea = True : detailRect = memberRect
+                Case "船" : hasArea = True : detailRect = shipRect
+                Case "特産品" : hasArea = True : detailRect = goodsRect
+                Case "アイテム" : hasArea = True : detailRect = itemRect
+                Case "依頼" : hasArea = True : detailRect = requestRect
             End Select
 
-            If DrawFlag = True Then
+            If hasArea = True Then
                 ' Copies the same area from the "出航" image onto itself, which wipes the
                 ' previous details before new ones are drawn.
-                g.DrawImage(GameData.Images.GetImage("出航"), DrawBackRct.Left, DrawBackRct.Top, DrawBackRct, GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage("出航"), detailRect.Left, detailRect.Top, detailRect, GraphicsUnit.Pixel)
 
                 ' Islands also use the mini-map area, so that area is wiped too.
-                If StrList = "島" Then g.DrawImage(GameData.Images.GetImage("出航"), DrawPos.X, DrawPos.Y, New Rectangle(DrawPos.X, DrawPos.Y, 250, 150), GraphicsUnit.Pixel)
+                If StrList = "島" Then g.DrawImage(GameData.Images.GetImage("出航"), miniMapPos.X, miniMapPos.Y, New Rectangle(miniMapPos.X, miniMapPos.Y, 250, 150), GraphicsUnit.Pixel)
 
                 ' An idCounter of 0, sent when an item is selected, only clears the area.
-                If mID > 0 Then
+                If recordId > 0 Then
                     Dim mFont As New Font("MS UI Gothic", 14)
-                    Calc.FillShade(g, DrawBackRct.Location, DrawBackRct.Size, Color.Black, 50)
+                    Calc.FillShade(g, detailRect.Location, detailRect.Size, Color.Black, 50)
                     Select Case StrList
                         Case "島"
-                            Dim PBInfo As Row = GameData.Master.BuildIslandDetailRow(mID)
-                            Dim MriInfo As ExtendedRecord = GameData.Index.GetIsland(mID)
-                            Dim ArrowStr As String = "矢印"
-                            Dim DrawArrowPos As Point
+                            Dim islandInfo As Row = GameData.Master.BuildIslandDetailRow(recordId)
+                            Dim island As ExtendedRecord = GameData.Index.GetIsland(recordId)
+                            Dim arrowImage As String = "矢印"
+                            Dim arrowPos As Point
 
                             ' The map position is divided by 20 to fit the 250x150 mini-map,
                             ' so 2500 and 1500 are its centre lines. The arrow image is picked
                             ' by quadrant, and on the right or lower side it is shifted back
                             ' by its 25 px size. Example: MapX = 3000, MapY = 400 gives
                             ' the upper-right arrow at (125, 20).
-                            If MriInfo.MapX <= 2500 AndAlso MriInfo.MapY <= 1500 Then
-                                ArrowStr &= "左上" : DrawArrowPos = New Point(MriInfo.MapX \ 20, MriInfo.MapY \ 20)
-                            ElseIf MriInfo.MapX > 2500 AndAlso MriInfo.MapY <= 1500 Then
-                                ArrowStr &= "右上" : DrawArrowPos = New Point(MriInfo.MapX \ 20 - 25, MriInfo.MapY \ 20)
-                            ElseIf MriInfo.MapX <= 2500 AndAlso MriInfo.MapY > 1500 Then
-                                ArrowStr &= "左下" : DrawArrowPos = New Point(MriInfo.MapX \ 20, MriInfo.MapY \ 20 - 25)
+                            If island.MapX <= 2500 AndAlso island.MapY <= 1500 Then
+                                arrowImage &= "左上" : arrowPos = New Point(island.MapX \ 20, island.MapY \ 20)
+                            ElseIf island.MapX > 2500 AndAlso island.MapY <= 1500 Then
+                                arrowImage &= "右上" : arrowPos = New Point(island.MapX \ 20 - 25, island.MapY \ 20)
+                            ElseIf island.MapX <= 2500 AndAlso island.MapY > 1500 Then
+                                arrowImage &= "左下" : arrowPos = New Point(island.MapX \ 20, island.MapY \ 20 - 25)
                             Else
-                                ArrowStr &= "右下" : DrawArrowPos = New Point(MriInfo.MapX \ 20 - 25, MriInfo.MapY \ 20 - 25)
+                                arrowImage &= "右下" : arrowPos = New Point(island.MapX \ 20 - 25, island.MapY \ 20 - 25)
                             End If
-                            g.DrawImage(GameData.Images.GetImage("ミニマップ"), DrawPos.X, DrawPos.Y, New Rectangle(0, 0, 250, 150), GraphicsUnit.Pixel)
-                            g.DrawImage(GameData.Images.GetImage(ArrowStr), DrawPos.X + DrawArrowPos.X, DrawPos.Y + DrawArrowPos.Y, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage("ミニマップ"), miniMapPos.X, miniMapPos.Y, New Rectangle(0, 0, 250, 150), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage(arrowImage), miniMapPos.X + arrowPos.X, miniMapPos.Y + arrowPos.Y, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
 
                             ' Production data comes in triples: image name at i, output at i +
                             ' 1, stock at i + 2. i = 0, 3, 6, 9 and 12 gives five rows, each
                             ' 49 px high (48 px icon plus a 1 px gap). An empty name skips its
                             ' row but keeps the row's place.
                             For i = 0 To 12 Step 3
-                                If PBInfo.Cell(i) <> "" Then
-                                    g.DrawImage(GameData.Images.GetImage(PBInfo.Cell(i)), DrawBackRct.Left + 1, DrawBackRct.Top + 1 + 49 * (i \ 3), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                                If islandInfo.Cell(i) <> "" Then
+                                    g.DrawImage(GameData.Images.GetImage(islandInfo.Cell(i)), detailRect.Left + 1, detailRect.Top + 1 + 49 * (i \ 3), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
 
-                                    Calc.DrawText(g, "生産量 = " & PBInfo.Cell(i + 1), mFont, New RectangleF(DrawBackRct.Left + 50, DrawBackRct.Top + 1 + 49 * (i \ 3), DrawBackRct.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                                    Calc.DrawText(g, "倉庫数 = " & PBInfo.Cell(i + 2), mFont, New RectangleF(DrawBackRct.Left + 50, DrawBackRct.Top + 25 + 49 * (i \ 3), DrawBackRct.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                    Calc.DrawText(g, "生産量 = " & islandInfo.Cell(i + 1), mFont, New RectangleF(detailRect.Left + 50, detailRect.Top + 1 + 49 * (i \ 3), detailRect.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                    Calc.DrawText(g, "倉庫数 = " & islandInfo.Cell(i + 2), mFont, New RectangleF(detailRect.Left + 50, detailRect.Top + 25 + 49 * (i \ 3), detailRect.Width - 50, 24), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                 End If
                             Next
 
                             ' Pos grows by 48, 72 and 96 to 48, 120 and 216. Each image is
                             ' bottom-aligned to Top + 250 + Pos whatever its height, and its
                             ' label sits in the 20 px band just above that line.
-                            Dim HaffHeight() As Integer = {48, 72, 96}
-                            Dim jSize As Size, Pos As Integer = 0
+                            Dim shipSteps() As Integer = {48, 72, 96}
+                            Dim imageSize As Size, shipOffset As Integer = 0
                             For i = 15 To 17
-                                jSize = GameData.Images.GetImageSize(PBInfo.Cell(i) & "東")
-                                Pos += HaffHeight(i - 15)
-                                g.DrawImage(GameData.Images.GetImage(PBInfo.Cell(i) & "東"), DrawBackRct.Left + 1, DrawBackRct.Top + 250 + Pos - jSize.Height, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
-                                Calc.DrawText(g, PBInfo.Cell(i), mFont, New RectangleF(DrawBackRct.Left + jSize.Width + 2, DrawBackRct.Top + 250 + Pos - 20, DrawBackRct.Width - jSize.Width - 2, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                imageSize = GameData.Images.GetImageSize(islandInfo.Cell(i) & "東")
+                                shipOffset += shipSteps(i - 15)
+                                g.DrawImage(GameData.Images.GetImage(islandInfo.Cell(i) & "東"), detailRect.Left + 1, detailRect.Top + 250 + shipOffset - imageSize.Height, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
+                                Calc.DrawText(g, islandInfo.Cell(i), mFont, New RectangleF(detailRect.Left + imageSize.Width + 2, detailRect.Top + 250 + shipOffset - 20, detailRect.Width - imageSize.Width - 2, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             Next i
                         Case "仲間"
-                            Dim PiInfo As StatBlock = GameData.Progress.GetSailor(mID)
-                            Dim hInfo As StatBlock3 = GameData.Index.GetJob(PiInfo.RaceId)
-                            Dim gStr As String = "", jSize As Size
+                            Dim member As StatBlock = GameData.Progress.GetSailor(recordId)
+                            Dim job As StatBlock3 = GameData.Index.GetJob(member.RaceId)
+                            Dim portraitName As String = "", imageSize As Size
 
                             ' idCounter 100 uses the player portrait. Other IDs use the note of their
                             ' job header.
-                            If mID = 100 Then gStr = "プレイヤー" Else gStr = hInfo.ImageKey
-                            jSize = GameData.Images.GetImageSize("縮小" & gStr)
+                            If recordId = 100 Then portraitName = "プレイヤー" Else portraitName = job.ImageKey
+                            imageSize = GameData.Images.GetImageSize("縮小" & portraitName)
                             ' The portrait is bottom-aligned within the first 49 px.
-                            g.DrawImage(GameData.Images.GetImage("縮小" & gStr), DrawBackRct.Left, DrawBackRct.Top + (49 - jSize.Height), New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage("縮小" & portraitName), detailRect.Left, detailRect.Top + (49 - imageSize.Height), New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
 
                             ' Slots 0 to 2 get the job and skill names below. Perks fill slot
                             ' 3 upward, and the array has room for eight of them.
-                            Dim StrData(10) As String, m As StatBlock = GameData.Progress.GetSailor(mID)
+                            Dim lines(10) As String, sailor As StatBlock = GameData.Progress.GetSailor(recordId)
 
-                            StrData(0) = GameData.Progress.GetTraitName(CType(m.DietTrait, PartyRoster.Trait))
-                            StrData(1) = GameData.Progress.GetTraitName(CType(m.CombatTrait, PartyRoster.Trait))
-                            StrData(2) = GameData.Progress.GetTraitName(CType(m.RoleTrait, PartyRoster.Trait))
+                            lines(0) = GameData.Progress.GetTraitName(CType(sailor.DietTrait, PartyRoster.Trait))
+                            lines(1) = GameData.Progress.GetTraitName(CType(sailor.CombatTrait, PartyRoster.Trait))
+                            lines(2) = GameData.Progress.GetTraitName(CType(sailor.RoleTrait, PartyRoster.Trait))
 
-                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.DietTrait, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 0, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.CombatTrait, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 20, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(m.RoleTrait, PartyRoster.Trait)), mFont, New RectangleF(DrawBackRct.Left + 100, DrawBackRct.Top + 40, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(sailor.DietTrait, PartyRoster.Trait)), mFont, New RectangleF(detailRect.Left + 100, detailRect.Top + 0, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(sailor.CombatTrait, PartyRoster.Trait)), mFont, New RectangleF(detailRect.Left + 100, detailRect.Top + 20, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Calc.DrawText(g, GameData.Progress.GetTraitName(CType(sailor.RoleTrait, PartyRoster.Trait)), mFont, New RectangleF(detailRect.Left + 100, detailRect.Top + 40, 95, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
-                            Dim mEItem(3) As String
-                            Dim ItemTitle() As String = {"武器", " 鎧 ", " 兜 ", " 盾 "}
-                            Dim ArmorID As Integer
+                            Dim equipmentNames(3) As String
+                            Dim slotTitles() As String = {"武器", " 鎧 ", " 兜 ", " 盾 "}
+                            Dim equipType As Integer
                             For i = 0 To 3
-                                ArmorID = GameData.Progress.GetEquipableCategory(mID, CType(i, PartyRoster.ResourceKind))
+                                equipType = GameData.Progress.GetEquipableCategory(recordId, CType(i, PartyRoster.ResourceKind))
                                 ' A non-positive idCounter marks a slot that cannot be equipped. If
                                 ' the slot is allowed but nothing is equipped, the entry stays
                                 ' Nothing and only the title is drawn.
-                                If 0 < ArmorID Then
-                                    Dim aInfo As IdLabelPair = GameData.Index.GetEquipmentCategory(ArmorID)
-                                    Dim StateStr As String = "", rAtk As Integer, rDef As Integer, rAgl As Integer
-                                    Dim pwID As Integer = GameData.Player.FindEquippedEntryId(mID, CType(i, PartyRoster.ResourceKind))
-                                    If 0 < pwID Then
-                                        GameData.Player.ReadEntryStats(pwID, StateStr, rAtk, rDef, rAgl)
-                                        mEItem(i) = StateStr
+                                If 0 < equipType Then
+                                    Dim equipTypeRecord As IdLabelPair = GameData.Index.GetEquipmentCategory(equipType)
+                                    Dim itemName As String = "", power As Integer, weight As Integer, hit As Integer
+                                    Dim entryId As Integer = GameData.Player.FindEquippedEntryId(recordId, CType(i, PartyRoster.ResourceKind))
+                                    If 0 < entryId Then
+                                        GameData.Player.ReadEntryStats(entryId, itemName, power, weight, hit)
+                                        equipmentNames(i) = itemName
                                     End If
                                 Else
-                                    mEItem(i) = "装備不可"
+                                    equipmentNames(i) = "装備不可"
                                 End If
                             Next i
                             For i = 0 To 3
-                                Calc.DrawText(g, ItemTitle(i) & " : " & mEItem(i), mFont, New RectangleF(DrawBackRct.Left + 1, DrawBackRct.Top + 65 + i * 20, DrawBackRct.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                                Calc.DrawText(g, slotTitles(i) & " : " & equipmentNames(i), mFont, New RectangleF(detailRect.Left + 1, detailRect.Top + 65 + i * 20, detailRect.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             Next i
 
-                            StrData(0) = "職種 : " & hInfo.Name
-                            GameData.Progress.GetSkillNames(mID, StrData(1), StrData(2))
-                            Dim ItemList As ArrayList = GameData.Progress.GetPerkRows(mID), ic As Integer = 0
-                            If ItemList.Count > 0 Then
-                                For Each ai As Row In ItemList
-                                    StrData(3 + ic) = ai.Cell(0)
-                                    ic += 1
-                                Next ai
+                            lines(0) = "職種 : " & job.Name
+                            GameData.Progress.GetSkillNames(recordId, lines(1), lines(2))
+                            Dim perkRows As ArrayList = GameData.Progress.GetPerkRows(recordId), perkIndex As Integer = 0
+                            If perkRows.Count > 0 Then
+                                For Each perkRow As Row In perkRows
+                                    lines(3 + perkIndex) = perkRow.Cell(0)
+                                    perkIndex += 1
+                                Next perkRow
                             End If
 
                             ' Empty entries are skipped but keep their 20 px row, so the lines
                             ' stay at fixed places.
-                            For i = 0 To StrData.Length - 1
-                                If StrData(i) <> "" Then
-                                    Calc.DrawText(g, StrData(i), mFont, New RectangleF(DrawBackRct.Left + 1, DrawBackRct.Top + 145 + i * 20, DrawBackRct.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            For i = 0 To lines.Length - 1
+                                If lines(i) <> "" Then
+                                    Calc.DrawText(g, lines(i), mFont, New RectangleF(detailRect.Left + 1, detailRect.Top + 145 + i * 20, detailRect.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                                 End If
                             Next
                         Case "船"
-                            Dim ustr As String = GameData.CurrentVoyage.GetShipTypeName(mID) & "東"
-                            Dim jSize As Size = GameData.Images.GetImageSize(ustr)
+                            Dim shipImage As String = GameData.CurrentVoyage.GetShipTypeName(recordId) & "東"
+                            Dim imageSize As Size = GameData.Images.GetImageSize(shipImage)
                             ' The ship image is centred in the area by its own size.
-                            g.DrawImage(GameData.Images.GetImage(ustr), DrawBackRct.Left + (DrawBackRct.Width - jSize.Width) \ 2, DrawBackRct.Top + (DrawBackRct.Height - jSize.Height) \ 2, New Rectangle(0, 0, jSize.Width, jSize.Height), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage(shipImage), detailRect.Left + (detailRect.Width - imageSize.Width) \ 2, detailRect.Top + (detailRect.Height - imageSize.Height) \ 2, New Rectangle(0, 0, imageSize.Width, imageSize.Height), GraphicsUnit.Pixel)
                         Case "特産品"
-                            g.DrawImage(GameData.Images.GetImage(GameData.Master.GetGoodName(mID)), DrawBackRct.Left + 1, DrawBackRct.Top + 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            g.DrawImage(GameData.Images.GetImage(GameData.Master.GetGoodName(recordId)), detailRect.Left + 1, detailRect.Top + 1, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         Case "アイテム"
-                            If mID > 0 Then
-                                Dim ArmList As ArrayList = GameData.Player.BuildAffixRows(mID)
-                                If ArmList.Count > 0 Then
-                                    Dim ai As Row, cc As Integer = 0
-                                    For Each ai In ArmList
+                            If recordId > 0 Then
+                                Dim affixRows As ArrayList = GameData.Player.BuildAffixRows(recordId)
+                                If affixRows.Count > 0 Then
+                                    Dim affixRow As Row, affixIndex As Integer = 0
+                                    For Each affixRow In affixRows
                                         ' Each alchemy part takes a 40 px row: a 27x40 icon
                                         ' with its name to the right.
-                                        g.DrawImage(GameData.Images.GetImage("錬金" & ai.Cell(1)), P_Arm_Rct.Left, P_Arm_Rct.Top + cc * 40, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
-                                        Calc.DrawText(g, GameData.Player.TranslateAffix(ai.Cell(1)), mFont, New RectangleF(P_Arm_Rct.Left + 30, P_Arm_Rct.Top + 40 * cc, P_Arm_Rct.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                                        cc += 1
-                                    Next ai
+                                        g.DrawImage(GameData.Images.GetImage("錬金" & affixRow.Cell(1)), itemRect.Left, itemRect.Top + affixIndex * 40, New Rectangle(0, 0, 27, 40), GraphicsUnit.Pixel)
+                                        Calc.DrawText(g, GameData.Player.TranslateAffix(affixRow.Cell(1)), mFont, New RectangleF(itemRect.Left + 30, itemRect.Top + 40 * affixIndex, itemRect.Width - 30, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        affixIndex += 1
+                                    Next affixRow
                                 End If
                             End If
                         Case "依頼"
-                            If mID > 0 Then
-                                Calc.DrawText(g, GameData.Text.DescribeEntry(mID), mFont, New RectangleF(DrawBackRct.Left + 1, DrawBackRct.Top + 1, DrawBackRct.Width, DrawBackRct.Height), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                            If recordId > 0 Then
+                                Calc.DrawText(g, GameData.Text.DescribeEntry(recordId), mFont, New RectangleF(detailRect.Left + 1, detailRect.Top + 1, detailRect.Width, detailRect.Height), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                             End If
                     End Select
                     mFont.Dispose()
@@ -364,8 +364,8 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' 項目なにもなしのリスト描画
     ''' </summary>
-    Private Sub LisMakeDraw() Handles cList.PointerLeft
-        LisMakeDraw(0)
+    Private Sub DrawDetails() Handles cList.PointerLeft
+        DrawDetails(0)
     End Sub
 
     Public Delegate Sub ActionHandler()

@@ -72,28 +72,28 @@ Public Class OptionsScreen
     ''' Every control paints itself into Disp's one background image, so the background is drawn
     ''' first and each control after it.
     ''' </summary>
-    Public Sub New(ByRef pBase As Form)
+    Public Sub New(ByRef owner As Form)
 
         Disp = New PictureBox
 
-        Dim xBitmap As New Bitmap(pBase.Width, pBase.Height)
+        Dim canvas As New Bitmap(owner.Width, owner.Height)
 
 
-        Using g As Graphics = Graphics.FromImage(xBitmap)
+        Using g As Graphics = Graphics.FromImage(canvas)
 
-            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, xBitmap.Width, xBitmap.Height), GraphicsUnit.Pixel)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
         End Using
 
 
         With Disp
             .Location = New Point(0, 0)
-            .Size = New Size(pBase.Width, pBase.Height)
-            .Image = xBitmap
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = canvas
             .Enabled = False
             .Visible = True
         End With
 
-        pBase.Controls.Add((Disp))
+        owner.Controls.Add((Disp))
 
 
         '港に戻る
@@ -262,21 +262,21 @@ Public Class OptionsScreen
 
     '音量調節
 
-    Private Sub スクロール_Changing_BGM(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cBGM.ValueChanged
+    Private Sub スクロール_Changing_BGM(ByRef volume As Integer, ByRef cancel As Boolean) Handles cBGM.ValueChanged
         ' Saves the setting and sets the live volume together, so the change takes effect without
         ' leaving the screen.
-        lblBGM.Text = p1
+        lblBGM.Text = volume
 
-        GameData.Sound("bgm") = p1
-        GameData.Books.BgmVolume = p1
+        GameData.Sound("bgm") = volume
+        GameData.Books.BgmVolume = volume
 
 
     End Sub
-    Private Sub スクロール_Changing_SE(ByRef p1 As Integer, ByRef p2 As Boolean) Handles cSE.ValueChanged
-        lblSE.Text = p1
+    Private Sub スクロール_Changing_SE(ByRef volume As Integer, ByRef cancel As Boolean) Handles cSE.ValueChanged
+        lblSE.Text = volume
 
-        GameData.Sound("se") = p1
-        GameData.Books.SeVolume = p1
+        GameData.Sound("se") = volume
+        GameData.Books.SeVolume = volume
 
 
     End Sub

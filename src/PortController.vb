@@ -35,11 +35,11 @@ Partial Public Class PortController
     Public Event CommandRequested As CommandHandler
     Public Event ScreenEntered As ScreenHandler
 
-    Public Event ReturnRequested As ReturnHandler
-    Public Event SeaDeparted As SeaDepartedHandler
+    Public Event BusyStarted As ReturnHandler
+    Public Event BusyEnded As SeaDepartedHandler
     Public Event IslandVisited As IslandHandler
 
-    Public Event CaveExplored As CaveHandler
+    Public Event ExpeditionRequested As CaveHandler
     Public Event PirateEncountered As PirateHandler
     Public Event MonsterEncountered As MonsterHandler
     Public Event AutosaveRequested As AutosaveHandler
@@ -84,15 +84,15 @@ Partial Public Class PortController
         cAdventure.ClearSlots()
     End Sub
 
-    Public Sub ToggleVoyage(sailing As Boolean)
-        cVoyage.SetSailing(sailing)
+    Public Sub ResumeAfterCombat(won As Boolean)
+        cVoyage.ResumeAfterCombat(won)
     End Sub
 
-    Public Sub EnterIsland(caveId As Integer, members As Collection, items As Collection)
+    Public Sub ReturnFromClearedCave(caveId As Integer, foundItems As Collection, itemTraits As Collection)
         Dim cave As CaveDefinition = GameData.Index.GetCave(caveId)
-        Dim IslandIndex As Integer = GameData.Master.GetCaveDays(cave.Rank)
+        Dim caveDays As Integer = GameData.Master.GetCaveDays(cave.Rank)
         ' GameData.Text.dno runs before the check below reads GameData.Text.gky.
-        GameData.Text.AdvanceTurns(IslandIndex)
+        GameData.Text.AdvanceTurns(caveDays)
 
         ' The check passes only when gky ≤ cdl ≤ vm. For example, gky 2, cdl 3 and vm 5 pass,
         ' while vm 2 fails. A failure shows the trial end form instead of the port.
@@ -101,8 +101,8 @@ Partial Public Class PortController
 
             ' With party members, ItemTradeScreen opens, and the autosave and port return happen
             ' later in cReturnCave_Completed. With no members, both happen here.
-            If members.Count > 0 Then
-                cReturnCave.Open(caveId, members, items)
+            If foundItems.Count > 0 Then
+                cReturnCave.Open(caveId, foundItems, itemTraits)
             Else
                 If GameData.Sound("autosave2") Then
                     RaiseEvent AutosaveRequested()
@@ -120,13 +120,13 @@ Partial Public Class PortController
     End Sub
 
     ''' <summary>
-    ''' This uses the same check as EnterIsland but has no party step. Autosave, if enabled, fires
+    ''' This uses the same check as ReturnFromClearedCave but has no party step. Autosave, if enabled, fires
     ''' before the port opens, and "島" is announced after cPort.Open rather than before it.
     ''' </summary>
-    Public Sub ReturnToIsland(caveId As Integer)
+    Public Sub ReturnFromWipedCave(caveId As Integer)
         Dim cave As CaveDefinition = GameData.Index.GetCave(caveId)
-        Dim IslandIndex As Integer = GameData.Master.GetCaveDays(cave.Rank)
-        GameData.Text.AdvanceTurns(IslandIndex)
+        Dim caveDays As Integer = GameData.Master.GetCaveDays(cave.Rank)
+        GameData.Text.AdvanceTurns(caveDays)
 
         If GameData.Sound("autosave2") Then
             If GameData.Save.GetValue >= GameData.Index.GetStoredCount AndAlso GameData.Text.Turn <= GameData.Save.GetValue AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount Then
@@ -203,7 +203,7 @@ Partial Public Class PortController
         RaiseEvent CommandRequested(command)
     End Sub
 
-    Private Sub cCharge_Cancelled() Handles cCharge.Cancelled
+    Private Sub cCharge_Closed() Handles cCharge.Closed
         cPort.Open()
     End Sub
 
@@ -211,7 +211,7 @@ Partial Public Class PortController
         cPort.Open()
     End Sub
 
-    Private Sub cFormation_Confirmed() Handles cFormation.Confirmed
+    Private Sub cFormation_Closed() Handles cFormation.Closed
         cPort.Open()
     End Sub
 
@@ -219,15 +219,15 @@ Partial Public Class PortController
         cPort.Open()
     End Sub
 
-    Private Sub cPub_ActionStarted() Handles cPub.ActionStarted
+    Private Sub cPub_Closed() Handles cPub.Closed
         cPort.Open()
     End Sub
 
-    Private Sub cPurchase_Completed() Handles cPurchase.Completed
+    Private Sub cPurchase_Closed() Handles cPurchase.Closed
         cPort.Open()
     End Sub
 
-    Private Sub cShipyard_Refreshed() Handles cShipyard.Refreshed
+    Private Sub cShipyard_Closed() Handles cShipyard.Closed
         cPort.Open()
     End Sub
 
@@ -235,28 +235,28 @@ Partial Public Class PortController
         cPort.Open()
     End Sub
 
-    Private Sub cInfomation_Selected() Handles cInfomation.Selected
+    Private Sub cInfomation_Closed() Handles cInfomation.Closed
         cPort.Open()
     End Sub
 
     ''' <summary>
     ''' For the alchemy, tavern, guild, trade and formation screens, the opening event maps to
-    ''' ReturnRequested and the closing one to SeaDeparted.
+    ''' BusyStarted and the closing one to BusyEnded.
     ''' </summary>
-    Private Sub cCharge_Beginning() Handles cCharge.Beginning
-        RaiseEvent ReturnRequested()
+    Private Sub cCharge_DialogOpening() Handles cCharge.DialogOpening
+        RaiseEvent BusyStarted()
     End Sub
 
-    Private Sub cCharge_Completed() Handles cCharge.Completed
-        RaiseEvent SeaDeparted()
+    Private Sub cCharge_DialogClosed() Handles cCharge.DialogClosed
+        RaiseEvent BusyEnded()
     End Sub
 
-    Private Sub cPub_ActionConfirmed() Handles cPub.ActionConfirmed
-        RaiseEvent ReturnRequested()
+    Private Sub cPub_DialogOpening() Handles cPub.DialogOpening
+        RaiseEvent BusyStarted()
     End Sub
 
-    Private Sub cPub_ActionFinished() Handles cPub.ActionFinished
-        RaiseEvent SeaDeparted()
+    Private Sub cPub_DialogClosed() Handles cPub.DialogClosed
+        RaiseEvent BusyEnded()
     End Sub
 
     Private Sub cGuild_TradeCompleted() Handles cGuild.TradeCompleted
@@ -266,11 +266,11 @@ Partial Public Class PortController
     End Sub
 
     Private Sub cGuild_DialogOpening() Handles cGuild.DialogOpening
-        RaiseEvent ReturnRequested()
+        RaiseEvent BusyStarted()
     End Sub
 
     Private Sub cGuild_DialogClosed() Handles cGuild.DialogClosed
-        RaiseEvent SeaDeparted()
+        RaiseEvent BusyEnded()
     End Sub
 
     Private Sub cVoyage_AutoSaveRequested() Handles cVoyage.AutoSaveRequested
@@ -299,11 +299,11 @@ Partial Public Class PortController
     End Sub
 
     Private Sub cAdventure_ExpeditionRequested(members As Collection, caveId As Integer, havingItem As Row) Handles cAdventure.ExpeditionRequested
-        RaiseEvent CaveExplored(caveId, members, havingItem)
+        RaiseEvent ExpeditionRequested(caveId, members, havingItem)
     End Sub
 
     ''' <summary>
-    ''' Autosave is raised before the port reopens, the same order as EnterIsland uses when there
+    ''' Autosave is raised before the port reopens, the same order as ReturnFromClearedCave uses when there
     ''' are no members.
     ''' </summary>
     Private Sub cReturnCave_Completed() Handles cReturnCave.Completed
@@ -315,19 +315,19 @@ Partial Public Class PortController
     End Sub
 
     Private Sub cTrade_DialogOpened() Handles cTrade.DialogOpened
-        RaiseEvent ReturnRequested()
+        RaiseEvent BusyStarted()
     End Sub
 
     Private Sub cTrade_DialogClosed() Handles cTrade.DialogClosed
-        RaiseEvent SeaDeparted()
+        RaiseEvent BusyEnded()
     End Sub
 
-    Private Sub cFormation_Opening() Handles cFormation.Opening
-        RaiseEvent ReturnRequested()
+    Private Sub cFormation_DialogOpening() Handles cFormation.DialogOpening
+        RaiseEvent BusyStarted()
     End Sub
 
-    Private Sub cFormation_Closing() Handles cFormation.Closing
-        RaiseEvent SeaDeparted()
+    Private Sub cFormation_DialogClosed() Handles cFormation.DialogClosed
+        RaiseEvent BusyEnded()
     End Sub
 
     ''' <summary>

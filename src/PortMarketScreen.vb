@@ -12,15 +12,15 @@ Partial Public Class PortMarketScreen
     Private WithEvents cAllSell As ActionButton '{"全売却"}
 
     Private cAddItem(9) As ValueSlider
-    Private Kobai As Boolean = False
+    Private sellMode As Boolean = False
     Private cStockKind(9) As ActionButton   '取引所の在庫種類
     Private cStockNum(9) As ActionButton    '取引所の在庫数
     Private cStockPrice(9) As ActionButton   '取引所の在庫価格
-    Private SellItem As ArrayList
+    Private cargoRows As ArrayList
     Private bArrow(4) As Integer
-    Private bAutoSet(4) As PictureBox
-    Private bAutoBuy(4) As PictureBox
-    Private bResult As Boolean = False
+    Private buyMaxButtons(4) As PictureBox
+    Private zeroButtons(4) As PictureBox
+    Private waitingForDialog As Boolean = False
 
 
     Public Sub New(ByRef parent As Form)
@@ -59,7 +59,7 @@ Partial Public Class PortMarketScreen
             .FontSize = 14
             .SetBackground(Me.Disp.Image)
             .Caption = "購入"
-            ' The button stays disabled until cStockWrite finds a valid selection.
+            ' The button stays disabled until DrawTradeSummary finds a valid selection.
             .Active = False
         End With
         Me.Disp.Controls.Add(Me.cBuy)
@@ -143,50 +143,50 @@ Partial Public Class PortMarketScreen
             Me.Disp.Controls.Add(Me.cStockNum(i))
 
         Next i
-        Dim wBMP(4) As Bitmap
-        Dim bBMP(4) As Bitmap
+        Dim buyMaxImages(4) As Bitmap
+        Dim zeroImages(4) As Bitmap
         Dim TmpFont As New Font("MS UI Gothic", 14)
         For i As Integer = 0 To 4
-            wBMP(i) = New Bitmap(100, 48)
-            Dim XX As Integer = 52 + i * 70
-            Dim YY As Integer = 380
-            Using G As Graphics = Graphics.FromImage(wBMP(i))
-                ' The source point is (YY, XX) because 交易所 is drawn at x 320 on Disp and this box
-                ' is placed at 320 + YY. That way its backdrop lines up with the screen behind it.
-                G.DrawImage(GameData.Images.GetImage("交易所"), 0, 0, New Rectangle(YY, XX, wBMP(i).Width, wBMP(i).Height), GraphicsUnit.Pixel)
-                Calc.FillShade(G, New Point(0, 0), wBMP(i).Size, Color.Black, 50)
-                Calc.DrawText(G, "可能な限り購入", TmpFont, New RectangleF(0, 0, wBMP(i).Width, wBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                Calc.DrawFrame(G, wBMP(i).Width - 1, wBMP(i).Height - 1, 1, Color.Gold)
+            buyMaxImages(i) = New Bitmap(100, 48)
+            Dim buttonTop As Integer = 52 + i * 70
+            Dim buttonLeft As Integer = 380
+            Using G As Graphics = Graphics.FromImage(buyMaxImages(i))
+                ' The source point is (buttonLeft, buttonTop) because 交易所 is drawn at x 320 on Disp and this box
+                ' is placed at 320 + buttonLeft. That way its backdrop lines up with the screen behind it.
+                G.DrawImage(GameData.Images.GetImage("交易所"), 0, 0, New Rectangle(buttonLeft, buttonTop, buyMaxImages(i).Width, buyMaxImages(i).Height), GraphicsUnit.Pixel)
+                Calc.FillShade(G, New Point(0, 0), buyMaxImages(i).Size, Color.Black, 50)
+                Calc.DrawText(G, "可能な限り購入", TmpFont, New RectangleF(0, 0, buyMaxImages(i).Width, buyMaxImages(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Calc.DrawFrame(G, buyMaxImages(i).Width - 1, buyMaxImages(i).Height - 1, 1, Color.Gold)
             End Using
-            Me.bAutoSet(i) = New PictureBox
-            With Me.bAutoSet(i)
-                .Location = New Point(320 + YY, 0 + XX)
-                .Size = wBMP(i).Size
-                .Image = wBMP(i)
-                ' Tag holds the slot index that CopyClick and BuyZeroClick read back.
+            Me.buyMaxButtons(i) = New PictureBox
+            With Me.buyMaxButtons(i)
+                .Location = New Point(320 + buttonLeft, 0 + buttonTop)
+                .Size = buyMaxImages(i).Size
+                .Image = buyMaxImages(i)
+                ' Tag holds the slot index that BuyMaxClick and BuyZeroClick read back.
                 .Tag = i
-                AddHandler .MouseClick, AddressOf Me.CopyClick
+                AddHandler .MouseClick, AddressOf Me.BuyMaxClick
             End With
-            Me.Disp.Controls.Add(Me.bAutoSet(i))
+            Me.Disp.Controls.Add(Me.buyMaxButtons(i))
 
-            bBMP(i) = New Bitmap(80, 48)
-            XX = 52 + i * 70
-            YY = 400 + wBMP(i).Width
-            Using G As Graphics = Graphics.FromImage(bBMP(i))
-                G.DrawImage(GameData.Images.GetImage("交易所"), 0, 0, New Rectangle(YY, XX, bBMP(i).Width, bBMP(i).Height), GraphicsUnit.Pixel)
-                Calc.FillShade(G, New Point(0, 0), bBMP(i).Size, Color.Black, 50)
-                Calc.DrawText(G, "０にする", TmpFont, New RectangleF(0, 0, wBMP(i).Width, bBMP(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                Calc.DrawFrame(G, bBMP(i).Width - 1, bBMP(i).Height - 1, 1, Color.Gold)
+            zeroImages(i) = New Bitmap(80, 48)
+            buttonTop = 52 + i * 70
+            buttonLeft = 400 + buyMaxImages(i).Width
+            Using G As Graphics = Graphics.FromImage(zeroImages(i))
+                G.DrawImage(GameData.Images.GetImage("交易所"), 0, 0, New Rectangle(buttonLeft, buttonTop, zeroImages(i).Width, zeroImages(i).Height), GraphicsUnit.Pixel)
+                Calc.FillShade(G, New Point(0, 0), zeroImages(i).Size, Color.Black, 50)
+                Calc.DrawText(G, "０にする", TmpFont, New RectangleF(0, 0, buyMaxImages(i).Width, zeroImages(i).Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                Calc.DrawFrame(G, zeroImages(i).Width - 1, zeroImages(i).Height - 1, 1, Color.Gold)
             End Using
-            Me.bAutoBuy(i) = New PictureBox
-            With Me.bAutoBuy(i)
-                .Location = New Point(320 + YY, 0 + XX)
-                .Size = bBMP(i).Size
-                .Image = bBMP(i)
+            Me.zeroButtons(i) = New PictureBox
+            With Me.zeroButtons(i)
+                .Location = New Point(320 + buttonLeft, 0 + buttonTop)
+                .Size = zeroImages(i).Size
+                .Image = zeroImages(i)
                 .Tag = i
                 AddHandler .MouseClick, AddressOf Me.BuyZeroClick
             End With
-            Me.Disp.Controls.Add(Me.bAutoBuy(i))
+            Me.Disp.Controls.Add(Me.zeroButtons(i))
         Next i
 
         ' The font is needed only while the button images are drawn.
@@ -195,25 +195,25 @@ Partial Public Class PortMarketScreen
     End Sub
 
     Private Sub cPort_Click() Handles cPort.Clicked
-        Me.Kobai = False
+        Me.sellMode = False
         ' Disabling Disp stops input until the next Show.
         Me.Disp.Enabled = False
         RaiseEvent CloseRequested()
     End Sub
 
-    Private Sub Scrolled(ByVal Pos As Integer, ByVal Val As Integer)
+    Private Sub Scrolled(ByVal slot As Integer, ByVal amount As Integer)
         ' Hidden sliders belong to unused slots and are not redrawn.
-        If Me.cAddItem(Pos).Visible = True Then
-            Me.cStockNum(Pos).Caption = Val & "/" & Me.cAddItem(Pos).Maximum
-            Me.cStockWrite()
+        If Me.cAddItem(slot).Visible = True Then
+            Me.cStockNum(slot).Caption = amount & "/" & Me.cAddItem(slot).Maximum
+            Me.DrawTradeSummary()
         End If
     End Sub
     ''' <summary>
     ''' Show always reopens in buy mode.
     ''' </summary>
     Public Sub Show()
-        Me.Kobai = False
-        Me.cShow()
+        Me.sellMode = False
+        Me.LoadGoods()
         Me.cChange.Caption = "特産品を売却する"
         Me.cBuy.Caption = "購入"
         GameData.DrawVoyageReport(Me.Disp)
@@ -223,80 +223,80 @@ Partial Public Class PortMarketScreen
         End With
     End Sub
     ''' <summary>表示更新する(売却 or 購入)</summary>
-    Private Sub cShow()
-        Dim XX As Integer = 0
-        Dim ItemList As ArrayList
-        ' SellItem always holds the current cargo in both modes, because cStockWrite and CopyClick
+    Private Sub LoadGoods()
+        Dim slot As Integer = 0
+        Dim goods As ArrayList
+        ' cargoRows always holds the current cargo in both modes, because DrawTradeSummary and BuyMaxClick
         ' count cargo kinds and amounts from it.
-        Me.SellItem = GameData.CurrentVoyage.GetCargoRows(True)
+        Me.cargoRows = GameData.CurrentVoyage.GetCargoRows(True)
         ' Kobai True means sell mode, where the sliders list cargo from dsn(False). Otherwise they
         ' list the town's goods, and bArrow keeps each slot's item id for buying.
-        If Me.Kobai Then
-            ItemList = GameData.CurrentVoyage.GetCargoRows(False)
+        If Me.sellMode Then
+            goods = GameData.CurrentVoyage.GetCargoRows(False)
             Me.cAllSell.Visible = True
         Else
-            ItemList = GameData.Master.GetIslandGoodRows(GameData.Text.CurrentIsland)
+            goods = GameData.Master.GetIslandGoodRows(GameData.Text.CurrentIsland)
             Me.cAllSell.Visible = False
         End If
         For i As Integer = 0 To 4
-            Me.bAutoBuy(i).Visible = False
-            Me.bAutoSet(i).Visible = False
+            Me.zeroButtons(i).Visible = False
+            Me.buyMaxButtons(i).Visible = False
         Next
         Using G As Graphics = Graphics.FromImage(Me.Disp.Image)
-            If ItemList.Count > 0 Then
-                For Each mData As Row In ItemList
-                    G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70, New Rectangle(22 + (XX \ 5) * 378, 52 + (XX Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
-                    Dim Path As String
-                    If ItemList.Count > XX Then
-                        Me.cAddItem(XX).Visible = True
-                        Path = GameData.Master.GetGoodName(mData.Cell(0))
-                        Calc.FillShade(G, New Point(342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70), New Size(48, 48), Color.Black, 50)
+            If goods.Count > 0 Then
+                For Each mData As Row In goods
+                    G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (slot \ 5) * 380, 52 + (slot Mod 5) * 70, New Rectangle(22 + (slot \ 5) * 378, 52 + (slot Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
+                    Dim goodName As String
+                    If goods.Count > slot Then
+                        Me.cAddItem(slot).Visible = True
+                        goodName = GameData.Master.GetGoodName(mData.Cell(0))
+                        Calc.FillShade(G, New Point(342 + (slot \ 5) * 380, 52 + (slot Mod 5) * 70), New Size(48, 48), Color.Black, 50)
                         ' The price is set first: setting the slider raises Scrolled, which reads it.
-                        Me.cStockPrice(XX).Caption = mData.Cell(2)
-                        With Me.cAddItem(XX)
+                        Me.cStockPrice(slot).Caption = mData.Cell(2)
+                        With Me.cAddItem(slot)
                             ' Every refresh resets each slider to zero, which is how a finished
                             ' purchase clears its amounts.
                             .Value = 0
                             ' wa(1) is the slider maximum. wa(2) is the shown unit price, which
-                            ' cStockWrite multiplies by the slider value.
+                            ' DrawTradeSummary multiplies by the slider value.
                             .Maximum = mData.Cell(1)
-                            G.DrawImage(GameData.Images.GetImage(Path), 342 + (XX \ 5) * 380, 52 + (XX Mod 5) * 70, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                            G.DrawImage(GameData.Images.GetImage(goodName), 342 + (slot \ 5) * 380, 52 + (slot Mod 5) * 70, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         End With
-                        Me.cStockKind(XX).Visible = True
-                        Me.cStockKind(XX).Caption = Path
-                        Me.cStockNum(XX).Visible = True
-                        Me.cStockPrice(XX).Visible = True
-                        Me.cStockNum(XX).Caption = 0 & "/" & mData.Cell(1)
+                        Me.cStockKind(slot).Visible = True
+                        Me.cStockKind(slot).Caption = goodName
+                        Me.cStockNum(slot).Visible = True
+                        Me.cStockPrice(slot).Visible = True
+                        Me.cStockNum(slot).Caption = 0 & "/" & mData.Cell(1)
 
-                        If Me.Kobai = False Then
+                        If Me.sellMode = False Then
                             ' bArrow has five entries and only slots 0 to 4 have auto buttons, so
                             ' buy mode relies on the town offering at most five goods. Sell mode
                             ' can fill all ten sliders.
-                            Me.bArrow(XX) = mData.Cell(0)
+                            Me.bArrow(slot) = mData.Cell(0)
                         End If
 
 
                     Else
-                        Me.cAddItem(XX).Visible = False
-                        Me.cStockKind(XX).Visible = False
-                        Me.cStockPrice(XX).Visible = False
-                        Me.cStockNum(XX).Visible = False
-                        If Me.Kobai = False Then Me.bArrow(XX) = 0
+                        Me.cAddItem(slot).Visible = False
+                        Me.cStockKind(slot).Visible = False
+                        Me.cStockPrice(slot).Visible = False
+                        Me.cStockNum(slot).Visible = False
+                        If Me.sellMode = False Then Me.bArrow(slot) = 0
                     End If
 
-                    If Me.Kobai = False Then
-                        Me.bAutoBuy(XX).Visible = True
-                        Me.bAutoSet(XX).Visible = True
+                    If Me.sellMode = False Then
+                        Me.zeroButtons(slot).Visible = True
+                        Me.buyMaxButtons(slot).Visible = True
                     End If
-                    XX += 1
+                    slot += 1
                 Next
-                If XX < 10 Then
-                    For YY As Integer = XX To 9
-                        G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (YY \ 5) * 380, 52 + (YY Mod 5) * 70, New Rectangle(22 + (YY \ 5) * 378, 52 + (YY Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
-                        Me.cAddItem(YY).Visible = False
-                        Me.cStockKind(YY).Visible = False
-                        Me.cStockPrice(YY).Visible = False
-                        Me.cStockNum(YY).Visible = False
+                If slot < 10 Then
+                    For emptySlot As Integer = slot To 9
+                        G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (emptySlot \ 5) * 380, 52 + (emptySlot Mod 5) * 70, New Rectangle(22 + (emptySlot \ 5) * 378, 52 + (emptySlot Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
+                        Me.cAddItem(emptySlot).Visible = False
+                        Me.cStockKind(emptySlot).Visible = False
+                        Me.cStockPrice(emptySlot).Visible = False
+                        Me.cStockNum(emptySlot).Visible = False
                     Next
                 End If
             Else
@@ -313,19 +313,19 @@ Partial Public Class PortMarketScreen
             End If
         End Using
         Me.Disp.Refresh()
-        Me.cStockWrite()
+        Me.DrawTradeSummary()
     End Sub
     Private Sub cChange_Click() Handles cChange.Clicked
         If Me.cChange.Caption = "特産品を売却する" Then
             Me.cChange.Caption = "特産品を購入する"
             Me.cBuy.Caption = "売却"
-            Me.Kobai = True
-            Me.cShow()
+            Me.sellMode = True
+            Me.LoadGoods()
         Else
             Me.cChange.Caption = "特産品を売却する"
             Me.cBuy.Caption = "購入"
-            Me.Kobai = False
-            Me.cShow()
+            Me.sellMode = False
+            Me.LoadGoods()
         End If
     End Sub
 
@@ -333,7 +333,7 @@ Partial Public Class PortMarketScreen
     ''' 全売却: every listed good at its full amount, sold as 売却 sells it.
     ''' </summary>
     Private Sub cAllSell_Click() Handles cAllSell.Clicked
-        If Me.Kobai = False Then Exit Sub
+        If Me.sellMode = False Then Exit Sub
         For i As Integer = 0 To 9
             If Me.cAddItem(i).Visible Then Me.cAddItem(i).Value = Me.cAddItem(i).Maximum
         Next
@@ -341,81 +341,81 @@ Partial Public Class PortMarketScreen
     End Sub
 
     Private Sub cBuy_Click() Handles cBuy.Clicked
-        Dim MonChange As Integer
-        Dim SelList(5) As Integer
-        If Me.Kobai = False Then
+        Dim moneyChange As Integer
+        Dim groupAmounts(5) As Integer
+        If Me.sellMode = False Then
 
             '購入 ********************************************************************************
             For i As Integer = 0 To 4
                 ' Only the five buy slots are read, and bArrow maps each one to its item id.
                 If Me.cAddItem(i).Visible Then
                     If cAddItem(i).Value > 0 Then
-                        Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(i))
-                        MonChange += (CItem.BasePrice * Me.cAddItem(i).Value)
+                        Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(i))
+                        moneyChange += (good.BasePrice * Me.cAddItem(i).Value)
 
                         GameData.CurrentVoyage.AddCargo(Me.bArrow(i), Me.cAddItem(i).Value)
                         GameData.Master.RemoveStock(Me.bArrow(i), Me.cAddItem(i).Value)
 
-                        ' CItem.Attack picks the stat group and must lie in 0 to 5, the bounds of
-                        ' SelList.
-                        SelList(CItem.Category) += Me.cAddItem(i).Value
+                        ' good.Attack picks the stat group and must lie in 0 to 5, the bounds of
+                        ' groupAmounts.
+                        groupAmounts(good.Category) += Me.cAddItem(i).Value
                     End If
                 End If
             Next
-            GameData.Text.SubtractMoney(MonChange)
+            GameData.Text.SubtractMoney(moneyChange)
         Else
             '売却 ********************************************************************************
-            Dim YY As Integer = 0
-            ' Slider YY is paired with row YY of the list cShow gave the sliders, dsn(False).
+            Dim slot As Integer = 0
+            ' Slider buttonLeft is paired with row buttonLeft of the list LoadGoods gave the sliders, dsn(False).
             For Each mData As Row In GameData.CurrentVoyage.GetCargoRows(False)
-                If Me.cAddItem(YY).Value > 0 Then
-                    MonChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(YY).Value)
+                If Me.cAddItem(slot).Value > 0 Then
+                    moneyChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(slot).Value)
 
-                    GameData.CurrentVoyage.RemoveCargo(mData.Cell(0), Me.cAddItem(YY).Value)
-                    GameData.Master.AddSoldAmount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(YY).Value)
+                    GameData.CurrentVoyage.RemoveCargo(mData.Cell(0), Me.cAddItem(slot).Value)
+                    GameData.Master.AddSoldAmount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(slot).Value)
 
-                    Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(mData.Cell(0))
-                    SelList(CItem.Category) += Me.cAddItem(YY).Value
+                    Dim good As ItemRecord2 = GameData.Index.GetTradeGood(mData.Cell(0))
+                    groupAmounts(good.Category) += Me.cAddItem(slot).Value
 
-                    ' Sell amounts are cleared here. Buy amounts are cleared later, when cShow
+                    ' Sell amounts are cleared here. Buy amounts are cleared later, when LoadGoods
                     ' runs at the end.
-                    Me.cAddItem(YY).Value = 0
+                    Me.cAddItem(slot).Value = 0
                 End If
-                YY += 1
+                slot += 1
             Next
-            GameData.Text.AddMoney(MonChange)
+            GameData.Text.AddMoney(moneyChange)
         End If
 
-        Dim CList As StatBlock2 = GameData.Master.GetIsland(GameData.Text.CurrentIsland)
-        ' Slot 0 stays unused so the indices match SelList and the 1 to 5 loop below. Goods whose
-        ' Attack is 0 land in SelList(0) and never raise a stat.
-        Dim OldList(5) As Integer
-        OldList(1) = CList.FloraFaunaAptitude
-        OldList(2) = CList.FoodProcessingAptitude
-        OldList(3) = CList.MineralAptitude
-        OldList(4) = CList.JewelryAptitude
-        OldList(5) = CList.MetalworkingAptitude
+        Dim island As StatBlock2 = GameData.Master.GetIsland(GameData.Text.CurrentIsland)
+        ' Slot 0 stays unused so the indices match groupAmounts and the 1 to 5 loop below. Goods whose
+        ' Attack is 0 land in groupAmounts(0) and never raise a stat.
+        Dim oldStats(5) As Integer
+        oldStats(1) = island.FloraFaunaAptitude
+        oldStats(2) = island.FoodProcessingAptitude
+        oldStats(3) = island.MineralAptitude
+        oldStats(4) = island.JewelryAptitude
+        oldStats(5) = island.MetalworkingAptitude
 
         For i As Integer = 1 To 5
-            If SelList(i) > 0 Then
+            If groupAmounts(i) > 0 Then
                 ' Trade volume per stat group becomes stat growth. Max shrinks as the old stat
                 ' rises and as Text.gkz drops below 6. For example, an old stat of 10 with gkz 6
                 ' gives Max 32. Selling 20 units gives 40 \ 32 = 1 point with remainder 8, and
                 ' Fix(0.32 * 8) = 2 is then tested against Calc.ts(1, 100) for one more point.
-                Dim Max As Integer = 42 - OldList(i) - (6 - GameData.Text.PlayType) * 3
-                Dim Ari As Integer = (SelList(i) * 2) \ Max
-                Dim UnKai As Integer = (SelList(i) * 2) - Ari * Max
-                If Fix(Max / 100 * UnKai) >= Calc.RandomBetween(1, 100) Then Ari += 1
-                If Ari > 0 Then
-                    ' Each group raises a different stat than the one read into OldList: Armor
+                Dim divisor As Integer = 42 - oldStats(i) - (6 - GameData.Text.PlayType) * 3
+                Dim points As Integer = (groupAmounts(i) * 2) \ divisor
+                Dim remainder As Integer = (groupAmounts(i) * 2) - points * divisor
+                If Fix(divisor / 100 * remainder) >= Calc.RandomBetween(1, 100) Then points += 1
+                If points > 0 Then
+                    ' Each group raises a different stat than the one read into oldStats: Armor
                     ' drives Defense, Accuracy drives Speed, Evasion drives Range, Training drives
                     ' Morale and Supply drives Health.
                     Select Case i
-                        Case 1 : CList.FloraFaunaTechnology += Ari
-                        Case 2 : CList.FoodProcessingTechnology += Ari
-                        Case 3 : CList.MineralTechnology += Ari
-                        Case 4 : CList.JewelryTechnology += Ari
-                        Case 5 : CList.MetalworkingTechnology += Ari
+                        Case 1 : island.FloraFaunaTechnology += points
+                        Case 2 : island.FoodProcessingTechnology += points
+                        Case 3 : island.MineralTechnology += points
+                        Case 4 : island.JewelryTechnology += points
+                        Case 5 : island.MetalworkingTechnology += points
                         Case Else : Continue For
                     End Select
                 End If
@@ -425,53 +425,53 @@ Partial Public Class PortMarketScreen
 
         ' The dialog appears only when the town can now produce new goods. Otherwise the screen
         ' refreshes straight away.
-        Dim strList As Collection = GameData.Master.GetNewlyProducibleGoods(GameData.Text.CurrentIsland)
-        If strList.Count > 0 Then
+        Dim newGoods As Collection = GameData.Master.GetNewlyProducibleGoods(GameData.Text.CurrentIsland)
+        If newGoods.Count > 0 Then
             Me.Disp.Enabled = False
-            Dim FmSize As New Size(900, 480)
+            Dim dialogSize As New Size(900, 480)
             ' Centers the 900 by 480 panel in Disp. A client area 1280 wide would give X = 190.
-            Dim FmLoc As New Point((Me.Disp.ClientSize.Width - FmSize.Width) \ 2, (Me.Disp.ClientSize.Height - FmSize.Height) \ 2)
+            Dim dialogPos As New Point((Me.Disp.ClientSize.Width - dialogSize.Width) \ 2, (Me.Disp.ClientSize.Height - dialogSize.Height) \ 2)
 
             Dim Bmp As Bitmap = Overlays.CaptureImage(Me.Disp)
 
-            Calc.FillShade(Bmp, FmLoc, FmSize, Color.Black, 50)
-            Calc.DrawFrame(Bmp, FmLoc, FmSize, Color.Gold, 1)
-            Dim XX As Integer = 0
-            Dim GapY As Integer = 250
+            Calc.FillShade(Bmp, dialogPos, dialogSize, Color.Black, 50)
+            Calc.DrawFrame(Bmp, dialogPos, dialogSize, Color.Gold, 1)
+            Dim index As Integer = 0
+            Dim columnWidth As Integer = 250
             Using G As Graphics = Graphics.FromImage(Bmp)
-                Dim Font As New Font("MS UI Gothic", 14)
-                Dim Font2 As New Font("MS UI Gothic", 12)
-                Calc.DrawText(G, GameData.Master.GetIslandName(GameData.Text.CurrentIsland) & "で新しく生産可能な特産品です", Font, New RectangleF(FmLoc.X + 20, FmLoc.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                Dim titleFont As New Font("MS UI Gothic", 14)
+                Dim smallFont As New Font("MS UI Gothic", 12)
+                Calc.DrawText(G, GameData.Master.GetIslandName(GameData.Text.CurrentIsland) & "で新しく生産可能な特産品です", titleFont, New RectangleF(dialogPos.X + 20, dialogPos.Y + 10, 600, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
                 ' Entries run down columns of eight, 250 pixels apart. For example, entry 9 sits
                 ' in column 1, row 1.
-                For Each mData As Row In strList
-                    G.DrawImage(GameData.Images.GetImage(mData.Cell(0)), FmLoc.X + 22 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                    Calc.DrawText(G, mData.Cell(0), Font, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + ((XX Mod 8) * 50), 200, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    Calc.DrawText(G, "価格 = " & mData.Cell(1), Font2, New RectangleF(FmLoc.X + 70 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    Calc.DrawText(G, "生産量 = " & mData.Cell(2), Font2, New RectangleF(FmLoc.X + 70 + 100 + ((XX \ 8) * GapY), FmLoc.Y + 42 + 25 + ((XX Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-                    XX += 1
+                For Each mData As Row In newGoods
+                    G.DrawImage(GameData.Images.GetImage(mData.Cell(0)), dialogPos.X + 22 + ((index \ 8) * columnWidth), dialogPos.Y + 42 + ((index Mod 8) * 50), New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    Calc.DrawText(G, mData.Cell(0), titleFont, New RectangleF(dialogPos.X + 70 + ((index \ 8) * columnWidth), dialogPos.Y + 42 + ((index Mod 8) * 50), 200, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, "価格 = " & mData.Cell(1), smallFont, New RectangleF(dialogPos.X + 70 + ((index \ 8) * columnWidth), dialogPos.Y + 42 + 25 + ((index Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    Calc.DrawText(G, "生産量 = " & mData.Cell(2), smallFont, New RectangleF(dialogPos.X + 70 + 100 + ((index \ 8) * columnWidth), dialogPos.Y + 42 + 25 + ((index Mod 8) * 50), 100, 25), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                    index += 1
                 Next
-                Font.Dispose()
-                Font2.Dispose()
+                titleFont.Dispose()
+                smallFont.Dispose()
             End Using
             RaiseEvent DialogOpened()
 
-            Me.bResult = True
+            Me.waitingForDialog = True
 
             ' Assigning the WithEvents field is what hooks cMSG_OK_Click to this dialog. Without
             ' it the wait loop below would never end.
-            Me.cMSG = New Overlays.ConfirmDialog(GameData.MainForm, FmLoc, FmSize, Bmp, "はい", "いいえ")
+            Me.cMSG = New Overlays.ConfirmDialog(GameData.MainForm, dialogPos, dialogSize, Bmp, "はい", "いいえ")
             Me.cMSG.ShowMessage("", False, False, 10)
 
             ' The dialog is waited for by polling. DoEvents keeps the UI running until
-            ' cMSG_OK_Click clears bResult, which is the only place it is cleared. Disp was
+            ' cMSG_OK_Click clears waitingForDialog, which is the only place it is cleared. Disp was
             ' disabled first so the trade buttons cannot re-enter this handler meanwhile.
             Application.DoEvents()
             Do
                 Threading.Thread.Sleep(100)
                 Application.DoEvents()
-            Loop While Me.bResult
+            Loop While Me.waitingForDialog
             Application.DoEvents()
             ' Bmp is the dialog's image, so it is disposed only after the wait ends.
             Bmp.Dispose()
@@ -483,98 +483,98 @@ Partial Public Class PortMarketScreen
             Me.Disp.Enabled = True
         End If
 
-        ' Resets the button. cShow below calls cStockWrite, which re-decides fxs from the now
+        ' Resets the button. LoadGoods below calls DrawTradeSummary, which re-decides fxs from the now
         ' cleared sliders.
         Me.cBuy.Active = False
         Me.cBuy.ResetState()
-        Me.cShow()
+        Me.LoadGoods()
         GameData.DrawVoyageReport(Me.Disp)
     End Sub
-    Private Sub cStockWrite()
-        Dim Mana As Integer = GameData.CurrentVoyage.CalculateCargoCapacity
-        Dim mNum As Integer = 0
-        Dim mKanwa As Integer = 0
-        Dim mSum As Integer = Me.SellItem.Count
+    Private Sub DrawTradeSummary()
+        Dim capacity As Integer = GameData.CurrentVoyage.CalculateCargoCapacity
+        Dim cargoTotal As Integer = 0
+        Dim cost As Integer = 0
+        Dim kindCount As Integer = Me.cargoRows.Count
 
         '所持金
-        Dim mSelRect As New Rectangle
-        With mSelRect
+        Dim summaryRect As New Rectangle
+        With summaryRect
             .Location = New Point(800, 420)
             .Size = New Size(300, 80)
         End With
         '特産品のテキストを表示する座標
 
         Dim mFont As Font = New Font("MS UI Gothic", 14)
-        Dim mRed As Boolean = False
+        Dim canTrade As Boolean = False
         Using G As Graphics = Graphics.FromImage(Me.Disp.Image)
 
             '特産品の種類枠
-            G.DrawImage(GameData.Images.GetImage("交易所"), mSelRect.Left, mSelRect.Top, New Rectangle(mSelRect.Left - 320, mSelRect.Top - 0, mSelRect.Width, mSelRect.Height), GraphicsUnit.Pixel)
-            Calc.FillShade(G, mSelRect.Location, mSelRect.Size, Color.Black, 50)
+            G.DrawImage(GameData.Images.GetImage("交易所"), summaryRect.Left, summaryRect.Top, New Rectangle(summaryRect.Left - 320, summaryRect.Top - 0, summaryRect.Width, summaryRect.Height), GraphicsUnit.Pixel)
+            Calc.FillShade(G, summaryRect.Location, summaryRect.Size, Color.Black, 50)
 
 
-            Calc.DrawText(G, "貨物種類", mFont, New RectangleF(mSelRect.Left, mSelRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
-            Calc.DrawText(G, "貨物数", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
-            Calc.DrawText(G, "代金", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 40, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
-            Calc.DrawText(G, "所持金", mFont, New RectangleF(mSelRect.Left, mSelRect.Top + 60, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "貨物種類", mFont, New RectangleF(summaryRect.Left, summaryRect.Top, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "貨物数", mFont, New RectangleF(summaryRect.Left, summaryRect.Top + 20, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "代金", mFont, New RectangleF(summaryRect.Left, summaryRect.Top + 40, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
+            Calc.DrawText(G, "所持金", mFont, New RectangleF(summaryRect.Left, summaryRect.Top + 60, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Near, False)
 
             ' In buy mode the button is enabled only when some slider is above zero and no limit
             ' is passed. The limits are at most 10 cargo kinds, total cargo within
             ' CurrentVoyage.dtf, and cost within Text.gkx. Any passed limit is drawn in red.
-            If Me.Kobai = False Then
+            If Me.sellMode = False Then
 
                 For i As Integer = 0 To 4
                     If Me.cAddItem(i).Visible Then
-                        Dim NowSell As Boolean = False
-                        For Each mData As Row In Me.SellItem
-                            If Me.bArrow(i) = CInt(mData.Cell(0)) Then NowSell = True : Exit For
+                        Dim alreadyHeld As Boolean = False
+                        For Each mData As Row In Me.cargoRows
+                            If Me.bArrow(i) = CInt(mData.Cell(0)) Then alreadyHeld = True : Exit For
                         Next
                         ' A kind already in the hold adds no new kind. For example, 8 kinds held
                         ' plus 3 new ones gives 11, which blocks the purchase.
-                        If NowSell = False Then
-                            If Me.cAddItem(i).Value > 0 Then mSum += 1
+                        If alreadyHeld = False Then
+                            If Me.cAddItem(i).Value > 0 Then kindCount += 1
                         End If
                         If Me.cAddItem(i).Value > 0 Then
 
-                            mNum += Me.cAddItem(i).Value
-                            mRed = True
+                            cargoTotal += Me.cAddItem(i).Value
+                            canTrade = True
 
                         End If
-                        mKanwa += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
+                        cost += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
 
                     End If
                 Next
                 ' Cargo already aboard counts toward capacity together with the amounts being
                 ' bought.
-                For Each mData As Row In Me.SellItem
-                    mNum += CInt(mData.Cell(1))
+                For Each mData As Row In Me.cargoRows
+                    cargoTotal += CInt(mData.Cell(1))
                 Next
-                If mSum > 10 Then
-                    Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
-                    mRed = False
+                If kindCount > 10 Then
+                    Calc.DrawText(G, kindCount, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    canTrade = False
                 Else
-                    Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, kindCount, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.DrawText(G, "/ 10", mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                If mNum > Mana Then
-                    Calc.DrawText(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
-                    mRed = False
+                Calc.DrawText(G, "/ 10", mFont, New RectangleF(summaryRect.Left + 200, summaryRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                If cargoTotal > capacity Then
+                    Calc.DrawText(G, cargoTotal, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 20, 100, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    canTrade = False
                 Else
-                    Calc.DrawText(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, cargoTotal, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.DrawText(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ " & capacity, mFont, New RectangleF(summaryRect.Left + 200, summaryRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                If mKanwa > GameData.Text.Money Then
-                    Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
-                    mRed = False
+                If cost > GameData.Text.Money Then
+                    Calc.DrawText(G, cost, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 40, 190, 20), Color.Red, StringAlignment.Far, StringAlignment.Near, False)
+                    canTrade = False
                 Else
-                    Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                    Calc.DrawText(G, cost, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
                 End If
-                Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             Else
                 '********************************************************************************
-                For Each mData As Row In Me.SellItem
-                    mNum += CInt(mData.Cell(1))
+                For Each mData As Row In Me.cargoRows
+                    cargoTotal += CInt(mData.Cell(1))
                 Next
 
                 ' Sell mode never marks a limit red, since cargo only goes down. A kind counts as
@@ -582,83 +582,83 @@ Partial Public Class PortMarketScreen
                 For i As Integer = 0 To 9
                     If Me.cAddItem(i).Visible Then
                         If Me.cAddItem(i).Value > 0 Then
-                            mRed = True
-                            mNum -= Me.cAddItem(i).Value
-                            If Me.cAddItem(i).Value = Me.cAddItem(i).Maximum Then mSum -= 1
-                            mKanwa += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
+                            canTrade = True
+                            cargoTotal -= Me.cAddItem(i).Value
+                            If Me.cAddItem(i).Value = Me.cAddItem(i).Maximum Then kindCount -= 1
+                            cost += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
                         End If
                     End If
                 Next
-                Calc.DrawText(G, mSum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                Calc.DrawText(G, "/ 10", mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, kindCount, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ 10", mFont, New RectangleF(summaryRect.Left + 200, summaryRect.Top, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
                 '********************************************************************************
-                Calc.DrawText(G, mNum, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
-                Calc.DrawText(G, "/ " & Mana, mFont, New RectangleF(mSelRect.Left + 200, mSelRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(G, cargoTotal, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 20, 100, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, "/ " & capacity, mFont, New RectangleF(summaryRect.Left + 200, summaryRect.Top + 20, 100, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                Calc.DrawText(G, mKanwa, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, cost, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 40, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
 
-                Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(mSelRect.Left + 100, mSelRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
+                Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
         End Using
-        ' fxs follows mRed, so every redraw re-decides whether the trade button can be used.
-        Me.cBuy.Active = mRed
+        ' fxs follows canTrade, so every redraw re-decides whether the trade button can be used.
+        Me.cBuy.Active = canTrade
         Me.Disp.Refresh()
         mFont.Dispose()
 
     End Sub
 
     Private Sub cMSG_OK_Click() Handles cMSG.Closed
-        Me.bResult = False
+        Me.waitingForDialog = False
     End Sub
-    Private Sub CopyClick(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim Index As Integer = CType(sender, PictureBox).Tag
-        Dim Mana As Integer = GameData.CurrentVoyage.CalculateCargoCapacity
-        Dim mSum As Integer = Me.SellItem.Count
-        Dim mNum As Integer = 0
-        Dim mKanwa As Integer = 0
-        Dim mSwitch As Boolean = True
-        Dim CopyVal As Integer = 0
-        ' The clicked slot's own amount is left out of mNum, so its value gets replaced rather
-        ' than added to. Its cost still counts in mKanwa, and nothing changes if any limit is
+    Private Sub BuyMaxClick(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim slot As Integer = CType(sender, PictureBox).Tag
+        Dim capacity As Integer = GameData.CurrentVoyage.CalculateCargoCapacity
+        Dim kindCount As Integer = Me.cargoRows.Count
+        Dim cargoTotal As Integer = 0
+        Dim cost As Integer = 0
+        Dim withinLimits As Boolean = True
+        Dim amount As Integer = 0
+        ' The clicked slot's own amount is left out of cargoTotal, so its value gets replaced rather
+        ' than added to. Its cost still counts in cost, and nothing changes if any limit is
         ' already passed.
         For i As Integer = 0 To 4
             If Me.cAddItem(i).Visible = True Then
-                Dim NowSell As Boolean = False
-                For Each mData As Row In Me.SellItem
-                    If Me.bArrow(i) = CInt(mData.Cell(0)) Then NowSell = True : Exit For
+                Dim alreadyHeld As Boolean = False
+                For Each mData As Row In Me.cargoRows
+                    If Me.bArrow(i) = CInt(mData.Cell(0)) Then alreadyHeld = True : Exit For
                 Next
-                If NowSell = False Then
-                    If Me.cAddItem(i).Value > 0 Then mSum += 1
+                If alreadyHeld = False Then
+                    If Me.cAddItem(i).Value > 0 Then kindCount += 1
                 End If
-                If Me.cAddItem(i).Value > 0 AndAlso i <> Index Then
-                    mNum += Me.cAddItem(i).Value
+                If Me.cAddItem(i).Value > 0 AndAlso i <> slot Then
+                    cargoTotal += Me.cAddItem(i).Value
                 End If
-                mKanwa += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
+                cost += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
             End If
         Next
-        For Each mData As Row In Me.SellItem
-            mNum += CInt(mData.Cell(1))
+        For Each mData As Row In Me.cargoRows
+            cargoTotal += CInt(mData.Cell(1))
         Next
-        If mSum > 10 Then mSwitch = False
-        If mNum > Mana Then mSwitch = False
-        If mKanwa > GameData.Text.Money Then mSwitch = False
-        If mSwitch Then
+        If kindCount > 10 Then withinLimits = False
+        If cargoTotal > capacity Then withinLimits = False
+        If cost > GameData.Text.Money Then withinLimits = False
+        If withinLimits Then
 
             ' Worked example: capacity 100, with 60 aboard and 10 in another slot, leaves 30. A
             ' dlk cap of 25 lowers that to 25. At unit price Range 50 and 1000 money, 1250 is too
             ' much, so 1000 \ 50 = 20. A result of 0 or less leaves the slider as it was.
-            CopyVal = Mana - mNum
-            If CopyVal > GameData.Master.GetStock(Me.bArrow(Index)) Then CopyVal = GameData.Master.GetStock(Me.bArrow(Index))
-            Dim CItem As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(Index))
-            ' CItem.Range is the same unit price that cBuy_Click charges on a purchase.
-            If CItem.BasePrice * CopyVal > GameData.Text.Money Then CopyVal = GameData.Text.Money \ CItem.BasePrice
-            If CopyVal > 0 Then Me.cAddItem(Index).Value = CopyVal
+            amount = capacity - cargoTotal
+            If amount > GameData.Master.GetStock(Me.bArrow(slot)) Then amount = GameData.Master.GetStock(Me.bArrow(slot))
+            Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(slot))
+            ' good.Range is the same unit price that cBuy_Click charges on a purchase.
+            If good.BasePrice * amount > GameData.Text.Money Then amount = GameData.Text.Money \ good.BasePrice
+            If amount > 0 Then Me.cAddItem(slot).Value = amount
         End If
     End Sub
     Private Sub BuyZeroClick(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim Index As Integer = CType(sender, PictureBox).Tag
-        Me.cAddItem(Index).Value = 0
+        Dim slot As Integer = CType(sender, PictureBox).Tag
+        Me.cAddItem(slot).Value = 0
     End Sub
 
     Public Delegate Sub CloseHandler()

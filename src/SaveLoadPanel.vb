@@ -3,7 +3,7 @@ Imports System.IO
 ''' <summary>
 ''' セーブとロードの画面。show("title") はタイトルの「つづきから」、show("save")/show("load") は港の
 ''' 「セーブ」「ロード」。save() は画面を出さない自動セーブ (枠 0)。
-''' セーブデータは exe と同じ場所に、ファイル接頭語 (GameData.LookupKey) + "save" + 枠番号 + ".dat" で置く。
+''' セーブデータは exe と同じ場所に、ファイル接頭語 (GameData.FilePrefix) + "save" + 枠番号 + ".dat" で置く。
 ''' 1 行目が一覧の見出し (GameState.BuildStatusLine)、続いて GameState, PartyRoster, EquipmentManager,
 ''' CaveState, Squad の順に 1 行ずつ。
 ''' </summary>
@@ -102,7 +102,7 @@ Public Class SaveLoadPanel
 
     ' セーブデータのファイル名
     Private Function SlotPath(ByVal slot As Integer) As String
-        Return Path.Combine(Application.StartupPath, GameData.LookupKey & "save" & slot & ".dat")
+        Return Path.Combine(Application.StartupPath, GameData.FilePrefix & "save" & slot & ".dat")
     End Function
 
     Private Sub WriteSlot(ByVal slot As Integer)

@@ -10,7 +10,7 @@ Partial Public Class SeaMapPanel
     Private WithEvents Disp As PictureBox
     Private WithEvents cPort As ActionButton
     Private WithEvents cMap As PictureBox
-    Private MapMemory As Bitmap
+    Private islandColorMap As Bitmap
     Private WithEvents cList As ItemListBox
     Private WithEvents cCMD As ActionButton
     Private WithEvents cCancel As ActionButton
@@ -20,21 +20,21 @@ Partial Public Class SeaMapPanel
 
     Private Phase As MapMode
 
-    Private MeetingID As Integer
+    Private selectedRequestId As Integer
     Private ShowItemList As Boolean
-    Private ShowAllIsland As Boolean
-    Private SelectRect As Rectangle
+    Private battleWon As Boolean
+    Private islandTechRect As Rectangle
 
-    Public Sub SetSailing(ByVal flgAutoSave As Boolean)
+    Public Sub ResumeAfterCombat(ByVal won As Boolean)
         Dim data As PlayerStats
 
-        ShowAllIsland = flgAutoSave
+        battleWon = won
 
         data = GameData.CurrentVoyage.GetShipStats()
-        If ShowAllIsland Then
-            ' MeetingID still holds the request chosen in cCMD_Pressed. SailingView zeroes it, so
-            ' this must run before SailingView.
-            GameData.Text.CompleteEntry(MeetingID)
+        If battleWon Then
+            ' selectedRequestId still holds the request chosen in cCMD_Pressed. ResetView zeroes it, so
+            ' this must run before ResetView.
+            GameData.Text.CompleteEntry(selectedRequestId)
             data.InjuredCrew = 0
             GameData.CurrentVoyage.SetShipStats(data)
             GameData.CurrentVoyage.RefillShots()
@@ -61,9 +61,9 @@ Partial Public Class SeaMapPanel
         If GameData.Save.GetValue() = GameData.Index.GetStoredCount() AndAlso GameData.Text.Turn <= GameData.Save.GetValue() AndAlso GameData.Text.Turn <= GameData.Index.GetStoredCount() Then
             Disp.Enabled = True
             GameData.Books.Play("島")
-            Call SailingView(True)
+            Call ResetView(True)
 
-            Call SetShowCMDList()
+            Call UpdateMenuButtons()
 
             GameData.DrawVoyageReport(Disp)
             Disp.BringToFront()
@@ -78,7 +78,7 @@ Partial Public Class SeaMapPanel
             RaiseEvent DialogClosed()
         End If
     End Sub
-    Private Sub SetShowCMDList()
+    Private Sub UpdateMenuButtons()
         Dim data As PlayerStats
         data = GameData.CurrentVoyage.GetShipStats()
         ' With no current island (SkillId = 0), both port commands are disabled.
@@ -87,11 +87,11 @@ Partial Public Class SeaMapPanel
             Port(1).Active = False
             Exit Sub
         End If
-        Dim island As ProfileRecord
-        island = GameData.Index.GetShipType(data.ShipTypeId)
+        Dim shipType As ProfileRecord
+        shipType = GameData.Index.GetShipType(data.ShipTypeId)
         ' Both commands need Crew of at least the island's RequiredCrew. Port(0) also needs Money of at
         ' least SumJoinedWages, and Port(1) needs at least one guild request.
-        If data.Crew < island.RequiredCrew Then
+        If data.Crew < shipType.RequiredCrew Then
             Port(0).Active = False
             Port(1).Active = False
         Else
@@ -100,20 +100,20 @@ Partial Public Class SeaMapPanel
             Else
                 Port(0).Active = True
             End If
-            Dim SosikiPos As Collections.ArrayList
-            SosikiPos = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
-            If SosikiPos.Count > 0 Then
+            Dim requests As Collections.ArrayList
+            requests = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
+            If requests.Count > 0 Then
                 Port(1).Active = True
             Else
                 Port(1).Active = False
             End If
         End If
     End Sub
-    Private Sub SailingView(ByVal flg As Boolean)
+    Private Sub ResetView(ByVal showMenu As Boolean)
         Dim i As Integer
 
         For i = 0 To Port.Length - 1
-            Port(i).Visible = flg
+            Port(i).Visible = showMenu
         Next
         cList.Visible = False
         cMap.Visible = False
@@ -138,11 +138,11 @@ Partial Public Class SeaMapPanel
         Disp.Refresh()
 
         ' Leaving or re-entering the sailing view drops any picked request.
-        MeetingID = 0
+        selectedRequestId = 0
     End Sub
     Public Sub ShowMap()
-        Call SailingView(True)
-        Call SetShowCMDList()
+        Call ResetView(True)
+        Call UpdateMenuButtons()
 
         GameData.DrawVoyageReport(Disp)
         With Disp
@@ -161,30 +161,30 @@ Partial Public Class SeaMapPanel
     ''' </summary>
     Private Sub ShowCommand(ByVal mode As Integer)
         Phase = CType(mode, MapMode)
-        Call SailingView(False)
+        Call ResetView(False)
 
-        Dim SosikiPos As Collections.ArrayList
+        Dim cargoRows As Collections.ArrayList
         Select Case Phase
             Case MapMode.Island
                 '出航
                 Using g As Graphics = Graphics.FromImage(Disp.Image)
                     g.DrawImage(GameData.Images.GetImage("出航"), 820, 160, New Rectangle(820, 160, 200, 250), GraphicsUnit.Pixel)
 
-                    SosikiPos = GameData.CurrentVoyage.GetCargoRows(True)
-                    If SosikiPos.Count > 0 Then
+                    cargoRows = GameData.CurrentVoyage.GetCargoRows(True)
+                    If cargoRows.Count > 0 Then
                         Dim i As Integer
                         Dim fnt As Font
                         Dim card As Row
-                        Dim ItemType As ItemRecord2
+                        Dim good As ItemRecord2
 
                         i = 0
                         fnt = New Font("MS UI Gothic", 14)
-                        For Each card In SosikiPos
+                        For Each card In cargoRows
                             With card
-                                ItemType = GameData.Index.GetTradeGood(CInt(.Cell(0)))
+                                good = GameData.Index.GetTradeGood(CInt(.Cell(0)))
                                 ' Cargo is laid out in columns of five. Item i goes to column i \
                                 ' 5 and row i Mod 5, so i = 7 sits at x 920, y 260.
-                                g.DrawImage(GameData.Images.GetImage(ItemType.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                                g.DrawImage(GameData.Images.GetImage(good.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                                 Calc.DrawText(g, .Cell(1), fnt, New RectangleF(870 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, 50, 50), Color.White, StringAlignment.Near, StringAlignment.Far, False)
                             End With
                             i += 1
@@ -199,11 +199,11 @@ Partial Public Class SeaMapPanel
                 cCancel.Visible = True
 
             Case MapMode.Request
-                Dim v As Collections.ArrayList
-                v = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
+                Dim requests As Collections.ArrayList
+                requests = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
                 ' With no requests, every control stays hidden, cCancel included.
-                If v.Count > 0 Then
-                    cList.SetItems(GameData.Table.GetColumns("討伐依頼"), v)
+                If requests.Count > 0 Then
+                    cList.SetItems(GameData.Table.GetColumns("討伐依頼"), requests)
                     cList.Visible = True
 
                     cCMD.Visible = True
@@ -232,76 +232,76 @@ Partial Public Class SeaMapPanel
     End Sub
 
     Private Sub cMap_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cMap.MouseMove
-        Dim p As Color
-        If e.X < 0 OrElse e.Y < 0 OrElse e.X >= MapMemory.Width OrElse e.Y >= MapMemory.Height Then Exit Sub
-        p = MapMemory.GetPixel(e.X, e.Y)
+        Dim pixel As Color
+        If e.X < 0 OrElse e.Y < 0 OrElse e.X >= islandColorMap.Width OrElse e.Y >= islandColorMap.Height Then Exit Sub
+        pixel = islandColorMap.GetPixel(e.X, e.Y)
 
-        Dim Area As Collection
-        Area = GameData.Index.GetIslands()
+        Dim islandRecords As Collection
+        islandRecords = GameData.Index.GetIslands()
 
         Dim key As String
-        ' The island is found by pixel colour. MapMemory's colour at the cursor, as six hex
+        ' The island is found by pixel colour. islandColorMap's colour at the cursor, as six hex
         ' digits, must equal a port's Note.
-        key = String.Format("{0:X2}{1:X2}{2:X2}", p.R, p.G, p.B)
+        key = String.Format("{0:X2}{1:X2}{2:X2}", pixel.R, pixel.G, pixel.B)
 
-        Dim flg As Boolean
-        flg = False
-        Dim Tmp As ExtendedRecord
-        For Each Tmp In Area
-            With Tmp
+        Dim islandChanged As Boolean
+        islandChanged = False
+        Dim record As ExtendedRecord
+        For Each record In islandRecords
+            With record
                 If .MapColor = key Then
                     ' Re-hovering the selected island or hovering the current one leaves flg
                     ' False, so the route already drawn is not redrawn.
                     If SelectID = .Id OrElse .Id = GameData.Text.CurrentIsland Then Exit For
 
                     SelectID = .Id
-                    flg = True
+                    islandChanged = True
                     Exit For
                 End If
             End With
         Next
-        If flg Then
-            Dim ii_h As Integer
-            Dim ii_w As Integer
-            ii_h = SelectID
-            ii_w = GameData.Text.CurrentIsland
+        If islandChanged Then
+            Dim lowerId As Integer
+            Dim higherId As Integer
+            lowerId = SelectID
+            higherId = GameData.Text.CurrentIsland
             ' Link records match only as LowerIslandId = smaller id and HigherIslandId = larger id. The pair is
             ' sorted so the route is found in either direction.
-            If ii_h > ii_w Then
-                ii_h = GameData.Text.CurrentIsland
-                ii_w = SelectID
+            If lowerId > higherId Then
+                lowerId = GameData.Text.CurrentIsland
+                higherId = SelectID
             End If
 
-            Dim List As Collection
-            List = GameData.Index.GetRouteWaypoints()
+            Dim routeLinks As Collection
+            routeLinks = GameData.Index.GetRouteWaypoints()
             Dim p1 As Point
             p1 = New Point(-1, -1)
             Dim p2 As Point
             p2 = New Point(0, 0)
-            Dim JyoreiNum As Integer
-            JyoreiNum = 0
-            Dim NowLoc As Point
-            Dim Obj As MetricSet
+            Dim distance As Integer
+            distance = 0
+            Dim lastPoint As Point
+            Dim link As MetricSet
             Using g As Graphics = Graphics.FromImage(cMap.Image)
                 With g
                     .DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
                     .DrawImage(GameData.Images.GetImage("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
 
-                    For Each Obj In List
-                        With Obj
-                            If .LowerIslandId = ii_h AndAlso .HigherIslandId = ii_w Then
+                    For Each link In routeLinks
+                        With link
+                            If .LowerIslandId = lowerId AndAlso .HigherIslandId = higherId Then
                                 ' p1.X = -1 marks that no waypoint has been read yet. The first
                                 ' matching link only sets the start point. Each later one adds the
                                 ' full-scale segment length and draws it at one tenth scale. For
                                 ' example, (1000,500) to (1300,900) adds 500 and draws
                                 ' (100,50)-(130,90). Links must be listed in route order.
                                 If p1.X >= 0 Then
-                                    ' JyoreiNum is an Integer, so the running total is rounded
+                                    ' distance is an Integer, so the running total is rounded
                                     ' after each segment is added.
-                                    JyoreiNum += Math.Sqrt((Math.Pow(Math.Abs(NowLoc.X - (.MapX)), 2)) + (Math.Pow(Math.Abs(NowLoc.Y - (.MapY)), 2)))
+                                    distance += Math.Sqrt((Math.Pow(Math.Abs(lastPoint.X - (.MapX)), 2)) + (Math.Pow(Math.Abs(lastPoint.Y - (.MapY)), 2)))
 
-                                    NowLoc.X = .MapX
-                                    NowLoc.Y = .MapY
+                                    lastPoint.X = .MapX
+                                    lastPoint.Y = .MapY
                                     p2.X = .MapX \ 10
                                     p2.Y = .MapY \ 10
 
@@ -312,8 +312,8 @@ Partial Public Class SeaMapPanel
                                     p1.X = .MapX \ 10
                                     p1.Y = .MapY \ 10
 
-                                    NowLoc.X = .MapX
-                                    NowLoc.Y = .MapY
+                                    lastPoint.X = .MapX
+                                    lastPoint.Y = .MapY
                                 End If
                             End If
                         End With
@@ -326,96 +326,96 @@ Partial Public Class SeaMapPanel
                 Dim fnt As Font
                 fnt = New Font("MS UI Gothic", 14)
 
-                Dim DH As PlayerStats
-                DH = GameData.CurrentVoyage.GetShipStats()
+                Dim stats As PlayerStats
+                stats = GameData.CurrentVoyage.GetShipStats()
 
                 '速度計算
-                Dim PorokSoku As Integer
-                Dim iSoku As ProfileRecord
+                Dim speed As Integer
+                Dim shipType As ProfileRecord
                 ' Speed and crew factors come from the current island (SkillId), not the hovered
                 ' one.
-                iSoku = GameData.Index.GetShipType(DH.ShipTypeId)
+                shipType = GameData.Index.GetShipType(stats.ShipTypeId)
                 ' The tests run from the highest tier down, so their order matters. With bonus B
                 ' and threshold V = RequiredSkill: B >= 4V gives x1.25, B >= 3V gives x1.1, B < V gives
                 ' x0.75, B < 2V gives x0.9, and otherwise x1. The result is rounded into an
                 ' Integer: Speed 10 gives 12.5, which rounds to 12.
-                If iSoku.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Speed * 1.25
-                ElseIf iSoku.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Speed * 1.1
-                ElseIf iSoku.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Speed * 0.75
-                ElseIf iSoku.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
-                    PorokSoku = iSoku.Speed * 0.9
+                If shipType.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    speed = shipType.Speed * 1.25
+                ElseIf shipType.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    speed = shipType.Speed * 1.1
+                ElseIf shipType.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    speed = shipType.Speed * 0.75
+                ElseIf shipType.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Helmsman) Then
+                    speed = shipType.Speed * 0.9
                 Else
-                    PorokSoku = iSoku.Speed
+                    speed = shipType.Speed
                 End If
-                Dim BaseTick As Integer
+                Dim days As Integer
 
-                Dim Kion As Integer
+                Dim dayLength As Integer
                 ' These are the same tiers as speed, but for sailors. They give 15, 12, 5, 8 or 10
                 ' as the divisor factor.
-                If iSoku.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
-                    Kion = 15
-                ElseIf iSoku.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
-                    Kion = 12
-                ElseIf iSoku.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
-                    Kion = 5
-                ElseIf iSoku.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
-                    Kion = 8
+                If shipType.RequiredSkill * 4 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                    dayLength = 15
+                ElseIf shipType.RequiredSkill * 3 <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                    dayLength = 12
+                ElseIf shipType.RequiredSkill > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                    dayLength = 5
+                ElseIf shipType.RequiredSkill * 2 > GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Surveyor) Then
+                    dayLength = 8
                 Else
-                    Kion = 10
+                    dayLength = 10
                 End If
                 ' Days at sea are the distance divided by the crew factor times speed, plus one,
                 ' so even a zero-length route takes 1 day. Integer division truncates: 250 \ (10 *
-                ' 5) + 1 = 6. PorokSoku must not be 0, or this throws DivideByZeroException.
-                BaseTick = JyoreiNum \ (Kion * PorokSoku) + 1
+                ' 5) + 1 = 6. speed must not be 0, or this throws DivideByZeroException.
+                days = distance \ (dayLength * speed) + 1
 
-                Dim Syokuryo As Integer
-                Dim DayNum As Integer
-                Dim tmh As ExtendedRecord
+                Dim food As Integer
+                Dim crew As Integer
+                Dim hoveredIsland As ExtendedRecord
 
-                DayNum = DH.Crew
+                crew = stats.Crew
                 ' Food is days at sea times a per-day ration that grows with Crew. For Crew = 25
                 ' and 6 days: 25 \ 20 gives (1+1)*6 = 12 with HasGalley set and a cook bonus of at
                 ' least 25. It gives (2+1)*6 = 18 with HasGalley and a smaller bonus, and (2+1)*6 = 18
                 ' without HasGalley.
-                If DH.HasGalley Then
-                    If DayNum <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Cook) Then
-                        Syokuryo = (DayNum \ 20 + 1) * BaseTick
+                If stats.HasGalley Then
+                    If crew <= GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Cook) Then
+                        food = (crew \ 20 + 1) * days
                     Else
-                        Syokuryo = (DayNum \ 12 + 1) * BaseTick
+                        food = (crew \ 12 + 1) * days
                     End If
                 Else
-                    Syokuryo = (DayNum \ 10 + 1) * BaseTick
+                    food = (crew \ 10 + 1) * days
                 End If
 
-                tmh = GameData.Index.GetIsland(SelectID)
-                Dim IP2 As StatBlock2
-                IP2 = GameData.Master.GetIsland(SelectID)
+                hoveredIsland = GameData.Index.GetIsland(SelectID)
+                Dim islandStats As StatBlock2
+                islandStats = GameData.Master.GetIsland(SelectID)
 
-                Calc.DrawText(g, tmh.Name & " 友好度 = " & IP2.Friendship & " 距離 = " & JyoreiNum, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
-                Calc.DrawText(g, "予想航海日数 = " & BaseTick & " 必要食料 = " & Syokuryo & "(" & (DH.FoodRooms * iSoku.FoodPerRoom) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, hoveredIsland.Name & " 友好度 = " & islandStats.Friendship & " 距離 = " & distance, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
+                Calc.DrawText(g, "予想航海日数 = " & days & " 必要食料 = " & food & "(" & (stats.FoodRooms * shipType.FoodPerRoom) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
 
-                g.DrawImage(GameData.Images.GetImage("島技術"), SelectRect.Left, SelectRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
-                Calc.DrawText(g, IP2.FloraFaunaTechnology, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.FoodProcessingTechnology, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.MineralTechnology, fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.JewelryTechnology, fnt, New RectangleF(SelectRect.Left + 20, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, IP2.MetalworkingTechnology, fnt, New RectangleF(SelectRect.Left + 100, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                Calc.DrawText(g, CStr(GameData.Master.GetWarehouseCapacity(IP2.PortLevel)), fnt, New RectangleF(SelectRect.Left + 180, SelectRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                g.DrawImage(GameData.Images.GetImage("島技術"), islandTechRect.Left, islandTechRect.Top, New Rectangle(0, 0, 240, 40), GraphicsUnit.Pixel)
+                Calc.DrawText(g, islandStats.FloraFaunaTechnology, fnt, New RectangleF(islandTechRect.Left + 20, islandTechRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, islandStats.FoodProcessingTechnology, fnt, New RectangleF(islandTechRect.Left + 100, islandTechRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, islandStats.MineralTechnology, fnt, New RectangleF(islandTechRect.Left + 180, islandTechRect.Top, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, islandStats.JewelryTechnology, fnt, New RectangleF(islandTechRect.Left + 20, islandTechRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, islandStats.MetalworkingTechnology, fnt, New RectangleF(islandTechRect.Left + 100, islandTechRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
+                Calc.DrawText(g, CStr(GameData.Master.GetWarehouseCapacity(islandStats.PortLevel)), fnt, New RectangleF(islandTechRect.Left + 180, islandTechRect.Top + 20, 50, 20), Color.White, StringAlignment.Far, StringAlignment.Center, False)
 
                 Dim item As Row
-                Dim ItemType As ItemRecord2
+                Dim good As ItemRecord2
                 Dim i As Integer
-                Dim TmpS As Collections.ArrayList
-                TmpS = GameData.Master.GetIslandGoodRows(SelectID)
+                Dim goods As Collections.ArrayList
+                goods = GameData.Master.GetIslandGoodRows(SelectID)
 
                 i = 0
-                For Each item In TmpS
-                    ItemType = GameData.Index.GetTradeGood(CInt(item.Cell(0)))
+                For Each item In goods
+                    good = GameData.Index.GetTradeGood(CInt(item.Cell(0)))
                     ' Goods go in a single row 60 pixels apart with no wrapping.
-                    g.DrawImage(GameData.Images.GetImage(ItemType.Name), 310 + i * 60, 520, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    g.DrawImage(GameData.Images.GetImage(good.Name), 310 + i * 60, 520, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
 
                     Calc.DrawText(g, item.Cell(1), fnt, New RectangleF(310 + i * 60, 570, 48, 18), Color.White, StringAlignment.Center, StringAlignment.Far, False)
                     i += 1
@@ -424,7 +424,7 @@ Partial Public Class SeaMapPanel
                 fnt.Dispose()
             End Using
             cMap.Refresh()
-        ElseIf Not flg AndAlso key = "000000" Then
+        ElseIf Not islandChanged AndAlso key = "000000" Then
             Using g As Graphics = Graphics.FromImage(cMap.Image)
                 g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(310, 160, 500, 300), GraphicsUnit.Pixel)
                 g.DrawImage(GameData.Images.GetImage("海図"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
@@ -443,44 +443,44 @@ Partial Public Class SeaMapPanel
     Private Sub cCMD_Pressed() Handles cCMD.Clicked
         If Phase = MapMode.Request Then
             Disp.Enabled = False
-            Dim HitID As GameState.QuestKind
-            Dim Dispose As Boolean
+            Dim questKind As GameState.QuestKind
+            Dim battleStarted As Boolean
 
-            ' MeetingID is set by cList_GridChanged. cCMD is only active when a row with an idCounter was
+            ' selectedRequestId is set by cList_SelectionChanged. cCMD is only active when a row with an idCounter was
             ' selected.
-            HitID = GameData.Text.GetEntryKind(MeetingID)
-            Dispose = True
-            ShowAllIsland = False
+            questKind = GameData.Text.GetEntryKind(selectedRequestId)
+            battleStarted = True
+            battleWon = False
             GameData.CurrentVoyage.RefillShots()
 
-            Select Case HitID
+            Select Case questKind
                 Case GameState.QuestKind.MonsterHunt
-                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
+                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryEnemyId(selectedRequestId))
                 Case GameState.QuestKind.PirateHunt
-                    RaiseEvent PirateEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
+                    RaiseEvent PirateEncountered(GameData.Text.GetEntryEnemyId(selectedRequestId))
                 Case GameState.QuestKind.GuildMonsterHunt
-                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
+                    RaiseEvent MonsterEncountered(GameData.Text.GetEntryEnemyId(selectedRequestId))
                 Case GameState.QuestKind.GuildPirateHunt
-                    RaiseEvent PirateEncountered(GameData.Text.GetEntryEnemyId(MeetingID))
+                    RaiseEvent PirateEncountered(GameData.Text.GetEntryEnemyId(selectedRequestId))
             End Select
-            If Dispose Then Exit Sub
-            GameData.Text.CompleteEntry(MeetingID)
-            Call SailingView(True)
-            Call SetShowCMDList()
+            If battleStarted Then Exit Sub
+            GameData.Text.CompleteEntry(selectedRequestId)
+            Call ResetView(True)
+            Call UpdateMenuButtons()
             GameData.DrawVoyageReport(Disp)
             Disp.BringToFront()
             Disp.Enabled = True
         End If
     End Sub
 
-    Private Sub cList_GridChanged(ByVal row As Integer, ByVal column As Integer) Handles cList.SelectionChanged
-        ' Without a selected row, MeetingID is cleared and the command stays inactive.
+    Private Sub cList_SelectionChanged(ByVal row As Integer, ByVal column As Integer) Handles cList.SelectionChanged
+        ' Without a selected row, selectedRequestId is cleared and the command stays inactive.
         If cList.IsChecked(row) Then
             cCMD.Active = True
-            MeetingID = CInt(cList.GetValue(row, "ID"))
+            selectedRequestId = CInt(cList.GetValue(row, "ID"))
         Else
             cCMD.Active = False
-            MeetingID = 0
+            selectedRequestId = 0
         End If
     End Sub
 
@@ -491,8 +491,8 @@ Partial Public Class SeaMapPanel
 
     Private Sub cCancel_Pressed() Handles cCancel.Clicked
         ' 島選び・依頼選びをやめて出航画面に戻る
-        Call SailingView(True)
-        Call SetShowCMDList()
+        Call ResetView(True)
+        Call UpdateMenuButtons()
 
         GameData.DrawVoyageReport(Disp)
     End Sub
@@ -551,10 +551,10 @@ Partial Public Class SeaMapPanel
         End With
         Disp.Controls.Add(cMap)
         ' 島の判定用。海図の島の画素の色が港の Note("RRGGBB")、海は透明(000000)
-        MapMemory = New Bitmap(GameData.Images.GetImage("海図"))
+        islandColorMap = New Bitmap(GameData.Images.GetImage("海図"))
 
         ' 島技術(240×40)は海図の下、友好度・距離の左に描く
-        SelectRect = New Rectangle(310, 470, 240, 40)
+        islandTechRect = New Rectangle(310, 470, 240, 40)
 
         cList = New ItemListBox(New Point(345, 25), Disp.Image, False)
         With cList

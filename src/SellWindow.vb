@@ -1,7 +1,7 @@
 Partial Public Class SellWindow
     Public Delegate Sub SaleCompletedHandler()
 
-    Public Event Completed As SaleCompletedHandler
+    Public Event Closed As SaleCompletedHandler
 
     Private WithEvents Disp As PictureBox
 
@@ -51,10 +51,10 @@ Partial Public Class SellWindow
             cg.DrawImage(GameData.Images.GetImage("買い取り屋"), 320 + 売却マス矩形.Left, 0 + 売却マス矩形.Top, New Rectangle(売却マス矩形.Left, 売却マス矩形.Top, 売却マス矩形.Width, 売却マス矩形.Height), GraphicsUnit.Pixel)
             If ID > 0 Then
                 Dim f As New Font("MS UI Gothic", 14)
-                Dim got As ArrayList = GameData.Player.BuildAffixRows(ID)
-                If got.Count > 0 Then
+                Dim affixRows As ArrayList = GameData.Player.BuildAffixRows(ID)
+                If affixRows.Count > 0 Then
                     Dim cnt As Integer = 0
-                    For Each item As Row In got
+                    For Each item As Row In affixRows
                         ' Each content row is 40 px tall with a 27x40 icon and text 30 px to its
                         ' right; the third row (cnt = 2) starts at Top + 80.
                         cg.DrawImage(GameData.Images.GetImage("錬金" & item.Cell(1)),
@@ -135,18 +135,18 @@ Partial Public Class SellWindow
         cSell.Active = False
         ' The window is disabled before Completed is raised, so the handler finds it inactive.
         Disp.Enabled = False
-        RaiseEvent Completed()
+        RaiseEvent Closed()
     End Sub
 
 
-    Private Sub アイテムクリック(ByVal num As Integer, ByVal where As Integer) Handles cList.ItemPointed
+    Private Sub アイテムクリック(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
         Dim ID As Integer
-        ID = CInt(cList.GetValue(num, "ID"))
+        ID = CInt(cList.GetValue(index, "ID"))
         売却対象描画(ID)
 
     End Sub
 
-    Private Sub アイテム毎確認値段の更新(ByVal num As Integer, ByVal where As Integer) Handles cList.SelectionChanged
+    Private Sub アイテム毎確認値段の更新(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
 
         Dim amount As Integer = 0 '売却収入
         Dim itemcount As Integer = 0 '売却数

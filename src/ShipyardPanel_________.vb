@@ -9,11 +9,11 @@ Partial Public Class ShipyardPanel
     '作成工事
     Private WithEvents cList As ItemListBox
     '大砲の一覧
-    Private WithEvents cSubList As ItemListBox
+    Private WithEvents cGunList As ItemListBox
     '作成ボタン
     Private WithEvents cCMD As ActionButton
     '個数
-    Private WithEvents csNum As ValueSlider
+    Private WithEvents csGun As ValueSlider
     Private countButton As ActionButton
     Private costButton As ActionButton
     '船の情報
@@ -276,8 +276,8 @@ Partial Public Class ShipyardPanel
             cList.Visible = True
 
 
-            cSubList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetCannonRows())
-            cSubList.Visible = False
+            cGunList.SetItems(GameData.Table.GetColumns("大砲"), GameData.CurrentVoyage.GetCannonRows())
+            cGunList.Visible = False
 
         Else
             cList.Visible = False
@@ -355,23 +355,23 @@ Partial Public Class ShipyardPanel
         Disp.Controls.Add(cList)
 
         '大砲の一覧
-        cSubList = New ItemListBox(New Point(700, 25), Disp.Image, False)
-        With cSubList
+        cGunList = New ItemListBox(New Point(700, 25), Disp.Image, False)
+        With cGunList
             .VisibleRows = 8
             .SetScrollImage(GameData.Images.GetImage("スクロール"))
             .Visible = False
         End With
-        Disp.Controls.Add(cSubList)
+        Disp.Controls.Add(cGunList)
 
         '個数
-        csNum = New ValueSlider(New Point(700, 230), New Size(250, 20))
-        With csNum
+        csGun = New ValueSlider(New Point(700, 230), New Size(250, 20))
+        With csGun
             .Visible = False
             .Maximum = 20
             .SetScrollImage(GameData.Images.GetImage("スクロール"))
             .SetBackground(Disp.Image)
         End With
-        Disp.Controls.Add(csNum)
+        Disp.Controls.Add(csGun)
 
         countButton = New ActionButton(New Point(950, 228), New Size(50, 25))
         With countButton
@@ -437,8 +437,8 @@ Partial Public Class ShipyardPanel
     'キャンセルボタン
     Private Sub cPort_Pressed() Handles cPort.Clicked
 
-        cSubList.Visible = False
-        csNum.Visible = False
+        cGunList.Visible = False
+        csGun.Visible = False
         countButton.Visible = False
         costButton.Visible = False
         txtShipName.Visible = False
@@ -452,24 +452,24 @@ Partial Public Class ShipyardPanel
         Disp.Enabled = False
         RaiseEvent Closed()
     End Sub
-    Private Sub cList_ItemSelected() Handles cList.PointerLeft
+    Private Sub cList_PointerLeft() Handles cList.PointerLeft
         '選択した番号から　ステータスへの変更
         DrawStatus(selectedWork)
     End Sub
-    Private Sub cList_ItemActivated(ByVal index As Integer, ByVal button As Integer) Handles cList.ItemPointed
+    Private Sub cList_ItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
         Dim workId As Integer
         workId = CInt(cList.GetValue(index, "ID"))
         DrawStatus(workId)
     End Sub
     '作成工事選択
-    Private Sub cList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cList.SelectionChanged
+    Private Sub cList_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
         If cList.IsChecked(index) = True Then
 
             '1の工事　2,3,4,5の拡張　6,7,8,9,10,11の設置
             selectedWork = CInt(cList.GetValue(index, "ID"))
             'ステータスの変更
-            csNum.Visible = False
-            cSubList.Visible = False
+            csGun.Visible = False
+            cGunList.Visible = False
             countButton.Visible = False
             costButton.Visible = False
             txtShipName.Visible = False
@@ -509,24 +509,24 @@ Partial Public Class ShipyardPanel
                     cost = 500
                 Case 22
                     '大砲の設置
-                    csNum.Maximum = shipType.MaxCannons
-                    If cSubList.SelectedRow >= 0 Then
-                        cSubList.SetChecked(cSubList.SelectedRow, False)
+                    csGun.Maximum = shipType.MaxCannons
+                    If cGunList.SelectedRow >= 0 Then
+                        cGunList.SetChecked(cGunList.SelectedRow, False)
                     End If
 
-                    cSubList.Visible = True
+                    cGunList.Visible = True
                     countButton.Visible = False
                     costButton.Visible = False
                 Case 23
                     '大砲の増設
-                    csNum.Maximum = shipType.MaxCannons - ship.Cannons
-                    csNum.Visible = True
+                    csGun.Maximum = shipType.MaxCannons - ship.Cannons
+                    csGun.Visible = True
                     countButton.Visible = True
                     costButton.Visible = True
                 Case 24
                     '大砲の解体
-                    csNum.Maximum = ship.Cannons
-                    csNum.Visible = True
+                    csGun.Maximum = ship.Cannons
+                    csGun.Visible = True
                     countButton.Visible = True
                     costButton.Visible = True
                 Case 25
@@ -545,8 +545,8 @@ Partial Public Class ShipyardPanel
             End If
         Else
             selectedWork = 0
-            csNum.Visible = False
-            cSubList.Visible = False
+            csGun.Visible = False
+            cGunList.Visible = False
             countButton.Visible = False
             cCMD.Active = False
 
@@ -555,11 +555,11 @@ Partial Public Class ShipyardPanel
         End If
     End Sub
 
-    Private Sub csNum_ValueChanged(ByRef value As Integer, ByRef result As Boolean) Handles csNum.ValueChanged
+    Private Sub csGun_ValueChanged(ByRef value As Integer, ByRef cancel As Boolean) Handles csGun.ValueChanged
 
     End Sub
     '個数の増減
-    Private Sub csNum_NumberChanged(ByVal index As Integer, ByVal count As Integer) Handles csNum.NumberChanged
+    Private Sub csGun_NumberChanged(ByVal index As Integer, ByVal count As Integer) Handles csGun.NumberChanged
         UpdateCost(count)
     End Sub
 
@@ -573,8 +573,8 @@ Partial Public Class ShipyardPanel
         Select Case selectedWork
             Case 22
                 '大砲の設置
-                If cSubList.SelectedRow >= 0 Then
-                    cannonId = CInt(cSubList.GetValue(cSubList.SelectedRow, "ID"))
+                If cGunList.SelectedRow >= 0 Then
+                    cannonId = CInt(cGunList.GetValue(cGunList.SelectedRow, "ID"))
                     Dim cannon As Territory = GameData.Index.GetCannon(cannonId)
                     cost = cannon.Price * count
                 End If
@@ -602,15 +602,15 @@ Partial Public Class ShipyardPanel
 
     End Sub
     '大砲を選択
-    Private Sub cSubList_GridChanged(ByVal index As Integer, ByVal button As Integer) Handles cSubList.SelectionChanged
-        If cSubList.IsChecked(index) = True Then
-            csNum.Visible = True
+    Private Sub cGunList_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cGunList.SelectionChanged
+        If cGunList.IsChecked(index) = True Then
+            csGun.Visible = True
             countButton.Visible = True
             costButton.Visible = True
-            selectedCannon = CInt(cSubList.GetValue(index, "ID"))
-            UpdateCost(csNum.Value)
+            selectedCannon = CInt(cGunList.GetValue(index, "ID"))
+            UpdateCost(csGun.Value)
         Else
-            csNum.Visible = False
+            csGun.Visible = False
             countButton.Visible = False
             costButton.Visible = False
             selectedCannon = 0
@@ -622,7 +622,7 @@ Partial Public Class ShipyardPanel
         Dim current As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim shipType As ProfileRecord = GameData.Index.GetShipType(current.ShipTypeId)
         Dim cost As Integer = 0
-        Dim count As Integer = csNum.Value
+        Dim count As Integer = csGun.Value
         Dim cannon As Territory
         With current
             Select Case selectedWork
@@ -706,8 +706,8 @@ Partial Public Class ShipyardPanel
         '表示を戻す
         selectedWork = 0
         selectedCannon = 0
-        csNum.Visible = False
-        cSubList.Visible = False
+        csGun.Visible = False
+        cGunList.Visible = False
         countButton.Visible = False
         costButton.Visible = False
         txtShipName.Visible = False

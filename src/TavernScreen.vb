@@ -4,9 +4,9 @@ Public Class TavernScreen
     Public Delegate Sub ActionConfirmedHandler()
     Public Delegate Sub ActionFinishedHandler()
 
-    Public Event ActionStarted As ActionStartedHandler
-    Public Event ActionConfirmed As ActionConfirmedHandler
-    Public Event ActionFinished As ActionFinishedHandler
+    Public Event Closed As ActionStartedHandler
+    Public Event DialogOpening As ActionConfirmedHandler
+    Public Event DialogClosed As ActionFinishedHandler
 
     Private Enum PartyAction
         FindMember = 1
@@ -50,23 +50,23 @@ Public Class TavernScreen
         Next
 
         ' Find is offered only when someone on this island is available.
-        Dim st_List As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
-        If st_List.Count > 0 Then
+        Dim rows As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
+        If rows.Count > 0 Then
             menuButtons(0).Active = True
         Else
             menuButtons(0).Active = False
         End If
 
-        st_List = GameData.Progress.BuildWaitingRows(GameData.Text.CurrentIsland)
+        rows = GameData.Progress.BuildWaitingRows(GameData.Text.CurrentIsland)
         ' Inviting is offered only while fewer than 12 members have joined.
-        If st_List.Count > 0 AndAlso GameData.Progress.CountJoined() < 12 Then
+        If rows.Count > 0 AndAlso GameData.Progress.CountJoined() < 12 Then
             menuButtons(1).Active = True
         Else
             menuButtons(1).Active = False
         End If
 
-        st_List = GameData.Progress.BuildMemberRows(True)
-        If st_List.Count > 0 Then
+        rows = GameData.Progress.BuildMemberRows(True)
+        If rows.Count > 0 Then
             menuButtons(2).Active = True
         Else
             menuButtons(2).Active = False
@@ -74,12 +74,12 @@ Public Class TavernScreen
 
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats
         If stats.ShipTypeId > 0 Then
-            Dim t_Life As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
+            Dim shipType As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
             ' The remaining room is CrewPerRoom * TargetSide - Crew. Hiring adds to Crew, so the slider
             ' can never go past that room. Example: 10 * 3 - 25 gives a maximum of 5.
-            If t_Life.CrewPerRoom * stats.CrewRooms > stats.Crew Then
+            If shipType.CrewPerRoom * stats.CrewRooms > stats.Crew Then
                 menuButtons(3).Active = True
-                csNum.Maximum = t_Life.CrewPerRoom * stats.CrewRooms - stats.Crew
+                csNum.Maximum = shipType.CrewPerRoom * stats.CrewRooms - stats.Crew
             Else
                 menuButtons(3).Active = False
             End If
@@ -102,9 +102,9 @@ Public Class TavernScreen
         End With
     End Sub
 
-    Public Sub New(ByRef pForm As Form)
+    Public Sub New(ByRef owner As Form)
         Me.Disp = New Windows.Forms.PictureBox()
-        Dim canvas As New System.Drawing.Bitmap(pForm.Width, pForm.Height)
+        Dim canvas As New System.Drawing.Bitmap(owner.Width, owner.Height)
         Using g As Drawing.Graphics = Drawing.Graphics.FromImage(canvas)
             g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Drawing.Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
             ' The tavern picture fills an 800x600 area starting at x 320. The other drawing
@@ -113,12 +113,12 @@ Public Class TavernScreen
         End Using
         With Me.Disp
             .Location = New Point(0, 0)
-            .Size = New Size(pForm.Width, pForm.Height)
+            .Size = New Size(owner.Width, owner.Height)
             .Image = canvas
             .Enabled = False
             .Visible = True
         End With
-        pForm.Controls.Add(Me.Disp)
+        owner.Controls.Add(Me.Disp)
 
         Me.cPort = New ActionButton(New System.Drawing.Point(965, 602), New System.Drawing.Size(150, 25))
         With Me.cPort
@@ -210,10 +210,10 @@ Public Class TavernScreen
     End Sub
 
     Private Sub PortClicked() Handles cPort.Clicked
-        ' Disabled before ActionStarted is raised so no further tavern input is handled while the
+        ' Disabled before Closed is raised so no further tavern input is handled while the
         ' port screen takes over.
         Disp.Enabled = False
-        RaiseEvent ActionStarted()
+        RaiseEvent Closed()
     End Sub
 
     Private Sub MenuButtonClicked(ByVal action As Integer)
@@ -235,16 +235,16 @@ Public Class TavernScreen
                 Me.costLabel.Visible = True
                 Me.countLabel.Visible = True
             Case PartyAction.PartMember
-                Dim st_List As ArrayList = GameData.Progress.BuildMemberRows(True)
-                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
+                Dim rows As ArrayList = GameData.Progress.BuildMemberRows(True)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), rows)
                 Me.cList.Visible = True
             Case PartyAction.InviteMember
-                Dim st_List As ArrayList = GameData.Progress.BuildWaitingRows(GameData.Text.CurrentIsland)
-                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
+                Dim rows As ArrayList = GameData.Progress.BuildWaitingRows(GameData.Text.CurrentIsland)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), rows)
                 Me.cList.Visible = True
             Case PartyAction.FindMember
-                Dim st_List As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
-                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
+                Dim rows As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
+                Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), rows)
                 Me.cList.Visible = True
         End Select
     End Sub
@@ -260,7 +260,7 @@ Public Class TavernScreen
     Private Sub CommandClicked() Handles cCMD.Clicked
         Select Case Me.currentAction
             Case PartyAction.PartMember
-                ' selectedId comes from ListGridChanged. cCMD is active only after an enabled row
+                ' selectedId comes from cList_SelectionChanged. cCMD is active only after an enabled row
                 ' was chosen, so the id is nonzero here.
                 GameData.Progress.MarkAsLeft(Me.selectedId)
                 GameData.Player.ClearOwner(Me.selectedId)
@@ -269,9 +269,9 @@ Public Class TavernScreen
                 DrawMemberInfo(0)
                 ResetMenu()
             Case PartyAction.HireCrew
-                Dim t_Party As PlayerStats = GameData.CurrentVoyage.GetShipStats()
-                t_Party.Crew += Me.csNum.Value
-                GameData.CurrentVoyage.SetShipStats(t_Party)
+                Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
+                stats.Crew += Me.csNum.Value
+                GameData.CurrentVoyage.SetShipStats(stats)
 
                 ' The cost of 10 per head must match costLabel's text and the check in
                 ' CountChanged.
@@ -285,13 +285,13 @@ Public Class TavernScreen
                 ResetMenu()
             Case PartyAction.FindMember
                 Dim haveGold As Boolean
-                Dim join As GameState.QuestKind
+                Dim questKind As GameState.QuestKind
                 Dim amount As Integer
                 Dim message As String = ""
-                GameData.Progress.GetRecruitDialog(Me.selectedId, haveGold, message, join, amount)
+                GameData.Progress.GetRecruitDialog(Me.selectedId, haveGold, message, questKind, amount)
 
                 Disp.Enabled = False
-                RaiseEvent ActionConfirmed()
+                RaiseEvent DialogOpening()
 
                 Dim msWindowSize As New Size(480, 360)
                 ' Centres the 480x360 dialog on the 800x600 tavern image drawn at x 320. Example:
@@ -323,7 +323,7 @@ Public Class TavernScreen
                 ' Nothing changes unless haveGold is set and the player accepted; declining leaves
                 ' party, money and entries as they were.
                 If haveGold AndAlso Me.cMSG.IsAccepted() Then
-                    Select Case join
+                    Select Case questKind
                         Case GameState.QuestKind.Payment
                             GameData.Text.SubtractMoney(amount)
                             GameData.Progress.MarkRecruitable(Me.selectedId)
@@ -331,25 +331,25 @@ Public Class TavernScreen
                             ' For Delivery the first acceptance only records an entry. A later
                             ' acceptance, while that entry is pending, adds the member, removes
                             ' the item and completes the entry.
-                            If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
+                            If GameData.Text.HasPendingEntry(questKind, Me.selectedId, amount) = True Then
                                 GameData.Progress.MarkRecruitable(Me.selectedId)
                                 GameData.Player.RemoveEntryByItem(amount)
-                                GameData.Text.CompleteEntry(join, Me.selectedId, amount)
+                                GameData.Text.CompleteEntry(questKind, Me.selectedId, amount)
                             Else
-                                GameData.Text.AddEntry(join, Me.selectedId, amount)
+                                GameData.Text.AddEntry(questKind, Me.selectedId, amount)
                             End If
                         Case GameState.QuestKind.MonsterHunt
                             ' Escort and Errand follow the same two-step rule but take no item.
-                            If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
+                            If GameData.Text.HasPendingEntry(questKind, Me.selectedId, amount) = True Then
                                 GameData.Progress.MarkRecruitable(Me.selectedId)
                             Else
-                                GameData.Text.AddEntry(join, Me.selectedId, amount)
+                                GameData.Text.AddEntry(questKind, Me.selectedId, amount)
                             End If
                         Case GameState.QuestKind.PirateHunt
-                            If GameData.Text.HasPendingEntry(join, Me.selectedId, amount) = True Then
+                            If GameData.Text.HasPendingEntry(questKind, Me.selectedId, amount) = True Then
                                 GameData.Progress.MarkRecruitable(Me.selectedId)
                             Else
-                                GameData.Text.AddEntry(join, Me.selectedId, amount)
+                                GameData.Text.AddEntry(questKind, Me.selectedId, amount)
                             End If
                     End Select
                 End If
@@ -363,14 +363,14 @@ Public Class TavernScreen
 
                 ' The list is rebuilt after recruiting because the chosen member may no longer be
                 ' available. If nobody is left, the screen goes back to the main menu.
-                Dim st_List As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
-                If st_List.Count > 0 Then
-                    Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), st_List)
+                Dim rows As ArrayList = GameData.Progress.BuildAvailableRows(GameData.Text.CurrentIsland)
+                If rows.Count > 0 Then
+                    Me.cList.SetItems(GameData.Table.GetColumns("メンバー"), rows)
                     cCMD.Active = False
                 Else
                     ResetMenu()
                 End If
-                RaiseEvent ActionFinished()
+                RaiseEvent DialogClosed()
                 Disp.Enabled = True
         End Select
         Me.cCMD.ResetState()
@@ -395,18 +395,18 @@ Public Class TavernScreen
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
                 Dim job As StatBlock3 = GameData.Index.GetJob(sailor.RaceId)
 
-                Dim temp As String = ""
+                Dim portraitName As String = ""
                 ' Id 100 uses the player thumbnail instead of a job thumbnail.
                 If memberId = 100 Then
-                    temp = "プレイヤー"
+                    portraitName = "プレイヤー"
                 Else
-                    temp = job.ImageKey
+                    portraitName = job.ImageKey
                 End If
 
-                Dim thumbSize As Size = GameData.Images.GetImageSize(String.Concat("縮小", temp))
+                Dim thumbSize As Size = GameData.Images.GetImageSize(String.Concat("縮小", portraitName))
                 ' Aligns the thumbnail's bottom edge 49 pixels below the panel top. Example: a
                 ' 40-pixel-high image starts 9 pixels down.
-                g.DrawImage(GameData.Images.GetImage(String.Concat("縮小", temp)), 320 + infoArea.Left, 0 + infoArea.Top + (49 - thumbSize.Height), New System.Drawing.Rectangle(0, 0, thumbSize.Width, thumbSize.Height), GraphicsUnit.Pixel)
+                g.DrawImage(GameData.Images.GetImage(String.Concat("縮小", portraitName)), 320 + infoArea.Left, 0 + infoArea.Top + (49 - thumbSize.Height), New System.Drawing.Rectangle(0, 0, thumbSize.Width, thumbSize.Height), GraphicsUnit.Pixel)
 
                 Dim lines(10) As String
                 With GameData.Progress.GetSailor(memberId)
@@ -421,14 +421,14 @@ Public Class TavernScreen
                 lines(0) = "職種 : " + job.Name
                 GameData.Progress.GetSkillNames(memberId, lines(1), lines(2))
 
-                Dim st_List As ArrayList = GameData.Progress.GetPerkRows(memberId)
+                Dim perkRows As ArrayList = GameData.Progress.GetPerkRows(memberId)
                 Dim perkIndex As Integer = 0
-                If st_List.Count > 0 Then
-                    For Each t_Passive As Row In st_List
+                If perkRows.Count > 0 Then
+                    For Each perkRow As Row In perkRows
                         ' lines holds 11 entries and perks start at index 3, so at most 8 perks
                         ' are shown and the rest are dropped.
                         If 3 + perkIndex >= lines.Length Then Exit For
-                        lines(3 + perkIndex) = t_Passive.Cell(0)
+                        lines(3 + perkIndex) = perkRow.Cell(0)
                         perkIndex += 1
                     Next
                 End If
@@ -446,11 +446,11 @@ Public Class TavernScreen
         infoFont.Dispose()
     End Sub
 
-    Private Sub ListSelected() Handles cList.PointerLeft
+    Private Sub cList_PointerLeft() Handles cList.PointerLeft
         DrawMemberInfo(selectedId)
     End Sub
 
-    Private Sub ListActivated(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
+    Private Sub cList_ItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
         Dim memberId As Integer = Me.cList.GetValue(index, "ID")
         DrawMemberInfo(memberId)
     End Sub
@@ -459,7 +459,7 @@ Public Class TavernScreen
     ''' Only enabled rows can be confirmed. Choosing a disabled row resets selectedId to 0 so that a
     ''' stale id cannot be submitted.
     ''' </summary>
-    Private Sub ListGridChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
+    Private Sub cList_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
         If Me.cList.IsChecked(index) = True Then
             Me.selectedId = Me.cList.GetValue(index, "ID")
             cCMD.Active = True
@@ -469,7 +469,7 @@ Public Class TavernScreen
         End If
     End Sub
 
-    Private Sub CountChanged(ByRef count As Integer, ByRef flag As Boolean) Handles csNum.ValueChanged
+    Private Sub CountChanged(ByRef count As Integer, ByRef cancel As Boolean) Handles csNum.ValueChanged
         countLabel.Caption = count
         If count = 0 Then
             cCMD.Active = False

@@ -63,47 +63,47 @@ Public Class TownMenu
     ''' <summary>
     ''' 町メニューを作る
     ''' </summary>
-    Public Sub New(ByRef fm As Form)
+    Public Sub New(ByRef owner As Form)
         MyBase.New()
 
         Me.Disp = New PictureBox
-        Dim cnv As New Bitmap(fm.Width, fm.Height)
-        Using g As Graphics = Graphics.FromImage(cnv)
-            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, cnv.Width, cnv.Height), GraphicsUnit.Pixel)
+        Dim canvas As New Bitmap(owner.Width, owner.Height)
+        Using g As Graphics = Graphics.FromImage(canvas)
+            g.DrawImage(GameData.Images.GetImage("出航"), 0, 0, New Rectangle(0, 0, canvas.Width, canvas.Height), GraphicsUnit.Pixel)
         End Using
 
         With Me.Disp
             .Location = New Point(0, 0)
-            .Size = New Size(fm.Width, fm.Height)
-            .Image = cnv
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = canvas
             ' Clicks are ignored until Open enables the screen.
             .Enabled = False
             .Visible = True
         End With
-        fm.Controls.Add(Me.Disp)
+        owner.Controls.Add(Me.Disp)
 
-        ' v1, v2 and msg are read by the same index and must each hold 15 entries to match
+        ' iconColumns, iconRows and msg are read by the same index and must each hold 15 entries to match
         ' cmd(14).
-        Dim v1 As Integer() = {0, 1, 1, 1, 0, 0, 2, 0, 2, 1, 2, 3, 2, 3, 3}
-        Dim v2 As Integer() = {3, 3, 2, 1, 0, 2, 2, 1, 1, 0, 0, 2, 3, 0, 1}
-        Dim cmd As CellControl
-        Dim msg As String() = {"出航", "造船所", "ドック", "交易所", "武器屋", "買い取り屋", "錬金", "編成", "酒場", "ギルド", "洞窟探検", "情報", "システム", "セーブ", "ロード"}
+        Dim iconColumns As Integer() = {0, 1, 1, 1, 0, 0, 2, 0, 2, 1, 2, 3, 2, 3, 3}
+        Dim iconRows As Integer() = {3, 3, 2, 1, 0, 2, 2, 1, 1, 0, 0, 2, 3, 0, 1}
+        Dim button As CellControl
+        Dim commandNames As String() = {"出航", "造船所", "ドック", "交易所", "武器屋", "買い取り屋", "錬金", "編成", "酒場", "ギルド", "洞窟探検", "情報", "システム", "セーブ", "ロード"}
 
         For i% = 0 To 14
             ' Four buttons per row on a 55px pitch. For example, i=14 gives column 2, row 3, at
             ' (685, 349).
             Me.cmd(i) = New CellControl(New Point(575 + (i Mod 4) * 55, 184 + (i \ 4) * 55), New Size(50, 50), CellControl.CheckBoxStyle.Button, 0)
-            cmd = Me.cmd(i)
-            With cmd
-                .画像設置(Me.Disp.Image, GameData.Images.GetImage("メニュbase"), GameData.Images.GetImage("メニュover"), 50, 50, v1(i), v2(i), msg(i))
+            button = Me.cmd(i)
+            With button
+                .画像設置(Me.Disp.Image, GameData.Images.GetImage("メニュbase"), GameData.Images.GetImage("メニュover"), 50, 50, iconColumns(i), iconRows(i), commandNames(i))
                 .Visible = True
                 .Enabled = True
             End With
             ' The Tag holds the command name that TownMenu_CmdClick matches on.
-            Me.cmd(i).Tag = msg(i)
-            AddHandler cmd.クリックされた, AddressOf TownMenu_CmdClick
-            AddHandler cmd.マウスが来た, AddressOf cmd_MouseEnter
-            AddHandler cmd.マウスが去った, AddressOf cmd_MouseLeave
+            Me.cmd(i).Tag = commandNames(i)
+            AddHandler button.クリックされた, AddressOf TownMenu_CmdClick
+            AddHandler button.マウスが来た, AddressOf cmd_MouseEnter
+            AddHandler button.マウスが去った, AddressOf cmd_MouseLeave
             Me.Disp.Controls.Add(Me.cmd(i))
         Next
 

@@ -39,11 +39,11 @@ Partial Public Class VoyageView
     ''' at least half a view from every edge. Near an edge the view stops at that edge and the ship
     ''' moves off-centre instead.
     ''' </summary>
-    Private Sub DrawSea(ByRef g As Drawing.Graphics, ByVal pos As Point, ByVal r As Double)
+    Private Sub DrawSea(ByRef g As Drawing.Graphics, ByVal pos As Point, ByVal heading As Double)
         ' r comes from Atan2 with screen Y pointing down, so positive angles face south. A
         ' boundary goes to the first matching case: exactly 45 is east, 135 is south and -135 is
         ' north.
-        Dim rad As Double = r * 180 / Math.PI
+        Dim degrees As Double = heading * 180 / Math.PI
         Dim src As Rectangle
         Dim shipRect As Rectangle
         Dim dir As String = ""
@@ -53,7 +53,7 @@ Partial Public Class VoyageView
         ' moves it.
         src = New Rectangle(sx, sy, mapBox.ClientSize.Width, mapBox.ClientSize.Height)
         shipRect = New Rectangle(New Point(0, 0), shipSize)
-        Select Case rad
+        Select Case degrees
             Case -45 To 45  '東
                 dir = "東"
             Case 45 To 135  '南
@@ -226,7 +226,7 @@ Partial Public Class VoyageView
             End With
         Next
         ' With no matching route entries the array is empty, and routes(1) below is out of range.
-        Dim routes(routeCount - 1) As Point
+        Dim waypoints(routeCount - 1) As Point
         If Not reversed Then
             routeCount = 0
         Else
@@ -238,8 +238,8 @@ Partial Public Class VoyageView
         For Each route As MetricSet In routeList
             With route
                 If route.LowerIslandId = fromId AndAlso route.HigherIslandId = toId Then
-                    routes(routeCount).X = route.MapX
-                    routes(routeCount).Y = route.MapY
+                    waypoints(routeCount).X = route.MapX
+                    waypoints(routeCount).Y = route.MapY
                     routeCount += stepDir
                 End If
             End With
@@ -290,15 +290,15 @@ Partial Public Class VoyageView
 
             ' The heading is set before the first draw so the sprite already faces waypoint 1 at
             ' departure.
-            Dim heading As Double = Math.Atan2(routes(routeIndex).Y - pos.Y, routes(routeIndex).X - pos.X)
+            Dim heading As Double = Math.Atan2(waypoints(routeIndex).Y - pos.Y, waypoints(routeIndex).X - pos.X)
             AddMessage(startIsland.Name & "を出航しました")
             Redraw(gfx, pos, heading)
 
             Do
-                Dim dx As Integer = Math.Abs(pos.X - routes(routeIndex).X)
-                Dim dy As Integer = Math.Abs(pos.Y - routes(routeIndex).Y)
+                Dim dx As Integer = Math.Abs(pos.X - waypoints(routeIndex).X)
+                Dim dy As Integer = Math.Abs(pos.Y - waypoints(routeIndex).Y)
                 Dim dist As Integer = Math.Sqrt(dx ^ 2 + dy ^ 2)
-                heading = Math.Atan2(routes(routeIndex).Y - pos.Y, routes(routeIndex).X - pos.X)
+                heading = Math.Atan2(waypoints(routeIndex).Y - pos.Y, waypoints(routeIndex).X - pos.X)
                 totalTicks += 1
                 Dim crew As Integer = stats.Crew + stats.InjuredCrew
                 ' Below the crew count in ship.RequiredCrew, the ship sails at half speed with no
@@ -646,10 +646,10 @@ Partial Public Class VoyageView
                         ' overshoots. Reaching the last waypoint ends the voyage after this pass
                         ' finishes.
                         If dist < speed Then
-                            pos.X = routes(routeIndex).X
-                            pos.Y = routes(routeIndex).Y
+                            pos.X = waypoints(routeIndex).X
+                            pos.Y = waypoints(routeIndex).Y
                             routeIndex += 1
-                            If routes.Length <= routeIndex Then
+                            If waypoints.Length <= routeIndex Then
                                 voyageOver = True
                             End If
                         Else
@@ -870,8 +870,8 @@ Partial Public Class VoyageView
     ''' DoEvents show each frame at once because the voyage runs on the UI thread. A wait of 0 skips
     ''' the pause.
     ''' </summary>
-    Private Sub Redraw(ByVal g As Graphics, ByVal pos As Point, ByVal rad As Double, Optional ByVal wait As Integer = 10)
-        Call DrawSea(g, pos, rad)
+    Private Sub Redraw(ByVal g As Graphics, ByVal pos As Point, ByVal heading As Double, Optional ByVal wait As Integer = 10)
+        Call DrawSea(g, pos, heading)
         Call DrawMessages(g)
         Call DrawStatus(g)
         mapBox.Refresh()

@@ -24,45 +24,45 @@ Partial Public Class ShopView
 
 	''' <summary>アイテムリスト展開</summary>
 	Private Sub LoadItems()
-		Dim ship_list As Collection = GameData.Index.GetItems()
-		Dim data As Row
-		Dim tmp_list As New ArrayList
+		Dim itemRecords As Collection = GameData.Index.GetItems()
+		Dim row As Row
+		Dim rows As New ArrayList
 
-		For Each item As ShipRecord In ship_list
+		For Each item As ShipRecord In itemRecords
 			With item
 				' Only records with Durability 1 and Speed of 14 or less are listed.
 				If .Rank = 1 AndAlso .Category <= 14 Then
-					data = New Row(8)
-					data.SetCell(0, 0)
-					data.SetCell(1, .Name)
-					data.SetCell(2, GameData.Player.GetCategoryName(.Category))
-					data.SetCell(3, .Power)
-					data.SetCell(4, .Accuracy)
-					data.SetCell(5, .Weight)
-					data.SetCell(6, .SlotCount)
-					data.SetCell(7, .BasePrice * 2)										'購入価格
+					row = New Row(8)
+					row.SetCell(0, 0)
+					row.SetCell(1, .Name)
+					row.SetCell(2, GameData.Player.GetCategoryName(.Category))
+					row.SetCell(3, .Power)
+					row.SetCell(4, .Accuracy)
+					row.SetCell(5, .Weight)
+					row.SetCell(6, .SlotCount)
+					row.SetCell(7, .BasePrice * 2)										'購入価格
 					' Column 7 is coloured red when GameData.Text.gkx is below the price. The row
 					' still stays in the list.
-					If GameData.Text.Money < .BasePrice * 2 Then data.SetColor(7, "ff0000")			'買えないカラー
-					data.SetCell(8, .Id)
-					tmp_list.Add(data)
+					If GameData.Text.Money < .BasePrice * 2 Then row.SetColor(7, "ff0000")			'買えないカラー
+					row.SetCell(8, .Id)
+					rows.Add(row)
 				End If
 			End With
 		Next
 		' adv is called only when at least one record qualifies.
-		If tmp_list.Count > 0 Then
-			cList.SetItems(GameData.Table.GetColumns("武器屋"), tmp_list)
+		If rows.Count > 0 Then
+			cList.SetItems(GameData.Table.GetColumns("武器屋"), rows)
 		End If
 		Me.DrawStatus()
 	End Sub
 
 	''' <summary>アイテム詳細描画</summary>
-	Private Sub DrawItemDetail(ByVal ary_id As Integer)
+	Private Sub DrawItemDetail(ByVal itemId As Integer)
 		Using outbuf As Drawing.Graphics = Drawing.Graphics.FromImage(Disp.Image)
 			outbuf.DrawImage(GameData.Images.GetImage("武器屋"), 320 + detailArea.Left, 0 + Me.detailArea.Top, New Drawing.Rectangle(Me.detailArea.Left, Me.detailArea.Top, Me.detailArea.Width, Me.detailArea.Height), Drawing.GraphicsUnit.Pixel)
 
-			If ary_id > 0 Then
-				With GameData.Index.GetItem(ary_id)
+			If itemId > 0 Then
+				With GameData.Index.GetItem(itemId)
 					'<font style------------------------------------------------------------------------------------------------------------->
 					Dim list_text_font As New Drawing.Font("MS UI Gothic", 14)
 
@@ -149,26 +149,26 @@ Partial Public Class ShopView
 	End Sub
 
 	''' <summary>アイテムリストカーソルイベント</summary>
-	Private Sub OnItemSelected() Handles cList.PointerLeft
+	Private Sub OnPointerLeft() Handles cList.PointerLeft
 		Me.DrawItemDetail(Me.selectedId)
 	End Sub
 
 	''' <summary>アイテムリスト決定イベント</summary>
-	Private Sub OnItemActivated(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.ItemPointed
-		Dim item_id As Integer = cList.GetValue(obj_id, "ID")
+	Private Sub OnItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
+		Dim item_id As Integer = cList.GetValue(index, "ID")
 
 		Me.DrawItemDetail(item_id)
 	End Sub
 
 	''' <summary>アイテムリスト選択変更イベント</summary>
-	Private Sub OnGridChanged(ByVal obj_id As Integer, ByVal cursor_pos As Integer) Handles cList.SelectionChanged
-		If Me.cList.IsChecked(obj_id) Then
-			Me.selectedId = cList.GetValue(obj_id, "ID")
-			Dim temp__ As ShipRecord = GameData.Index.GetItem(Me.selectedId)
+	Private Sub OnSelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cList.SelectionChanged
+		If Me.cList.IsChecked(index) Then
+			Me.selectedId = cList.GetValue(index, "ID")
+			Dim item As ShipRecord = GameData.Index.GetItem(Me.selectedId)
 			Me.cBuy.Active = True
 			' Buy is enabled only when the held count is below the maximum and the price does not
 			' exceed gkx.
-			If GameData.Player.GetEntryCount() < GameData.Player.MaxEntryCount() AndAlso temp__.BasePrice * 2 <= GameData.Text.Money Then
+			If GameData.Player.GetEntryCount() < GameData.Player.MaxEntryCount() AndAlso item.BasePrice * 2 <= GameData.Text.Money Then
 				Me.cBuy.Active = True
 			Else
 				Me.cBuy.Active = False
@@ -181,9 +181,9 @@ Partial Public Class ShopView
 
 	''' <summary>買うイベント</summary>
 	Private Sub OnBuy() Handles cBuy.Clicked
-		Dim pp As Integer
+		Dim entryId As Integer
 		With GameData.Index.GetItem(Me.selectedId)
-			pp = GameData.Player.AddItemEntry(.Id)
+			entryId = GameData.Player.AddItemEntry(.Id)
 			GameData.Text.SubtractMoney(.BasePrice * 2)
 		End With
 		' The selection is cleared and Buy disabled because the list is reloaded; the next grid

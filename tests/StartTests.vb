@@ -11,7 +11,7 @@ Public Class StartTests
 
     <SetUp>
     Public Sub Clean()
-        For Each fn As String In Directory.GetFiles(Application.StartupPath, GameData.LookupKey & "save*.dat")
+        For Each fn As String In Directory.GetFiles(Application.StartupPath, GameData.FilePrefix & "save*.dat")
             File.Delete(fn)
         Next
     End Sub
@@ -48,7 +48,7 @@ Public Class StartTests
     End Sub
 
     Private Function SavePath(ByVal slot As Integer) As String
-        Return Path.Combine(Application.StartupPath, GameData.LookupKey & "save" & slot & ".dat")
+        Return Path.Combine(Application.StartupPath, GameData.FilePrefix & "save" & slot & ".dat")
     End Function
 
     ' ---- J1 / J25 ----
@@ -265,7 +265,7 @@ Public Class StartTests
         TestStart.NewGame(form, "アラン")
         Dim caveId As Integer = CType(GameData.Index.GetCaves()(1), CaveDefinition).Id
         GameData.Sound("autosave2") = CStr(True)
-        ' The party is wiped out: PortController.ReturnToIsland autosaves, within the trial gate
+        ' The party is wiped out: PortController.ReturnFromWipedCave autosaves, within the trial gate
         TestStart.Raise(TestStart.Field(form, "cMngCave"), "PartyWiped", caveId)
         Assert.IsTrue(File.Exists(SavePath(0)))
         Assert.AreSame(PortDisp(), Front())
