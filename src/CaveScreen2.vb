@@ -22,7 +22,7 @@ Partial Public Class CaveScreen2
     ''' <summary>実行ボタン</summary>
     Private WithEvents cCMD As ActionButton
     ''' <summary>所持アイテムスロット</summary>
-    Private memberSlot(3) As ItemSlider
+    Private supplySliders(3) As ItemSlider
     ''' <summary>メンバースロットのPBOX</summary>
     Private clMemberSlot(5) As PictureBox
     ''' <summary>メンバーの人物ID</summary>
@@ -122,9 +122,9 @@ Partial Public Class CaveScreen2
         Next
 
         '所持アイテムスロット追加
-        For i As Integer = 0 To Me.memberSlot.Length - 1
-            Me.memberSlot(i) = New ItemSlider(New Point(820, 37 + i * 50), New Size(200, 20))
-            With Me.memberSlot(i)
+        For i As Integer = 0 To Me.supplySliders.Length - 1
+            Me.supplySliders(i) = New ItemSlider(New Point(820, 37 + i * 50), New Size(200, 20))
+            With Me.supplySliders(i)
                 .Visible = True
                 .Value = 0
                 .Maximum = 50
@@ -133,8 +133,8 @@ Partial Public Class CaveScreen2
                 .SlotIndex = i
                 .AllowDrop = True
             End With
-            AddHandler Me.memberSlot(i).NumberChanged, AddressOf Me.ItemSlot_ValueChanged
-            Me.Disp.Controls.Add(Me.memberSlot(i))
+            AddHandler Me.supplySliders(i).NumberChanged, AddressOf Me.ItemSlot_ValueChanged
+            Me.Disp.Controls.Add(Me.supplySliders(i))
             Me.supplyCountLabels(i) = New ActionButton(New Point(1020, 37 + i * 50), New Size(40, 20))
             With Me.supplyCountLabels(i)
                 .FontSize = 14
@@ -156,7 +156,7 @@ Partial Public Class CaveScreen2
         Dim f As New Font("MS UI Gothic", 12)
         Using g As Graphics = Graphics.FromImage(Me.Disp.Image)
 
-            For i As Integer = 0 To Me.memberSlot.Length - 1
+            For i As Integer = 0 To Me.supplySliders.Length - 1
                 g.DrawImage(GameData.Images.GetImage("拡大" & supplyNames(i)), 788, 25 + i * 50, New Rectangle(0, 0, 32, 32), GraphicsUnit.Pixel)
                 '重量背景
                 Calc.FillShade(g, New Point(820, 17 + i * 50), New Size(200, 20), Color.Black, 50)
@@ -215,11 +215,11 @@ Partial Public Class CaveScreen2
                 hasMember = True
             End If
         Next
-        For i As Integer = 0 To Me.memberSlot.Length - 1
+        For i As Integer = 0 To Me.supplySliders.Length - 1
             ' Weight uses supplyWeights and cost uses supplyPrices, the price. For example,
             ' 3 of item 0 add 3 * 2 = 6 weight and 3 * 500 = 1500 to the cost.
-            totalWeight += Me.supplyWeights(i) * Me.memberSlot(i).Value
-            totalCost += Me.memberSlot(i).Value * Me.supplyPrices(i)
+            totalWeight += Me.supplyWeights(i) * Me.supplySliders(i).Value
+            totalCost += Me.supplySliders(i).Value * Me.supplyPrices(i)
         Next
 
         '洞窟が選択され、重量が容量の範囲にある
@@ -288,9 +288,9 @@ Partial Public Class CaveScreen2
         '持ち物と費用（CanStart と同じ計算）
         Dim supplies As New Row(3)
         Dim totalCost As Integer = GameData.Master.GetCaveCost(GameData.Index.GetCave(Me.selectedCaveId).Rank)
-        For i As Integer = 0 To Me.memberSlot.Length - 1
-            supplies.SetCell(i, Me.memberSlot(i).Value)
-            totalCost += Me.memberSlot(i).Value * Me.supplyPrices(i)
+        For i As Integer = 0 To Me.supplySliders.Length - 1
+            supplies.SetCell(i, Me.supplySliders(i).Value)
+            totalCost += Me.supplySliders(i).Value * Me.supplyPrices(i)
         Next
         GameData.Text.SubtractMoney(totalCost)
         Me.Disp.Enabled = False
@@ -698,8 +698,8 @@ Partial Public Class CaveScreen2
         Me.selectedCaveId = 0
         ' Supply counts and the cave choice are reset on every Show. Member slots are not reset
         ' here.
-        For i As Integer = 0 To Me.memberSlot.Length - 1
-            Me.memberSlot(i).Value = 0
+        For i As Integer = 0 To Me.supplySliders.Length - 1
+            Me.supplySliders(i).Value = 0
         Next
         For i As Integer = 0 To 5
             ' Members who are no longer joined are removed from their slots. Joined members stay

@@ -18,8 +18,8 @@ Partial Public Class FormationScreen
 
     Private WithEvents cPort As ActionButton
     Private WithEvents cList As ItemListBox
-    Private WithEvents cSubList1 As ItemListBox
-    Private cSubList2(2) As ActionButton
+    Private WithEvents cDetailList As ItemListBox
+    Private modeButtons(2) As ActionButton
     Private WithEvents cCMD As ActionButton
     Private WithEvents cCancel As ActionButton
 
@@ -111,9 +111,9 @@ Partial Public Class FormationScreen
     Private Sub UpdateRoleButton()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         If GameData.Progress.CountJoined() = 0 OrElse stats.ShipTypeId = 0 Then
-            Me.cSubList2(2).Active = False
+            Me.modeButtons(2).Active = False
         Else
-            Me.cSubList2(2).Active = True
+            Me.modeButtons(2).Active = True
         End If
     End Sub
 
@@ -176,26 +176,26 @@ Partial Public Class FormationScreen
         End With
         Disp.Controls.Add(Me.cList)
 
-        Me.cSubList1 = New ItemListBox(New Point(345, 250), Disp.Image, False)
-        With Me.cSubList1
+        Me.cDetailList = New ItemListBox(New Point(345, 250), Disp.Image, False)
+        With Me.cDetailList
             .FlickEnabled = False
             .VisibleRows = 15
             .SetScrollImage(GameData.Images.GetImage("スクロール"))
             .Visible = False
         End With
-        Disp.Controls.Add(Me.cSubList1)
+        Disp.Controls.Add(Me.cDetailList)
 
         Dim captions() As String = New String() {"装備", "秘技書", "船役職"}
-        For i As Integer = 0 To Me.cSubList2.Length - 1
-            Me.cSubList2(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
-            With Me.cSubList2(i)
+        For i As Integer = 0 To Me.modeButtons.Length - 1
+            Me.modeButtons(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
+            With Me.modeButtons(i)
                 .FontSize = 14
                 .SetBackground(Disp.Image)
                 .Caption = captions(i)
                 .Value = i + 1
                 AddHandler .Clicked, AddressOf OpenMode
             End With
-            Disp.Controls.Add(Me.cSubList2(i))
+            Disp.Controls.Add(Me.modeButtons(i))
         Next
 
         Me.cCMD = New ActionButton(New Point(965, 562), New Size(150, 25))
@@ -245,11 +245,11 @@ Partial Public Class FormationScreen
     '送られたパラメータの種類によって、リストの内容を見せる
     Private Sub ShowModeButtons(ByVal showButtons As Boolean)
         Dim index As Integer = 0
-        For i As Integer = index To Me.cSubList2.Length - 1
-            Me.cSubList2(i).Visible = showButtons
+        For i As Integer = index To Me.modeButtons.Length - 1
+            Me.modeButtons(i).Visible = showButtons
         Next
         Me.cList.Visible = False
-        Me.cSubList1.Visible = False
+        Me.cDetailList.Visible = False
 
         Me.cCMD.Visible = Not showButtons
         Me.cCMD.Active = False
@@ -524,8 +524,8 @@ Partial Public Class FormationScreen
                 Case ScreenMode.Roles
                     Me.selectedRole = CType(Me.cList.GetValue(index, "ID"), PartyRoster.ShipRole)
                     Dim item1 As ArrayList = GameData.Progress.BuildRoleRows(Me.selectedRole)
-                    Me.cSubList1.SetItems(GameData.Table.GetColumns("船役職"), item1)
-                    Me.cSubList1.Visible = True
+                    Me.cDetailList.SetItems(GameData.Table.GetColumns("船役職"), item1)
+                    Me.cDetailList.Visible = True
                 Case ScreenMode.Equipment
                     Me.selectedMemberId = CInt(Me.cList.GetValue(index, "ID"))
                     For i As Integer = 0 To Me.cEquipment.Length - 1
@@ -535,16 +535,16 @@ Partial Public Class FormationScreen
                     Me.selectedMemberId = CInt(Me.cList.GetValue(index, "ID"))
                     Dim item1 As ArrayList = GameData.Progress.BuildSkillRows(Me.selectedMemberId)
                     If item1.Count > 0 Then
-                        Me.cSubList1.SetItems(GameData.Table.GetColumns("技リスト"), item1)
-                        Me.cSubList1.Visible = True
+                        Me.cDetailList.SetItems(GameData.Table.GetColumns("技リスト"), item1)
+                        Me.cDetailList.Visible = True
                     Else
-                        Me.cSubList1.Visible = False
+                        Me.cDetailList.Visible = False
                     End If
             End Select
         Else
             Select Case Me.currentMode
                 Case ScreenMode.Roles
-                    Me.cSubList1.Visible = False
+                    Me.cDetailList.Visible = False
                 Case ScreenMode.Equipment
                     Me.selectedMemberId = 0
                     For i As Integer = 0 To Me.cEquipment.Length - 1
@@ -552,7 +552,7 @@ Partial Public Class FormationScreen
                     Next
                 Case ScreenMode.Skills
                     Me.selectedMemberId = 0
-                    Me.cSubList1.Visible = False
+                    Me.cDetailList.Visible = False
             End Select
         End If
         Me.cCMD.Active = False
@@ -608,13 +608,13 @@ Partial Public Class FormationScreen
         End If
     End Sub
 
-    Private Sub cSubList1_PointerLeft() Handles cSubList1.PointerLeft
+    Private Sub cDetailList_PointerLeft() Handles cDetailList.PointerLeft
         If Me.currentMode = ScreenMode.Skills Then Me.cDetailImage.Visible = False
     End Sub
 
-    Private Sub cSubList1_ItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cSubList1.ItemPointed
+    Private Sub cDetailList_ItemPointed(ByVal index As Integer, ByVal column As Integer) Handles cDetailList.ItemPointed
         If Me.currentMode = ScreenMode.Skills Then
-            Dim skillId As Integer = CInt(Me.cSubList1.GetValue(index, "ID"))
+            Dim skillId As Integer = CInt(Me.cDetailList.GetValue(index, "ID"))
             If skillId < 1000 Then
                 Dim effects As Collection = GameData.Progress.GetSkillEffects(skillId)
                 If effects.Count > 0 Then
@@ -682,14 +682,14 @@ Partial Public Class FormationScreen
         End If
     End Sub
 
-    Private Sub cSubList1_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cSubList1.SelectionChanged
-        If Me.cSubList1.IsChecked(index) = True Then
+    Private Sub cDetailList_SelectionChanged(ByVal index As Integer, ByVal column As Integer) Handles cDetailList.SelectionChanged
+        If Me.cDetailList.IsChecked(index) = True Then
             Select Case Me.currentMode
                 Case ScreenMode.Roles
                     Me.cCMD.Active = True
-                    Me.selectedMemberId = CInt(Me.cSubList1.GetValue(index, "ID"))
+                    Me.selectedMemberId = CInt(Me.cDetailList.GetValue(index, "ID"))
                 Case ScreenMode.Skills
-                    Me.selectedSkillId = CInt(Me.cSubList1.GetValue(index, "ID"))
+                    Me.selectedSkillId = CInt(Me.cDetailList.GetValue(index, "ID"))
                     If GameData.Player.GetSecretBooks() >= GameData.Progress.GetLearnCost(Me.selectedSkillId) Then
                         Me.cCMD.Active = True
                     Else
@@ -722,7 +722,7 @@ Partial Public Class FormationScreen
 
                 Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
                 Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
-                Me.cSubList1.Visible = False
+                Me.cDetailList.Visible = False
             Case ScreenMode.Skills
                 Dim price As Integer = GameData.Progress.GetLearnCost(Me.selectedSkillId)
                 GameData.Player.SpendSecretBooks(price)
@@ -736,7 +736,7 @@ Partial Public Class FormationScreen
 
                 Dim item1 As ArrayList = GameData.Progress.BuildCrewRows(True)
                 Me.cList.SetItems(GameData.Table.GetColumns("編成"), item1)
-                Me.cSubList1.Visible = False
+                Me.cDetailList.Visible = False
                 Me.selectedMemberId = 0
                 Me.DrawMemberInfo(0)
                 GameData.DrawVoyageReport(Me.Disp)

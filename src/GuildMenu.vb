@@ -7,7 +7,7 @@ Partial Public Class GuildMenu
     Private WithEvents Disp As PictureBox
     Private WithEvents cPort As ActionButton
     Private WithEvents cList As ItemListBox
-    Private cLi() As ActionButton
+    Private menuButtons() As ActionButton
     Private WithEvents cCMD As ActionButton
     Private WithEvents cCancel As ActionButton
     Private selectedAction As MenuAction
@@ -27,30 +27,30 @@ Partial Public Class GuildMenu
         '港湾投資が可能かチェック
         timesDone = GameData.Master.GetPortLevel(GameData.Text.CurrentIsland)
         If timesDone < 4 Then
-            cLi(0).Active = True
+            menuButtons(0).Active = True
         Else
-            cLi(0).Active = False
+            menuButtons(0).Active = False
         End If
 
         rows = GameData.Master.GetCommerceInvestmentRows(GameData.Text.CurrentIsland)
         If rows.Count > 0 Then
-            cLi(1).Active = True
+            menuButtons(1).Active = True
         Else
-            cLi(1).Active = False
+            menuButtons(1).Active = False
         End If
 
         '新しい特産品が登録可能かチェック
         If GameData.Master.CountSpecialties(GameData.Text.CurrentIsland) < 2 Then
-            cLi(2).Active = GameData.Master.CanDevelopSpecialty(GameData.Text.CurrentIsland)
+            menuButtons(2).Active = GameData.Master.CanDevelopSpecialty(GameData.Text.CurrentIsland)
         Else
-            cLi(2).Active = False
+            menuButtons(2).Active = False
         End If
 
         timesDone = GameData.Master.GetDonationCount(GameData.Text.CurrentIsland)
         If timesDone < 8 Then
-            cLi(3).Active = True
+            menuButtons(3).Active = True
         Else
-            cLi(3).Active = False
+            menuButtons(3).Active = False
         End If
 
         accepted = False
@@ -58,26 +58,26 @@ Partial Public Class GuildMenu
 
         requestLevel = GameData.Master.GetMonsterHuntLevel(GameData.Text.CurrentIsland, accepted)
         If requestLevel > 0 Then
-            cLi(4).Active = True
+            menuButtons(4).Active = True
         Else
-            cLi(4).Active = False
+            menuButtons(4).Active = False
         End If
 
         requestLevel = GameData.Master.GetPirateHuntLevel(GameData.Text.CurrentIsland, accepted)
         If requestLevel > 0 Then
-            cLi(5).Active = True
+            menuButtons(5).Active = True
         Else
-            cLi(5).Active = False
+            menuButtons(5).Active = False
         End If
 
         requestLevel = GameData.Master.GetItemSearchLevel(GameData.Text.CurrentIsland, accepted)
         If requestLevel > 0 Then
-            cLi(6).Active = True
+            menuButtons(6).Active = True
         Else
-            cLi(6).Active = False
+            menuButtons(6).Active = False
         End If
 
-        cLi(7).Active = True
+        menuButtons(7).Active = True
         Disp.Enabled = True
 
         Application.DoEvents()
@@ -98,7 +98,7 @@ Partial Public Class GuildMenu
         Dim captions() As String
         Dim I As Integer
 
-        ReDim cLi(7)
+        ReDim menuButtons(7)
 
         Disp = New PictureBox
 
@@ -148,16 +148,16 @@ Partial Public Class GuildMenu
         Disp.Controls.Add(cList)
         captions = New String() {"港湾投資", "商業投資", "新しい特産品", "寄付", "モンスター討伐", "海賊討伐", "アイテム捜索", "交易ログ"}
 
-        For I = 0 To cLi.Length - 1
-            cLi(I) = New ActionButton(New Point(345, 25 + (I * 40)), New System.Drawing.Size(150, 25))
-            With cLi(I)
+        For I = 0 To menuButtons.Length - 1
+            menuButtons(I) = New ActionButton(New Point(345, 25 + (I * 40)), New System.Drawing.Size(150, 25))
+            With menuButtons(I)
                 .FontSize = 14
                 .SetBackground(Disp.Image)
                 .Caption = captions(I)
                 .Value = I + 1
                 AddHandler .Clicked, AddressOf cLi_Clicked
             End With
-            Disp.Controls.Add(cLi(I))
+            Disp.Controls.Add(menuButtons(I))
         Next I
 
         cCMD = New ActionButton(New Point(965, 562), New System.Drawing.Size(150, 25))
@@ -197,8 +197,8 @@ Partial Public Class GuildMenu
     Private Sub SetMenuVisible(visible As Boolean)
         Dim I As Integer
 
-        For I = 0 To cLi.Length - 1
-            cLi(I).Visible = visible
+        For I = 0 To menuButtons.Length - 1
+            menuButtons(I).Visible = visible
         Next I
 
         cCMD.Visible = Not visible

@@ -23,11 +23,11 @@ Public Class MapDetailPanel
     ''' <summary>
     ''' 1～Xまで表示するためのリストコントロール
     ''' </summary>
-    Private cOptionList() As CellControl
+    Private categoryButtons() As CellControl
     ''' <summary>
     ''' 現在表示中のリスト名
     ''' </summary>
-    Private StrList As String
+    Private currentListName As String
 
     ''' <summary>
     ''' 矩形の定数群
@@ -83,16 +83,16 @@ Public Class MapDetailPanel
 
         '種類のボタン（Tag にリスト名）
         Dim names() As String = {"島", "船", "仲間", "アイテム", "依頼", "特産品"}
-        ReDim cOptionList(names.Length - 1)
+        ReDim categoryButtons(names.Length - 1)
         For i As Integer = 0 To names.Length - 1
-            cOptionList(i) = New CellControl(New Point(345 + i * 110, 5), New Size(105, 25), CellControl.CheckBoxStyle.Radio, 0)
-            With cOptionList(i)
+            categoryButtons(i) = New CellControl(New Point(345 + i * 110, 5), New Size(105, 25), CellControl.CheckBoxStyle.Radio, 0)
+            With categoryButtons(i)
                 .FontSize = 14
                 .SetCheck(Disp.Image, GameData.Images.GetImage("check"), names(i), False, True)
                 .Tag = names(i)
                 AddHandler .Clicked, AddressOf OptionClicked
             End With
-            Disp.Controls.Add(cOptionList(i))
+            Disp.Controls.Add(categoryButtons(i))
         Next i
 
         Disp.Refresh()
@@ -102,7 +102,7 @@ Public Class MapDetailPanel
     ''' 種類のボタンを押したとき、そのボタンだけを選んだ状態にしてリストを替えます。
     ''' </summary>
     Private Sub OptionClicked(ByVal sender As Object, ByVal e As MouseEventArgs)
-        For Each opt As CellControl In cOptionList
+        For Each opt As CellControl In categoryButtons
             opt.Checked = (opt Is sender)
         Next opt
         ListChange(CStr(CType(sender, CellControl).Tag))
@@ -114,7 +114,7 @@ Public Class MapDetailPanel
     Public Sub ClearSelection()
         cList.Visible = False  'リスト非表示
         ' With no list name, later detail drawing matches no case and draws nothing.
-        StrList = ""    '現在表示中のリスト名を削除
+        currentListName = ""    '現在表示中のリスト名を削除
         With Disp
             .BringToFront()
             .Enabled = True
@@ -148,7 +148,7 @@ Public Class MapDetailPanel
             ' Set before the list is built, because the detail drawing picks its area and
             ' layout from this name. An unknown name gives an empty list, and the detail
             ' drawing then draws nothing.
-            StrList = listName
+            currentListName = listName
 
             Dim rows As ArrayList
             Select Case listName
@@ -193,7 +193,7 @@ Public Class MapDetailPanel
             Dim hasArea As Boolean = False
             Dim miniMapPos As New Point(100, 470)
             Dim detailRect As Rectangle
-            Select Case StrList
+            Select Case currentListName
                 Case "島" : hasArea = True : detailRect = islandRect
                 Case "仲間" : hasArea = True : detailRect = memberRect
                 Case "船" : hasArea = True : detailRect = shipRect
@@ -208,13 +208,13 @@ Public Class MapDetailPanel
                 g.DrawImage(GameData.Images.GetImage("出航"), detailRect.Left, detailRect.Top, detailRect, GraphicsUnit.Pixel)
 
                 ' Islands also use the mini-map area, so that area is wiped too.
-                If StrList = "島" Then g.DrawImage(GameData.Images.GetImage("出航"), miniMapPos.X, miniMapPos.Y, New Rectangle(miniMapPos.X, miniMapPos.Y, 250, 150), GraphicsUnit.Pixel)
+                If currentListName = "島" Then g.DrawImage(GameData.Images.GetImage("出航"), miniMapPos.X, miniMapPos.Y, New Rectangle(miniMapPos.X, miniMapPos.Y, 250, 150), GraphicsUnit.Pixel)
 
                 ' An idCounter of 0, sent when an item is selected, only clears the area.
                 If recordId > 0 Then
                     Dim mFont As New Font("MS UI Gothic", 14)
                     Calc.FillShade(g, detailRect.Location, detailRect.Size, Color.Black, 50)
-                    Select Case StrList
+                    Select Case currentListName
                         Case "島"
                             Dim islandInfo As Row = GameData.Master.BuildIslandDetailRow(recordId)
                             Dim island As ExtendedRecord = GameData.Index.GetIsland(recordId)

@@ -16,7 +16,7 @@ Public Class NavalBattleScreen
     Private Const BaseY As Integer = 500
     Private myMonster As EnemyShip
     Private myMonsterRecord As RecordLine
-    Private myPart(3) As ActionButton
+    Private myCommandButtons(3) As ActionButton
     Private myShipArc As ArcPath
     Private myEnemyArc As ArcPath
     Private myMonsterArc As ArcPath
@@ -1025,11 +1025,11 @@ Public Class NavalBattleScreen
 
             If myAction = 1 Then
                 myPlayer.Shots = myPlayer.Shots - myPlayer.Cannons
-                If myPlayer.Shots <= 0 Then myPart(1).Active = False
+                If myPlayer.Shots <= 0 Then myCommandButtons(1).Active = False
             End If
 
             If myPlayer.Crew = 0 Then
-                myPart(0).Active = False
+                myCommandButtons(0).Active = False
             End If
 
             If enemyAction = 1 Then
@@ -1372,11 +1372,11 @@ Public Class NavalBattleScreen
             If myAction = 1 Then
                 myPlayer.Shots = myPlayer.Shots - myPlayer.Cannons
                 If myPlayer.Shots <= 0 Then
-                    myPart(1).Active = False
+                    myCommandButtons(1).Active = False
                 End If
             End If
             If myPlayer.Crew = 0 Then
-                myPart(0).Active = False
+                myCommandButtons(0).Active = False
             End If
             g.DrawImage(GameData.Images.GetImage("海背景"), 0, 200, New Rectangle(0, 200, 1120, 430), GraphicsUnit.Pixel)
             DrawShip(g)
@@ -1581,9 +1581,9 @@ Public Class NavalBattleScreen
         Dim order() As Integer
         Dim rank As Integer
         Dim i As Integer
-        For i = 0 To myPart.Length - 1
-            myPart(i).ResetState()
-            myPart(i).Active = True
+        For i = 0 To myCommandButtons.Length - 1
+            myCommandButtons(i).ResetState()
+            myCommandButtons(i).Active = True
         Next i
         myFleeCount.SetValue(0)
         GameData.Books.Play("海戦")
@@ -1596,10 +1596,10 @@ Public Class NavalBattleScreen
             myIntel(i).SetValue(0)
         Next i
         If myPlayer.CannonId = 0 OrElse myPlayer.Shots = 0 Then
-            myPart(1).Active = False
+            myCommandButtons(1).Active = False
         End If
         If myPlayer.Crew = 0 Then
-            myPart(0).Active = False
+            myCommandButtons(0).Active = False
         End If
         myReturnMode = returnMode
         record = GameData.Index.GetPirateShip(enemyId)
@@ -1663,9 +1663,9 @@ Public Class NavalBattleScreen
     Public Sub StartSingleBattle(ByRef player As PlayerStats, enemyId As Integer, returnMode As Integer)
         Dim threshold As Integer
         Dim i As Integer
-        For i = 0 To myPart.Length - 1
-            myPart(i).ResetState()
-            myPart(i).Active = True
+        For i = 0 To myCommandButtons.Length - 1
+            myCommandButtons(i).ResetState()
+            myCommandButtons(i).Active = True
         Next i
         myFleeCount.SetValue(0)
         GameData.Books.Play("海戦")
@@ -1675,10 +1675,10 @@ Public Class NavalBattleScreen
         myTacticUses(0).SetValue(1)
         myPlayer = player
         If myPlayer.CannonId = 0 OrElse myPlayer.Shots = 0 Then
-            myPart(1).Active = False
+            myCommandButtons(1).Active = False
         End If
         If myPlayer.Crew = 0 Then
-            myPart(0).Active = False
+            myCommandButtons(0).Active = False
         End If
         myReturnMode = returnMode
         myPlayer = player
@@ -1738,9 +1738,9 @@ Public Class NavalBattleScreen
 
         Dim captions() As String = New String() {"白兵", "砲撃", "旋回", "計略"}
         Dim i As Integer
-        For i = 0 To myPart.Length - 1
-            myPart(i) = New ActionButton(New Point(25, 25 + i * 40), New Size(150, 25))
-            With myPart(i)
+        For i = 0 To myCommandButtons.Length - 1
+            myCommandButtons(i) = New ActionButton(New Point(25, 25 + i * 40), New Size(150, 25))
+            With myCommandButtons(i)
                 .FontSize = 14
                 .SetBackground(Disp.Image)
                 .Caption = captions(i)
@@ -1748,7 +1748,7 @@ Public Class NavalBattleScreen
                 .Visible = True
                 AddHandler .Clicked, AddressOf myButtonClick
             End With
-            Disp.Controls.Add(myPart(i))
+            Disp.Controls.Add(myCommandButtons(i))
         Next i
         For i = 0 To myTacticUses.Length - 1
             myTacticUses(i) = New Counter("王国見聞録", 0, "")
@@ -1935,9 +1935,9 @@ Public Class NavalBattleScreen
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
                             If myPlayer.Crew = 0 Then
-                                myPart(0).Active = False
+                                myCommandButtons(0).Active = False
                             Else
-                                myPart(0).Active = True
+                                myCommandButtons(0).Active = True
                             End If
                             Using g = Graphics.FromImage(Disp.Image)
                                 DrawBackground(g)
@@ -2032,8 +2032,8 @@ Public Class NavalBattleScreen
             End Select
 
             If isEscaped = False Then
-                For i = 0 To myPart.Length - 1
-                    myPart(i).Visible = False
+                For i = 0 To myCommandButtons.Length - 1
+                    myCommandButtons(i).Visible = False
                 Next i
                 If msg <> "" Then
                     Using g = Graphics.FromImage(Disp.Image)
@@ -2047,8 +2047,8 @@ Public Class NavalBattleScreen
                     End Using
                 End If
                 PlayFleetRound(myAction, enemyAction)
-                For i = 0 To myPart.Length - 1
-                    myPart(i).Visible = True
+                For i = 0 To myCommandButtons.Length - 1
+                    myCommandButtons(i).Visible = True
                 Next i
                 If myPlayer.Durability <= 0 OrElse myPlayer.Crew = 0 Then
                     myPlayer.Durability = 0
@@ -2193,9 +2193,9 @@ Public Class NavalBattleScreen
                             myTacticUses(0).SetValue(0)
                             msg = CStr(healed) & "人の船員の怪我が回復した"
                             If myPlayer.Crew = 0 Then
-                                myPart(0).Active = False
+                                myCommandButtons(0).Active = False
                             Else
-                                myPart(0).Active = True
+                                myCommandButtons(0).Active = True
                             End If
                             Using g = Graphics.FromImage(Disp.Image)
                                 DrawBackground(g)
@@ -2248,8 +2248,8 @@ Public Class NavalBattleScreen
             End Select
 
             If isEscaped = False Then
-                For i = 0 To myPart.Length - 1
-                    myPart(i).Visible = False
+                For i = 0 To myCommandButtons.Length - 1
+                    myCommandButtons(i).Visible = False
                 Next i
                 If msg <> "" Then
                     Using g = Graphics.FromImage(Disp.Image)
@@ -2262,8 +2262,8 @@ Public Class NavalBattleScreen
                     End Using
                 End If
                 PlayMonsterRound(myAction, enemyAction)
-                For i = 0 To myPart.Length - 1
-                    myPart(i).Visible = True
+                For i = 0 To myCommandButtons.Length - 1
+                    myCommandButtons(i).Visible = True
                 Next i
                 If myReturnMode = 1 Then
                     If myPlayer.Durability <= 0 OrElse myPlayer.Crew <= 0 Then

@@ -11,13 +11,13 @@ Partial Public Class PortMarketScreen
     Private WithEvents cMSG As Overlays.ConfirmDialog
     Private WithEvents cAllSell As ActionButton '{"全売却"}
 
-    Private cAddItem(9) As ValueSlider
+    Private amountSliders(9) As ValueSlider
     Private sellMode As Boolean = False
     Private cStockKind(9) As ActionButton   '取引所の在庫種類
     Private cStockNum(9) As ActionButton    '取引所の在庫数
     Private cStockPrice(9) As ActionButton   '取引所の在庫価格
     Private cargoRows As ArrayList
-    Private bArrow(4) As Integer
+    Private buySlotItemIds(4) As Integer
     Private buyMaxButtons(4) As PictureBox
     Private zeroButtons(4) As PictureBox
     Private waitingForDialog As Boolean = False
@@ -88,8 +88,8 @@ Partial Public Class PortMarketScreen
         For i As Integer = 0 To 9
             ' Slot i sits in column i \ 5 and row i Mod 5. For example, slot 7 puts its slider at
             ' (770, 220).
-            Me.cAddItem(i) = New ValueSlider(New Point(390 + (i \ 5) * 380, 80 + (i Mod 5) * 70), New Size(300, 20))
-            With Me.cAddItem(i)
+            Me.amountSliders(i) = New ValueSlider(New Point(390 + (i \ 5) * 380, 80 + (i Mod 5) * 70), New Size(300, 20))
+            With Me.amountSliders(i)
                 .Visible = False
                 .Maximum = 20
                 .SetScrollImage(GameData.Images.GetImage("スクロール"))
@@ -98,7 +98,7 @@ Partial Public Class PortMarketScreen
                 .SlotIndex = i
                 AddHandler .NumberChanged, AddressOf Me.Scrolled
             End With
-            Me.Disp.Controls.Add(Me.cAddItem(i))
+            Me.Disp.Controls.Add(Me.amountSliders(i))
 
             Me.cStockKind(i) = New ActionButton(New Point(390 + (i \ 5) * 380, 52 + (i Mod 5) * 70), New Size(160, 28))
             With Me.cStockKind(i)
@@ -203,8 +203,8 @@ Partial Public Class PortMarketScreen
 
     Private Sub Scrolled(ByVal slot As Integer, ByVal amount As Integer)
         ' Hidden sliders belong to unused slots and are not redrawn.
-        If Me.cAddItem(slot).Visible = True Then
-            Me.cStockNum(slot).Caption = amount & "/" & Me.cAddItem(slot).Maximum
+        If Me.amountSliders(slot).Visible = True Then
+            Me.cStockNum(slot).Caption = amount & "/" & Me.amountSliders(slot).Maximum
             Me.DrawTradeSummary()
         End If
     End Sub
@@ -230,7 +230,7 @@ Partial Public Class PortMarketScreen
         ' count cargo kinds and amounts from it.
         Me.cargoRows = GameData.CurrentVoyage.GetCargoRows(True)
         ' Kobai True means sell mode, where the sliders list cargo from dsn(False). Otherwise they
-        ' list the town's goods, and bArrow keeps each slot's item id for buying.
+        ' list the town's goods, and buySlotItemIds keeps each slot's item id for buying.
         If Me.sellMode Then
             goods = GameData.CurrentVoyage.GetCargoRows(False)
             Me.cAllSell.Visible = True
@@ -248,12 +248,12 @@ Partial Public Class PortMarketScreen
                     G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (slot \ 5) * 380, 52 + (slot Mod 5) * 70, New Rectangle(22 + (slot \ 5) * 378, 52 + (slot Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
                     Dim goodName As String
                     If goods.Count > slot Then
-                        Me.cAddItem(slot).Visible = True
+                        Me.amountSliders(slot).Visible = True
                         goodName = GameData.Master.GetGoodName(mData.Cell(0))
                         Calc.FillShade(G, New Point(342 + (slot \ 5) * 380, 52 + (slot Mod 5) * 70), New Size(48, 48), Color.Black, 50)
                         ' The price is set first: setting the slider raises Scrolled, which reads it.
                         Me.cStockPrice(slot).Caption = mData.Cell(2)
-                        With Me.cAddItem(slot)
+                        With Me.amountSliders(slot)
                             ' Every refresh resets each slider to zero, which is how a finished
                             ' purchase clears its amounts.
                             .Value = 0
@@ -269,19 +269,19 @@ Partial Public Class PortMarketScreen
                         Me.cStockNum(slot).Caption = 0 & "/" & mData.Cell(1)
 
                         If Me.sellMode = False Then
-                            ' bArrow has five entries and only slots 0 to 4 have auto buttons, so
+                            ' buySlotItemIds has five entries and only slots 0 to 4 have auto buttons, so
                             ' buy mode relies on the town offering at most five goods. Sell mode
                             ' can fill all ten sliders.
-                            Me.bArrow(slot) = mData.Cell(0)
+                            Me.buySlotItemIds(slot) = mData.Cell(0)
                         End If
 
 
                     Else
-                        Me.cAddItem(slot).Visible = False
+                        Me.amountSliders(slot).Visible = False
                         Me.cStockKind(slot).Visible = False
                         Me.cStockPrice(slot).Visible = False
                         Me.cStockNum(slot).Visible = False
-                        If Me.sellMode = False Then Me.bArrow(slot) = 0
+                        If Me.sellMode = False Then Me.buySlotItemIds(slot) = 0
                     End If
 
                     If Me.sellMode = False Then
@@ -293,7 +293,7 @@ Partial Public Class PortMarketScreen
                 If slot < 10 Then
                     For emptySlot As Integer = slot To 9
                         G.DrawImage(GameData.Images.GetImage("交易所"), 342 + (emptySlot \ 5) * 380, 52 + (emptySlot Mod 5) * 70, New Rectangle(22 + (emptySlot \ 5) * 378, 52 + (emptySlot Mod 5) * 70, 48, 48), GraphicsUnit.Pixel)
-                        Me.cAddItem(emptySlot).Visible = False
+                        Me.amountSliders(emptySlot).Visible = False
                         Me.cStockKind(emptySlot).Visible = False
                         Me.cStockPrice(emptySlot).Visible = False
                         Me.cStockNum(emptySlot).Visible = False
@@ -303,7 +303,7 @@ Partial Public Class PortMarketScreen
                 ' With nothing to list, all ten slots are cleared and 全売却 stays hidden even in
                 ' sell mode.
                 For i As Integer = 0 To 9
-                    Me.cAddItem(i).Visible = False
+                    Me.amountSliders(i).Visible = False
                     Me.cStockKind(i).Visible = False
                     Me.cStockPrice(i).Visible = False
                     Me.cStockNum(i).Visible = False
@@ -335,7 +335,7 @@ Partial Public Class PortMarketScreen
     Private Sub cAllSell_Click() Handles cAllSell.Clicked
         If Me.sellMode = False Then Exit Sub
         For i As Integer = 0 To 9
-            If Me.cAddItem(i).Visible Then Me.cAddItem(i).Value = Me.cAddItem(i).Maximum
+            If Me.amountSliders(i).Visible Then Me.amountSliders(i).Value = Me.amountSliders(i).Maximum
         Next
         Me.cBuy_Click()
     End Sub
@@ -347,18 +347,18 @@ Partial Public Class PortMarketScreen
 
             '購入 ********************************************************************************
             For i As Integer = 0 To 4
-                ' Only the five buy slots are read, and bArrow maps each one to its item id.
-                If Me.cAddItem(i).Visible Then
-                    If cAddItem(i).Value > 0 Then
-                        Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(i))
-                        moneyChange += (good.BasePrice * Me.cAddItem(i).Value)
+                ' Only the five buy slots are read, and buySlotItemIds maps each one to its item id.
+                If Me.amountSliders(i).Visible Then
+                    If amountSliders(i).Value > 0 Then
+                        Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.buySlotItemIds(i))
+                        moneyChange += (good.BasePrice * Me.amountSliders(i).Value)
 
-                        GameData.CurrentVoyage.AddCargo(Me.bArrow(i), Me.cAddItem(i).Value)
-                        GameData.Master.RemoveStock(Me.bArrow(i), Me.cAddItem(i).Value)
+                        GameData.CurrentVoyage.AddCargo(Me.buySlotItemIds(i), Me.amountSliders(i).Value)
+                        GameData.Master.RemoveStock(Me.buySlotItemIds(i), Me.amountSliders(i).Value)
 
                         ' good.Attack picks the stat group and must lie in 0 to 5, the bounds of
                         ' groupAmounts.
-                        groupAmounts(good.Category) += Me.cAddItem(i).Value
+                        groupAmounts(good.Category) += Me.amountSliders(i).Value
                     End If
                 End If
             Next
@@ -368,18 +368,18 @@ Partial Public Class PortMarketScreen
             Dim slot As Integer = 0
             ' Slider buttonLeft is paired with row buttonLeft of the list LoadGoods gave the sliders, dsn(False).
             For Each mData As Row In GameData.CurrentVoyage.GetCargoRows(False)
-                If Me.cAddItem(slot).Value > 0 Then
-                    moneyChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.cAddItem(slot).Value)
+                If Me.amountSliders(slot).Value > 0 Then
+                    moneyChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.amountSliders(slot).Value)
 
-                    GameData.CurrentVoyage.RemoveCargo(mData.Cell(0), Me.cAddItem(slot).Value)
-                    GameData.Master.AddSoldAmount(GameData.Text.CurrentIsland, mData.Cell(0), Me.cAddItem(slot).Value)
+                    GameData.CurrentVoyage.RemoveCargo(mData.Cell(0), Me.amountSliders(slot).Value)
+                    GameData.Master.AddSoldAmount(GameData.Text.CurrentIsland, mData.Cell(0), Me.amountSliders(slot).Value)
 
                     Dim good As ItemRecord2 = GameData.Index.GetTradeGood(mData.Cell(0))
-                    groupAmounts(good.Category) += Me.cAddItem(slot).Value
+                    groupAmounts(good.Category) += Me.amountSliders(slot).Value
 
                     ' Sell amounts are cleared here. Buy amounts are cleared later, when LoadGoods
                     ' runs at the end.
-                    Me.cAddItem(slot).Value = 0
+                    Me.amountSliders(slot).Value = 0
                 End If
                 slot += 1
             Next
@@ -524,23 +524,23 @@ Partial Public Class PortMarketScreen
             If Me.sellMode = False Then
 
                 For i As Integer = 0 To 4
-                    If Me.cAddItem(i).Visible Then
+                    If Me.amountSliders(i).Visible Then
                         Dim alreadyHeld As Boolean = False
                         For Each mData As Row In Me.cargoRows
-                            If Me.bArrow(i) = CInt(mData.Cell(0)) Then alreadyHeld = True : Exit For
+                            If Me.buySlotItemIds(i) = CInt(mData.Cell(0)) Then alreadyHeld = True : Exit For
                         Next
                         ' A kind already in the hold adds no new kind. For example, 8 kinds held
                         ' plus 3 new ones gives 11, which blocks the purchase.
                         If alreadyHeld = False Then
-                            If Me.cAddItem(i).Value > 0 Then kindCount += 1
+                            If Me.amountSliders(i).Value > 0 Then kindCount += 1
                         End If
-                        If Me.cAddItem(i).Value > 0 Then
+                        If Me.amountSliders(i).Value > 0 Then
 
-                            cargoTotal += Me.cAddItem(i).Value
+                            cargoTotal += Me.amountSliders(i).Value
                             canTrade = True
 
                         End If
-                        cost += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
+                        cost += (Me.amountSliders(i).Value * CInt(Me.cStockPrice(i).Caption))
 
                     End If
                 Next
@@ -580,12 +580,12 @@ Partial Public Class PortMarketScreen
                 ' Sell mode never marks a limit red, since cargo only goes down. A kind counts as
                 ' gone only when its whole amount is sold.
                 For i As Integer = 0 To 9
-                    If Me.cAddItem(i).Visible Then
-                        If Me.cAddItem(i).Value > 0 Then
+                    If Me.amountSliders(i).Visible Then
+                        If Me.amountSliders(i).Value > 0 Then
                             canTrade = True
-                            cargoTotal -= Me.cAddItem(i).Value
-                            If Me.cAddItem(i).Value = Me.cAddItem(i).Maximum Then kindCount -= 1
-                            cost += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
+                            cargoTotal -= Me.amountSliders(i).Value
+                            If Me.amountSliders(i).Value = Me.amountSliders(i).Maximum Then kindCount -= 1
+                            cost += (Me.amountSliders(i).Value * CInt(Me.cStockPrice(i).Caption))
                         End If
                     End If
                 Next
@@ -623,18 +623,18 @@ Partial Public Class PortMarketScreen
         ' than added to. Its cost still counts in cost, and nothing changes if any limit is
         ' already passed.
         For i As Integer = 0 To 4
-            If Me.cAddItem(i).Visible = True Then
+            If Me.amountSliders(i).Visible = True Then
                 Dim alreadyHeld As Boolean = False
                 For Each mData As Row In Me.cargoRows
-                    If Me.bArrow(i) = CInt(mData.Cell(0)) Then alreadyHeld = True : Exit For
+                    If Me.buySlotItemIds(i) = CInt(mData.Cell(0)) Then alreadyHeld = True : Exit For
                 Next
                 If alreadyHeld = False Then
-                    If Me.cAddItem(i).Value > 0 Then kindCount += 1
+                    If Me.amountSliders(i).Value > 0 Then kindCount += 1
                 End If
-                If Me.cAddItem(i).Value > 0 AndAlso i <> slot Then
-                    cargoTotal += Me.cAddItem(i).Value
+                If Me.amountSliders(i).Value > 0 AndAlso i <> slot Then
+                    cargoTotal += Me.amountSliders(i).Value
                 End If
-                cost += (Me.cAddItem(i).Value * CInt(Me.cStockPrice(i).Caption))
+                cost += (Me.amountSliders(i).Value * CInt(Me.cStockPrice(i).Caption))
             End If
         Next
         For Each mData As Row In Me.cargoRows
@@ -649,16 +649,16 @@ Partial Public Class PortMarketScreen
             ' dlk cap of 25 lowers that to 25. At unit price Range 50 and 1000 money, 1250 is too
             ' much, so 1000 \ 50 = 20. A result of 0 or less leaves the slider as it was.
             amount = capacity - cargoTotal
-            If amount > GameData.Master.GetStock(Me.bArrow(slot)) Then amount = GameData.Master.GetStock(Me.bArrow(slot))
-            Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.bArrow(slot))
+            If amount > GameData.Master.GetStock(Me.buySlotItemIds(slot)) Then amount = GameData.Master.GetStock(Me.buySlotItemIds(slot))
+            Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.buySlotItemIds(slot))
             ' good.Range is the same unit price that cBuy_Click charges on a purchase.
             If good.BasePrice * amount > GameData.Text.Money Then amount = GameData.Text.Money \ good.BasePrice
-            If amount > 0 Then Me.cAddItem(slot).Value = amount
+            If amount > 0 Then Me.amountSliders(slot).Value = amount
         End If
     End Sub
     Private Sub BuyZeroClick(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim slot As Integer = CType(sender, PictureBox).Tag
-        Me.cAddItem(slot).Value = 0
+        Me.amountSliders(slot).Value = 0
     End Sub
 
     Public Delegate Sub CloseHandler()

@@ -15,8 +15,8 @@ Partial Public Class SeaMapPanel
     Private WithEvents cCMD As ActionButton
     Private WithEvents cCancel As ActionButton
 
-    Private SelectID As Integer
-    Private Port() As ActionButton
+    Private hoveredIslandId As Integer
+    Private menuButtons() As ActionButton
 
     Private Phase As MapMode
 
@@ -83,8 +83,8 @@ Partial Public Class SeaMapPanel
         data = GameData.CurrentVoyage.GetShipStats()
         ' With no current island (SkillId = 0), both port commands are disabled.
         If data.ShipTypeId = 0 Then
-            Port(0).Active = False
-            Port(1).Active = False
+            menuButtons(0).Active = False
+            menuButtons(1).Active = False
             Exit Sub
         End If
         Dim shipType As ProfileRecord
@@ -92,28 +92,28 @@ Partial Public Class SeaMapPanel
         ' Both commands need Crew of at least the island's RequiredCrew. Port(0) also needs Money of at
         ' least SumJoinedWages, and Port(1) needs at least one guild request.
         If data.Crew < shipType.RequiredCrew Then
-            Port(0).Active = False
-            Port(1).Active = False
+            menuButtons(0).Active = False
+            menuButtons(1).Active = False
         Else
             If GameData.Progress.SumJoinedWages() > GameData.Text.Money Then
-                Port(0).Active = False
+                menuButtons(0).Active = False
             Else
-                Port(0).Active = True
+                menuButtons(0).Active = True
             End If
             Dim requests As Collections.ArrayList
             requests = GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland)
             If requests.Count > 0 Then
-                Port(1).Active = True
+                menuButtons(1).Active = True
             Else
-                Port(1).Active = False
+                menuButtons(1).Active = False
             End If
         End If
     End Sub
     Private Sub ResetView(ByVal showMenu As Boolean)
         Dim i As Integer
 
-        For i = 0 To Port.Length - 1
-            Port(i).Visible = showMenu
+        For i = 0 To menuButtons.Length - 1
+            menuButtons(i).Visible = showMenu
         Next
         cList.Visible = False
         cMap.Visible = False
@@ -215,12 +215,12 @@ Partial Public Class SeaMapPanel
     End Sub
 
     Private Sub cMap_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cMap.Click
-        If SelectID > 0 Then
+        If hoveredIslandId > 0 Then
             ' Picking the island the player is already on does nothing.
-            If SelectID <> GameData.Text.CurrentIsland Then
+            If hoveredIslandId <> GameData.Text.CurrentIsland Then
                 Disp.Enabled = False
                 cMap.Capture = False
-                RaiseEvent IslandChosen(SelectID)
+                RaiseEvent IslandChosen(hoveredIslandId)
             End If
         End If
     End Sub
@@ -228,7 +228,7 @@ Partial Public Class SeaMapPanel
         cMap.Focus()
     End Sub
     Private Sub cMap_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles cMap.MouseLeave
-        SelectID = 0
+        hoveredIslandId = 0
     End Sub
 
     Private Sub cMap_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cMap.MouseMove
@@ -252,9 +252,9 @@ Partial Public Class SeaMapPanel
                 If .MapColor = key Then
                     ' Re-hovering the selected island or hovering the current one leaves flg
                     ' False, so the route already drawn is not redrawn.
-                    If SelectID = .Id OrElse .Id = GameData.Text.CurrentIsland Then Exit For
+                    If hoveredIslandId = .Id OrElse .Id = GameData.Text.CurrentIsland Then Exit For
 
-                    SelectID = .Id
+                    hoveredIslandId = .Id
                     islandChanged = True
                     Exit For
                 End If
@@ -263,13 +263,13 @@ Partial Public Class SeaMapPanel
         If islandChanged Then
             Dim lowerId As Integer
             Dim higherId As Integer
-            lowerId = SelectID
+            lowerId = hoveredIslandId
             higherId = GameData.Text.CurrentIsland
             ' Link records match only as LowerIslandId = smaller id and HigherIslandId = larger id. The pair is
             ' sorted so the route is found in either direction.
             If lowerId > higherId Then
                 lowerId = GameData.Text.CurrentIsland
-                higherId = SelectID
+                higherId = hoveredIslandId
             End If
 
             Dim routeLinks As Collection
@@ -390,9 +390,9 @@ Partial Public Class SeaMapPanel
                     food = (crew \ 10 + 1) * days
                 End If
 
-                hoveredIsland = GameData.Index.GetIsland(SelectID)
+                hoveredIsland = GameData.Index.GetIsland(hoveredIslandId)
                 Dim islandStats As StatBlock2
-                islandStats = GameData.Master.GetIsland(SelectID)
+                islandStats = GameData.Master.GetIsland(hoveredIslandId)
 
                 Calc.DrawText(g, hoveredIsland.Name & " 友好度 = " & islandStats.Friendship & " 距離 = " & distance, fnt, New RectangleF(550, 470, 560, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
                 Calc.DrawText(g, "予想航海日数 = " & days & " 必要食料 = " & food & "(" & (stats.FoodRooms * shipType.FoodPerRoom) & ")", fnt, New RectangleF(550, 490, 500, 20), Color.White, StringAlignment.Near, StringAlignment.Near, False)
@@ -409,7 +409,7 @@ Partial Public Class SeaMapPanel
                 Dim good As ItemRecord2
                 Dim i As Integer
                 Dim goods As Collections.ArrayList
-                goods = GameData.Master.GetIslandGoodRows(SelectID)
+                goods = GameData.Master.GetIslandGoodRows(hoveredIslandId)
 
                 i = 0
                 For Each item In goods
@@ -434,7 +434,7 @@ Partial Public Class SeaMapPanel
             End Using
             Disp.Refresh()
 
-            SelectID = 0
+            hoveredIslandId = 0
 
             cMap.Refresh()
         End If
@@ -527,18 +527,18 @@ Partial Public Class SeaMapPanel
         Disp.Controls.Add(cPort)
 
         '出航・討伐依頼
-        ReDim Port(1)
+        ReDim menuButtons(1)
         captions = New String() {"出航", "討伐依頼"}
-        For i = 0 To Port.Length - 1
-            Port(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
-            With Port(i)
+        For i = 0 To menuButtons.Length - 1
+            menuButtons(i) = New ActionButton(New Point(345, 25 + i * 40), New Size(150, 25))
+            With menuButtons(i)
                 .FontSize = 14
                 .SetBackground(Disp.Image)
                 .Caption = captions(i)
                 .Value = i
                 AddHandler .Clicked, AddressOf Port_Clicked
             End With
-            Disp.Controls.Add(Port(i))
+            Disp.Controls.Add(menuButtons(i))
         Next i
 
         '海図(「出航」の 310,160 から 500×300 を切り抜いた上に描く)

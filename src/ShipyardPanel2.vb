@@ -9,7 +9,7 @@ Public Class ShipyardPanel2
     Private roomChecks(5) As CellControl
     Private roomCosts() As Integer
     Private rowCaptions(4) As ActionButton
-    Private CsNowHave(4) As ActionButton
+    Private roomCountLabels(4) As ActionButton
     Private capacityLabels(4) As ActionButton
     Private shipType As ProfileRecord
     Private selectedShipId As Integer
@@ -185,8 +185,8 @@ Public Class ShipyardPanel2
             End With
             Disp.Controls.Add(rowCaptions(i))
 
-            CsNowHave(i) = New ActionButton(New Point(320 + sliderLeft + 200, 140 + i * 30), New Size(40, 20))
-            With CsNowHave(i)
+            roomCountLabels(i) = New ActionButton(New Point(320 + sliderLeft + 200, 140 + i * 30), New Size(40, 20))
+            With roomCountLabels(i)
                 .FontSize = 14
                 .BorderWidth = 0
                 .BackAlpha = 20
@@ -203,7 +203,7 @@ Public Class ShipyardPanel2
                 End If
                 .Visible = False
             End With
-            Disp.Controls.Add(CsNowHave(i))
+            Disp.Controls.Add(roomCountLabels(i))
 
             capacityLabels(i) = New ActionButton(New Point(320 + sliderLeft + 240, 140 + i * 30), New Size(40, 20))
             With capacityLabels(i)
@@ -258,7 +258,7 @@ Public Class ShipyardPanel2
 
             For i = 0 To 4
                 rowCaptions(i).Visible = False
-                CsNowHave(i).Visible = False
+                roomCountLabels(i).Visible = False
                 capacityLabels(i).Visible = False
             Next
 
@@ -281,7 +281,7 @@ Public Class ShipyardPanel2
 
             For i = 0 To 4
                 rowCaptions(i).Visible = False
-                CsNowHave(i).Visible = False
+                roomCountLabels(i).Visible = False
                 capacityLabels(i).Visible = False
             Next
             csCargo.Value = 0
@@ -344,7 +344,7 @@ Public Class ShipyardPanel2
 
             For i As Integer = 1 To 4
                 rowCaptions(i).Visible = True
-                CsNowHave(i).Visible = True
+                roomCountLabels(i).Visible = True
                 capacityLabels(i).Visible = True
             Next
             csCargo.Visible = True
@@ -377,14 +377,14 @@ Public Class ShipyardPanel2
             If (cGunList.SelectedRow >= 0) Then
                 csGun.Visible = True
                 rowCaptions(0).Visible = True
-                CsNowHave(0).Visible = True
+                roomCountLabels(0).Visible = True
                 capacityLabels(0).Visible = True
             End If
             cBuy.active = CanBuy()
         Else
             For i As Integer = 0 To 4
                 rowCaptions(i).Visible = False
-                CsNowHave(i).Visible = False
+                roomCountLabels(i).Visible = False
                 capacityLabels(i).Visible = False
             Next
             csCargo.Visible = False
@@ -569,7 +569,7 @@ Public Class ShipyardPanel2
         ' cargo, shell and gun sliders are set back to 0; food and sailor keep their values.
         For i = 0 To 4
             rowCaptions(i).Visible = False
-            CsNowHave(i).Visible = False
+            roomCountLabels(i).Visible = False
             capacityLabels(i).Visible = False
         Next
 
@@ -592,7 +592,7 @@ Public Class ShipyardPanel2
 
         For i = 0 To 4
             rowCaptions(i).Visible = False
-            CsNowHave(i).Visible = False
+            roomCountLabels(i).Visible = False
             capacityLabels(i).Visible = False
         Next
         csCargo.Value = 0
@@ -624,14 +624,14 @@ Public Class ShipyardPanel2
         If (cGunList.IsChecked(index)) Then
             csGun.Visible = True
             rowCaptions(0).Visible = True
-            CsNowHave(0).Visible = True
+            roomCountLabels(0).Visible = True
             capacityLabels(0).Visible = True
 
             cBuy.active = CanBuy()
         Else
             csGun.Visible = False
             rowCaptions(0).Visible = False
-            CsNowHave(0).Visible = False
+            roomCountLabels(0).Visible = False
             capacityLabels(0).Visible = False
 
             cBuy.active = CanBuy()
@@ -644,12 +644,12 @@ Public Class ShipyardPanel2
     Private Sub csGunChange(ByRef count As Integer, ByRef cancel As Boolean) Handles csGun.ValueChanged
 
         '建造の数に関するものは値の変わるラベルを変えておく
-        CsNowHave(0).Caption = count & " "
+        roomCountLabels(0).Caption = count & " "
         cBuy.active = CanBuy()
     End Sub
     Private Sub csSailorChange(ByRef count As Integer, ByRef cancel As Boolean) Handles csSailor.ValueChanged
 
-        CsNowHave(1).Caption = count & "/"
+        roomCountLabels(1).Caption = count & "/"
         ' The need value is this kind's capacity per room times the room count. For example, 10
         ' per room times 4 rooms is 40.
         capacityLabels(1).Caption = shipType.CrewPerRoom * count
@@ -657,21 +657,21 @@ Public Class ShipyardPanel2
     End Sub
     Private Sub csFoodChange(ByRef count As Integer, ByRef cancel As Boolean) Handles csFood.ValueChanged
 
-        CsNowHave(2).Caption = count & "/"
+        roomCountLabels(2).Caption = count & "/"
         capacityLabels(2).Caption = shipType.FoodPerRoom * count
         cBuy.active = CanBuy()
 
     End Sub
     Private Sub csCargoChange(ByRef count As Integer, ByRef cancel As Boolean) Handles csCargo.ValueChanged
 
-        CsNowHave(3).Caption = count & "/"
+        roomCountLabels(3).Caption = count & "/"
         capacityLabels(3).Caption = shipType.CargoPerRoom * count
         cBuy.active = CanBuy()
 
     End Sub
     Private Sub csShellChange(ByRef count As Integer, ByRef cancel As Boolean) Handles csShell.ValueChanged
 
-        CsNowHave(4).Caption = count & "/"
+        roomCountLabels(4).Caption = count & "/"
         capacityLabels(4).Caption = shipType.ShotsPerRoom * count
         cBuy.active = CanBuy()
 

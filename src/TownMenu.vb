@@ -8,7 +8,7 @@ Public Class TownMenu
     Public Event Closed As MenuClosedHandler
 
     Private WithEvents Disp As PictureBox
-    Private cmd() As CellControl = New CellControl(14) {}
+    Private menuCells() As CellControl = New CellControl(14) {}
     Private ToolTipLabel As Label
     Private Sub TownMenu_CmdClick(ByVal CmdName As String)
         If Me.Disp.Visible = False Then Exit Sub
@@ -92,19 +92,19 @@ Public Class TownMenu
         For i% = 0 To 14
             ' Four buttons per row on a 55px pitch. For example, i=14 gives column 2, row 3, at
             ' (685, 349).
-            Me.cmd(i) = New CellControl(New Point(575 + (i Mod 4) * 55, 184 + (i \ 4) * 55), New Size(50, 50), CellControl.CheckBoxStyle.Button, 0)
-            button = Me.cmd(i)
+            Me.menuCells(i) = New CellControl(New Point(575 + (i Mod 4) * 55, 184 + (i \ 4) * 55), New Size(50, 50), CellControl.CheckBoxStyle.Button, 0)
+            button = Me.menuCells(i)
             With button
                 .画像設置(Me.Disp.Image, GameData.Images.GetImage("メニュbase"), GameData.Images.GetImage("メニュover"), 50, 50, iconColumns(i), iconRows(i), commandNames(i))
                 .Visible = True
                 .Enabled = True
             End With
             ' The Tag holds the command name that TownMenu_CmdClick matches on.
-            Me.cmd(i).Tag = commandNames(i)
+            Me.menuCells(i).Tag = commandNames(i)
             AddHandler button.クリックされた, AddressOf TownMenu_CmdClick
             AddHandler button.マウスが来た, AddressOf cmd_MouseEnter
             AddHandler button.マウスが去った, AddressOf cmd_MouseLeave
-            Me.Disp.Controls.Add(Me.cmd(i))
+            Me.Disp.Controls.Add(Me.menuCells(i))
         Next
 
         Me.ToolTipLabel = New Label

@@ -102,7 +102,7 @@ Public Class CaveTests
             Dim drop As New DragEventArgs(New DataObject(DataFormats.StringFormat, "人物:" & who), 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move)
             TestStart.CallPrivate(prep, "MemberSlot_DragDrop", slots(i), drop)
         Next
-        DirectCast(TestStart.Field(prep, "memberSlot"), ItemSlider())(1).Value = meat
+        DirectCast(TestStart.Field(prep, "supplySliders"), ItemSlider())(1).Value = meat
         Return prep
     End Function
 
@@ -147,10 +147,10 @@ Public Class CaveTests
         Assert.AreEqual(money, GameData.Text.Money)
         Assert.AreNotEqual("洞窟探索", TestStart.Field(form, "mStatus"))
         ' and over the money limit
-        DirectCast(TestStart.Field(prep, "memberSlot"), ItemSlider())(1).Value = 0
+        DirectCast(TestStart.Field(prep, "supplySliders"), ItemSlider())(1).Value = 0
         Assert.IsTrue(run.Active)
         GameData.Text.SubtractMoney(GameData.Text.Money - 100)
-        DirectCast(TestStart.Field(prep, "memberSlot"), ItemSlider())(0).Value = 1   ' 薬 500
+        DirectCast(TestStart.Field(prep, "supplySliders"), ItemSlider())(0).Value = 1   ' 薬 500
         Assert.IsFalse(run.Active, "実行 stays disabled when the money does not cover the cost")
     End Sub
 

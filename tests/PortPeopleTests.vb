@@ -303,7 +303,7 @@ Public Class PortPeopleTests
         GameData.Player.UnequipCategory(100, PartyRoster.ResourceKind.Weapon)
 
         OpenFromTown("編成", "cFormation")
-        Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "cSubList2"), ActionButton())
+        Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "modeButtons"), ActionButton())
         Press(modes(0))                                   ' 装備
         Pick(List("cList"), "ID", "100")                  ' the captain
         Dim slots() As PictureBox = DirectCast(TestStart.Field(screen, "cEquipment"), PictureBox())
@@ -325,10 +325,10 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J15_FormationTeachesASkillForSecretBooksOnly()
         OpenFromTown("編成", "cFormation")
-        Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "cSubList2"), ActionButton())
+        Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "modeButtons"), ActionButton())
         Press(modes(1))                                   ' 秘技書
         Pick(List("cList"), "ID", "100")
-        Dim skills As ItemListBox = List("cSubList1")
+        Dim skills As ItemListBox = List("cDetailList")
         Assert.That(skills.Visible, [Is].True)
         Dim skill As Integer = CInt(skills.GetValue(0, "ID"))
         Dim cost As Integer = GameData.Progress.GetLearnCost(skill)
@@ -353,7 +353,7 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J16_FormationAssignsAShipRoleToAJoinedMember()
         OpenFromTown("編成", "cFormation")
-        Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "cSubList2"), ActionButton())
+        Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "modeButtons"), ActionButton())
         ' nobody has joined yet: 船役職 is refused
         Assert.That(modes(2).Active, [Is].False)
         Press(Btn("cPort"))
@@ -376,7 +376,7 @@ Public Class PortPeopleTests
         Dim roles As ItemListBox = List("cList")
         Dim role As Integer = CInt(roles.GetValue(0, "ID"))
         PickRow(roles, 0)
-        Pick(List("cSubList1"), "ID", CStr(id))
+        Pick(List("cDetailList"), "ID", CStr(id))
         Press(Btn("cCMD"))
         Dim name As String = GameData.Progress.GetRoleName(CType(role, PartyRoster.ShipRole))
         Dim mine As Row = Nothing
@@ -417,7 +417,7 @@ Public Class PortPeopleTests
         Dim cost As Integer = GameData.Master.GetPortInvestmentCost(level)
         Assert.That(GameData.Text.Money, [Is].LessThan(cost))
         OpenFromTown("ギルド", "cGuild")
-        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
+        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())
         Dim money As Integer = GameData.Text.Money
 
         Press(menu(0))                                    ' "お金がありません": OK only, nothing changes
@@ -451,7 +451,7 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J18_GuildItemSearchNamesTheItemAndItsPlaceAndStoresTheRequest()
         OpenFromTown("ギルド", "cGuild")
-        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
+        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())
         Press(menu(6))                                    ' アイテム捜索: "…の捜索をして欲しいそうです": はい
         Dim rows As ArrayList = GameData.Text.BuildReport()
         Dim request As Row = DirectCast(rows(rows.Count - 1), Row)
@@ -469,7 +469,7 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J18_GuildCommerceInvestmentAndBack()
         OpenFromTown("ギルド", "cGuild")
-        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
+        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())
         Assert.That(menu(1).Active, [Is].True)
         Press(menu(1))                                    ' 商業投資: the list
         Dim lst As ItemListBox = List("cList")
@@ -512,7 +512,7 @@ Public Class PortPeopleTests
         GameData.Text.AddMoney(GameData.Master.GetDevelopmentCost(lastGood))
 
         OpenFromTown("ギルド", "cGuild")
-        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "cLi"), ActionButton())
+        Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())
         Press(menu(2))                                    ' 新しい特産品
         Pick(List("cList"), "ID", CStr(lastGood))
         Press(Btn("cCMD"))                                ' → TradeCompleted → EndingReached → PlayStage(1) → port
@@ -525,12 +525,12 @@ Public Class PortPeopleTests
     <Test>
     Public Sub J20_InformationShowsEachListAndItsDetails()
         OpenFromTown("情報", "cInfomation")
-        Dim buttons() As CellControl = DirectCast(TestStart.Field(screen, "cOptionList"), CellControl())
+        Dim buttons() As CellControl = DirectCast(TestStart.Field(screen, "categoryButtons"), CellControl())
         Dim lst As ItemListBox = List("cList")
         Dim shown As Integer = 0
         For Each b As CellControl In buttons
             Press(b)
-            Assert.That(CStr(TestStart.Field(screen, "StrList")), [Is].EqualTo(CStr(b.Tag)))
+            Assert.That(CStr(TestStart.Field(screen, "currentListName")), [Is].EqualTo(CStr(b.Tag)))
             If lst.Visible Then
                 shown += 1
                 ' pointing at a row draws its details; leaving the list clears them

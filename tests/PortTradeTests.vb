@@ -26,7 +26,7 @@ Public Class PortTradeTests
 
     ''' <summary>Clicks an icon of the town menu and returns the screen PortController opened.</summary>
     Private Function OpenFromTown(icon As String, field As String) As Object
-        For Each cell As CellControl In DirectCast(TestStart.Field(TestStart.Field(port, "cPort"), "cmd"), CellControl())
+        For Each cell As CellControl In DirectCast(TestStart.Field(TestStart.Field(port, "cPort"), "menuCells"), CellControl())
             If CStr(cell.Tag) = icon Then Press(cell) : Return TestStart.Field(port, field)
         Next
         Assert.Fail("no icon " & icon)
@@ -174,7 +174,7 @@ Public Class PortTradeTests
         Pick(yard, "cList", "ID", CStr(id))
         Dim food As ValueSlider = DirectCast(TestStart.Field(yard, "csFood"), ValueSlider)
         ' The room labels follow the sliders that the ship's minimums moved.
-        Dim rooms As ActionButton() = DirectCast(TestStart.Field(yard, "CsNowHave"), ActionButton())
+        Dim rooms As ActionButton() = DirectCast(TestStart.Field(yard, "roomCountLabels"), ActionButton())
         Assert.That(rooms(2).Caption, [Is].EqualTo(food.Value & "/").And.Not.EqualTo("0/"))
         Assert.That(rooms(1).Caption, [Is].EqualTo(DirectCast(TestStart.Field(yard, "csSailor"), ValueSlider).Value & "/"))
         food.Value = 1
@@ -206,8 +206,8 @@ Public Class PortTradeTests
     <Test>
     Public Sub J12_MarketBuysGoodsAndSellsAllCargo()
         Dim market As Object = OpenFromTown("交易所", "cTrade")
-        Dim sliders As ValueSlider() = DirectCast(TestStart.Field(market, "cAddItem"), ValueSlider())
-        Dim goodId As Integer = DirectCast(TestStart.Field(market, "bArrow"), Integer())(0)
+        Dim sliders As ValueSlider() = DirectCast(TestStart.Field(market, "amountSliders"), ValueSlider())
+        Dim goodId As Integer = DirectCast(TestStart.Field(market, "buySlotItemIds"), Integer())(0)
         Dim price As Integer = GameData.Index.GetTradeGood(goodId).BasePrice
         Dim money As Integer = GameData.Text.Money, cargo As Integer = GameData.CurrentVoyage.TotalCargo()
         Dim buy As ActionButton = DirectCast(TestStart.Field(market, "cBuy"), ActionButton)

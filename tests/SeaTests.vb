@@ -85,7 +85,7 @@ Public Class SeaTests
     End Function
 
     Private Function Commands() As ActionButton()
-        Return DirectCast(TestStart.Field(Naval(), "myPart"), ActionButton())
+        Return DirectCast(TestStart.Field(Naval(), "myCommandButtons"), ActionButton())
     End Function
 
     Private Sub OpenSeaMap()
@@ -197,7 +197,7 @@ Public Class SeaTests
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
         Dim crew As Integer = stats.Crew
-        Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())
+        Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "menuButtons"), ActionButton())
         Dim map As PictureBox = DirectCast(TestStart.Field(Sea(), "cMap"), PictureBox)
 
         ' Fewer sailors than the ship needs: 出航 stays a label and its click does nothing.
@@ -232,10 +232,10 @@ Public Class SeaTests
         Dim target As Integer = NearestIsland()
         Dim isl As ExtendedRecord = GameData.Index.GetIsland(target)
         TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, isl.MapX \ 10, isl.MapY \ 10, 0))
-        Assert.That(TestStart.Field(Sea(), "SelectID"), [Is].EqualTo(target))
+        Assert.That(TestStart.Field(Sea(), "hoveredIslandId"), [Is].EqualTo(target))
         ' A press dragged off the chart's edge reads no colour outside it and keeps the pick.
         TestStart.CallPrivate(map, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, -5, map.Height + 5, 0))
-        Assert.That(TestStart.Field(Sea(), "SelectID"), [Is].EqualTo(target))
+        Assert.That(TestStart.Field(Sea(), "hoveredIslandId"), [Is].EqualTo(target))
         Dice(True)
         TestStart.CallPrivate(map, "OnClick", EventArgs.Empty)
         Application.DoEvents()
@@ -300,7 +300,7 @@ Public Class SeaTests
     ''' <summary>出航 → 討伐依頼 → the first request → 決定, then the battle runs to its end.</summary>
     Private Sub FightFirstRequest()
         OpenSeaMap()
-        Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())
+        Dim ports() As ActionButton = DirectCast(TestStart.Field(Sea(), "menuButtons"), ActionButton())
         Assert.That(ports(1).Active, [Is].True)
         Press(ports(1))
         Dim list As ItemListBox = DirectCast(TestStart.Field(Sea(), "cList"), ItemListBox)
@@ -325,7 +325,7 @@ Public Class SeaTests
         Assert.That(ended, [Is].EqualTo({"1:True"}))
         Assert.That(GameData.Text.BuildGuildReport(GameData.Text.CurrentIsland).Count, [Is].EqualTo(requests - 1))
         Assert.That(GameData.Text.Turn, [Is].EqualTo(turn + 1))
-        Assert.That(DirectCast(TestStart.Field(Sea(), "Port"), ActionButton())(0).Visible, [Is].True)
+        Assert.That(DirectCast(TestStart.Field(Sea(), "menuButtons"), ActionButton())(0).Visible, [Is].True)
         Assert.That(trialEnded, [Is].False)
     End Sub
 
