@@ -1357,13 +1357,13 @@ Public Class BattleScreen
                                         Next
 
                                         If selectedSkill = 9 Then
-                                            AddPlayerEffect(currentActor, 2, -50, 10)
+                                            AddPlayerEffect(currentActor, EffectKind.Defense, -50, 10)
 
                                             For l As Integer = 0 To 5
                                                 If playerSlots(l) > 0 Then
                                                     Dim buffed As Colony = partyMembers("ID" & playerSlots(l))
                                                     If Not buffed.IsDead Then
-                                                        AddPlayerEffect(playerSlots(l), 1, 50, 6)
+                                                        AddPlayerEffect(playerSlots(l), EffectKind.Attack, 50, 6)
                                                     End If
                                                 End If
                                             Next

@@ -1277,7 +1277,7 @@ Public Class CaveState
         Dim result As New ArrayList, effect As FlagRecord, listRow As Row
         For Each entry As Mark In diskStones
             With entry
-                If .CaveId = caveId AndAlso .EffectId <> 13 AndAlso .Identified = True Then
+                If .CaveId = caveId AndAlso .EffectId <> CaveScreen.DiskStoneEffect.Rewrite AndAlso .Identified = True Then
                     effect = GameData.Index.GetDiskStoneEffect(.EffectId) : listRow = New Row(3)
                     listRow.SetCell(0, 0) : listRow.SetCell(1, effect.Text & "の円盤石") : listRow.SetCell(2, GetDiskStoneEffectText(.EffectId))
                     listRow.SetCell(3, .EffectId)

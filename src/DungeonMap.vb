@@ -1384,7 +1384,7 @@ Public Class DungeonMap
       For fk As Integer = fidx To fShuffledCells.Length - 1
         GetCellPosition(fShuffledCells(fk), frow, fcol)
         Dim fmode As Integer = GetItmMode(frow, fcol)
-        If fmode = 0 Then
+        If fmode = TimeSlot.SlotMode.Null Then
           AddItemList(fShuffledCells(fidx), frow, fcol, TimeSlot.SlotMode.アイテム, CType(itmrow.Cell(1), TimeSlot.SlotCategory), CInt(itmrow.Cell(0)))
           fidx += 1
           Exit For
@@ -1398,7 +1398,7 @@ Public Class DungeonMap
     For fk As Integer = fidx To fShuffledCells.Length - 1
       GetCellPosition(fShuffledCells(fk), frow, fcol)
       Dim fmode As Integer = GetItmMode(frow, fcol)
-      If fmode = 0 Then
+      If fmode = TimeSlot.SlotMode.Null Then
         ' The trap kind is drawn from 1 to 10, the range of TrapKind.
         AddItemList(fShuffledCells(fk), frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
         fTrapCnt += 1
@@ -1433,7 +1433,7 @@ Public Class DungeonMap
       frow = Calc.RandomBetween(1, MANRowCount)
       fcol = Calc.RandomBetween(1, MANColCount)
       Dim fmode As Integer = GetItmMode(frow, fcol)
-      If fmode = 0 Then
+      If fmode = TimeSlot.SlotMode.Null Then
         AddItemList(fmaxID + i, frow, fcol, TimeSlot.SlotMode.罠, Nothing, Calc.RandomBetween(1, 10))
         ' TrapFound 0 keeps the new trap hidden until it is stepped on. MoveChara then reveals it
         ' and reports FLGChecked False.

@@ -931,7 +931,7 @@ Public Class PartyRoster
             Next
         End If
         '-特技
-        For i = 1 To 8
+        For i = CombatPerk.Focus To CombatPerk.Observe
             perk = i
             If Not Me.HasPerk(crewId, perk) Then
                 f = False
@@ -1432,7 +1432,7 @@ Public Class PartyRoster
         member = Me.stats.Item("ID" & crewId)
         Dim condition As Section20Record
         condition = GameData.Index.GetRecruitCondition(member.RecruitConditionId)
-        If condition.Kind = 2 Then
+        If condition.Kind = GameState.QuestKind.Exploration Then
             rtn = GameData.Master.GetItemCaveId(condition.Value)
         End If
         Return rtn
@@ -1448,7 +1448,7 @@ Public Class PartyRoster
         For Each member In Me.stats
             With member
                 condition = GameData.Index.GetRecruitCondition(.RecruitConditionId)
-                If condition.Kind = 2 Then
+                If condition.Kind = GameState.QuestKind.Exploration Then
                     item = GameData.Index.GetItem(condition.Value)
                     If GameData.Master.GetItemCaveId(item.Id) = caveId Then
                         rtn = item.Id
@@ -2159,9 +2159,9 @@ Public Class PartyRoster
             .CrewId = 100
             .RaceId = raceId
             .Level = 1
-            .DietTrait = Calc.RandomBetween(1, 7)
-            .CombatTrait = Calc.RandomBetween(8, 17)
-            .RoleTrait = Calc.RandomBetween(18, 27)
+            .DietTrait = Calc.RandomBetween(Trait.Glutton, Trait.Unlucky)
+            .CombatTrait = Calc.RandomBetween(Trait.Sturdy, Trait.Nearsighted)
+            .RoleTrait = Calc.RandomBetween(Trait.Talkative, Trait.Expert)
             .GrowthBonus = Calc.RandomBetween(8, 10)
             race = GameData.Index.GetJob(.RaceId)
             low = 6
@@ -2244,9 +2244,9 @@ Public Class PartyRoster
             maxSpHigh = Calc.RandomInts(52, 3, 6, seeds(11))
             maxSpTop = Calc.RandomInts(52, 4, 8, seeds(12))
             homeIslands = Calc.RandomSpread(52, 1, 20, seeds(13))
-            dietTraits = Calc.RandomSpread(52, 1, 7, seeds(14))
-            combatTraits = Calc.RandomSpread(52, 8, 17, seeds(15))
-            roleTraits = Calc.RandomSpread(52, 18, 27, seeds(16))
+            dietTraits = Calc.RandomSpread(52, Trait.Glutton, Trait.Unlucky, seeds(14))
+            combatTraits = Calc.RandomSpread(52, Trait.Sturdy, Trait.Nearsighted, seeds(15))
+            roleTraits = Calc.RandomSpread(52, Trait.Talkative, Trait.Expert, seeds(16))
             learnedMid = Calc.RandomSpread(52, 0, 1, seeds(17))
             learnedHigh = Calc.RandomSpread(52, 0, 2, seeds(18))
             learnedTop = Calc.RandomSpread(52, 1, 2, seeds(19))
@@ -2485,7 +2485,7 @@ Public Class PartyRoster
         Dim seeds As Integer()
         seeds = Calc.RandomInts(21, 1, 10000000, 1)
         Dim roleTraits As Integer()
-        roleTraits = Calc.RandomSpread(52, 18, 27, seeds(16))
+        roleTraits = Calc.RandomSpread(52, Trait.Talkative, Trait.Expert, seeds(16))
         Dim i As Integer
         For i = 1 To 52
             For Each member As StatBlock In Me.stats

@@ -134,27 +134,27 @@ Public Class Squad
             If .HasGalley Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
-                c.SetCell(1, GameData.Progress.GetRoleName(8))
-                c.SetCell(2, GameData.Progress.GetRoleHolderName(8))
-                c.SetCell(3, GameData.Progress.GetAptitudeDescription(8))
+                c.SetCell(1, GameData.Progress.GetRoleName(PartyRoster.ShipRole.Cook))
+                c.SetCell(2, GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Cook))
+                c.SetCell(3, GameData.Progress.GetAptitudeDescription(PartyRoster.ShipRole.Cook))
                 c.SetCell(4, 8)
                 list.Add(c)
             End If
             If .HasMaterialRoom Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
-                c.SetCell(1, GameData.Progress.GetRoleName(9))
-                c.SetCell(2, GameData.Progress.GetRoleHolderName(9))
-                c.SetCell(3, GameData.Progress.GetAptitudeDescription(9))
+                c.SetCell(1, GameData.Progress.GetRoleName(PartyRoster.ShipRole.Shipwright))
+                c.SetCell(2, GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Shipwright))
+                c.SetCell(3, GameData.Progress.GetAptitudeDescription(PartyRoster.ShipRole.Shipwright))
                 c.SetCell(4, 9)
                 list.Add(c)
             End If
             If .HasInfirmary Then
                 Dim c As New Row(4)
                 c.SetCell(0, 0)
-                c.SetCell(1, GameData.Progress.GetRoleName(10))
-                c.SetCell(2, GameData.Progress.GetRoleHolderName(10))
-                c.SetCell(3, GameData.Progress.GetAptitudeDescription(10))
+                c.SetCell(1, GameData.Progress.GetRoleName(PartyRoster.ShipRole.Doctor))
+                c.SetCell(2, GameData.Progress.GetRoleHolderName(PartyRoster.ShipRole.Doctor))
+                c.SetCell(3, GameData.Progress.GetAptitudeDescription(PartyRoster.ShipRole.Doctor))
                 c.SetCell(4, 10)
                 list.Add(c)
             End If
