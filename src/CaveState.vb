@@ -685,8 +685,7 @@ Public Class CaveState
     End Sub
 
     Public Function GetIsland(ByVal islandId As Integer) As StatBlock2
-        Dim result As StatBlock2 = DirectCast(islands("ID" & islandId), StatBlock2)
-        Return result
+        Return DirectCast(islands("ID" & islandId), StatBlock2)
     End Function
 
     Public Sub SetProducingIsland(ByVal goodId As Integer, ByVal islandId As Integer) 'キャラをパーティに定める
@@ -1006,8 +1005,7 @@ Public Class CaveState
             parts(6) &= pirateHunt.Serialize & ":"
         Next
         parts(6) = Calc.TrimLastChar(parts(6))
-        Dim result As String = String.Join("/", parts)
-        Return result
+        Return String.Join("/", parts)
     End Function
 
     Public Sub DeserializeState(ByVal data As String) '機能ごとのデータに分ける

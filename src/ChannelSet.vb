@@ -104,8 +104,7 @@ Partial Public Class ChannelSet
         結合データ(2) = ロック数.GetValue()
         結合データ(3) = 限界数.GetValue()
         結合データ(4) = 消滅不可能.GetValue()
-        Dim 結果値 As String = Join(結合データ, ";"c)
-        Return 結果値
+        Return Join(結合データ, ";"c)
     End Function
 
     Private Sub 初期設定(ByRef 引数 As String)

@@ -236,8 +236,7 @@ Public Class CounterTrio
         values(1) = CStr(Me.itemSerialCounter.GetValue())
         values(2) = CStr(Me.kindCounter.GetValue())
 
-        Dim al As String = Join(values, ";")
-        Return al
+        Return Join(values, ";")
     End Function
     ''' <summary>
     ''' data needs at least three ";"-separated integer fields. Fewer raises

@@ -154,8 +154,7 @@ Public Class DeviceState
         結合データ(5) = 血統.GetValue()
         結合データ(6) = 魔人レベル.GetValue()
 
-        Dim 結果値 As String = Join(結合データ, ";"c)
-        Return 結果値
+        Return Join(結合データ, ";"c)
     End Function
     ''' <summary>
     ''' The counters are created with "idCounter" plus the first saved entry, then overwritten. Six entries

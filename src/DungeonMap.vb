@@ -86,8 +86,7 @@ Public Class DungeonMap
   ''' Returns the display bitmap itself, so later drawing changes it.
   ''' </summary>
   Public Function GetFloorImage() As Bitmap
-    Dim b As Bitmap = CType(Disp.Image, Bitmap)
-    Return b
+    Return CType(Disp.Image, Bitmap)
   End Function
 
   ''' <summary>

@@ -1097,8 +1097,7 @@ Public Class EquipmentManager
     End Function
 
     Public Function MaxEntryCount() As Integer
-        Dim count As Integer = MaxEntries
-        Return count
+        Return MaxEntries
     End Function
 
     Private Function FindFreeEntryId() As Integer
@@ -1152,8 +1151,7 @@ Public Class EquipmentManager
     End Function
 
     Public Function GetEntryCount() As Integer
-        Dim count As Integer = items.Count
-        Return count
+        Return items.Count
     End Function
 
     Public Function AddItemEntry(ByVal itemId As Integer) As Integer
@@ -1425,8 +1423,7 @@ Public Class EquipmentManager
     End Sub
 
     Public Function GetSecretBooks() As Integer
-        Dim books As Integer = CInt(secretBookCounter.GetValue())
-        Return books
+        Return CInt(secretBookCounter.GetValue())
     End Function
 
 End Class

@@ -66,50 +66,42 @@ Public Class ItemRecord2
 
     Public ReadOnly Property Id() As Integer
         Get
-            Dim j As Integer = Me.mId
-            Return j
+            Return Me.mId
         End Get
     End Property
     Public ReadOnly Property Name() As String
         Get
-            Dim j As String = Me.mName
-            Return j
+            Return Me.mName
         End Get
     End Property
     Public ReadOnly Property FirstPrerequisiteId() As Integer
         Get
-            Dim j As Integer = Me.mFirstPrerequisiteId
-            Return j
+            Return Me.mFirstPrerequisiteId
         End Get
     End Property
     Public ReadOnly Property SecondPrerequisiteId() As Integer
         Get
-            Dim j As Integer = Me.mSecondPrerequisiteId
-            Return j
+            Return Me.mSecondPrerequisiteId
         End Get
     End Property
     Public ReadOnly Property BaseOutput() As Integer
         Get
-            Dim j As Integer = Me.mBaseOutput
-            Return j
+            Return Me.mBaseOutput
         End Get
     End Property
     Public ReadOnly Property BasePrice() As Integer
         Get
-            Dim j As Integer = Me.mBasePrice
-            Return j
+            Return Me.mBasePrice
         End Get
     End Property
     Public ReadOnly Property Category() As Integer
         Get
-            Dim j As Integer = Me.mCategory
-            Return j
+            Return Me.mCategory
         End Get
     End Property
     Public ReadOnly Property RequiredTechLevel() As Integer
         Get
-            Dim j As Integer = Me.mRequiredTechLevel
-            Return j
+            Return Me.mRequiredTechLevel
         End Get
     End Property
 

@@ -156,8 +156,7 @@ Partial Public Class SevenSlotState
         結合データ(4) = 成功確率.GetValue()
         結合データ(5) = 失敗回数増加.GetValue()
         結合データ(6) = 成功.GetValue()
-        Dim 結果値 As String = Join(結合データ, ";"c)
-        Return 結果値
+        Return Join(結合データ, ";"c)
     End Function
     ''' <summary>
     ''' Needs seven numeric entries; fewer throw and extra ones are ignored. The counters are

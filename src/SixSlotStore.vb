@@ -138,8 +138,7 @@ Partial Public Class SixSlotStore
         結合データ(3) = 判定条件4.GetValue()
         結合データ(4) = 成功確率.GetValue()
         結合データ(5) = 失敗回数増加.GetValue()
-        Dim 結果値 As String = Join(結合データ, ";"c)
-        Return 結果値
+        Return Join(結合データ, ";"c)
     End Function
     ''' <summary>
     ''' The counters are created with "idCounter" plus the third entry before being overwritten. Needs six

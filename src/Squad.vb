@@ -77,8 +77,7 @@ Public Class Squad
         Next
         parts(2) = Calc.TrimLastChar(parts(2))
 
-        Dim str As String = String.Join("/", parts)
-        Return str
+        Return String.Join("/", parts)
     End Function
 
     ''' <summary>
@@ -436,8 +435,7 @@ Public Class Squad
     ''' </summary>
     ''' <remarks>主に保存用</remarks>
     Public Function GetShipStats() As PlayerStats
-        Dim e As PlayerStats = Me.shipStats
-        Return e
+        Return Me.shipStats
     End Function
     Public Sub SetShipStats(ByVal stats As PlayerStats)
         Me.shipStats = stats

@@ -131,8 +131,7 @@ Partial Public Class StatBlock2
     ''' </summary>
     Public Property IslandId() As Integer
         Get
-            Dim result As Integer = Me.islandIdCounter.GetValue()
-            Return result
+            Return Me.islandIdCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.islandIdCounter.SetValue(value)
@@ -140,8 +139,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property FloraFaunaTechnology() As Integer
         Get
-            Dim result As Integer = Me.floraFaunaTechnologyCounter.GetValue()
-            Return result
+            Return Me.floraFaunaTechnologyCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.floraFaunaTechnologyCounter.SetValue(value)
@@ -149,8 +147,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property FoodProcessingTechnology() As Integer
         Get
-            Dim result As Integer = Me.foodProcessingTechnologyCounter.GetValue()
-            Return result
+            Return Me.foodProcessingTechnologyCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.foodProcessingTechnologyCounter.SetValue(value)
@@ -158,8 +155,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property MineralTechnology() As Integer
         Get
-            Dim result As Integer = Me.mineralTechnologyCounter.GetValue()
-            Return result
+            Return Me.mineralTechnologyCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.mineralTechnologyCounter.SetValue(value)
@@ -167,8 +163,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property JewelryTechnology() As Integer
         Get
-            Dim result As Integer = Me.jewelryTechnologyCounter.GetValue()
-            Return result
+            Return Me.jewelryTechnologyCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.jewelryTechnologyCounter.SetValue(value)
@@ -176,8 +171,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property MetalworkingTechnology() As Integer
         Get
-            Dim result As Integer = Me.metalworkingTechnologyCounter.GetValue()
-            Return result
+            Return Me.metalworkingTechnologyCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.metalworkingTechnologyCounter.SetValue(value)
@@ -185,8 +179,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property FloraFaunaAptitude() As Integer
         Get
-            Dim result As Integer = Me.floraFaunaAptitudeCounter.GetValue()
-            Return result
+            Return Me.floraFaunaAptitudeCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.floraFaunaAptitudeCounter.SetValue(value)
@@ -194,8 +187,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property FoodProcessingAptitude() As Integer
         Get
-            Dim result As Integer = Me.foodProcessingAptitudeCounter.GetValue()
-            Return result
+            Return Me.foodProcessingAptitudeCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.foodProcessingAptitudeCounter.SetValue(value)
@@ -203,8 +195,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property MineralAptitude() As Integer
         Get
-            Dim result As Integer = Me.mineralAptitudeCounter.GetValue()
-            Return result
+            Return Me.mineralAptitudeCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.mineralAptitudeCounter.SetValue(value)
@@ -212,8 +203,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property JewelryAptitude() As Integer
         Get
-            Dim result As Integer = Me.jewelryAptitudeCounter.GetValue()
-            Return result
+            Return Me.jewelryAptitudeCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.jewelryAptitudeCounter.SetValue(value)
@@ -221,8 +211,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property MetalworkingAptitude() As Integer
         Get
-            Dim result As Integer = Me.metalworkingAptitudeCounter.GetValue()
-            Return result
+            Return Me.metalworkingAptitudeCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.metalworkingAptitudeCounter.SetValue(value)
@@ -230,8 +219,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property Friendship() As Integer
         Get
-            Dim result As Integer = Me.friendshipCounter.GetValue()
-            Return result
+            Return Me.friendshipCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.friendshipCounter.SetValue(value)
@@ -239,8 +227,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property PortLevel() As Integer
         Get
-            Dim result As Integer = Me.portLevelCounter.GetValue()
-            Return result
+            Return Me.portLevelCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.portLevelCounter.SetValue(value)
@@ -248,8 +235,7 @@ Partial Public Class StatBlock2
     End Property
     Public Property DonationCount() As Integer
         Get
-            Dim result As Integer = Me.donationCountCounter.GetValue()
-            Return result
+            Return Me.donationCountCounter.GetValue()
         End Get
         Set(ByVal value As Integer)
             Me.donationCountCounter.SetValue(value)
@@ -296,8 +282,7 @@ Partial Public Class StatBlock2
         values(11) = Me.friendshipCounter.GetValue()
         values(12) = Me.portLevelCounter.GetValue()
         values(13) = Me.donationCountCounter.GetValue()
-        Dim result As String = Join(values, ";")
-        Return result
+        Return Join(values, ";")
 
     End Function
     Public Sub New(ByRef id As String, ByVal data As String)

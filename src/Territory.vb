@@ -54,38 +54,32 @@ Public Class Territory
 
     Public ReadOnly Property Id() As Integer
         Get
-            Dim j As Integer = Me.mId
-            Return j
+            Return Me.mId
         End Get
     End Property
     Public ReadOnly Property Name() As String
         Get
-            Dim j As String = Me.mName
-            Return j
+            Return Me.mName
         End Get
     End Property
     Public ReadOnly Property Power() As Integer
         Get
-            Dim j As Integer = Me.mPower
-            Return j
+            Return Me.mPower
         End Get
     End Property
     Public ReadOnly Property Cost() As Integer
         Get
-            Dim j As Integer = Me.mCost
-            Return j
+            Return Me.mCost
         End Get
     End Property
     Public ReadOnly Property Capacity() As Integer
         Get
-            Dim j As Integer = Me.mCapacity
-            Return j
+            Return Me.mCapacity
         End Get
     End Property
     Public ReadOnly Property Price() As Integer
         Get
-            Dim j As Integer = Me.mPrice
-            Return j
+            Return Me.mPrice
         End Get
     End Property
 End Class
