@@ -243,9 +243,8 @@ Public Class CounterTrio
     ''' IndexOutOfRangeException, and a non-numeric field makes CInt throw.
     ''' </summary>
     Public Sub New(ByRef key As String, data As String)
-        Dim buff As String = data
         Dim values As String()
-        values = buff.Split(";"c)
+        values = data.Split(";"c)
 
         ' The counter key comes from the first saved field, so "3;5;2" gives "ID3".
         Dim counterKey As String = "ID" + values(0)

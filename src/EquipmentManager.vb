@@ -63,13 +63,12 @@ Public Class EquipmentManager
     End Sub
 
     Public Sub LoadState(ByVal data As String)
-        Dim text As String = data
         Dim parts, fields As String()
         Dim entry As ItemEntry
         Dim affix As CounterTrio
         Dim i, j As Integer
 
-        parts = text.Split("/")
+        parts = data.Split("/")
         Call ClearAll()
 
         Call secretBookCounter.SetValue(CInt(parts(0)))

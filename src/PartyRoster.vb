@@ -125,8 +125,7 @@ Public Class PartyRoster
     ''' "船長/船長の経験値/習得スキル1/習得スキル2/船員/スキル/加入状況/特技"
     ''' </param>
     Public Sub ParseRoster(ByVal rosterText As String)
-        Dim strGet As String = rosterText
-        Dim sections() As String = strGet.Split("/"c) '船長/船長の経験値/習得スキル/船員/スキル/加入状況/特技を取得
+        Dim sections() As String = rosterText.Split("/"c) '船長/船長の経験値/習得スキル/船員/スキル/加入状況/特技を取得
         Dim records() As String
         Dim perkEntry As PerkEntry
         Dim member As StatBlock
@@ -308,10 +307,9 @@ Public Class PartyRoster
         Dim member As StatBlock
         Dim profile As IslandRecord
         For Each entry In Me.crew
-            Dim f As CrewEntry = entry
-            If f.Recruitable = True Then
-                member = Me.stats.Item("ID" & f.CrewId)
-                profile = GameData.Index.GetCrewProfile(f.CrewId)
+            If entry.Recruitable = True Then
+                member = Me.stats.Item("ID" & entry.CrewId)
+                profile = GameData.Index.GetCrewProfile(entry.CrewId)
                 Dim race As StatBlock3
                 race = GameData.Index.GetJob(member.RaceId)
                 listRow = New Row(13)
@@ -327,12 +325,12 @@ Public Class PartyRoster
                 listRow.SetCell(9, member.Spirit)
                 listRow.SetCell(10, member.Charm)
                 listRow.SetCell(11, GameData.Master.GetIslandName(member.HomeIslandId))
-                If f.Joined = True Then
+                If entry.Joined = True Then
                     listRow.SetCell(12, "○")
                 Else
                     listRow.SetCell(12, "×")
                 End If
-                listRow.SetCell(13, f.CrewId)
+                listRow.SetCell(13, entry.CrewId)
                 rtn.Add(listRow)
             End If
         Next
@@ -409,10 +407,9 @@ Public Class PartyRoster
         Dim listRow As Row
         Dim entry As PerkEntry
         For Each entry In Me.perks
-            Dim perkEntry As PerkEntry = entry
-            If perkEntry.OwnerId = ownerId Then
+            If entry.OwnerId = ownerId Then
                 listRow = New Row(0)
-                listRow.SetCell(0, Me.GetPerkName(perkEntry.Perk))
+                listRow.SetCell(0, Me.GetPerkName(entry.Perk))
                 rtn.Add(listRow)
             End If
         Next
@@ -480,9 +477,8 @@ Public Class PartyRoster
         Else
             Dim skillEntry As LearnedSkill
             For Each skillEntry In Me.skills
-                Dim f As LearnedSkill = skillEntry
-                If f.OwnerId = crewId AndAlso f.SkillId = skillId Then
-                    If f.Learned = True Then
+                If skillEntry.OwnerId = crewId AndAlso skillEntry.SkillId = skillId Then
+                    If skillEntry.Learned = True Then
                         rtn = True
                     End If
                     Exit For
@@ -547,19 +543,18 @@ Public Class PartyRoster
         Dim entry As LearnedSkill
         Dim skill As Section12Record
         For Each entry In Me.skills
-            Dim skillEntry As LearnedSkill = entry
-            If skillEntry.OwnerId = crewId Then
-                skill = GameData.Index.GetSkill(skillEntry.SkillId)
+            If entry.OwnerId = crewId Then
+                skill = GameData.Index.GetSkill(entry.SkillId)
                 If firstName = "" Then
                     firstName = skill.Name
-                    If skillEntry.Learned = True Then
+                    If entry.Learned = True Then
                         firstName &= "(済)"
                     Else
                         firstName &= "(未)"
                     End If
                 Else
                     secondName = skill.Name
-                    If skillEntry.Learned = True Then
+                    If entry.Learned = True Then
                         secondName &= "(済)"
                     Else
                         secondName &= "(未)"
@@ -1073,10 +1068,9 @@ Public Class PartyRoster
         Dim rtn As String = "なし"
         Dim entry As CrewEntry
         For Each entry In Me.crew
-            Dim f As CrewEntry = entry
             Dim profile As IslandRecord
-            If f.Role = role Then
-                profile = GameData.Index.GetCrewProfile(f.CrewId)
+            If entry.Role = role Then
+                profile = GameData.Index.GetCrewProfile(entry.CrewId)
                 rtn = profile.Name
                 Exit For
             End If
@@ -1204,18 +1198,17 @@ Public Class PartyRoster
         Dim keys As SortKeys
         '
         For Each entry In Me.crew '加入状況
-            Dim f As CrewEntry = entry
-            If f.Joined = True Then
-                profile = GameData.Index.GetCrewProfile(f.CrewId)
-                member = Me.stats.Item("ID" & f.CrewId)
+            If entry.Joined = True Then
+                profile = GameData.Index.GetCrewProfile(entry.CrewId)
+                member = Me.stats.Item("ID" & entry.CrewId)
                 listRow = New Row(5)
                 With listRow
                     .SetCell(0, 0)
                     .SetCell(1, profile.Name)
-                    .SetCell(2, Me.GetRoleName(f.Role))
-                    .SetCell(3, Me.CalculateRoleBonus(f.CrewId, role))
+                    .SetCell(2, Me.GetRoleName(entry.Role))
+                    .SetCell(3, Me.CalculateRoleBonus(entry.CrewId, role))
                     .SetCell(4, Me.GetTraitName(member.RoleTrait))
-                    .SetCell(5, f.CrewId)
+                    .SetCell(5, entry.CrewId)
                 End With
                 rtn.Add(listRow)
             End If
@@ -1241,9 +1234,8 @@ Public Class PartyRoster
         End If
         Dim member As StatBlock
         For Each member In Me.stats
-            Dim e As StatBlock = member
-            If e.CrewId = charaID Then
-                rtn = e.GetSlotValue(stat)
+            If member.CrewId = charaID Then
+                rtn = member.GetSlotValue(stat)
                 Exit For
             End If
         Next
@@ -1379,9 +1371,8 @@ Public Class PartyRoster
         Dim rtn As Integer = 0
         Dim member As StatBlock
         For Each member In Me.stats
-            Dim e As StatBlock = member
-            If e.CrewId = ID Then
-                rtn = e.HomeIslandId
+            If member.CrewId = ID Then
+                rtn = member.HomeIslandId
                 Exit For
             End If
         Next

@@ -9,11 +9,10 @@ Public Class IdLabelPair
     Private Name As String
 
     Public Sub Parse(s As String)
-        Dim data As String = s
         Dim datas As String()
         ' Split cuts at every comma, so a label cannot contain one. Fields past the second are
         ' ignored, and fewer than two raise IndexOutOfRangeException.
-        datas = data.Split(","c)
+        datas = s.Split(","c)
 
         ' CInt rounds a decimal string to the nearest even integer, so "2.5" becomes 2 and "3.5"
         ' becomes 4. An empty or non-numeric field throws.
@@ -61,11 +60,10 @@ Public Class StatBlock3
     Private imageKeyValue As String
 
     Public Sub Parse(s As String)
-        Dim data As String = s
         Dim datas As String()
         ' Needs at least 14 fields, or indexing throws. A comma inside the note cuts it short,
         ' because the rest lands in a column that is never read.
-        datas = data.Split(","c)
+        datas = s.Split(","c)
 
         Me.idValue = CInt(datas(0))
         Me.nameValue = datas(1)
@@ -256,11 +254,10 @@ Public Class ExtendedRecord
     Private mapYValue As Integer
 
     Public Sub Parse(s As String)
-        Dim data As String = s
         Dim datas As String()
         ' Needs at least 19 fields. The note sits before the last two integers, so a comma inside
         ' it moves them one column on and CInt reads the wrong text.
-        datas = data.Split(","c)
+        datas = s.Split(","c)
         Me.idValue = CInt(datas(0))
         Me.nameValue = datas(1)
         Me.specialtyGoodIdValue = CInt(datas(2))
@@ -466,11 +463,10 @@ Public Class MetricSet
     Private mapYValue As Integer
 
     Public Sub Parse(s As String)
-        Dim data As String = s
         Dim datas As String()
         ' Needs at least five fields. Extra fields are ignored, and any non-numeric field makes
         ' CInt throw.
-        datas = data.Split(","c)
+        datas = s.Split(","c)
 
         Me.lowerIslandIdValue = CInt(datas(0))
         Me.higherIslandIdValue = CInt(datas(1))

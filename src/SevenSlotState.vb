@@ -163,8 +163,7 @@ Partial Public Class SevenSlotState
     ''' created with "idCounter" plus the first entry before being overwritten.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
-        Dim 保存データ As String = 内容
-        Dim 分解済みデータ() As String = 保存データ.Split(";"c)
+        Dim 分解済みデータ() As String = 内容.Split(";"c)
 
         初期設定("ID" + 分解済みデータ(0))
         条件.SetValue(CInt(分解済みデータ(0)))
