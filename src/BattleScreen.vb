@@ -259,7 +259,7 @@ Public Class BattleScreen
 
     Private Sub DrawEnemySlots(ByRef g As Graphics)
         For j As Integer = 0 To 5
-            Dim posX As Integer = 580 + CInt(j \ 3) * 260
+            Dim posX As Integer = 580 + (j \ 3) * 260
             Dim posY As Integer = (j Mod 3) * (66 + 14) + 20
             g.DrawImage(GameData.Images.GetImage("洞窟戦闘"), posX, posY, New Rectangle(posX, posY, 240, 66), GraphicsUnit.Pixel)
             g.DrawImage(GameData.Images.GetImage("洞窟詳細"), posX, posY, New Rectangle(0, 0, 240, 66), GraphicsUnit.Pixel)
@@ -289,7 +289,7 @@ Public Class BattleScreen
     Private Sub DrawAllySlots(ByRef g As Graphics)
 
         For j As Integer = 0 To 5
-            Dim posX As Integer = 300 - CInt(j \ 3) * 260
+            Dim posX As Integer = 300 - (j \ 3) * 260
             Dim posY As Integer = (j Mod 3) * (66 + 14) + 20
 
             g.DrawImage(GameData.Images.GetImage("洞窟戦闘"), posX, posY, New Rectangle(posX, posY, 240, 66), GraphicsUnit.Pixel)
@@ -2389,7 +2389,7 @@ Public Class BattleScreen
             Dim hovered As Integer = -1
 
             For i As Integer = 0 To 5
-                Dim slotX As Integer = 300 - CInt(i \ 3) * 260
+                Dim slotX As Integer = 300 - (i \ 3) * 260
                 Dim slotY As Integer = (i Mod 3) * 80 + 20
                 If e.X >= slotX AndAlso e.X < slotX + 240 AndAlso e.Y >= slotY AndAlso e.Y < slotY + 66 Then
                     hovered = i
@@ -2399,7 +2399,7 @@ Public Class BattleScreen
 
             If hovered = -1 Then
                 For i As Integer = 0 To 5
-                    Dim slotX As Integer = 580 + CInt(i \ 3) * 260
+                    Dim slotX As Integer = 580 + (i \ 3) * 260
                     Dim slotY As Integer = (i Mod 3) * 80 + 20
                     If e.X >= slotX AndAlso e.X < slotX + 240 AndAlso e.Y >= slotY AndAlso e.Y < slotY + 66 Then
                         hovered = 6 + i

@@ -102,7 +102,7 @@ Partial Public Class CaveScreen2
             With Me.clMemberSlot(i)
                 ' Slots 0-2 form the right column (x = 890) and slots 3-5 the left column (x =
                 ' 690). Rows are at y = 250, 310 and 370.
-                .Location = New Point(890 - (i \ 3) * 200, 250 + CInt(i Mod 3) * 60)
+                .Location = New Point(890 - (i \ 3) * 200, 250 + (i Mod 3) * 60)
                 .Size = New Size(180, 52)
                 slotImages(i) = New Bitmap(.Size.Width, .Size.Height)
                 .Image = slotImages(i)
@@ -476,7 +476,7 @@ Partial Public Class CaveScreen2
 
     ''' <summary>イメージからアイコンを生成する</summary>
     Private Function IconFromImage(ByRef image As Bitmap, ByVal MaskType As Integer, Optional ByVal stretch As Boolean = False) As Icon
-        Dim canvas As New Bitmap(CInt(48), CInt(48))
+        Dim canvas As New Bitmap(48, 48)
         Dim result As Icon
         Using gr As Graphics = Graphics.FromImage(canvas)
             ' Without Override the image is drawn at its own size and clipped to 48x48. With

@@ -184,8 +184,8 @@ Partial Public Class SeaMapPanel
                                 good = GameData.Index.GetTradeGood(CInt(.Cell(0)))
                                 ' Cargo is laid out in columns of five. Item i goes to column i \
                                 ' 5 and row i Mod 5, so i = 7 sits at x 920, y 260.
-                                g.DrawImage(GameData.Images.GetImage(good.Name), 820 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
-                                Calc.DrawText(g, .Cell(1), fnt, New RectangleF(870 + CInt(i \ 5) * 100, 160 + CInt(i Mod 5) * 50, 50, 50), Color.White, StringAlignment.Near, StringAlignment.Far, False)
+                                g.DrawImage(GameData.Images.GetImage(good.Name), 820 + (i \ 5) * 100, 160 + (i Mod 5) * 50, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                                Calc.DrawText(g, .Cell(1), fnt, New RectangleF(870 + (i \ 5) * 100, 160 + (i Mod 5) * 50, 50, 50), Color.White, StringAlignment.Near, StringAlignment.Far, False)
                             End With
                             i += 1
                         Next
