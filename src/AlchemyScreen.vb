@@ -79,7 +79,7 @@ Public Class AlchemyScreen
 
     End Sub
     ''' <summary>
-    ''' An idCounter of zero only restores the background, which clears the preview.
+    ''' An ID of zero only restores the background, which clears the preview.
     ''' </summary>
     Private Sub DrawAffixes(ByVal 錬金ID As Integer)
 
@@ -112,7 +112,7 @@ Public Class AlchemyScreen
 
                 End If
 
-                ' Disposed here because the font is created only when an idCounter is given.
+                ' Disposed here because the font is created only when an ID is given.
                 fnt.Dispose()
             End If
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' 洞窟の定義 (データ第10部)。行は "idCounter,名前,島ID,ランク,横幅,縦幅"。
+''' 洞窟の定義 (データ第10部)。行は "ID,名前,島ID,ランク,横幅,縦幅"。
 ''' </summary>
 Public Class CaveDefinition
     Private z洞窟ID As Integer

@@ -208,7 +208,7 @@ Partial Public Class CaveScreen2
         For i As Integer = 0 To Me.clMemberID.Length - 1
             If Me.clMemberID(i) > 0 Then
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(i))
-                ' Carrying capacity is the sum of each member's ShotRooms, which the detail panel
+                ' Carrying capacity is the sum of each member's Strength, which the detail panel
                 ' shows as 筋力. It is compared against member weight plus supply weight.
                 capacity += sailor.Strength
                 totalWeight += GameData.Player.SumEquippedWeight(Me.clMemberID(i))
@@ -352,7 +352,7 @@ Partial Public Class CaveScreen2
                 For i As Integer = 0 To 3
                     Dim equipType As Integer = GameData.Progress.GetEquipableCategory(memberId, CType(i, PartyRoster.ResourceKind))
                     ' A resource value of 0 marks a slot this person cannot equip. Otherwise the
-                    ' equipped item's name is shown when an equip idCounter exists.
+                    ' equipped item's name is shown when an equip ID exists.
                     If equipType > 0 Then
                         Dim equipTypeRecord As IdLabelPair = GameData.Index.GetEquipmentCategory(equipType)
                         Dim itemName As String = ""
@@ -409,7 +409,7 @@ Partial Public Class CaveScreen2
                 Calc.FillShade(Gr, New Point(0, 0), .Size, Color.Black, 50)
                 Calc.DrawFrame(Gr, .Size.Width - 1, .Size.Height - 1, 1, Color.Gold)
 
-                ' An idCounter of 0 means an empty slot, which keeps only the shaded frame.
+                ' An ID of 0 means an empty slot, which keeps only the shaded frame.
                 If Me.clMemberID(Index) > 0 Then
                     Dim portraitKey As String = "縮小" & GameData.Progress.GetImageKey(Me.clMemberID(Index))
                     Dim sailor As StatBlock = GameData.Progress.GetSailor(Me.clMemberID(Index))
@@ -520,14 +520,14 @@ Partial Public Class CaveScreen2
         Dim DropIndex As Integer = CInt(CType(sender, PictureBox).Tag)
         If e.Data.GetDataPresent(GetType(String)) Then
             Dim payload As String = CStr(e.Data.GetData(GetType(String)))
-            ' Both payloads carry the same form: "人物:" followed by an idCounter from the person list, or
-            ' "移動:" followed by an idCounter from a member slot. Only the part after the colon is used.
+            ' Both payloads carry the same form: "人物:" followed by an ID from the person list, or
+            ' "移動:" followed by an ID from a member slot. Only the part after the colon is used.
             If payload.StartsWith("人物:") OrElse payload.StartsWith("移動:") Then
                 Dim parts() As String = payload.Split(New Char() {CChar(":")})
                 If IsNumeric(parts(1)) Then
                     Dim id As Integer = CInt(parts(1))
 
-                    ' Before the new idCounter is stored, any other slot already holding the dropped
+                    ' Before the new ID is stored, any other slot already holding the dropped
                     ' person gets this slot's previous occupant, or 0 if it was empty. A person is
                     ' never listed twice, and dragging between filled slots swaps them. This loop
                     ' must run before the assignment below, while clMemberID(DropIndex) still
@@ -553,7 +553,7 @@ Partial Public Class CaveScreen2
     ''' <summary>人物Drag＆Drop中の処理</summary>
     Private Sub MemberSlot_DragOver(ByVal sender As Object, ByVal e As DragEventArgs)
         Dim DropIndex As Integer = CInt(CType(sender, PictureBox).Tag)
-        ' Only string payloads with a numeric idCounter are accepted, as a move. Non-string data leaves
+        ' Only string payloads with a numeric ID are accepted, as a move. Non-string data leaves
         ' the effect unchanged.
         If e.Data.GetDataPresent(GetType(String)) Then
             Dim payload As String = CStr(e.Data.GetData(GetType(String)))

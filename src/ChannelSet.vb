@@ -119,7 +119,7 @@ Partial Public Class ChannelSet
     End Sub
     ''' <summary>
     ''' Needs at least five numeric entries for CInt, and extra entries are ignored. The counters
-    ''' are first created with "idCounter" plus the first entry, then overwritten.
+    ''' are first created with "ID" plus the first entry, then overwritten.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
         Dim 分解済みデータ() As String = 内容.Split(";"c)

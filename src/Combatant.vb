@@ -27,7 +27,7 @@ Public Class Combatant
     Private cursedCounter As Counter
 
     ''' <summary>
-    ''' Kind gives the SlotCategory's numeric value. Any key without a case, such as FoodRooms, falls
+    ''' Kind gives the SlotCategory's numeric value. Any key without a case, such as Slot3, falls
     ''' through and returns 0.
     ''' </summary>
     Public Function GetValue(type As CombatValue) As Integer
@@ -137,7 +137,7 @@ Public Class Combatant
         End Get
     End Property
     ''' <summary>
-    ''' All six counters share one key built from idCounter and stock, e.g. idCounter 7 with stock 30 gives
+    ''' All six counters share one key built from ID and stock, e.g. ID 7 with stock 30 gives
     ''' "7:30".
     ''' </summary>
     Public Sub New(ID As Integer, initialKind As TimeSlot.SlotCategory, initialItemId As Integer, initialWeight As Integer)

@@ -157,7 +157,7 @@ Public Class DeviceState
         Return Join(結合データ, ";"c)
     End Function
     ''' <summary>
-    ''' The counters are created with "idCounter" plus the first saved entry, then overwritten. Six entries
+    ''' The counters are created with "ID" plus the first saved entry, then overwritten. Six entries
     ''' are enough, fewer throw, and non-numeric entries fail CInt.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)

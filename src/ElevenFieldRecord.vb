@@ -1,5 +1,5 @@
 ''' <summary>
-''' One definition line of eleven columns: an integer idCounter, a text column served as Title, then nine
+''' One definition line of eleven columns: an integer ID, a text column served as Title, then nine
 ''' integers.
 ''' </summary>
 Public Class ElevenFieldRecord

@@ -303,7 +303,7 @@ Module GameData
             .AddColumn("数量", 50, StringAlignment.Far)
             .AddColumn("装備者", 140, StringAlignment.Center)
             .AddKeyColumn("ID")
-            ' This table has a second key column, ItemID, after idCounter.
+            ' This table has a second key column, ItemID, after ID.
             .AddKeyColumn("ItemID")
 
             .AddTable("仲間リスト")
@@ -458,10 +458,10 @@ Module GameData
             g.DrawImage(Images.GetImage("出航"), shipRect.Left, shipRect.Top, shipRect, GraphicsUnit.Pixel)
             g.DrawImage(Images.GetImage("船情報"), shipRect.Left, shipRect.Top, New Rectangle(0, 0, shipRect.Width, shipRect.Height), GraphicsUnit.Pixel)
             Dim stats As PlayerStats = CurrentVoyage.GetShipStats
-            ' A SkillId of zero or below means there is no ship. The panel then shows only the red
+            ' A ShipTypeId of zero or below means there is no ship. The panel then shows only the red
             ' message, and no ship record is looked up.
             If stats.ShipTypeId > 0 Then
-                ' Ship figures below come from the record selected by SkillId, combined with
+                ' Ship figures below come from the record selected by ShipTypeId, combined with
                 ' multipliers kept in the ship's PlayerStats.
                 Dim shipType As ProfileRecord = Index.GetShipType(stats.ShipTypeId)
                 Calc.DrawText(g, stats.ShipName & "(" & shipType.Name & ")", textFont, New RectangleF(shipRect.Left + 20, shipRect.Top + 10, 240, 30), Color.White, StringAlignment.Center, StringAlignment.Center, False)      '船名
@@ -471,12 +471,12 @@ Module GameData
                 ' unlike the food, cargo, shot and consumption figures below.
                 Calc.DrawText(g, stats.Durability & "/" & shipType.MaxDurability, textFont, New RectangleF(shipRect.Left + 215, shipRect.Top + 50, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)        '船員
                 ' & binds looser than *, so the capacity is multiplied before the text is joined.
-                ' For example Crew = 40, CrewPerRoom = 100 and TargetSide = 2 show "40/200".
+                ' For example Crew = 40, CrewPerRoom = 100 and CrewRooms = 2 show "40/200".
                 Calc.DrawText(g, stats.Crew & "/" & shipType.CrewPerRoom * stats.CrewRooms, textFont, New RectangleF(shipRect.Left + 30, shipRect.Top + 80, 80, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '食料
 
 
 
-                ' A EffectKind of zero or below draws "大砲なし" with a count of 0, but the cannon capacity
+                ' A CannonId of zero or below draws "大砲なし" with a count of 0, but the cannon capacity
                 ' MaxCannons is still shown.
                 If stats.CannonId > 0 Then
                     Dim cannon As Territory = Index.GetCannon(stats.CannonId)
@@ -485,8 +485,8 @@ Module GameData
                 Else
                     Calc.DrawText(g, "大砲なし 0/" & shipType.MaxCannons, textFont, New RectangleF(shipRect.Left + 135, shipRect.Top + 80, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Far, False)   '大砲
                 End If
-                ' Cargo is TotalCargo over CargoPerRoom times TargetRange. For example CargoPerRoom = 50 and
-                ' TargetRange = 3 give a limit of 150.
+                ' Cargo is TotalCargo over CargoPerRoom times CargoRooms. For example CargoPerRoom = 50 and
+                ' CargoRooms = 3 give a limit of 150.
                 Calc.DrawText(g, CurrentVoyage.TotalCargo & "/" & shipType.CargoPerRoom * stats.CargoRooms, textFont, New RectangleF(shipRect.Left + 25, shipRect.Top + 108, 100, 20), Color.White, StringAlignment.Center, StringAlignment.Far, False)  '船荷
                 ' Shot and food use (the next line) are drawn as the product alone, with no
                 ' current value in front.

@@ -1,7 +1,7 @@
 Public Class GameDataLoader
 
     ''' <summary>
-    ''' Each collection is keyed by "idCounter" followed by the record's key value, for example "ID12".
+    ''' Each collection is keyed by "ID" followed by the record's key value, for example "ID12".
     ''' Microsoft.VisualBasic.Collection keys ignore case and indexes start at 1.
     ''' </summary>
     Dim 冒険者ID As Collection = New Microsoft.VisualBasic.Collection
@@ -381,7 +381,7 @@ Public Class GameDataLoader
 
         For マジックナンバー As Integer = 0 To lines.Count - 1
             ' These records are added without a key, so they can only be reached by 1-based
-            ' position or For Each. An "idCounter" & n lookup on this collection throws.
+            ' position or For Each. An "ID" & n lookup on this collection throws.
             If lines(マジックナンバー) <> "" Then
                 宣言用Class = New MetricSet
                 宣言用Class.Parse(lines(マジックナンバー))
@@ -485,7 +485,7 @@ Public Class GameDataLoader
 
         For マジックナンバー As Integer = 0 To lines.Count - 1
             ' Added without a key, like the 足ID section. These records can only be reached by
-            ' position or For Each, never by an "idCounter" key.
+            ' position or For Each, never by an "ID" key.
             If lines(マジックナンバー) <> "" Then
                 宣言用Class = New StatsRecord
                 宣言用Class.Parse(lines(マジックナンバー))
@@ -613,7 +613,7 @@ Public Class GameDataLoader
 
     End Function
     ''' <summary>
-    ''' Keys here come from Id, not Id. An unknown id gives a new, unstored blank record.
+    ''' Keys here come from Id. An unknown id gives a new, unstored blank record.
     ''' </summary>
     Public Function GetShipType(ByVal ID番号 As Integer) As ProfileRecord
 

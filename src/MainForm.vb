@@ -347,7 +347,7 @@ Public Class MainForm
     End Sub
     Private Sub cJouneyVoyageCompleted() Handles cJouney.VoyageCompleted
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
-        ' Autosave runs only if autosave1 is on, SkillId is above 0, the data numbers match, and
+        ' Autosave runs only if autosave1 is on, ShipTypeId is above 0, the data numbers match, and
         ' savedNumber is no greater than either. CBool expects the "True"/"False" text written
         ' by CStr. The island is shown either way.
         If CBool(GameData.Sound("autosave1")) = True Then

@@ -177,7 +177,7 @@ Public Class MapDetailPanel
     ''' 要素選択時のリストの更新
     ''' </summary>
     Private Sub ListChange(ByVal index As Integer, ByVal column As Integer) Handles cList.ItemPointed
-        ' The event gives a row index. The record idCounter is read from that row's "idCounter" column, and
+        ' The event gives a row index. The record ID is read from that row's "ID" column, and
         ' CInt throws if the value is not numeric.
         Dim recordId As Integer = CInt(cList.GetValue(index, "ID"))
         DrawDetails(recordId)
@@ -210,7 +210,7 @@ Public Class MapDetailPanel
                 ' Islands also use the mini-map area, so that area is wiped too.
                 If currentListName = "島" Then g.DrawImage(GameData.Images.GetImage("出航"), miniMapPos.X, miniMapPos.Y, New Rectangle(miniMapPos.X, miniMapPos.Y, 250, 150), GraphicsUnit.Pixel)
 
-                ' An idCounter of 0, sent when an item is selected, only clears the area.
+                ' An ID of 0, sent when an item is selected, only clears the area.
                 If recordId > 0 Then
                     Dim mFont As New Font("MS UI Gothic", 14)
                     Calc.FillShade(g, detailRect.Location, detailRect.Size, Color.Black, 50)
@@ -267,7 +267,7 @@ Public Class MapDetailPanel
                             Dim job As StatBlock3 = GameData.Index.GetJob(member.RaceId)
                             Dim portraitName As String = "", imageSize As Size
 
-                            ' idCounter 100 uses the player portrait. Other IDs use the note of their
+                            ' ID 100 uses the player portrait. Other IDs use the note of their
                             ' job header.
                             If recordId = 100 Then portraitName = "プレイヤー" Else portraitName = job.ImageKey
                             imageSize = GameData.Images.GetImageSize("縮小" & portraitName)
@@ -291,7 +291,7 @@ Public Class MapDetailPanel
                             Dim equipType As Integer
                             For i = 0 To 3
                                 equipType = GameData.Progress.GetEquipableCategory(recordId, CType(i, PartyRoster.ResourceKind))
-                                ' A non-positive idCounter marks a slot that cannot be equipped. If
+                                ' A non-positive ID marks a slot that cannot be equipped. If
                                 ' the slot is allowed but nothing is equipped, the entry stays
                                 ' Nothing and only the title is drawn.
                                 If 0 < equipType Then

@@ -366,7 +366,7 @@ Partial Public Class PortMarketScreen
         Else
             '売却 ********************************************************************************
             Dim slot As Integer = 0
-            ' Slider buttonLeft is paired with row buttonLeft of the list LoadGoods gave the sliders, dsn(False).
+            ' Slider slot is paired with row slot of the list LoadGoods gave the sliders, GetCargoRows(False).
             For Each mData As Row In GameData.CurrentVoyage.GetCargoRows(False)
                 If Me.amountSliders(slot).Value > 0 Then
                     moneyChange += (GameData.Master.GetSalePrice(mData.Cell(0), GameData.Text.CurrentIsland) * Me.amountSliders(slot).Value)

@@ -81,7 +81,7 @@ Partial Public Class SeaMapPanel
     Private Sub UpdateMenuButtons()
         Dim data As PlayerStats
         data = GameData.CurrentVoyage.GetShipStats()
-        ' With no current island (SkillId = 0), both port commands are disabled.
+        ' With no ship (ShipTypeId = 0), both port commands are disabled.
         If data.ShipTypeId = 0 Then
             menuButtons(0).Active = False
             menuButtons(1).Active = False
@@ -332,8 +332,8 @@ Partial Public Class SeaMapPanel
                 '速度計算
                 Dim speed As Integer
                 Dim shipType As ProfileRecord
-                ' Speed and crew factors come from the current island (SkillId), not the hovered
-                ' one.
+                ' Speed and crew factors come from the player's ship type (ShipTypeId), not the hovered
+                ' island.
                 shipType = GameData.Index.GetShipType(stats.ShipTypeId)
                 ' The tests run from the highest tier down, so their order matters. With bonus B
                 ' and threshold V = RequiredSkill: B >= 4V gives x1.25, B >= 3V gives x1.1, B < V gives
@@ -446,7 +446,7 @@ Partial Public Class SeaMapPanel
             Dim questKind As GameState.QuestKind
             Dim battleStarted As Boolean
 
-            ' selectedRequestId is set by cList_SelectionChanged. cCMD is only active when a row with an idCounter was
+            ' selectedRequestId is set by cList_SelectionChanged. cCMD is only active when a row with an ID was
             ' selected.
             questKind = GameData.Text.GetEntryKind(selectedRequestId)
             battleStarted = True

@@ -1,5 +1,5 @@
 ''' <summary>
-''' データ第17部の行。行は "idCounter,文字列"。
+''' データ第17部の行。行は "ID,文字列"。
 ''' </summary>
 Public Class Section17Record
     Private zId As Integer

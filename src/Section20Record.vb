@@ -1,5 +1,5 @@
 ''' <summary>
-''' 船員の加入条件 (データ第20部)。行は "idCounter,条件の種類,条件の値"。
+''' 船員の加入条件 (データ第20部)。行は "ID,条件の種類,条件の値"。
 ''' </summary>
 Public Class Section20Record
     Private zId As Integer

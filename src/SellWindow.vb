@@ -46,7 +46,7 @@ Partial Public Class SellWindow
 
         Using cg As Graphics = Graphics.FromImage(Disp.Image)
             ' The background is drawn 320 px right of its own coordinates, so an area is cleared
-            ' by copying its source rectangle to 320 + Left; an idCounter of 0 or less only clears the
+            ' by copying its source rectangle to 320 + Left; an ID of 0 or less only clears the
             ' cell.
             cg.DrawImage(GameData.Images.GetImage("買い取り屋"), 320 + 売却マス矩形.Left, 0 + 売却マス矩形.Top, New Rectangle(売却マス矩形.Left, 売却マス矩形.Top, 売却マス矩形.Width, 売却マス矩形.Height), GraphicsUnit.Pixel)
             If ID > 0 Then

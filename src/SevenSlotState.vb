@@ -160,7 +160,7 @@ Partial Public Class SevenSlotState
     End Function
     ''' <summary>
     ''' Needs seven numeric entries; fewer throw and extra ones are ignored. The counters are
-    ''' created with "idCounter" plus the first entry before being overwritten.
+    ''' created with "ID" plus the first entry before being overwritten.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)
         Dim 分解済みデータ() As String = 内容.Split(";"c)

@@ -315,7 +315,7 @@ Partial Public Class ShipyardPanel
         End With
         owner.Controls.Add(Disp)
 
-        '増設する施設(船員室=TargetSide, 食料室=Amount, 貨物室=TargetRange, 砲弾室=Turns)
+        '増設する施設(船員室=CrewRooms, 食料室=FoodRooms, 貨物室=CargoRooms, 砲弾室=ShotRooms)
         extensionNames = New String() {"船員室", "食料室", "貨物室", "砲弾室"}
         '設置する施設と費用(造船所と同じ並び)
         roomNames = New String() {"調理室", "娯楽室", "診察室", "火薬室", "工作室", "資材室"}

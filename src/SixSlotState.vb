@@ -18,7 +18,7 @@ Public Class SixSlotState
     End Enum
 
     ''' <summary>
-    ''' Completed returns 成功確率 raw, so it can exceed 1 after a restore while HasWorkshop reads False. 失敗回数増加
+    ''' Lane.Completed returns 成功確率 raw, so it can exceed 1 after a restore while the Completed property reads False. 失敗回数増加
     ''' has no lane. Unknown tags return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Lane) As Integer
@@ -129,7 +129,7 @@ Public Class SixSlotState
         初期設定(引数)
     End Sub
     ''' <summary>
-    ''' Values 1, 3, 0 and 7 with HasWorkshop set and HasMaterialRoom clear give "1;3;0;7;1;0".
+    ''' Values 1, 3, 0 and 7 with Completed set and Accepted clear give "1;3;0;7;1;0".
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(5) As String
@@ -142,7 +142,7 @@ Public Class SixSlotState
         Return Join(結合データ, ";"c)
     End Function
     ''' <summary>
-    ''' The counters are created with "idCounter" plus the fourth entry, not the first. Needs six numeric
+    ''' The counters are created with "ID" plus the fourth entry, not the first. Needs six numeric
     ''' entries, and extra ones are ignored.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)

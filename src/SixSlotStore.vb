@@ -17,7 +17,7 @@ Partial Public Class SixSlotStore
     End Enum
 
     ''' <summary>
-    ''' Completed returns 判定条件4 raw, the same counter HasPowderRoom reads. 失敗回数増加 has no bank. Unknown tags
+    ''' Bank.Completed returns 判定条件4 raw, the same counter the Completed property reads. 失敗回数増加 has no bank. Unknown tags
     ''' return 0.
     ''' </summary>
     Public Function ReadValue(タグ As Bank) As Integer
@@ -128,7 +128,7 @@ Partial Public Class SixSlotStore
         初期設定(引数)
     End Sub
     ''' <summary>
-    ''' Values 2, 0 and 5, HasPowderRoom set, 30 and HasMaterialRoom clear give "2;0;5;1;30;0".
+    ''' Values 2, 0 and 5, Completed set, 30 and Accepted clear give "2;0;5;1;30;0".
     ''' </summary>
     Public Function Serialize() As String
         Dim 結合データ(5) As String
@@ -141,7 +141,7 @@ Partial Public Class SixSlotStore
         Return Join(結合データ, ";"c)
     End Function
     ''' <summary>
-    ''' The counters are created with "idCounter" plus the third entry before being overwritten. Needs six
+    ''' The counters are created with "ID" plus the third entry before being overwritten. Needs six
     ''' numeric entries, and extra ones are ignored.
     ''' </summary>
     Public Sub New(ByRef 引数 As String, ByVal 内容 As String)

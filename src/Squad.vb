@@ -8,7 +8,7 @@ Public Class Squad
     ''' </summary>
     Private shipyardShips As New Collection '//見聞録　冒険者
     ''' <summary>
-    ''' Keyed by "idCounter" plus the troop id, so there is one slot per id. Adding a second slot with the
+    ''' Keyed by "ID" plus the troop id, so there is one slot per id. Adding a second slot with the
     ''' same key throws, and RemoveCargo and DiscardCargo delete slots by this key.
     ''' </summary>
     Private cargoList As New Collection '//見聞録　所持品の保存
@@ -236,7 +236,7 @@ Public Class Squad
                     If index = pickIndex Then
                         goodsId = .GoodsId
                         ' The amount is drawn from 1 up to the slot's amount, then capped by
-                        ' SizeClass of the SkillId profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
+                        ' SizeClass of the ShipTypeId profile: 1 caps it at 5, 2 at 25 and 3 at 100, while
                         ' any other value leaves it uncapped. For example, 40 held with SizeClass of
                         ' 2 gives at most 25.
                         amount = Calc.RandomBetween(1, .Amount)
@@ -319,8 +319,8 @@ Public Class Squad
     ''' HPを設定する（マックスで）
     ''' </summary>
     Public Sub RefillShots()
-        ' Shots becomes ShotsPerRoom of the SkillId profile times Turns, for example 8 × 3 = 24. When
-        ' SkillId is 0, Shots keeps its value.
+        ' Shots becomes ShotsPerRoom of the ShipTypeId profile times ShotRooms, for example 8 × 3 = 24. When
+        ' ShipTypeId is 0, Shots keeps its value.
         If Me.shipStats.ShipTypeId > 0 Then
             Dim shipType As ProfileRecord = GameData.Index.GetShipType(Me.shipStats.ShipTypeId)
             Me.shipStats.Shots = shipType.ShotsPerRoom * Me.shipStats.ShotRooms
@@ -417,7 +417,7 @@ Public Class Squad
     End Function
 
     ''' <summary>
-    ''' After this, with SkillId at 0, CalculateTradeInValue and CalculateCargoCapacity return 0 and
+    ''' After this, with ShipTypeId at 0, CalculateTradeInValue and CalculateCargoCapacity return 0 and
     ''' RefillShots changes nothing.
     ''' </summary>
     Public Sub ResetShipStats()
@@ -445,7 +445,7 @@ Public Class Squad
     ''' </summary>
     Public Function CalculateTradeInValue() As Integer
         ' Upkeep is half of Price, rounded down by integer division, plus the territory
-        ' Multiplier times Cannons when EffectKind is set. For example, Price 15, Multiplier 4 and
+        ' Multiplier times Cannons when CannonId is set. For example, Price 15, Multiplier 4 and
         ' Cannons 2 give 7 + 8 = 15.
         Dim tradeInValue As Integer = 0
         If Me.shipStats.ShipTypeId > 0 Then
@@ -467,8 +467,8 @@ Public Class Squad
     ''' HP（数値）
     ''' </summary>
     Public Function CalculateCargoCapacity() As Integer
-        ' Production is TargetRange times CargoPerRoom of the SkillId profile, or 0 when SkillId is 0. For
-        ' example, a new game's TargetRange of 3 with CargoPerRoom of 5 gives 15.
+        ' Production is CargoRooms times CargoPerRoom of the ShipTypeId profile, or 0 when ShipTypeId is 0. For
+        ' example, a new game's CargoRooms of 3 with CargoPerRoom of 5 gives 15.
         Dim capacity As Integer
         If Me.shipStats.ShipTypeId > 0 Then
             Dim shipType As ProfileRecord
@@ -511,7 +511,7 @@ Public Class Squad
             ' LargeShipTypeId and grouped by the record id.
             For Each island As ExtendedRecord In islands
                 With island
-                    ' The three slots share one "idCounter" string, which does no harm because
+                    ' The three slots share one "ID" string, which does no harm because
                     ' shipyardShips.Add is given no key.
                     Dim ship As New UnitSlot("ID" & .Id)
                     ship.IslandId = .Id

@@ -53,7 +53,7 @@ Public Class TableBuilder
         current.Add(New Column(header, width, align, ColumnKind.Data))
     End Sub
 
-    ''' <summary>表示しないキー列 ("idCounter" など、表の最後)。</summary>
+    ''' <summary>表示しないキー列 ("ID" など、表の最後)。</summary>
     Public Sub AddKeyColumn(ByVal name As String)
         current.Add(New Column(name, 0, StringAlignment.Near, ColumnKind.Key))
     End Sub

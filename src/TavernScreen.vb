@@ -75,7 +75,7 @@ Public Class TavernScreen
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats
         If stats.ShipTypeId > 0 Then
             Dim shipType As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
-            ' The remaining room is CrewPerRoom * TargetSide - Crew. Hiring adds to Crew, so the slider
+            ' The remaining room is CrewPerRoom * CrewRooms - Crew. Hiring adds to Crew, so the slider
             ' can never go past that room. Example: 10 * 3 - 25 gives a maximum of 5.
             If shipType.CrewPerRoom * stats.CrewRooms > stats.Crew Then
                 menuButtons(3).Active = True

@@ -27,7 +27,7 @@ Public Class TimeSlot
         階段 = 4
     End Enum
 
-    ''' <summary>idCounter</summary>
+    ''' <summary>ID</summary>
     Public Id As Integer
     ''' <summary>行</summary>
     Public Row As Integer

@@ -1,5 +1,5 @@
 ''' <summary>
-''' 戦闘の行動順の一件。BattleScreen が "idCounter" &amp; Id をキーにして持つ。
+''' 戦闘の行動順の一件。BattleScreen が "ID" &amp; Id をキーにして持つ。
 ''' </summary>
 Public Class TurnEntry
     ''' <summary>行動番号</summary>

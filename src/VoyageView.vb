@@ -177,7 +177,7 @@ Partial Public Class VoyageView
         Calc.DrawText(g, stats.Discontent, textFont, New RectangleF(40, 60, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, stats.InjuredCrew, textFont, New RectangleF(40, 90, 60, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, CStr(food) & "/" & CStr(foodMax), textFont, New RectangleF(30, 120, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
-        ' Shot capacity is shown as Turns × ship.ShotsPerRoom.
+        ' Shot capacity is shown as ShotRooms × ship.ShotsPerRoom.
         Calc.DrawText(g, CStr(stats.Shots) & "/" & CStr(stats.ShotRooms * ship.ShotsPerRoom), textFont, New RectangleF(30, 150, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         Calc.DrawText(g, CStr(stats.Durability) & "/" & CStr(ship.MaxDurability), textFont, New RectangleF(30, 180, 100, 25), Color.White, Drawing.StringAlignment.Far, Drawing.StringAlignment.Far, False)
         textFont.Dispose()
@@ -199,7 +199,7 @@ Partial Public Class VoyageView
         Dim shipLost As Boolean = False
         stats = GameData.CurrentVoyage.GetShipStats()
         ship = GameData.Index.GetShipType(stats.ShipTypeId)
-        ' The voyage starts with full stores of Amount × ship.FoodPerRoom.
+        ' The voyage starts with full stores of FoodRooms × ship.FoodPerRoom.
         foodMax = stats.FoodRooms * ship.FoodPerRoom
         food = foodMax
         shipImage = ship.Name
@@ -211,7 +211,7 @@ Partial Public Class VoyageView
         GameData.Books.Play("航海")
         Dim fromId As Integer = GameData.Text.CurrentIsland
         Dim toId As Integer = ToIslandID
-        ' Routes are looked up with the lower island idCounter first. Sailing from a higher to a lower idCounter
+        ' Routes are looked up with the lower island ID first. Sailing from a higher to a lower ID
         ' swaps the pair, and the waypoint array is then filled from its end.
         If fromId > toId Then
             reversed = True
@@ -589,7 +589,7 @@ Partial Public Class VoyageView
                             End If
                         End If
                         Dim monsterId As Integer
-                        ' Each rank maps to its own band of monster IDs. The chosen idCounter's Step
+                        ' Each rank maps to its own band of monster IDs. The chosen ID's Step
                         ' later sets the food reward.
                         Select Case rank
                             Case 1

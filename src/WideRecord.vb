@@ -1,5 +1,5 @@
 ''' <summary>
-''' One definition line of twelve columns: an integer idCounter, a text title, then ten integers.
+''' One definition line of twelve columns: an integer ID, a text title, then ten integers.
 ''' </summary>
 Public Class WideRecord
     Private 設定対象タグ As Integer
@@ -64,7 +64,7 @@ Public Class WideRecord
     End Property
     ''' <summary>
     ''' Each ColumnN property reads zero-based column N, which is why numbering starts at 2, after
-    ''' the idCounter and the title.
+    ''' the ID and the title.
     ''' </summary>
     Public ReadOnly Property ShieldFactor() As Integer
         Get
