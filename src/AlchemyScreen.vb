@@ -1,6 +1,6 @@
 Imports System.Drawing
 ''' <summary>
-''' Screen for attaching an alchemy stone to an equipment item. Cancelled, Beginning and Completed
+''' Screen for attaching an alchemy stone to an equipment item. Closed, DialogOpening and DialogClosed
 ''' let the owner switch screens around it.
 ''' </summary>
 Public Class AlchemyScreen

@@ -241,7 +241,7 @@ Partial Public Class CaveScreen2
         Using Gr As Graphics = Graphics.FromImage(Me.Disp.Image)
             Dim f As New Font("MS UI Gothic", 14)
             Dim weightRect As New Rectangle(500, 500, 150, 25)
-            ' Area is given in the coordinates of the 洞窟探検 image. That image is drawn at x = 320
+            ' weightRect is given in the coordinates of the 洞窟探検 image. That image is drawn at x = 320
             ' on the screen, so 320 is added to place it. Redrawing the background first erases
             ' the previous numbers before the shade and new text go on.
             Gr.DrawImage(GameData.Images.GetImage("洞窟探検"), 320 + weightRect.Left, _
@@ -324,7 +324,7 @@ Partial Public Class CaveScreen2
             If memberId > 0 Then
                 Dim sailor As StatBlock = GameData.Progress.GetSailor(memberId)
                 With sailor
-                    ' Rows 0-7 of buf are stats. Rows 8-11 are filled by the equipment loop below
+                    ' Rows 0-7 of values are stats. Rows 8-11 are filled by the equipment loop below
                     ' to match the 武器, 鎧, 兜 and 盾 captions.
                     values(0) = .Level & "(" & GameData.Progress.GetExperienceGauge(.CrewId) & ")"
                     values(1) = CStr(.Vitality)
@@ -335,7 +335,7 @@ Partial Public Class CaveScreen2
                     values(6) = CStr(.Charm)
                     values(7) = CStr(.MaxSp)
                 End With
-                ' his holds 13 rows: 0-2 traits, 3-4 skills, and perks from row 5 on. Empty rows
+                ' lines holds 13 rows: 0-2 traits, 3-4 skills, and perks from row 5 on. Empty rows
                 ' are skipped when drawing.
                 lines(0) = GameData.Progress.GetTraitName(sailor.DietTrait)
                 lines(1) = GameData.Progress.GetTraitName(sailor.CombatTrait)
@@ -479,8 +479,8 @@ Partial Public Class CaveScreen2
         Dim canvas As New Bitmap(48, 48)
         Dim result As Icon
         Using gr As Graphics = Graphics.FromImage(canvas)
-            ' Without Override the image is drawn at its own size and clipped to 48x48. With
-            ' Override it is scaled to fill 48x48.
+            ' Without stretch the image is drawn at its own size and clipped to 48x48. With
+            ' stretch it is scaled to fill 48x48.
             If Not stretch Then
                 gr.DrawImage(image, 0, 0, New Rectangle(0, 0, image.Width, image.Height), GraphicsUnit.Pixel)
             Else
@@ -582,7 +582,7 @@ Partial Public Class CaveScreen2
         If Me.cList.IsChecked(Index) Then
             Me.selectedCaveId = CInt(Me.cList.GetValue(Index, "ID"))
         Else
-            ' Deselecting sets Selected to 0, which CanStart treats as no cave chosen.
+            ' Deselecting sets selectedCaveId to 0, which CanStart treats as no cave chosen.
             Me.selectedCaveId = 0
         End If
         Me.cCMD.Active = Me.CanStart
@@ -711,7 +711,7 @@ Partial Public Class CaveScreen2
             End If
         Next
         GameData.DrawVoyageReport(Me.Disp)
-        ' Called only to repaint the weight readout. Selected was just reset to 0, so the result
+        ' Called only to repaint the weight readout. selectedCaveId was just reset to 0, so the result
         ' is always False here, which matches disabling the run button next.
         Me.CanStart()
         Me.cCMD.Active = False

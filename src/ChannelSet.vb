@@ -8,7 +8,7 @@ Partial Public Class ChannelSet
     Private 限界数 As Counter
     Private 消滅不可能 As Counter
     ''' <summary>
-    ''' 消滅不可能 has no slot and is reached only through Flag.
+    ''' 消滅不可能 has no slot and is reached only through Announced.
     ''' </summary>
     Public Enum Slot
         Id = 1

@@ -52,7 +52,7 @@ Public Class Combatant
 
     Public Function GetStatusText() As String
 
-        ' Broken is tested before cursed, so a combatant that is both reports "破壊". Poison and
+        ' Broken is tested before cursed, so a combatant that is both reports "破壊". Identified and
         ' blind never change the text.
         If IsBroken Then
             Return "破壊"
@@ -137,7 +137,7 @@ Public Class Combatant
         End Get
     End Property
     ''' <summary>
-    ''' All six counters share one key built from ID and stock, e.g. ID 7 with stock 30 gives
+    ''' All six counters share one key built from ID and initialItemId, e.g. ID 7 with initialItemId 30 gives
     ''' "7:30".
     ''' </summary>
     Public Sub New(ID As Integer, initialKind As TimeSlot.SlotCategory, initialItemId As Integer, initialWeight As Integer)
@@ -147,7 +147,7 @@ Public Class Combatant
         Me.category = initialKind
 
         Me.itemIdCounter = New Counter(counterKey, 0, "")
-        ' Health is written through setInt after the counter is built, whereas energy is passed as
+        ' ItemId is written through SetValue after the counter is built, whereas energy is passed as
         ' the second constructor argument.
         Me.itemIdCounter.SetValue(initialItemId)
         Me.identifiedCounter = New Counter(counterKey, 0, "")
@@ -175,7 +175,7 @@ Public Class CounterTrio
     Private itemSerialCounter As Counter
     Private kindCounter As Counter
     ''' <summary>
-    ''' Any key other than First, Second or Third ends in the empty Case Else and returns 0.
+    ''' Any key other than Id, ItemSerial or Kind ends in the empty Case Else and returns 0.
     ''' </summary>
     Public Function GetCounter(type As CounterKey) As Integer
         Select Case type
@@ -227,7 +227,7 @@ Public Class CounterTrio
         CreateCounters(key)
     End Sub
     ''' <summary>
-    ''' Writes the values in First, Second, Third order joined by ";", e.g. "3;5;2". This is the
+    ''' Writes the values in Id, ItemSerial, Kind order joined by ";", e.g. "3;5;2". This is the
     ''' layout the two-argument constructor reads back, so the order must stay the same in both.
     ''' </summary>
     Public Function ToText() As String

@@ -283,7 +283,7 @@ Public Class DungeonMap
     FLGDefeated = False
     For Each mon As Token In MonList
       If mon.Column = pCol AndAlso mon.Row = pRow Then
-        ' A sleeping monster (Amount above 0) is removed without raising MonsterDefeated.
+        ' A sleeping monster (SleepTurns above 0) is removed without raising MonsterDefeated.
         If mon.SleepTurns > 0 Then
           FLGDefeated = True
           MonList.Remove("ID" & mon.ID)
@@ -323,7 +323,7 @@ Public Class DungeonMap
     Select Case pEffect
       Case CaveScreen.DiskStoneEffect.MonsterWarp
         If MonList.Count > 0 Then
-          ' Walks to the fmoncnt-th monster in enumeration order.
+          ' Walks to the fmonIndex-th monster in enumeration order.
           Dim fmonIndex As Integer = Calc.RandomBetween(0, MonList.Count - 1)
           Dim i As Integer = 0
           For Each mon As Token In MonList
@@ -900,7 +900,7 @@ Public Class DungeonMap
       End If
       For ftime As Integer = 0 To fcnt
         For Each mon As Token In MonList
-          ' Amount is the sleep count. At 0 the monster is awake and moves; above 0 it drops by
+          ' SleepTurns is the sleep count. At 0 the monster is awake and moves; above 0 it drops by
           ' one per pass instead of moving.
           If mon.SleepTurns = 0 Then
             Dim fdirs() As Integer = Calc.Shuffle(Calc.Sequence(1, 4), 0)
@@ -908,14 +908,14 @@ Public Class DungeonMap
             Dim fdir As Integer = 0
             For fi As Integer = 0 To fdirs.Length - 1
               ' Takes a random direction that is open on the monster's tile, leads to a cell with
-              ' no other monster, and differs from the one stored in Phase. The player's cell is
+              ' no other monster, and differs from the one stored in Direction. The player's cell is
               ' not tested here; reaching it is handled by the fstep 2 battle below.
               If mon.Direction <> fdirs(fi) AndAlso CanMoveDirection(ftile, fdirs(fi)) AndAlso IsMonsterFree(mon.Row, mon.Column, fdirs(fi)) Then
                 fdir = fdirs(fi)
                 Exit For
               End If
             Next
-            ' With no such direction, the stored Phase is reused if its target holds no monster.
+            ' With no such direction, the stored Direction is reused if its target holds no monster.
             ' If fdir stays 0, no case below matches and the monster stays put this pass.
             If fdir = 0 AndAlso IsMonsterFree(mon.Row, mon.Column, mon.Direction) Then
               fdir = mon.Direction
@@ -1501,7 +1501,7 @@ Public Class DungeonMap
     End Using
     ' Black is made transparent, so unmapped cells show the view beneath.
     MANMiniMap.MakeTransparent(Color.Black)
-    'MANRobListにセル情報をセット
+    'MANCellListにセル情報をセット
     Dim Index As Integer = 1
     ' Cells are numbered row by row from 1: index = (row - 1) * columns + col, so row 2, column 3
     ' of an 8-column floor is 11. These indices are also the keys of the stairs, box, item and

@@ -1,5 +1,5 @@
 ''' <summary>
-''' One definition line of eleven columns: an integer ID, a text column served as Title, then nine
+''' One definition line of eleven columns: an integer ID, a text column served as Name, then nine
 ''' integers.
 ''' </summary>
 Public Class ElevenFieldRecord
@@ -105,7 +105,7 @@ Public Class ElevenFieldRecord
         End Get
     End Property
     ''' <summary>
-    ''' Title is not reachable here because it is text. Tags outside the enum return 0.
+    ''' Name is not reachable here because it is text. Tags outside the enum return 0.
     ''' </summary>
     Public Function ReadValue(タグ As RecordField) As Integer
         Dim 結果値 As Integer = 0

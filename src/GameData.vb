@@ -402,7 +402,7 @@ Module GameData
         Dim playerRect As New Rectangle(10, 30, 300, 100)                    'プレイヤー
         Dim islandRect As New Rectangle(10, 160, 300, 150)                   '島
         Dim shipRect As New Rectangle(10, 340, 300, 130)                   '船
-        ' bp.Image must already hold a bitmap. The report is drawn into that image, not onto the
+        ' target.Image must already hold a bitmap. The report is drawn into that image, not onto the
         ' control, so nothing shows until the Refresh at the end.
         Using g As Graphics = Graphics.FromImage(target.Image)
             g.SmoothingMode = SmoothingMode.AntiAlias

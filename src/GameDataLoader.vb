@@ -760,7 +760,7 @@ Public Class GameDataLoader
 
     End Function
     ''' <summary>
-    ''' This collection was keyed by the record's Index value. An unknown id gives a new, unstored
+    ''' This collection was keyed by the record's Id value. An unknown id gives a new, unstored
     ''' blank record.
     ''' </summary>
     Public Function GetSeaMonster(ByVal ID番号 As Integer) As RecordLine
@@ -788,7 +788,7 @@ Public Class GameDataLoader
 
     End Function
     ''' <summary>
-    ''' Keys here come from the record's Level value. An unknown level gives a new, unstored blank
+    ''' Keys here come from the record's Id value. An unknown level gives a new, unstored blank
     ''' record.
     ''' </summary>
     Public Function GetEnemySkill(ByVal ID番号 As Integer) As ItemRecord
@@ -804,7 +804,7 @@ Public Class GameDataLoader
 
     End Function
     ''' <summary>
-    ''' Keys here come from the record's First value. An unknown value gives a new, unstored blank
+    ''' Keys here come from the record's Id value. An unknown value gives a new, unstored blank
     ''' record.
     ''' </summary>
     Public Function GetAnimation(ByVal ID番号 As Integer) As HeaderRecord

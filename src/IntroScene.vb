@@ -133,7 +133,7 @@ End Class
 ''' <summary>
 ''' 体験版の画像カタログ (SoundLoader の画像版)。画像データはないので、呼び出し側が切り取る大きさの
 ''' 白紙の代用品を名前で GameData.Images に登録する。海図だけは SeaMapPanel が画素の色で島を探すので、
-''' 各島を Note の色 ("RRGGBB") で塗る。ゲームデータ (GameData.Index) を読んだあとで呼ぶ。
+''' 各島を MapColor の色 ("RRGGBB") で塗る。ゲームデータ (GameData.Index) を読んだあとで呼ぶ。
 ''' </summary>
 Public Class TitleScreen
 
@@ -198,7 +198,7 @@ Public Class TitleScreen
             AddBlank(rec.Title, 64, 64, Color.Empty)
         Next
         For Each rec As HeaderRecord In GameData.Index.GetAnimations()
-            ' エフェクトは Second 行 × Third 列のコマ割り
+            ' エフェクトは FrameRows 行 × FrameColumns 列のコマ割り
             AddBlank(rec.ImageKey, Math.Max(1, rec.FrameColumns) * 96, Math.Max(1, rec.FrameRows) * 96, Color.Empty)
         Next
 
@@ -218,7 +218,7 @@ Public Class TitleScreen
 
     ''' <summary>
     ''' 海図 (500×300): 海は (0,0,0,0) のまま (SeaMapPanel は "000000" を海とみなす)、
-    ''' 島は (MapX\10, MapY\10) を中心に半径 8 の円を Note の色で塗る。
+    ''' 島は (MapX\10, MapY\10) を中心に半径 8 の円を MapColor の色で塗る。
     ''' </summary>
     Private Sub AddSeaChart()
         Dim bm As New Bitmap(500, 300, Imaging.PixelFormat.Format32bppArgb)

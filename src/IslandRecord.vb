@@ -62,8 +62,8 @@ Public Class IslandRecord
 
 
     ''' <summary>
-    ''' Name through Forts equal the split index that Parse reads each field from. Index 2,
-    ''' Rank, has no member here.
+    ''' Name through RoleTrait equal the split index that Parse reads each field from. Index 2,
+    ''' Gender, has no member here.
     ''' </summary>
     Enum IslandField
         Name = 1

@@ -106,7 +106,7 @@ Public Class ItemRecord2
     End Property
 
     ''' <summary>
-    ''' The key is an ItemField value, not a Parse position: Price is 3 but is read from index 2.
+    ''' The key is an ItemField value, not a Parse position: FirstPrerequisiteId is 3 but is read from index 2.
     ''' Name has no key, and a key with no matching case, such as 2, returns 0.
     ''' </summary>
     Public Function GetField(ByVal key As ItemField) As Integer

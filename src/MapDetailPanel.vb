@@ -251,8 +251,8 @@ Public Class MapDetailPanel
                                 End If
                             Next
 
-                            ' Pos grows by 48, 72 and 96 to 48, 120 and 216. Each image is
-                            ' bottom-aligned to Top + 250 + Pos whatever its height, and its
+                            ' shipOffset grows by 48, 72 and 96 to 48, 120 and 216. Each image is
+                            ' bottom-aligned to Top + 250 + shipOffset whatever its height, and its
                             ' label sits in the 20 px band just above that line.
                             Dim shipSteps() As Integer = {48, 72, 96}
                             Dim imageSize As Size, shipOffset As Integer = 0

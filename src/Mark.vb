@@ -56,7 +56,7 @@ Public Class Mark
         CreateCounters(key)
     End Sub
 
-    ''' <summary>epg の文字列（値を ";" でつないだもの）から作る</summary>
+    ''' <summary>Serialize の文字列（値を ";" でつないだもの）から作る</summary>
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)

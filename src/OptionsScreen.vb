@@ -216,7 +216,7 @@ Public Class OptionsScreen
             .TextAlign = ContentAlignment.TopCenter
             .BackColor = Color.Transparent
             .ForeColor = Color.White
-            ' Shows 0 until the slider raises Changing.
+            ' Shows 0 until the slider raises ValueChanged.
             .Text = "0"
             .Visible = True
         End With

@@ -94,7 +94,7 @@ Partial Public Class PortMarketScreen
                 .Maximum = 20
                 .SetScrollImage(GameData.Images.GetImage("スクロール"))
                 .SetBackground(Me.Disp.Image)
-                ' fuu carries the slot index that Scrolled receives as Pos.
+                ' SlotIndex carries the slot index that Scrolled receives as slot.
                 .SlotIndex = i
                 AddHandler .NumberChanged, AddressOf Me.Scrolled
             End With
@@ -229,7 +229,7 @@ Partial Public Class PortMarketScreen
         ' cargoRows always holds the current cargo in both modes, because DrawTradeSummary and BuyMaxClick
         ' count cargo kinds and amounts from it.
         Me.cargoRows = GameData.CurrentVoyage.GetCargoRows(True)
-        ' Kobai True means sell mode, where the sliders list cargo from dsn(False). Otherwise they
+        ' sellMode True means sell mode, where the sliders list cargo from GetCargoRows(False). Otherwise they
         ' list the town's goods, and buySlotItemIds keeps each slot's item id for buying.
         If Me.sellMode Then
             goods = GameData.CurrentVoyage.GetCargoRows(False)
@@ -257,7 +257,7 @@ Partial Public Class PortMarketScreen
                             ' Every refresh resets each slider to zero, which is how a finished
                             ' purchase clears its amounts.
                             .Value = 0
-                            ' wa(1) is the slider maximum. wa(2) is the shown unit price, which
+                            ' Cell(1) is the slider maximum. Cell(2) is the shown unit price, which
                             ' DrawTradeSummary multiplies by the slider value.
                             .Maximum = mData.Cell(1)
                             G.DrawImage(GameData.Images.GetImage(goodName), 342 + (slot \ 5) * 380, 52 + (slot Mod 5) * 70, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
@@ -356,7 +356,7 @@ Partial Public Class PortMarketScreen
                         GameData.CurrentVoyage.AddCargo(Me.buySlotItemIds(i), Me.amountSliders(i).Value)
                         GameData.Master.RemoveStock(Me.buySlotItemIds(i), Me.amountSliders(i).Value)
 
-                        ' good.Attack picks the stat group and must lie in 0 to 5, the bounds of
+                        ' good.Category picks the stat group and must lie in 0 to 5, the bounds of
                         ' groupAmounts.
                         groupAmounts(good.Category) += Me.amountSliders(i).Value
                     End If
@@ -388,7 +388,7 @@ Partial Public Class PortMarketScreen
 
         Dim island As StatBlock2 = GameData.Master.GetIsland(GameData.Text.CurrentIsland)
         ' Slot 0 stays unused so the indices match groupAmounts and the 1 to 5 loop below. Goods whose
-        ' Attack is 0 land in groupAmounts(0) and never raise a stat.
+        ' Category is 0 land in groupAmounts(0) and never raise a stat.
         Dim oldStats(5) As Integer
         oldStats(1) = island.FloraFaunaAptitude
         oldStats(2) = island.FoodProcessingAptitude
@@ -398,18 +398,18 @@ Partial Public Class PortMarketScreen
 
         For i As Integer = 1 To 5
             If groupAmounts(i) > 0 Then
-                ' Trade volume per stat group becomes stat growth. Max shrinks as the old stat
-                ' rises and as Text.gkz drops below 6. For example, an old stat of 10 with gkz 6
-                ' gives Max 32. Selling 20 units gives 40 \ 32 = 1 point with remainder 8, and
-                ' Fix(0.32 * 8) = 2 is then tested against Calc.ts(1, 100) for one more point.
+                ' Trade volume per stat group becomes stat growth. divisor shrinks as the old stat
+                ' rises and as Text.PlayType drops below 6. For example, an old stat of 10 with PlayType 6
+                ' gives divisor 32. Selling 20 units gives 40 \ 32 = 1 point with remainder 8, and
+                ' Fix(0.32 * 8) = 2 is then tested against Calc.RandomBetween(1, 100) for one more point.
                 Dim divisor As Integer = 42 - oldStats(i) - (6 - GameData.Text.PlayType) * 3
                 Dim points As Integer = (groupAmounts(i) * 2) \ divisor
                 Dim remainder As Integer = (groupAmounts(i) * 2) - points * divisor
                 If Fix(divisor / 100 * remainder) >= Calc.RandomBetween(1, 100) Then points += 1
                 If points > 0 Then
-                    ' Each group raises a different stat than the one read into oldStats: Armor
-                    ' drives Defense, Accuracy drives Speed, Evasion drives Range, Training drives
-                    ' Morale and Supply drives Health.
+                    ' Each group raises a different stat than the one read into oldStats: FloraFaunaAptitude
+                    ' drives FloraFaunaTechnology, FoodProcessingAptitude drives FoodProcessingTechnology, MineralAptitude drives MineralTechnology, JewelryAptitude drives
+                    ' JewelryTechnology and MetalworkingAptitude drives MetalworkingTechnology.
                     Select Case i
                         Case 1 : island.FloraFaunaTechnology += points
                         Case 2 : island.FoodProcessingTechnology += points
@@ -483,7 +483,7 @@ Partial Public Class PortMarketScreen
             Me.Disp.Enabled = True
         End If
 
-        ' Resets the button. LoadGoods below calls DrawTradeSummary, which re-decides fxs from the now
+        ' Resets the button. LoadGoods below calls DrawTradeSummary, which re-decides Active from the now
         ' cleared sliders.
         Me.cBuy.Active = False
         Me.cBuy.ResetState()
@@ -520,7 +520,7 @@ Partial Public Class PortMarketScreen
 
             ' In buy mode the button is enabled only when some slider is above zero and no limit
             ' is passed. The limits are at most 10 cargo kinds, total cargo within
-            ' CurrentVoyage.dtf, and cost within Text.gkx. Any passed limit is drawn in red.
+            ' CurrentVoyage.CalculateCargoCapacity, and cost within Text.Money. Any passed limit is drawn in red.
             If Me.sellMode = False Then
 
                 For i As Integer = 0 To 4
@@ -601,7 +601,7 @@ Partial Public Class PortMarketScreen
                 Calc.DrawText(G, GameData.Text.Money, mFont, New RectangleF(summaryRect.Left + 100, summaryRect.Top + 60, 190, 20), Color.White, StringAlignment.Far, StringAlignment.Near, False)
             End If
         End Using
-        ' fxs follows canTrade, so every redraw re-decides whether the trade button can be used.
+        ' Active follows canTrade, so every redraw re-decides whether the trade button can be used.
         Me.cBuy.Active = canTrade
         Me.Disp.Refresh()
         mFont.Dispose()
@@ -646,12 +646,12 @@ Partial Public Class PortMarketScreen
         If withinLimits Then
 
             ' Worked example: capacity 100, with 60 aboard and 10 in another slot, leaves 30. A
-            ' dlk cap of 25 lowers that to 25. At unit price Range 50 and 1000 money, 1250 is too
+            ' GetStock cap of 25 lowers that to 25. At unit price BasePrice 50 and 1000 money, 1250 is too
             ' much, so 1000 \ 50 = 20. A result of 0 or less leaves the slider as it was.
             amount = capacity - cargoTotal
             If amount > GameData.Master.GetStock(Me.buySlotItemIds(slot)) Then amount = GameData.Master.GetStock(Me.buySlotItemIds(slot))
             Dim good As ItemRecord2 = GameData.Index.GetTradeGood(Me.buySlotItemIds(slot))
-            ' good.Range is the same unit price that cBuy_Click charges on a purchase.
+            ' good.BasePrice is the same unit price that cBuy_Click charges on a purchase.
             If good.BasePrice * amount > GameData.Text.Money Then amount = GameData.Text.Money \ good.BasePrice
             If amount > 0 Then Me.amountSliders(slot).Value = amount
         End If

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Holds one comma-separated record: an integer, one text value, then thirteen more integers.
-''' Until Parse runs, the numbers are 0 and Text is Nothing.
+''' Until Parse runs, the numbers are 0 and Name is Nothing.
 ''' </summary>
 Public Class ProfileRecord
 #Region "ヘッー"

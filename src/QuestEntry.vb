@@ -78,7 +78,7 @@ Public Class QuestEntry
         CreateCounters(key)
     End Sub
 
-    ''' <summary>eyi の文字列（値を ";" でつないだもの）から作る</summary>
+    ''' <summary>Serialize の文字列（値を ";" でつないだもの）から作る</summary>
     Public Sub New(ByVal key As String, ByVal data As String)
         Dim values() As String = data.Split(";"c)
         CreateCounters(key)

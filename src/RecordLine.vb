@@ -11,7 +11,7 @@ Public Class RecordLine
     Private 対象別ID As Integer
     Private 対象スキルID As Integer
     ''' <summary>
-    ''' Each value is its column's zero-based position plus one, so Low = 3 reads column 2. The text
+    ''' Each value is its column's zero-based position plus one, so HitPoints = 3 reads column 2. The text
     ''' column has no entry.
     ''' </summary>
     Public Enum LineField

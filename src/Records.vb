@@ -170,7 +170,7 @@ Public Class StatBlock3
     End Property
 
     ''' <summary>
-    ''' Only integer columns can be read here; Name and Note have no key. A value matching no case
+    ''' Only integer columns can be read here; Name and ImageKey have no key. A value matching no case
     ''' returns 0.
     ''' </summary>
     Public Function GetAttribute(type As StatKey) As Integer
@@ -381,7 +381,7 @@ Public Class ExtendedRecord
     End Property
 
     ''' <summary>
-    ''' Name and Note cannot be reached through this lookup. A value matching no case returns 0.
+    ''' Name and MapColor cannot be reached through this lookup. A value matching no case returns 0.
     ''' </summary>
     Public Function GetAttribute(type As ExtendedKey) As Integer
         Dim result As Integer = 0

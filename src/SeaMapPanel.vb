@@ -89,8 +89,8 @@ Partial Public Class SeaMapPanel
         End If
         Dim shipType As ProfileRecord
         shipType = GameData.Index.GetShipType(data.ShipTypeId)
-        ' Both commands need Crew of at least the island's RequiredCrew. Port(0) also needs Money of at
-        ' least SumJoinedWages, and Port(1) needs at least one guild request.
+        ' Both commands need Crew of at least the shipType's RequiredCrew. menuButtons(0) also needs Money of at
+        ' least SumJoinedWages, and menuButtons(1) needs at least one guild request.
         If data.Crew < shipType.RequiredCrew Then
             menuButtons(0).Active = False
             menuButtons(1).Active = False
@@ -241,7 +241,7 @@ Partial Public Class SeaMapPanel
 
         Dim key As String
         ' The island is found by pixel colour. islandColorMap's colour at the cursor, as six hex
-        ' digits, must equal a port's Note.
+        ' digits, must equal a port's MapColor.
         key = String.Format("{0:X2}{1:X2}{2:X2}", pixel.R, pixel.G, pixel.B)
 
         Dim islandChanged As Boolean
@@ -250,7 +250,7 @@ Partial Public Class SeaMapPanel
         For Each record In islandRecords
             With record
                 If .MapColor = key Then
-                    ' Re-hovering the selected island or hovering the current one leaves flg
+                    ' Re-hovering the selected island or hovering the current one leaves islandChanged
                     ' False, so the route already drawn is not redrawn.
                     If hoveredIslandId = .Id OrElse .Id = GameData.Text.CurrentIsland Then Exit For
 
@@ -485,7 +485,7 @@ Partial Public Class SeaMapPanel
     End Sub
 
     Private Sub Port_Clicked(ByVal mode As Integer)
-        ' Port(0) は出航(島を選ぶ)、Port(1) は討伐依頼の一覧
+        ' menuButtons(0) は出航(島を選ぶ)、menuButtons(1) は討伐依頼の一覧
         Call ShowCommand(mode)
     End Sub
 
@@ -550,7 +550,7 @@ Partial Public Class SeaMapPanel
             .Visible = False
         End With
         Disp.Controls.Add(cMap)
-        ' 島の判定用。海図の島の画素の色が港の Note("RRGGBB")、海は透明(000000)
+        ' 島の判定用。海図の島の画素の色が港の MapColor("RRGGBB")、海は透明(000000)
         islandColorMap = New Bitmap(GameData.Images.GetImage("海図"))
 
         ' 島技術(240×40)は海図の下、友好度・距離の左に描く

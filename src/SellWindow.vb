@@ -133,7 +133,7 @@ Partial Public Class SellWindow
 
     Private Sub 売却ポートクリック() Handles cPort.Clicked
         cSell.Active = False
-        ' The window is disabled before Completed is raised, so the handler finds it inactive.
+        ' The window is disabled before Closed is raised, so the handler finds it inactive.
         Disp.Enabled = False
         RaiseEvent Closed()
     End Sub
@@ -181,7 +181,7 @@ Partial Public Class SellWindow
         Dim amount As Integer
         For i As Integer = 0 To cList.LastIndex
             If cList.IsChecked(i) = True Then ' 売却する場合
-                ' The sale total comes from what cjj returns for each item, not from the "値段"
+                ' The sale total comes from what TakeFirstUnequipped returns for each item, not from the "値段"
                 ' column summed in the preview.
                 amount += GameData.Player.TakeFirstUnequipped(CInt(cList.GetValue(i, "ID")))
             End If

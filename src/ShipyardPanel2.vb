@@ -249,7 +249,7 @@ Public Class ShipyardPanel2
 #Region "船の編成(沿岸部)"
     ''' <summary>
     ''' Leaving the screen resets the selection only if a ship was chosen. In every case it disables
-    ''' the display and raises Refreshed so the owner can redraw.
+    ''' the display and raises Closed so the owner can redraw.
     ''' </summary>
     Private Sub cPort_Clicked() Handles cPort.Clicked
         If (selectedShipId > 0) Then
@@ -433,7 +433,7 @@ Public Class ShipyardPanel2
         If (gunRow >= 0) Then
             Dim gun As Territory
             gun = GameData.Index.GetCannon(cGunList.GetValue(gunRow, "ID"))
-            ' The gun cost is the per-gun Multiplier times the gun count. A selected gun with a
+            ' The gun cost is the per-gun Price times the gun count. A selected gun with a
             ' count of 0 costs nothing.
             gunCost = gun.Price * csGun.Value
         End If
@@ -501,7 +501,7 @@ Public Class ShipyardPanel2
         Dim specialRoomCost As Integer
         Dim panelRect As Rectangle
         Dim gun As Territory
-        ' A gun counts only when one is selected and its count is above 0. Otherwise gnum stays 0,
+        ' A gun counts only when one is selected and its count is above 0. Otherwise gunId stays 0,
         ' which is stored as "no gun" with a gun count of 0.
         If (gunRow >= 0 AndAlso csGun.Value > 0) Then
             gunId = cGunList.GetValue(gunRow, "ID")
@@ -556,7 +556,7 @@ Public Class ShipyardPanel2
             End If
 
             ' Cargo above the new cargo capacity (CargoPerRoom per cargo room) is passed to
-            ' reliefAPPLY. For example, 450 held with 3 rooms of 100 gives 150.
+            ' DiscardCargo. For example, 450 held with 3 rooms of 100 gives 150.
             If (GameData.CurrentVoyage.TotalCargo() > shipType.CargoPerRoom * .CargoRooms) Then
                 excessCargo = GameData.CurrentVoyage.TotalCargo() - shipType.CargoPerRoom * .CargoRooms
                 GameData.CurrentVoyage.DiscardCargo(excessCargo)

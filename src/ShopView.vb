@@ -30,7 +30,7 @@ Partial Public Class ShopView
 
 		For Each item As ShipRecord In itemRecords
 			With item
-				' Only records with Durability 1 and Speed of 14 or less are listed.
+				' Only records with Rank 1 and Category of 14 or less are listed.
 				If .Rank = 1 AndAlso .Category <= 14 Then
 					row = New Row(8)
 					row.SetCell(0, 0)
@@ -41,7 +41,7 @@ Partial Public Class ShopView
 					row.SetCell(5, .Weight)
 					row.SetCell(6, .SlotCount)
 					row.SetCell(7, .BasePrice * 2)										'購入価格
-					' Column 7 is coloured red when GameData.Text.gkx is below the price. The row
+					' Column 7 is coloured red when GameData.Text.Money is below the price. The row
 					' still stays in the list.
 					If GameData.Text.Money < .BasePrice * 2 Then row.SetColor(7, "ff0000")			'買えないカラー
 					row.SetCell(8, .Id)
@@ -49,7 +49,7 @@ Partial Public Class ShopView
 				End If
 			End With
 		Next
-		' adv is called only when at least one record qualifies.
+		' SetItems is called only when at least one record qualifies.
 		If rows.Count > 0 Then
 			cList.SetItems(GameData.Table.GetColumns("武器屋"), rows)
 		End If
@@ -167,7 +167,7 @@ Partial Public Class ShopView
 			Dim item As ShipRecord = GameData.Index.GetItem(Me.selectedId)
 			Me.cBuy.Active = True
 			' Buy is enabled only when the held count is below the maximum and the price does not
-			' exceed gkx.
+			' exceed Money.
 			If GameData.Player.GetEntryCount() < GameData.Player.MaxEntryCount() AndAlso item.BasePrice * 2 <= GameData.Text.Money Then
 				Me.cBuy.Active = True
 			Else

@@ -25,7 +25,7 @@ Public Class ShortRecord
         End Get
     End Property
     ''' <summary>
-    ''' Only Flag.Enabled is mapped, and any other value returns 0.
+    ''' Only Flag.Number is mapped, and any other value returns 0.
     ''' </summary>
     Public Function ReadNumber(タグ As Flag) As Integer
         Dim 結果値 As Integer = 0

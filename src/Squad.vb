@@ -167,7 +167,7 @@ Public Class Squad
     ''' 所持金
     ''' </summary>
     Public Function GetCargoRows(Optional ByVal includeLocalGoods As Boolean = False) As ArrayList
-        ' With e False, only troops whose location differs from the current one are listed; with e
+        ' With includeLocalGoods False, only troops whose location differs from the current one are listed; with includeLocalGoods
         ' True, every slot is listed. The price column is always for the current location.
         Dim rows As New ArrayList
         For Each cargo As SquadSlot In Me.cargoList
@@ -223,7 +223,7 @@ Public Class Squad
     '''ランダムなアイテムを取り出す
     ''' </summary>
     Public Function TryPickRandomCargo(ByRef goodsId As Integer, ByRef amount As Integer) As Boolean
-        ' Returns False and leaves id and su unchanged when no troops are held. Nothing is removed
+        ' Returns False and leaves goodsId and amount unchanged when no troops are held. Nothing is removed
         ' from the list here.
         Dim picked As Boolean = False
 
@@ -281,9 +281,9 @@ Public Class Squad
     End Sub
 
     Public Sub DiscardCargo(ByVal amount As Integer)
-        ' Takes su from the slots in list order, removing each slot it empties. For example, slots
-        ' of 3 and 10 with su 5: the first is removed and the second falls to 8. A slot holding
-        ' exactly su stays in the list at 0. If su exceeds the total, every slot is removed and
+        ' Takes amount from the slots in list order, removing each slot it empties. For example, slots
+        ' of 3 and 10 with amount 5: the first is removed and the second falls to 8. A slot holding
+        ' exactly amount stays in the list at 0. If amount exceeds the total, every slot is removed and
         ' the remainder is ignored.
         Dim cargo As SquadSlot
         For Each cargo In Me.cargoList
@@ -371,7 +371,7 @@ Public Class Squad
     ''' 名前リスト
     ''' </summary>
     Public Function GetShipyardShipNames(ByVal islandId As Integer) As Row
-        ' Fills columns 0, 1 and 2, in list order, with the names of units in group cid.
+        ' Fills columns 0, 1 and 2, in list order, with the names of units in group islandId.
         ' InitializeSquad gives each group three units.
         Dim names As New Row(2)
         Dim column As Integer = 0
@@ -444,8 +444,8 @@ Public Class Squad
     ''' 所持金の計算
     ''' </summary>
     Public Function CalculateTradeInValue() As Integer
-        ' Upkeep is half of Price, rounded down by integer division, plus the territory
-        ' Multiplier times Cannons when CannonId is set. For example, Price 15, Multiplier 4 and
+        ' The trade-in value is half of Price, rounded down by integer division, plus the cannon
+        ' Price times Cannons when CannonId is set. For example, ship Price 15, cannon Price 4 and
         ' Cannons 2 give 7 + 8 = 15.
         Dim tradeInValue As Integer = 0
         If Me.shipStats.ShipTypeId > 0 Then
@@ -488,7 +488,7 @@ Public Class Squad
         Me.ClearAll()
         'クエストデータの生成
         Me.shipStats = New PlayerStats("王国見聞録")
-        ' These starting values are the same for every new game, whatever cid is.
+        ' These starting values are the same for every new game, whatever seed is.
         With Me.shipStats
             .ShipTypeId = 1
             .FoodRooms = 1
@@ -507,7 +507,7 @@ Public Class Squad
         If seed = 0 Then
             '//選択なし　初期冒険者を登録
             Dim islands As Collection = GameData.Index.GetIslands
-            ' When cid is 0, each extended record gives three units, taken from SmallShipTypeId, MediumShipTypeId and
+            ' When seed is 0, each extended record gives three units, taken from SmallShipTypeId, MediumShipTypeId and
             ' LargeShipTypeId and grouped by the record id.
             For Each island As ExtendedRecord In islands
                 With island
@@ -532,7 +532,7 @@ Public Class Squad
                 End With
             Next
         Else
-            ' Any other cid is passed to Calc.RandomSeeds as its last argument. Each group from 1
+            ' Any other seed is passed to Calc.RandomInts as its last argument. Each group from 1
             ' to 20 then gets one unit from each of three picks made over 1–8, 9–16 and 17–24.
             ' Each pick must return at least 20 values, since index i - 1 runs up to 19.
             Dim seeds() As Integer = Calc.RandomInts(3, 1, 10000000, seed)

@@ -265,7 +265,7 @@ Partial Public Class StatBlock2
     End Sub
 
     Public Function Serialize() As String
-        ' Holds fourteen values at index StatKind - 1, so Charisma (14) sits at index 13. They are
+        ' Holds fourteen values at index StatKind - 1, so DonationCount (14) sits at index 13. They are
         ' joined by ";".
         Dim values(13) As String
         values(0) = Me.islandIdCounter.GetValue()

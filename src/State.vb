@@ -98,7 +98,7 @@ Partial Public Class Unit
                 Case UnitStat.MagicDefense
                     result = base_.MagicDefense * 5 * StatRate(e)
                 Case UnitStat.Defense
-                    ' Vigor alone scales with rank. The "/" is floating division, so rank 1
+                    ' Defense alone scales with rank. The "/" is floating division, so rank 1
                     ' gives a factor of 1.5, not 1. Defense = 3, rank 2 and rate 1.0 give 3 *
                     ' 5 * 2 * 1 = 30.
                     result = base_.Defense * 5 * (1 + base_.Rank * 50 / 100) * StatRate(e)
@@ -197,9 +197,9 @@ Partial Public Class Unit
 
     End Function
     ''' <summary>
-    ''' InitializeCounters must run first, because the rank select below writes tax and imrate_
-    ''' and reads imstat_ through StatRate. A rank outside 1 to 6 skips both writes, so Bonus
-    ''' and Shield keep whatever InitializeCounters left.
+    ''' InitializeCounters must run first, because the rank select below writes level_ and health_
+    ''' and reads statRates_ through StatRate. A rank outside 1 to 6 skips both writes, so Level
+    ''' and Health keep whatever InitializeCounters left.
     ''' </summary>
     Public Sub New(ByRef key As String, recordId As Integer)
         InitializeCounters(key)
@@ -207,7 +207,7 @@ Partial Public Class Unit
         Select Case base_.Rank
             Case 1
                 level_.SetValue(Calc.RandomBetween(3, 8))
-                ' Shield is 20 plus ShieldFactor times 10 times a rank roll times the shield rate;
+                ' Health is 20 plus ShieldFactor times 10 times a rank roll times the shield rate;
                 ' rank 1 has no roll. With ShieldFactor = 2, a roll of 4 and a rate of 1.0, rank 2
                 ' gives 20 + 2 * 10 * 4 * 1 = 100.
                 health_.SetValue(CInt(20 + base_.ShieldFactor * 10 * StatRate(UnitStat.Health)))
@@ -232,7 +232,7 @@ Partial Public Class Unit
     End Sub
 
     ''' <summary>
-    ''' Creates every counter under key. The rates imstat_(0..6) are stored in tenths and start at
+    ''' Creates every counter under key. The rates statRates_(0..6) are stored in tenths and start at
     ''' 10, i.e. 1.0.
     ''' </summary>
     Private Sub InitializeCounters(ByRef key As String)
@@ -260,12 +260,12 @@ End Class
 
 
 ''' <summary>
-''' Colony state is kept in Counter fields that all share the key yh passed to the constructor.
+''' Colony state is kept in Counter fields that all share the key passed to the constructor.
 ''' </summary>
 Public Class Colony
 
     ''' <summary>
-    ''' Only Ration and Feast raise the reserve and lift a pause. Meal and Herb change stock and
+    ''' Only Herb and Medicine raise the reserve and lift a pause. Fruit and Meat change stock and
     ''' limit only.
     ''' </summary>
     Public Sub Eat(food As CaveScreen.FoodKind)
@@ -296,9 +296,9 @@ Public Class Colony
 
 
     ''' <summary>
-    ''' One turn in the cave. Satiety (Limit) falls by hunger, not below 0. A starving member
-    ''' (Limit 0) or an overloaded party (over > 0) also loses hunger + over from Stock through
-    ''' Consume, so such a member can fall.
+    ''' One turn in the cave. Satiety falls by hunger, not below 0. A starving member
+    ''' (Satiety 0) or an overloaded party (over > 0) also loses hunger + over from Health through
+    ''' TakeDamage, so such a member can fall.
     ''' </summary>
     Public Sub Starve(hunger As Integer, over As Integer)
         satiety_.SetValue(Math.Max(0, satiety_.GetValue() - hunger))
@@ -391,7 +391,7 @@ Public Class Colony
     End Enum
     ''' <summary>
     ''' Counters start at 0, and neither enum has a member with that value. A new colony reads
-    ''' back an unnamed Product and Kind until they are set.
+    ''' back an unnamed CombatTrait and DietTrait until they are set.
     ''' </summary>
     Public Property CombatTrait() As ProductKind
         Get
@@ -492,9 +492,9 @@ Public Class Colony
         End Get
     End Property
     ''' <summary>
-    ''' ka becomes Capacity, sp becomes Progress, and hp becomes both Stock and MaxHealth. st and
-    ''' sit go through the Counter constructor for Bonus and Reserve, and sit is also the
-    ''' reserve maximum. Limit always starts at 100 with a maximum of 100.
+    ''' crewId becomes CrewId, position becomes Position, and health becomes both Health and MaxHealth. strength and
+    ''' maxSp go through the Counter constructor for Strength and Sp, and maxSp is also the
+    ''' reserve maximum. Satiety always starts at 100 with a maximum of 100.
     ''' </summary>
     Public Sub New(crewId As Integer, position As Integer, health As Integer, strength As Integer, maxSp As Integer, key As String)
         crewId_ = New Counter(key, 0, "")

@@ -178,7 +178,7 @@ Public Class TavernScreen
 
         Dim captions() As String = {"仲間を探す", "仲間に誘う", "仲間と別れる", "船員募集", "予備"}
         For i As Integer = 0 To Me.menuButtons.Length - 1
-            ' ActionId i + 1 lines up with the PartyAction values that MenuButtonClicked casts to.
+            ' Value i + 1 lines up with the PartyAction values that MenuButtonClicked casts to.
             Me.menuButtons(i) = New ActionButton(New System.Drawing.Point(345, 25 + i * 40), New System.Drawing.Size(150, 25))
             With Me.menuButtons(i)
                 .FontSize = 14
@@ -328,7 +328,7 @@ Public Class TavernScreen
                             GameData.Text.SubtractMoney(amount)
                             GameData.Progress.MarkRecruitable(Me.selectedId)
                         Case GameState.QuestKind.Exploration
-                            ' For Delivery the first acceptance only records an entry. A later
+                            ' For Exploration the first acceptance only records an entry. A later
                             ' acceptance, while that entry is pending, adds the member, removes
                             ' the item and completes the entry.
                             If GameData.Text.HasPendingEntry(questKind, Me.selectedId, amount) = True Then
@@ -339,7 +339,7 @@ Public Class TavernScreen
                                 GameData.Text.AddEntry(questKind, Me.selectedId, amount)
                             End If
                         Case GameState.QuestKind.MonsterHunt
-                            ' Escort and Errand follow the same two-step rule but take no item.
+                            ' MonsterHunt and PirateHunt follow the same two-step rule but take no item.
                             If GameData.Text.HasPendingEntry(questKind, Me.selectedId, amount) = True Then
                                 GameData.Progress.MarkRecruitable(Me.selectedId)
                             Else

@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class Territory
     ''' <summary>
-    ''' A territory read from one comma-separated line. CalculateTradeInValue uses its Multiplier.
+    ''' A territory read from one comma-separated line. CalculateTradeInValue uses its Price.
     ''' RegionKind has no value 2.
     ''' </summary>
     Private mId As Integer  '//アイテムid

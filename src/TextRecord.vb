@@ -25,7 +25,7 @@ Public Class TextRecord
         End Get
     End Property
     ''' <summary>
-    ''' Only Toggle.Enabled is mapped, and other values return 0.
+    ''' Only Toggle.Number is mapped, and other values return 0.
     ''' </summary>
     Public Function ReadNumber(タグ As Toggle) As Integer
         Dim 結果値 As Integer = 0

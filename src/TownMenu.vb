@@ -82,8 +82,8 @@ Public Class TownMenu
         End With
         owner.Controls.Add(Me.Disp)
 
-        ' iconColumns, iconRows and msg are read by the same index and must each hold 15 entries to match
-        ' cmd(14).
+        ' iconColumns, iconRows and commandNames are read by the same index and must each hold 15 entries to match
+        ' menuCells(14).
         Dim iconColumns As Integer() = {0, 1, 1, 1, 0, 0, 2, 0, 2, 1, 2, 3, 2, 3, 3}
         Dim iconRows As Integer() = {3, 3, 2, 1, 0, 2, 2, 1, 1, 0, 0, 2, 3, 0, 1}
         Dim button As CellControl

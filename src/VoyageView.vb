@@ -40,7 +40,7 @@ Partial Public Class VoyageView
     ''' moves off-centre instead.
     ''' </summary>
     Private Sub DrawSea(ByRef g As Drawing.Graphics, ByVal pos As Point, ByVal heading As Double)
-        ' r comes from Atan2 with screen Y pointing down, so positive angles face south. A
+        ' heading comes from Atan2 with screen Y pointing down, so positive angles face south. A
         ' boundary goes to the first matching case: exactly 45 is east, 135 is south and -135 is
         ' north.
         Dim degrees As Double = heading * 180 / Math.PI
@@ -225,7 +225,7 @@ Partial Public Class VoyageView
                 End If
             End With
         Next
-        ' With no matching route entries the array is empty, and routes(1) below is out of range.
+        ' With no matching route entries the array is empty, and waypoints(1) below is out of range.
         Dim waypoints(routeCount - 1) As Point
         If Not reversed Then
             routeCount = 0
@@ -589,7 +589,7 @@ Partial Public Class VoyageView
                             End If
                         End If
                         Dim monsterId As Integer
-                        ' Each rank maps to its own band of monster IDs. The chosen ID's Step
+                        ' Each rank maps to its own band of monster IDs. The chosen ID's SizeClass
                         ' later sets the food reward.
                         Select Case rank
                             Case 1
@@ -633,7 +633,7 @@ Partial Public Class VoyageView
                             If battleWon Then
                                 Dim monsterData As RecordLine = GameData.Index.GetSeaMonster(monsterId)
                                 Dim gained As Integer = Calc.RandomBetween(monsterData.SizeClass * 2, monsterData.SizeClass * 4)
-                                ' The reward is capped so food never passes foodMax. Step 5 yields
+                                ' The reward is capped so food never passes foodMax. SizeClass 5 yields
                                 ' 10 to 20, but with 95 of 100 food only 5 is added.
                                 If food + gained > foodMax Then gained = foodMax - food
                                 food += gained
@@ -825,7 +825,7 @@ Partial Public Class VoyageView
             GameData.Text.CurrentIsland = ToIslandID
 
             ' On arrival Discontent and InjuredCrew are zeroed, and the stats are written back before
-            ' FinishVoyage.
+            ' RefillShots.
             stats.Discontent = 0
             stats.InjuredCrew = 0
 
