@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' J26–J29 and gate G4: a cave expedition from the town menu ("洞窟探検"), exploring by keys,
+''' A cave expedition and the trial gate after it: from the town menu ("洞窟探検"), exploring by keys,
 ''' a party battle, the stairs out and the loot, all through MainForm's and PortController's
 ''' joining, behind the trial check (TestStart).
 ''' </summary>
@@ -122,10 +122,10 @@ Public Class CaveTests
                          CInt(TestStart.Field(map, "MANTop")) + CInt(TestStart.Field(map, "MANPlyRow")))
     End Function
 
-    ' ---- J26 prepare an expedition ----
+    ' ---- prepare an expedition ----
 
     <Test>
-    Public Sub J26_TwoMembersEnterTheCave_PayingTheSupplies()
+    Public Sub TwoMembersEnterTheCave_PayingTheSupplies()
         Dim money As Integer = GameData.Text.Money
         Dim prep As CaveScreen2 = Prepare(3)
         Dim run As ActionButton = DirectCast(TestStart.Field(prep, "cCMD"), ActionButton)
@@ -138,7 +138,7 @@ Public Class CaveTests
     End Sub
 
     <Test>
-    Public Sub J26_OverWeightOrMoney_IsRefused()
+    Public Sub OverWeightOrMoney_IsRefused()
         Dim money As Integer = GameData.Text.Money
         Dim prep As CaveScreen2 = Prepare(50)   ' 50 肉 weigh 150: more than two members carry
         Dim run As ActionButton = DirectCast(TestStart.Field(prep, "cCMD"), ActionButton)
@@ -155,16 +155,16 @@ Public Class CaveTests
     End Sub
 
     <Test>
-    Public Sub J26_ReturnToPort()
+    Public Sub ReturnToPort()
         Dim prep As CaveScreen2 = Prepare(0)
         Press(DirectCast(TestStart.Field(prep, "cPort"), Control))
         Assert.IsTrue(PortIsOpen(), "the port is open again")
     End Sub
 
-    ' ---- J27 explore, J28 battle, J29 loot ----
+    ' ---- explore, battle, loot ----
 
     <Test>
-    Public Sub J27_J28_J29_MoveFightLeaveByTheStairsAndSettle()
+    Public Sub MoveFightLeaveByTheStairsAndSettle()
         Dim prep As CaveScreen2 = Prepare(2)
         ' each member carries a 銅の剣 (item 1), as 武器屋 and 編成 would give them
         For Each id As Integer In DirectCast(TestStart.Field(prep, "clMemberID"), Integer())
@@ -177,7 +177,7 @@ Public Class CaveTests
             member.MaxHealth = 999 : member.RestoreHealth()
         Next
 
-        ' J27: a step by the keys, and back
+        ' a step by the keys, and back
         Dim back As New Dictionary(Of Keys, Keys) From {{Keys.W, Keys.S}, {Keys.S, Keys.W}, {Keys.A, Keys.D}, {Keys.D, Keys.A}}
         Dim moved As Boolean = False
         For Each k As Keys In back.Keys
@@ -189,7 +189,7 @@ Public Class CaveTests
         Assert.IsTrue(moved, "W/A/S/D moves the party")
         Assert.AreEqual(start, PlayerCell())
 
-        ' J28: the smallest monster group meets the party (weakened so the short test wins)
+        ' battle: the smallest monster group meets the party (weakened so the short test wins)
         Dim sizes As New Dictionary(Of Integer, Integer)
         For Each mon As Unit In DirectCast(TestStart.Field(Cave(), "clFieldMonster"), Collection)
             sizes(mon.GroupId) = If(sizes.ContainsKey(mon.GroupId), sizes(mon.GroupId), 0) + 1
@@ -212,14 +212,14 @@ Public Class CaveTests
         Assume.That(taken, [Is].Not.Null)
         TestStart.Raise(TestStart.Field(Cave(), "cCave"), "ItemPicked", taken.Kind, taken.Serial)
 
-        ' stairs: Space on the start cell → "洞窟から脱出しました…" → CaveCleared → G4 → ItemTradeScreen
+        ' stairs: Space on the start cell → "洞窟から脱出しました…" → CaveCleared → the trial gate → ItemTradeScreen
         Dim entries As Integer = GameData.Player.GetEntryCount
         Key(Keys.Space)
         Assert.AreEqual("", TestStart.Field(form, "mStatus"))
         Dim trade As ItemTradeScreen = DirectCast(TestStart.Field(port, "cReturnCave"), ItemTradeScreen)
         Dim completed As Boolean = False
         AddHandler trade.Completed, Sub() completed = True
-        ' J29: keep everything at every step (修理/鑑定 cost money, 入手 adds the items)
+        ' loot: keep everything at every step (修理/鑑定 cost money, 入手 adds the items)
         Dim money As Integer = GameData.Text.Money
         Dim expected As Integer = money
         For stepNo As Integer = 1 To 3
@@ -234,7 +234,7 @@ Public Class CaveTests
     End Sub
 
     <Test>
-    Public Sub J28_ANewGamesPartyWinsTheFirstCavesBattles()
+    Public Sub ANewGamesPartyWinsTheFirstCavesBattles()
         ' the captain and ロイ (crew 17), the start island's bowman at 酒場, with 銅の弓 (26), the
         ' cheapest bow at 武器屋
         Dim prep As CaveScreen2 = Prepare(0, 17)
@@ -275,7 +275,7 @@ Public Class CaveTests
     End Function
 
     <Test>
-    Public Sub J27_WipedOut_ReturnsToThePort()
+    Public Sub WipedOut_ReturnsToThePort()
         Press(DirectCast(TestStart.Field(Prepare(0), "cCMD"), ActionButton))
         For Each member As Colony In DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
             member.TakeDamage(member.Health)

@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' J7, J13–J20: settings, tavern, formation, alchemy, guild (and the ending) and information, each
+''' Settings, tavern, formation, alchemy, guild (and the ending) and information, each
 ''' opened from the town menu and run through PortController's joining, behind the trial check
 ''' (TestStart).
 ''' </summary>
@@ -112,9 +112,9 @@ Public Class PortPeopleTests
         End If
     End Sub
 
-    ' ---- J7 ----
+    ' ---- settings ----
     <Test>
-    Public Sub J7_SettingsSetVolumesAutosaveAndTheFile()
+    Public Sub SettingsSetVolumesAutosaveAndTheFile()
         Dim keep() As String = {GameData.Sound("bgm"), GameData.Sound("se"), GameData.Sound("autosave1"), GameData.Sound("autosave2")}
         OpenFromTown("システム", "cEstablish")
         Dim bgm As ValueSlider = DirectCast(TestStart.Field(screen, "cBGM"), ValueSlider)
@@ -157,7 +157,7 @@ Public Class PortPeopleTests
         saved.write()
     End Sub
 
-    ' ---- J13 ----
+    ' ---- tavern ----
     ''' <summary>An island with a crew member who joins for money (QuestKind.Idle); the player goes there.</summary>
     Private Function MoveToPayingRecruit(ByRef memberId As Integer, ByRef amount As Integer) As Boolean
         For Each isl As ExtendedRecord In GameData.Index.GetIslands()
@@ -175,7 +175,7 @@ Public Class PortPeopleTests
     End Function
 
     <Test>
-    Public Sub J13_TavernRecruitsForMoneyInvitesDismissesAndHiresCrew()
+    Public Sub TavernRecruitsForMoneyInvitesDismissesAndHiresCrew()
         Dim id As Integer, amount As Integer
         Assert.That(MoveToPayingRecruit(id, amount), [Is].True)
         GameData.Text.AddMoney(amount)
@@ -219,7 +219,7 @@ Public Class PortPeopleTests
     End Sub
 
     <Test>
-    Public Sub J13_TavernRefusesARecruitWithoutTheMoney()
+    Public Sub TavernRefusesARecruitWithoutTheMoney()
         Dim id As Integer, amount As Integer
         Assert.That(MoveToPayingRecruit(id, amount), [Is].True)
         GameData.Text.SubtractMoney(GameData.Text.Money - (amount - 1))
@@ -240,7 +240,7 @@ Public Class PortPeopleTests
     End Sub
 
     <Test>
-    Public Sub J13_TavernAcceptsARecruitsRequest()
+    Public Sub TavernAcceptsARecruitsRequest()
         ' a member who asks for an item, a monster or a pirate: accepting records the request
         Dim id As Integer = 0
         For Each isl As ExtendedRecord In GameData.Index.GetIslands()
@@ -262,7 +262,7 @@ Public Class PortPeopleTests
     End Sub
 
     <Test>
-    Public Sub J13_TavernRefusesToInviteIntoAFullParty()
+    Public Sub TavernRefusesToInviteIntoAFullParty()
         Dim id As Integer, amount As Integer
         Assert.That(MoveToPayingRecruit(id, amount), [Is].True)
         GameData.Progress.MarkRecruitable(id)
@@ -287,9 +287,9 @@ Public Class PortPeopleTests
         Assert.That(menu(1).Active, [Is].True)
     End Sub
 
-    ' ---- J14 ----
+    ' ---- formation: equipment ----
     <Test>
-    Public Sub J14_FormationEquipsTheCaptainAndTakesItOff()
+    Public Sub FormationEquipsTheCaptainAndTakesItOff()
         ' a weapon the captain's job can hold
         Dim entry As Integer = 0
         For Each item As ShipRecord In GameData.Index.GetItems()
@@ -321,9 +321,9 @@ Public Class PortPeopleTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J15 ----
+    ' ---- formation: skills ----
     <Test>
-    Public Sub J15_FormationTeachesASkillForSecretBooksOnly()
+    Public Sub FormationTeachesASkillForSecretBooksOnly()
         OpenFromTown("編成", "cFormation")
         Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "modeButtons"), ActionButton())
         Press(modes(1))                                   ' 秘技書
@@ -349,9 +349,9 @@ Public Class PortPeopleTests
         Assert.That(first, [Is].EqualTo(name))
     End Sub
 
-    ' ---- J16 ----
+    ' ---- formation: ship roles ----
     <Test>
-    Public Sub J16_FormationAssignsAShipRoleToAJoinedMember()
+    Public Sub FormationAssignsAShipRoleToAJoinedMember()
         OpenFromTown("編成", "cFormation")
         Dim modes() As ActionButton = DirectCast(TestStart.Field(screen, "modeButtons"), ActionButton())
         ' nobody has joined yet: 船役職 is refused
@@ -386,9 +386,9 @@ Public Class PortPeopleTests
         Assert.That(mine.Cell(2), [Is].EqualTo(name))
     End Sub
 
-    ' ---- J17 ----
+    ' ---- alchemy ----
     <Test>
-    Public Sub J17_AlchemyPutsAStoneOnAnItem()
+    Public Sub AlchemyPutsAStoneOnAnItem()
         Dim entry As Integer = 0, stone As Integer = 0
         For Each item As ShipRecord In GameData.Index.GetItems()
             If item.Category = 16 AndAlso stone = 0 Then stone = item.Id
@@ -409,9 +409,9 @@ Public Class PortPeopleTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J18 ----
+    ' ---- guild ----
     <Test>
-    Public Sub J18_GuildPortInvestmentIsRefusedWithoutMoneyThenMade()
+    Public Sub GuildPortInvestmentIsRefusedWithoutMoneyThenMade()
         Dim island As Integer = GameData.Text.CurrentIsland
         Dim level As Integer = GameData.Master.GetPortLevel(island)
         Dim cost As Integer = GameData.Master.GetPortInvestmentCost(level)
@@ -449,7 +449,7 @@ Public Class PortPeopleTests
     End Sub
 
     <Test>
-    Public Sub J18_GuildItemSearchNamesTheItemAndItsPlaceAndStoresTheRequest()
+    Public Sub GuildItemSearchNamesTheItemAndItsPlaceAndStoresTheRequest()
         OpenFromTown("ギルド", "cGuild")
         Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())
         Press(menu(6))                                    ' アイテム捜索: "…の捜索をして欲しいそうです": はい
@@ -467,7 +467,7 @@ Public Class PortPeopleTests
     End Function
 
     <Test>
-    Public Sub J18_GuildCommerceInvestmentAndBack()
+    Public Sub GuildCommerceInvestmentAndBack()
         OpenFromTown("ギルド", "cGuild")
         Dim menu() As ActionButton = DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())
         Assert.That(menu(1).Active, [Is].True)
@@ -492,9 +492,9 @@ Public Class PortPeopleTests
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - cost))
     End Sub
 
-    ' ---- J19 ----
+    ' ---- the ending ----
     <Test>
-    Public Sub J19_ANewSpecialtyThatCompletesTheStoryPlaysTheEnding()
+    Public Sub ANewSpecialtyThatCompletesTheStoryPlaysTheEnding()
         Dim island As Integer = GameData.Text.CurrentIsland
         ' every island a friend, every good produced somewhere, except one the guild here can develop
         For Each isl As ExtendedRecord In GameData.Index.GetIslands()
@@ -521,9 +521,9 @@ Public Class PortPeopleTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J20 ----
+    ' ---- information ----
     <Test>
-    Public Sub J20_InformationShowsEachListAndItsDetails()
+    Public Sub InformationShowsEachListAndItsDetails()
         OpenFromTown("情報", "cInfomation")
         Dim buttons() As CellControl = DirectCast(TestStart.Field(screen, "categoryButtons"), CellControl())
         Dim lst As ItemListBox = List("cList")

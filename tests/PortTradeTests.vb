@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' J8–J12 and gate G3: the port's shops, run from the town menu through PortController's joining,
+''' The port's shops and the town menu's trial gate, run from the town menu through PortController's joining,
 ''' behind the trial check (TestStart).
 ''' </summary>
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
@@ -68,9 +68,9 @@ Public Class PortTradeTests
         Return DirectCast(TestStart.Field(TestStart.Field(port, "cPort"), "Disp"), PictureBox).Enabled
     End Function
 
-    ' ---- J8 ----
+    ' ---- weapon shop ----
     <Test>
-    Public Sub J8_WeaponShopBuysAndRefusesBeyondMoneyOrItemLimit()
+    Public Sub WeaponShopBuysAndRefusesBeyondMoneyOrItemLimit()
         Dim shop As Object = OpenFromTown("武器屋", "cShop")
         Dim list As ItemListBox = DirectCast(TestStart.Field(shop, "cList"), ItemListBox)
         Dim id As String = list.GetValue(0, "ID")
@@ -101,9 +101,9 @@ Public Class PortTradeTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J9 ----
+    ' ---- buyer ----
     <Test>
-    Public Sub J9_BuyerPaysForTheCheckedItem()
+    Public Sub BuyerPaysForTheCheckedItem()
         Dim entry As Integer = 0
         For Each item As ShipRecord In GameData.Index.GetItems()
             If item.Category <> 17 Then entry = GameData.Player.AddItemEntry(item.Id) : Exit For
@@ -123,9 +123,9 @@ Public Class PortTradeTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J10 ----
+    ' ---- dock ----
     <Test>
-    Public Sub J10_DockRepairsDismantlesAndAddsARoom()
+    Public Sub DockRepairsDismantlesAndAddsARoom()
         Dim ship As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim type As ProfileRecord = GameData.Index.GetShipType(ship.ShipTypeId)
         ship.Durability = type.MaxDurability - 4
@@ -160,9 +160,9 @@ Public Class PortTradeTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J11 ----
+    ' ---- shipyard ----
     <Test>
-    Public Sub J11_ShipyardSellsANewShipAgainstTheOldOne()
+    Public Sub ShipyardSellsANewShipAgainstTheOldOne()
         Dim yard As Object = OpenFromTown("造船所", "cShipyard")
         Dim list As ItemListBox = DirectCast(TestStart.Field(yard, "cList"), ItemListBox)
         Dim id As Integer = CInt(list.GetValue(0, "ID"))
@@ -190,7 +190,7 @@ Public Class PortTradeTests
     End Sub
 
     <Test>
-    Public Sub J11_ShipyardRefusesAShipBeyondTheMoney()
+    Public Sub ShipyardRefusesAShipBeyondTheMoney()
         Dim yard As Object = OpenFromTown("造船所", "cShipyard")
         Dim list As ItemListBox = DirectCast(TestStart.Field(yard, "cList"), ItemListBox)
         Dim id As Integer = CInt(list.GetValue(0, "ID"))
@@ -202,9 +202,9 @@ Public Class PortTradeTests
         Assert.That(DirectCast(TestStart.Field(yard, "cBuy"), ActionButton).Active, [Is].False)
     End Sub
 
-    ' ---- J12 ----
+    ' ---- market ----
     <Test>
-    Public Sub J12_MarketBuysGoodsAndSellsAllCargo()
+    Public Sub MarketBuysGoodsAndSellsAllCargo()
         Dim market As Object = OpenFromTown("交易所", "cTrade")
         Dim sliders As ValueSlider() = DirectCast(TestStart.Field(market, "amountSliders"), ValueSlider())
         Dim goodId As Integer = DirectCast(TestStart.Field(market, "buySlotItemIds"), Integer())(0)
@@ -249,9 +249,9 @@ Public Class PortTradeTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- G3 ----
+    ' ---- the town menu's trial gate ----
     <Test>
-    Public Sub G3_TownMenuEndsTheTrialOnceTheDayPassesTheLimit()
+    Public Sub TownMenuEndsTheTrialOnceTheDayPassesTheLimit()
         Dim shown As Boolean = False, closed As Boolean = False
         AddHandler port.DialogClosed, Sub() closed = True
         GameData.Text.AdvanceTurns(GameData.Index.GetStoredCount() - GameData.Text.Turn + 1)

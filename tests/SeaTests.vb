@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' J21–J24: the sea map from the town menu, the voyage, the quest battle from the port and the
+''' The sea map from the town menu, the voyage, the quest battle from the port and the
 ''' naval battle, run through MainForm's and PortController's joining behind the trial check
 ''' (TestStart). The dice are fixed (Calc's shared Random) so each run takes the same course.
 ''' </summary>
@@ -191,9 +191,9 @@ Public Class SeaTests
         Application.DoEvents()
     End Sub
 
-    ' ---- J21 ----
+    ' ---- sea map ----
     <Test>
-    Public Sub J21_SailRefusedWithoutCrewOrWagesThenHoverAndClickSailToTheIsland()
+    Public Sub SailRefusedWithoutCrewOrWagesThenHoverAndClickSailToTheIsland()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         Dim ship As ProfileRecord = GameData.Index.GetShipType(stats.ShipTypeId)
         Dim crew As Integer = stats.Crew
@@ -243,9 +243,9 @@ Public Class SeaTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
-    ' ---- J22 ----
+    ' ---- voyage ----
     <Test>
-    Public Sub J22_VoyageMeetsAMonsterFleesAndArrivesWithDaysFoodAndWages()
+    Public Sub VoyageMeetsAMonsterFleesAndArrivesWithDaysFoodAndWages()
         JoinPaidMember()
         Dim wages As Integer = GameData.Progress.SumJoinedWages()
         Assert.That(wages, [Is].GreaterThan(0))
@@ -286,7 +286,7 @@ Public Class SeaTests
         Next
     End Sub
 
-    ' ---- J23 ----
+    ' ---- quest battle ----
     ''' <summary>Takes a guild monster request as the guild does; returns the port's request count.</summary>
     Private Shared Function TakeMonsterRequest() As Integer
         Dim open As Boolean, stone As Integer
@@ -311,7 +311,7 @@ Public Class SeaTests
     End Sub
 
     <Test>
-    Public Sub J23_QuestBattleFromThePortIsWonTheQuestEndsAndTheDayAdvances()
+    Public Sub QuestBattleFromThePortIsWonTheQuestEndsAndTheDayAdvances()
         Dim requests As Integer = TakeMonsterRequest()
         Assert.That(requests, [Is].GreaterThan(0))
         ' A big crew wins by boarding once the monster comes close.
@@ -330,7 +330,7 @@ Public Class SeaTests
     End Sub
 
     <Test>
-    Public Sub J23_QuestBattleOnTheTrialsLastDayEndsTheTrialAtTheTitle()
+    Public Sub QuestBattleOnTheTrialsLastDayEndsTheTrialAtTheTitle()
         TakeMonsterRequest()
         DirectCast(TestStart.Field(GameData.Text, "turnCounter"), Counter).SetValue(GameData.Index.GetStoredCount())
         command = 3 : tactic = 1    ' 計略 → 逃走
@@ -343,9 +343,9 @@ Public Class SeaTests
         Assert.That(form.Controls.GetChildIndex(title), [Is].EqualTo(0))
     End Sub
 
-    ' ---- J24 ----
+    ' ---- pirate battle ----
     <Test>
-    Public Sub J24_PirateBattleFalseSurrenderFiresOnceAndWithoutSailorsIsLost()
+    Public Sub PirateBattleFalseSurrenderFiresOnceAndWithoutSailorsIsLost()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
         stats.HasWorkshop = True      ' the room that allows the one-use stratagems
         stats.Crew = 0         ' no able sailors: no boarding, and the battle is lost

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Xml.Linq
 
 ''' <summary>
-''' J1 start (behind the trial check), J25 quit, J2 new game, J3 prologue, J4 load, J5 save, J6 autosave:
+''' Start (behind the trial check), quit, new game, prologue, load, save, autosave:
 ''' each through MainForm's joining (its Handles clauses on the controllers' events).
 ''' </summary>
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
@@ -51,7 +51,7 @@ Public Class StartTests
         Return Path.Combine(Application.StartupPath, GameData.FilePrefix & "save" & slot & ".dat")
     End Function
 
-    ' ---- J1 / J25 ----
+    ' ---- start / quit ----
 
     <Test>
     Public Sub Start_StopsAtKeyLine_AndTestReachesTitle()
@@ -123,7 +123,7 @@ Public Class StartTests
         Next
     End Sub
 
-    ' ---- J2 / J3 ----
+    ' ---- new game / prologue ----
 
     <Test>
     Public Sub NewGame_TypedName_ReachesPortWith3000()
@@ -183,7 +183,7 @@ Public Class StartTests
         Assert.AreSame(PortDisp(), Front())
     End Sub
 
-    ' ---- J5 / J4 ----
+    ' ---- save / load ----
 
     <Test>
     Public Sub Save_FromPort_ListsInSaveTable()
@@ -243,7 +243,7 @@ Public Class StartTests
         Assert.AreSame(PortDisp(), Front())
     End Sub
 
-    ' ---- J6 ----
+    ' ---- autosave ----
 
     <Test>
     Public Sub Autosave_OnReachingIsland_FollowsSetting()
