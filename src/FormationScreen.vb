@@ -523,8 +523,8 @@ Partial Public Class FormationScreen
             Select Case Me.currentMode
                 Case ScreenMode.Roles
                     Me.selectedRole = CType(Me.cList.GetValue(index, "ID"), PartyRoster.ShipRole)
-                    Dim item1 As ArrayList = GameData.Progress.BuildRoleRows(Me.selectedRole)
-                    Me.cDetailList.SetItems(GameData.Table.GetColumns("船役職"), item1)
+                    Dim rows As ArrayList = GameData.Progress.BuildRoleRows(Me.selectedRole)
+                    Me.cDetailList.SetItems(GameData.Table.GetColumns("船役職"), rows)
                     Me.cDetailList.Visible = True
                 Case ScreenMode.Equipment
                     Me.selectedMemberId = CInt(Me.cList.GetValue(index, "ID"))
@@ -533,9 +533,9 @@ Partial Public Class FormationScreen
                     Next
                 Case ScreenMode.Skills
                     Me.selectedMemberId = CInt(Me.cList.GetValue(index, "ID"))
-                    Dim item1 As ArrayList = GameData.Progress.BuildSkillRows(Me.selectedMemberId)
-                    If item1.Count > 0 Then
-                        Me.cDetailList.SetItems(GameData.Table.GetColumns("技リスト"), item1)
+                    Dim rows As ArrayList = GameData.Progress.BuildSkillRows(Me.selectedMemberId)
+                    If rows.Count > 0 Then
+                        Me.cDetailList.SetItems(GameData.Table.GetColumns("技リスト"), rows)
                         Me.cDetailList.Visible = True
                     Else
                         Me.cDetailList.Visible = False
@@ -720,8 +720,8 @@ Partial Public Class FormationScreen
                 GameData.Progress.ClearCrewRole(Me.selectedMemberId)
                 GameData.Progress.AssignRole(Me.selectedMemberId, Me.selectedRole)
 
-                Dim item1 As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
-                Me.cList.SetItems(GameData.Table.GetColumns("船員"), item1)
+                Dim rows As ArrayList = GameData.CurrentVoyage.BuildCrewRoleRows()
+                Me.cList.SetItems(GameData.Table.GetColumns("船員"), rows)
                 Me.cDetailList.Visible = False
             Case ScreenMode.Skills
                 Dim price As Integer = GameData.Progress.GetLearnCost(Me.selectedSkillId)
@@ -734,8 +734,8 @@ Partial Public Class FormationScreen
                     GameData.Progress.LearnSkill(Me.selectedMemberId, Me.selectedSkillId)
                 End If
 
-                Dim item1 As ArrayList = GameData.Progress.BuildCrewRows(True)
-                Me.cList.SetItems(GameData.Table.GetColumns("編成"), item1)
+                Dim rows As ArrayList = GameData.Progress.BuildCrewRows(True)
+                Me.cList.SetItems(GameData.Table.GetColumns("編成"), rows)
                 Me.cDetailList.Visible = False
                 Me.selectedMemberId = 0
                 Me.DrawMemberInfo(0)
