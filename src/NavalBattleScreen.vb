@@ -1647,6 +1647,7 @@ Public Class NavalBattleScreen
             myIntel(order(i)).SetValue(1)
         Next i
         myShipType = GameData.Index.GetShipType(myPlayer.ShipTypeId)
+        ChooseFleetAction()
         Using g = Graphics.FromImage(Disp.Image)
             DrawBackground(g)
             DrawShipInfo(g)
@@ -1704,6 +1705,7 @@ Public Class NavalBattleScreen
         If GameData.Progress.GetRoleBonus(PartyRoster.ShipRole.Strategist) >= threshold * 1.25 Then
             myIntel(1).SetValue(1)
         End If
+        ChooseMonsterAction()
         Using g = Graphics.FromImage(Disp.Image)
             DrawBackground(g)
             DrawShipInfo(g)
@@ -1844,10 +1846,10 @@ Public Class NavalBattleScreen
                                     msg = CStr(GameData.Text.Money) & "エニス払って停戦した"
                                 Else
                                     msg = "停戦交渉に失敗した" & vbCrLf & "相手の要求" & CStr(cost) & "エニスに届かなかった"
-                                    cost = CInt(cost / Calc.RandomBetween(3, 10))
+                                    cost = Math.Min(CInt(cost / Calc.RandomBetween(3, 10)), GameData.Text.Money)
                                     msg = msg & vbCrLf & CStr(cost) & "エニス奪われた"
                                 End If
-                                GameData.Text.SubtractMoney(GameData.Text.Money)
+                                GameData.Text.SubtractMoney(Math.Min(cost, GameData.Text.Money))
                             End If
                             If isEscaped = False Then
                                 Using g = Graphics.FromImage(Disp.Image)
@@ -2155,9 +2157,15 @@ Public Class NavalBattleScreen
                                 myFleeCount.AddValue(1)
                             End If
                         Case Tactic.Intimidate
-                            myAction = 0
-                            enemyAction = 0
-                            msg = GetTacticName(selected) & "に成功した"
+                            If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
+                                myAction = 0
+                                enemyAction = 0
+                                msg = GetTacticName(selected) & "に成功した"
+                            Else
+                                myAction = 0
+                                enemyAction = 1
+                                msg = GetTacticName(selected) & "に失敗した"
+                            End If
                         Case Tactic.FalseBait
                             If GetSuccessRate(selected) >= Calc.RandomBetween(1, 100) Then
                                 myAction = 1

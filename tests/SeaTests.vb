@@ -22,7 +22,7 @@ Public Class SeaTests
     Private ended As New List(Of String)
 
     ''' <summary>Dice that always roll the highest (or the lowest) value RandomBetween allows.</summary>
-    Private Class FixedDice
+    Friend Class FixedDice
         Inherits Random
         Private ReadOnly high As Boolean
         Private ReadOnly lowAt As Integer
@@ -41,7 +41,7 @@ Public Class SeaTests
         End Function
     End Class
 
-    Private Shared ReadOnly DiceField As FieldInfo = GetType(Calc).GetField("shared乱数", BindingFlags.NonPublic Or BindingFlags.Static)
+    Friend Shared ReadOnly DiceField As FieldInfo = GetType(Calc).GetField("shared乱数", BindingFlags.NonPublic Or BindingFlags.Static)
 
     <SetUp>
     Public Sub StartAtPort()
@@ -266,6 +266,8 @@ Public Class SeaTests
 
         Assert.That(met, [Is].GreaterThan(0))
         Assert.That(ended, [Is].EqualTo({"2:False"}))
+        ' the monster's first move is chosen as the battle starts: high dice make it charge, so the first flight fails
+        Assert.That(DirectCast(TestStart.Field(Naval(), "myFleeCount"), Counter).GetValue(), [Is].GreaterThan(0))
         Assert.That(GameData.Text.CurrentIsland, [Is].EqualTo(target))
         Dim days As Integer = GameData.Text.Turn - turn
         Assert.That(days, [Is].GreaterThan(0))
@@ -343,7 +345,45 @@ Public Class SeaTests
         Assert.That(form.Controls.GetChildIndex(title), [Is].EqualTo(0))
     End Sub
 
+    <Test>
+    Public Sub QuestBattleFailedIntimidationLetsTheMonsterChargeIntoTheBoarders()
+        TakeMonsterRequest()
+        Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
+        stats.HasWorkshop = True    ' the room that allows 威嚇
+        stats.Crew = 200
+        ' high dice: 威嚇 fails, the monster charges and meets the boarders until it is beaten
+        Dice(True)
+        command = 3 : tactic = 12   ' 計略 → 威嚇
+        FightFirstRequest()
+        Assert.That(ended, [Is].EqualTo({"1:True"}))
+    End Sub
+
     ' ---- pirate battle ----
+    <Test>
+    Public Sub PirateTruceRefusedTakesOnlyTheSumItNames()
+        Dim strategist As Integer = 0
+        For Each c As CrewEntry In DirectCast(TestStart.Field(GameData.Progress, "crew"), IEnumerable)
+            strategist = c.CrewId : Exit For
+        Next
+        GameData.Progress.MarkAsJoined(strategist)
+        GameData.Progress.AssignRole(strategist, PartyRoster.ShipRole.Strategist)   ' the role that allows 停戦交渉
+        Dim money As Integer = GameData.Text.Money
+
+        TestStart.Raise(port, "PirateEncountered", 1)
+        ' high dice: a demand beyond the player's money, and the talks fail
+        Dice(True)
+        Dim demand As Integer = CInt(TestStart.CallPrivate(Naval(), "GetTruceCost"))
+        Assert.That(demand, [Is].GreaterThan(money))
+        command = 3 : tactic = 4    ' 計略 → 停戦交渉
+        Dim until As Date = Now.AddSeconds(30)
+        Do While GameData.Text.Money = money AndAlso Now < until
+            Threading.Thread.Sleep(10)
+            Application.DoEvents()
+        Loop
+        command = -1
+        Assert.That(GameData.Text.Money, [Is].EqualTo(money - CInt(demand / 10)))
+    End Sub
+
     <Test>
     Public Sub PirateBattleFalseSurrenderFiresOnceAndWithoutSailorsIsLost()
         Dim stats As PlayerStats = GameData.CurrentVoyage.GetShipStats()
