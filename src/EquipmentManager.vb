@@ -240,7 +240,11 @@ Public Class EquipmentManager
                     newRow.SetCell(4, ComputeStatValue(item, .EntryId, StatKind.Weight))
                     newRow.SetCell(5, ComputeStatValue(item, .EntryId, StatKind.FreeSlots))
                     newRow.SetCell(6, ComputeStatValue(item, .EntryId, StatKind.Price))
-                    newRow.SetCell(7, "")
+                    If item.Category = 16 Then
+                        newRow.SetCell(7, 1)
+                    Else
+                        newRow.SetCell(7, "")
+                    End If
                     If .OwnerId > 0 Then
                         newRow.SetCell(8, GameData.Progress.GetCrewName(.OwnerId))
                     Else
@@ -1285,14 +1289,14 @@ Public Class EquipmentManager
         Return result
     End Function
 
-    Public Function TakeFirstUnequipped(ByVal entryId As Integer) As Integer
+    Public Function TakeEntry(ByVal entryId As Integer) As Integer
         Dim result As Integer = 0
         Dim item As ShipRecord
 
         For Each entry As ItemEntry In items
             With entry
                 item = GameData.Index.GetItem(.ItemId)
-                If .OwnerId = 0 AndAlso item.Category <> 17 Then
+                If .EntryId = entryId Then
                     result = ComputeStatValue(item, .EntryId, StatKind.Price)
                     Exit For
                 End If

@@ -525,7 +525,7 @@ Public Class GameState
         For Each quest As QuestEntry In quests
             With quest
 
-                If .Kind = kind AndAlso .SourceId = sourceId AndAlso .TargetId = targetId Then
+                If .Kind = kind AndAlso .SourceId = sourceId AndAlso .TargetId = targetId AndAlso .CompletedTurn = 0 Then
                     .CompletedTurn = turnCounter.GetValue
                     Exit For
                 End If

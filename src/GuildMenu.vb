@@ -379,6 +379,12 @@ Partial Public Class GuildMenu
 
         End Select
 
+        If endingReady = True Then
+            GameData.Text.EndingFlag = True
+            Disp.Enabled = False
+
+            RaiseEvent TradeCompleted()
+        End If
     End Sub
 
     Private Sub cCMD_Clicked() Handles cCMD.Clicked

@@ -181,9 +181,9 @@ Partial Public Class SellWindow
         Dim amount As Integer
         For i As Integer = 0 To cList.LastIndex
             If cList.IsChecked(i) = True Then ' 売却する場合
-                ' The sale total comes from what TakeFirstUnequipped returns for each item, not from the "値段"
+                ' The sale total comes from what TakeEntry returns for each item, not from the "値段"
                 ' column summed in the preview.
-                amount += GameData.Player.TakeFirstUnequipped(CInt(cList.GetValue(i, "ID")))
+                amount += GameData.Player.TakeEntry(CInt(cList.GetValue(i, "ID")))
             End If
         Next
         GameData.Text.AddMoney(amount)

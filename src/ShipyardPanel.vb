@@ -733,7 +733,9 @@ Partial Public Class ShipyardPanel
             Case "."c, ":"c, ";"c, ","c, "/"c, "\"c
                 e.Handled = True
         End Select
+    End Sub
 
+    Private Sub txtShipName_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtShipName.TextChanged
         If Me.txtShipName.Text <> "" AndAlso txtShipName.Text.Length <= 8 Then
             cCMD.Active = True
             If GameData.Text.Money < 100 Then

@@ -47,6 +47,12 @@ Public Class ModelTests
         Assert.That(loaded.PlayerName, [Is].EqualTo("テスト"))
         Assert.That(loaded.HasPendingEntry(GameState.QuestKind.PirateHunt, 5, 7), [Is].True)
         Assert.That(loaded.Serialize(), [Is].EqualTo(saved))
+
+        ' the same request taken again after it was done: completing it closes the new one
+        loaded.CompleteEntry(GameState.QuestKind.PirateHunt, 5, 7)
+        loaded.AddEntry(GameState.QuestKind.PirateHunt, 5, 7)
+        loaded.CompleteEntry(GameState.QuestKind.PirateHunt, 5, 7)
+        Assert.That(loaded.HasPendingEntry(GameState.QuestKind.PirateHunt, 5, 7), [Is].False)
     End Sub
 
     <Test>

@@ -521,9 +521,32 @@ Public Class PortPeopleTests
         Assert.That(TownEnabled(), [Is].True)
     End Sub
 
+    <Test>
+    Public Sub ADonationThatCompletesTheStoryPlaysTheEnding()
+        Dim island As Integer = GameData.Text.CurrentIsland
+        ' every good produced somewhere, every island a friend; here the donation makes up the rest
+        For Each p As DeviceState In DirectCast(TestStart.Field(GameData.Master, "specialtyGoods"), Collection)
+            If p.IslandId = 0 Then GameData.Master.SetProducingIsland(p.GoodId, island)
+        Next
+        Dim gain As Integer, price As Integer = GameData.Master.GetDonationCost(GameData.Master.GetDonationCount(island), gain)
+        For Each isl As ExtendedRecord In GameData.Index.GetIslands()
+            GameData.Master.AddFriendship(isl.Id, 100 - FriendshipOf(isl.Id) - If(isl.Id = island, gain, 0))
+        Next
+        Assert.That(GameData.Master.IsEndingConditionMet(), [Is].False)
+        GameData.Text.AddMoney(price)
+
+        OpenFromTown("ギルド", "cGuild")
+        Press(DirectCast(TestStart.Field(screen, "menuButtons"), ActionButton())(3))   ' 寄付: はい
+        Assert.That(GameData.Text.EndingFlag, [Is].True)
+        Assert.That(TownEnabled(), [Is].True)
+    End Sub
+
     ' ---- information ----
     <Test>
     Public Sub InformationShowsEachListAndItsDetails()
+        ' two pieces of one material (鉱石1) make one row of the item list
+        GameData.Player.AddItemEntry(301)
+        GameData.Player.AddItemEntry(301)
         OpenFromTown("情報", "cInfomation")
         Dim buttons() As CellControl = DirectCast(TestStart.Field(screen, "categoryButtons"), CellControl())
         Dim lst As ItemListBox = List("cList")
@@ -531,6 +554,13 @@ Public Class PortPeopleTests
         For Each b As CellControl In buttons
             Press(b)
             Assert.That(CStr(TestStart.Field(screen, "currentListName")), [Is].EqualTo(CStr(b.Tag)))
+            If CStr(b.Tag) = "アイテム" Then
+                Dim count As String = ""
+                For i As Integer = 0 To lst.LastIndex
+                    If lst.GetValue(i, "ItemID") = "301" Then count = lst.GetValue(i, "数量")
+                Next
+                Assert.That(count, [Is].EqualTo("2"))
+            End If
             If lst.Visible Then
                 shown += 1
                 ' pointing at a row draws its details; leaving the list clears them

@@ -104,20 +104,22 @@ Public Class PortTradeTests
     ' ---- buyer ----
     <Test>
     Public Sub BuyerPaysForTheCheckedItem()
-        Dim entry As Integer = 0
-        For Each item As ShipRecord In GameData.Index.GetItems()
-            If item.Category <> 17 Then entry = GameData.Player.AddItemEntry(item.Id) : Exit For
-        Next
+        ' 銅の剣 (1) listed first, 銅の弓 (26) checked
+        GameData.Player.AddItemEntry(1)
+        Dim entry As Integer = GameData.Player.AddItemEntry(26)
         Dim buyer As Object = OpenFromTown("買い取り屋", "cPurchase")
         Dim list As ItemListBox = DirectCast(TestStart.Field(buyer, "cList"), ItemListBox)
-        ' The buyer pays what the first unequipped item is worth (TakeFirstUnequipped).
-        Dim worth As Integer = CInt(list.GetValue(0, "値段"))
         Dim money As Integer = GameData.Text.Money, count As Integer = GameData.Player.GetEntryCount()
 
-        Pick(buyer, "cList", "ID", CStr(entry))
+        Dim row As Integer = Pick(buyer, "cList", "ID", CStr(entry))
+        ' The buyer pays what the checked item is worth (TakeEntry).
+        Dim worth As Integer = CInt(list.GetValue(row, "値段"))
+        Assert.That(worth, [Is].Not.EqualTo(CInt(list.GetValue(0, "値段"))))
         Press(DirectCast(TestStart.Field(buyer, "cSell"), ActionButton))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money + worth))
         Assert.That(GameData.Player.GetEntryCount(), [Is].EqualTo(count - 1))
+        Assert.That(GameData.Player.HasItemEntry(26), [Is].False)
+        Assert.That(GameData.Player.HasItemEntry(1), [Is].True)
 
         Press(DirectCast(TestStart.Field(buyer, "cPort"), ActionButton))
         Assert.That(TownEnabled(), [Is].True)
@@ -148,6 +150,18 @@ Public Class PortTradeTests
         Press(run)
         Assert.That(ship.CargoRooms, [Is].EqualTo(rooms))
         Assert.That(GameData.Text.Money, [Is].EqualTo(money - 4 * rate - 1000))
+
+        ' 改称: 決定 follows the name as it stands after each key, and the new name costs 100.
+        Pick(dock, "cList", "ID", "25")
+        Dim name As TextBox = DirectCast(TestStart.Field(dock, "txtShipName"), TextBox)
+        name.Text = "海"
+        Assert.That(run.Active, [Is].True)
+        name.Text = ""
+        Assert.That(run.Active, [Is].False)
+        name.Text = "海鳥丸"
+        Press(run)
+        Assert.That(ship.ShipName, [Is].EqualTo("海鳥丸"))
+        Assert.That(GameData.Text.Money, [Is].EqualTo(money - 4 * rate - 1100))
 
         ' Refused: the work costs 500 and 499 is held.
         Pick(dock, "cList", "ID", "14")
