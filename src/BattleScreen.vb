@@ -1956,7 +1956,6 @@ Public Class BattleScreen
                         result = True
                         Exit For
                     End If
-                    Exit For
                 End If
             End With
         Next
@@ -2128,12 +2127,10 @@ Public Class BattleScreen
                     Dim record As ShipRecord = GameData.Index.GetItem(itemId)
                     itemValue = GameData.Player.ComputeStatValue(record, itemId, EquipmentManager.StatKind.Attack)
                     result = result + itemValue
-                Else
-                    result = 1
                 End If
 
                 Dim rate As Double = 1 + (GetPlayerEffectTotal(actorId, EffectKind.Defense) / 100)
-                result = Fix(itemValue * rate)
+                result = Fix(result * rate)
             Case StatKind.Accuracy
                 Dim itemId As Integer = GameData.Player.FindEquippedItemId(actorId, PartyRoster.ResourceKind.Weapon)
                 If itemId > 0 Then

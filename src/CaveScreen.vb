@@ -1603,7 +1603,7 @@ Public Class CaveScreen
                                 End If
                                 If GameData.Player.OwnerHasResistance(.CrewId, 1) Then
                                     strComment = Calc.AppendLine(strComment, GameData.Progress.GetCrewName(.CrewId) & "には効かなかった")
-                                ElseIf intHit <= Calc.RandomBetween(1, 100) Then
+                                ElseIf intHit >= Calc.RandomBetween(1, 100) Then
                                     intDamage = Calc.RandomBetween(.MaxHealth \ 6, .MaxHealth \ 3)
                                     .TakeDamage(intDamage)
                                     DrawMember(.Position)

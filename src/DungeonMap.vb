@@ -502,6 +502,9 @@ Public Class DungeonMap
               Exit For
             End If
           Next
+          If Not FLGContinue Then
+            Exit For
+          End If
         Next
         '除外フラグを設定
         FLGmove = False
@@ -575,6 +578,9 @@ Public Class DungeonMap
               Exit For
             End If
           Next
+          If Not FLGContinue Then
+            Exit For
+          End If
         Next
 
       Case TrapKind.Sleep
@@ -915,9 +921,9 @@ Public Class DungeonMap
                 Exit For
               End If
             Next
-            ' With no such direction, the stored Direction is reused if its target holds no monster.
-            ' If fdir stays 0, no case below matches and the monster stays put this pass.
-            If fdir = 0 AndAlso IsMonsterFree(mon.Row, mon.Column, mon.Direction) Then
+            ' With no such direction, the stored Direction is reused if it is open on the tile and its
+            ' target holds no monster. If fdir stays 0, no case below matches and the monster stays put this pass.
+            If fdir = 0 AndAlso CanMoveDirection(ftile, mon.Direction) AndAlso IsMonsterFree(mon.Row, mon.Column, mon.Direction) Then
               fdir = mon.Direction
             End If
             mon.Direction = fdir
@@ -2425,9 +2431,9 @@ Public Class DungeonMap
       FLGNowRunProcess = True
       MANFLGBusy = True
       Disp.Enabled = False
-      MoveChara(GetPointerCommand(MANPointX, MANPointY))
       Select Case GetPointerCommand(MANPointX, MANPointY)
         Case 1, 2, 3, 4
+          MoveChara(GetPointerCommand(MANPointX, MANPointY))
           NotifyPassing()
         Case 5
           CheckCell(MANTop + MANPlyRow, MANLft + MANPlyCol)

@@ -274,6 +274,114 @@ Public Class CaveTests
         Return money - cost
     End Function
 
+    ' ---- traps, monsters and armour ----
+
+    <Test>
+    Public Sub AFireTrapUnderfootExaminedByClickGoesOffOnceAndBurns()
+        Press(DirectCast(TestStart.Field(Prepare(0), "cCMD"), ActionButton))
+        Dim map As DungeonMap = DirectCast(TestStart.Field(Cave(), "cCave"), DungeonMap)
+        DirectCast(TestStart.Field(map, "MonList"), Collection).Clear()
+        Dim here As Point = PlayerCell()
+        TestStart.CallPrivate(map, "RemoveItemList", here.Y, here.X)
+        TestStart.CallPrivate(map, "AddItemList", 999, here.Y, here.X, TimeSlot.SlotMode.罠, CType(0, TimeSlot.SlotCategory), CInt(DungeonMap.TrapKind.Fire))
+        Dim fired As Integer = 0
+        AddHandler map.TrapTriggered, Sub(r, c, trap, checked) fired += 1
+        Dim members As Collection = DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
+        Dim health As New List(Of Integer)
+        For Each member As Colony In members
+            health.Add(member.Health)
+        Next
+
+        ' the lowest dice: the trap goes off, and no one dodges the flames
+        Dim keep As Object = SeaTests.DiceField.GetValue(Nothing)
+        SeaTests.DiceField.SetValue(Nothing, New SeaTests.FixedDice(False))
+        Try
+            Dim disp As Control = DirectCast(TestStart.Field(map, "Disp"), Control)
+            Dim x As Integer = (CInt(TestStart.Field(map, "MANPlyCol")) - 1) * 96 + 48, y As Integer = (CInt(TestStart.Field(map, "MANPlyRow")) - 1) * 96 + 48
+            TestStart.CallPrivate(disp, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, x, y, 0))
+            TestStart.CallPrivate(disp, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+        Finally
+            SeaTests.DiceField.SetValue(Nothing, keep)
+        End Try
+        Assert.AreEqual(1, fired, "one examine, one trap event")
+        Dim i As Integer = 0
+        For Each member As Colony In members
+            Assert.Less(member.Health, health(i))
+            i += 1
+        Next
+    End Sub
+
+    <Test>
+    Public Sub AMonsterBlockedOnEveryOpenSideStaysInsideItsWalls()
+        Press(DirectCast(TestStart.Field(Prepare(0), "cCMD"), ActionButton))
+        Dim map As DungeonMap = DirectCast(TestStart.Field(Cave(), "cCave"), DungeonMap)
+        Dim monsters As Collection = DirectCast(TestStart.Field(map, "MonList"), Collection)
+        monsters.Clear()
+        Dim here As Point = PlayerCell()
+        Dim steps() As Point = {Point.Empty, New Point(0, -1), New Point(-1, 0), New Point(1, 0), New Point(0, 1)}   ' directions 1 to 4
+        For row As Integer = 2 To CInt(TestStart.Field(map, "MANRowCount")) - 1
+            For col As Integer = 2 To CInt(TestStart.Field(map, "MANColCount")) - 1
+                Dim tile As Integer = CInt(TestStart.CallPrivate(map, "GetCellStatistic", row, col, Statistics.StatisticKind.Floor))
+                If tile <= 1 OrElse Math.Abs(row - here.Y) + Math.Abs(col - here.X) < 5 Then Continue For
+                ' the monster last moved toward a wall of its tile; others stand on its open sides
+                Dim mon As New Token(1) With {.Row = row, .Column = col}
+                monsters.Add(mon, "ID1")
+                For d As Integer = 1 To 4
+                    If CBool(TestStart.CallPrivate(map, "CanMoveDirection", tile, d)) Then
+                        monsters.Add(New Token(d + 1) With {.Row = row + steps(d).Y, .Column = col + steps(d).X}, "ID" & (d + 1))
+                    Else
+                        mon.Direction = d
+                    End If
+                Next
+                TestStart.CallPrivate(map, "MoveMonsters")
+                Assert.AreEqual(New Point(col, row), New Point(mon.Column, mon.Row))
+                Exit Sub
+            Next
+        Next
+        Assert.Fail("no walled cell away from the party")
+    End Sub
+
+    <Test>
+    Public Sub ABattleLostWhileConfusedEndsTheConfusedWalk()
+        ' the disk stone's confusion, then the trap's, each with the party down and monsters on every open side
+        For Each confuse As Action(Of DungeonMap) In {Sub(m As DungeonMap) m.RunFloorEvent(CaveScreen.DiskStoneEffect.Confusion),
+                                                      Sub(m As DungeonMap) m.RunTrapEffect(DungeonMap.TrapKind.Confusion)}
+            Press(DirectCast(TestStart.Field(Prepare(0), "cCMD"), ActionButton))
+            Dim map As DungeonMap = DirectCast(TestStart.Field(Cave(), "cCave"), DungeonMap)
+            For Each member As Colony In DirectCast(TestStart.Field(Cave(), "clMember"), Collection)
+                member.TakeDamage(member.Health)
+            Next
+            Dim here As Point = PlayerCell()
+            Dim tile As Integer = CInt(TestStart.CallPrivate(map, "GetCellStatistic", here.Y, here.X, Statistics.StatisticKind.Floor))
+            Dim steps() As Point = {Point.Empty, New Point(0, -1), New Point(-1, 0), New Point(1, 0), New Point(0, 1)}   ' directions 1 to 4
+            Dim d As Integer = 1
+            For Each mon As Token In DirectCast(TestStart.Field(map, "MonList"), Collection)
+                Do While d <= 4 AndAlso Not CBool(TestStart.CallPrivate(map, "CanMoveDirection", tile, d))
+                    d += 1
+                Loop
+                If d > 4 Then Exit For
+                mon.Row = here.Y + steps(d).Y : mon.Column = here.X + steps(d).X
+                d += 1
+            Next
+            Dim wiped As Integer = 0
+            Dim count As CaveScreen.PartyWipedHandler = Sub(caveId) wiped += 1
+            AddHandler Cave().PartyWiped, count
+            confuse(map)
+            RemoveHandler Cave().PartyWiped, count
+            Assert.AreEqual(1, wiped, "全滅 once")
+        Next
+    End Sub
+
+    <Test>
+    Public Sub TheHelmetGuardsOnTopOfTheArmour()
+        ' 銅の軽鎧 (41), then 銅の兜 (61) on the captain
+        Dim battle As Object = TestStart.Field(form, "cCaveBattle")
+        GameData.Player.AssignEquipOwner(100, GameData.Player.AddItemEntry(41))
+        Dim armour As Integer = CInt(TestStart.CallPrivate(battle, "GetStat", 100, BattleScreen.StatKind.Guard))
+        GameData.Player.AssignEquipOwner(100, GameData.Player.AddItemEntry(61))
+        Assert.Greater(CInt(TestStart.CallPrivate(battle, "GetStat", 100, BattleScreen.StatKind.Guard)), armour)
+    End Sub
+
     <Test>
     Public Sub WipedOut_ReturnsToThePort()
         Press(DirectCast(TestStart.Field(Prepare(0), "cCMD"), ActionButton))
